@@ -1,0 +1,8 @@
+Public Class Colors
+End Class
+Public Class Controls
+
+End Class
+Public Class Themes
+
+End Class
