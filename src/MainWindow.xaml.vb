@@ -1,6 +1,6 @@
 Partial Module LorbetorShaftDimensionHelper
 
-    Private Enum ShaftSegmentDimensionKind
+    Friend Enum ShaftSegmentDimensionKind
         ''' <summary>
         ''' Zero, so an unassigned variable of this type reads Unknown.
         ''' </summary>

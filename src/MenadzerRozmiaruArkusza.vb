@@ -8,7 +8,7 @@ Public Class MenadzerRozmiaruArkusza
     Private ReadOnly widokiIstnienia As Dictionary(Of String, Boolean)
     Private ReadOnly rodzajSiatki As TypSiatki
     Private ReadOnly szerokoscPartsList As Double
-    Private ReadOnly rodzajSymbolu As EVTAVO.TypSymbolu
+    Private ReadOnly rodzajSymbolu As TypSymbolu
 
     Public Property Parametry As ParametryArkusza
     Public Property WynikiSiatka As ObliczenieSiatki.WynikiSiatki
@@ -65,11 +65,11 @@ Public Class MenadzerRozmiaruArkusza
         Dim SymbolInfoPartsG As SymbolInfo
 
         Select Case typSymbolu
-            Case EVTAVO.TypSymbolu.Sheet
+            Case TypSymbolu.Sheet
                 SymbolInfoLineD = ustawieniaUzytkownika.SymbolInfoLD_SHEET
                 SymbolInfoLineG = ustawieniaUzytkownika.SymbolInfoLG_SHEET
                 SymbolInfoPartsG = ustawieniaUzytkownika.SymbolInfoPG_SHEET
-            Case EVTAVO.TypSymbolu.Assy
+            Case TypSymbolu.Assy
                 SymbolInfoLineD = ustawieniaUzytkownika.SymbolInfoLD_ASSY
                 SymbolInfoLineG = ustawieniaUzytkownika.SymbolInfoLG_ASSY
                 SymbolInfoPartsG = ustawieniaUzytkownika.SymbolInfoPG_ASSY
@@ -92,7 +92,7 @@ Public Class MenadzerRozmiaruArkusza
         SrodkiKomorek = WynikiSiatka.SrodkiKomorek
         ' For assemblies the parts table must fit the working height first. The sheet grows until
         ' it does, or until A0 is reached.
-        If typSymbolu = EVTAVO.TypSymbolu.Assy Then
+        If typSymbolu = TypSymbolu.Assy Then
 
             While analiza.WysokoscTabeli > Parametry.WysokoscPolaRoboczego
                 If Not ZwiekszRozmiarArkusza(oSheet) Then Exit While

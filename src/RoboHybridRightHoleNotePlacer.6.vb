@@ -2,7 +2,6 @@ Imports System
 Imports Inventor
 Imports Microsoft.Win32
 Imports System.Diagnostics
-Imports stdole.IPictureDisp
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports Inventor.NameValueMap

@@ -136,15 +136,4 @@ Partial Class RoboHybridRightHoleNotePlacer
     End Class
 
 
-    Partial Private Class NoteGroupInfo
-        Public Property GroupKey As String
-        Public Property SampleText As String
-        Public Property Width As Double
-        Public Property Height As Double
-        Public Property SampleBox As Box2d
-
-        Public Property AddPointToTextNearEdgeGapX As Double
-        Public Property SampleOk As Boolean
-        Public Property SampleError As String
-    End Class
 End Class

@@ -3,7 +3,7 @@ Imports System.Globalization
 
 
 Partial Public Class ThisRule_ROBOHOLE
-    Implements EVTAVO.IRoboHoleExecutor
+    Implements IRoboHoleExecutor
 
     ''' <summary>
     ''' Picks the cone seat face and circular insert edge of a countersink from the feature's faces.

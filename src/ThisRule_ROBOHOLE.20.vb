@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports Inventor
 
 Partial Public Class ThisRule_ROBOHOLE
-    Implements EVTAVO.IRoboHoleExecutor
+    Implements IRoboHoleExecutor
 
     ''' <summary>
     ''' Builds the screw fastener without choosing a length. It returns Nothing and logs the reason

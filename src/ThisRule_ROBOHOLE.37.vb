@@ -4,7 +4,7 @@ Imports System.Reflection
 Imports Newtonsoft.Json
 
 Partial Public Class ThisRule_ROBOHOLE
-    Implements EVTAVO.IRoboHoleExecutor
+    Implements IRoboHoleExecutor
 
     ''' <summary>
     ''' Tries the member first as a public instance method, then as a property getter, passing args

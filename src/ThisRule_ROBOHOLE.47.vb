@@ -167,32 +167,4 @@ Partial Public Class ThisRule_ROBOHOLE
         End Function
     End Class
 
-    Partial Private Class RoboJoinLengthInfo
-        Public Property RequiredLengthMm As Double
-        Public Property CatalogLengthMm As Double
-        Public Property EngagementMm As Double
-        Public Property SourceEmbedmentMm As Double
-        Public Property TargetEmbedmentMm As Double
-
-        Public Property HasCatalogMatch As Boolean
-        Public Property MinCatalogLengthMm As Double
-        Public Property PreferredCatalogLengthMm As Double
-        Public Property MaxCatalogLengthMm As Double
-        Public Property MinCriticalEmbedmentMm As Double
-        Public Property PreferredCriticalEmbedmentMm As Double
-        Public Property MaxCriticalEmbedmentMm As Double
-        Public Property CriticalCarrierSide As RoboJoinLogicalSide
-        Public Property AvailableCriticalDepthMm As Double
-        Public Property IsWindowValid As Boolean
-        Public Property ValidationMessage As String
-
-        Public Property CurrentCriticalDepthMm As Double
-        Public Property BaseLengthWithoutCriticalMm As Double
-        Public Property EffectiveCriticalDepthMm As Double
-        Public Property EffectiveCriticalDepthD As Double
-        Public Property HasGeometryCapWarning As Boolean
-        Public Property HasBelowPolicyMinWarning As Boolean
-        Public Property HasBelowOneDWarning As Boolean
-        Public Property WarningMessage As String
-    End Class
 End Class

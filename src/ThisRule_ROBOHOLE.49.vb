@@ -9,7 +9,7 @@ Imports Microsoft.VisualBasic
 Imports Inventor
 
 Partial Public Class ThisRule_ROBOHOLE
-    Implements EVTAVO.IRoboHoleExecutor
+    Implements IRoboHoleExecutor
 
     Private Class RoboJoinInsertPlan
         Public Property SourceSessionHole As SessionHole

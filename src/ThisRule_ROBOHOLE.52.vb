@@ -123,19 +123,6 @@ Partial Public Class ThisRule_ROBOHOLE
     End Class
 
 
-    Partial Friend Class RoboSimplifiedSourceFeature
-        Public Property Kind As RoboSimplifiedSourceKind
-        Public Property SeedFace As FaceProxy
-        Public Property Faces As List(Of FaceProxy)
-        Public Property CylindricalFaces As List(Of FaceProxy)
-        Public Property PlanarFaces As List(Of FaceProxy)
-        ''' <summary>
-        ''' IsFullCylinder and IsResolved start as False until code sets them.
-        ''' </summary>
-        Public Property IsFullCylinder As Boolean
-        Public Property IsResolved As Boolean
-        Public Property DebugLabel As String
-    End Class
 
 #End Region
 

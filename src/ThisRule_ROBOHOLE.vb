@@ -17,7 +17,7 @@ Imports Point = Inventor.Point
 Imports System.Windows.Forms
 Imports System.Windows.Interop
 Imports System.Runtime.InteropServices
-Imports EVTAVO.Toolbar_ROBOHOLE.ToolbarRoboholeDiagnostics
+Imports Toolbar_ROBOHOLE.ToolbarRoboholeDiagnostics
 Imports System.Reflection
 
 Imports RoboNCFiles.RoboNCFileService
@@ -175,7 +175,7 @@ Partial Public Class ThisRule_ROBOHOLE
     Dim GroupedHole As Dictionary(Of Double, ObjectCollection)
 
 #End Region '--------------------------------------------------------- COMMON_HOLE_STATE
-    Private ReadOnly miniToolBar As EVTAVO.Toolbar_ROBOHOLE
+    Private ReadOnly miniToolBar As Toolbar_ROBOHOLE
     Public Event OnMiniToolbarClosed As EventHandler
     Public ThisApplication As Inventor.Application
     Private ReadOnly myButton As MyButton

@@ -13,7 +13,6 @@ Partial Public Class UtworzWidoki
     Private _wysokoscWidokuGlownegoZagietaBlacha As Double
     Private _gabarytZNaPrzekrojuA As Double = 0.0R
     Private _wymaganyWidokBocznyDlaGabarytuZ As Boolean = False
-    Private Const TOLERANCJA_GABARYTU_Z_Z_PRZEKROJU As Double = 0.001R
     Private Const SECTION_LABEL_OFFSET As Double = 1.7R
     Private _viewGlowny As DrawingView
     Private _viewZagiety As DrawingView

@@ -1,0 +1,5823 @@
+' Stand-in for Autodesk Inventor's API: the types and members the add-in uses, grown from its callers.
+' Plain in-memory objects; members with no behaviour of their own hold what a caller or a test sets.
+Namespace Inventor
+
+    Partial Public Class AngularGeneralDimension
+        Inherits DrawingDimension
+    End Class
+
+    Partial Public Class Application
+        Inherits StubObject
+        Public Overridable Property ActiveColorScheme As Object
+            Get
+                Return GetValue("ActiveColorScheme")
+            End Get
+            Set(value As Object)
+                SetValue("ActiveColorScheme", value)
+            End Set
+        End Property
+        Public Overridable Property ActiveDocument As Object
+            Get
+                Return GetValue("ActiveDocument")
+            End Get
+            Set(value As Object)
+                SetValue("ActiveDocument", value)
+            End Set
+        End Property
+        Public Overridable Property ActiveEditDocument As Object
+            Get
+                Return GetValue("ActiveEditDocument")
+            End Get
+            Set(value As Object)
+                SetValue("ActiveEditDocument", value)
+            End Set
+        End Property
+        Public Overridable Property ActiveEditObject As Object
+            Get
+                Return GetValue("ActiveEditObject")
+            End Get
+            Set(value As Object)
+                SetValue("ActiveEditObject", value)
+            End Set
+        End Property
+        Public Overridable Property ActiveView As Object
+            Get
+                Return GetValue("ActiveView")
+            End Get
+            Set(value As Object)
+                SetValue("ActiveView", value)
+            End Set
+        End Property
+        Public Overridable Property ApplicationAddIns As Object
+            Get
+                Return GetValue("ApplicationAddIns")
+            End Get
+            Set(value As Object)
+                SetValue("ApplicationAddIns", value)
+            End Set
+        End Property
+        Public Overridable Function AssetLibraries(ParamArray args As Object()) As Object
+            Return Invoke("AssetLibraries", args)
+        End Function
+        Public Overridable Function ColorSchemes(ParamArray args As Object()) As Object
+            Return Invoke("ColorSchemes", args)
+        End Function
+        Public Overridable Property CommandManager As Object
+            Get
+                Return GetValue("CommandManager")
+            End Get
+            Set(value As Object)
+                SetValue("CommandManager", value)
+            End Set
+        End Property
+        Public Overridable Function CreateFileDialog(ParamArray args As Object()) As Object
+            Return Invoke("CreateFileDialog", args)
+        End Function
+        Public Overridable Property DesignProjectManager As Object
+            Get
+                Return GetValue("DesignProjectManager")
+            End Get
+            Set(value As Object)
+                SetValue("DesignProjectManager", value)
+            End Set
+        End Property
+        Public Overridable Property DisplayAlerts As Object
+            Get
+                Return GetValue("DisplayAlerts")
+            End Get
+            Set(value As Object)
+                SetValue("DisplayAlerts", value)
+            End Set
+        End Property
+        Public Overridable Property DisplayOptions As Object
+            Get
+                Return GetValue("DisplayOptions")
+            End Get
+            Set(value As Object)
+                SetValue("DisplayOptions", value)
+            End Set
+        End Property
+        Public Overridable Function Documents(ParamArray args As Object()) As Object
+            Return Invoke("Documents", args)
+        End Function
+        Public Overridable Property FileOptions As Object
+            Get
+                Return GetValue("FileOptions")
+            End Get
+            Set(value As Object)
+                SetValue("FileOptions", value)
+            End Set
+        End Property
+        Public Overridable Property Hwnd As Object
+            Get
+                Return GetValue("Hwnd")
+            End Get
+            Set(value As Object)
+                SetValue("Hwnd", value)
+            End Set
+        End Property
+        Public Overridable Property MainFrameHWND As Object
+            Get
+                Return GetValue("MainFrameHWND")
+            End Get
+            Set(value As Object)
+                SetValue("MainFrameHWND", value)
+            End Set
+        End Property
+        Public Overridable Function Quit(ParamArray args As Object()) As Object
+            Return Invoke("Quit", args)
+        End Function
+        Public Overridable Property ScreenUpdating As Object
+            Get
+                Return GetValue("ScreenUpdating")
+            End Get
+            Set(value As Object)
+                SetValue("ScreenUpdating", value)
+            End Set
+        End Property
+        Public Overridable Property SilentOperation As Object
+            Get
+                Return GetValue("SilentOperation")
+            End Get
+            Set(value As Object)
+                SetValue("SilentOperation", value)
+            End Set
+        End Property
+        Public Overridable Property SoftwareVersion As Object
+            Get
+                Return GetValue("SoftwareVersion")
+            End Get
+            Set(value As Object)
+                SetValue("SoftwareVersion", value)
+            End Set
+        End Property
+        Public Overridable Property StatusBarText As Object
+            Get
+                Return GetValue("StatusBarText")
+            End Get
+            Set(value As Object)
+                SetValue("StatusBarText", value)
+            End Set
+        End Property
+        Public Overridable Property TransactionManager As Object
+            Get
+                Return GetValue("TransactionManager")
+            End Get
+            Set(value As Object)
+                SetValue("TransactionManager", value)
+            End Set
+        End Property
+        Public Overridable Property TransientBRep As Object
+            Get
+                Return GetValue("TransientBRep")
+            End Get
+            Set(value As Object)
+                SetValue("TransientBRep", value)
+            End Set
+        End Property
+        Public Overridable Property TransientGeometry As Object
+            Get
+                Return GetValue("TransientGeometry")
+            End Get
+            Set(value As Object)
+                SetValue("TransientGeometry", value)
+            End Set
+        End Property
+        Public Overridable Property TransientObjects As Object
+            Get
+                Return GetValue("TransientObjects")
+            End Get
+            Set(value As Object)
+                SetValue("TransientObjects", value)
+            End Set
+        End Property
+        Public Overridable Property UserInterfaceManager As Object
+            Get
+                Return GetValue("UserInterfaceManager")
+            End Get
+            Set(value As Object)
+                SetValue("UserInterfaceManager", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+        Public Overridable Property Workbooks As Object
+            Get
+                Return GetValue("Workbooks")
+            End Get
+            Set(value As Object)
+                SetValue("Workbooks", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ApplicationAddIn
+        Inherits StubObject
+        Public Overridable Function Activate(ParamArray args As Object()) As Object
+            Return Invoke("Activate", args)
+        End Function
+        Public Overridable Function SaveCopyAs(ParamArray args As Object()) As Object
+            Return Invoke("SaveCopyAs", args)
+        End Function
+        Public Overridable Property automation As Object
+            Get
+                Return GetValue("automation")
+            End Get
+            Set(value As Object)
+                SetValue("automation", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ApplicationEvents
+        Inherits StubObject
+    End Class
+
+    Partial Public Class Arc2d
+        Inherits StubObject
+        Public Overridable Function Center(ParamArray args As Object()) As Object
+            Return Invoke("Center", args)
+        End Function
+        Public Overridable Property EndPoint As Object
+            Get
+                Return GetValue("EndPoint")
+            End Get
+            Set(value As Object)
+                SetValue("EndPoint", value)
+            End Set
+        End Property
+        Public Overridable Function Radius(ParamArray args As Object()) As Object
+            Return Invoke("Radius", args)
+        End Function
+        Public Overridable Property StartPoint As Object
+            Get
+                Return GetValue("StartPoint")
+            End Get
+            Set(value As Object)
+                SetValue("StartPoint", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Arc3d
+        Inherits StubObject
+        Public Overridable Function Center(ParamArray args As Object()) As Object
+            Return Invoke("Center", args)
+        End Function
+        Public Overridable Property EndPoint As Object
+            Get
+                Return GetValue("EndPoint")
+            End Get
+            Set(value As Object)
+                SetValue("EndPoint", value)
+            End Set
+        End Property
+        Public Overridable Property Normal As Object
+            Get
+                Return GetValue("Normal")
+            End Get
+            Set(value As Object)
+                SetValue("Normal", value)
+            End Set
+        End Property
+        Public Overridable Function Radius(ParamArray args As Object()) As Object
+            Return Invoke("Radius", args)
+        End Function
+        Public Overridable Property StartPoint As Object
+            Get
+                Return GetValue("StartPoint")
+            End Get
+            Set(value As Object)
+                SetValue("StartPoint", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class AssemblyComponentDefinition
+        Inherits ComponentDefinition
+        Public Overridable Function AnalyzeInterference(ParamArray args As Object()) As Object
+            Return Invoke("AnalyzeInterference", args)
+        End Function
+        Public Overridable Property BOMStructure As Object
+            Get
+                Return GetValue("BOMStructure")
+            End Get
+            Set(value As Object)
+                SetValue("BOMStructure", value)
+            End Set
+        End Property
+        Public Overridable Property Constraints As Object
+            Get
+                Return GetValue("Constraints")
+            End Get
+            Set(value As Object)
+                SetValue("Constraints", value)
+            End Set
+        End Property
+        Public Overridable Property Document As Object
+            Get
+                Return GetValue("Document")
+            End Get
+            Set(value As Object)
+                SetValue("Document", value)
+            End Set
+        End Property
+        Public Overridable Function FindUsingRay(ParamArray args As Object()) As Object
+            Return Invoke("FindUsingRay", args)
+        End Function
+        Public Overridable Function Occurrences(ParamArray args As Object()) As Object
+            Return Invoke("Occurrences", args)
+        End Function
+    End Class
+
+    Partial Public Class AssemblyConstraint
+        Inherits StubObject
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+        Public Overridable Property Suppressed As Object
+            Get
+                Return GetValue("Suppressed")
+            End Get
+            Set(value As Object)
+                SetValue("Suppressed", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class AssemblyDocument
+        Inherits Document
+        Public Overridable Function Activate(ParamArray args As Object()) As Object
+            Return Invoke("Activate", args)
+        End Function
+        Public Overridable Function AllReferencedDocuments(ParamArray args As Object()) As Object
+            Return Invoke("AllReferencedDocuments", args)
+        End Function
+        Public Overridable Property BrowserPanes As Object
+            Get
+                Return GetValue("BrowserPanes")
+            End Get
+            Set(value As Object)
+                SetValue("BrowserPanes", value)
+            End Set
+        End Property
+        Public Overridable Function Close(ParamArray args As Object()) As Object
+            Return Invoke("Close", args)
+        End Function
+        Public Overridable Property ComponentDefinition As Object
+            Get
+                Return GetValue("ComponentDefinition")
+            End Get
+            Set(value As Object)
+                SetValue("ComponentDefinition", value)
+            End Set
+        End Property
+        Public Overridable Property DisplayName As Object
+            Get
+                Return GetValue("DisplayName")
+            End Get
+            Set(value As Object)
+                SetValue("DisplayName", value)
+            End Set
+        End Property
+        Public Overridable Property FullFileName As Object
+            Get
+                Return GetValue("FullFileName")
+            End Get
+            Set(value As Object)
+                SetValue("FullFileName", value)
+            End Set
+        End Property
+        Public Overridable Property ModelingSettings As Object
+            Get
+                Return GetValue("ModelingSettings")
+            End Get
+            Set(value As Object)
+                SetValue("ModelingSettings", value)
+            End Set
+        End Property
+        Public Overridable Function Rebuild(ParamArray args As Object()) As Object
+            Return Invoke("Rebuild", args)
+        End Function
+        Public Overridable Function Rebuild2(ParamArray args As Object()) As Object
+            Return Invoke("Rebuild2", args)
+        End Function
+        Public Overridable Function Save(ParamArray args As Object()) As Object
+            Return Invoke("Save", args)
+        End Function
+        Public Overridable Function Save2(ParamArray args As Object()) As Object
+            Return Invoke("Save2", args)
+        End Function
+        Public Overridable Function Update(ParamArray args As Object()) As Object
+            Return Invoke("Update", args)
+        End Function
+        Public Overridable Function Update2(ParamArray args As Object()) As Object
+            Return Invoke("Update2", args)
+        End Function
+    End Class
+
+    Partial Public Class Asset
+        Inherits StubCollection
+        Public Overridable Function CopyTo(ParamArray args As Object()) As Object
+            Return Invoke("CopyTo", args)
+        End Function
+        Public Overridable Property DisplayName As Object
+            Get
+                Return GetValue("DisplayName")
+            End Get
+            Set(value As Object)
+                SetValue("DisplayName", value)
+            End Set
+        End Property
+        Public Overridable Function Duplicate(ParamArray args As Object()) As Object
+            Return Invoke("Duplicate", args)
+        End Function
+        Public Overridable Property LocalType As Object
+            Get
+                Return GetValue("LocalType")
+            End Get
+            Set(value As Object)
+                SetValue("LocalType", value)
+            End Set
+        End Property
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class AssetLibrary
+        Inherits StubObject
+        Public Overridable Function AppearanceAssets(ParamArray args As Object()) As Object
+            Return Invoke("AppearanceAssets", args)
+        End Function
+        Public Overridable Property DisplayName As Object
+            Get
+                Return GetValue("DisplayName")
+            End Get
+            Set(value As Object)
+                SetValue("DisplayName", value)
+            End Set
+        End Property
+        Public Overridable Function MaterialAssets(ParamArray args As Object()) As Object
+            Return Invoke("MaterialAssets", args)
+        End Function
+    End Class
+
+    Partial Public Class AssetValue
+        Inherits StubObject
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+        Public Overridable Property ValueType As Object
+            Get
+                Return GetValue("ValueType")
+            End Get
+            Set(value As Object)
+                SetValue("ValueType", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class AttributeSet
+        Inherits StubObject
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+        Public Overridable Function Item(ParamArray args As Object()) As Object
+            Return Invoke("Item", args)
+        End Function
+        Public Overridable Function NameIsUsed(ParamArray args As Object()) As Object
+            Return Invoke("NameIsUsed", args)
+        End Function
+    End Class
+
+    Partial Public Class AttributeSets
+        Inherits StubCollection
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+        Public Overridable Function NameIsUsed(ParamArray args As Object()) As Object
+            Return Invoke("NameIsUsed", args)
+        End Function
+    End Class
+
+    Partial Public Class AutomatedCenterlineSettings
+        Inherits StubObject
+        Public Overridable Property ApplyToBends As Object
+            Get
+                Return GetValue("ApplyToBends")
+            End Get
+            Set(value As Object)
+                SetValue("ApplyToBends", value)
+            End Set
+        End Property
+        Public Overridable Property ApplyToCircularPatterns As Object
+            Get
+                Return GetValue("ApplyToCircularPatterns")
+            End Get
+            Set(value As Object)
+                SetValue("ApplyToCircularPatterns", value)
+            End Set
+        End Property
+        Public Overridable Property ApplyToCylinders As Object
+            Get
+                Return GetValue("ApplyToCylinders")
+            End Get
+            Set(value As Object)
+                SetValue("ApplyToCylinders", value)
+            End Set
+        End Property
+        Public Overridable Property ApplyToFillets As Object
+            Get
+                Return GetValue("ApplyToFillets")
+            End Get
+            Set(value As Object)
+                SetValue("ApplyToFillets", value)
+            End Set
+        End Property
+        Public Overridable Property ApplyToHoles As Object
+            Get
+                Return GetValue("ApplyToHoles")
+            End Get
+            Set(value As Object)
+                SetValue("ApplyToHoles", value)
+            End Set
+        End Property
+        Public Overridable Property ApplyToPunches As Object
+            Get
+                Return GetValue("ApplyToPunches")
+            End Get
+            Set(value As Object)
+                SetValue("ApplyToPunches", value)
+            End Set
+        End Property
+        Public Overridable Property ApplyToRectangularPatterns As Object
+            Get
+                Return GetValue("ApplyToRectangularPatterns")
+            End Get
+            Set(value As Object)
+                SetValue("ApplyToRectangularPatterns", value)
+            End Set
+        End Property
+        Public Overridable Property ApplyToRevolutions As Object
+            Get
+                Return GetValue("ApplyToRevolutions")
+            End Get
+            Set(value As Object)
+                SetValue("ApplyToRevolutions", value)
+            End Set
+        End Property
+        Public Overridable Property ApplyToSketches As Object
+            Get
+                Return GetValue("ApplyToSketches")
+            End Get
+            Set(value As Object)
+                SetValue("ApplyToSketches", value)
+            End Set
+        End Property
+        Public Overridable Property ApplyToWorkFeatures As Object
+            Get
+                Return GetValue("ApplyToWorkFeatures")
+            End Get
+            Set(value As Object)
+                SetValue("ApplyToWorkFeatures", value)
+            End Set
+        End Property
+        Public Overridable Property ProjectionNormalAxis As Object
+            Get
+                Return GetValue("ProjectionNormalAxis")
+            End Get
+            Set(value As Object)
+                SetValue("ProjectionNormalAxis", value)
+            End Set
+        End Property
+        Public Overridable Property ProjectionParallelAxis As Object
+            Get
+                Return GetValue("ProjectionParallelAxis")
+            End Get
+            Set(value As Object)
+                SetValue("ProjectionParallelAxis", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class BOM
+        Inherits StubObject
+        Public Overridable Function BOMViews(ParamArray args As Object()) As Object
+            Return Invoke("BOMViews", args)
+        End Function
+        Public Overridable Function ExportBOMCustomization(ParamArray args As Object()) As Object
+            Return Invoke("ExportBOMCustomization", args)
+        End Function
+        Public Overridable Function ImportBOMCustomization(ParamArray args As Object()) As Object
+            Return Invoke("ImportBOMCustomization", args)
+        End Function
+        Public Overridable Property PartsOnlyViewEnabled As Object
+            Get
+                Return GetValue("PartsOnlyViewEnabled")
+            End Get
+            Set(value As Object)
+                SetValue("PartsOnlyViewEnabled", value)
+            End Set
+        End Property
+        Public Overridable Property StructuredViewEnabled As Object
+            Get
+                Return GetValue("StructuredViewEnabled")
+            End Get
+            Set(value As Object)
+                SetValue("StructuredViewEnabled", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class BOMRow
+        Inherits StubObject
+        Public Overridable Property BOMStructure As Object
+            Get
+                Return GetValue("BOMStructure")
+            End Get
+            Set(value As Object)
+                SetValue("BOMStructure", value)
+            End Set
+        End Property
+        Public Overridable Property ItemQuantity As Object
+            Get
+                Return GetValue("ItemQuantity")
+            End Get
+            Set(value As Object)
+                SetValue("ItemQuantity", value)
+            End Set
+        End Property
+        Public Overridable Property TotalQuantity As Object
+            Get
+                Return GetValue("TotalQuantity")
+            End Get
+            Set(value As Object)
+                SetValue("TotalQuantity", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum BOMStructureEnum
+        kBOMStructureVaries = 1
+        kDefaultBOMStructure = 2
+        kInseparableBOMStructure = 3
+        kNormalBOMStructure = 4
+        kPhantomBOMStructure = 5
+        kPurchasedBOMStructure = 6
+        kReferenceBOMStructure = 7
+        kVariesBOMStructure = 8
+    End Enum
+
+    Partial Public Class BOMView
+        Inherits StubObject
+        Public Overridable Function BOMRows(ParamArray args As Object()) As Object
+            Return Invoke("BOMRows", args)
+        End Function
+        Public Overridable Function Export(ParamArray args As Object()) As Object
+            Return Invoke("Export", args)
+        End Function
+        Public Overridable Property ViewType As Object
+            Get
+                Return GetValue("ViewType")
+            End Get
+            Set(value As Object)
+                SetValue("ViewType", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum BOMViewTypeEnum
+        kPartsOnlyBOMViewType = 1
+        kStructuredBOMViewType = 2
+    End Enum
+
+    Public Enum BackgroundTypeEnum
+        kGradientBackgroundType = 1
+        kOneColorBackgroundType = 2
+    End Enum
+
+    Partial Public Class Balloon
+        Inherits StubObject
+        Public Overridable Property BalloonValueSets As Object
+            Get
+                Return GetValue("BalloonValueSets")
+            End Get
+            Set(value As Object)
+                SetValue("BalloonValueSets", value)
+            End Set
+        End Property
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property Position As Object
+            Get
+                Return GetValue("Position")
+            End Get
+            Set(value As Object)
+                SetValue("Position", value)
+            End Set
+        End Property
+        Public Overridable Property Style As Object
+            Get
+                Return GetValue("Style")
+            End Get
+            Set(value As Object)
+                SetValue("Style", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class BalloonValueSet
+        Inherits StubObject
+        Public Overridable Property OverrideValue As Object
+            Get
+                Return GetValue("OverrideValue")
+            End Get
+            Set(value As Object)
+                SetValue("OverrideValue", value)
+            End Set
+        End Property
+        Public Overridable Property Value As Object
+            Get
+                Return GetValue("Value")
+            End Get
+            Set(value As Object)
+                SetValue("Value", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum BaseFeatureOutputTypeEnum
+        kSurfaceType = 1
+    End Enum
+
+    Partial Public Class BendNote
+        Inherits StubObject
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class BendNotes
+        Inherits StubObject
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+    End Class
+
+    Public Enum BooleanTypeEnum
+        kBooleanTypeDifference = 1
+        kBooleanTypeIntersect = 2
+        kBooleanTypeUnion = 3
+    End Enum
+
+    Partial Public Class Border
+        Inherits StubObject
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Box
+        Inherits StubObject
+        Public Overridable Function Extend(ParamArray args As Object()) As Object
+            Return Invoke("Extend", args)
+        End Function
+        Public Overridable Property MaxPoint As Object
+            Get
+                Return GetValue("MaxPoint")
+            End Get
+            Set(value As Object)
+                SetValue("MaxPoint", value)
+            End Set
+        End Property
+        Public Overridable Property MinPoint As Object
+            Get
+                Return GetValue("MinPoint")
+            End Get
+            Set(value As Object)
+                SetValue("MinPoint", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Box2d
+        Inherits StubObject
+        Public Overridable Property MaxPoint As Object
+            Get
+                Return GetValue("MaxPoint")
+            End Get
+            Set(value As Object)
+                SetValue("MaxPoint", value)
+            End Set
+        End Property
+        Public Overridable Property MinPoint As Object
+            Get
+                Return GetValue("MinPoint")
+            End Get
+            Set(value As Object)
+                SetValue("MinPoint", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class BrowserFolder
+        Inherits StubObject
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+        Public Overridable Function AddBrowserNode(ParamArray args As Object()) As Object
+            Return Invoke("AddBrowserNode", args)
+        End Function
+        Public Overridable Property BrowserNodes As Object
+            Get
+                Return GetValue("BrowserNodes")
+            End Get
+            Set(value As Object)
+                SetValue("BrowserNodes", value)
+            End Set
+        End Property
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class BrowserNode
+        Inherits StubObject
+        Public Overridable Function BrowserFolders(ParamArray args As Object()) As Object
+            Return Invoke("BrowserFolders", args)
+        End Function
+        Public Overridable Function MoveToFolder(ParamArray args As Object()) As Object
+            Return Invoke("MoveToFolder", args)
+        End Function
+    End Class
+
+    Partial Public Class BrowserPane
+        Inherits StubObject
+        Public Overridable Function AddBrowserFolder(ParamArray args As Object()) As Object
+            Return Invoke("AddBrowserFolder", args)
+        End Function
+        Public Overridable Function GetBrowserNodeFromObject(ParamArray args As Object()) As Object
+            Return Invoke("GetBrowserNodeFromObject", args)
+        End Function
+        Public Overridable Property TopNode As Object
+            Get
+                Return GetValue("TopNode")
+            End Get
+            Set(value As Object)
+                SetValue("TopNode", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ButtonDefinition
+        Inherits ControlDefinition
+        Public Overridable Property InternalName As Object
+            Get
+                Return GetValue("InternalName")
+            End Get
+            Set(value As Object)
+                SetValue("InternalName", value)
+            End Set
+        End Property
+        Public Overridable Property LargeIcon As Object
+            Get
+                Return GetValue("LargeIcon")
+            End Get
+            Set(value As Object)
+                SetValue("LargeIcon", value)
+            End Set
+        End Property
+        Public Event OnExecute As EventHandler
+        Public Overridable Property Pressed As Object
+            Get
+                Return GetValue("Pressed")
+            End Get
+            Set(value As Object)
+                SetValue("Pressed", value)
+            End Set
+        End Property
+        Public Overridable Property StandardIcon As Object
+            Get
+                Return GetValue("StandardIcon")
+            End Get
+            Set(value As Object)
+                SetValue("StandardIcon", value)
+            End Set
+        End Property
+    End Class
+
+    Public Delegate Sub ButtonDefinitionSink_OnExecuteEventHandler()
+
+    Partial Public Class Camera
+        Inherits StubObject
+        Public Overridable Function Apply(ParamArray args As Object()) As Object
+            Return Invoke("Apply", args)
+        End Function
+        Public Overridable Property Eye As Object
+            Get
+                Return GetValue("Eye")
+            End Get
+            Set(value As Object)
+                SetValue("Eye", value)
+            End Set
+        End Property
+        Public Overridable Function Fit(ParamArray args As Object()) As Object
+            Return Invoke("Fit", args)
+        End Function
+        Public Overridable Function GetExtents(ParamArray args As Object()) As Object
+            Return Invoke("GetExtents", args)
+        End Function
+        Public Overridable Function SetExtents(ParamArray args As Object()) As Object
+            Return Invoke("SetExtents", args)
+        End Function
+        Public Overridable Property Target As Object
+            Get
+                Return GetValue("Target")
+            End Get
+            Set(value As Object)
+                SetValue("Target", value)
+            End Set
+        End Property
+        Public Overridable Property UpVector As Object
+            Get
+                Return GetValue("UpVector")
+            End Get
+            Set(value As Object)
+                SetValue("UpVector", value)
+            End Set
+        End Property
+        Public Overridable Property ViewOrientationType As Object
+            Get
+                Return GetValue("ViewOrientationType")
+            End Get
+            Set(value As Object)
+                SetValue("ViewOrientationType", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Centerline
+        Inherits StubObject
+        Public Overridable Property EndPoint As Object
+            Get
+                Return GetValue("EndPoint")
+            End Get
+            Set(value As Object)
+                SetValue("EndPoint", value)
+            End Set
+        End Property
+        Public Overridable Property StartPoint As Object
+            Get
+                Return GetValue("StartPoint")
+            End Get
+            Set(value As Object)
+                SetValue("StartPoint", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Centermark
+        Inherits StubObject
+        Public Overridable Property AttachedEntity As Object
+            Get
+                Return GetValue("AttachedEntity")
+            End Get
+            Set(value As Object)
+                SetValue("AttachedEntity", value)
+            End Set
+        End Property
+        Public Overridable Property ExtensionPointFour As Object
+            Get
+                Return GetValue("ExtensionPointFour")
+            End Get
+            Set(value As Object)
+                SetValue("ExtensionPointFour", value)
+            End Set
+        End Property
+        Public Overridable Property ExtensionPointOne As Object
+            Get
+                Return GetValue("ExtensionPointOne")
+            End Get
+            Set(value As Object)
+                SetValue("ExtensionPointOne", value)
+            End Set
+        End Property
+        Public Overridable Property ExtensionPointThree As Object
+            Get
+                Return GetValue("ExtensionPointThree")
+            End Get
+            Set(value As Object)
+                SetValue("ExtensionPointThree", value)
+            End Set
+        End Property
+        Public Overridable Property ExtensionPointTwo As Object
+            Get
+                Return GetValue("ExtensionPointTwo")
+            End Get
+            Set(value As Object)
+                SetValue("ExtensionPointTwo", value)
+            End Set
+        End Property
+        Public Overridable Property Position As Object
+            Get
+                Return GetValue("Position")
+            End Get
+            Set(value As Object)
+                SetValue("Position", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ChamferNote
+        Inherits StubObject
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Circle
+        Inherits StubObject
+        Public Overridable Property Center As Object
+            Get
+                Return GetValue("Center")
+            End Get
+            Set(value As Object)
+                SetValue("Center", value)
+            End Set
+        End Property
+        Public Overridable Property Normal As Object
+            Get
+                Return GetValue("Normal")
+            End Get
+            Set(value As Object)
+                SetValue("Normal", value)
+            End Set
+        End Property
+        Public Overridable Property Radius As Object
+            Get
+                Return GetValue("Radius")
+            End Get
+            Set(value As Object)
+                SetValue("Radius", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Circle2d
+        Inherits StubObject
+        Public Overridable Function Center(ParamArray args As Object()) As Object
+            Return Invoke("Center", args)
+        End Function
+        Public Overridable Function Radius(ParamArray args As Object()) As Object
+            Return Invoke("Radius", args)
+        End Function
+    End Class
+
+    Partial Public Class CircularPatternFeature
+        Inherits PartFeature
+        Public Overridable Function ParentFeatures(ParamArray args As Object()) As Object
+            Return Invoke("ParentFeatures", args)
+        End Function
+    End Class
+
+    Partial Public Class ClientGraphics
+        Inherits StubObject
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+    End Class
+
+    Partial Public Class Color
+        Inherits StubObject
+    End Class
+
+    Partial Public Class ColorAssetValue
+        Inherits AssetValue
+        Public Overridable Property HasConnectedTexture As Object
+            Get
+                Return GetValue("HasConnectedTexture")
+            End Get
+            Set(value As Object)
+                SetValue("HasConnectedTexture", value)
+            End Set
+        End Property
+        Public Overridable Property Value As Object
+            Get
+                Return GetValue("Value")
+            End Get
+            Set(value As Object)
+                SetValue("Value", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ColorScheme
+        Inherits StubObject
+        Public Overridable Function Activate(ParamArray args As Object()) As Object
+            Return Invoke("Activate", args)
+        End Function
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class CommandControl
+        Inherits StubObject
+        Public Overridable Property InternalName As Object
+            Get
+                Return GetValue("InternalName")
+            End Get
+            Set(value As Object)
+                SetValue("InternalName", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum CommandTypesEnum
+        kUnknownPlaceholder = 0
+    End Enum
+
+    Partial Public Class ComponentDefinition
+        Inherits StubObject
+        Public Overridable Function Sketches(ParamArray args As Object()) As Object
+            Return Invoke("Sketches", args)
+        End Function
+        Public Overridable Function SurfaceBodies(ParamArray args As Object()) As Object
+            Return Invoke("SurfaceBodies", args)
+        End Function
+        Public Overridable Function UserCoordinateSystems(ParamArray args As Object()) As Object
+            Return Invoke("UserCoordinateSystems", args)
+        End Function
+        Public Overridable Function WorkAxes(ParamArray args As Object()) As Object
+            Return Invoke("WorkAxes", args)
+        End Function
+        Public Overridable Function WorkPlanes(ParamArray args As Object()) As Object
+            Return Invoke("WorkPlanes", args)
+        End Function
+        Public Overridable Function WorkPoints(ParamArray args As Object()) As Object
+            Return Invoke("WorkPoints", args)
+        End Function
+    End Class
+
+    Partial Public Class ComponentOccurrence
+        Inherits StubObject
+        Public Overridable Property Adaptive As Object
+            Get
+                Return GetValue("Adaptive")
+            End Get
+            Set(value As Object)
+                SetValue("Adaptive", value)
+            End Set
+        End Property
+        Public Overridable Property BOMStructure As Object
+            Get
+                Return GetValue("BOMStructure")
+            End Get
+            Set(value As Object)
+                SetValue("BOMStructure", value)
+            End Set
+        End Property
+        Public Overridable Function CreateGeometryProxy(ParamArray args As Object()) As Object
+            Return Invoke("CreateGeometryProxy", args)
+        End Function
+        Public Overridable Property Definition As Object
+            Get
+                Return GetValue("Definition")
+            End Get
+            Set(value As Object)
+                SetValue("Definition", value)
+            End Set
+        End Property
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+        Public Overridable Property OccurrencePath As Object
+            Get
+                Return GetValue("OccurrencePath")
+            End Get
+            Set(value As Object)
+                SetValue("OccurrencePath", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Property ParentOccurrence As Object
+            Get
+                Return GetValue("ParentOccurrence")
+            End Get
+            Set(value As Object)
+                SetValue("ParentOccurrence", value)
+            End Set
+        End Property
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+        Public Overridable Property ReferencedDocumentDescriptor As Object
+            Get
+                Return GetValue("ReferencedDocumentDescriptor")
+            End Get
+            Set(value As Object)
+                SetValue("ReferencedDocumentDescriptor", value)
+            End Set
+        End Property
+        Public Overridable Function Replace(ParamArray args As Object()) As Object
+            Return Invoke("Replace", args)
+        End Function
+        Public Overridable Property Suppressed As Object
+            Get
+                Return GetValue("Suppressed")
+            End Get
+            Set(value As Object)
+                SetValue("Suppressed", value)
+            End Set
+        End Property
+        Public Overridable Property Transformation As Object
+            Get
+                Return GetValue("Transformation")
+            End Get
+            Set(value As Object)
+                SetValue("Transformation", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ComponentOccurrences
+        Inherits StubCollection
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ComponentOccurrencesEnumerator
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class Cone
+        Inherits StubObject
+        Public Overridable Property AxisVector As Object
+            Get
+                Return GetValue("AxisVector")
+            End Get
+            Set(value As Object)
+                SetValue("AxisVector", value)
+            End Set
+        End Property
+        Public Overridable Property BasePoint As Object
+            Get
+                Return GetValue("BasePoint")
+            End Get
+            Set(value As Object)
+                SetValue("BasePoint", value)
+            End Set
+        End Property
+        Public Overridable Property HalfAngle As Object
+            Get
+                Return GetValue("HalfAngle")
+            End Get
+            Set(value As Object)
+                SetValue("HalfAngle", value)
+            End Set
+        End Property
+        Public Overridable Property IsExpanding As Object
+            Get
+                Return GetValue("IsExpanding")
+            End Get
+            Set(value As Object)
+                SetValue("IsExpanding", value)
+            End Set
+        End Property
+        Public Overridable Property Radius As Object
+            Get
+                Return GetValue("Radius")
+            End Get
+            Set(value As Object)
+                SetValue("Radius", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ContentFamily
+        Inherits StubObject
+        Public Overridable Property DisplayName As Object
+            Get
+                Return GetValue("DisplayName")
+            End Get
+            Set(value As Object)
+                SetValue("DisplayName", value)
+            End Set
+        End Property
+        Public Overridable Property InternalName As Object
+            Get
+                Return GetValue("InternalName")
+            End Get
+            Set(value As Object)
+                SetValue("InternalName", value)
+            End Set
+        End Property
+        Public Overridable Property TableColumns As Object
+            Get
+                Return GetValue("TableColumns")
+            End Get
+            Set(value As Object)
+                SetValue("TableColumns", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ContentTableColumn
+        Inherits StubObject
+        Public Overridable Property InternalName As Object
+            Get
+                Return GetValue("InternalName")
+            End Get
+            Set(value As Object)
+                SetValue("InternalName", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ContentTableColumns
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class ControlDefinition
+        Inherits StubObject
+        Public Overridable Property Enabled As Object
+            Get
+                Return GetValue("Enabled")
+            End Get
+            Set(value As Object)
+                SetValue("Enabled", value)
+            End Set
+        End Property
+        Public Overridable Function Execute2(ParamArray args As Object()) As Object
+            Return Invoke("Execute2", args)
+        End Function
+    End Class
+
+    Partial Public Class Curve2dEvaluator
+        Inherits StubObject
+        Public Overridable Function GetEndPoints(ParamArray args As Object()) As Object
+            Return Invoke("GetEndPoints", args)
+        End Function
+        Public Overridable Function GetLengthAtParam(ParamArray args As Object()) As Object
+            Return Invoke("GetLengthAtParam", args)
+        End Function
+        Public Overridable Function GetParamAtLength(ParamArray args As Object()) As Object
+            Return Invoke("GetParamAtLength", args)
+        End Function
+        Public Overridable Function GetParamExtents(ParamArray args As Object()) As Object
+            Return Invoke("GetParamExtents", args)
+        End Function
+        Public Overridable Function GetPointAtParam(ParamArray args As Object()) As Object
+            Return Invoke("GetPointAtParam", args)
+        End Function
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum Curve2dTypeEnum
+        kCircleCurve2d = 1
+        kCircularArcCurve2d = 2
+        kEllipseFullCurve2d = 3
+        kEllipticalArcCurve2d = 4
+        kLineCurve2d = 5
+        kLineSegmentCurve2d = 6
+    End Enum
+
+    Partial Public Class CurveEvaluator
+        Inherits StubObject
+        Public Overridable Function GetParamExtents(ParamArray args As Object()) As Object
+            Return Invoke("GetParamExtents", args)
+        End Function
+        Public Overridable Function GetPointAtParam(ParamArray args As Object()) As Object
+            Return Invoke("GetPointAtParam", args)
+        End Function
+    End Class
+
+    Public Enum CurveTypeEnum
+        kBSplineCurve2d = 1
+        kCircleArcCurve = 2
+        kCircleCurve = 3
+        kCircleCurve2d = 4
+        kCircularArcCurve = 5
+        kCircularArcCurve2d = 6
+        kEllipseFullCurve = 7
+        kEllipseFullCurve2d = 8
+        kEllipticalArcCurve2d = 9
+        kLineCurve2d = 10
+        kLineSegmentCurve = 11
+        kLineSegmentCurve2d = 12
+    End Enum
+
+    Partial Public Class Cylinder
+        Inherits StubObject
+        Public Overridable Property AxisVector As Object
+            Get
+                Return GetValue("AxisVector")
+            End Get
+            Set(value As Object)
+                SetValue("AxisVector", value)
+            End Set
+        End Property
+        Public Overridable Property BasePoint As Object
+            Get
+                Return GetValue("BasePoint")
+            End Get
+            Set(value As Object)
+                SetValue("BasePoint", value)
+            End Set
+        End Property
+        Public Overridable Property Radius As Object
+            Get
+                Return GetValue("Radius")
+            End Get
+            Set(value As Object)
+                SetValue("Radius", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DataMedium
+        Inherits StubObject
+        Public Overridable Property FileName As Object
+            Get
+                Return GetValue("FileName")
+            End Get
+            Set(value As Object)
+                SetValue("FileName", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DeleteFaceFeature
+        Inherits PartFeature
+        Public Overridable Property AttributeSets As Object
+            Get
+                Return GetValue("AttributeSets")
+            End Get
+            Set(value As Object)
+                SetValue("AttributeSets", value)
+            End Set
+        End Property
+        Public Overridable Property HealthStatus As Object
+            Get
+                Return GetValue("HealthStatus")
+            End Get
+            Set(value As Object)
+                SetValue("HealthStatus", value)
+            End Set
+        End Property
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DerivedPartComponent
+        Inherits StubObject
+        Public Overridable Property Definition As Object
+            Get
+                Return GetValue("Definition")
+            End Get
+            Set(value As Object)
+                SetValue("Definition", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DerivedPartUniformScaleDef
+        Inherits StubObject
+        Public Overridable Function Mirror(ParamArray args As Object()) As Object
+            Return Invoke("Mirror", args)
+        End Function
+    End Class
+
+    Partial Public Class DesignProject
+        Inherits StubObject
+        Public Overridable Property ActiveMaterialLibrary As Object
+            Get
+                Return GetValue("ActiveMaterialLibrary")
+            End Get
+            Set(value As Object)
+                SetValue("ActiveMaterialLibrary", value)
+            End Set
+        End Property
+        Public Overridable Property WorkspacePath As Object
+            Get
+                Return GetValue("WorkspacePath")
+            End Get
+            Set(value As Object)
+                SetValue("WorkspacePath", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DesignProjectManager
+        Inherits StubObject
+    End Class
+
+    Partial Public Class DesignViewRepresentation
+        Inherits StubObject
+        Public Overridable Function Activate(ParamArray args As Object()) As Object
+            Return Invoke("Activate", args)
+        End Function
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DesignViewRepresentations
+        Inherits StubCollection
+        Public Overridable Function Cast(ParamArray args As Object()) As Object
+            Return Invoke("Cast", args)
+        End Function
+    End Class
+
+    Partial Public Class DesignViewRepresentationsManager
+        Inherits StubObject
+        Public Overridable Property ActiveDesignViewRepresentation As Object
+            Get
+                Return GetValue("ActiveDesignViewRepresentation")
+            End Get
+            Set(value As Object)
+                SetValue("ActiveDesignViewRepresentation", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DiameterDimConstraint
+        Inherits StubObject
+        Public Overridable Property Parameter As Object
+            Get
+                Return GetValue("Parameter")
+            End Get
+            Set(value As Object)
+                SetValue("Parameter", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DiameterGeneralDimension
+        Inherits DrawingDimension
+        Public Overridable Property HideValue As Object
+            Get
+                Return GetValue("HideValue")
+            End Get
+            Set(value As Object)
+                SetValue("HideValue", value)
+            End Set
+        End Property
+        Public Overridable Property Text As Object
+            Get
+                Return GetValue("Text")
+            End Get
+            Set(value As Object)
+                SetValue("Text", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum DimensionTypeEnum
+        kHorizontalDim = 1
+        kHorizontalDimensionType = 2
+        kSymmetricDimensionType = 3
+        kVerticalDim = 4
+        kVerticalDimensionType = 5
+    End Enum
+
+    Partial Public Class DirectEditFeature
+        Inherits PartFeature
+        Public Overridable Function DirectEditOperations(ParamArray args As Object()) As Object
+            Return Invoke("DirectEditOperations", args)
+        End Function
+    End Class
+
+    Partial Public Class DirectEditOperation
+        Inherits StubObject
+        Public Overridable Function Faces(ParamArray args As Object()) As Object
+            Return Invoke("Faces", args)
+        End Function
+    End Class
+
+    Partial Public Class Document
+        Inherits _Document
+        Public Overridable Function Activate(ParamArray args As Object()) As Object
+            Return Invoke("Activate", args)
+        End Function
+        Public Overridable Function AllReferencedDocuments(ParamArray args As Object()) As Object
+            Return Invoke("AllReferencedDocuments", args)
+        End Function
+        Public Overridable Function AppearanceAssets(ParamArray args As Object()) As Object
+            Return Invoke("AppearanceAssets", args)
+        End Function
+        Public Overridable Property AttributeSets As Object
+            Get
+                Return GetValue("AttributeSets")
+            End Get
+            Set(value As Object)
+                SetValue("AttributeSets", value)
+            End Set
+        End Property
+        Public Overridable Function Close(ParamArray args As Object()) As Object
+            Return Invoke("Close", args)
+        End Function
+        Public Overridable Property ComponentDefinition As Object
+            Get
+                Return GetValue("ComponentDefinition")
+            End Get
+            Set(value As Object)
+                SetValue("ComponentDefinition", value)
+            End Set
+        End Property
+        Public Overridable Function CreateHighlightSet(ParamArray args As Object()) As Object
+            Return Invoke("CreateHighlightSet", args)
+        End Function
+        Public Overridable Property Dirty As Object
+            Get
+                Return GetValue("Dirty")
+            End Get
+            Set(value As Object)
+                SetValue("Dirty", value)
+            End Set
+        End Property
+        Public Overridable Function DisplayName(ParamArray args As Object()) As Object
+            Return Invoke("DisplayName", args)
+        End Function
+        Public Overridable Function DocumentType(ParamArray args As Object()) As Object
+            Return Invoke("DocumentType", args)
+        End Function
+        Public Overridable Function FullFileName(ParamArray args As Object()) As Object
+            Return Invoke("FullFileName", args)
+        End Function
+        Public Overridable Property Open As Object
+            Get
+                Return GetValue("Open")
+            End Get
+            Set(value As Object)
+                SetValue("Open", value)
+            End Set
+        End Property
+        Public Overridable Function PropertySets(ParamArray args As Object()) As Object
+            Return Invoke("PropertySets", args)
+        End Function
+        Public Overridable Function ReleaseReference(ParamArray args As Object()) As Object
+            Return Invoke("ReleaseReference", args)
+        End Function
+        Public Overridable Function Save(ParamArray args As Object()) As Object
+            Return Invoke("Save", args)
+        End Function
+        Public Overridable Function Save2(ParamArray args As Object()) As Object
+            Return Invoke("Save2", args)
+        End Function
+        Public Overridable Function SaveAs(ParamArray args As Object()) As Object
+            Return Invoke("SaveAs", args)
+        End Function
+        Public Overridable Property SelectSet As Object
+            Get
+                Return GetValue("SelectSet")
+            End Get
+            Set(value As Object)
+                SetValue("SelectSet", value)
+            End Set
+        End Property
+        Public Overridable Property SubType As Object
+            Get
+                Return GetValue("SubType")
+            End Get
+            Set(value As Object)
+                SetValue("SubType", value)
+            End Set
+        End Property
+        Public Overridable Property UnitsOfMeasure As Object
+            Get
+                Return GetValue("UnitsOfMeasure")
+            End Get
+            Set(value As Object)
+                SetValue("UnitsOfMeasure", value)
+            End Set
+        End Property
+        Public Overridable Function Update(ParamArray args As Object()) As Object
+            Return Invoke("Update", args)
+        End Function
+    End Class
+
+    Partial Public Class DocumentDescriptor
+        Inherits StubObject
+        Public Overridable Property FullDocumentName As Object
+            Get
+                Return GetValue("FullDocumentName")
+            End Get
+            Set(value As Object)
+                SetValue("FullDocumentName", value)
+            End Set
+        End Property
+        Public Overridable Function ReferencedDocument(ParamArray args As Object()) As Object
+            Return Invoke("ReferencedDocument", args)
+        End Function
+        Public Overridable Property ReferencedFileDescriptor As Object
+            Get
+                Return GetValue("ReferencedFileDescriptor")
+            End Get
+            Set(value As Object)
+                SetValue("ReferencedFileDescriptor", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum DocumentTypeEnum
+        kAssemblyDocumentObject = 1
+        kDrawingDocumentObject = 2
+        kPartDocumentObject = 3
+    End Enum
+
+    Partial Public Class DrawingBOMRow
+        Inherits StubObject
+        Public Overridable Property BOMRow As Object
+            Get
+                Return GetValue("BOMRow")
+            End Get
+            Set(value As Object)
+                SetValue("BOMRow", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DrawingCurve
+        Inherits StubObject
+        Public Overridable Function CenterPoint(ParamArray args As Object()) As Object
+            Return Invoke("CenterPoint", args)
+        End Function
+        Public Overridable Function CurveType(ParamArray args As Object()) As Object
+            Return Invoke("CurveType", args)
+        End Function
+        Public Overridable Property EdgeType As Object
+            Get
+                Return GetValue("EdgeType")
+            End Get
+            Set(value As Object)
+                SetValue("EdgeType", value)
+            End Set
+        End Property
+        Public Overridable Function EndPoint(ParamArray args As Object()) As Object
+            Return Invoke("EndPoint", args)
+        End Function
+        Public Overridable Property Evaluator2D As Object
+            Get
+                Return GetValue("Evaluator2D")
+            End Get
+            Set(value As Object)
+                SetValue("Evaluator2D", value)
+            End Set
+        End Property
+        Public Overridable Function MidPoint(ParamArray args As Object()) As Object
+            Return Invoke("MidPoint", args)
+        End Function
+        Public Overridable Property ModelGeometry As Object
+            Get
+                Return GetValue("ModelGeometry")
+            End Get
+            Set(value As Object)
+                SetValue("ModelGeometry", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Property ProjectedCurveType As Object
+            Get
+                Return GetValue("ProjectedCurveType")
+            End Get
+            Set(value As Object)
+                SetValue("ProjectedCurveType", value)
+            End Set
+        End Property
+        Public Overridable Function Segments(ParamArray args As Object()) As Object
+            Return Invoke("Segments", args)
+        End Function
+        Public Overridable Function StartPoint(ParamArray args As Object()) As Object
+            Return Invoke("StartPoint", args)
+        End Function
+    End Class
+
+    Partial Public Class DrawingCurveSegment
+        Inherits StubObject
+        Public Overridable Property EndPoint As Object
+            Get
+                Return GetValue("EndPoint")
+            End Get
+            Set(value As Object)
+                SetValue("EndPoint", value)
+            End Set
+        End Property
+        Public Overridable Property Geometry As Object
+            Get
+                Return GetValue("Geometry")
+            End Get
+            Set(value As Object)
+                SetValue("Geometry", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Property StartPoint As Object
+            Get
+                Return GetValue("StartPoint")
+            End Get
+            Set(value As Object)
+                SetValue("StartPoint", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum DrawingCurveTypeEnum
+        kLineCurve = 1
+        kLineSegmentCurve = 2
+    End Enum
+
+    Partial Public Class DrawingCurvesEnumerator
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class DrawingDimension
+        Inherits StubObject
+        Public Overridable Function CenterText(ParamArray args As Object()) As Object
+            Return Invoke("CenterText", args)
+        End Function
+        Public Overridable Property DimensionLine As Object
+            Get
+                Return GetValue("DimensionLine")
+            End Get
+            Set(value As Object)
+                SetValue("DimensionLine", value)
+            End Set
+        End Property
+        Public Overridable Property Text As Object
+            Get
+                Return GetValue("Text")
+            End Get
+            Set(value As Object)
+                SetValue("Text", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DrawingDocument
+        Inherits Document
+        Public Overridable Function Activate(ParamArray args As Object()) As Object
+            Return Invoke("Activate", args)
+        End Function
+        Public Overridable Property ActiveSheet As Object
+            Get
+                Return GetValue("ActiveSheet")
+            End Get
+            Set(value As Object)
+                SetValue("ActiveSheet", value)
+            End Set
+        End Property
+        Public Overridable Function Close(ParamArray args As Object()) As Object
+            Return Invoke("Close", args)
+        End Function
+        Public Overridable Function CreateHighlightSet(ParamArray args As Object()) As Object
+            Return Invoke("CreateHighlightSet", args)
+        End Function
+        Public Overridable Property DisplayName As Object
+            Get
+                Return GetValue("DisplayName")
+            End Get
+            Set(value As Object)
+                SetValue("DisplayName", value)
+            End Set
+        End Property
+        Public Overridable Property DrawingSettings As Object
+            Get
+                Return GetValue("DrawingSettings")
+            End Get
+            Set(value As Object)
+                SetValue("DrawingSettings", value)
+            End Set
+        End Property
+        Public Overridable Property File As Object
+            Get
+                Return GetValue("File")
+            End Get
+            Set(value As Object)
+                SetValue("File", value)
+            End Set
+        End Property
+        Public Overridable Property FullFileName As Object
+            Get
+                Return GetValue("FullFileName")
+            End Get
+            Set(value As Object)
+                SetValue("FullFileName", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Function PropertySets(ParamArray args As Object()) As Object
+            Return Invoke("PropertySets", args)
+        End Function
+        Public Overridable Property SelectSet As Object
+            Get
+                Return GetValue("SelectSet")
+            End Get
+            Set(value As Object)
+                SetValue("SelectSet", value)
+            End Set
+        End Property
+        Public Overridable Function Sheets(ParamArray args As Object()) As Object
+            Return Invoke("Sheets", args)
+        End Function
+        Public Overridable Function SketchedSymbolDefinitions(ParamArray args As Object()) As Object
+            Return Invoke("SketchedSymbolDefinitions", args)
+        End Function
+        Public Overridable Property StylesManager As Object
+            Get
+                Return GetValue("StylesManager")
+            End Get
+            Set(value As Object)
+                SetValue("StylesManager", value)
+            End Set
+        End Property
+        Public Overridable Function TitleBlockDefinitions(ParamArray args As Object()) As Object
+            Return Invoke("TitleBlockDefinitions", args)
+        End Function
+        Public Overridable Function Update(ParamArray args As Object()) As Object
+            Return Invoke("Update", args)
+        End Function
+        Public Overridable Function Update2(ParamArray args As Object()) As Object
+            Return Invoke("Update2", args)
+        End Function
+    End Class
+
+    Public Enum DrawingEdgeTypeEnum
+        kBendDownEdge = 1
+        kBendUpEdge = 2
+        kThreadEdge = 3
+    End Enum
+
+    Partial Public Class DrawingNotes
+        Inherits StubObject
+        Public Overridable Function BendNotes(ParamArray args As Object()) As Object
+            Return Invoke("BendNotes", args)
+        End Function
+        Public Overridable Function ChamferNotes(ParamArray args As Object()) As Object
+            Return Invoke("ChamferNotes", args)
+        End Function
+        Public Overridable Function GeneralNotes(ParamArray args As Object()) As Object
+            Return Invoke("GeneralNotes", args)
+        End Function
+        Public Overridable Function LeaderNotes(ParamArray args As Object()) As Object
+            Return Invoke("LeaderNotes", args)
+        End Function
+        Public Overridable Function PunchNotes(ParamArray args As Object()) As Object
+            Return Invoke("PunchNotes", args)
+        End Function
+    End Class
+
+    Public Enum DrawingSheetSizeEnum
+        kA0DrawingSheetSize = 1
+        kA1DrawingSheetSize = 2
+        kA2DrawingSheetSize = 3
+        kA3DrawingSheetSize = 4
+        kA4DrawingSheetSize = 5
+    End Enum
+
+    Partial Public Class DrawingSketch
+        Inherits Sketch
+        Public Overridable Property Color As Object
+            Get
+                Return GetValue("Color")
+            End Get
+            Set(value As Object)
+                SetValue("Color", value)
+            End Set
+        End Property
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property DimensionConstraints As Object
+            Get
+                Return GetValue("DimensionConstraints")
+            End Get
+            Set(value As Object)
+                SetValue("DimensionConstraints", value)
+            End Set
+        End Property
+        Public Overridable Function Edit(ParamArray args As Object()) As Object
+            Return Invoke("Edit", args)
+        End Function
+        Public Overridable Function ExitEdit(ParamArray args As Object()) As Object
+            Return Invoke("ExitEdit", args)
+        End Function
+        Public Overridable Property GeometricConstraints As Object
+            Get
+                Return GetValue("GeometricConstraints")
+            End Get
+            Set(value As Object)
+                SetValue("GeometricConstraints", value)
+            End Set
+        End Property
+        Public Overridable Function MoveSketchObjects(ParamArray args As Object()) As Object
+            Return Invoke("MoveSketchObjects", args)
+        End Function
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Function SheetToSketchSpace(ParamArray args As Object()) As Object
+            Return Invoke("SheetToSketchSpace", args)
+        End Function
+        Public Overridable Property SketchArcs As Object
+            Get
+                Return GetValue("SketchArcs")
+            End Get
+            Set(value As Object)
+                SetValue("SketchArcs", value)
+            End Set
+        End Property
+        Public Overridable Property SketchCircles As Object
+            Get
+                Return GetValue("SketchCircles")
+            End Get
+            Set(value As Object)
+                SetValue("SketchCircles", value)
+            End Set
+        End Property
+        Public Overridable Function SketchEntities(ParamArray args As Object()) As Object
+            Return Invoke("SketchEntities", args)
+        End Function
+        Public Overridable Function SketchLines(ParamArray args As Object()) As Object
+            Return Invoke("SketchLines", args)
+        End Function
+        Public Overridable Function SketchPoints(ParamArray args As Object()) As Object
+            Return Invoke("SketchPoints", args)
+        End Function
+        Public Overridable Function SketchToSheetSpace(ParamArray args As Object()) As Object
+            Return Invoke("SketchToSheetSpace", args)
+        End Function
+        Public Overridable Function Solve(ParamArray args As Object()) As Object
+            Return Invoke("Solve", args)
+        End Function
+        Public Overridable Function TextBoxes(ParamArray args As Object()) As Object
+            Return Invoke("TextBoxes", args)
+        End Function
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DrawingView
+        Inherits StubObject
+        Public Overridable Property Aligned As Object
+            Get
+                Return GetValue("Aligned")
+            End Get
+            Set(value As Object)
+                SetValue("Aligned", value)
+            End Set
+        End Property
+        Public Overridable Property Camera As Object
+            Get
+                Return GetValue("Camera")
+            End Get
+            Set(value As Object)
+                SetValue("Camera", value)
+            End Set
+        End Property
+        Public Overridable Function Center(ParamArray args As Object()) As Object
+            Return Invoke("Center", args)
+        End Function
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Function DrawingCurves(ParamArray args As Object()) As Object
+            Return Invoke("DrawingCurves", args)
+        End Function
+        Public Overridable Function DrawingViewToSheetSpace(ParamArray args As Object()) As Object
+            Return Invoke("DrawingViewToSheetSpace", args)
+        End Function
+        Public Overridable Property HasOriginIndicator As Object
+            Get
+                Return GetValue("HasOriginIndicator")
+            End Get
+            Set(value As Object)
+                SetValue("HasOriginIndicator", value)
+            End Set
+        End Property
+        Public Overridable Property Height As Object
+            Get
+                Return GetValue("Height")
+            End Get
+            Set(value As Object)
+                SetValue("Height", value)
+            End Set
+        End Property
+        Public Overridable Property Label As Object
+            Get
+                Return GetValue("Label")
+            End Get
+            Set(value As Object)
+                SetValue("Label", value)
+            End Set
+        End Property
+        Public Overridable Property Left As Object
+            Get
+                Return GetValue("Left")
+            End Get
+            Set(value As Object)
+                SetValue("Left", value)
+            End Set
+        End Property
+        Public Overridable Function ModelToSheetSpace(ParamArray args As Object()) As Object
+            Return Invoke("ModelToSheetSpace", args)
+        End Function
+        Public Overridable Function Name(ParamArray args As Object()) As Object
+            Return Invoke("Name", args)
+        End Function
+        Public Overridable Property OriginIndicator As Object
+            Get
+                Return GetValue("OriginIndicator")
+            End Get
+            Set(value As Object)
+                SetValue("OriginIndicator", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Property ParentView As Object
+            Get
+                Return GetValue("ParentView")
+            End Get
+            Set(value As Object)
+                SetValue("ParentView", value)
+            End Set
+        End Property
+        Public Overridable Property Position As Object
+            Get
+                Return GetValue("Position")
+            End Get
+            Set(value As Object)
+                SetValue("Position", value)
+            End Set
+        End Property
+        Public Overridable Property ReferencedDocumentDescriptor As Object
+            Get
+                Return GetValue("ReferencedDocumentDescriptor")
+            End Get
+            Set(value As Object)
+                SetValue("ReferencedDocumentDescriptor", value)
+            End Set
+        End Property
+        Public Overridable Property Scale As Object
+            Get
+                Return GetValue("Scale")
+            End Get
+            Set(value As Object)
+                SetValue("Scale", value)
+            End Set
+        End Property
+        Public Overridable Property ScaleString As Object
+            Get
+                Return GetValue("ScaleString")
+            End Get
+            Set(value As Object)
+                SetValue("ScaleString", value)
+            End Set
+        End Property
+        Public Overridable Function SetAutomatedCenterlineSettings(ParamArray args As Object()) As Object
+            Return Invoke("SetAutomatedCenterlineSettings", args)
+        End Function
+        Public Overridable Property ShowLabel As Object
+            Get
+                Return GetValue("ShowLabel")
+            End Get
+            Set(value As Object)
+                SetValue("ShowLabel", value)
+            End Set
+        End Property
+        Public Overridable Function Sketches(ParamArray args As Object()) As Object
+            Return Invoke("Sketches", args)
+        End Function
+        Public Overridable Property Suppressed As Object
+            Get
+                Return GetValue("Suppressed")
+            End Get
+            Set(value As Object)
+                SetValue("Suppressed", value)
+            End Set
+        End Property
+        Public Overridable Property Top As Object
+            Get
+                Return GetValue("Top")
+            End Get
+            Set(value As Object)
+                SetValue("Top", value)
+            End Set
+        End Property
+        Public Overridable Property ViewType As Object
+            Get
+                Return GetValue("ViewType")
+            End Get
+            Set(value As Object)
+                SetValue("ViewType", value)
+            End Set
+        End Property
+        Public Overridable Property Width As Object
+            Get
+                Return GetValue("Width")
+            End Get
+            Set(value As Object)
+                SetValue("Width", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DrawingViewLabel
+        Inherits StubObject
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum DrawingViewStyleEnum
+        kHiddenLineDrawingViewStyle = 1
+        kHiddenLineRemovedDrawingViewStyle = 2
+        kShadedDrawingViewStyle = 3
+    End Enum
+
+    Public Enum DrawingViewTypeEnum
+        kDetailDrawingViewType = 1
+        kProjectedDrawingViewType = 2
+        kSectionDrawingViewType = 3
+        kSimpleDrawingViewType = 4
+    End Enum
+
+    Partial Public Class DrawingViews
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class Edge
+        Inherits StubObject
+        Public Overridable Function EdgeUses(ParamArray args As Object()) As Object
+            Return Invoke("EdgeUses", args)
+        End Function
+        Public Overridable Property Evaluator As Object
+            Get
+                Return GetValue("Evaluator")
+            End Get
+            Set(value As Object)
+                SetValue("Evaluator", value)
+            End Set
+        End Property
+        Public Overridable Function Faces(ParamArray args As Object()) As Object
+            Return Invoke("Faces", args)
+        End Function
+        Public Overridable Property Geometry As Object
+            Get
+                Return GetValue("Geometry")
+            End Get
+            Set(value As Object)
+                SetValue("Geometry", value)
+            End Set
+        End Property
+        Public Overridable Function GeometryType(ParamArray args As Object()) As Object
+            Return Invoke("GeometryType", args)
+        End Function
+        Public Overridable Function GetSourceEdge(ParamArray args As Object()) As Object
+            Return Invoke("GetSourceEdge", args)
+        End Function
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Property StartVertex As Object
+            Get
+                Return GetValue("StartVertex")
+            End Get
+            Set(value As Object)
+                SetValue("StartVertex", value)
+            End Set
+        End Property
+        Public Overridable Property StopVertex As Object
+            Get
+                Return GetValue("StopVertex")
+            End Get
+            Set(value As Object)
+                SetValue("StopVertex", value)
+            End Set
+        End Property
+        Public Overridable Property TransientKey As Object
+            Get
+                Return GetValue("TransientKey")
+            End Get
+            Set(value As Object)
+                SetValue("TransientKey", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class EdgeLoop
+        Inherits StubObject
+        Public Overridable Function Edges(ParamArray args As Object()) As Object
+            Return Invoke("Edges", args)
+        End Function
+        Public Overridable Property IsOuterEdgeLoop As Object
+            Get
+                Return GetValue("IsOuterEdgeLoop")
+            End Get
+            Set(value As Object)
+                SetValue("IsOuterEdgeLoop", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class EdgeProxy
+        Inherits Edge
+        Public Overridable Property ContainingOccurrence As Object
+            Get
+                Return GetValue("ContainingOccurrence")
+            End Get
+            Set(value As Object)
+                SetValue("ContainingOccurrence", value)
+            End Set
+        End Property
+        Public Overridable Function Faces(ParamArray args As Object()) As Object
+            Return Invoke("Faces", args)
+        End Function
+        Public Overridable Property Geometry As Object
+            Get
+                Return GetValue("Geometry")
+            End Get
+            Set(value As Object)
+                SetValue("Geometry", value)
+            End Set
+        End Property
+        Public Overridable Function GeometryType(ParamArray args As Object()) As Object
+            Return Invoke("GeometryType", args)
+        End Function
+        Public Overridable Property NativeObject As Object
+            Get
+                Return GetValue("NativeObject")
+            End Get
+            Set(value As Object)
+                SetValue("NativeObject", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class EdgeUse
+        Inherits StubObject
+        Public Overridable Property EdgeLoop As Object
+            Get
+                Return GetValue("EdgeLoop")
+            End Get
+            Set(value As Object)
+                SetValue("EdgeLoop", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class EllipseFull
+        Inherits StubObject
+        Public Overridable Property Center As Object
+            Get
+                Return GetValue("Center")
+            End Get
+            Set(value As Object)
+                SetValue("Center", value)
+            End Set
+        End Property
+        Public Overridable Property MajorAxisVector As Object
+            Get
+                Return GetValue("MajorAxisVector")
+            End Get
+            Set(value As Object)
+                SetValue("MajorAxisVector", value)
+            End Set
+        End Property
+        Public Overridable Property MinorMajorRatio As Object
+            Get
+                Return GetValue("MinorMajorRatio")
+            End Get
+            Set(value As Object)
+                SetValue("MinorMajorRatio", value)
+            End Set
+        End Property
+        Public Overridable Property Normal As Object
+            Get
+                Return GetValue("Normal")
+            End Get
+            Set(value As Object)
+                SetValue("Normal", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class EqualRadiusConstraint
+        Inherits StubObject
+        Public Overridable Property EntityOne As Object
+            Get
+                Return GetValue("EntityOne")
+            End Get
+            Set(value As Object)
+                SetValue("EntityOne", value)
+            End Set
+        End Property
+        Public Overridable Property EntityTwo As Object
+            Get
+                Return GetValue("EntityTwo")
+            End Get
+            Set(value As Object)
+                SetValue("EntityTwo", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum EventTimingEnum
+        kAfter = 1
+    End Enum
+
+    Partial Public Class Face
+        Inherits StubObject
+        Public Overridable Property Appearance As Object
+            Get
+                Return GetValue("Appearance")
+            End Get
+            Set(value As Object)
+                SetValue("Appearance", value)
+            End Set
+        End Property
+        Public Overridable Property AppearanceSourceType As Object
+            Get
+                Return GetValue("AppearanceSourceType")
+            End Get
+            Set(value As Object)
+                SetValue("AppearanceSourceType", value)
+            End Set
+        End Property
+        Public Overridable Property CreatedByFeature As Object
+            Get
+                Return GetValue("CreatedByFeature")
+            End Get
+            Set(value As Object)
+                SetValue("CreatedByFeature", value)
+            End Set
+        End Property
+        Public Overridable Function EdgeLoops(ParamArray args As Object()) As Object
+            Return Invoke("EdgeLoops", args)
+        End Function
+        Public Overridable Function Edges(ParamArray args As Object()) As Object
+            Return Invoke("Edges", args)
+        End Function
+        Public Overridable Property Evaluator As Object
+            Get
+                Return GetValue("Evaluator")
+            End Get
+            Set(value As Object)
+                SetValue("Evaluator", value)
+            End Set
+        End Property
+        Public Overridable Property Geometry As Object
+            Get
+                Return GetValue("Geometry")
+            End Get
+            Set(value As Object)
+                SetValue("Geometry", value)
+            End Set
+        End Property
+        Public Overridable Function GetClosestPointTo(ParamArray args As Object()) As Object
+            Return Invoke("GetClosestPointTo", args)
+        End Function
+        Public Overridable Function GetSourceFace(ParamArray args As Object()) As Object
+            Return Invoke("GetSourceFace", args)
+        End Function
+        Public Overridable Property InternalName As Object
+            Get
+                Return GetValue("InternalName")
+            End Get
+            Set(value As Object)
+                SetValue("InternalName", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Property PointOnFace As Object
+            Get
+                Return GetValue("PointOnFace")
+            End Get
+            Set(value As Object)
+                SetValue("PointOnFace", value)
+            End Set
+        End Property
+        Public Overridable Property SurfaceBody As Object
+            Get
+                Return GetValue("SurfaceBody")
+            End Get
+            Set(value As Object)
+                SetValue("SurfaceBody", value)
+            End Set
+        End Property
+        Public Overridable Function SurfaceType(ParamArray args As Object()) As Object
+            Return Invoke("SurfaceType", args)
+        End Function
+        Public Overridable Property ThreadInfos As Object
+            Get
+                Return GetValue("ThreadInfos")
+            End Get
+            Set(value As Object)
+                SetValue("ThreadInfos", value)
+            End Set
+        End Property
+        Public Overridable Property TransientKey As Object
+            Get
+                Return GetValue("TransientKey")
+            End Get
+            Set(value As Object)
+                SetValue("TransientKey", value)
+            End Set
+        End Property
+        Public Overridable Function Vertices(ParamArray args As Object()) As Object
+            Return Invoke("Vertices", args)
+        End Function
+    End Class
+
+    Partial Public Class FaceCollection
+        Inherits StubCollection
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+    End Class
+
+    Partial Public Class FaceProxy
+        Inherits Face
+        Public Overridable Property ContainingOccurrence As Object
+            Get
+                Return GetValue("ContainingOccurrence")
+            End Get
+            Set(value As Object)
+                SetValue("ContainingOccurrence", value)
+            End Set
+        End Property
+        Public Overridable Function EdgeLoops(ParamArray args As Object()) As Object
+            Return Invoke("EdgeLoops", args)
+        End Function
+        Public Overridable Function Edges(ParamArray args As Object()) As Object
+            Return Invoke("Edges", args)
+        End Function
+        Public Overridable Property Geometry As Object
+            Get
+                Return GetValue("Geometry")
+            End Get
+            Set(value As Object)
+                SetValue("Geometry", value)
+            End Set
+        End Property
+        Public Overridable Property InternalName As Object
+            Get
+                Return GetValue("InternalName")
+            End Get
+            Set(value As Object)
+                SetValue("InternalName", value)
+            End Set
+        End Property
+        Public Overridable Property NativeObject As Object
+            Get
+                Return GetValue("NativeObject")
+            End Get
+            Set(value As Object)
+                SetValue("NativeObject", value)
+            End Set
+        End Property
+        Public Overridable Function SurfaceType(ParamArray args As Object()) As Object
+            Return Invoke("SurfaceType", args)
+        End Function
+    End Class
+
+    Partial Public Class Faces
+        Inherits StubCollection
+        Public Overridable Function Cast(ParamArray args As Object()) As Object
+            Return Invoke("Cast", args)
+        End Function
+    End Class
+
+    Partial Public Class FileDescriptor
+        Inherits StubObject
+        Public Overridable Property FullFileName As Object
+            Get
+                Return GetValue("FullFileName")
+            End Get
+            Set(value As Object)
+                SetValue("FullFileName", value)
+            End Set
+        End Property
+        Public Overridable Function ReplaceReference(ParamArray args As Object()) As Object
+            Return Invoke("ReplaceReference", args)
+        End Function
+    End Class
+
+    Partial Public Class FileDescriptorsEnumerator
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class FilletFeature
+        Inherits PartFeature
+    End Class
+
+    Partial Public Class FloatAssetValue
+        Inherits AssetValue
+        Public Overridable Property Value As Object
+            Get
+                Return GetValue("Value")
+            End Get
+            Set(value As Object)
+                SetValue("Value", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class GeneralNote
+        Inherits StubObject
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property FittedTextHeight As Object
+            Get
+                Return GetValue("FittedTextHeight")
+            End Get
+            Set(value As Object)
+                SetValue("FittedTextHeight", value)
+            End Set
+        End Property
+        Public Overridable Property FittedTextWidth As Object
+            Get
+                Return GetValue("FittedTextWidth")
+            End Get
+            Set(value As Object)
+                SetValue("FittedTextWidth", value)
+            End Set
+        End Property
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class GeometryIntent
+        Inherits StubObject
+        Public Overridable Property Geometry As Object
+            Get
+                Return GetValue("Geometry")
+            End Get
+            Set(value As Object)
+                SetValue("Geometry", value)
+            End Set
+        End Property
+        Public Overridable Property Intent As Object
+            Get
+                Return GetValue("Intent")
+            End Get
+            Set(value As Object)
+                SetValue("Intent", value)
+            End Set
+        End Property
+        Public Overridable Property PointIntentType As Object
+            Get
+                Return GetValue("PointIntentType")
+            End Get
+            Set(value As Object)
+                SetValue("PointIntentType", value)
+            End Set
+        End Property
+        Public Overridable Property PointOnSheet As Object
+            Get
+                Return GetValue("PointOnSheet")
+            End Get
+            Set(value As Object)
+                SetValue("PointOnSheet", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum HandlingCodeEnum
+        kEventHandled = 1
+    End Enum
+
+    Public Enum HealthStatusEnum
+        kHealthy = 1
+    End Enum
+
+    Partial Public Class HighlightSet
+        Inherits StubObject
+        Public Overridable Function AddItem(ParamArray args As Object()) As Object
+            Return Invoke("AddItem", args)
+        End Function
+        Public Overridable Function Clear(ParamArray args As Object()) As Object
+            Return Invoke("Clear", args)
+        End Function
+        Public Overridable Property Color As Object
+            Get
+                Return GetValue("Color")
+            End Get
+            Set(value As Object)
+                SetValue("Color", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class HoleClearanceInfo
+        Inherits StubObject
+    End Class
+
+    Partial Public Class HoleFeature
+        Inherits PartFeature
+        Public Overridable Property AttributeSets As Object
+            Get
+                Return GetValue("AttributeSets")
+            End Get
+            Set(value As Object)
+                SetValue("AttributeSets", value)
+            End Set
+        End Property
+        Public Overridable Property CBoreDepth As Object
+            Get
+                Return GetValue("CBoreDepth")
+            End Get
+            Set(value As Object)
+                SetValue("CBoreDepth", value)
+            End Set
+        End Property
+        Public Overridable Property CBoreDiameter As Object
+            Get
+                Return GetValue("CBoreDiameter")
+            End Get
+            Set(value As Object)
+                SetValue("CBoreDiameter", value)
+            End Set
+        End Property
+        Public Overridable Property CSinkAngle As Object
+            Get
+                Return GetValue("CSinkAngle")
+            End Get
+            Set(value As Object)
+                SetValue("CSinkAngle", value)
+            End Set
+        End Property
+        Public Overridable Property CSinkDiameter As Object
+            Get
+                Return GetValue("CSinkDiameter")
+            End Get
+            Set(value As Object)
+                SetValue("CSinkDiameter", value)
+            End Set
+        End Property
+        Public Overridable Property Extent As Object
+            Get
+                Return GetValue("Extent")
+            End Get
+            Set(value As Object)
+                SetValue("Extent", value)
+            End Set
+        End Property
+        Public Overridable Property ExtentType As Object
+            Get
+                Return GetValue("ExtentType")
+            End Get
+            Set(value As Object)
+                SetValue("ExtentType", value)
+            End Set
+        End Property
+        Public Overridable Function Faces(ParamArray args As Object()) As Object
+            Return Invoke("Faces", args)
+        End Function
+        Public Overridable Property HealthStatus As Object
+            Get
+                Return GetValue("HealthStatus")
+            End Get
+            Set(value As Object)
+                SetValue("HealthStatus", value)
+            End Set
+        End Property
+        Public Overridable Property HoleDiameter As Object
+            Get
+                Return GetValue("HoleDiameter")
+            End Get
+            Set(value As Object)
+                SetValue("HoleDiameter", value)
+            End Set
+        End Property
+        Public Overridable Function HoleType(ParamArray args As Object()) As Object
+            Return Invoke("HoleType", args)
+        End Function
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Function SetDistanceExtent(ParamArray args As Object()) As Object
+            Return Invoke("SetDistanceExtent", args)
+        End Function
+        Public Overridable Property SpotFaceDepth As Object
+            Get
+                Return GetValue("SpotFaceDepth")
+            End Get
+            Set(value As Object)
+                SetValue("SpotFaceDepth", value)
+            End Set
+        End Property
+        Public Overridable Property SpotFaceDiameter As Object
+            Get
+                Return GetValue("SpotFaceDiameter")
+            End Get
+            Set(value As Object)
+                SetValue("SpotFaceDiameter", value)
+            End Set
+        End Property
+        Public Overridable Property Suppressed As Object
+            Get
+                Return GetValue("Suppressed")
+            End Get
+            Set(value As Object)
+                SetValue("Suppressed", value)
+            End Set
+        End Property
+        Public Overridable Property TapInfo As Object
+            Get
+                Return GetValue("TapInfo")
+            End Get
+            Set(value As Object)
+                SetValue("TapInfo", value)
+            End Set
+        End Property
+        Public Overridable Property Tapped As Object
+            Get
+                Return GetValue("Tapped")
+            End Get
+            Set(value As Object)
+                SetValue("Tapped", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum HolePropertyEnum
+        kDescriptionHoleProperty = 1
+        kHoleTagHoleProperty = 2
+        kHoleThreadInfoHolePropertyType = 3
+        kXDimHoleProperty = 4
+        kXLocationHoleProperty = 5
+        kYDimHoleProperty = 6
+        kYLocationHoleProperty = 7
+    End Enum
+
+    Partial Public Class HoleTable
+        Inherits StubObject
+        Public Overridable Property Application As Object
+            Get
+                Return GetValue("Application")
+            End Get
+            Set(value As Object)
+                SetValue("Application", value)
+            End Set
+        End Property
+        Public Overridable Property ArrangeByPosition As Object
+            Get
+                Return GetValue("ArrangeByPosition")
+            End Get
+            Set(value As Object)
+                SetValue("ArrangeByPosition", value)
+            End Set
+        End Property
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Function Export(ParamArray args As Object()) As Object
+            Return Invoke("Export", args)
+        End Function
+        Public Overridable Property GroupHoleTypes As Object
+            Get
+                Return GetValue("GroupHoleTypes")
+            End Get
+            Set(value As Object)
+                SetValue("GroupHoleTypes", value)
+            End Set
+        End Property
+        Public Overridable Function HoleTableColumns(ParamArray args As Object()) As Object
+            Return Invoke("HoleTableColumns", args)
+        End Function
+        Public Overridable Function HoleTableRows(ParamArray args As Object()) As Object
+            Return Invoke("HoleTableRows", args)
+        End Function
+        Public Overridable Property Layer As Object
+            Get
+                Return GetValue("Layer")
+            End Get
+            Set(value As Object)
+                SetValue("Layer", value)
+            End Set
+        End Property
+        Public Overridable Function MatchCustomHoles(ParamArray args As Object()) As Object
+            Return Invoke("MatchCustomHoles", args)
+        End Function
+        Public Overridable Property ParentView As Object
+            Get
+                Return GetValue("ParentView")
+            End Get
+            Set(value As Object)
+                SetValue("ParentView", value)
+            End Set
+        End Property
+        Public Overridable Property Position As Object
+            Get
+                Return GetValue("Position")
+            End Get
+            Set(value As Object)
+                SetValue("Position", value)
+            End Set
+        End Property
+        Public Overridable Property PreserveTagging As Object
+            Get
+                Return GetValue("PreserveTagging")
+            End Get
+            Set(value As Object)
+                SetValue("PreserveTagging", value)
+            End Set
+        End Property
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+        Public Overridable Property ReformatOnCustomHoleMatch As Object
+            Get
+                Return GetValue("ReformatOnCustomHoleMatch")
+            End Get
+            Set(value As Object)
+                SetValue("ReformatOnCustomHoleMatch", value)
+            End Set
+        End Property
+        Public Overridable Property RowMergeType As Object
+            Get
+                Return GetValue("RowMergeType")
+            End Get
+            Set(value As Object)
+                SetValue("RowMergeType", value)
+            End Set
+        End Property
+        Public Overridable Property SequentialNumbering As Object
+            Get
+                Return GetValue("SequentialNumbering")
+            End Get
+            Set(value As Object)
+                SetValue("SequentialNumbering", value)
+            End Set
+        End Property
+        Public Overridable Property Style As Object
+            Get
+                Return GetValue("Style")
+            End Get
+            Set(value As Object)
+                SetValue("Style", value)
+            End Set
+        End Property
+        Public Overridable Property Title As Object
+            Get
+                Return GetValue("Title")
+            End Get
+            Set(value As Object)
+                SetValue("Title", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class HoleTableCell
+        Inherits StubObject
+        Public Overridable Property FormattedText As Object
+            Get
+                Return GetValue("FormattedText")
+            End Get
+            Set(value As Object)
+                SetValue("FormattedText", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class HoleTableColumn
+        Inherits StubObject
+        Public Overridable Function PropertyType(ParamArray args As Object()) As Object
+            Return Invoke("PropertyType", args)
+        End Function
+        Public Overridable Function Reposition(ParamArray args As Object()) As Object
+            Return Invoke("Reposition", args)
+        End Function
+    End Class
+
+    Partial Public Class HoleTableRow
+        Inherits StubCollection
+        Public Overridable Property Height As Object
+            Get
+                Return GetValue("Height")
+            End Get
+            Set(value As Object)
+                SetValue("Height", value)
+            End Set
+        End Property
+        Public Overridable Property HoleTag As Object
+            Get
+                Return GetValue("HoleTag")
+            End Get
+            Set(value As Object)
+                SetValue("HoleTag", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Property ReferencedHole As Object
+            Get
+                Return GetValue("ReferencedHole")
+            End Get
+            Set(value As Object)
+                SetValue("ReferencedHole", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class HoleTag
+        Inherits StubObject
+        Public Overridable Property Leader As Object
+            Get
+                Return GetValue("Leader")
+            End Get
+            Set(value As Object)
+                SetValue("Leader", value)
+            End Set
+        End Property
+        Public Overridable Property Position As Object
+            Get
+                Return GetValue("Position")
+            End Get
+            Set(value As Object)
+                SetValue("Position", value)
+            End Set
+        End Property
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+        Public Overridable Property Text As Object
+            Get
+                Return GetValue("Text")
+            End Get
+            Set(value As Object)
+                SetValue("Text", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class HoleTapInfo
+        Inherits StubObject
+        Public Overridable Property ThreadDepth As Object
+            Get
+                Return GetValue("ThreadDepth")
+            End Get
+            Set(value As Object)
+                SetValue("ThreadDepth", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class HoleThreadNote
+        Inherits StubObject
+        Public Overridable Property ArrowheadsInside As Object
+            Get
+                Return GetValue("ArrowheadsInside")
+            End Get
+            Set(value As Object)
+                SetValue("ArrowheadsInside", value)
+            End Set
+        End Property
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property DimensionLine As Object
+            Get
+                Return GetValue("DimensionLine")
+            End Get
+            Set(value As Object)
+                SetValue("DimensionLine", value)
+            End Set
+        End Property
+        Public Overridable Property FormattedHoleThreadNote As Object
+            Get
+                Return GetValue("FormattedHoleThreadNote")
+            End Get
+            Set(value As Object)
+                SetValue("FormattedHoleThreadNote", value)
+            End Set
+        End Property
+        Public Overridable Property HideValue As Object
+            Get
+                Return GetValue("HideValue")
+            End Get
+            Set(value As Object)
+                SetValue("HideValue", value)
+            End Set
+        End Property
+        Public Overridable Property LeaderFromCenter As Object
+            Get
+                Return GetValue("LeaderFromCenter")
+            End Get
+            Set(value As Object)
+                SetValue("LeaderFromCenter", value)
+            End Set
+        End Property
+        Public Overridable Property SingleDimensionLine As Object
+            Get
+                Return GetValue("SingleDimensionLine")
+            End Get
+            Set(value As Object)
+                SetValue("SingleDimensionLine", value)
+            End Set
+        End Property
+        Public Overridable Property Text As Object
+            Get
+                Return GetValue("Text")
+            End Get
+            Set(value As Object)
+                SetValue("Text", value)
+            End Set
+        End Property
+        Public Overridable Property UseDefaultFormat As Object
+            Get
+                Return GetValue("UseDefaultFormat")
+            End Get
+            Set(value As Object)
+                SetValue("UseDefaultFormat", value)
+            End Set
+        End Property
+        Public Overridable Property UsePartUnits As Object
+            Get
+                Return GetValue("UsePartUnits")
+            End Get
+            Set(value As Object)
+                SetValue("UsePartUnits", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum HoleTypeEnum
+        kCounterBoreHole = 1
+        kCounterSinkHole = 2
+        kDrilledHole = 3
+        kSpotFaceHole = 4
+    End Enum
+
+    Public Enum IOMechanismEnum
+        kFileBrowseIOMechanism = 1
+    End Enum
+
+    Partial Public Class InsertConstraint
+        Inherits AssemblyConstraint
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+    End Class
+
+    Partial Public Class InteractionEvents
+        Inherits StubObject
+        Public Overridable Property InteractionDisabled As Object
+            Get
+                Return GetValue("InteractionDisabled")
+            End Get
+            Set(value As Object)
+                SetValue("InteractionDisabled", value)
+            End Set
+        End Property
+        Public Overridable Property KeyboardEvents As Object
+            Get
+                Return GetValue("KeyboardEvents")
+            End Get
+            Set(value As Object)
+                SetValue("KeyboardEvents", value)
+            End Set
+        End Property
+        Public Overridable Property SelectEvents As Object
+            Get
+                Return GetValue("SelectEvents")
+            End Get
+            Set(value As Object)
+                SetValue("SelectEvents", value)
+            End Set
+        End Property
+        Public Overridable Function Start(ParamArray args As Object()) As Object
+            Return Invoke("Start", args)
+        End Function
+        Public Overridable Property StatusBarText As Object
+            Get
+                Return GetValue("StatusBarText")
+            End Get
+            Set(value As Object)
+                SetValue("StatusBarText", value)
+            End Set
+        End Property
+        Public Overridable Function [Stop](ParamArray args As Object()) As Object
+            Return Invoke("Stop", args)
+        End Function
+    End Class
+
+    Partial Public Class InterferenceResult
+        Inherits StubObject
+        Public Overridable Property InterferenceBody As Object
+            Get
+                Return GetValue("InterferenceBody")
+            End Get
+            Set(value As Object)
+                SetValue("InterferenceBody", value)
+            End Set
+        End Property
+        Public Overridable Property OccurrenceOne As Object
+            Get
+                Return GetValue("OccurrenceOne")
+            End Get
+            Set(value As Object)
+                SetValue("OccurrenceOne", value)
+            End Set
+        End Property
+        Public Overridable Property OccurrenceTwo As Object
+            Get
+                Return GetValue("OccurrenceTwo")
+            End Get
+            Set(value As Object)
+                SetValue("OccurrenceTwo", value)
+            End Set
+        End Property
+        Public Overridable Property Volume As Object
+            Get
+                Return GetValue("Volume")
+            End Get
+            Set(value As Object)
+                SetValue("Volume", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class InterferenceResults
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class KeyboardEvents
+        Inherits StubObject
+    End Class
+
+    Partial Public Class Leader
+        Inherits StubObject
+        Public Overridable Function AllNodes(ParamArray args As Object()) As Object
+            Return Invoke("AllNodes", args)
+        End Function
+        Public Overridable Property HasRootNode As Object
+            Get
+                Return GetValue("HasRootNode")
+            End Get
+            Set(value As Object)
+                SetValue("HasRootNode", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class LeaderNode
+        Inherits StubObject
+        Public Overridable Property Position As Object
+            Get
+                Return GetValue("Position")
+            End Get
+            Set(value As Object)
+                SetValue("Position", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class LeaderNote
+        Inherits StubObject
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Line
+        Inherits StubObject
+    End Class
+
+    Partial Public Class LineSegment
+        Inherits StubObject
+        Public Overridable Property Direction As Object
+            Get
+                Return GetValue("Direction")
+            End Get
+            Set(value As Object)
+                SetValue("Direction", value)
+            End Set
+        End Property
+        Public Overridable Function DistanceTo(ParamArray args As Object()) As Object
+            Return Invoke("DistanceTo", args)
+        End Function
+        Public Overridable Property StartPoint As Object
+            Get
+                Return GetValue("StartPoint")
+            End Get
+            Set(value As Object)
+                SetValue("StartPoint", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class LineSegment2d
+        Inherits StubObject
+        Public Overridable Property EndPoint As Object
+            Get
+                Return GetValue("EndPoint")
+            End Get
+            Set(value As Object)
+                SetValue("EndPoint", value)
+            End Set
+        End Property
+        Public Overridable Property StartPoint As Object
+            Get
+                Return GetValue("StartPoint")
+            End Get
+            Set(value As Object)
+                SetValue("StartPoint", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class LinearGeneralDimension
+        Inherits DrawingDimension
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property HideValue As Object
+            Get
+                Return GetValue("HideValue")
+            End Get
+            Set(value As Object)
+                SetValue("HideValue", value)
+            End Set
+        End Property
+        Public Overridable Property Text As Object
+            Get
+                Return GetValue("Text")
+            End Get
+            Set(value As Object)
+                SetValue("Text", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class MaterialAsset
+        Inherits Asset
+        Public Overridable Function CopyTo(ParamArray args As Object()) As Object
+            Return Invoke("CopyTo", args)
+        End Function
+        Public Overridable Property DisplayName As Object
+            Get
+                Return GetValue("DisplayName")
+            End Get
+            Set(value As Object)
+                SetValue("DisplayName", value)
+            End Set
+        End Property
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Matrix
+        Inherits StubObject
+        Public Overridable Function GetMatrixData(ParamArray args As Object()) As Object
+            Return Invoke("GetMatrixData", args)
+        End Function
+        Public Overridable Function Invert(ParamArray args As Object()) As Object
+            Return Invoke("Invert", args)
+        End Function
+        Public Overridable Function PutMatrixData(ParamArray args As Object()) As Object
+            Return Invoke("PutMatrixData", args)
+        End Function
+        Public Overridable Function SetCoordinateSystem(ParamArray args As Object()) As Object
+            Return Invoke("SetCoordinateSystem", args)
+        End Function
+    End Class
+
+    Partial Public Class Matrix2d
+        Inherits StubObject
+        Public Overridable Function Cell(ParamArray args As Object()) As Object
+            Return Invoke("Cell", args)
+        End Function
+    End Class
+
+    Partial Public Class MiniToolbar
+        Inherits StubObject
+    End Class
+
+    Partial Public Class MiniToolbarCheckBox
+        Inherits MiniToolbarControl
+        Public Overridable Property Checked As Object
+            Get
+                Return GetValue("Checked")
+            End Get
+            Set(value As Object)
+                SetValue("Checked", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class MiniToolbarComboBox
+        Inherits MiniToolbarControl
+        Public Overridable Function AddItem(ParamArray args As Object()) As Object
+            Return Invoke("AddItem", args)
+        End Function
+        Public Overridable Function Clear(ParamArray args As Object()) As Object
+            Return Invoke("Clear", args)
+        End Function
+        Public Overridable Property Count As Object
+            Get
+                Return GetValue("Count")
+            End Get
+            Set(value As Object)
+                SetValue("Count", value)
+            End Set
+        End Property
+        Public Overridable Property SelectedIndex As Object
+            Get
+                Return GetValue("SelectedIndex")
+            End Get
+            Set(value As Object)
+                SetValue("SelectedIndex", value)
+            End Set
+        End Property
+        Public Overridable Property SelectedItem As Object
+            Get
+                Return GetValue("SelectedItem")
+            End Get
+            Set(value As Object)
+                SetValue("SelectedItem", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class MiniToolbarControl
+        Inherits StubObject
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class MiniToolbarValueEditor
+        Inherits MiniToolbarControl
+        Public Overridable Property Value As Object
+            Get
+                Return GetValue("Value")
+            End Get
+            Set(value As Object)
+                SetValue("Value", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class MirrorFeature
+        Inherits PartFeature
+        Public Overridable Function ParentFeatures(ParamArray args As Object()) As Object
+            Return Invoke("ParentFeatures", args)
+        End Function
+    End Class
+
+    Partial Public Class MouseEvents
+        Inherits StubObject
+    End Class
+
+    Partial Public Class NameValueMap
+        Inherits StubCollection
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+        Public Overridable Function Value(ParamArray args As Object()) As Object
+            Return Invoke("Value", args)
+        End Function
+    End Class
+
+    Partial Public Class NonParametricBaseFeature
+        Inherits PartFeature
+        Public Overridable Property Adaptive As Object
+            Get
+                Return GetValue("Adaptive")
+            End Get
+            Set(value As Object)
+                SetValue("Adaptive", value)
+            End Set
+        End Property
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Function Faces(ParamArray args As Object()) As Object
+            Return Invoke("Faces", args)
+        End Function
+        Public Overridable Property HealthStatus As Object
+            Get
+                Return GetValue("HealthStatus")
+            End Get
+            Set(value As Object)
+                SetValue("HealthStatus", value)
+            End Set
+        End Property
+        Public Overridable Property IsAssociative As Object
+            Get
+                Return GetValue("IsAssociative")
+            End Get
+            Set(value As Object)
+                SetValue("IsAssociative", value)
+            End Set
+        End Property
+        Public Overridable Function Name(ParamArray args As Object()) As Object
+            Return Invoke("Name", args)
+        End Function
+        Public Overridable Property Suppressed As Object
+            Get
+                Return GetValue("Suppressed")
+            End Get
+            Set(value As Object)
+                SetValue("Suppressed", value)
+            End Set
+        End Property
+        Public Overridable Function SurfaceBodies(ParamArray args As Object()) As Object
+            Return Invoke("SurfaceBodies", args)
+        End Function
+    End Class
+
+    Partial Public Class NonParametricBaseFeatureDefinition
+        Inherits StubObject
+        Public Overridable Property BRepEntities As Object
+            Get
+                Return GetValue("BRepEntities")
+            End Get
+            Set(value As Object)
+                SetValue("BRepEntities", value)
+            End Set
+        End Property
+        Public Overridable Property OutputType As Object
+            Get
+                Return GetValue("OutputType")
+            End Get
+            Set(value As Object)
+                SetValue("OutputType", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class NonParametricBaseFeatures
+        Inherits StubObject
+        Public Overridable Function AddByDefinition(ParamArray args As Object()) As Object
+            Return Invoke("AddByDefinition", args)
+        End Function
+        Public Overridable Function CreateDefinition(ParamArray args As Object()) As Object
+            Return Invoke("CreateDefinition", args)
+        End Function
+    End Class
+
+    Partial Public Class ObjectCollection
+        Inherits StubCollection
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+        Public Overridable Function Cast(ParamArray args As Object()) As Object
+            Return Invoke("Cast", args)
+        End Function
+    End Class
+
+    Public Enum ObjectTypeEnum
+        kCircularPatternFeatureObject = 1
+        kDirectEditFeatureObject = 2
+        kDrawingCurveObject = 3
+        kEdgeObject = 4
+        kGenericFeatureObject = 5
+        kHoleFeatureObject = 6
+        kMirrorFeatureObject = 7
+        kRectangularPatternFeatureObject = 8
+        kReferenceFeatureObject = 9
+        kSketchDrivenPatternFeatureObject = 10
+        kThreadFeatureObject = 11
+    End Enum
+
+    Partial Public Class ObjectsEnumerator
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class OffsetDimConstraint
+        Inherits StubObject
+        Public Overridable Property Parameter As Object
+            Get
+                Return GetValue("Parameter")
+            End Get
+            Set(value As Object)
+                SetValue("Parameter", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class OrdinateDimensionSet
+        Inherits StubObject
+        Public Overridable Property AlignMembers As Object
+            Get
+                Return GetValue("AlignMembers")
+            End Get
+            Set(value As Object)
+                SetValue("AlignMembers", value)
+            End Set
+        End Property
+        Public Overridable Property DirectionReversed As Object
+            Get
+                Return GetValue("DirectionReversed")
+            End Get
+            Set(value As Object)
+                SetValue("DirectionReversed", value)
+            End Set
+        End Property
+        Public Overridable Property PositiveBothDirections As Object
+            Get
+                Return GetValue("PositiveBothDirections")
+            End Get
+            Set(value As Object)
+                SetValue("PositiveBothDirections", value)
+            End Set
+        End Property
+        Public Overridable Property Precision As Object
+            Get
+                Return GetValue("Precision")
+            End Get
+            Set(value As Object)
+                SetValue("Precision", value)
+            End Set
+        End Property
+        Public Overridable Property ShowDirection As Object
+            Get
+                Return GetValue("ShowDirection")
+            End Get
+            Set(value As Object)
+                SetValue("ShowDirection", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class OrientedBox
+        Inherits StubObject
+        Public Overridable Property CornerPoint As Object
+            Get
+                Return GetValue("CornerPoint")
+            End Get
+            Set(value As Object)
+                SetValue("CornerPoint", value)
+            End Set
+        End Property
+        Public Overridable Property DirectionOne As Object
+            Get
+                Return GetValue("DirectionOne")
+            End Get
+            Set(value As Object)
+                SetValue("DirectionOne", value)
+            End Set
+        End Property
+        Public Overridable Property DirectionThree As Object
+            Get
+                Return GetValue("DirectionThree")
+            End Get
+            Set(value As Object)
+                SetValue("DirectionThree", value)
+            End Set
+        End Property
+        Public Overridable Property DirectionTwo As Object
+            Get
+                Return GetValue("DirectionTwo")
+            End Get
+            Set(value As Object)
+                SetValue("DirectionTwo", value)
+            End Set
+        End Property
+        Public Overridable Function GetOrientedBoxData(ParamArray args As Object()) As Object
+            Return Invoke("GetOrientedBoxData", args)
+        End Function
+    End Class
+
+    Public Enum PageOrientationTypeEnum
+        kLandscapePageOrientation = 1
+        kPortraitPageOrientation = 2
+    End Enum
+
+    Partial Public Class Parameter
+        Inherits StubObject
+        Public Overridable Property Expression As Object
+            Get
+                Return GetValue("Expression")
+            End Get
+            Set(value As Object)
+                SetValue("Expression", value)
+            End Set
+        End Property
+        Public Overridable Property ModelValue As Object
+            Get
+                Return GetValue("ModelValue")
+            End Get
+            Set(value As Object)
+                SetValue("ModelValue", value)
+            End Set
+        End Property
+        Public Overridable Function Tolerance(ParamArray args As Object()) As Object
+            Return Invoke("Tolerance", args)
+        End Function
+        Public Overridable Property Value As Object
+            Get
+                Return GetValue("Value")
+            End Get
+            Set(value As Object)
+                SetValue("Value", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class PartComponentDefinition
+        Inherits ComponentDefinition
+        Public Overridable Property BOMStructure As Object
+            Get
+                Return GetValue("BOMStructure")
+            End Get
+            Set(value As Object)
+                SetValue("BOMStructure", value)
+            End Set
+        End Property
+        Public Overridable Property Document As Object
+            Get
+                Return GetValue("Document")
+            End Get
+            Set(value As Object)
+                SetValue("Document", value)
+            End Set
+        End Property
+        Public Overridable Function Features(ParamArray args As Object()) As Object
+            Return Invoke("Features", args)
+        End Function
+        Public Overridable Function GetEndOfPartPosition(ParamArray args As Object()) As Object
+            Return Invoke("GetEndOfPartPosition", args)
+        End Function
+        Public Overridable Function IsContentMember(ParamArray args As Object()) As Object
+            Return Invoke("IsContentMember", args)
+        End Function
+        Public Overridable Property Parameters As Object
+            Get
+                Return GetValue("Parameters")
+            End Get
+            Set(value As Object)
+                SetValue("Parameters", value)
+            End Set
+        End Property
+        Public Overridable Property ReferenceComponents As Object
+            Get
+                Return GetValue("ReferenceComponents")
+            End Get
+            Set(value As Object)
+                SetValue("ReferenceComponents", value)
+            End Set
+        End Property
+        Public Overridable Function Sketches(ParamArray args As Object()) As Object
+            Return Invoke("Sketches", args)
+        End Function
+        Public Overridable Function Sketches3D(ParamArray args As Object()) As Object
+            Return Invoke("Sketches3D", args)
+        End Function
+        Public Overridable Function SurfaceBodies(ParamArray args As Object()) As Object
+            Return Invoke("SurfaceBodies", args)
+        End Function
+        Public Overridable Property WorkPlanes As Object
+            Get
+                Return GetValue("WorkPlanes")
+            End Get
+            Set(value As Object)
+                SetValue("WorkPlanes", value)
+            End Set
+        End Property
+        Public Overridable Function WorkSurfaces(ParamArray args As Object()) As Object
+            Return Invoke("WorkSurfaces", args)
+        End Function
+    End Class
+
+    Partial Public Class PartDocument
+        Inherits Document
+        Public Overridable Function Activate(ParamArray args As Object()) As Object
+            Return Invoke("Activate", args)
+        End Function
+        Public Overridable Property ActiveMaterial As Object
+            Get
+                Return GetValue("ActiveMaterial")
+            End Get
+            Set(value As Object)
+                SetValue("ActiveMaterial", value)
+            End Set
+        End Property
+        Public Overridable Property Assets As Object
+            Get
+                Return GetValue("Assets")
+            End Get
+            Set(value As Object)
+                SetValue("Assets", value)
+            End Set
+        End Property
+        Public Overridable Function Close(ParamArray args As Object()) As Object
+            Return Invoke("Close", args)
+        End Function
+        Public Overridable Property ComponentDefinition As Object
+            Get
+                Return GetValue("ComponentDefinition")
+            End Get
+            Set(value As Object)
+                SetValue("ComponentDefinition", value)
+            End Set
+        End Property
+        Public Overridable Function CreateHighlightSet(ParamArray args As Object()) As Object
+            Return Invoke("CreateHighlightSet", args)
+        End Function
+        Public Overridable Property DisplayName As Object
+            Get
+                Return GetValue("DisplayName")
+            End Get
+            Set(value As Object)
+                SetValue("DisplayName", value)
+            End Set
+        End Property
+        Public Overridable Property FullFileName As Object
+            Get
+                Return GetValue("FullFileName")
+            End Get
+            Set(value As Object)
+                SetValue("FullFileName", value)
+            End Set
+        End Property
+        Public Overridable Property IsModifiable As Object
+            Get
+                Return GetValue("IsModifiable")
+            End Get
+            Set(value As Object)
+                SetValue("IsModifiable", value)
+            End Set
+        End Property
+        Public Overridable Property MaterialAssets As Object
+            Get
+                Return GetValue("MaterialAssets")
+            End Get
+            Set(value As Object)
+                SetValue("MaterialAssets", value)
+            End Set
+        End Property
+        Public Overridable Property ModelingSettings As Object
+            Get
+                Return GetValue("ModelingSettings")
+            End Get
+            Set(value As Object)
+                SetValue("ModelingSettings", value)
+            End Set
+        End Property
+        Public Overridable Property PropertySets As Object
+            Get
+                Return GetValue("PropertySets")
+            End Get
+            Set(value As Object)
+                SetValue("PropertySets", value)
+            End Set
+        End Property
+        Public Overridable Function Save(ParamArray args As Object()) As Object
+            Return Invoke("Save", args)
+        End Function
+        Public Overridable Function Save2(ParamArray args As Object()) As Object
+            Return Invoke("Save2", args)
+        End Function
+        Public Overridable Function SubType(ParamArray args As Object()) As Object
+            Return Invoke("SubType", args)
+        End Function
+        Public Overridable Property UnitsOfMeasure As Object
+            Get
+                Return GetValue("UnitsOfMeasure")
+            End Get
+            Set(value As Object)
+                SetValue("UnitsOfMeasure", value)
+            End Set
+        End Property
+        Public Overridable Function Update(ParamArray args As Object()) As Object
+            Return Invoke("Update", args)
+        End Function
+        Public Overridable Function Update2(ParamArray args As Object()) As Object
+            Return Invoke("Update2", args)
+        End Function
+        Public Overridable Property Views As Object
+            Get
+                Return GetValue("Views")
+            End Get
+            Set(value As Object)
+                SetValue("Views", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class PartFeature
+        Inherits StubObject
+        Public Overridable Property Adaptive As Object
+            Get
+                Return GetValue("Adaptive")
+            End Get
+            Set(value As Object)
+                SetValue("Adaptive", value)
+            End Set
+        End Property
+        Public Overridable Property HealthStatus As Object
+            Get
+                Return GetValue("HealthStatus")
+            End Get
+            Set(value As Object)
+                SetValue("HealthStatus", value)
+            End Set
+        End Property
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Property Suppressed As Object
+            Get
+                Return GetValue("Suppressed")
+            End Get
+            Set(value As Object)
+                SetValue("Suppressed", value)
+            End Set
+        End Property
+        Public Overridable Function Type(ParamArray args As Object()) As Object
+            Return Invoke("Type", args)
+        End Function
+    End Class
+
+    Public Enum PartFeatureExtentDirectionEnum
+        kNegativeExtentDirection = 1
+        kPositiveExtentDirection = 2
+    End Enum
+
+    Public Enum PartFeatureExtentEnum
+        kDistanceExtent = 1
+        kThroughAllExtent = 2
+    End Enum
+
+    Partial Public Class PartFeatures
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class PartsList
+        Inherits StubObject
+        Public Overridable Property DataTextStyle As Object
+            Get
+                Return GetValue("DataTextStyle")
+            End Get
+            Set(value As Object)
+                SetValue("DataTextStyle", value)
+            End Set
+        End Property
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Function PartsListColumns(ParamArray args As Object()) As Object
+            Return Invoke("PartsListColumns", args)
+        End Function
+        Public Overridable Function PartsListRows(ParamArray args As Object()) As Object
+            Return Invoke("PartsListRows", args)
+        End Function
+        Public Overridable Property Position As Object
+            Get
+                Return GetValue("Position")
+            End Get
+            Set(value As Object)
+                SetValue("Position", value)
+            End Set
+        End Property
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+        Public Overridable Function Sort(ParamArray args As Object()) As Object
+            Return Invoke("Sort", args)
+        End Function
+    End Class
+
+    Partial Public Class PartsListColumn
+        Inherits StubObject
+        Public Overridable Function GetFilePropertyId(ParamArray args As Object()) As Object
+            Return Invoke("GetFilePropertyId", args)
+        End Function
+        Public Overridable Property PropertyType As Object
+            Get
+                Return GetValue("PropertyType")
+            End Get
+            Set(value As Object)
+                SetValue("PropertyType", value)
+            End Set
+        End Property
+        Public Overridable Property Width As Object
+            Get
+                Return GetValue("Width")
+            End Get
+            Set(value As Object)
+                SetValue("Width", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum PartsListLevelEnum
+        kStructured = 1
+    End Enum
+
+    Partial Public Class PartsListRow
+        Inherits StubCollection
+        Public Overridable Property Ballooned As Object
+            Get
+                Return GetValue("Ballooned")
+            End Get
+            Set(value As Object)
+                SetValue("Ballooned", value)
+            End Set
+        End Property
+        Public Overridable Function ReferencedFiles(ParamArray args As Object()) As Object
+            Return Invoke("ReferencedFiles", args)
+        End Function
+        Public Overridable Function ReferencedRows(ParamArray args As Object()) As Object
+            Return Invoke("ReferencedRows", args)
+        End Function
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class PartsLists
+        Inherits StubCollection
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+    End Class
+
+    Partial Public Class PlanarSketch
+        Inherits Sketch
+        Public Overridable Property Adaptive As Object
+            Get
+                Return GetValue("Adaptive")
+            End Get
+            Set(value As Object)
+                SetValue("Adaptive", value)
+            End Set
+        End Property
+        Public Overridable Function AddByProjectingEntity(ParamArray args As Object()) As Object
+            Return Invoke("AddByProjectingEntity", args)
+        End Function
+        Public Overridable Property DeferUpdates As Object
+            Get
+                Return GetValue("DeferUpdates")
+            End Get
+            Set(value As Object)
+                SetValue("DeferUpdates", value)
+            End Set
+        End Property
+        Public Overridable Property DimensionConstraints As Object
+            Get
+                Return GetValue("DimensionConstraints")
+            End Get
+            Set(value As Object)
+                SetValue("DimensionConstraints", value)
+            End Set
+        End Property
+        Public Overridable Property GeometricConstraints As Object
+            Get
+                Return GetValue("GeometricConstraints")
+            End Get
+            Set(value As Object)
+                SetValue("GeometricConstraints", value)
+            End Set
+        End Property
+        Public Overridable Property HealthStatus As Object
+            Get
+                Return GetValue("HealthStatus")
+            End Get
+            Set(value As Object)
+                SetValue("HealthStatus", value)
+            End Set
+        End Property
+        Public Overridable Function ModelToSketchSpace(ParamArray args As Object()) As Object
+            Return Invoke("ModelToSketchSpace", args)
+        End Function
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+        Public Overridable Property PlanarEntity As Object
+            Get
+                Return GetValue("PlanarEntity")
+            End Get
+            Set(value As Object)
+                SetValue("PlanarEntity", value)
+            End Set
+        End Property
+        Public Overridable Property Profiles As Object
+            Get
+                Return GetValue("Profiles")
+            End Get
+            Set(value As Object)
+                SetValue("Profiles", value)
+            End Set
+        End Property
+        Public Overridable Function SketchCircles(ParamArray args As Object()) As Object
+            Return Invoke("SketchCircles", args)
+        End Function
+        Public Overridable Property SketchLines As Object
+            Get
+                Return GetValue("SketchLines")
+            End Get
+            Set(value As Object)
+                SetValue("SketchLines", value)
+            End Set
+        End Property
+        Public Overridable Property SketchPoints As Object
+            Get
+                Return GetValue("SketchPoints")
+            End Get
+            Set(value As Object)
+                SetValue("SketchPoints", value)
+            End Set
+        End Property
+        Public Overridable Function SketchToModelSpace(ParamArray args As Object()) As Object
+            Return Invoke("SketchToModelSpace", args)
+        End Function
+        Public Overridable Function Solve(ParamArray args As Object()) As Object
+            Return Invoke("Solve", args)
+        End Function
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Plane
+        Inherits StubObject
+        Public Overridable Property Normal As Object
+            Get
+                Return GetValue("Normal")
+            End Get
+            Set(value As Object)
+                SetValue("Normal", value)
+            End Set
+        End Property
+        Public Overridable Property RootPoint As Object
+            Get
+                Return GetValue("RootPoint")
+            End Get
+            Set(value As Object)
+                SetValue("RootPoint", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Point
+        Inherits StubObject
+        Public Overridable Function DistanceTo(ParamArray args As Object()) As Object
+            Return Invoke("DistanceTo", args)
+        End Function
+        Public Overridable Function TransformBy(ParamArray args As Object()) As Object
+            Return Invoke("TransformBy", args)
+        End Function
+        Public Overridable Function TranslateBy(ParamArray args As Object()) As Object
+            Return Invoke("TranslateBy", args)
+        End Function
+        Public Overridable Function VectorTo(ParamArray args As Object()) As Object
+            Return Invoke("VectorTo", args)
+        End Function
+        Public Overridable Property X As Object
+            Get
+                Return GetValue("X")
+            End Get
+            Set(value As Object)
+                SetValue("X", value)
+            End Set
+        End Property
+        Public Overridable Property Y As Object
+            Get
+                Return GetValue("Y")
+            End Get
+            Set(value As Object)
+                SetValue("Y", value)
+            End Set
+        End Property
+        Public Overridable Property Z As Object
+            Get
+                Return GetValue("Z")
+            End Get
+            Set(value As Object)
+                SetValue("Z", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Point2d
+        Inherits StubObject
+        Public Overridable Function Copy(ParamArray args As Object()) As Object
+            Return Invoke("Copy", args)
+        End Function
+        Public Overridable Function DistanceTo(ParamArray args As Object()) As Object
+            Return Invoke("DistanceTo", args)
+        End Function
+        Public Overridable Function IsEqualTo(ParamArray args As Object()) As Object
+            Return Invoke("IsEqualTo", args)
+        End Function
+        Public Overridable Function TransformBy(ParamArray args As Object()) As Object
+            Return Invoke("TransformBy", args)
+        End Function
+        Public Overridable Function VectorTo(ParamArray args As Object()) As Object
+            Return Invoke("VectorTo", args)
+        End Function
+        Public Overridable Function X(ParamArray args As Object()) As Object
+            Return Invoke("X", args)
+        End Function
+        Public Overridable Property Y As Object
+            Get
+                Return GetValue("Y")
+            End Get
+            Set(value As Object)
+                SetValue("Y", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum PointIntentEnum
+        kCenterPointIntent = 1
+        kCircularBottomPointIntent = 2
+        kCircularLeftPointIntent = 3
+        kCircularRightPointIntent = 4
+        kCircularTopPointIntent = 5
+        kEndPointIntent = 6
+        kMidPointIntent = 7
+        kStartPointIntent = 8
+    End Enum
+
+    Public Enum PrivateEventTypeEnum
+        kFileNameEvent = 1
+    End Enum
+
+    Partial Public Class Profile
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class ProfileEntity
+        Inherits StubObject
+        Public Overridable Property SketchEntity As Object
+            Get
+                Return GetValue("SketchEntity")
+            End Get
+            Set(value As Object)
+                SetValue("SketchEntity", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ProfilePath
+        Inherits StubCollection
+        Public Overridable Property Closed As Object
+            Get
+                Return GetValue("Closed")
+            End Get
+            Set(value As Object)
+                SetValue("Closed", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class [Property]
+        Inherits StubObject
+    End Class
+
+    Partial Public Class PropertySet
+        Inherits StubCollection
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+    End Class
+
+    Partial Public Class PropertySets
+        Inherits StubCollection
+    End Class
+
+    Public Enum PropertyTypeEnum
+        kBaseQuantityPartsListProperty = 1
+        kFileProperty = 2
+        kItemQuantityPartsListProperty = 3
+        kMassPartsListProperty = 4
+        kMaterialPartsListProperty = 5
+        kTotalQuantityPartsListProperty = 6
+        kUnitQuantityPartsListProperty = 7
+    End Enum
+
+    Partial Public Class PunchNote
+        Inherits StubObject
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class RadiusDimConstraint
+        Inherits StubObject
+        Public Overridable Property Parameter As Object
+            Get
+                Return GetValue("Parameter")
+            End Get
+            Set(value As Object)
+                SetValue("Parameter", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class RectangularPatternFeature
+        Inherits PartFeature
+        Public Overridable Function ParentFeatures(ParamArray args As Object()) As Object
+            Return Invoke("ParentFeatures", args)
+        End Function
+    End Class
+
+    Partial Public Class ReferenceFeature
+        Inherits PartFeature
+        Public Overridable Property ReferenceComponent As Object
+            Get
+                Return GetValue("ReferenceComponent")
+            End Get
+            Set(value As Object)
+                SetValue("ReferenceComponent", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class RepresentationsManager
+        Inherits StubObject
+        Public Overridable Property ActiveDesignViewRepresentation As Object
+            Get
+                Return GetValue("ActiveDesignViewRepresentation")
+            End Get
+            Set(value As Object)
+                SetValue("ActiveDesignViewRepresentation", value)
+            End Set
+        End Property
+        Public Overridable Property DesignViewRepresentations As Object
+            Get
+                Return GetValue("DesignViewRepresentations")
+            End Get
+            Set(value As Object)
+                SetValue("DesignViewRepresentations", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Ribbon
+        Inherits StubObject
+        Public Overridable Function RibbonTabs(ParamArray args As Object()) As Object
+            Return Invoke("RibbonTabs", args)
+        End Function
+    End Class
+
+    Partial Public Class RibbonPanel
+        Inherits StubObject
+        Public Overridable Function CommandControls(ParamArray args As Object()) As Object
+            Return Invoke("CommandControls", args)
+        End Function
+    End Class
+
+    Partial Public Class RibbonTab
+        Inherits StubObject
+        Public Overridable Function RibbonPanels(ParamArray args As Object()) As Object
+            Return Invoke("RibbonPanels", args)
+        End Function
+    End Class
+
+    Public Enum RowMergeTypeEnum
+        kNoRowMerge = 1
+    End Enum
+
+    Partial Public Class SectionDrawingView
+        Inherits DrawingView
+        Public Overridable Property Height As Object
+            Get
+                Return GetValue("Height")
+            End Get
+            Set(value As Object)
+                SetValue("Height", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SelectEvents
+        Inherits StubObject
+        Public Overridable Function AddSelectionFilter(ParamArray args As Object()) As Object
+            Return Invoke("AddSelectionFilter", args)
+        End Function
+        Public Overridable Function ClearSelectionFilter(ParamArray args As Object()) As Object
+            Return Invoke("ClearSelectionFilter", args)
+        End Function
+        Public Overridable Property Enabled As Object
+            Get
+                Return GetValue("Enabled")
+            End Get
+            Set(value As Object)
+                SetValue("Enabled", value)
+            End Set
+        End Property
+        Public Overridable Function ResetSelections(ParamArray args As Object()) As Object
+            Return Invoke("ResetSelections", args)
+        End Function
+        Public Overridable Property SingleSelectEnabled As Object
+            Get
+                Return GetValue("SingleSelectEnabled")
+            End Get
+            Set(value As Object)
+                SetValue("SingleSelectEnabled", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SelectSet
+        Inherits StubObject
+        Public Overridable Function Clear(ParamArray args As Object()) As Object
+            Return Invoke("Clear", args)
+        End Function
+        Public Overridable Function [Select](ParamArray args As Object()) As Object
+            Return Invoke("Select", args)
+        End Function
+    End Class
+
+    Public Enum SelectionDeviceEnum
+        kGraphicsWindowSelection = 1
+    End Enum
+
+    Public Enum SelectionFilterEnum
+        kAllEntitiesFilter = 1
+        kDrawingDimensionFilter = 2
+        kDrawingViewFilter = 3
+        kPartEdgeCircularFilter = 4
+        kPartFaceFilter = 5
+        kPartFacePlanarFilter = 6
+        kPartVertexFilter = 7
+        kSketchCurveCircularFilter = 8
+        kSketchPointFilter = 9
+    End Enum
+
+    Partial Public Class Sheet
+        Inherits StubObject
+        Public Overridable Function AddTitleBlock(ParamArray args As Object()) As Object
+            Return Invoke("AddTitleBlock", args)
+        End Function
+        Public Overridable Property Balloons As Object
+            Get
+                Return GetValue("Balloons")
+            End Get
+            Set(value As Object)
+                SetValue("Balloons", value)
+            End Set
+        End Property
+        Public Overridable Property Border As Object
+            Get
+                Return GetValue("Border")
+            End Get
+            Set(value As Object)
+                SetValue("Border", value)
+            End Set
+        End Property
+        Public Overridable Function Centerlines(ParamArray args As Object()) As Object
+            Return Invoke("Centerlines", args)
+        End Function
+        Public Overridable Function Centermarks(ParamArray args As Object()) As Object
+            Return Invoke("Centermarks", args)
+        End Function
+        Public Overridable Function CreateGeometryIntent(ParamArray args As Object()) As Object
+            Return Invoke("CreateGeometryIntent", args)
+        End Function
+        Public Overridable Function DrawingDimensions(ParamArray args As Object()) As Object
+            Return Invoke("DrawingDimensions", args)
+        End Function
+        Public Overridable Property DrawingNotes As Object
+            Get
+                Return GetValue("DrawingNotes")
+            End Get
+            Set(value As Object)
+                SetValue("DrawingNotes", value)
+            End Set
+        End Property
+        Public Overridable Function DrawingViews(ParamArray args As Object()) As Object
+            Return Invoke("DrawingViews", args)
+        End Function
+        Public Overridable Property Height As Object
+            Get
+                Return GetValue("Height")
+            End Get
+            Set(value As Object)
+                SetValue("Height", value)
+            End Set
+        End Property
+        Public Overridable Function HoleTables(ParamArray args As Object()) As Object
+            Return Invoke("HoleTables", args)
+        End Function
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+        Public Overridable Property Orientation As Object
+            Get
+                Return GetValue("Orientation")
+            End Get
+            Set(value As Object)
+                SetValue("Orientation", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Function PartsLists(ParamArray args As Object()) As Object
+            Return Invoke("PartsLists", args)
+        End Function
+        Public Overridable Property Size As Object
+            Get
+                Return GetValue("Size")
+            End Get
+            Set(value As Object)
+                SetValue("Size", value)
+            End Set
+        End Property
+        Public Overridable Function SketchedSymbols(ParamArray args As Object()) As Object
+            Return Invoke("SketchedSymbols", args)
+        End Function
+        Public Overridable Function Sketches(ParamArray args As Object()) As Object
+            Return Invoke("Sketches", args)
+        End Function
+        Public Overridable Property TitleBlock As Object
+            Get
+                Return GetValue("TitleBlock")
+            End Get
+            Set(value As Object)
+                SetValue("TitleBlock", value)
+            End Set
+        End Property
+        Public Overridable Function Update(ParamArray args As Object()) As Object
+            Return Invoke("Update", args)
+        End Function
+        Public Overridable Property Width As Object
+            Get
+                Return GetValue("Width")
+            End Get
+            Set(value As Object)
+                SetValue("Width", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SheetMetalComponentDefinition
+        Inherits PartComponentDefinition
+        Public Overridable Property Bends As Object
+            Get
+                Return GetValue("Bends")
+            End Get
+            Set(value As Object)
+                SetValue("Bends", value)
+            End Set
+        End Property
+        Public Overridable Property FlatPattern As Object
+            Get
+                Return GetValue("FlatPattern")
+            End Get
+            Set(value As Object)
+                SetValue("FlatPattern", value)
+            End Set
+        End Property
+        Public Overridable Property HasFlatPattern As Object
+            Get
+                Return GetValue("HasFlatPattern")
+            End Get
+            Set(value As Object)
+                SetValue("HasFlatPattern", value)
+            End Set
+        End Property
+        Public Overridable Function Unfold(ParamArray args As Object()) As Object
+            Return Invoke("Unfold", args)
+        End Function
+    End Class
+
+    Partial Public Class Sketch
+        Inherits StubObject
+        Public Overridable Function SheetToSketchSpace(ParamArray args As Object()) As Object
+            Return Invoke("SheetToSketchSpace", args)
+        End Function
+        Public Overridable Property SketchLines As Object
+            Get
+                Return GetValue("SketchLines")
+            End Get
+            Set(value As Object)
+                SetValue("SketchLines", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SketchArc
+        Inherits SketchEntity
+        Public Overridable Property CenterSketchPoint As Object
+            Get
+                Return GetValue("CenterSketchPoint")
+            End Get
+            Set(value As Object)
+                SetValue("CenterSketchPoint", value)
+            End Set
+        End Property
+        Public Overridable Function Constraints(ParamArray args As Object()) As Object
+            Return Invoke("Constraints", args)
+        End Function
+        Public Overridable Property Construction As Object
+            Get
+                Return GetValue("Construction")
+            End Get
+            Set(value As Object)
+                SetValue("Construction", value)
+            End Set
+        End Property
+        Public Overridable Property Geometry As Object
+            Get
+                Return GetValue("Geometry")
+            End Get
+            Set(value As Object)
+                SetValue("Geometry", value)
+            End Set
+        End Property
+        Public Overridable Property Radius As Object
+            Get
+                Return GetValue("Radius")
+            End Get
+            Set(value As Object)
+                SetValue("Radius", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SketchCircle
+        Inherits SketchEntity
+        Public Overridable Function CenterSketchPoint(ParamArray args As Object()) As Object
+            Return Invoke("CenterSketchPoint", args)
+        End Function
+        Public Overridable Property Construction As Object
+            Get
+                Return GetValue("Construction")
+            End Get
+            Set(value As Object)
+                SetValue("Construction", value)
+            End Set
+        End Property
+        Public Overridable Function Radius(ParamArray args As Object()) As Object
+            Return Invoke("Radius", args)
+        End Function
+    End Class
+
+    Partial Public Class SketchDrivenPatternFeature
+        Inherits PartFeature
+        Public Overridable Function ParentFeatures(ParamArray args As Object()) As Object
+            Return Invoke("ParentFeatures", args)
+        End Function
+    End Class
+
+    Partial Public Class SketchEntity
+        Inherits StubObject
+        Public Overridable Property Construction As Object
+            Get
+                Return GetValue("Construction")
+            End Get
+            Set(value As Object)
+                SetValue("Construction", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SketchLine
+        Inherits SketchEntity
+        Public Overridable Property Construction As Object
+            Get
+                Return GetValue("Construction")
+            End Get
+            Set(value As Object)
+                SetValue("Construction", value)
+            End Set
+        End Property
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property EndSketchPoint As Object
+            Get
+                Return GetValue("EndSketchPoint")
+            End Get
+            Set(value As Object)
+                SetValue("EndSketchPoint", value)
+            End Set
+        End Property
+        Public Overridable Property Geometry As Object
+            Get
+                Return GetValue("Geometry")
+            End Get
+            Set(value As Object)
+                SetValue("Geometry", value)
+            End Set
+        End Property
+        Public Overridable Property Length As Object
+            Get
+                Return GetValue("Length")
+            End Get
+            Set(value As Object)
+                SetValue("Length", value)
+            End Set
+        End Property
+        Public Overridable Property LineWeight As Object
+            Get
+                Return GetValue("LineWeight")
+            End Get
+            Set(value As Object)
+                SetValue("LineWeight", value)
+            End Set
+        End Property
+        Public Overridable Property OverrideColor As Object
+            Get
+                Return GetValue("OverrideColor")
+            End Get
+            Set(value As Object)
+                SetValue("OverrideColor", value)
+            End Set
+        End Property
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+        Public Overridable Property StartSketchPoint As Object
+            Get
+                Return GetValue("StartSketchPoint")
+            End Get
+            Set(value As Object)
+                SetValue("StartSketchPoint", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SketchPoint
+        Inherits SketchEntity
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property Geometry As Object
+            Get
+                Return GetValue("Geometry")
+            End Get
+            Set(value As Object)
+                SetValue("Geometry", value)
+            End Set
+        End Property
+        Public Overridable Property InsertionPoint As Object
+            Get
+                Return GetValue("InsertionPoint")
+            End Get
+            Set(value As Object)
+                SetValue("InsertionPoint", value)
+            End Set
+        End Property
+        Public Overridable Function Merge(ParamArray args As Object()) As Object
+            Return Invoke("Merge", args)
+        End Function
+        Public Overridable Property Parent As Object
+            Get
+                Return GetValue("Parent")
+            End Get
+            Set(value As Object)
+                SetValue("Parent", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SketchPointProxy
+        Inherits SketchPoint
+    End Class
+
+    Partial Public Class SketchedSymbol
+        Inherits StubObject
+        Public Overridable Property Definition As Object
+            Get
+                Return GetValue("Definition")
+            End Get
+            Set(value As Object)
+                SetValue("Definition", value)
+            End Set
+        End Property
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Function GetResultText(ParamArray args As Object()) As Object
+            Return Invoke("GetResultText", args)
+        End Function
+        Public Overridable Property Position As Object
+            Get
+                Return GetValue("Position")
+            End Get
+            Set(value As Object)
+                SetValue("Position", value)
+            End Set
+        End Property
+        Public Overridable Property Rotation As Object
+            Get
+                Return GetValue("Rotation")
+            End Get
+            Set(value As Object)
+                SetValue("Rotation", value)
+            End Set
+        End Property
+        Public Overridable Property Scale As Object
+            Get
+                Return GetValue("Scale")
+            End Get
+            Set(value As Object)
+                SetValue("Scale", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class SketchedSymbolDefinition
+        Inherits StubObject
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum SolutionNatureEnum
+        kNotOnEntitySolution = 1
+    End Enum
+
+    Partial Public Class SurfaceBodies
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class SurfaceBody
+        Inherits StubObject
+        Public Overridable Function Edges(ParamArray args As Object()) As Object
+            Return Invoke("Edges", args)
+        End Function
+        Public Overridable Function Faces(ParamArray args As Object()) As Object
+            Return Invoke("Faces", args)
+        End Function
+        Public Overridable Function FindUsingRay(ParamArray args As Object()) As Object
+            Return Invoke("FindUsingRay", args)
+        End Function
+        Public Overridable Property IsSolid As Object
+            Get
+                Return GetValue("IsSolid")
+            End Get
+            Set(value As Object)
+                SetValue("IsSolid", value)
+            End Set
+        End Property
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+        Public Overridable Function Volume(ParamArray args As Object()) As Object
+            Return Invoke("Volume", args)
+        End Function
+    End Class
+
+    Partial Public Class SurfaceEvaluator
+        Inherits StubObject
+        Public Overridable Function GetPointAtParam(ParamArray args As Object()) As Object
+            Return Invoke("GetPointAtParam", args)
+        End Function
+        Public Overridable Function IsParamOnFace(ParamArray args As Object()) As Object
+            Return Invoke("IsParamOnFace", args)
+        End Function
+        Public Overridable Property ParamRangeRect As Object
+            Get
+                Return GetValue("ParamRangeRect")
+            End Get
+            Set(value As Object)
+                SetValue("ParamRangeRect", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum SurfaceTypeEnum
+        kConeSurface = 1
+        kCylinderSurface = 2
+        kPlaneSurface = 3
+        kSphereSurface = 4
+        kTorusSurface = 5
+    End Enum
+
+    Partial Public Class TextBox
+        Inherits StubObject
+        Public Overridable Property FittedTextHeight As Object
+            Get
+                Return GetValue("FittedTextHeight")
+            End Get
+            Set(value As Object)
+                SetValue("FittedTextHeight", value)
+            End Set
+        End Property
+        Public Overridable Property FittedTextWidth As Object
+            Get
+                Return GetValue("FittedTextWidth")
+            End Get
+            Set(value As Object)
+                SetValue("FittedTextWidth", value)
+            End Set
+        End Property
+        Public Overridable Property FormattedText As Object
+            Get
+                Return GetValue("FormattedText")
+            End Get
+            Set(value As Object)
+                SetValue("FormattedText", value)
+            End Set
+        End Property
+        Public Overridable Property Origin As Object
+            Get
+                Return GetValue("Origin")
+            End Get
+            Set(value As Object)
+                SetValue("Origin", value)
+            End Set
+        End Property
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class TextStyle
+        Inherits StubObject
+        Public Overridable Property Font As Object
+            Get
+                Return GetValue("Font")
+            End Get
+            Set(value As Object)
+                SetValue("Font", value)
+            End Set
+        End Property
+        Public Overridable Property FontSize As Object
+            Get
+                Return GetValue("FontSize")
+            End Get
+            Set(value As Object)
+                SetValue("FontSize", value)
+            End Set
+        End Property
+        Public Overridable Property WidthScale As Object
+            Get
+                Return GetValue("WidthScale")
+            End Get
+            Set(value As Object)
+                SetValue("WidthScale", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class ThreadFeature
+        Inherits PartFeature
+        Public Overridable Function Name(ParamArray args As Object()) As Object
+            Return Invoke("Name", args)
+        End Function
+        Public Overridable Property Suppressed As Object
+            Get
+                Return GetValue("Suppressed")
+            End Get
+            Set(value As Object)
+                SetValue("Suppressed", value)
+            End Set
+        End Property
+        Public Overridable Property ThreadInfo As Object
+            Get
+                Return GetValue("ThreadInfo")
+            End Get
+            Set(value As Object)
+                SetValue("ThreadInfo", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class TitleBlock
+        Inherits StubObject
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class TitleBlockDefinition
+        Inherits StubObject
+        Public Overridable Function CopyTo(ParamArray args As Object()) As Object
+            Return Invoke("CopyTo", args)
+        End Function
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Tolerance
+        Inherits StubObject
+        Public Overridable Property HoleTolerance As Object
+            Get
+                Return GetValue("HoleTolerance")
+            End Get
+            Set(value As Object)
+                SetValue("HoleTolerance", value)
+            End Set
+        End Property
+        Public Overridable Property Lower As Object
+            Get
+                Return GetValue("Lower")
+            End Get
+            Set(value As Object)
+                SetValue("Lower", value)
+            End Set
+        End Property
+        Public Overridable Property ShaftTolerance As Object
+            Get
+                Return GetValue("ShaftTolerance")
+            End Get
+            Set(value As Object)
+                SetValue("ShaftTolerance", value)
+            End Set
+        End Property
+        Public Overridable Function ToleranceType(ParamArray args As Object()) As Object
+            Return Invoke("ToleranceType", args)
+        End Function
+        Public Overridable Property Upper As Object
+            Get
+                Return GetValue("Upper")
+            End Get
+            Set(value As Object)
+                SetValue("Upper", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum ToleranceTypeEnum
+        kBasicTolerance = 1
+        kDefaultTolerance = 2
+        kDeviationTolerance = 3
+        kLimitsFitsLinearTolerance = 4
+        kLimitsFitsShowSizeTolerance = 5
+        kLimitsFitsShowTolerance = 6
+        kLimitsFitsStackedTolerance = 7
+        kLimitsLinearTolerance = 8
+        kLimitsStackedTolerance = 9
+        kMaxTolerance = 10
+        kMinTolerance = 11
+        kReferenceTolerance = 12
+        kSymmetricTolerance = 13
+    End Enum
+
+    Partial Public Class Torus
+        Inherits StubObject
+        Public Overridable Property AxisVector As Object
+            Get
+                Return GetValue("AxisVector")
+            End Get
+            Set(value As Object)
+                SetValue("AxisVector", value)
+            End Set
+        End Property
+        Public Overridable Property CenterPoint As Object
+            Get
+                Return GetValue("CenterPoint")
+            End Get
+            Set(value As Object)
+                SetValue("CenterPoint", value)
+            End Set
+        End Property
+        Public Overridable Property MajorRadius As Object
+            Get
+                Return GetValue("MajorRadius")
+            End Get
+            Set(value As Object)
+                SetValue("MajorRadius", value)
+            End Set
+        End Property
+        Public Overridable Property MinorRadius As Object
+            Get
+                Return GetValue("MinorRadius")
+            End Get
+            Set(value As Object)
+                SetValue("MinorRadius", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Transaction
+        Inherits StubObject
+        Public Overridable Function Abort(ParamArray args As Object()) As Object
+            Return Invoke("Abort", args)
+        End Function
+        Public Overridable Function [End](ParamArray args As Object()) As Object
+            Return Invoke("End", args)
+        End Function
+    End Class
+
+    Partial Public Class TransientBRep
+        Inherits StubObject
+        Public Overridable Function CreateSolidBlock(ParamArray args As Object()) As Object
+            Return Invoke("CreateSolidBlock", args)
+        End Function
+        Public Overridable Function Transform(ParamArray args As Object()) As Object
+            Return Invoke("Transform", args)
+        End Function
+    End Class
+
+    Partial Public Class TransientGeometry
+        Inherits StubObject
+        Public Overridable Function CreateBox(ParamArray args As Object()) As Object
+            Return Invoke("CreateBox", args)
+        End Function
+        Public Overridable Function CreateBox2d(ParamArray args As Object()) As Object
+            Return Invoke("CreateBox2d", args)
+        End Function
+        Public Overridable Function CreateLineSegment2d(ParamArray args As Object()) As Object
+            Return Invoke("CreateLineSegment2d", args)
+        End Function
+        Public Overridable Function CreateMatrix(ParamArray args As Object()) As Object
+            Return Invoke("CreateMatrix", args)
+        End Function
+        Public Overridable Function CreatePoint(ParamArray args As Object()) As Object
+            Return Invoke("CreatePoint", args)
+        End Function
+        Public Overridable Function CreatePoint2d(ParamArray args As Object()) As Object
+            Return Invoke("CreatePoint2d", args)
+        End Function
+        Public Overridable Function CreateUnitVector(ParamArray args As Object()) As Object
+            Return Invoke("CreateUnitVector", args)
+        End Function
+        Public Overridable Function CreateVector(ParamArray args As Object()) As Object
+            Return Invoke("CreateVector", args)
+        End Function
+        Public Overridable Function CreateVector2d(ParamArray args As Object()) As Object
+            Return Invoke("CreateVector2d", args)
+        End Function
+    End Class
+
+    Partial Public Class TransientObjects
+        Inherits StubObject
+        Public Overridable Function CreateObjectCollection(ParamArray args As Object()) As Object
+            Return Invoke("CreateObjectCollection", args)
+        End Function
+    End Class
+
+    Partial Public Class TranslationContext
+        Inherits StubObject
+        Public Overridable Property Type As Object
+            Get
+                Return GetValue("Type")
+            End Get
+            Set(value As Object)
+                SetValue("Type", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class TranslatorAddIn
+        Inherits StubObject
+        Public Overridable Function HasSaveCopyAsOptions(ParamArray args As Object()) As Object
+            Return Invoke("HasSaveCopyAsOptions", args)
+        End Function
+        Public Overridable Function SaveCopyAs(ParamArray args As Object()) As Object
+            Return Invoke("SaveCopyAs", args)
+        End Function
+    End Class
+
+    Partial Public Class TwoPointDistanceDimConstraint
+        Inherits StubObject
+    End Class
+
+    Partial Public Class UnitVector
+        Inherits StubObject
+        Public Overridable Function AsVector(ParamArray args As Object()) As Object
+            Return Invoke("AsVector", args)
+        End Function
+        Public Overridable Function CrossProduct(ParamArray args As Object()) As Object
+            Return Invoke("CrossProduct", args)
+        End Function
+        Public Overridable Function DotProduct(ParamArray args As Object()) As Object
+            Return Invoke("DotProduct", args)
+        End Function
+        Public Overridable Function IsParallelTo(ParamArray args As Object()) As Object
+            Return Invoke("IsParallelTo", args)
+        End Function
+        Public Overridable Property X As Object
+            Get
+                Return GetValue("X")
+            End Get
+            Set(value As Object)
+                SetValue("X", value)
+            End Set
+        End Property
+        Public Overridable Property Y As Object
+            Get
+                Return GetValue("Y")
+            End Get
+            Set(value As Object)
+                SetValue("Y", value)
+            End Set
+        End Property
+        Public Overridable Function Z(ParamArray args As Object()) As Object
+            Return Invoke("Z", args)
+        End Function
+    End Class
+
+    Partial Public Class UnitsOfMeasure
+        Inherits StubObject
+        Public Overridable Function ConvertUnits(ParamArray args As Object()) As Object
+            Return Invoke("ConvertUnits", args)
+        End Function
+        Public Overridable Function GetStringFromValue(ParamArray args As Object()) As Object
+            Return Invoke("GetStringFromValue", args)
+        End Function
+        Public Overridable Function GetValueFromExpression(ParamArray args As Object()) As Object
+            Return Invoke("GetValueFromExpression", args)
+        End Function
+    End Class
+
+    Public Enum UnitsTypeEnum
+        kDatabaseLengthUnits = 1
+        kDefaultDisplayLengthUnits = 2
+        kMillimeterLengthUnits = 3
+    End Enum
+
+    Partial Public Class UserInputEvents
+        Inherits StubObject
+    End Class
+
+    Partial Public Class UserParameters
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class Vector
+        Inherits StubObject
+        Public Overridable Function AngleTo(ParamArray args As Object()) As Object
+            Return Invoke("AngleTo", args)
+        End Function
+        Public Overridable Function AsUnitVector(ParamArray args As Object()) As Object
+            Return Invoke("AsUnitVector", args)
+        End Function
+        Public Overridable Function CrossProduct(ParamArray args As Object()) As Object
+            Return Invoke("CrossProduct", args)
+        End Function
+        Public Overridable Function DotProduct(ParamArray args As Object()) As Object
+            Return Invoke("DotProduct", args)
+        End Function
+        Public Overridable Function IsPerpendicularTo(ParamArray args As Object()) As Object
+            Return Invoke("IsPerpendicularTo", args)
+        End Function
+        Public Overridable Property Length As Object
+            Get
+                Return GetValue("Length")
+            End Get
+            Set(value As Object)
+                SetValue("Length", value)
+            End Set
+        End Property
+        Public Overridable Function Normalize(ParamArray args As Object()) As Object
+            Return Invoke("Normalize", args)
+        End Function
+        Public Overridable Function TransformBy(ParamArray args As Object()) As Object
+            Return Invoke("TransformBy", args)
+        End Function
+        Public Overridable Function X(ParamArray args As Object()) As Object
+            Return Invoke("X", args)
+        End Function
+        Public Overridable Function Y(ParamArray args As Object()) As Object
+            Return Invoke("Y", args)
+        End Function
+        Public Overridable Function Z(ParamArray args As Object()) As Object
+            Return Invoke("Z", args)
+        End Function
+    End Class
+
+    Partial Public Class Vector2d
+        Inherits StubObject
+        Public Overridable Property X As Object
+            Get
+                Return GetValue("X")
+            End Get
+            Set(value As Object)
+                SetValue("X", value)
+            End Set
+        End Property
+        Public Overridable Property Y As Object
+            Get
+                Return GetValue("Y")
+            End Get
+            Set(value As Object)
+                SetValue("Y", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Vertex
+        Inherits StubObject
+        Public Overridable Property Point As Object
+            Get
+                Return GetValue("Point")
+            End Get
+            Set(value As Object)
+                SetValue("Point", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class VertexProxy
+        Inherits Vertex
+        Public Overridable Property Point As Object
+            Get
+                Return GetValue("Point")
+            End Get
+            Set(value As Object)
+                SetValue("Point", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class View
+        Inherits StubObject
+        Public Overridable Function Camera(ParamArray args As Object()) As Object
+            Return Invoke("Camera", args)
+        End Function
+        Public Overridable Property HWND As Object
+            Get
+                Return GetValue("HWND")
+            End Get
+            Set(value As Object)
+                SetValue("HWND", value)
+            End Set
+        End Property
+        Public Overridable Property Height As Object
+            Get
+                Return GetValue("Height")
+            End Get
+            Set(value As Object)
+                SetValue("Height", value)
+            End Set
+        End Property
+        Public Overridable Property Width As Object
+            Get
+                Return GetValue("Width")
+            End Get
+            Set(value As Object)
+                SetValue("Width", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum ViewOrientationTypeEnum
+        kArbitraryViewOrientation = 1
+        kCurrentViewOrientation = 2
+        kDefaultViewOrientation = 3
+        kFlatPivotRightViewOrientation = 4
+        kIsoTopRightViewOrientation = 5
+    End Enum
+
+    Partial Public Class VirtualComponentDefinition
+        Inherits StubObject
+        Public Overridable Property BOMStructure As Object
+            Get
+                Return GetValue("BOMStructure")
+            End Get
+            Set(value As Object)
+                SetValue("BOMStructure", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class WorkPlane
+        Inherits StubObject
+        Public Overridable Property HealthStatus As Object
+            Get
+                Return GetValue("HealthStatus")
+            End Get
+            Set(value As Object)
+                SetValue("HealthStatus", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class WorkPoint
+        Inherits StubObject
+        Public Overridable Property AttributeSets As Object
+            Get
+                Return GetValue("AttributeSets")
+            End Get
+            Set(value As Object)
+                SetValue("AttributeSets", value)
+            End Set
+        End Property
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+        Public Overridable Property Name As Object
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As Object)
+                SetValue("Name", value)
+            End Set
+        End Property
+        Public Overridable Property Visible As Object
+            Get
+                Return GetValue("Visible")
+            End Get
+            Set(value As Object)
+                SetValue("Visible", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class WorkPointProxy
+        Inherits WorkPoint
+        Public Overridable Property NativeObject As Object
+            Get
+                Return GetValue("NativeObject")
+            End Get
+            Set(value As Object)
+                SetValue("NativeObject", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class WorkPoints
+        Inherits StubCollection
+        Public Overridable Function AddFixed(ParamArray args As Object()) As Object
+            Return Invoke("AddFixed", args)
+        End Function
+    End Class
+
+    Partial Public Class _Document
+        Inherits StubObject
+    End Class
+
+End Namespace
