@@ -233,7 +233,7 @@ Partial Public Class AnalizaTabeliIRzutow
                             If MaPunktySlotowDoTabeli Then
                                 nowaTabelaOtworowowa = RoboCutoutHoleTableAdapter.CreateMixedHoleTableBatch(oInvApp, oSheet, oWidokP, CutoutHoleTableCentermarks, mPunkt, Nothing)
                             Else
-                                nowaTabelaOtworowowa = RoboHoleTableHelper.UtworzTabeleOtworow(oInvApp, oSheet, oWidokP, mPunkt, True, True)
+                                nowaTabelaOtworowowa = LorbetorHoleTableHelper.UtworzTabeleOtworow(oInvApp, oSheet, oWidokP, mPunkt, True, True)
                             End If
                         Else
                             If MaPunktySlotowDoTabeli Then

@@ -63,6 +63,7 @@ Public Enum HoleGeometryType
     Countersink
     Spotface
     Unknown
+    Plain
 End Enum
 
 Public Enum ManufacturingClass

@@ -138,7 +138,7 @@ Public Class AssemblyAddToLibraryAsTree
             Return BytesToBitmapImage(thumbBytes)
         End If
         ' Generic placeholder fallback
-        Dim placeholderHelper = New EVTAVO.ThumbnailGenerator(Nothing)
+        Dim placeholderHelper = New ThumbnailGenerator(Nothing)
         Dim placeholderBytes = placeholderHelper.GetPlaceholderImageBytes()
         Return BytesToBitmapImage(placeholderBytes)
     End Function

@@ -21,6 +21,10 @@ Public Class AssemblyTreeNode
     Public Property StockNumber As String ' Stock number
     Public Property PartNumber As String ' Part number
 
+    Public Property FileNameFull As String ' Full path the node was built from
+    Public Property FileLocation As String ' Folder with a trailing backslash
+    Public Property FinalName As String ' File name with extension
+
     ' Observable copy of Children for binding
     Public ReadOnly Property ObservableChildren As System.Collections.ObjectModel.ObservableCollection(Of AssemblyTreeNode)
         Get

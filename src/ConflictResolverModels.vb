@@ -262,6 +262,40 @@ Public Class ConflictGroup
             Return False
         End Get
     End Property
+
+    ''' <summary>
+    ''' ROBOCLEANER's conflict check: documents of the project whose file names clash (one name,
+    ''' several folders). Each clash becomes a group of its copies, sorted by name; the copy in
+    ''' the main assembly's folder is marked. internalNameOf, when given, reads a copy's
+    ''' InternalName.
+    ''' </summary>
+    Public Shared Function BuildGroups(documentPaths As IEnumerable(Of String), mainAssemblyPath As String,
+                                       Optional internalNameOf As Func(Of String, String) = Nothing) As List(Of ConflictGroup)
+        Dim mainFolder As String = If(String.IsNullOrWhiteSpace(mainAssemblyPath), "", System.IO.Path.GetDirectoryName(mainAssemblyPath))
+
+        Return documentPaths.
+            Where(Function(p) Not String.IsNullOrWhiteSpace(p)).
+            Distinct(StringComparer.OrdinalIgnoreCase).
+            GroupBy(Function(p) System.IO.Path.GetFileName(p), StringComparer.OrdinalIgnoreCase).
+            Where(Function(g) g.Count() > 1).
+            OrderBy(Function(g) g.Key, StringComparer.OrdinalIgnoreCase).
+            Select(Function(g)
+                       Dim group As New ConflictGroup With {.FileName = g.Key}
+                       For Each p In g
+                           Dim info As New System.IO.FileInfo(p)
+                           group.Options.Add(New ConflictPathOption With {
+                               .FullPath = p,
+                               .ExistsOnDisk = info.Exists,
+                               .FileSizeBytes = If(info.Exists, info.Length, 0),
+                               .LastWriteTime = If(info.Exists, CType(info.LastWriteTime, DateTime?), Nothing),
+                               .IsInMainFolder = String.Equals(System.IO.Path.GetDirectoryName(p), mainFolder, StringComparison.OrdinalIgnoreCase),
+                               .InternalName = If(internalNameOf Is Nothing, "", If(internalNameOf(p), ""))})
+                       Next
+                       group.SyncOptionFlags()
+                       Return group
+                   End Function).
+            ToList()
+    End Function
 End Class
 
 Public Class ConflictPathOption

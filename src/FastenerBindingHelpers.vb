@@ -79,6 +79,63 @@ Public NotInheritable Class FastenerBindingHelpers
         End Select
     End Function
 
+    ''' <summary>
+    ''' Reads My.Settings.FastenerBindingList: one tab-separated line per binding, in the full layout
+    ''' (12+ columns, screw rows with usage flags and head profile) or the two older, shorter ones.
+    ''' </summary>
+    Public Shared Function ParseBindingList(raw As String) As List(Of FastenerBindingRow)
+        Dim rows As New List(Of FastenerBindingRow)()
+        For Each line In If(raw, "").Split(New String() {vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            If String.IsNullOrWhiteSpace(line) Then Continue For
+            Dim p = line.Split(New String() {vbTab}, StringSplitOptions.None)
+            Dim part = Function(i As Integer) If(i < p.Length, p(i).Trim(), "")
+            Dim flag = Function(i As Integer, d As Boolean)
+                           Select Case part(i).ToLowerInvariant()
+                               Case "1", "true", "tak", "yes" : Return True
+                               Case "0", "false", "nie", "no" : Return False
+                               Case Else : Return d
+                           End Select
+                       End Function
+            Dim row As New FastenerBindingRow With {.Kind = part(0), .DisplayName = part(1), .LibraryName = part(2),
+                .LibraryFilePath = part(3), .FamilyDisplayName = part(4), .FamilyFullPath = part(5)}
+            If p.Length >= 10 Then
+                row.FamilyInternalName = part(6)
+                row.FamilyContentIdentifier = part(7)
+                row.InsertiMateName = part(8)
+                row.SeatiMateName = part(9)
+            Else
+                row.InsertiMateName = part(6)
+                row.SeatiMateName = part(7)
+            End If
+            If p.Length >= 12 Then
+                row.PrimaryColumnName = part(10)
+                row.LengthColumnName = part(11)
+                If row.IsScrewKind Then
+                    row.UsageNoCounterbore = flag(12, True)
+                    row.UsageImbus = flag(13, True)
+                    row.UsageStozek = flag(14, True)
+                    row.UsageFitted = flag(15, False)
+                    row.ScrewProfile = part(16)
+                End If
+            End If
+            rows.Add(row)
+        Next
+        Return rows
+    End Function
+
+    ''' <summary>
+    ''' Writes the rows in the full 17-column layout that ParseBindingList and ROBO HOLE read.
+    ''' </summary>
+    Public Shared Function FormatBindingList(rows As IEnumerable(Of FastenerBindingRow)) As String
+        Dim clean = Function(v As String) If(v, "").Replace(vbTab, " ").Replace(vbCr, " ").Replace(vbLf, " ").Trim()
+        Dim bit = Function(b As Boolean) If(b, "1", "0")
+        Return String.Join(vbCrLf, rows.Where(Function(r) r IsNot Nothing).Select(Function(r) String.Join(vbTab, {
+            clean(r.Kind), clean(r.DisplayName), clean(r.LibraryName), clean(r.LibraryFilePath), clean(r.FamilyDisplayName),
+            clean(r.FamilyFullPath), clean(r.FamilyInternalName), clean(r.FamilyContentIdentifier), clean(r.InsertiMateName),
+            clean(r.SeatiMateName), clean(r.PrimaryColumnName), clean(r.LengthColumnName), bit(r.UsageNoCounterbore),
+            bit(r.UsageImbus), bit(r.UsageStozek), bit(r.UsageFitted), clean(r.ScrewProfile)})))
+    End Function
+
     Private Shared Function NormalizeToken(s As String) As String
         Dim t = (If(s, "")).Trim().ToLowerInvariant()
         ' Spaces, underscores, hyphens and dots are dropped so "Set_Screw", "set-screw" and
@@ -98,6 +155,14 @@ Public Class ContentCenterFamilyPickItem
     Public Property ContentIdentifier As String
     Public Property CategoryPath As String
     Public Property FullPath As String
+End Class
+
+''' <summary>
+''' A family table column offered for the primary and length column of a binding.
+''' </summary>
+Public Class FastenerBindingColumnOption
+    Public Property Name As String
+    Public Property DisplayName As String
 End Class
 
 Public Class FastenerKindUiOption

@@ -253,7 +253,7 @@ Public NotInheritable Class HoleMatcher
                 message = $"Otwór bez pary: {h.DescribeShort()}  ({h.OccurrencePath}) " &
                           $"— wylot zasłania '{cov.OtherPart}' " &
                           $"({cov.DistanceMm:0.#} mm), bez współosiowego otworu (lub mocno przesuniętego) — możliwe zapomniane mocowanie."
-            Case CoverageState.Bare, CoverageState.Ambiguous
+            Case CoverageState.Free, CoverageState.PassThrough
                 ' Wylot niezasłonięty lub niejednoznaczny - otwór swobodny.
                 _freeHoleCount += 1
                 Return

@@ -15,7 +15,7 @@ Imports Newtonsoft.Json
 Imports System.IO.Compression
 Imports Forms = System.Windows.Forms
 
-Partial Public Class LORBETOR_LIBRARY_Browser
+Partial Public Class ROBO_LIBRARY_Browser
     Inherits Window
 
     Private standardPendingMode As String = Nothing
@@ -63,12 +63,6 @@ Partial Public Class LORBETOR_LIBRARY_Browser
     Private spinnerMgr As New SpinnerManager()
 
     Private adminUnlockedUntil As DateTime = DateTime.MinValue
-
-    Private Shared ReadOnly HWND_TOPMOST As IntPtr
-    Private Shared ReadOnly HWND_NOTOPMOST As IntPtr
-
-    Friend WithEvents txtSearch As System.Windows.Controls.TextBox
-    Friend WithEvents treeLibrary As System.Windows.Controls.TreeView
 
     '========================================================
     ' KONSTRUKTOR
@@ -379,7 +373,7 @@ Partial Public Class LORBETOR_LIBRARY_Browser
     Private Sub btnModify_Click(
     sender As Object,
     e As RoutedEventArgs
-) Handles btnModify.Click
+) Handles btnModify.Click, btnDelete.Click, btnReplace.Click
         If Not EnsureAdminAccess() Then Exit Sub
         Dim win = New ModifyDialog(manager, invApp) With {
         .Owner = Me
@@ -466,7 +460,7 @@ Partial Public Class LORBETOR_LIBRARY_Browser
         AddDistinctTarget(targets, BuildInsertTargetPath(workspace, item))
 
         If Not String.IsNullOrWhiteSpace(item.DrawingPath) Then
-            AddDistinctTarget(targets, IO.Path.Combine(workspace, LorbetorFolders.DrawingsName, item.DrawingPath))
+            AddDistinctTarget(targets, IO.Path.Combine(workspace, RoboFolders.DrawingsName, item.DrawingPath))
         End If
         Return
     End Sub
@@ -485,7 +479,7 @@ Partial Public Class LORBETOR_LIBRARY_Browser
         If selected Is Nothing OrElse String.IsNullOrEmpty(selected.ModelPath) Then Return
         Try
             Dim workspace = invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath
-            Dim drwDir = System.IO.Path.Combine(workspace, LorbetorFolders.DrawingsName)
+            Dim drwDir = System.IO.Path.Combine(workspace, RoboFolders.DrawingsName)
             System.IO.Directory.CreateDirectory(drwDir)
 
             Using archive As ZipArchive = ZipFile.Open(manager.LIBRARY_PATH, ZipArchiveMode.Read)
@@ -574,7 +568,7 @@ Partial Public Class LORBETOR_LIBRARY_Browser
     ''' the custom ipt/iam state. The custom state is cleared after each handler so the next
     ''' placement does not reuse it.
     ''' </summary>
-    Private Sub userInputEvents_OnTerminateCommand(ByVal CommandName As String, ByVal Context As Inventor.NameValueMap)
+    Private Sub userInputEvents_OnTerminateCommand(ByVal CommandName As String, ByVal Context As Inventor.NameValueMap) Handles userInputEvents.OnTerminateCommand
         If CommandName = "AssemblyPlaceComponentCmd" Then
             ' Invoke runs on the window's dispatcher thread whatever thread raised the event. The
             ' window is shown again only while it is still loaded.
@@ -639,7 +633,7 @@ Partial Public Class LORBETOR_LIBRARY_Browser
             Sub(ctx)
                 ' The stored entry is found by ModelPath. If none is found the library is left
                 ' unchanged.
-                Dim entry As LibraryItem = ctx.FindEntry(modifiedItem.ModelPath)
+                Dim entry As LibraryItem = ctx.FindItem(modifiedItem.ModelPath)
                 If entry Is Nothing Then Return
 
                 Select Case propName

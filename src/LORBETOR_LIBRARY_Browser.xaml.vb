@@ -10,7 +10,7 @@ Imports System.IO.Compression
 Imports Inv = Inventor
 Imports Newtonsoft.Json
 
-Partial Public Class LORBETOR_LIBRARY_Browser
+Partial Public Class ROBO_LIBRARY_Browser
     Inherits Window
 
     ' Aktualnie wskazana pozycja w drzewie biblioteki

@@ -37,6 +37,13 @@ Public Class LibraryEditContext
         Return Items.FirstOrDefault(Function(i) String.Equals(i.ModelPath, modelPath, StringComparison.OrdinalIgnoreCase))
     End Function
 
+    ''' <summary>
+    ''' The Windows user recorded as the author of an edit.
+    ''' </summary>
+    Public Function EnsureCurrentUser() As String
+        Return Environment.UserName
+    End Function
+
     Public Function EntryExists(entryName As String) As Boolean
         If String.IsNullOrWhiteSpace(entryName) Then Return False
         Return _archive.GetEntry(NormalizeEntryName(entryName)) IsNot Nothing

@@ -87,3 +87,13 @@ Partial Public Class LibraryFileChoiceDialog
         End If
     End Sub
 End Class
+
+''' <summary>
+''' One .mycc file found in the chosen folder, as the list shows it.
+''' </summary>
+Public Class LibraryFilePickItem
+    Public Property FileName As String
+    Public Property FullPath As String
+    Public Property ModifiedText As String
+    Public Property SizeText As String
+End Class

@@ -34,6 +34,20 @@ Public Class LibraryItem
     Public Property Description As String
     Public Property IsVisible As Boolean
 
+    ' Ostatnia zmiana opisu/tagów w oknie biblioteki
+    Public Property ModifiedAt As Date?
+    Public Property ModifiedBy As String
+
+    ''' <summary>
+    ''' The name the browser shows and searches: the display name, else the file name.
+    ''' </summary>
+    <JsonIgnore>
+    Public ReadOnly Property Name As String
+        Get
+            Return FileNameNoExt
+        End Get
+    End Property
+
     Public Property Tags As List(Of String)
 
     Public Property Children As List(Of String)

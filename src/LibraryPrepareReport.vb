@@ -81,3 +81,9 @@ End Class
         Public Event PropertyChanged As PropertyChangedEventHandler _
         Implements INotifyPropertyChanged.PropertyChanged
     End Class
+
+Public Class LibraryPrepareIssue
+    Public Property Severity As String
+    Public Property OccurrencePath As String
+    Public Property Message As String
+End Class

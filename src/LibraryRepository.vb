@@ -103,7 +103,7 @@ Public NotInheritable Class LibraryRepository
         End Using
     End Function
 
-    Private Shared Sub CreateEmptyLibrary(libraryPath As String)
+    Friend Shared Sub CreateEmptyLibrary(libraryPath As String)
         Using archive = ZipFile.Open(libraryPath, ZipArchiveMode.Create)
             Dim entry = archive.CreateEntry(DATA_FILE, CompressionLevel.Optimal)
             Using writer As New StreamWriter(entry.Open())

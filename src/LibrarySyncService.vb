@@ -110,6 +110,22 @@ Public NotInheritable Class LibrarySyncService
             Return False
         End If
 
+        Try
+            SyncFromRemote()
+            ShowInfo(owner, "Biblioteka została zsynchronizowana.", showMessages)
+            Return True
+        Catch ex As Exception
+            ' With showMessages False, a failure is visible only through the False return value.
+            ShowError(owner, "Nie udało się zsynchronizować biblioteki:" & vbCrLf & ex.Message, showMessages)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The download, check and swap of SyncNow, without its messages (no window needed); any
+    ''' failure throws.
+    ''' </summary>
+    Friend Shared Sub SyncFromRemote()
         Dim tempManifest = Path.Combine(Path.GetTempPath(), "robo_library_manifest_" & Guid.NewGuid().ToString("N") & ".json")
         Dim tempLibrary As String = Nothing
         Try
@@ -148,13 +164,6 @@ Public NotInheritable Class LibrarySyncService
             My.Settings.ROBO_LIBRARY_LAST_SYNC_CHECK = DateTime.Today.ToString("yyyy-MM-dd")
             My.Settings.ROBO_LIBRARY_LAST_SYNC_PROMPT_HASH = expectedHash
             My.Settings.Save()
-
-            ShowInfo(owner, "Biblioteka została zsynchronizowana.", showMessages)
-            Return True
-        Catch ex As Exception
-            ' With showMessages False, a failure is visible only through the False return value.
-            ShowError(owner, "Nie udało się zsynchronizować biblioteki:" & vbCrLf & ex.Message, showMessages)
-            Return False
         Finally
             ' Cleanup errors are swallowed so they cannot replace the result or the original
             ' error.
@@ -167,7 +176,7 @@ Public NotInheritable Class LibrarySyncService
             Catch
             End Try
         End Try
-    End Function
+    End Sub
 
     Private Shared Function GetLocalLibraryPath() As String
         Dim libraryPath = My.Settings.ROBO_LIBRARY_PATH
@@ -319,4 +328,13 @@ Public NotInheritable Class LibrarySyncService
             MessageBox.Show(message, "ROBO LIBRARY", MessageBoxButton.OK, MessageBoxImage.Warning)
         End If
     End Sub
+End Class
+
+Public Class LibrarySyncCheckResult
+    Public Property Success As Boolean
+    Public Property UpdateAvailable As Boolean
+    Public Property SkippedBecauseCheckedToday As Boolean
+    Public Property Message As String
+    Public Property Manifest As LibraryManifest
+    Public Property LocalHash As String
 End Class

@@ -20,6 +20,13 @@ Public Class LibraryTransferPlan
     End Property
 End Class
 
+Public Class LibraryTransferResult
+    Public Property Success As Boolean
+    Public Property Message As String
+    Public Property CopiedItems As Integer
+    Public Property CopiedEntries As Integer
+End Class
+
 Public NotInheritable Class LibraryTransferService
     Private Sub New()
     End Sub

@@ -29,3 +29,10 @@ Public Class LibraryValidationResult
     End Sub
 
 End Class
+
+Public Class LibraryValidationIssue
+    Public Property Severity As String
+    Public Property Code As String
+    Public Property Message As String
+    Public Property ModelPath As String
+End Class

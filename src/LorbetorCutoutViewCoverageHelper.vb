@@ -23,7 +23,7 @@ Public Module LorbetorCutoutViewCoverageHelper
     ''' </summary>
     Public Function PobierzKluczeCutoutowWidoczneWWidoku(
     ByVal view As DrawingView,
-    ByVal cutouts As IEnumerable(Of LorbetorCutoutDetector.LorbetorCutoutFeature3D),
+    ByVal cutouts As IEnumerable(Of RoboCutoutDetector.RoboCutoutFeature3D),
     Optional ByVal trueShapeToleranceDeg As Double = 7.0,
     Optional ByVal includeOpenEdgeCutouts As Boolean = True
 ) As HashSet(Of String)
@@ -90,15 +90,15 @@ Public Module LorbetorCutoutViewCoverageHelper
     ''' COUNTERBROCE CUTOUT - wszytko co nie jest coverem
     ''' COVER CUTOUT - wszystko widoczne
     ''' </summary>
-    Private Function CzyObslugiwanyCutout(ByVal feature As LorbetorCutoutDetector.LorbetorCutoutFeature3D, Optional ByVal includeOpenEdgeCutouts As Boolean = True) As Boolean
+    Private Function CzyObslugiwanyCutout(ByVal feature As RoboCutoutDetector.RoboCutoutFeature3D, Optional ByVal includeOpenEdgeCutouts As Boolean = True) As Boolean
         If feature Is Nothing Then Return False
         Select Case feature.Kind
-            Case LorbetorCutoutDetector.LorbetorCutoutKind.TrueShapeCutout,
-        LorbetorCutoutDetector.LorbetorCutoutKind.EncapsulatedCutout,
-        LorbetorCutoutDetector.LorbetorCutoutKind.BlindCutout,
-        LorbetorCutoutDetector.LorbetorCutoutKind.CounterBoreCutout
+            Case RoboCutoutDetector.RoboCutoutKind.TrueShapeCutout,
+        RoboCutoutDetector.RoboCutoutKind.EncapsulatedCutout,
+        RoboCutoutDetector.RoboCutoutKind.BlindCutout,
+        RoboCutoutDetector.RoboCutoutKind.CounterBoreCutout
                 Return True
-            Case LorbetorCutoutDetector.LorbetorCutoutKind.OpenEdgeCutout
+            Case RoboCutoutDetector.RoboCutoutKind.OpenEdgeCutout
                 Return includeOpenEdgeCutouts
             Case Else
                 Return False
@@ -108,7 +108,7 @@ Public Module LorbetorCutoutViewCoverageHelper
     ''' <summary>
     ''' Sprawdza, czy pojedyncza reprezentacja Cutoutu nadaje się do istniejacego widoku
     ''' </summary>
-    Private Function CzyReprezentacjaWidocznaWWidoku(ByVal view As DrawingView, ByVal viewDirection As UnitVector, ByVal feature As LorbetorCutoutDetector.LorbetorCutoutFeature3D, ByVal cosTolerance As Double) As Boolean
+    Private Function CzyReprezentacjaWidocznaWWidoku(ByVal view As DrawingView, ByVal viewDirection As UnitVector, ByVal feature As RoboCutoutDetector.RoboCutoutFeature3D, ByVal cosTolerance As Double) As Boolean
 
         If feature Is Nothing Then Return False
 
@@ -152,7 +152,7 @@ Public Module LorbetorCutoutViewCoverageHelper
     ''' <summary>
     ''' Pobiera klucze cutoutow, ktore posiadają reprezentację sciany
     ''' </summary>
-    Public Function PobierzKluczeCutoutowDlaSciany(ByVal face As Face, ByVal cutouts As IEnumerable(Of LorbetorCutoutDetector.LorbetorCutoutFeature3D)) As HashSet(Of String)
+    Public Function PobierzKluczeCutoutowDlaSciany(ByVal face As Face, ByVal cutouts As IEnumerable(Of RoboCutoutDetector.RoboCutoutFeature3D)) As HashSet(Of String)
         Dim result As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
         If face Is Nothing OrElse cutouts Is Nothing Then
@@ -194,10 +194,10 @@ Public Module LorbetorCutoutViewCoverageHelper
         End Try
     End Function
 
-    Public Function PobierzReprezentacje(ByVal root As LorbetorCutoutDetector.LorbetorCutoutFeature3D) As List(Of LorbetorCutoutDetector.LorbetorCutoutFeature3D)
-        Dim resultList As New List(Of LorbetorCutoutDetector.LorbetorCutoutFeature3D)()
-        Dim visited As New HashSet(Of LorbetorCutoutDetector.LorbetorCutoutFeature3D)()
-        Dim queue As New Queue(Of LorbetorCutoutDetector.LorbetorCutoutFeature3D)()
+    Public Function PobierzReprezentacje(ByVal root As RoboCutoutDetector.RoboCutoutFeature3D) As List(Of RoboCutoutDetector.RoboCutoutFeature3D)
+        Dim resultList As New List(Of RoboCutoutDetector.RoboCutoutFeature3D)()
+        Dim visited As New HashSet(Of RoboCutoutDetector.RoboCutoutFeature3D)()
+        Dim queue As New Queue(Of RoboCutoutDetector.RoboCutoutFeature3D)()
 
         If root IsNot Nothing Then queue.Enqueue(root)
 
@@ -239,7 +239,7 @@ Public Module LorbetorCutoutViewCoverageHelper
         End Try
     End Function
 
-    Private Function PobierzKluczCechy(ByVal feature As LorbetorCutoutDetector.LorbetorCutoutFeature3D, ByVal index As Integer) As String
+    Private Function PobierzKluczCechy(ByVal feature As RoboCutoutDetector.RoboCutoutFeature3D, ByVal index As Integer) As String
         If feature IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(feature.StableKey) Then
             Return feature.StableKey
         End If

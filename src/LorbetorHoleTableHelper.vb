@@ -323,7 +323,7 @@ Friend Module LorbetorHoleTableHelper
     If Not hole.Tapped Then Return False
     If hole.TapInfo Is Nothing Then Return False
     ' Every extent other than through-all is treated as not going through.
-    If hole.ExtentType = Inventor.HoleExtentEnum.kThroughAllExtent Then Return False
+    If hole.ExtentType = Inventor.PartFeatureExtentEnum.kThroughAllExtent Then Return False
 
     Return True
   End Function

@@ -87,9 +87,9 @@ Module LorbetorThreadSleeveInfoHelper
 
             ' A note already in any of the three slots is not written again, so repeated runs add
             ' no duplicates.
-            If LorbetorDimensionGeometryHelper.ContainsIgnoreCase(u6, t) OrElse
-               LorbetorDimensionGeometryHelper.ContainsIgnoreCase(u7, t) OrElse
-               LorbetorDimensionGeometryHelper.ContainsIgnoreCase(u8, t) Then
+            If RoboDimensionGeometryHelper.ContainsIgnoreCase(u6, t) OrElse
+               RoboDimensionGeometryHelper.ContainsIgnoreCase(u7, t) OrElse
+               RoboDimensionGeometryHelper.ContainsIgnoreCase(u8, t) Then
                 Continue For
             End If
 

@@ -70,6 +70,8 @@ Partial Public Class ROBOCLEANER
 
                 ' Słownik: starePełnaŚcieżka -> noweImięPliku
                 Dim newNamesDict As Dictionary(Of String, String) = copier.CopyFiles(builder.AllPartDocuments, builder.AllAssemblyDocuments, newFolderPath)
+                documentNewPaths = newNamesDict
+                failNow = newNamesDict.Count = 0
 
             End Sub,
             "Błąd podczas kopiowania plików."
@@ -364,6 +366,7 @@ Partial Public Class ROBOCLEANER
             ' References in the copied assemblies are switched to the copies. A failure stops the
             ' process before renaming.
             ReplaceReferencesInAssemblies()
+            newMainAssemblyDoc = CType(builder.AssemblyDocument, AssemblyDocument)
         End Sub,
         "Błąd podczas podmiany referencji w złożeniach."
     )

@@ -203,7 +203,7 @@ Partial Public Class ModifyDialog
                     ' ignoring case. Blank child names and items without children are skipped.
                     Dim usageCount As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
 
-                    For Each parent In allItems
+                    For Each parent As LibraryItem In allItems
                         If parent Is Nothing OrElse parent.Children Is Nothing Then
                             Continue For
                         End If

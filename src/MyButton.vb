@@ -703,6 +703,86 @@ Partial Public Class MyButton
         End If
     End Function
 
+    ''' <summary>
+    ''' Tabs and panels on the four ribbons, and the Settings button, which needs no licence: it is
+    ''' where licences are fetched. Safe to call again: existing tabs, panels and buttons are reused.
+    ''' </summary>
+    Private Sub EnsureCoreUI()
+        Dim ribbons = _inventor.UserInterfaceManager.Ribbons
+
+        Dim asmTab = EnsureRibbonTab(ribbons("Assembly"), "TELDENEX", TAB_ASM, GUID_TAB_ASM)
+        EnsureRibbonPanel(asmTab, "TELDENEX", PANEL_ASM, GUID_PANEL_ASM)
+
+        Dim partTab = EnsureRibbonTab(ribbons("Part"), "TELDENEX", TAB_PART, GUID_TAB_PART)
+        EnsureRibbonPanel(partTab, "TELDENEX", PANEL_PART, GUID_PANEL_PART)
+
+        Dim dwgTab = EnsureRibbonTab(ribbons("Drawing"), "TELDENEX", TAB_DWG, GUID_TAB_DWG)
+        EnsureRibbonPanel(dwgTab, "TELDENEX", PANEL_DWG, GUID_PANEL_DWG)
+        EnsureRibbonPanel(dwgTab, "ZAPIS", PANEL_DWG_COMMON, GUID_PANEL_DWG_COMMON)
+        EnsureRibbonPanel(dwgTab, "EXTRAS", PANEL_DWG_EXTRAS, GUID_PANEL_DWG_EXTRAS)
+
+        Dim zeroTab = EnsureRibbonTab(ribbons("ZeroDoc"), "TELDENEX", TAB_ZERO, GUID_TAB_ZERO)
+        EnsureRibbonPanel(zeroTab, "TELDENEX", PANEL_ZERO, GUID_PANEL_ZERO)
+
+        _settingsButton = GetOrCreateButtonDefinition("ROBO_SETTINGS_BTN", "ROBO SETTINGS", "Ustawienia i licencje",
+                                                      Inventor.CommandTypesEnum.kNonShapeEditCmdType,
+                                                      My.Resources.EVTAVO_SETTINGS_16x16, My.Resources.EVTAVO_SETTINGS_32_32,
+                                                      AddressOf Settings_OnExecute)
+    End Sub
+
+    ''' <summary>
+    ''' Every other button, each behind its licence feature key (the settings window's sections). A
+    ''' feature with no valid date leaves its field Nothing, so the button is not placed.
+    ''' </summary>
+    Private Sub EnsureLicensedButtons()
+        Dim cmd = Inventor.CommandTypesEnum.kNonShapeEditCmdType
+
+        ' EVTAVO: rysunki, BOM, zapis
+        _massDrawButton = TryCreateLicensedButton("EVTAVO", "ROBO MASS DRAW", "ROBO_MASS_DRAW_BTN", "Rysunki wszystkich części złożenia", cmd, My.Resources.ROBO_DRAW_OKRAG_16x16, My.Resources.ROBO_DRAW_OKRAG_32x32, AddressOf MassDraw_OnExecute)
+        _roboNativeButton = TryCreateLicensedButton("EVTAVO", "ROBO NATIVE", "ROBO_NATIVE_BTN", "Otwory importowanej bryły jako natywne otwory", cmd, My.Resources.ROBO_NATIVE_16x16, My.Resources.ROBO_NATIVE_32x32, AddressOf RoboNative_OnExecute)
+        _drawButton = TryCreateLicensedButton("EVTAVO", "ROBO DRAW", "ROBO_DRAW_BTN", "Rysunek z wymiarami", cmd, My.Resources.ROBO_DRAW_16x16_CYRKIEL, My.Resources.ROBO_DRAW_32x32_CYRKIEL, AddressOf Draw_OnExecute)
+        _bomButton = TryCreateLicensedButton("EVTAVO", "ROBO BOM", "ROBO_BOM_BTN", "BOM.xls złożenia", cmd, My.Resources.BOM_16x16, My.Resources.BOM_32x32, AddressOf BOM_OnExecute)
+        _quantityButton = TryCreateLicensedButton("EVTAVO", "ROBO QUANTITY", "ROBO_QUANTITY_BTN", "Ilości sztuk na rysunkach", cmd, My.Resources.ROBO_QUANTITY_16x16, My.Resources.ROBO_QUANTITY_32x32, AddressOf Quantity_OnExecute)
+        _sheetUpButton = TryCreateLicensedButton("EVTAVO", "ROBO SHEET UP", "ROBO_SHEET_UP_BTN", "Arkusz o rozmiar większy", cmd, My.Resources.EVTAVO_SHEET_UP_16x16, My.Resources.EVTAVO_SHEET_UP_32x32, AddressOf SheetUp_OnExecute)
+        _sheetDownButton = TryCreateLicensedButton("EVTAVO", "ROBO SHEET DOWN", "ROBO_SHEET_DOWN_BTN", "Arkusz o rozmiar mniejszy", cmd, My.Resources.EVTAVO_SHEET_DOWN_16x16, My.Resources.EVTAVO_SHEET_DOWN_32x32, AddressOf SheetDown_OnExecute)
+        _saveButton = TryCreateLicensedButton("EVTAVO", "ROBO SAVE", "ROBO_SAVE_BTN", "Zapis rysunku z aktualizacją danych", cmd, My.Resources.ROBO_SAVE_16x16, My.Resources.ROBO_SAVE_32x32, AddressOf Save_OnExecute)
+        _roboInspectorButton = TryCreateLicensedButton("EVTAVO", "ROBO INSPECTOR", "ROBO_INSPECTOR_BTN", "Kontrola otworów i kolizji", cmd, My.Resources.ROBO_INSPECTOR_16x16, My.Resources.ROBO_INSPECTOR_32x32, AddressOf RoboInspector_OnExecute)
+
+        ' ROBOEXTRAS_DRAW: dodatki rysunkowe
+        _changeRefButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO CHANGE REFERENCE", "ROBO_CHANGE_REFERENCE_BTN", "Zmiana modelu widoku", cmd, My.Resources.ROBO_CHANGE_REFERENCE_16x16, My.Resources.ROBO_CHANGE_REFERENCE_32x32, AddressOf ChangeRef_OnExecute)
+        _copyIdwButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO COPY IDW", "ROBO_COPY_IDW_BTN", "Rysunek na aktualnym szablonie", cmd, My.Resources.ROBO_COPY_IDW_16x16, My.Resources.ROBO_COPY_IDW_32x32, AddressOf CopyIDW_OnExecute)
+        _keepOriginButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO KEEP ORIGIN", "ROBO_KEEP_ORIGIN_BTN", "Przełącz ROBO_KEEP_ORIGIN", cmd, My.Resources.ROBO_KEEP_ORIGIN_16x16, My.Resources.ROBO_KEEP_ORIGIN_32x32, AddressOf KeepOrigin_OnExecute)
+        _titleBlockFixButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO TITLEBLOCK", "ROBO_TITLEBLOCK_BTN", "Naprawa tabelki i symboli", cmd, My.Resources.ROBO_TITLEBLOCK_16x16, My.Resources.ROBO_TITLEBLOCK_32x32, AddressOf TitleBlockFix_OnExecute)
+        _pdfDxfButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO PDF/DXF", "ROBO_PDF_DXF_BTN", "Eksport PDF, DXF i STEP", cmd, My.Resources.DXF_PDF_16x16, My.Resources.DXF_PDF_32x32, AddressOf PdfDxf_OnExecute)
+        _laserDxfButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO DXF LASER", "ROBO_DXF_LASER_BTN", "DXF do cięcia laserem", cmd, My.Resources.ROBO_LASER_16x16, My.Resources.ROBO_LASER_32x32, AddressOf LaserDxf_OnExecute)
+        _formButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO FORM", "ROBO_FORM_BTN", "Uwagi i symbol naroża", cmd, My.Resources.ROBO_FORM_16x16, My.Resources.ROBO_FORM_32x32, AddressOf Form_OnExecute)
+        _centerlineButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO CENTERLINE", "ROBO_CENTERLINE_BTN", "Osie na wszystkich widokach", cmd, My.Resources.ROBO_CENTERLINE_16x16, My.Resources.ROBO_CENTERLINE_32x32, AddressOf Centerline_OnExecute)
+        _heatManualButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO HEAT MANUAL", "ROBO_HEAT_MANUAL_BTN", "Obróbka cieplna i twardość", cmd, My.Resources.ROBO_HEAT_16x16, My.Resources.ROBO_HEAT_32x32, AddressOf HeatManual_OnExecute)
+        _dimEditButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO DIM EDIT", "ROBO_DIM_EDIT_BTN", "Szablon tekstu i tolerancji wymiaru", cmd, My.Resources.ROBO_ADDITIONAL_DIMENSION_16x16, My.Resources.ROBO_ADDITIONAL_DIMENSION_32x32, AddressOf DimEdit_OnExecute)
+        _closeModelButton = TryCreateLicensedButton("ROBOEXTRAS_DRAW", "ROBO CLOSE MODEL", "ROBO_CLOSE_MODEL_BTN", "Zapis rysunku i zamknięcie modelu", cmd, My.Resources.ROBO_SHUT_DRAWING_16x16, My.Resources.ROBO_SHUT_DRAWING_32x32, AddressOf CloseModel_OnExecute)
+
+        ' ROBOEXTRAS_MODEL: dodatki modelowe
+        _stepExportButton = TryCreateLicensedButton("ROBOEXTRAS_MODEL", "ROBO STEP", "ROBO_STEP_BTN", "Eksport STEP", cmd, My.Resources.ROBO_STEP_16x16, My.Resources.ROBO_STEP_32x32, AddressOf StepExport_OnExecute)
+        _openButton = TryCreateLicensedButton("ROBOEXTRAS_MODEL", "ROBO OPEN", "ROBO_OPEN_BTN", "Stan otwarty", cmd, My.Resources.ROBO_OPEN_16x16, My.Resources.ROBO_OPEN_32x32, AddressOf Open_OnExecute)
+        _closeButton = TryCreateLicensedButton("ROBOEXTRAS_MODEL", "ROBO CLOSE", "ROBO_CLOSE_BTN", "Stan zamknięty", cmd, My.Resources.ROBO_CLOSE_16x16, My.Resources.ROBO_CLOSE_32x32, AddressOf Close_OnExecute)
+        _neutralButton = TryCreateLicensedButton("ROBOEXTRAS_MODEL", "ROBO NEUTRAL", "ROBO_NEUTRAL_BTN", "Stan neutralny", cmd, My.Resources.ROBO_NEUTRAL_16x16, My.Resources.ROBO_NEUTRAL_32x32, AddressOf Neutral_OnExecute)
+        _backgroundButton = TryCreateLicensedButton("ROBOEXTRAS_MODEL", "ROBO BACKGROUND", "ROBO_BACKGROUND_BTN", "Przełącz schemat kolorów", cmd, My.Resources.ROBO_BACKGROUND_16x16, My.Resources.ROBO_BACKGROUND_32x32, AddressOf Background_OnExecute)
+        _imageButton = TryCreateLicensedButton("ROBOEXTRAS_MODEL", "ROBO IMAGE", "ROBO_IMAGE_BTN", "Obraz widoku", cmd, My.Resources.ROBO_IMAGE_16x16, My.Resources.ROBO_IMAGE_32x32, AddressOf ImageExport_OnExecute)
+        _featuresOnButton = TryCreateLicensedButton("ROBOEXTRAS_MODEL", "ROBO ON", "ROBO_FEATURES_ON_BTN", "Pokaż elementy konstrukcyjne", cmd, My.Resources.ROBO_PLANE_ON_16x16, My.Resources.ROBO_PLANE_ON_32x32, AddressOf FeaturesOn_OnExecute)
+        _featuresOffButton = TryCreateLicensedButton("ROBOEXTRAS_MODEL", "ROBO OFF", "ROBO_FEATURES_OFF_BTN", "Ukryj elementy konstrukcyjne", cmd, My.Resources.ROBO_PLANE_OFF_16x16, My.Resources.ROBO_PLANE_OFF_32x32, AddressOf FeaturesOff_OnExecute)
+
+        ' ROBOPROJECT: projekt
+        _roboEndButton = TryCreateLicensedButton("ROBOPROJECT", "ROBO END", "ROBO_END_BTN", "Dokumentacja końcowa projektu", cmd, My.Resources.ROBO_END_16x16_ok, My.Resources.ROBO_END_32x32_ok, AddressOf ROBOEND_OnExecute)
+        _roboStartButton = TryCreateLicensedButton("ROBOPROJECT", "ROBO START", "ROBO_START_BTN", "Nowy projekt", cmd, My.Resources.ROBO_START_16x16, My.Resources.ROBO_START_32x32, AddressOf ROBOSTART_OnExecute)
+        _saveCopyWithDrawingButton = TryCreateLicensedButton("ROBOPROJECT", "ROBO COPY", "ROBO_SAVE_COPY_WITH_DRAWING_BTN", "Kopia komponentu z rysunkiem", cmd, My.Resources.OTW_16x16, My.Resources.OTW_32x32, AddressOf SaveCopyWithDrawing_OnExecute)
+
+        ' ROBOHOLE, ROBOCLEANER, ROBOLIBRARY
+        _roboHoleButton = TryCreateLicensedButton("ROBOHOLE", "ROBO HOLE", "ROBO_HOLE_BTN", "Otwory i łączniki między częściami", cmd, My.Resources.ROBO_HOLE_16x16, My.Resources.ROBO_HOLE_32x32, AddressOf RoboHole_OnExecute)
+        _roboInsertButton = TryCreateLicensedButton("ROBOHOLE", "ROBO INSERT", "ROBO_INSERT_BTN", "Łączniki w istniejących otworach", cmd, My.Resources.ROBO_INSERT_16x16, My.Resources.ROBO_INSERT_32x32, AddressOf RoboInsert_OnExecute)
+        _roboCleanerButton = TryCreateLicensedButton("ROBOCLEANER", "ROBO CLEANER", "ROBO_CLEANER_BTN", "Kopia projektu z nowymi nazwami", cmd, My.Resources.ROBO_CLEANER_OKRAG_16x16, My.Resources.ROBO_CLEANER_OKRAG_32x32, AddressOf ROBOCLEANER_OnExecute)
+        _roboLibraryButton = TryCreateLicensedButton("ROBOLIBRARY", "ROBO LIBRARY", "ROBO_LIBRARY_BTN", "Biblioteka elementów", cmd, My.Resources.ROBO_LIBRARY_16x16, My.Resources.ROBO_LIBRARY_32x32, AddressOf ROBO_LIBRARY_OnExecute)
+    End Sub
+
     ' Handler resetujący stan przycisku ROBOHOLE, gdy zamknięty został
     ' MiniToolbarControl (Escape / kliknięcie poza toolbarem w modelu).
     Private Sub ResetRoboHoleButtonState(sender As Object, e As EventArgs)

@@ -85,7 +85,7 @@ Partial Public Class OknoResolveConflicts
 
             ' The checkbox binding is OneWay, so the click only toggles the visual state. The new
             ' IsChecked value is the user's intent, and it is pushed into the group here. The grid
-            ' refresh then re-reads IsSelected from the option.
+            ' refresh then re-reads IsMaster from the option.
             Dim isSelected = cb.IsChecked.GetValueOrDefault(False)
 
             SetOptionSelected(group, opt, isSelected)
@@ -706,14 +706,14 @@ Partial Public Class OknoResolveConflicts
     Private Sub UpdateStatus()
         If _groups Is Nothing Then Exit Sub
 
-        Dim selectedGroupsCount = _groups.Count(Function(g) g IsNot Nothing AndAlso g.HasAnySelection)
+        Dim selectedGroupsCount = _groups.AsEnumerable().Count(Function(g) g IsNot Nothing AndAlso g.HasAnySelection)
         Dim selectedCountSum = _groups.
             Where(Function(g) g IsNot Nothing).
             Sum(Function(g) g.SelectedCount)
         Dim totalGroupsCount = _groups.Count
         ' Forced replacement is counted only for groups with exactly one check, matching the
         ' groups the resolve would actually process.
-        Dim aggressiveGroupsCount = _groups.Count(Function(g) g IsNot Nothing AndAlso g.HasSingleSelection AndAlso g.RequiresAggressiveResolve)
+        Dim aggressiveGroupsCount = _groups.AsEnumerable().Count(Function(g) g IsNot Nothing AndAlso g.HasSingleSelection AndAlso g.RequiresAggressiveResolve)
 
         TextBlock_Status.Text =
             $"Wybrano grup: {selectedGroupsCount}/{totalGroupsCount}, wariantów: {selectedCountSum}, wymuszona: {aggressiveGroupsCount}"

@@ -19,9 +19,8 @@ Partial Public Class ROBOCLEANER
 
     Private sciezkaFolderuGlownego As String
 
-    Private _contentLoaded As Boolean
 
-    Private Shared documentNewNames As Dictionary(Of String, String)
+    Private Shared documentNewNames As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     Friend WithEvents Btn_Folder As System.Windows.Controls.Button
 
@@ -71,7 +70,7 @@ Partial Public Class ROBOCLEANER
                 )
 
             ' This local shadows the field. Code outside the lambda sees only the field.
-            Dim builder As New BudowanieDrzewaIJegoAnaliza(_inventor, activeAssemblyDoc)
+            Dim builder As New BudowanieDrzewaIJegoAnaliza(activeAssemblyDoc, _inventor)
 
             ' Lines after the lambda read Me.builder. Without this assignment the field stays
             ' Nothing there, and the work ends as a critical error.

@@ -14,16 +14,16 @@ Partial Public Class ROBOCLEANER
     Private builder As BudowanieDrzewaIJegoAnaliza
     Private userPrefix As String
 
-    Private ReadOnly _conflictReplaceDrawings As Dictionary(Of String, String)
+    Private ReadOnly _conflictReplaceDrawings As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     Dim hwndOknoGlowne As IntPtr
 
     Private _sourceProjectIpjPath As String
 
-    Public Shared componentToAssembliesMap As Dictionary(Of String, HashSet(Of String))
-    Public Shared documentNewPaths As Dictionary(Of String, String)
+    Public Shared componentToAssembliesMap As New Dictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
+    Public Shared documentNewPaths As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
-    Private Shared additionalReferenceTargetPaths As Dictionary(Of String, String)
+    Private Shared additionalReferenceTargetPaths As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Public Shared IncludeDrawings As Boolean
 
 
@@ -363,7 +363,9 @@ Partial Public Class ROBOCLEANER
             If e Is Nothing Then Throw New Exception("Brak danych operacji.")
 
             RunWithCleanerWhiteBackgroundAndFrozenInventor(Sub()
-
+                                                               _totalSpinnerStages = spinnerStepsTotal
+                                                               _currentSpinnerStage = spinnerStepsDone
+                                                               ConflictReplaceSelectedVariantRequestedHandler(sender, e)
                                                            End Sub)
         Catch ex As Exception
             If e IsNot Nothing Then

@@ -61,7 +61,23 @@ Partial Public Class ROBOEND
         Dim exportedCount As Integer = 0
         Dim failedReps As New List(Of String)
 
+        Dim baseName As String = System.IO.Path.GetFileNameWithoutExtension(activeDoc.FullFileName)
         Await Task.Run(Sub()
+                           For Each rep In validRepresentations
+                               token.ThrowIfCancellationRequested()
+                               Dim repName As String = rep.Name
+                               Dim i = exportedCount + failedReps.Count + 1
+                               uiDispatcher.Invoke(Sub() lblDetailProgress4.Text = $"STP {i} z {totalCount}: {repName}")
+                               Try
+                                   rep.Activate()
+                                   activeDoc.Update2(True)
+                                   Dim safeName = String.Concat(repName.Select(Function(c) If(System.IO.Path.GetInvalidFileNameChars().Contains(c), "_"c, c)))
+                                   _export.ExportSTP(activeDoc, baseTargetFolder, baseName & "_" & safeName)
+                                   exportedCount += 1
+                               Catch ex As Exception
+                                   failedReps.Add(repName & ": " & ex.Message)
+                               End Try
+                           Next
                        End Sub, token)
 
         ' Exporting switches the active representation, so the one active at the start is
@@ -72,6 +88,8 @@ Partial Public Class ROBOEND
         End If
 
         uiDispatcher.Invoke(Sub()
+                                lblDetailProgress4.Text = $"STP reprezentacji: {exportedCount} z {totalCount}" &
+                                    If(failedReps.Count > 0, vbCrLf & String.Join(vbCrLf, failedReps), "")
                             End Sub)
 
     End Function
@@ -79,6 +97,7 @@ Partial Public Class ROBOEND
     Private Async Function GenerateMap(ByVal activeDoc As AssemblyDocument, ByVal wyslaneFolder As String, buildStartTime As Date, ByVal token As CancellationToken) As Task
 
         uiDispatcher.Invoke(Sub()
+                                lblDetailProgress4.Text = $"MAPA{vbCrLf}Możesz iść na kawę :)"
                             End Sub, DispatcherPriority.Background)
 
         Dim workspacePath As String = _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath
@@ -122,6 +141,23 @@ Partial Public Class ROBOEND
             End If
 
             Await Task.Run(Sub()
+                               For Each idw In idwFiles
+                                   token.ThrowIfCancellationRequested()
+                                   Dim idwCopy = idw
+                                   uiDispatcher.Invoke(Sub() lblDetailProgress4.Text = $"MAPA {doneCount + failedFiles.Count + 1} z {totalCount}: {idwCopy.Name}")
+                                   Try
+                                       Dim drawing = _inventor.Documents.Open(idw.FullName, True)
+                                       drawing.Activate()
+                                       With _inventor.ActiveView.Camera
+                                           .Fit() : .Apply()
+                                           .SaveAsBitmap(System.IO.Path.Combine(mapFolder, System.IO.Path.GetFileNameWithoutExtension(idw.Name) & "_MAPA.png"), 1300, 800)
+                                       End With
+                                       drawing.Close(True)
+                                       doneCount += 1
+                                   Catch ex As Exception
+                                       failedFiles.Add(idw.Name & ": " & ex.Message)
+                                   End Try
+                               Next
                            End Sub, token)
 
             ' For example, 3 of 5 drawings done gives "3 z 5". Any failed file triggers the
@@ -148,6 +184,7 @@ Partial Public Class ROBOEND
         Dim suffix As String = If(isMapExport, "MAPA", "VIEW")
 
         uiDispatcher.Invoke(Sub()
+                                lblDetailProgress4.Text = $"{suffix}{vbCrLf}Możesz iść na kawę :)"
                             End Sub)
 
         ' With a target folder, map images go into its map subfolder and other views go directly
@@ -173,6 +210,12 @@ Partial Public Class ROBOEND
         Await Task.Delay(1000, token)
 
         Await Task.Run(Sub()
+                           If Not Directory.Exists(targetFolder) Then Directory.CreateDirectory(targetFolder)
+                           activeDoc.Activate()
+                           With _inventor.ActiveView.Camera
+                               .Fit() : .Apply()
+                               .SaveAsBitmap(System.IO.Path.Combine(targetFolder, fileName), 1300, 800)
+                           End With
                        End Sub, token)
 
     End Function

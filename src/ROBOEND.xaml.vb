@@ -42,7 +42,7 @@ Partial Public Class ROBOEND
 
                                uiDispatcher.Invoke(Sub() lblDetailProgress2.Text = $"PDF: {i} z {total}: {IO.Path.GetFileName(fileCopy)}")
 
-                               PdfGenerator.GeneratePdfFromDrawing(InventorApp.Documents.Open(fileCopy), pdfpath)
+                               _export.ExportPDF(InventorApp.Documents.Open(fileCopy), pdfpath)
 
                                processed.Add(fileCopy)
 
@@ -123,13 +123,13 @@ Partial Public Class ROBOEND
 
                                Dim openedDoc As DrawingDocument = InventorApp.Documents.Open(fileCopy)
                                If onlySheetMetal Then
-                                   If DxfExportHelper.TryGenerateLaserDxf(openedDoc, targetFolder, _generatedLaserDxfPaths) Then
+                                   If TryGenerateLaserDxf(openedDoc, targetFolder, _generatedLaserDxfPaths) Then
                                        exportedCount += 1
                                    Else
                                        skippedCount += 1
                                    End If
                                Else
-                                   DxfExportHelper.GenerateDxfFromDrawing(openedDoc, targetFolder)
+                                   _export.ExportDXF_WithIni(openedDoc, targetFolder, IO.Path.GetFileNameWithoutExtension(fileCopy))
                                    ' Counts are kept only in laser mode because only the laser
                                    ' summary below uses them.
                                    If laserMode Then

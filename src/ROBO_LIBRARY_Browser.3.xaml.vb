@@ -152,13 +152,13 @@ Partial Public Class ROBO_LIBRARY_Browser
         Try
             LibraryRepository.UpdateLibrary(manager.LIBRARY_PATH,
                                             Sub(ctx)
-                                                Dim target As LibraryEntry = ctx.FindEntry(item.ModelPath)
+                                                Dim target As LibraryItem = ctx.FindItem(item.ModelPath)
                                                 If target Is Nothing Then Return
 
-                                                ' Nothing keeps the stored name, and a stored null
-                                                ' name becomes an empty string.
-                                                target.NAME = If(newDescription, If(target.NAME, String.Empty))
-                                                item.Description = target.NAME
+                                                ' Nothing keeps the stored description, and a stored
+                                                ' null one becomes an empty string.
+                                                target.Description = If(newDescription, If(target.Description, String.Empty))
+                                                item.Description = target.Description
                                                 item.ModifiedAt = DateTime.Now
                                                 item.ModifiedBy = ctx.EnsureCurrentUser()
 
@@ -181,10 +181,7 @@ Partial Public Class ROBO_LIBRARY_Browser
                                                         If Not target.TAGS.Contains(tCanon) Then target.TAGS.Add(tCanon)
                                                     Next
 
-                                                    item.TagPath = DefaultTagPath(csv, item.Missing, item.ModelPath)
-                                                    item.Tags = If(target.TAGS Is Nothing AndAlso item.TagPath Is Nothing,
-                                                                   Nothing,
-                                                                   CollectTags(target.TAGS, target.folder, item.Missing, item.ModelPath))
+                                                    item.Tags = New List(Of String)(target.TAGS)
                                                 End If
                                             End Sub)
 
@@ -392,21 +389,8 @@ Partial Public Class ROBO_LIBRARY_Browser
         Try
             LibraryRepository.UpdateLibrary(manager.LIBRARY_PATH,
                                             Sub(ctx)
-                                                ' Every root is searched: its three entry lists and,
-                                                ' when present, the root and master folders.
-                                                For Each root In ctx.ROOT
-                                                    RenameCategoryInEntryList(root.ENTRIES, currentName, newName, level, updated)
-                                                    RenameCategoryInEntryList(root.ADDITIONAL_ENTRIES, currentName, newName, level, updated)
-                                                    RenameCategoryInEntryList(root.ENTRIES_ON_TRIAL, currentName, newName, level, updated)
-
-                                                    If root.RootFolder IsNot Nothing Then
-                                                        RenameCategoryInCatalogFolder(root.RootFolder, currentName, newName, level, updated)
-                                                    End If
-
-                                                    If root.MasterFolder IsNot Nothing Then
-                                                        RenameCategoryInCatalogFolder(root.MasterFolder, currentName, newName, level, updated)
-                                                    End If
-                                                Next
+                                                ' Every entry of the library is searched.
+                                                RenameCategoryInEntryList(ctx.Items, node.TagPath, newName, level, updated)
                                             End Sub)
 
             LoadLibrary(True)

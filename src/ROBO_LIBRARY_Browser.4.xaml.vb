@@ -7,7 +7,7 @@ Imports System.Text.Encoding
 Partial Public Class ROBO_LIBRARY_Browser
     Inherits Window
 
-    Private Sub Me_ContentRendered()
+    Private Sub PrepareDialogClosed()
         prepareDialog = Nothing
         Try
             Me.Show()

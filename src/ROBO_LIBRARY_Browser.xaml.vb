@@ -13,33 +13,14 @@ Imports System.ComponentModel
 Partial Public Class ROBO_LIBRARY_Browser
     Inherits System.Windows.Window
 
-    Private standardPendingMode As String
-    Private standardPendingPlacePath As String
-    Private standardPendingExistingOccNames As HashSet(Of String)
-    Private standardPendingExtractedFiles As List(Of String)
-    Private standardInsertConflictDecisions As Dictionary(Of String, InsertConflictDecision)
 
-    Private tempArtifacts As HashSet(Of String)
     Private placementStamp As String
-    Private pendingMode As String
-    Private pendingIptPath As String
-    Private pendingRootIamPath As String
     Private pendingIamTargets As List(Of OccTarget)
-    Private pendingIptExistingNames As HashSet(Of String)
-    Private pendingSkipFirstCopy As Boolean
-    Private pendingIamExistingRootNames As HashSet(Of String)
     Private interactionEvents As InteractionEvents
     Private mouseEvents As MouseEvents
-    Private placeActive As Boolean
-    Private invApp As Inventor.Application
-    Private manager As LibraryManager
 
-    Private WithEvents userInputEvents As Inventor.UserInputEvents
 
-    Private libraryItems As ObservableCollection(Of LibraryItem)
 
-    Private isTileView As Boolean
-    Private currentSelectedItem As LibraryItem
     Private builder As BudowanieDrzewaIJegoAnaliza
 
     ' P/Invoke do ustawiania pozycji okna
@@ -61,26 +42,10 @@ Partial Public Class ROBO_LIBRARY_Browser
     Private Const SWP_NOACTIVATE As UInteger = &H10
     Private Const SWP_SHOWWINDOW As UInteger = &H40
 
-    Private spinnerMgr As SpinnerManager
     Private hwndOknoGlowne As IntPtr
 
-    Private adminUnlockedUntil As DateTime
     Private prepareDialog As LibraryPrepareDialog
 
-    Friend WithEvents LOGO As System.Windows.Controls.Image
-    Friend WithEvents txtSearch As System.Windows.Controls.TextBox
-    Friend WithEvents btnClose As System.Windows.Controls.Button
-    Friend WithEvents treeLibrary As System.Windows.Controls.TreeView
-    Friend WithEvents btnAdd As System.Windows.Controls.Button
-    Friend WithEvents btnAddUrl As System.Windows.Controls.Button
-    Friend WithEvents btnDelete As System.Windows.Controls.Button
-    Friend WithEvents btnReplace As System.Windows.Controls.Button
-    Friend WithEvents btnModify As System.Windows.Controls.Button
-    Friend WithEvents btnPrepareModel As System.Windows.Controls.Button
-    Friend WithEvents btnAdmin As System.Windows.Controls.Button
-    Friend WithEvents btnInsert As System.Windows.Controls.Button
-    Friend WithEvents btnInsertCustom As System.Windows.Controls.Button
-    Friend WithEvents LBL_Status As System.Windows.Controls.TextBlock
 
     Private Sub InsertSinglePart(selected As LibraryItem, Optional enforceNoOverwrite As Boolean = True)
         Dim asmDoc As AssemblyDocument = TryCast(invApp.ActiveDocument, AssemblyDocument)
@@ -374,6 +339,204 @@ Partial Public Class ROBO_LIBRARY_Browser
         Next
 
         Return True
+    End Function
+
+    ''' <summary>
+    ''' Category tree of the items: up to three levels from Tags (GroupKey from Key1..Key3), items
+    ''' sorted by name at the deepest tagged level. Items without tags go under "— bez kategorii —",
+    ''' whose empty TagPath keeps it from being renamed.
+    ''' </summary>
+    Private Function BuildTree(items As IEnumerable(Of LibraryItem)) As List(Of LibraryNode)
+        Dim roots As New List(Of LibraryNode)()
+        If items Is Nothing Then Return roots
+
+        For Each item In items.Where(Function(i) i IsNot Nothing).OrderBy(Function(i) i.FileNameNoExt, StringComparer.OrdinalIgnoreCase)
+            Dim tags = If(item.Tags, New List(Of String)()).Select(Function(t) If(t, "").Trim()).TakeWhile(Function(t) t.Length > 0).Take(3).ToList()
+            Dim level = roots
+            Dim parent As LibraryNode = Nothing
+            If tags.Count = 0 Then
+                parent = FindOrAddNode(roots, item.GroupTag, "0|", 0, New List(Of String)())
+            Else
+                For i = 0 To tags.Count - 1
+                    Dim key = "1|" & tags(i).ToUpperInvariant()
+                    parent = FindOrAddNode(level, tags(i), key, i, tags.Take(i + 1).ToList())
+                    level = parent.Items
+                Next
+            End If
+            parent.Elements.Add(item)
+        Next
+
+        SortNodes(roots)
+        Return roots
+    End Function
+
+    Private Shared Function FindOrAddNode(nodes As List(Of LibraryNode), name As String, groupKey As String, level As Integer, tagPath As List(Of String)) As LibraryNode
+        Dim node = nodes.FirstOrDefault(Function(n) String.Equals(n.GroupKey, groupKey, StringComparison.Ordinal))
+        If node Is Nothing Then
+            node = New LibraryNode With {.Name = name, .GroupKey = groupKey, .Level = level, .TagPath = tagPath}
+            nodes.Add(node)
+        End If
+        Return node
+    End Function
+
+    Private Shared Sub SortNodes(nodes As List(Of LibraryNode))
+        ' "0|" (no category) sorts ahead of every "1|" key.
+        nodes.Sort(Function(a, b) StringComparer.OrdinalIgnoreCase.Compare(a.GroupKey, b.GroupKey))
+        For Each n In nodes
+            SortNodes(n.Items)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Renames one category: every entry whose tags start with the category's path gets the new
+    ''' name at that level (stored upper-case, like all tags).
+    ''' </summary>
+    Private Shared Sub RenameCategoryInEntryList(entries As List(Of LibraryItem), tagPath As List(Of String), newName As String, level As Integer, ByRef updated As Integer)
+        If entries Is Nothing OrElse tagPath Is Nothing OrElse tagPath.Count <= level Then Exit Sub
+
+        For Each entry In entries
+            If entry Is Nothing OrElse entry.Tags Is Nothing OrElse entry.Tags.Count <= level Then Continue For
+            Dim matches As Boolean = True
+            For i = 0 To level
+                If Not String.Equals(If(entry.Tags(i), "").Trim(), tagPath(i), StringComparison.OrdinalIgnoreCase) Then matches = False : Exit For
+            Next
+            If Not matches Then Continue For
+
+            entry.Tags(level) = newName
+            updated += 1
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Adds a file to the library. An assembly is added with every component it uses (the file
+    ''' names, flat, as InsertAssembly extracts them): the components ticked in the tree become
+    ''' visible entries with their own description and categories, the others hidden ones. Each
+    ''' entry takes its drawing along when the model has one.
+    ''' </summary>
+    Private Sub AddLibraryEntry(filePath As String)
+        If String.IsNullOrWhiteSpace(filePath) OrElse Not System.IO.File.Exists(filePath) Then Exit Sub
+
+        Dim existing = GetExistingLibraryModelPaths()
+        If existing.Contains(System.IO.Path.GetFileName(filePath)) Then
+            MessageBox.Show("Ten plik jest już w bibliotece: " & System.IO.Path.GetFileName(filePath), "ROBO LIBRARY", MessageBoxButton.OK, MessageBoxImage.Information)
+            Exit Sub
+        End If
+
+        Dim pending As New List(Of PendingLibraryAdd)()
+        Dim thumbGen As New ThumbnailGenerator(invApp)
+
+        Try
+            If String.Equals(System.IO.Path.GetExtension(filePath), ".iam", StringComparison.OrdinalIgnoreCase) Then
+                Dim asmDoc = TryCast(invApp.Documents.Open(filePath, False), AssemblyDocument)
+                If asmDoc Is Nothing Then Exit Sub
+
+                builder = New BudowanieDrzewaIJegoAnaliza(asmDoc, invApp)
+                builder.Build(Nothing, False, Nothing, 0, 100, Nothing)
+                thumbGen.LoadExistingThumbnailsToDictionary(invApp, builder.UniqueDocuments)
+                Dim treeRoot As AssemblyTreeNode = builder.TreeRoot
+
+                Dim dlg As New AssemblyAddToLibraryAsTree(treeRoot, thumbGen.ThumbnailsDict) With {.Owner = Me}
+                If dlg.ShowDialog() <> True Then Exit Sub
+
+                Dim selectedPaths As New HashSet(Of String)(GetAllSelected(treeRoot).Select(Function(n) n.FilePath), StringComparer.OrdinalIgnoreCase)
+                For Each node In GetAllNodes(treeRoot)
+                    Dim fileName = System.IO.Path.GetFileName(node.FilePath)
+                    ' A component used in several places, or already in the library, is added once.
+                    If existing.Contains(fileName) OrElse pending.Any(Function(p) String.Equals(System.IO.Path.GetFileName(p.Node.FilePath), fileName, StringComparison.OrdinalIgnoreCase)) Then Continue For
+
+                    Dim add As New PendingLibraryAdd With {
+                        .Node = node,
+                        .Children = GetAllDescendantPaths(node).Distinct(StringComparer.OrdinalIgnoreCase).ToList(),
+                        .IsVisible = selectedPaths.Contains(node.FilePath),
+                        .PreviewBytes = GetThumbnailBytesFromDictionary(thumbGen.ThumbnailsDict, node.FilePath)
+                    }
+                    If add.IsVisible AndAlso Not AskEntryDescription(add, thumbGen.ThumbnailsDict) Then Exit Sub
+                    pending.Add(add)
+                Next
+            Else
+                Dim add As New PendingLibraryAdd With {
+                    .Node = New AssemblyTreeNode With {.FilePath = filePath},
+                    .Children = New List(Of String)(),
+                    .IsVisible = True,
+                    .PreviewBytes = ReadPreviewBytes(thumbGen, filePath)
+                }
+                Dim previews As New Dictionary(Of String, Byte())(StringComparer.OrdinalIgnoreCase) From {{System.IO.Path.GetFileName(filePath), add.PreviewBytes}}
+                If Not AskEntryDescription(add, previews) Then Exit Sub
+                pending.Add(add)
+            End If
+
+            If pending.Count = 0 Then Exit Sub
+
+            LibraryRepository.UpdateLibrary(manager.LIBRARY_PATH,
+                Sub(ctx)
+                    For Each add In pending
+                        Dim node = add.Node
+                        Dim modelEntry = System.IO.Path.GetFileName(node.FilePath)
+                        ctx.AddOrReplaceFile(node.FilePath, modelEntry)
+
+                        Dim item As New LibraryItem With {
+                            .ModelPath = modelEntry,
+                            .Type = System.IO.Path.GetExtension(modelEntry).TrimStart("."c).ToLowerInvariant(),
+                            .DisplayName = add.DisplayName,
+                            .Description = If(add.Description, String.Empty),
+                            .Tags = If(add.Tags, New List(Of String)()),
+                            .Children = add.Children,
+                            .IsVisible = add.IsVisible,
+                            .DateAdded = System.IO.File.GetLastWriteTime(node.FilePath)
+                        }
+                        If node.HasDrawing AndAlso System.IO.File.Exists(node.DrawingPath) Then
+                            item.DrawingPath = System.IO.Path.GetFileName(node.DrawingPath)
+                            ctx.AddOrReplaceFile(node.DrawingPath, item.DrawingPath)
+                        End If
+                        If add.PreviewBytes IsNot Nothing AndAlso add.PreviewBytes.Length > 0 Then
+                            item.PreviewPath = "previews/" & System.IO.Path.GetFileNameWithoutExtension(modelEntry) & ".png"
+                            ctx.AddOrReplaceBytes(add.PreviewBytes, item.PreviewPath)
+                        End If
+                        ctx.Items.Add(item)
+                    Next
+                End Sub)
+
+            LoadLibrary(True)
+            MessageBox.Show("Dodano do biblioteki: " & pending.Count.ToString() & " plik(ów).", "ROBO LIBRARY", MessageBoxButton.OK, MessageBoxImage.Information)
+        Catch ex As Exception
+            MessageBox.Show("Nie udało się dodać pliku do biblioteki:" & vbCrLf & ex.Message, "ROBO LIBRARY", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Asks for the name, description and categories of a visible entry. False when cancelled.
+    ''' </summary>
+    Private Function AskEntryDescription(add As PendingLibraryAdd, previews As Dictionary(Of String, Byte())) As Boolean
+        Dim dlg As New InputDialog(add.Node.FilePath, invApp, previews) With {.Owner = Me}
+        If dlg.ShowDialog() <> True Then Return False
+        add.Description = dlg.ResponseText
+        add.Tags = If(dlg.ResponseTags, New List(Of String)())
+        add.DisplayName = dlg.ResponseDisplayName
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The thumbnail of an Inventor file (opened invisibly), the Windows icon of any other file, or
+    ''' the placeholder.
+    ''' </summary>
+    Private Function ReadPreviewBytes(thumbGen As ThumbnailGenerator, filePath As String) As Byte()
+        Dim bytes As Byte() = Nothing
+        Try
+            If manager.IsInventorDocument(filePath) Then
+                Dim doc As Document = Nothing
+                Try
+                    doc = invApp.Documents.Open(filePath, False)
+                    bytes = thumbGen.ReadThumbnailWhenAvailableV2(doc, 180, 1000)
+                Finally
+                    If doc IsNot Nothing Then doc.Close(True)
+                End Try
+            Else
+                bytes = thumbGen.GetWindowsFileTypeIconBytes(filePath, 180, 180)
+            End If
+        Catch
+        End Try
+        If bytes Is Nothing OrElse bytes.Length = 0 Then bytes = thumbGen.GetPlaceholderImageBytes()
+        Return bytes
     End Function
 
 End Class

@@ -11,13 +11,15 @@ Imports Path = System.IO.Path
 ''' </summary>
 Public Class RenameFilesSmart
 
-    Private ReadOnly documentNewNames As Dictionary(Of String, String)
+    Private documentNewNames As Dictionary(Of String, String)
     Private ReadOnly normalPartsDocuments As HashSet(Of String)
     Private ReadOnly drawingDocuments As HashSet(Of String)
     Private ReadOnly includeDrawings As Boolean
-    Private ReadOnly rootDirectory As String
+    Private rootDirectory As String
     Private ReadOnly userPrefix As String
-    Private ReadOnly isNewProject As Boolean
+    Private isNewProject As Boolean
+    Private ReadOnly rootNode As AssemblyTreeNode
+    Private ReadOnly useSimpleNames As Boolean
     Private existingAssemblyCounters As Dictionary(Of String, Integer)
     Private existingPartCounters As Dictionary(Of String, Integer)
     Private ReadOnly parentPartCounters As New Dictionary(Of String, Integer)
@@ -45,6 +47,82 @@ Public Class RenameFilesSmart
         Me.isNewProject = isNewProject
         ' userPrefix must not be Nothing, since Trim is called on it.
         Me.userPrefix = userPrefix.Trim()
+    End Sub
+
+    ''' <summary>
+    ''' ROBOCLEANER's form: names are planned on the tree of the copied project (rootNode), for its
+    ''' normal documents, either Simple (useSimpleNames, the ENG scheme A001/P001) or by level (PL).
+    ''' The named documents are the normal parts, the assemblies (allAssemblyDocuments; only those of
+    ''' BOM type "N" in the tree get names) and the root. Drawings are the .idw files among
+    ''' allDocumentsSorted. partsAngle and topAssemblyPaths take no part in the naming: the tree
+    ''' already carries levels and types.
+    ''' </summary>
+    Public Sub New(app As Inventor.Application,
+                   allDocumentsSorted As IEnumerable(Of String),
+                   normalParts As IEnumerable(Of String),
+                   partsAngle As String,
+                   allAssemblyDocuments As IEnumerable(Of String),
+                   topAssemblyPaths As IEnumerable(Of String),
+                   rootNode As AssemblyTreeNode,
+                   userPrefix As String,
+                   useSimpleNames As Boolean)
+
+        Me.documentNewNames = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Me.normalPartsDocuments = New HashSet(Of String)(normalParts.Concat(allAssemblyDocuments).Concat({rootNode.FilePath}), StringComparer.OrdinalIgnoreCase)
+        Me.drawingDocuments = New HashSet(Of String)(allDocumentsSorted.Where(Function(p) p.EndsWith(".idw", StringComparison.OrdinalIgnoreCase)), StringComparer.OrdinalIgnoreCase)
+        Me.includeDrawings = Me.drawingDocuments.Count > 0
+        Me.rootNode = rootNode
+        Me.rootDirectory = System.IO.Path.GetDirectoryName(rootNode.FilePath)
+        Me.userPrefix = userPrefix.Trim()
+        Me.useSimpleNames = useSimpleNames
+    End Sub
+
+    ''' <summary>
+    ''' Continuation records the names of the parts (docs) and assemblies (asms1) that keep them
+    ''' under the chosen scheme, so new numbers skip them. A new project renames everything and
+    ''' records none.
+    ''' </summary>
+    Public Sub DetectUsedNamesForContinuation(docs As IEnumerable(Of String), asms1 As IEnumerable(Of String), isNewProject As Boolean)
+        Me.isNewProject = isNewProject
+        existingAssemblyCounters = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+        existingPartCounters = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+        If isNewProject Then Exit Sub
+
+        Dim keepsName As Func(Of String, Boolean) = Function(p) Not If(useSimpleNames, ShouldRenameSimple(p), ShouldRename(p))
+
+        For Each asmPath In asms1.Where(keepsName)
+            existingAssemblyCounters(Path.GetFileNameWithoutExtension(asmPath).ToLowerInvariant()) = 1
+        Next
+        For Each partPath In docs.Where(keepsName)
+            existingPartCounters(Path.GetFileNameWithoutExtension(partPath).ToLowerInvariant()) = 1
+        Next
+
+        If RoboLog.ENABLE_ROBOCLEANER_LOG Then
+            RoboLog.ClearLogFile(LOG_FILE_USED_ASSY, LOG_FOLDER_ROBOCLEANER, True)
+            RoboLog.ClearLogFile(LOG_FILE_USED_PART, LOG_FOLDER_ROBOCLEANER, True)
+            SaveDictionaryToRoboLog(existingAssemblyCounters, LOG_FILE_USED_ASSY, "Used Assembly Counters")
+            SaveDictionaryToRoboLog(existingPartCounters, LOG_FILE_USED_PART, "Used Part Counters")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Plans the new names of the copies in oldCopyPath, with newName as prefix, into usedNames
+    ''' (old path → new path); paths already there keep their planned names. The tree gives the
+    ''' order, so allDocumentsSorted and asmMap are not read here.
+    ''' </summary>
+    Public Sub ApplySmartRenaming(usedNames As Dictionary(Of String, String),
+                                  allDocumentsSorted As IEnumerable(Of String),
+                                  asmMap As IDictionary,
+                                  oldCopyPath As String,
+                                  newName As String)
+        If Not String.IsNullOrWhiteSpace(oldCopyPath) Then rootDirectory = oldCopyPath
+        documentNewNames = usedNames
+
+        If useSimpleNames Then
+            ProcessFilesSimple(rootNode, newName.Trim(), False)
+        Else
+            ProcessFilesByLevel(rootNode, newName.Trim(), False)
+        End If
     End Sub
 
     ''' <summary>

@@ -902,7 +902,7 @@ Module RoboCutoutHoleTableAdapter
         Return mm.ToString(pattern, System.Globalization.CultureInfo.InvariantCulture).Replace(".", ",")
     End Function
 
-    Private Function Fmt(v As Double, Optional decimals As Integer = 3) As String
+    Friend Function Fmt(v As Double, Optional decimals As Integer = 3) As String
         Dim pattern As String = "0"
         If decimals > 0 Then pattern &= "." & New String("#"c, decimals)
 
@@ -940,9 +940,9 @@ Module RoboCutoutHoleTableAdapter
     ''' direction from the sibling centre.
     ''' </summary>
     Friend Function BuildStandardOrbitGeometryOverrides(
-            bindings As List(Of CutoutHoleTableCentermarkBinding)) As List(Of RoboStandardHoleTagOrbitGeometryOverride)
+            bindings As List(Of CutoutHoleTableCentermarkBinding)) As List(Of LorbetorStandardHoleTagOrbitGeometryOverride)
 
-        Dim result As New List(Of RoboStandardHoleTagOrbitGeometryOverride)()
+        Dim result As New List(Of LorbetorStandardHoleTagOrbitGeometryOverride)()
 
         If bindings Is Nothing Then Return result
 
@@ -970,7 +970,7 @@ Module RoboCutoutHoleTableAdapter
             Dim dirY As Double = 0.0
             Dim hasDir As Boolean = TryGetCutoutOutwardDirection(b, bindings, dirX, dirY)
 
-            result.Add(New RoboStandardHoleTagOrbitGeometryOverride With {
+            result.Add(New LorbetorStandardHoleTagOrbitGeometryOverride With {
                 .ReferencedHole = b.Centermark,
                 .Center = centerSheet,
                 .Radius = b.Point.TagRadiusSheetCm,
@@ -1427,7 +1427,7 @@ Module RoboCutoutHoleTableAdapter
             If RoboLog.ENABLE_CUTOUT_TABLE_LOG Then Log(opt, "CUTOUT BATCH NATIVE POST START")
             ' Native post-processing runs first. The cutout descriptions written next are then the
             ' last to touch those rows.
-            RoboHoleTableHelper.ObrobTabeleOtworow(app, finalTable, True, True)
+            LorbetorHoleTableHelper.ObrobTabeleOtworow(app, finalTable, True, True)
 
             phase = "CUTOUT OPIS"
             If RoboLog.ENABLE_CUTOUT_TABLE_LOG Then Log(opt, "CUTOUT BATCH OPIS START")
@@ -2012,8 +2012,8 @@ Module RoboCutoutHoleTableAdapter
 
         If table Is Nothing Then Return False
 
-        Dim xCol As Integer = RoboHoleTableHelper.PobierzIndeksKolumny(table, HolePropertyEnum.kXLocationHoleProperty)
-        Dim yCol As Integer = RoboHoleTableHelper.PobierzIndeksKolumny(table, HolePropertyEnum.kYLocationHoleProperty)
+        Dim xCol As Integer = LorbetorHoleTableHelper.PobierzIndeksKolumny(table, HolePropertyEnum.kXLocationHoleProperty)
+        Dim yCol As Integer = LorbetorHoleTableHelper.PobierzIndeksKolumny(table, HolePropertyEnum.kYLocationHoleProperty)
 
         ' A missing X or Y column gives an index of 0 or less, and the row then has no
         ' coordinates.
@@ -2054,7 +2054,7 @@ Module RoboCutoutHoleTableAdapter
     Private Sub SetOpisCell(tabela As HoleTable, row As HoleTableRow, opis As String)
         If tabela Is Nothing OrElse row Is Nothing Then Return
 
-        Dim col As Integer = RoboHoleTableHelper.PobierzIndeksKolumny(tabela, HolePropertyEnum.kDescriptionHoleProperty)
+        Dim col As Integer = LorbetorHoleTableHelper.PobierzIndeksKolumny(tabela, HolePropertyEnum.kDescriptionHoleProperty)
         If col <= 0 Then Return
 
         Try

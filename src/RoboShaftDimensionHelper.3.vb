@@ -230,7 +230,7 @@ Partial Module RoboShaftDimensionHelper
                     ' <DimensionValue/> tag shows. Thread text with markup characters would break
                     ' it otherwise.
                     dimObj.Text.FormattedText =
-                    RoboHoleTableHelper.EscapeXml(seg.ThreadCandidate.Text)
+                    LorbetorHoleTableHelper.EscapeXml(seg.ThreadCandidate.Text)
 
                     If RoboLog.ENABLE_ROBOSHAFT_DIM_LOG Then
                         Log(enableLog,

@@ -9,7 +9,7 @@ Module RoboSideHoleDimensionHelper
                                                 ByVal oSkala As Double,
                                                 ByVal IsWalek As Boolean,
                                                 ByVal tg As Inventor.TransientGeometry,
-                                                Optional ByVal createdOrdinateSets As Dictionary(Of String, RoboSideOrdinateSetPair) = Nothing)
+                                                Optional ByVal createdOrdinateSets As Dictionary(Of String, LorbetorSideOrdinateSetPair) = Nothing)
 
         Dim oTransGeom As Inventor.TransientObjects = inventorApp.TransientObjects
 
@@ -221,7 +221,7 @@ Module RoboSideHoleDimensionHelper
                     If createdOrdinateSets IsNot Nothing Then
                         ' Entries are keyed by view name, so a repeated name overwrites the
                         ' earlier pair.
-                        createdOrdinateSets(oView_tr.Name) = New RoboSideOrdinateSetPair With {
+                        createdOrdinateSets(oView_tr.Name) = New LorbetorSideOrdinateSetPair With {
                         .HorizontalSet = oOrdinateDimSet_Horizontal,
                         .VerticalSet = oOrdinateDimSet_Vertical}
                     End If

@@ -41,7 +41,7 @@ Public Class RoboStandardHoleTagOrbitLayoutEngine
     Private ReadOnly _debugRejectedRects As New List(Of Inventor.Box2d)
     Private ReadOnly _debugPlannedRects As New List(Of Inventor.Box2d)
     Private ReadOnly _debugActualRects As New List(Of Inventor.Box2d)
-    Private ReadOnly _geometryOverrides As New List(Of RoboStandardHoleTagOrbitGeometryOverride)
+    Private ReadOnly _geometryOverrides As New List(Of LorbetorStandardHoleTagOrbitGeometryOverride)
 
     ' --- Professional orbit settings (runtime tunables) ---
     Public Property VisualDebug As Boolean = False
@@ -69,7 +69,7 @@ Public Class RoboStandardHoleTagOrbitLayoutEngine
     ''' Null overrides are skipped and the rest copied into this engine's own list.
     ''' </summary>
     Public Sub New(inventorApp As Inventor.Application, view As Inventor.DrawingView, table As Inventor.HoleTable,
-                   Optional geometryOverrides As List(Of RoboStandardHoleTagOrbitGeometryOverride) = Nothing)
+                   Optional geometryOverrides As List(Of LorbetorStandardHoleTagOrbitGeometryOverride) = Nothing)
         _inventor = inventorApp
         _view = view
         _table = table
@@ -88,8 +88,8 @@ Public Class RoboStandardHoleTagOrbitLayoutEngine
     ''' Returns a result instead of throwing. Invalid references, an empty table and exceptions
     ''' during the run all end up in Success and Message.
     ''' </summary>
-    Public Function Execute() As RoboStandardHoleTagOrbitLayoutResult
-        Dim result As New RoboStandardHoleTagOrbitLayoutResult()
+    Public Function Execute() As LorbetorStandardHoleTagOrbitLayoutResult
+        Dim result As New LorbetorStandardHoleTagOrbitLayoutResult()
         Dim watch = Stopwatch.StartNew()
 
         If RoboLog.ENABLE_HOLE_TAG_LAYOUT_LOG Then
@@ -286,7 +286,7 @@ Public Class RoboStandardHoleTagOrbitLayoutEngine
     ''' matches is the first override whose center lies within 0.003 cm of the detected center
     ''' used.
     ''' </summary>
-    Private Function FindGeometryOverride(referencedHole As Object, detectedCenter As Inventor.Point2d) As RoboStandardHoleTagOrbitGeometryOverride
+    Private Function FindGeometryOverride(referencedHole As Object, detectedCenter As Inventor.Point2d) As LorbetorStandardHoleTagOrbitGeometryOverride
         If _geometryOverrides Is Nothing OrElse _geometryOverrides.Count = 0 Then Return Nothing
 
         For Each geometryOverride In _geometryOverrides
@@ -377,7 +377,7 @@ Public Class RoboStandardHoleTagOrbitLayoutEngine
             Dim normalizedContactPoint As Inventor.Point2d = ClonePoint(contactPoint)
             Dim requiresGeometryCorrection As Boolean = False
             Dim geometryOverrideSource As String = ""
-            Dim geometryOverride As RoboStandardHoleTagOrbitGeometryOverride =
+            Dim geometryOverride As LorbetorStandardHoleTagOrbitGeometryOverride =
                 FindGeometryOverride(referencedObject, center)
 
             ' An override needs both a center and a radius above 0.0001 cm; otherwise it is

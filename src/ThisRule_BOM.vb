@@ -48,7 +48,7 @@ Public Class ThisRule_BOM
 
             spinnerManager.StartForInventor(_inventor, "Przebudowa złożenia...")
             ' Step 1 of 7. CreateBOM reports steps 2 to 7 through BomProgress.
-            spinnerManager.UpdateProgressIndeterminate(stepIndex:=1, stepCount:=7)
+            spinnerManager.UpdateProgressIndeterminate(stageIndex:=1, stageCount:=7)
 
             Try
                 ' Rebuild problems never abort the export. The only effect is an orange final
@@ -65,7 +65,7 @@ Public Class ThisRule_BOM
 
             ' --- TWORZENIE BOM Z OSOBNYM STATUSEM ---
             spinnerManager.UpdateStatus("Generowanie BOM...")
-            spinnerManager.UpdateProgressIndeterminate(stepIndex:=2, stepCount:=7)
+            spinnerManager.UpdateProgressIndeterminate(stageIndex:=2, stageCount:=7)
             Dim bomResult = CreateBOMWithStatus(oDoc, folderPath, fileName)
             If bomResult.Item1 Then
 
@@ -187,7 +187,7 @@ Public Class ThisRule_BOM
 
         Try
             spinnerManager.UpdateStatus(statusText)
-            spinnerManager.UpdateProgressIndeterminate(stepIndex:=stepIndex, stepCount:=stepCount)
+            spinnerManager.UpdateProgressIndeterminate(stageIndex:=stepIndex, stageCount:=stepCount)
         Catch
         End Try
     End Sub
@@ -588,12 +588,7 @@ Public Class ThisRule_BOM
             String.Join(vbCrLf, duplicates) & vbCrLf & vbCrLf &
             "❗ KONIECZNIE UŻYJ FUNKCJI **PRZEBUDUJ MODEL** PRZED DALSZYM PRZETWARZANIEM ❗"
 
-                System.Windows.MessageBox.Show(
-                txt,
-                "❌ BŁĄD BOM – Duplikaty",
-                System.Windows.MessageBoxButton.OK,
-                System.Windows.MessageBoxImage.Hand
-            )
+                PokazDuplikaty(txt)
             End If
 
             xlBook.Save()
@@ -628,6 +623,16 @@ Public Class ThisRule_BOM
     End Sub
 
     '--- Funkcje pomocnicze ---
+    ' The WPF message box sits in its own method, so the clean-up above runs where WPF is absent.
+    Private Sub PokazDuplikaty(txt As String)
+        System.Windows.MessageBox.Show(
+                txt,
+                "❌ BŁĄD BOM – Duplikaty",
+                System.Windows.MessageBoxButton.OK,
+                System.Windows.MessageBoxImage.Hand
+            )
+    End Sub
+
     ' Zwraca numer kolumny ostatniej niepustej komórki w pierwszym wierszu (nagłówek).
     Private Function GetLastHeaderColumn(ws As Microsoft.Office.Interop.Excel.Worksheet) As Integer
         If ws Is Nothing Then Return 1

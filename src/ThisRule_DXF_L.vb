@@ -1,6 +1,6 @@
 Imports System.IO
 Imports Inventor
-Imports System.Windows.Media
+Imports Color = System.Windows.Media.Color
 
 Module RoboLaserAccess
     Public Function HasLicense() As Boolean

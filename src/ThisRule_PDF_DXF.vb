@@ -37,10 +37,10 @@ Public Class ThisRule_PDF_DXF
             Dim wspPath As String = _invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath
             ' Commas and semicolons in the settings lists are both turned into semicolons, e.g.
             ' "A,B;C" becomes "A;B;C".
-            Dim o = LorbetorSaveProxy.ExecuteSave(
+            Dim o = RoboSaveProxy.ExecuteSave(
         _invApp,
         wspPath,
-        LorbetorFolders.DrawingsName,
+        RoboFolders.DrawingsName,
         Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), ' materiały z ustawień
         Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";") ' dodatkowe sufiksy z ustawień
     )
@@ -62,13 +62,13 @@ Public Class ThisRule_PDF_DXF
             Dim dateStr As String = DateTime.Now.ToString("dd_MM_yyyy")
 
             ' === sprawdzenie, czy to rysunek blachy ===
-            Dim isSheetMetal As Boolean = LorbetorLaserAccess.CanExport() AndAlso
-                              LorbetorLaserAccess.IsPartDrawing(drawDoc)
+            Dim isSheetMetal As Boolean = RoboLaserAccess.CanExport() AndAlso
+                              RoboLaserAccess.IsPartDrawing(drawDoc)
 
             ' Ścieżki docelowe
-            Dim outPDF_ As String = IO.Path.Combine(wspPath, LorbetorFolders.PdfName)
-            Dim outDXF_ As String = IO.Path.Combine(wspPath, LorbetorFolders.DxfName)
-            Dim outSTP_ As String = IO.Path.Combine(wspPath, LorbetorFolders.StpName)
+            Dim outPDF_ As String = IO.Path.Combine(wspPath, RoboFolders.PdfName)
+            Dim outDXF_ As String = IO.Path.Combine(wspPath, RoboFolders.DxfName)
+            Dim outSTP_ As String = IO.Path.Combine(wspPath, RoboFolders.StpName)
             Dim outMOD_ As String = IO.Path.Combine(wspPath, "MODYFIKACJA_" & dateStr)
 
             IO.Directory.CreateDirectory(outPDF_)

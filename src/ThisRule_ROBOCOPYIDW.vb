@@ -79,7 +79,7 @@ Public Class ThisRule_ROBOCOPYIDW
             ' ###############################################################################################
 
             Dim oSheetSize         As DrawingSheetSizeEnum = oSheet.Size
-            Dim oSheetOrientation  As Orientation = oSheet.Orientation
+            Dim oSheetOrientation  As PageOrientationTypeEnum = oSheet.Orientation
             Dim sheetBorder        As Box2d = oSheet.Border.RangeBox
 
             Dim slownikSourcePunktyOtworow As Dictionary(Of Point2d, String) = Nothing
@@ -400,7 +400,7 @@ Public Class ThisRule_ROBOCOPYIDW
 
     ' ========== 1.1 metoda UstawArkusz ==========
     Private Sub UstawArkusz(oSheet As Sheet, size As DrawingSheetSizeEnum,
-                            orient As Orientation)
+                            orient As PageOrientationTypeEnum)
         oSheet.Size = size
         oSheet.Orientation = orient
     End Sub
@@ -511,7 +511,7 @@ Public Class ThisRule_ROBOCOPYIDW
                     ' A row is added for a remaining source hole only when a matching centermark
                     ' exists; a hole without one is dropped without notice.
                     Dim newRow As HoleTableRow = targetTabela.HoleTableRows.Add(cm)
-                    Dim opisColIdx As Integer = RoboHoleTableHelper.PobierzIndeksKolumny(targetTabela, HolePropertyEnum.kDescriptionHoleProperty)
+                    Dim opisColIdx As Integer = LorbetorHoleTableHelper.PobierzIndeksKolumny(targetTabela, HolePropertyEnum.kDescriptionHoleProperty)
                     ' Column indexes are 1-based, so 0 or less means there is no description
                     ' column and the row keeps its default text.
                     If opisColIdx > 0 Then

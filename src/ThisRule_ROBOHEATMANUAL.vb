@@ -24,7 +24,7 @@ Public Class ThisRule_ROBOHEATMANUAL
         Dim dotychczasowaTwardosc As String = PropertyHelper.PobierzPropertyBezpiecznie(oPropSet, "TWARDOSC", "")
 
         ' Przekazujemy dotychczasowe dane do formularza
-        Dim oknoRobo As New ROBO_HEAT_MANUAL_OKNO(dotychczasowaObrobka, dotychczasowaTwardosc)
+        Dim oknoRobo As New LORBETOR_HEAT_MANUAL_OKNO(dotychczasowaObrobka, dotychczasowaTwardosc)
 
         ' Zabezpieczenie by okno było nadrzędne dla Inventora. Nie da się go przesunąć poza główne okno.
         Dim oHelper As New WindowInteropHelper(oknoRobo)

@@ -181,7 +181,7 @@ Public Class ThisRule_SaveCopyWithDrawing
                 Dim originalDrawingPath As String = FindDrawingReferencingModel(originalFile, workspacePath, originalBaseName)
 
                 If Not String.IsNullOrWhiteSpace(originalDrawingPath) AndAlso System.IO.File.Exists(originalDrawingPath) Then
-                    Dim drawingWorkspacePath As String = System.IO.Path.Combine(workspacePath, LorbetorFolders.DrawingsName)
+                    Dim drawingWorkspacePath As String = System.IO.Path.Combine(workspacePath, RoboFolders.DrawingsName)
                     If Not System.IO.Directory.Exists(drawingWorkspacePath) Then
                         System.IO.Directory.CreateDirectory(drawingWorkspacePath)
                     End If
@@ -204,7 +204,7 @@ Public Class ThisRule_SaveCopyWithDrawing
                         If drawingUpdated Then
                             Dim drawingProps = copyDrawDoc.PropertySets("Inventor User Defined Properties")
                             PropertyHelper.UstawPropertyBezpiecznie(drawingProps, "NAZWA", copyBaseNoExt)
-                            LorbetorSaveProxy.SaveOnly(copyDrawDoc)
+                            RoboSaveProxy.SaveOnly(copyDrawDoc)
                         End If
 
                     Finally
@@ -481,7 +481,7 @@ Public Class ThisRule_SaveCopyWithDrawing
         Return replacedAny
     End Function
 
-    Private Function GetOpenDocumentByFullPath(fullPath As String) As Document
+    Friend Function GetOpenDocumentByFullPath(fullPath As String) As Document
         If String.IsNullOrWhiteSpace(fullPath) Then Return Nothing
 
         Try
@@ -504,7 +504,7 @@ Public Class ThisRule_SaveCopyWithDrawing
     ''' Compares full paths, ignoring case and trailing separators. If GetFullPath throws, it falls
     ''' back to comparing the raw strings.
     ''' </summary>
-    Private Shared Function SamePath(path1 As String, path2 As String) As Boolean
+    Friend Shared Function SamePath(path1 As String, path2 As String) As Boolean
         If String.IsNullOrWhiteSpace(path1) OrElse String.IsNullOrWhiteSpace(path2) Then Return False
 
         Try

@@ -140,7 +140,7 @@ Public NotInheritable Class WorkspaceUsageManager
         If Not Directory.Exists(LockDir) Then Return False
 
         ' Patrzymy tylko na locki tej samej ścieżki – niezależnie od PID
-        For Each lock In Directory.GetFiles(LockDir, "*_" & key & ".lock")
+        For Each lock As String In Directory.GetFiles(LockDir, "*_" & key & ".lock")
             Dim fileName = Path.GetFileNameWithoutExtension(lock) ' "{pid}_{key}"
             Dim underscore = fileName.IndexOf("_"c)
             ' No underscore, or one at index 0, means there is no PID prefix. Such files are
@@ -189,7 +189,7 @@ Public NotInheritable Class WorkspaceUsageManager
         ' Inventor process, whatever its workspace.
         If Not Directory.Exists(LockDir) Then Return
 
-        For Each lock In Directory.GetFiles(LockDir, "*.lock")
+        For Each lock As String In Directory.GetFiles(LockDir, "*.lock")
             Dim fileName = Path.GetFileNameWithoutExtension(lock) ' "{pid}_{key}"
             Dim underscore = fileName.IndexOf("_"c)
             If underscore <= 0 Then

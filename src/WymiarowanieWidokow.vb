@@ -49,9 +49,9 @@ Public Class WymiarowanieWidokow
         End If
 
         ' Bend notes are added before the bend dimensions on the flat pattern.
-        RoboSheetMetalDimensionHelper.AddBendNotesToDrawing(oDrawingDoc)
+        LorbetorSheetMetalDimensionHelper.AddBendNotesToDrawing(oDrawingDoc)
 
-        RoboSheetMetalDimensionHelper.WymiarujGieciaNaRozwinieciu(_inventor, oSheet, tg, menadzerWidokow)
+        LorbetorSheetMetalDimensionHelper.WymiarujGieciaNaRozwinieciu(_inventor, oSheet, tg, menadzerWidokow)
     End Sub
 
     Public Shared Sub WymiarujBlachaZgieta(oSheet As Inventor.Sheet, oDrawingDoc As Inventor.DrawingDocument, menadzerWidokow As UtworzWidoki, tg As Inventor.TransientGeometry)
@@ -67,7 +67,7 @@ Public Class WymiarowanieWidokow
         Dim centerLinesAdder = New ThisRule_ROBOCENTERLINE(_inventor)
         centerLinesAdder.ApplyToDocument(oDrawingDoc, False)
 
-        Dim sideOrdinateSets As Dictionary(Of String, RoboSideOrdinateSetPair)
+        Dim sideOrdinateSets As Dictionary(Of String, LorbetorSideOrdinateSetPair)
 
         ' Section failures are swallowed so the side-hole, radius and chamfer steps still run.
         Try
@@ -81,7 +81,7 @@ Public Class WymiarowanieWidokow
         ' Case-insensitive by view name. It is filled by the side-hole step and then read by the
         ' cutout step, so the cutout ordinates can join the sets for the same view. Keep that call
         ' order.
-        sideOrdinateSets = New Dictionary(Of String, RoboSideOrdinateSetPair)(StringComparer.OrdinalIgnoreCase)
+        sideOrdinateSets = New Dictionary(Of String, LorbetorSideOrdinateSetPair)(StringComparer.OrdinalIgnoreCase)
 
         RoboSideHoleDimensionHelper.WymiarowanieOtwNaRzutachBocznych(_inventor, oSheet, menadzerWidokow.ListaWidokow, menadzerSiatki.SkalaDouble, False, tg, sideOrdinateSets)
         RoboSideHoleDimensionHelper.OpisywanieOtwNaRzutachBocznych(_inventor, oSheet, menadzerSiatki.SkalaDouble, tg)
@@ -112,7 +112,7 @@ Public Class WymiarowanieWidokow
             WymiarujFazyNaWidokachZwyklejCzesci(oSheet, menadzerWidokow, pominWidokGlownyFaz)
         End If
 
-        RoboThreadSleeveInfoHelper.InformacjaOTulejachGwintowanych(oDrawingDoc)
+        LorbetorThreadSleeveInfoHelper.InformacjaOTulejachGwintowanych(oDrawingDoc)
 
 
     End Sub
@@ -159,7 +159,7 @@ Public Class WymiarowanieWidokow
 
         Dim fadd = New ThisRule_ROBOCENTERLINE(_inventor)
         fadd.ApplyToDocument(oDrawingDoc, False)
-        RoboThreadSleeveInfoHelper.InformacjaOTulejachGwintowanych(oDrawingDoc)
+        LorbetorThreadSleeveInfoHelper.InformacjaOTulejachGwintowanych(oDrawingDoc)
 
 
     End Sub
@@ -171,7 +171,7 @@ Public Class WymiarowanieWidokow
     ''' </summary>
     Private Shared Sub WymiarujWycieciaNaWidokachBocznych(oSheet As Sheet,
                                                       menadzerWidokow As UtworzWidoki,
-                                                      existingSets As Dictionary(Of String, RoboSideOrdinateSetPair),
+                                                      existingSets As Dictionary(Of String, LorbetorSideOrdinateSetPair),
                                                       Optional analiza As AnalizaTabeliIRzutow = Nothing,
                                                       Optional clearDimensionLog As Boolean = True)
         Try
@@ -226,7 +226,7 @@ Public Class WymiarowanieWidokow
                     If Not menadzerWidokow.ListaWidokow.Any(Function(name) String.Equals(name, view.Name, StringComparison.OrdinalIgnoreCase)) Then Continue For
                 End If
 
-                Dim visibleKeys As HashSet(Of String) = RoboCutoutViewCoverageHelper.PobierzKluczeCutoutowWidoczneWWidoku(view, cutouts, 7, True)
+                Dim visibleKeys As HashSet(Of String) = LorbetorCutoutViewCoverageHelper.PobierzKluczeCutoutowWidoczneWWidoku(view, cutouts, 7, True)
 
                 If visibleKeys Is Nothing OrElse visibleKeys.Count = 0 Then
                     If RoboLog.ENABLE_CUTOUT_DIMENSION_LOG Then
@@ -250,7 +250,7 @@ Public Class WymiarowanieWidokow
                 ' Sets from the side-hole step are reused when present. Missing ones are left
                 ' Nothing, and CreateOrdinateSetsWhenMissing lets the helper build them.
                 If existingSets IsNot Nothing AndAlso existingSets.ContainsKey(view.Name) Then
-                    Dim pair As RoboSideOrdinateSetPair = existingSets(view.Name)
+                    Dim pair As LorbetorSideOrdinateSetPair = existingSets(view.Name)
                     If pair IsNot Nothing Then
                         oORDset = pair.HorizontalSet
                         oOrdVERTset = pair.VerticalSet

@@ -130,9 +130,9 @@ Namespace My
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("TRUE")>  _
-        Public Property EnableQuantityBOM() As String
+        Public Property EnableQuantityBOM() As Boolean
             Get
-                Return CType(Me("EnableQuantityBOM"),String)
+                Return CType(Me("EnableQuantityBOM"),Boolean)
             End Get
             Set
                 Me("EnableQuantityBOM") = value

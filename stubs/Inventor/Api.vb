@@ -16,22 +16,6 @@ Namespace Inventor
                 SetValue("ActiveColorScheme", value)
             End Set
         End Property
-        Public Overridable Property ActiveDocument As Object
-            Get
-                Return GetValue("ActiveDocument")
-            End Get
-            Set(value As Object)
-                SetValue("ActiveDocument", value)
-            End Set
-        End Property
-        Public Overridable Property ActiveEditDocument As Object
-            Get
-                Return GetValue("ActiveEditDocument")
-            End Get
-            Set(value As Object)
-                SetValue("ActiveEditDocument", value)
-            End Set
-        End Property
         Public Overridable Property ActiveEditObject As Object
             Get
                 Return GetValue("ActiveEditObject")
@@ -48,39 +32,15 @@ Namespace Inventor
                 SetValue("ActiveView", value)
             End Set
         End Property
-        Public Overridable Property ApplicationAddIns As Object
-            Get
-                Return GetValue("ApplicationAddIns")
-            End Get
-            Set(value As Object)
-                SetValue("ApplicationAddIns", value)
-            End Set
-        End Property
         Public Overridable Function AssetLibraries(ParamArray args As Object()) As Object
             Return Invoke("AssetLibraries", args)
         End Function
         Public Overridable Function ColorSchemes(ParamArray args As Object()) As Object
             Return Invoke("ColorSchemes", args)
         End Function
-        Public Overridable Property CommandManager As Object
-            Get
-                Return GetValue("CommandManager")
-            End Get
-            Set(value As Object)
-                SetValue("CommandManager", value)
-            End Set
-        End Property
-        Public Overridable Function CreateFileDialog(ParamArray args As Object()) As Object
-            Return Invoke("CreateFileDialog", args)
-        End Function
-        Public Overridable Property DesignProjectManager As Object
-            Get
-                Return GetValue("DesignProjectManager")
-            End Get
-            Set(value As Object)
-                SetValue("DesignProjectManager", value)
-            End Set
-        End Property
+        Public Overridable Sub CreateFileDialog(ByRef dialog As FileDialog)
+            dialog = If(TryCast(GetValue("FileDialog"), FileDialog), New FileDialog())
+        End Sub
         Public Overridable Property DisplayAlerts As Object
             Get
                 Return GetValue("DisplayAlerts")
@@ -97,17 +57,6 @@ Namespace Inventor
                 SetValue("DisplayOptions", value)
             End Set
         End Property
-        Public Overridable Function Documents(ParamArray args As Object()) As Object
-            Return Invoke("Documents", args)
-        End Function
-        Public Overridable Property FileOptions As Object
-            Get
-                Return GetValue("FileOptions")
-            End Get
-            Set(value As Object)
-                SetValue("FileOptions", value)
-            End Set
-        End Property
         Public Overridable Property Hwnd As Object
             Get
                 Return GetValue("Hwnd")
@@ -116,47 +65,16 @@ Namespace Inventor
                 SetValue("Hwnd", value)
             End Set
         End Property
-        Public Overridable Property MainFrameHWND As Object
-            Get
-                Return GetValue("MainFrameHWND")
-            End Get
-            Set(value As Object)
-                SetValue("MainFrameHWND", value)
-            End Set
-        End Property
         Public Overridable Function Quit(ParamArray args As Object()) As Object
             Return Invoke("Quit", args)
         End Function
-        Public Overridable Property ScreenUpdating As Object
+        Public Overridable Property SoftwareVersion As SoftwareVersion
             Get
-                Return GetValue("ScreenUpdating")
-            End Get
-            Set(value As Object)
-                SetValue("ScreenUpdating", value)
-            End Set
-        End Property
-        Public Overridable Property SilentOperation As Object
-            Get
-                Return GetValue("SilentOperation")
-            End Get
-            Set(value As Object)
-                SetValue("SilentOperation", value)
-            End Set
-        End Property
-        Public Overridable Property SoftwareVersion As Object
-            Get
+                If Not HasValue("SoftwareVersion") Then SetValue("SoftwareVersion", New SoftwareVersion())
                 Return GetValue("SoftwareVersion")
             End Get
-            Set(value As Object)
+            Set(value As SoftwareVersion)
                 SetValue("SoftwareVersion", value)
-            End Set
-        End Property
-        Public Overridable Property StatusBarText As Object
-            Get
-                Return GetValue("StatusBarText")
-            End Get
-            Set(value As Object)
-                SetValue("StatusBarText", value)
             End Set
         End Property
         Public Overridable Property TransactionManager As Object
@@ -173,30 +91,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("TransientBRep", value)
-            End Set
-        End Property
-        Public Overridable Property TransientGeometry As Object
-            Get
-                Return GetValue("TransientGeometry")
-            End Get
-            Set(value As Object)
-                SetValue("TransientGeometry", value)
-            End Set
-        End Property
-        Public Overridable Property TransientObjects As Object
-            Get
-                Return GetValue("TransientObjects")
-            End Get
-            Set(value As Object)
-                SetValue("TransientObjects", value)
-            End Set
-        End Property
-        Public Overridable Property UserInterfaceManager As Object
-            Get
-                Return GetValue("UserInterfaceManager")
-            End Get
-            Set(value As Object)
-                SetValue("UserInterfaceManager", value)
             End Set
         End Property
         Public Overridable Property Visible As Object
@@ -219,12 +113,6 @@ Namespace Inventor
 
     Partial Public Class ApplicationAddIn
         Inherits StubObject
-        Public Overridable Function Activate(ParamArray args As Object()) As Object
-            Return Invoke("Activate", args)
-        End Function
-        Public Overridable Function SaveCopyAs(ParamArray args As Object()) As Object
-            Return Invoke("SaveCopyAs", args)
-        End Function
         Public Overridable Property automation As Object
             Get
                 Return GetValue("automation")
@@ -267,14 +155,19 @@ Namespace Inventor
 
     Partial Public Class Arc3d
         Inherits StubObject
-        Public Overridable Function Center(ParamArray args As Object()) As Object
-            Return Invoke("Center", args)
-        End Function
-        Public Overridable Property EndPoint As Object
+        Public Overridable Property Center As Point
+            Get
+                Return GetValue("Center")
+            End Get
+            Set(value As Point)
+                SetValue("Center", value)
+            End Set
+        End Property
+        Public Overridable Property EndPoint As Point
             Get
                 Return GetValue("EndPoint")
             End Get
-            Set(value As Object)
+            Set(value As Point)
                 SetValue("EndPoint", value)
             End Set
         End Property
@@ -286,14 +179,19 @@ Namespace Inventor
                 SetValue("Normal", value)
             End Set
         End Property
-        Public Overridable Function Radius(ParamArray args As Object()) As Object
-            Return Invoke("Radius", args)
-        End Function
-        Public Overridable Property StartPoint As Object
+        Public Overridable Property Radius As Double
+            Get
+                Return GetValue("Radius")
+            End Get
+            Set(value As Double)
+                SetValue("Radius", value)
+            End Set
+        End Property
+        Public Overridable Property StartPoint As Point
             Get
                 Return GetValue("StartPoint")
             End Get
-            Set(value As Object)
+            Set(value As Point)
                 SetValue("StartPoint", value)
             End Set
         End Property
@@ -301,102 +199,34 @@ Namespace Inventor
 
     Partial Public Class AssemblyComponentDefinition
         Inherits ComponentDefinition
+        Public Overridable Property ClientGraphicsCollection As Object
+            Get
+                Return GetValue("ClientGraphicsCollection")
+            End Get
+            Set(value As Object)
+                SetValue("ClientGraphicsCollection", value)
+            End Set
+        End Property
         Public Overridable Function AnalyzeInterference(ParamArray args As Object()) As Object
             Return Invoke("AnalyzeInterference", args)
         End Function
-        Public Overridable Property BOMStructure As Object
-            Get
-                Return GetValue("BOMStructure")
-            End Get
-            Set(value As Object)
-                SetValue("BOMStructure", value)
-            End Set
-        End Property
-        Public Overridable Property Constraints As Object
-            Get
-                Return GetValue("Constraints")
-            End Get
-            Set(value As Object)
-                SetValue("Constraints", value)
-            End Set
-        End Property
-        Public Overridable Property Document As Object
-            Get
-                Return GetValue("Document")
-            End Get
-            Set(value As Object)
-                SetValue("Document", value)
-            End Set
-        End Property
         Public Overridable Function FindUsingRay(ParamArray args As Object()) As Object
             Return Invoke("FindUsingRay", args)
-        End Function
-        Public Overridable Function Occurrences(ParamArray args As Object()) As Object
-            Return Invoke("Occurrences", args)
         End Function
     End Class
 
     Partial Public Class AssemblyConstraint
         Inherits StubObject
-        Public Overridable Property Name As Object
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(value As Object)
-                SetValue("Name", value)
-            End Set
-        End Property
-        Public Overridable Property Suppressed As Object
-            Get
-                Return GetValue("Suppressed")
-            End Get
-            Set(value As Object)
-                SetValue("Suppressed", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class AssemblyDocument
         Inherits Document
-        Public Overridable Function Activate(ParamArray args As Object()) As Object
-            Return Invoke("Activate", args)
-        End Function
-        Public Overridable Function AllReferencedDocuments(ParamArray args As Object()) As Object
-            Return Invoke("AllReferencedDocuments", args)
-        End Function
         Public Overridable Property BrowserPanes As Object
             Get
                 Return GetValue("BrowserPanes")
             End Get
             Set(value As Object)
                 SetValue("BrowserPanes", value)
-            End Set
-        End Property
-        Public Overridable Function Close(ParamArray args As Object()) As Object
-            Return Invoke("Close", args)
-        End Function
-        Public Overridable Property ComponentDefinition As Object
-            Get
-                Return GetValue("ComponentDefinition")
-            End Get
-            Set(value As Object)
-                SetValue("ComponentDefinition", value)
-            End Set
-        End Property
-        Public Overridable Property DisplayName As Object
-            Get
-                Return GetValue("DisplayName")
-            End Get
-            Set(value As Object)
-                SetValue("DisplayName", value)
-            End Set
-        End Property
-        Public Overridable Property FullFileName As Object
-            Get
-                Return GetValue("FullFileName")
-            End Get
-            Set(value As Object)
-                SetValue("FullFileName", value)
             End Set
         End Property
         Public Overridable Property ModelingSettings As Object
@@ -407,24 +237,6 @@ Namespace Inventor
                 SetValue("ModelingSettings", value)
             End Set
         End Property
-        Public Overridable Function Rebuild(ParamArray args As Object()) As Object
-            Return Invoke("Rebuild", args)
-        End Function
-        Public Overridable Function Rebuild2(ParamArray args As Object()) As Object
-            Return Invoke("Rebuild2", args)
-        End Function
-        Public Overridable Function Save(ParamArray args As Object()) As Object
-            Return Invoke("Save", args)
-        End Function
-        Public Overridable Function Save2(ParamArray args As Object()) As Object
-            Return Invoke("Save2", args)
-        End Function
-        Public Overridable Function Update(ParamArray args As Object()) As Object
-            Return Invoke("Update", args)
-        End Function
-        Public Overridable Function Update2(ParamArray args As Object()) As Object
-            Return Invoke("Update2", args)
-        End Function
     End Class
 
     Partial Public Class Asset
@@ -501,25 +313,10 @@ Namespace Inventor
 
     Partial Public Class AttributeSet
         Inherits StubObject
-        Public Overridable Function Add(ParamArray args As Object()) As Object
-            Return Invoke("Add", args)
-        End Function
-        Public Overridable Function Item(ParamArray args As Object()) As Object
-            Return Invoke("Item", args)
-        End Function
-        Public Overridable Function NameIsUsed(ParamArray args As Object()) As Object
-            Return Invoke("NameIsUsed", args)
-        End Function
     End Class
 
     Partial Public Class AttributeSets
         Inherits StubCollection
-        Public Overridable Function Add(ParamArray args As Object()) As Object
-            Return Invoke("Add", args)
-        End Function
-        Public Overridable Function NameIsUsed(ParamArray args As Object()) As Object
-            Return Invoke("NameIsUsed", args)
-        End Function
     End Class
 
     Partial Public Class AutomatedCenterlineSettings
@@ -624,59 +421,10 @@ Namespace Inventor
 
     Partial Public Class BOM
         Inherits StubObject
-        Public Overridable Function BOMViews(ParamArray args As Object()) As Object
-            Return Invoke("BOMViews", args)
-        End Function
-        Public Overridable Function ExportBOMCustomization(ParamArray args As Object()) As Object
-            Return Invoke("ExportBOMCustomization", args)
-        End Function
-        Public Overridable Function ImportBOMCustomization(ParamArray args As Object()) As Object
-            Return Invoke("ImportBOMCustomization", args)
-        End Function
-        Public Overridable Property PartsOnlyViewEnabled As Object
-            Get
-                Return GetValue("PartsOnlyViewEnabled")
-            End Get
-            Set(value As Object)
-                SetValue("PartsOnlyViewEnabled", value)
-            End Set
-        End Property
-        Public Overridable Property StructuredViewEnabled As Object
-            Get
-                Return GetValue("StructuredViewEnabled")
-            End Get
-            Set(value As Object)
-                SetValue("StructuredViewEnabled", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class BOMRow
         Inherits StubObject
-        Public Overridable Property BOMStructure As Object
-            Get
-                Return GetValue("BOMStructure")
-            End Get
-            Set(value As Object)
-                SetValue("BOMStructure", value)
-            End Set
-        End Property
-        Public Overridable Property ItemQuantity As Object
-            Get
-                Return GetValue("ItemQuantity")
-            End Get
-            Set(value As Object)
-                SetValue("ItemQuantity", value)
-            End Set
-        End Property
-        Public Overridable Property TotalQuantity As Object
-            Get
-                Return GetValue("TotalQuantity")
-            End Get
-            Set(value As Object)
-                SetValue("TotalQuantity", value)
-            End Set
-        End Property
     End Class
 
     Public Enum BOMStructureEnum
@@ -692,23 +440,10 @@ Namespace Inventor
 
     Partial Public Class BOMView
         Inherits StubObject
-        Public Overridable Function BOMRows(ParamArray args As Object()) As Object
-            Return Invoke("BOMRows", args)
-        End Function
-        Public Overridable Function Export(ParamArray args As Object()) As Object
-            Return Invoke("Export", args)
-        End Function
-        Public Overridable Property ViewType As Object
-            Get
-                Return GetValue("ViewType")
-            End Get
-            Set(value As Object)
-                SetValue("ViewType", value)
-            End Set
-        End Property
     End Class
 
     Public Enum BOMViewTypeEnum
+        kModelDataBOMViewType = 0
         kPartsOnlyBOMViewType = 1
         kStructuredBOMViewType = 2
     End Enum
@@ -812,45 +547,10 @@ Namespace Inventor
 
     Partial Public Class Box
         Inherits StubObject
-        Public Overridable Function Extend(ParamArray args As Object()) As Object
-            Return Invoke("Extend", args)
-        End Function
-        Public Overridable Property MaxPoint As Object
-            Get
-                Return GetValue("MaxPoint")
-            End Get
-            Set(value As Object)
-                SetValue("MaxPoint", value)
-            End Set
-        End Property
-        Public Overridable Property MinPoint As Object
-            Get
-                Return GetValue("MinPoint")
-            End Get
-            Set(value As Object)
-                SetValue("MinPoint", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class Box2d
         Inherits StubObject
-        Public Overridable Property MaxPoint As Object
-            Get
-                Return GetValue("MaxPoint")
-            End Get
-            Set(value As Object)
-                SetValue("MaxPoint", value)
-            End Set
-        End Property
-        Public Overridable Property MinPoint As Object
-            Get
-                Return GetValue("MinPoint")
-            End Get
-            Set(value As Object)
-                SetValue("MinPoint", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class BrowserFolder
@@ -912,53 +612,19 @@ Namespace Inventor
 
     Partial Public Class ButtonDefinition
         Inherits ControlDefinition
-        Public Overridable Property InternalName As Object
-            Get
-                Return GetValue("InternalName")
-            End Get
-            Set(value As Object)
-                SetValue("InternalName", value)
-            End Set
-        End Property
-        Public Overridable Property LargeIcon As Object
-            Get
-                Return GetValue("LargeIcon")
-            End Get
-            Set(value As Object)
-                SetValue("LargeIcon", value)
-            End Set
-        End Property
-        Public Event OnExecute As EventHandler
-        Public Overridable Property Pressed As Object
-            Get
-                Return GetValue("Pressed")
-            End Get
-            Set(value As Object)
-                SetValue("Pressed", value)
-            End Set
-        End Property
-        Public Overridable Property StandardIcon As Object
-            Get
-                Return GetValue("StandardIcon")
-            End Get
-            Set(value As Object)
-                SetValue("StandardIcon", value)
-            End Set
-        End Property
     End Class
 
-    Public Delegate Sub ButtonDefinitionSink_OnExecuteEventHandler()
 
     Partial Public Class Camera
         Inherits StubObject
         Public Overridable Function Apply(ParamArray args As Object()) As Object
             Return Invoke("Apply", args)
         End Function
-        Public Overridable Property Eye As Object
+        Public Overridable Property Eye As Point
             Get
                 Return GetValue("Eye")
             End Get
-            Set(value As Object)
+            Set(value As Point)
                 SetValue("Eye", value)
             End Set
         End Property
@@ -971,11 +637,11 @@ Namespace Inventor
         Public Overridable Function SetExtents(ParamArray args As Object()) As Object
             Return Invoke("SetExtents", args)
         End Function
-        Public Overridable Property Target As Object
+        Public Overridable Property Target As Point
             Get
                 Return GetValue("Target")
             End Get
-            Set(value As Object)
+            Set(value As Point)
                 SetValue("Target", value)
             End Set
         End Property
@@ -1190,26 +856,11 @@ Namespace Inventor
 
     Partial Public Class CommandControl
         Inherits StubObject
-        Public Overridable Property InternalName As Object
-            Get
-                Return GetValue("InternalName")
-            End Get
-            Set(value As Object)
-                SetValue("InternalName", value)
-            End Set
-        End Property
-        Public Overridable Property Visible As Object
-            Get
-                Return GetValue("Visible")
-            End Get
-            Set(value As Object)
-                SetValue("Visible", value)
-            End Set
-        End Property
     End Class
 
     Public Enum CommandTypesEnum
         kUnknownPlaceholder = 0
+        kNonShapeEditCmdType = 1
     End Enum
 
     Partial Public Class ComponentDefinition
@@ -1223,15 +874,6 @@ Namespace Inventor
         Public Overridable Function UserCoordinateSystems(ParamArray args As Object()) As Object
             Return Invoke("UserCoordinateSystems", args)
         End Function
-        Public Overridable Function WorkAxes(ParamArray args As Object()) As Object
-            Return Invoke("WorkAxes", args)
-        End Function
-        Public Overridable Function WorkPlanes(ParamArray args As Object()) As Object
-            Return Invoke("WorkPlanes", args)
-        End Function
-        Public Overridable Function WorkPoints(ParamArray args As Object()) As Object
-            Return Invoke("WorkPoints", args)
-        End Function
     End Class
 
     Partial Public Class ComponentOccurrence
@@ -1244,33 +886,9 @@ Namespace Inventor
                 SetValue("Adaptive", value)
             End Set
         End Property
-        Public Overridable Property BOMStructure As Object
-            Get
-                Return GetValue("BOMStructure")
-            End Get
-            Set(value As Object)
-                SetValue("BOMStructure", value)
-            End Set
-        End Property
         Public Overridable Function CreateGeometryProxy(ParamArray args As Object()) As Object
             Return Invoke("CreateGeometryProxy", args)
         End Function
-        Public Overridable Property Definition As Object
-            Get
-                Return GetValue("Definition")
-            End Get
-            Set(value As Object)
-                SetValue("Definition", value)
-            End Set
-        End Property
-        Public Overridable Property Name As Object
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(value As Object)
-                SetValue("Name", value)
-            End Set
-        End Property
         Public Overridable Property OccurrencePath As Object
             Get
                 Return GetValue("OccurrencePath")
@@ -1303,41 +921,6 @@ Namespace Inventor
                 SetValue("RangeBox", value)
             End Set
         End Property
-        Public Overridable Property ReferencedDocumentDescriptor As Object
-            Get
-                Return GetValue("ReferencedDocumentDescriptor")
-            End Get
-            Set(value As Object)
-                SetValue("ReferencedDocumentDescriptor", value)
-            End Set
-        End Property
-        Public Overridable Function Replace(ParamArray args As Object()) As Object
-            Return Invoke("Replace", args)
-        End Function
-        Public Overridable Property Suppressed As Object
-            Get
-                Return GetValue("Suppressed")
-            End Get
-            Set(value As Object)
-                SetValue("Suppressed", value)
-            End Set
-        End Property
-        Public Overridable Property Transformation As Object
-            Get
-                Return GetValue("Transformation")
-            End Get
-            Set(value As Object)
-                SetValue("Transformation", value)
-            End Set
-        End Property
-        Public Overridable Property Visible As Object
-            Get
-                Return GetValue("Visible")
-            End Get
-            Set(value As Object)
-                SetValue("Visible", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class ComponentOccurrences
@@ -1358,19 +941,19 @@ Namespace Inventor
 
     Partial Public Class Cone
         Inherits StubObject
-        Public Overridable Property AxisVector As Object
+        Public Overridable Property AxisVector As UnitVector
             Get
                 Return GetValue("AxisVector")
             End Get
-            Set(value As Object)
+            Set(value As UnitVector)
                 SetValue("AxisVector", value)
             End Set
         End Property
-        Public Overridable Property BasePoint As Object
+        Public Overridable Property BasePoint As Point
             Get
                 Return GetValue("BasePoint")
             End Get
-            Set(value As Object)
+            Set(value As Point)
                 SetValue("BasePoint", value)
             End Set
         End Property
@@ -1446,17 +1029,6 @@ Namespace Inventor
 
     Partial Public Class ControlDefinition
         Inherits StubObject
-        Public Overridable Property Enabled As Object
-            Get
-                Return GetValue("Enabled")
-            End Get
-            Set(value As Object)
-                SetValue("Enabled", value)
-            End Set
-        End Property
-        Public Overridable Function Execute2(ParamArray args As Object()) As Object
-            Return Invoke("Execute2", args)
-        End Function
     End Class
 
     Partial Public Class Curve2dEvaluator
@@ -1522,27 +1094,27 @@ Namespace Inventor
 
     Partial Public Class Cylinder
         Inherits StubObject
-        Public Overridable Property AxisVector As Object
+        Public Overridable Property AxisVector As UnitVector
             Get
                 Return GetValue("AxisVector")
             End Get
-            Set(value As Object)
+            Set(value As UnitVector)
                 SetValue("AxisVector", value)
             End Set
         End Property
-        Public Overridable Property BasePoint As Object
+        Public Overridable Property BasePoint As Point
             Get
                 Return GetValue("BasePoint")
             End Get
-            Set(value As Object)
+            Set(value As Point)
                 SetValue("BasePoint", value)
             End Set
         End Property
-        Public Overridable Property Radius As Object
+        Public Overridable Property Radius As Double
             Get
                 Return GetValue("Radius")
             End Get
-            Set(value As Object)
+            Set(value As Double)
                 SetValue("Radius", value)
             End Set
         End Property
@@ -1550,14 +1122,6 @@ Namespace Inventor
 
     Partial Public Class DataMedium
         Inherits StubObject
-        Public Overridable Property FileName As Object
-            Get
-                Return GetValue("FileName")
-            End Get
-            Set(value As Object)
-                SetValue("FileName", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class DeleteFaceFeature
@@ -1615,14 +1179,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("ActiveMaterialLibrary", value)
-            End Set
-        End Property
-        Public Overridable Property WorkspacePath As Object
-            Get
-                Return GetValue("WorkspacePath")
-            End Get
-            Set(value As Object)
-                SetValue("WorkspacePath", value)
             End Set
         End Property
     End Class
@@ -1721,93 +1277,9 @@ Namespace Inventor
 
     Partial Public Class Document
         Inherits _Document
-        Public Overridable Function Activate(ParamArray args As Object()) As Object
-            Return Invoke("Activate", args)
-        End Function
-        Public Overridable Function AllReferencedDocuments(ParamArray args As Object()) As Object
-            Return Invoke("AllReferencedDocuments", args)
-        End Function
         Public Overridable Function AppearanceAssets(ParamArray args As Object()) As Object
             Return Invoke("AppearanceAssets", args)
         End Function
-        Public Overridable Property AttributeSets As Object
-            Get
-                Return GetValue("AttributeSets")
-            End Get
-            Set(value As Object)
-                SetValue("AttributeSets", value)
-            End Set
-        End Property
-        Public Overridable Function Close(ParamArray args As Object()) As Object
-            Return Invoke("Close", args)
-        End Function
-        Public Overridable Property ComponentDefinition As Object
-            Get
-                Return GetValue("ComponentDefinition")
-            End Get
-            Set(value As Object)
-                SetValue("ComponentDefinition", value)
-            End Set
-        End Property
-        Public Overridable Function CreateHighlightSet(ParamArray args As Object()) As Object
-            Return Invoke("CreateHighlightSet", args)
-        End Function
-        Public Overridable Property Dirty As Object
-            Get
-                Return GetValue("Dirty")
-            End Get
-            Set(value As Object)
-                SetValue("Dirty", value)
-            End Set
-        End Property
-        Public Overridable Function DisplayName(ParamArray args As Object()) As Object
-            Return Invoke("DisplayName", args)
-        End Function
-        Public Overridable Function DocumentType(ParamArray args As Object()) As Object
-            Return Invoke("DocumentType", args)
-        End Function
-        Public Overridable Function FullFileName(ParamArray args As Object()) As Object
-            Return Invoke("FullFileName", args)
-        End Function
-        Public Overridable Property Open As Object
-            Get
-                Return GetValue("Open")
-            End Get
-            Set(value As Object)
-                SetValue("Open", value)
-            End Set
-        End Property
-        Public Overridable Function PropertySets(ParamArray args As Object()) As Object
-            Return Invoke("PropertySets", args)
-        End Function
-        Public Overridable Function ReleaseReference(ParamArray args As Object()) As Object
-            Return Invoke("ReleaseReference", args)
-        End Function
-        Public Overridable Function Save(ParamArray args As Object()) As Object
-            Return Invoke("Save", args)
-        End Function
-        Public Overridable Function Save2(ParamArray args As Object()) As Object
-            Return Invoke("Save2", args)
-        End Function
-        Public Overridable Function SaveAs(ParamArray args As Object()) As Object
-            Return Invoke("SaveAs", args)
-        End Function
-        Public Overridable Property SelectSet As Object
-            Get
-                Return GetValue("SelectSet")
-            End Get
-            Set(value As Object)
-                SetValue("SelectSet", value)
-            End Set
-        End Property
-        Public Overridable Property SubType As Object
-            Get
-                Return GetValue("SubType")
-            End Get
-            Set(value As Object)
-                SetValue("SubType", value)
-            End Set
-        End Property
         Public Overridable Property UnitsOfMeasure As Object
             Get
                 Return GetValue("UnitsOfMeasure")
@@ -1816,24 +1288,10 @@ Namespace Inventor
                 SetValue("UnitsOfMeasure", value)
             End Set
         End Property
-        Public Overridable Function Update(ParamArray args As Object()) As Object
-            Return Invoke("Update", args)
-        End Function
     End Class
 
     Partial Public Class DocumentDescriptor
         Inherits StubObject
-        Public Overridable Property FullDocumentName As Object
-            Get
-                Return GetValue("FullDocumentName")
-            End Get
-            Set(value As Object)
-                SetValue("FullDocumentName", value)
-            End Set
-        End Property
-        Public Overridable Function ReferencedDocument(ParamArray args As Object()) As Object
-            Return Invoke("ReferencedDocument", args)
-        End Function
         Public Overridable Property ReferencedFileDescriptor As Object
             Get
                 Return GetValue("ReferencedFileDescriptor")
@@ -1845,6 +1303,7 @@ Namespace Inventor
     End Class
 
     Public Enum DocumentTypeEnum
+        kUnknownDocumentObject = 0
         kAssemblyDocumentObject = 1
         kDrawingDocumentObject = 2
         kPartDocumentObject = 3
@@ -1979,6 +1438,14 @@ Namespace Inventor
 
     Partial Public Class DrawingDimension
         Inherits StubObject
+        Public Overridable Property Tolerance As Object
+            Get
+                Return GetValue("Tolerance")
+            End Get
+            Set(value As Object)
+                SetValue("Tolerance", value)
+            End Set
+        End Property
         Public Overridable Function CenterText(ParamArray args As Object()) As Object
             Return Invoke("CenterText", args)
         End Function
@@ -2000,33 +1467,20 @@ Namespace Inventor
         End Property
     End Class
 
+    Partial Public Class DrawingSettings
+        Inherits StubObject
+        Public Overridable Property AutomatedCenterlineSettings As Object
+            Get
+                Return GetValue("AutomatedCenterlineSettings")
+            End Get
+            Set(value As Object)
+                SetValue("AutomatedCenterlineSettings", value)
+            End Set
+        End Property
+    End Class
+
     Partial Public Class DrawingDocument
         Inherits Document
-        Public Overridable Function Activate(ParamArray args As Object()) As Object
-            Return Invoke("Activate", args)
-        End Function
-        Public Overridable Property ActiveSheet As Object
-            Get
-                Return GetValue("ActiveSheet")
-            End Get
-            Set(value As Object)
-                SetValue("ActiveSheet", value)
-            End Set
-        End Property
-        Public Overridable Function Close(ParamArray args As Object()) As Object
-            Return Invoke("Close", args)
-        End Function
-        Public Overridable Function CreateHighlightSet(ParamArray args As Object()) As Object
-            Return Invoke("CreateHighlightSet", args)
-        End Function
-        Public Overridable Property DisplayName As Object
-            Get
-                Return GetValue("DisplayName")
-            End Get
-            Set(value As Object)
-                SetValue("DisplayName", value)
-            End Set
-        End Property
         Public Overridable Property DrawingSettings As Object
             Get
                 Return GetValue("DrawingSettings")
@@ -2043,14 +1497,6 @@ Namespace Inventor
                 SetValue("File", value)
             End Set
         End Property
-        Public Overridable Property FullFileName As Object
-            Get
-                Return GetValue("FullFileName")
-            End Get
-            Set(value As Object)
-                SetValue("FullFileName", value)
-            End Set
-        End Property
         Public Overridable Property Parent As Object
             Get
                 Return GetValue("Parent")
@@ -2059,23 +1505,6 @@ Namespace Inventor
                 SetValue("Parent", value)
             End Set
         End Property
-        Public Overridable Function PropertySets(ParamArray args As Object()) As Object
-            Return Invoke("PropertySets", args)
-        End Function
-        Public Overridable Property SelectSet As Object
-            Get
-                Return GetValue("SelectSet")
-            End Get
-            Set(value As Object)
-                SetValue("SelectSet", value)
-            End Set
-        End Property
-        Public Overridable Function Sheets(ParamArray args As Object()) As Object
-            Return Invoke("Sheets", args)
-        End Function
-        Public Overridable Function SketchedSymbolDefinitions(ParamArray args As Object()) As Object
-            Return Invoke("SketchedSymbolDefinitions", args)
-        End Function
         Public Overridable Property StylesManager As Object
             Get
                 Return GetValue("StylesManager")
@@ -2084,15 +1513,6 @@ Namespace Inventor
                 SetValue("StylesManager", value)
             End Set
         End Property
-        Public Overridable Function TitleBlockDefinitions(ParamArray args As Object()) As Object
-            Return Invoke("TitleBlockDefinitions", args)
-        End Function
-        Public Overridable Function Update(ParamArray args As Object()) As Object
-            Return Invoke("Update", args)
-        End Function
-        Public Overridable Function Update2(ParamArray args As Object()) As Object
-            Return Invoke("Update2", args)
-        End Function
     End Class
 
     Public Enum DrawingEdgeTypeEnum
@@ -2239,21 +1659,15 @@ Namespace Inventor
                 SetValue("Aligned", value)
             End Set
         End Property
-        Public Overridable Property Camera As Object
+        Public Overridable Property Camera As Camera
             Get
                 Return GetValue("Camera")
             End Get
-            Set(value As Object)
+            Set(value As Camera)
                 SetValue("Camera", value)
             End Set
         End Property
-        Public Overridable Function Center(ParamArray args As Object()) As Object
-            Return Invoke("Center", args)
-        End Function
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
-        Public Overridable Function DrawingCurves(ParamArray args As Object()) As Object
+        Public Overridable Function DrawingCurves(ParamArray args As Object()) As DrawingCurvesEnumerator
             Return Invoke("DrawingCurves", args)
         End Function
         Public Overridable Function DrawingViewToSheetSpace(ParamArray args As Object()) As Object
@@ -2267,14 +1681,6 @@ Namespace Inventor
                 SetValue("HasOriginIndicator", value)
             End Set
         End Property
-        Public Overridable Property Height As Object
-            Get
-                Return GetValue("Height")
-            End Get
-            Set(value As Object)
-                SetValue("Height", value)
-            End Set
-        End Property
         Public Overridable Property Label As Object
             Get
                 Return GetValue("Label")
@@ -2283,19 +1689,8 @@ Namespace Inventor
                 SetValue("Label", value)
             End Set
         End Property
-        Public Overridable Property Left As Object
-            Get
-                Return GetValue("Left")
-            End Get
-            Set(value As Object)
-                SetValue("Left", value)
-            End Set
-        End Property
         Public Overridable Function ModelToSheetSpace(ParamArray args As Object()) As Object
             Return Invoke("ModelToSheetSpace", args)
-        End Function
-        Public Overridable Function Name(ParamArray args As Object()) As Object
-            Return Invoke("Name", args)
         End Function
         Public Overridable Property OriginIndicator As Object
             Get
@@ -2303,46 +1698,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("OriginIndicator", value)
-            End Set
-        End Property
-        Public Overridable Property Parent As Object
-            Get
-                Return GetValue("Parent")
-            End Get
-            Set(value As Object)
-                SetValue("Parent", value)
-            End Set
-        End Property
-        Public Overridable Property ParentView As Object
-            Get
-                Return GetValue("ParentView")
-            End Get
-            Set(value As Object)
-                SetValue("ParentView", value)
-            End Set
-        End Property
-        Public Overridable Property Position As Object
-            Get
-                Return GetValue("Position")
-            End Get
-            Set(value As Object)
-                SetValue("Position", value)
-            End Set
-        End Property
-        Public Overridable Property ReferencedDocumentDescriptor As Object
-            Get
-                Return GetValue("ReferencedDocumentDescriptor")
-            End Get
-            Set(value As Object)
-                SetValue("ReferencedDocumentDescriptor", value)
-            End Set
-        End Property
-        Public Overridable Property Scale As Object
-            Get
-                Return GetValue("Scale")
-            End Get
-            Set(value As Object)
-                SetValue("Scale", value)
             End Set
         End Property
         Public Overridable Property ScaleString As Object
@@ -2367,38 +1722,6 @@ Namespace Inventor
         Public Overridable Function Sketches(ParamArray args As Object()) As Object
             Return Invoke("Sketches", args)
         End Function
-        Public Overridable Property Suppressed As Object
-            Get
-                Return GetValue("Suppressed")
-            End Get
-            Set(value As Object)
-                SetValue("Suppressed", value)
-            End Set
-        End Property
-        Public Overridable Property Top As Object
-            Get
-                Return GetValue("Top")
-            End Get
-            Set(value As Object)
-                SetValue("Top", value)
-            End Set
-        End Property
-        Public Overridable Property ViewType As Object
-            Get
-                Return GetValue("ViewType")
-            End Get
-            Set(value As Object)
-                SetValue("ViewType", value)
-            End Set
-        End Property
-        Public Overridable Property Width As Object
-            Get
-                Return GetValue("Width")
-            End Get
-            Set(value As Object)
-                SetValue("Width", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class DrawingViewLabel
@@ -2414,12 +1737,15 @@ Namespace Inventor
     End Class
 
     Public Enum DrawingViewStyleEnum
+        kFromBaseDrawingViewStyle = 32258
         kHiddenLineDrawingViewStyle = 1
         kHiddenLineRemovedDrawingViewStyle = 2
         kShadedDrawingViewStyle = 3
     End Enum
 
     Public Enum DrawingViewTypeEnum
+        kAuxiliaryDrawingViewType = 5
+        kStandardDrawingViewType = 0
         kDetailDrawingViewType = 1
         kProjectedDrawingViewType = 2
         kSectionDrawingViewType = 3
@@ -2443,9 +1769,11 @@ Namespace Inventor
                 SetValue("Evaluator", value)
             End Set
         End Property
-        Public Overridable Function Faces(ParamArray args As Object()) As Object
-            Return Invoke("Faces", args)
-        End Function
+        Public Overridable ReadOnly Property Faces As Faces
+            Get
+                Return DirectCast(GetValue("Faces"), Faces)
+            End Get
+        End Property
         Public Overridable Property Geometry As Object
             Get
                 Return GetValue("Geometry")
@@ -2484,11 +1812,11 @@ Namespace Inventor
                 SetValue("StopVertex", value)
             End Set
         End Property
-        Public Overridable Property TransientKey As Object
+        Public Overridable Property TransientKey As Integer
             Get
-                Return GetValue("TransientKey")
+                Return CInt(If(GetValue("TransientKey"), 0))
             End Get
-            Set(value As Object)
+            Set(value As Integer)
                 SetValue("TransientKey", value)
             End Set
         End Property
@@ -2612,6 +1940,7 @@ Namespace Inventor
     End Class
 
     Public Enum EventTimingEnum
+        kBefore = 0
         kAfter = 1
     End Enum
 
@@ -2712,11 +2041,11 @@ Namespace Inventor
                 SetValue("ThreadInfos", value)
             End Set
         End Property
-        Public Overridable Property TransientKey As Object
+        Public Overridable Property TransientKey As Integer
             Get
-                Return GetValue("TransientKey")
+                Return CInt(If(GetValue("TransientKey"), 0))
             End Get
-            Set(value As Object)
+            Set(value As Integer)
                 SetValue("TransientKey", value)
             End Set
         End Property
@@ -2727,9 +2056,6 @@ Namespace Inventor
 
     Partial Public Class FaceCollection
         Inherits StubCollection
-        Public Overridable Function Add(ParamArray args As Object()) As Object
-            Return Invoke("Add", args)
-        End Function
     End Class
 
     Partial Public Class FaceProxy
@@ -2779,8 +2105,52 @@ Namespace Inventor
 
     Partial Public Class Faces
         Inherits StubCollection
-        Public Overridable Function Cast(ParamArray args As Object()) As Object
-            Return Invoke("Cast", args)
+    End Class
+
+    Partial Public Class FileDialog
+        Inherits StubObject
+        Public Overridable Property CancelError As Object
+            Get
+                Return GetValue("CancelError")
+            End Get
+            Set(value As Object)
+                SetValue("CancelError", value)
+            End Set
+        End Property
+        Public Overridable Property DialogTitle As Object
+            Get
+                Return GetValue("DialogTitle")
+            End Get
+            Set(value As Object)
+                SetValue("DialogTitle", value)
+            End Set
+        End Property
+        Public Overridable Property FileName As Object
+            Get
+                Return GetValue("FileName")
+            End Get
+            Set(value As Object)
+                SetValue("FileName", value)
+            End Set
+        End Property
+        Public Overridable Property Filter As Object
+            Get
+                Return GetValue("Filter")
+            End Get
+            Set(value As Object)
+                SetValue("Filter", value)
+            End Set
+        End Property
+        Public Overridable Property InitialDirectory As Object
+            Get
+                Return GetValue("InitialDirectory")
+            End Get
+            Set(value As Object)
+                SetValue("InitialDirectory", value)
+            End Set
+        End Property
+        Public Overridable Function ShowOpen(ParamArray args As Object()) As Object
+            Return Invoke("ShowOpen", args)
         End Function
     End Class
 
@@ -2887,7 +2257,9 @@ Namespace Inventor
     End Class
 
     Public Enum HandlingCodeEnum
+        kEventNotHandled = 0
         kEventHandled = 1
+        kEventCanceled = 2
     End Enum
 
     Public Enum HealthStatusEnum
@@ -3067,6 +2439,13 @@ Namespace Inventor
         kYLocationHoleProperty = 7
     End Enum
 
+    Partial Public Class HoleTableRows
+        Inherits StubCollection
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+    End Class
+
     Partial Public Class HoleTable
         Inherits StubObject
         Public Overridable Property Application As Object
@@ -3102,9 +2481,14 @@ Namespace Inventor
         Public Overridable Function HoleTableColumns(ParamArray args As Object()) As Object
             Return Invoke("HoleTableColumns", args)
         End Function
-        Public Overridable Function HoleTableRows(ParamArray args As Object()) As Object
-            Return Invoke("HoleTableRows", args)
-        End Function
+        Public Overridable Property HoleTableRows As HoleTableRows
+            Get
+                Return GetValue("HoleTableRows")
+            End Get
+            Set(value As HoleTableRows)
+                SetValue("HoleTableRows", value)
+            End Set
+        End Property
         Public Overridable Property Layer As Object
             Get
                 Return GetValue("Layer")
@@ -3395,44 +2779,6 @@ Namespace Inventor
 
     Partial Public Class InteractionEvents
         Inherits StubObject
-        Public Overridable Property InteractionDisabled As Object
-            Get
-                Return GetValue("InteractionDisabled")
-            End Get
-            Set(value As Object)
-                SetValue("InteractionDisabled", value)
-            End Set
-        End Property
-        Public Overridable Property KeyboardEvents As Object
-            Get
-                Return GetValue("KeyboardEvents")
-            End Get
-            Set(value As Object)
-                SetValue("KeyboardEvents", value)
-            End Set
-        End Property
-        Public Overridable Property SelectEvents As Object
-            Get
-                Return GetValue("SelectEvents")
-            End Get
-            Set(value As Object)
-                SetValue("SelectEvents", value)
-            End Set
-        End Property
-        Public Overridable Function Start(ParamArray args As Object()) As Object
-            Return Invoke("Start", args)
-        End Function
-        Public Overridable Property StatusBarText As Object
-            Get
-                Return GetValue("StatusBarText")
-            End Get
-            Set(value As Object)
-                SetValue("StatusBarText", value)
-            End Set
-        End Property
-        Public Overridable Function [Stop](ParamArray args As Object()) As Object
-            Return Invoke("Stop", args)
-        End Function
     End Class
 
     Partial Public Class InterferenceResult
@@ -3555,22 +2901,6 @@ Namespace Inventor
 
     Partial Public Class LineSegment2d
         Inherits StubObject
-        Public Overridable Property EndPoint As Object
-            Get
-                Return GetValue("EndPoint")
-            End Get
-            Set(value As Object)
-                SetValue("EndPoint", value)
-            End Set
-        End Property
-        Public Overridable Property StartPoint As Object
-            Get
-                Return GetValue("StartPoint")
-            End Get
-            Set(value As Object)
-                SetValue("StartPoint", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class LinearGeneralDimension
@@ -3621,25 +2951,10 @@ Namespace Inventor
 
     Partial Public Class Matrix
         Inherits StubObject
-        Public Overridable Function GetMatrixData(ParamArray args As Object()) As Object
-            Return Invoke("GetMatrixData", args)
-        End Function
-        Public Overridable Function Invert(ParamArray args As Object()) As Object
-            Return Invoke("Invert", args)
-        End Function
-        Public Overridable Function PutMatrixData(ParamArray args As Object()) As Object
-            Return Invoke("PutMatrixData", args)
-        End Function
-        Public Overridable Function SetCoordinateSystem(ParamArray args As Object()) As Object
-            Return Invoke("SetCoordinateSystem", args)
-        End Function
     End Class
 
     Partial Public Class Matrix2d
         Inherits StubObject
-        Public Overridable Function Cell(ParamArray args As Object()) As Object
-            Return Invoke("Cell", args)
-        End Function
     End Class
 
     Partial Public Class MiniToolbar
@@ -3753,12 +3068,6 @@ Namespace Inventor
 
     Partial Public Class NameValueMap
         Inherits StubCollection
-        Public Overridable Function Add(ParamArray args As Object()) As Object
-            Return Invoke("Add", args)
-        End Function
-        Public Overridable Function Value(ParamArray args As Object()) As Object
-            Return Invoke("Value", args)
-        End Function
     End Class
 
     Partial Public Class NonParametricBaseFeature
@@ -3793,9 +3102,6 @@ Namespace Inventor
                 SetValue("IsAssociative", value)
             End Set
         End Property
-        Public Overridable Function Name(ParamArray args As Object()) As Object
-            Return Invoke("Name", args)
-        End Function
         Public Overridable Property Suppressed As Object
             Get
                 Return GetValue("Suppressed")
@@ -3841,12 +3147,6 @@ Namespace Inventor
 
     Partial Public Class ObjectCollection
         Inherits StubCollection
-        Public Overridable Function Add(ParamArray args As Object()) As Object
-            Return Invoke("Add", args)
-        End Function
-        Public Overridable Function Cast(ParamArray args As Object()) As Object
-            Return Invoke("Cast", args)
-        End Function
     End Class
 
     Public Enum ObjectTypeEnum
@@ -3861,6 +3161,7 @@ Namespace Inventor
         kReferenceFeatureObject = 9
         kSketchDrivenPatternFeatureObject = 10
         kThreadFeatureObject = 11
+        kEmbossFeatureObject = 12
     End Enum
 
     Partial Public Class ObjectsEnumerator
@@ -3969,53 +3270,13 @@ Namespace Inventor
 
     Partial Public Class Parameter
         Inherits StubObject
-        Public Overridable Property Expression As Object
-            Get
-                Return GetValue("Expression")
-            End Get
-            Set(value As Object)
-                SetValue("Expression", value)
-            End Set
-        End Property
-        Public Overridable Property ModelValue As Object
-            Get
-                Return GetValue("ModelValue")
-            End Get
-            Set(value As Object)
-                SetValue("ModelValue", value)
-            End Set
-        End Property
         Public Overridable Function Tolerance(ParamArray args As Object()) As Object
             Return Invoke("Tolerance", args)
         End Function
-        Public Overridable Property Value As Object
-            Get
-                Return GetValue("Value")
-            End Get
-            Set(value As Object)
-                SetValue("Value", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class PartComponentDefinition
         Inherits ComponentDefinition
-        Public Overridable Property BOMStructure As Object
-            Get
-                Return GetValue("BOMStructure")
-            End Get
-            Set(value As Object)
-                SetValue("BOMStructure", value)
-            End Set
-        End Property
-        Public Overridable Property Document As Object
-            Get
-                Return GetValue("Document")
-            End Get
-            Set(value As Object)
-                SetValue("Document", value)
-            End Set
-        End Property
         Public Overridable Function Features(ParamArray args As Object()) As Object
             Return Invoke("Features", args)
         End Function
@@ -4025,14 +3286,6 @@ Namespace Inventor
         Public Overridable Function IsContentMember(ParamArray args As Object()) As Object
             Return Invoke("IsContentMember", args)
         End Function
-        Public Overridable Property Parameters As Object
-            Get
-                Return GetValue("Parameters")
-            End Get
-            Set(value As Object)
-                SetValue("Parameters", value)
-            End Set
-        End Property
         Public Overridable Property ReferenceComponents As Object
             Get
                 Return GetValue("ReferenceComponents")
@@ -4050,14 +3303,6 @@ Namespace Inventor
         Public Overridable Function SurfaceBodies(ParamArray args As Object()) As Object
             Return Invoke("SurfaceBodies", args)
         End Function
-        Public Overridable Property WorkPlanes As Object
-            Get
-                Return GetValue("WorkPlanes")
-            End Get
-            Set(value As Object)
-                SetValue("WorkPlanes", value)
-            End Set
-        End Property
         Public Overridable Function WorkSurfaces(ParamArray args As Object()) As Object
             Return Invoke("WorkSurfaces", args)
         End Function
@@ -4065,9 +3310,14 @@ Namespace Inventor
 
     Partial Public Class PartDocument
         Inherits Document
-        Public Overridable Function Activate(ParamArray args As Object()) As Object
-            Return Invoke("Activate", args)
-        End Function
+        Public Overridable Property RequiresUpdate As Boolean
+            Get
+                Return CBool(If(GetValue("RequiresUpdate"), False))
+            End Get
+            Set(value As Boolean)
+                SetValue("RequiresUpdate", value)
+            End Set
+        End Property
         Public Overridable Property ActiveMaterial As Object
             Get
                 Return GetValue("ActiveMaterial")
@@ -4082,36 +3332,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("Assets", value)
-            End Set
-        End Property
-        Public Overridable Function Close(ParamArray args As Object()) As Object
-            Return Invoke("Close", args)
-        End Function
-        Public Overridable Property ComponentDefinition As Object
-            Get
-                Return GetValue("ComponentDefinition")
-            End Get
-            Set(value As Object)
-                SetValue("ComponentDefinition", value)
-            End Set
-        End Property
-        Public Overridable Function CreateHighlightSet(ParamArray args As Object()) As Object
-            Return Invoke("CreateHighlightSet", args)
-        End Function
-        Public Overridable Property DisplayName As Object
-            Get
-                Return GetValue("DisplayName")
-            End Get
-            Set(value As Object)
-                SetValue("DisplayName", value)
-            End Set
-        End Property
-        Public Overridable Property FullFileName As Object
-            Get
-                Return GetValue("FullFileName")
-            End Get
-            Set(value As Object)
-                SetValue("FullFileName", value)
             End Set
         End Property
         Public Overridable Property IsModifiable As Object
@@ -4138,23 +3358,6 @@ Namespace Inventor
                 SetValue("ModelingSettings", value)
             End Set
         End Property
-        Public Overridable Property PropertySets As Object
-            Get
-                Return GetValue("PropertySets")
-            End Get
-            Set(value As Object)
-                SetValue("PropertySets", value)
-            End Set
-        End Property
-        Public Overridable Function Save(ParamArray args As Object()) As Object
-            Return Invoke("Save", args)
-        End Function
-        Public Overridable Function Save2(ParamArray args As Object()) As Object
-            Return Invoke("Save2", args)
-        End Function
-        Public Overridable Function SubType(ParamArray args As Object()) As Object
-            Return Invoke("SubType", args)
-        End Function
         Public Overridable Property UnitsOfMeasure As Object
             Get
                 Return GetValue("UnitsOfMeasure")
@@ -4163,12 +3366,6 @@ Namespace Inventor
                 SetValue("UnitsOfMeasure", value)
             End Set
         End Property
-        Public Overridable Function Update(ParamArray args As Object()) As Object
-            Return Invoke("Update", args)
-        End Function
-        Public Overridable Function Update2(ParamArray args As Object()) As Object
-            Return Invoke("Update2", args)
-        End Function
         Public Overridable Property Views As Object
             Get
                 Return GetValue("Views")
@@ -4335,13 +3532,21 @@ Namespace Inventor
 
     Partial Public Class PartsLists
         Inherits StubCollection
-        Public Overridable Function Add(ParamArray args As Object()) As Object
-            Return Invoke("Add", args)
+        Public Overridable Function Add(ViewOrModel As Object, PlacementPoint As Object, Optional Level As Object = Nothing, Optional NumberingScheme As Object = Nothing, Optional NumberOfSections As Object = Nothing, Optional WrapLeft As Object = Nothing) As Object
+            Return Invoke("Add", New Object() {ViewOrModel, PlacementPoint, Level, NumberingScheme, NumberOfSections, WrapLeft})
         End Function
     End Class
 
     Partial Public Class PlanarSketch
         Inherits Sketch
+        Public Overridable Property SketchArcs As Object
+            Get
+                Return GetValue("SketchArcs")
+            End Get
+            Set(value As Object)
+                SetValue("SketchArcs", value)
+            End Set
+        End Property
         Public Overridable Property Adaptive As Object
             Get
                 Return GetValue("Adaptive")
@@ -4469,72 +3674,10 @@ Namespace Inventor
 
     Partial Public Class Point
         Inherits StubObject
-        Public Overridable Function DistanceTo(ParamArray args As Object()) As Object
-            Return Invoke("DistanceTo", args)
-        End Function
-        Public Overridable Function TransformBy(ParamArray args As Object()) As Object
-            Return Invoke("TransformBy", args)
-        End Function
-        Public Overridable Function TranslateBy(ParamArray args As Object()) As Object
-            Return Invoke("TranslateBy", args)
-        End Function
-        Public Overridable Function VectorTo(ParamArray args As Object()) As Object
-            Return Invoke("VectorTo", args)
-        End Function
-        Public Overridable Property X As Object
-            Get
-                Return GetValue("X")
-            End Get
-            Set(value As Object)
-                SetValue("X", value)
-            End Set
-        End Property
-        Public Overridable Property Y As Object
-            Get
-                Return GetValue("Y")
-            End Get
-            Set(value As Object)
-                SetValue("Y", value)
-            End Set
-        End Property
-        Public Overridable Property Z As Object
-            Get
-                Return GetValue("Z")
-            End Get
-            Set(value As Object)
-                SetValue("Z", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class Point2d
         Inherits StubObject
-        Public Overridable Function Copy(ParamArray args As Object()) As Object
-            Return Invoke("Copy", args)
-        End Function
-        Public Overridable Function DistanceTo(ParamArray args As Object()) As Object
-            Return Invoke("DistanceTo", args)
-        End Function
-        Public Overridable Function IsEqualTo(ParamArray args As Object()) As Object
-            Return Invoke("IsEqualTo", args)
-        End Function
-        Public Overridable Function TransformBy(ParamArray args As Object()) As Object
-            Return Invoke("TransformBy", args)
-        End Function
-        Public Overridable Function VectorTo(ParamArray args As Object()) As Object
-            Return Invoke("VectorTo", args)
-        End Function
-        Public Overridable Function X(ParamArray args As Object()) As Object
-            Return Invoke("X", args)
-        End Function
-        Public Overridable Property Y As Object
-            Get
-                Return GetValue("Y")
-            End Get
-            Set(value As Object)
-                SetValue("Y", value)
-            End Set
-        End Property
     End Class
 
     Public Enum PointIntentEnum
@@ -4546,6 +3689,10 @@ Namespace Inventor
         kEndPointIntent = 6
         kMidPointIntent = 7
         kStartPointIntent = 8
+    End Enum
+
+    Public Enum PrintRangeEnum
+        kPrintAllSheets = 1
     End Enum
 
     Public Enum PrivateEventTypeEnum
@@ -4586,9 +3733,6 @@ Namespace Inventor
 
     Partial Public Class PropertySet
         Inherits StubCollection
-        Public Overridable Function Add(ParamArray args As Object()) As Object
-            Return Invoke("Add", args)
-        End Function
     End Class
 
     Partial Public Class PropertySets
@@ -4670,23 +3814,14 @@ Namespace Inventor
 
     Partial Public Class Ribbon
         Inherits StubObject
-        Public Overridable Function RibbonTabs(ParamArray args As Object()) As Object
-            Return Invoke("RibbonTabs", args)
-        End Function
     End Class
 
     Partial Public Class RibbonPanel
         Inherits StubObject
-        Public Overridable Function CommandControls(ParamArray args As Object()) As Object
-            Return Invoke("CommandControls", args)
-        End Function
     End Class
 
     Partial Public Class RibbonTab
         Inherits StubObject
-        Public Overridable Function RibbonPanels(ParamArray args As Object()) As Object
-            Return Invoke("RibbonPanels", args)
-        End Function
     End Class
 
     Public Enum RowMergeTypeEnum
@@ -4735,13 +3870,7 @@ Namespace Inventor
     End Class
 
     Partial Public Class SelectSet
-        Inherits StubObject
-        Public Overridable Function Clear(ParamArray args As Object()) As Object
-            Return Invoke("Clear", args)
-        End Function
-        Public Overridable Function [Select](ParamArray args As Object()) As Object
-            Return Invoke("Select", args)
-        End Function
+        Inherits StubCollection
     End Class
 
     Public Enum SelectionDeviceEnum
@@ -4762,9 +3891,6 @@ Namespace Inventor
 
     Partial Public Class Sheet
         Inherits StubObject
-        Public Overridable Function AddTitleBlock(ParamArray args As Object()) As Object
-            Return Invoke("AddTitleBlock", args)
-        End Function
         Public Overridable Property Balloons As Object
             Get
                 Return GetValue("Balloons")
@@ -4801,80 +3927,18 @@ Namespace Inventor
                 SetValue("DrawingNotes", value)
             End Set
         End Property
-        Public Overridable Function DrawingViews(ParamArray args As Object()) As Object
-            Return Invoke("DrawingViews", args)
-        End Function
-        Public Overridable Property Height As Object
-            Get
-                Return GetValue("Height")
-            End Get
-            Set(value As Object)
-                SetValue("Height", value)
-            End Set
-        End Property
         Public Overridable Function HoleTables(ParamArray args As Object()) As Object
             Return Invoke("HoleTables", args)
         End Function
-        Public Overridable Property Name As Object
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(value As Object)
-                SetValue("Name", value)
-            End Set
-        End Property
-        Public Overridable Property Orientation As Object
-            Get
-                Return GetValue("Orientation")
-            End Get
-            Set(value As Object)
-                SetValue("Orientation", value)
-            End Set
-        End Property
-        Public Overridable Property Parent As Object
-            Get
-                Return GetValue("Parent")
-            End Get
-            Set(value As Object)
-                SetValue("Parent", value)
-            End Set
-        End Property
         Public Overridable Function PartsLists(ParamArray args As Object()) As Object
             Return Invoke("PartsLists", args)
-        End Function
-        Public Overridable Property Size As Object
-            Get
-                Return GetValue("Size")
-            End Get
-            Set(value As Object)
-                SetValue("Size", value)
-            End Set
-        End Property
-        Public Overridable Function SketchedSymbols(ParamArray args As Object()) As Object
-            Return Invoke("SketchedSymbols", args)
         End Function
         Public Overridable Function Sketches(ParamArray args As Object()) As Object
             Return Invoke("Sketches", args)
         End Function
-        Public Overridable Property TitleBlock As Object
-            Get
-                Return GetValue("TitleBlock")
-            End Get
-            Set(value As Object)
-                SetValue("TitleBlock", value)
-            End Set
-        End Property
         Public Overridable Function Update(ParamArray args As Object()) As Object
             Return Invoke("Update", args)
         End Function
-        Public Overridable Property Width As Object
-            Get
-                Return GetValue("Width")
-            End Get
-            Set(value As Object)
-                SetValue("Width", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class SheetMetalComponentDefinition
@@ -5110,25 +4174,14 @@ Namespace Inventor
 
     Partial Public Class SketchedSymbol
         Inherits StubObject
-        Public Overridable Property Definition As Object
-            Get
-                Return GetValue("Definition")
-            End Get
-            Set(value As Object)
-                SetValue("Definition", value)
-            End Set
-        End Property
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
         Public Overridable Function GetResultText(ParamArray args As Object()) As Object
             Return Invoke("GetResultText", args)
         End Function
-        Public Overridable Property Position As Object
+        Public Overridable Property Position As Point2d
             Get
                 Return GetValue("Position")
             End Get
-            Set(value As Object)
+            Set(value As Point2d)
                 SetValue("Position", value)
             End Set
         End Property
@@ -5140,11 +4193,11 @@ Namespace Inventor
                 SetValue("Rotation", value)
             End Set
         End Property
-        Public Overridable Property Scale As Object
+        Public Overridable Property Scale As Double
             Get
-                Return GetValue("Scale")
+                Return If(GetValue("Scale"), 1.0)
             End Get
-            Set(value As Object)
+            Set(value As Double)
                 SetValue("Scale", value)
             End Set
         End Property
@@ -5152,17 +4205,6 @@ Namespace Inventor
 
     Partial Public Class SketchedSymbolDefinition
         Inherits StubObject
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
-        Public Overridable Property Name As Object
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(value As Object)
-                SetValue("Name", value)
-            End Set
-        End Property
     End Class
 
     Public Enum SolutionNatureEnum
@@ -5175,6 +4217,9 @@ Namespace Inventor
 
     Partial Public Class SurfaceBody
         Inherits StubObject
+        Public Overridable Function IsPointInside(ParamArray args As Object()) As Object
+            Return Invoke("IsPointInside", args)
+        End Function
         Public Overridable Function Edges(ParamArray args As Object()) As Object
             Return Invoke("Edges", args)
         End Function
@@ -5356,24 +4401,22 @@ Namespace Inventor
 
     Partial Public Class TitleBlockDefinition
         Inherits StubObject
-        Public Overridable Function CopyTo(ParamArray args As Object()) As Object
-            Return Invoke("CopyTo", args)
-        End Function
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
-        Public Overridable Property Name As Object
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(value As Object)
-                SetValue("Name", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class Tolerance
         Inherits StubObject
+        Public Overridable Function SetToDefault(ParamArray args As Object()) As Object
+            Return Invoke("SetToDefault", args)
+        End Function
+        Public Overridable Function SetToDeviation(ParamArray args As Object()) As Object
+            Return Invoke("SetToDeviation", args)
+        End Function
+        Public Overridable Function SetToFits(ParamArray args As Object()) As Object
+            Return Invoke("SetToFits", args)
+        End Function
+        Public Overridable Function SetToSymmetric(ParamArray args As Object()) As Object
+            Return Invoke("SetToSymmetric", args)
+        End Function
         Public Overridable Property HoleTolerance As Object
             Get
                 Return GetValue("HoleTolerance")
@@ -5429,35 +4472,35 @@ Namespace Inventor
 
     Partial Public Class Torus
         Inherits StubObject
-        Public Overridable Property AxisVector As Object
+        Public Overridable Property AxisVector As UnitVector
             Get
                 Return GetValue("AxisVector")
             End Get
-            Set(value As Object)
+            Set(value As UnitVector)
                 SetValue("AxisVector", value)
             End Set
         End Property
-        Public Overridable Property CenterPoint As Object
+        Public Overridable Property CenterPoint As Point
             Get
                 Return GetValue("CenterPoint")
             End Get
-            Set(value As Object)
+            Set(value As Point)
                 SetValue("CenterPoint", value)
             End Set
         End Property
-        Public Overridable Property MajorRadius As Object
+        Public Overridable Property MajorRadius As Double
             Get
                 Return GetValue("MajorRadius")
             End Get
-            Set(value As Object)
+            Set(value As Double)
                 SetValue("MajorRadius", value)
             End Set
         End Property
-        Public Overridable Property MinorRadius As Object
+        Public Overridable Property MinorRadius As Double
             Get
                 Return GetValue("MinorRadius")
             End Get
-            Set(value As Object)
+            Set(value As Double)
                 SetValue("MinorRadius", value)
             End Set
         End Property
@@ -5485,62 +4528,18 @@ Namespace Inventor
 
     Partial Public Class TransientGeometry
         Inherits StubObject
-        Public Overridable Function CreateBox(ParamArray args As Object()) As Object
-            Return Invoke("CreateBox", args)
-        End Function
-        Public Overridable Function CreateBox2d(ParamArray args As Object()) As Object
-            Return Invoke("CreateBox2d", args)
-        End Function
-        Public Overridable Function CreateLineSegment2d(ParamArray args As Object()) As Object
-            Return Invoke("CreateLineSegment2d", args)
-        End Function
-        Public Overridable Function CreateMatrix(ParamArray args As Object()) As Object
-            Return Invoke("CreateMatrix", args)
-        End Function
-        Public Overridable Function CreatePoint(ParamArray args As Object()) As Object
-            Return Invoke("CreatePoint", args)
-        End Function
-        Public Overridable Function CreatePoint2d(ParamArray args As Object()) As Object
-            Return Invoke("CreatePoint2d", args)
-        End Function
-        Public Overridable Function CreateUnitVector(ParamArray args As Object()) As Object
-            Return Invoke("CreateUnitVector", args)
-        End Function
-        Public Overridable Function CreateVector(ParamArray args As Object()) As Object
-            Return Invoke("CreateVector", args)
-        End Function
-        Public Overridable Function CreateVector2d(ParamArray args As Object()) As Object
-            Return Invoke("CreateVector2d", args)
-        End Function
     End Class
 
     Partial Public Class TransientObjects
         Inherits StubObject
-        Public Overridable Function CreateObjectCollection(ParamArray args As Object()) As Object
-            Return Invoke("CreateObjectCollection", args)
-        End Function
     End Class
 
     Partial Public Class TranslationContext
         Inherits StubObject
-        Public Overridable Property Type As Object
-            Get
-                Return GetValue("Type")
-            End Get
-            Set(value As Object)
-                SetValue("Type", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class TranslatorAddIn
-        Inherits StubObject
-        Public Overridable Function HasSaveCopyAsOptions(ParamArray args As Object()) As Object
-            Return Invoke("HasSaveCopyAsOptions", args)
-        End Function
-        Public Overridable Function SaveCopyAs(ParamArray args As Object()) As Object
-            Return Invoke("SaveCopyAs", args)
-        End Function
+        Inherits ApplicationAddIn
     End Class
 
     Partial Public Class TwoPointDistanceDimConstraint
@@ -5549,37 +4548,6 @@ Namespace Inventor
 
     Partial Public Class UnitVector
         Inherits StubObject
-        Public Overridable Function AsVector(ParamArray args As Object()) As Object
-            Return Invoke("AsVector", args)
-        End Function
-        Public Overridable Function CrossProduct(ParamArray args As Object()) As Object
-            Return Invoke("CrossProduct", args)
-        End Function
-        Public Overridable Function DotProduct(ParamArray args As Object()) As Object
-            Return Invoke("DotProduct", args)
-        End Function
-        Public Overridable Function IsParallelTo(ParamArray args As Object()) As Object
-            Return Invoke("IsParallelTo", args)
-        End Function
-        Public Overridable Property X As Object
-            Get
-                Return GetValue("X")
-            End Get
-            Set(value As Object)
-                SetValue("X", value)
-            End Set
-        End Property
-        Public Overridable Property Y As Object
-            Get
-                Return GetValue("Y")
-            End Get
-            Set(value As Object)
-                SetValue("Y", value)
-            End Set
-        End Property
-        Public Overridable Function Z(ParamArray args As Object()) As Object
-            Return Invoke("Z", args)
-        End Function
     End Class
 
     Partial Public Class UnitsOfMeasure
@@ -5611,64 +4579,10 @@ Namespace Inventor
 
     Partial Public Class Vector
         Inherits StubObject
-        Public Overridable Function AngleTo(ParamArray args As Object()) As Object
-            Return Invoke("AngleTo", args)
-        End Function
-        Public Overridable Function AsUnitVector(ParamArray args As Object()) As Object
-            Return Invoke("AsUnitVector", args)
-        End Function
-        Public Overridable Function CrossProduct(ParamArray args As Object()) As Object
-            Return Invoke("CrossProduct", args)
-        End Function
-        Public Overridable Function DotProduct(ParamArray args As Object()) As Object
-            Return Invoke("DotProduct", args)
-        End Function
-        Public Overridable Function IsPerpendicularTo(ParamArray args As Object()) As Object
-            Return Invoke("IsPerpendicularTo", args)
-        End Function
-        Public Overridable Property Length As Object
-            Get
-                Return GetValue("Length")
-            End Get
-            Set(value As Object)
-                SetValue("Length", value)
-            End Set
-        End Property
-        Public Overridable Function Normalize(ParamArray args As Object()) As Object
-            Return Invoke("Normalize", args)
-        End Function
-        Public Overridable Function TransformBy(ParamArray args As Object()) As Object
-            Return Invoke("TransformBy", args)
-        End Function
-        Public Overridable Function X(ParamArray args As Object()) As Object
-            Return Invoke("X", args)
-        End Function
-        Public Overridable Function Y(ParamArray args As Object()) As Object
-            Return Invoke("Y", args)
-        End Function
-        Public Overridable Function Z(ParamArray args As Object()) As Object
-            Return Invoke("Z", args)
-        End Function
     End Class
 
     Partial Public Class Vector2d
         Inherits StubObject
-        Public Overridable Property X As Object
-            Get
-                Return GetValue("X")
-            End Get
-            Set(value As Object)
-                SetValue("X", value)
-            End Set
-        End Property
-        Public Overridable Property Y As Object
-            Get
-                Return GetValue("Y")
-            End Get
-            Set(value As Object)
-                SetValue("Y", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class Vertex
@@ -5700,11 +4614,11 @@ Namespace Inventor
         Public Overridable Function Camera(ParamArray args As Object()) As Object
             Return Invoke("Camera", args)
         End Function
-        Public Overridable Property HWND As Object
+        Public Overridable Property HWND As Integer
             Get
                 Return GetValue("HWND")
             End Get
-            Set(value As Object)
+            Set(value As Integer)
                 SetValue("HWND", value)
             End Set
         End Property
@@ -5756,14 +4670,6 @@ Namespace Inventor
                 SetValue("HealthStatus", value)
             End Set
         End Property
-        Public Overridable Property Visible As Object
-            Get
-                Return GetValue("Visible")
-            End Get
-            Set(value As Object)
-                SetValue("Visible", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class WorkPoint
@@ -5779,22 +4685,6 @@ Namespace Inventor
         Public Overridable Function Delete(ParamArray args As Object()) As Object
             Return Invoke("Delete", args)
         End Function
-        Public Overridable Property Name As Object
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(value As Object)
-                SetValue("Name", value)
-            End Set
-        End Property
-        Public Overridable Property Visible As Object
-            Get
-                Return GetValue("Visible")
-            End Get
-            Set(value As Object)
-                SetValue("Visible", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class WorkPointProxy
@@ -5820,4 +4710,133 @@ Namespace Inventor
         Inherits StubObject
     End Class
 
+    Public Enum ContainmentEnum
+        kInsideContainment = 1
+        kOutsideContainment = 2
+        kOnContainment = 3
+    End Enum
+
+    Public Enum ValueTypeEnum
+        kStringType = 1
+    End Enum
+
+    Partial Public Class ExtrudeFeature
+        Inherits PartFeature
+        Public Overridable Property AttributeSets As Object
+            Get
+                Return GetValue("AttributeSets")
+            End Get
+            Set(value As Object)
+                SetValue("AttributeSets", value)
+            End Set
+        End Property
+    End Class
+
+    Public Enum PartFeatureOperationEnum
+        kCutOperation = 1
+    End Enum
+
+
+    ' ROBO CLEANER / ROBO END members (helper cleaner-end).
+    Partial Public Class DesignProjectManager
+        Public Overridable Property DesignProjects As Object
+            Get
+                Return GetValue("DesignProjects")
+            End Get
+            Set(value As Object)
+                SetValue("DesignProjects", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DesignProject
+        Public Overridable Property FullFileName As Object
+            Get
+                Return GetValue("FullFileName")
+            End Get
+            Set(value As Object)
+                SetValue("FullFileName", value)
+            End Set
+        End Property
+        Public Overridable Function Activate(ParamArray args As Object()) As Object
+            Return Invoke("Activate", args)
+        End Function
+    End Class
+
+    Partial Public Class AssemblyDocument
+        Public Overridable Property FilePath As Object
+            Get
+                Return GetValue("FilePath")
+            End Get
+            Set(value As Object)
+                SetValue("FilePath", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Document
+        Public Overridable Property BrowserPanes As Object
+            Get
+                Return GetValue("BrowserPanes")
+            End Get
+            Set(value As Object)
+                SetValue("BrowserPanes", value)
+            End Set
+        End Property
+        Public Overridable Property ReferencedOLEFileDescriptors As Object
+            Get
+                Return GetValue("ReferencedOLEFileDescriptors")
+            End Get
+            Set(value As Object)
+                SetValue("ReferencedOLEFileDescriptors", value)
+            End Set
+        End Property
+        Public Overridable Property InternalName As Object
+            Get
+                Return GetValue("InternalName")
+            End Get
+            Set(value As Object)
+                SetValue("InternalName", value)
+            End Set
+        End Property
+        Public Overridable Property File As Object
+            Get
+                Return GetValue("File")
+            End Get
+            Set(value As Object)
+                SetValue("File", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class AssemblyComponentDefinition
+        Public Overridable Property RepresentationsManager As Object
+            Get
+                Return GetValue("RepresentationsManager")
+            End Get
+            Set(value As Object)
+                SetValue("RepresentationsManager", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Application
+        Public Overridable Property FileManager As Object
+            Get
+                Return GetValue("FileManager")
+            End Get
+            Set(value As Object)
+                SetValue("FileManager", value)
+            End Set
+        End Property
+    End Class
+
+    Public Class SoftwareVersion
+        Public Property DisplayVersion As String = ""
+        Public Property Major As Integer
+    End Class
+
+    Public Enum FileFormatEnum
+        kMicrosoftExcelFormat = 0
+    End Enum
 End Namespace

@@ -21,6 +21,15 @@ Namespace Inventor
         End Sub
     End Class
 
+    Public Delegate Sub UserInputEventsSink_OnTerminateCommandEventHandler(CommandName As String, Context As NameValueMap)
+
+    Partial Public Class UserInputEvents
+        Public Event OnTerminateCommand As UserInputEventsSink_OnTerminateCommandEventHandler
+        Public Sub RaiseTerminateCommand(commandName As String)
+            RaiseEvent OnTerminateCommand(commandName, New NameValueMap())
+        End Sub
+    End Class
+
     Partial Public Class InteractionEvents
         Public Event OnTerminate As InteractionEventsSink_OnTerminateEventHandler
         Public Sub RaiseTerminate()

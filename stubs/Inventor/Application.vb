@@ -1,0 +1,297 @@
+' Stand-in for Autodesk Inventor's API: the application object and what hangs from it (documents,
+' transient objects, the project manager, events, add-ins), written from the add-in's calls.
+' A host or a test makes one with New Application() and hands it to the add-in.
+Imports System.IO
+
+Namespace Inventor
+
+    Partial Public Class Application
+        Public Sub New()
+            Documents = New Documents(Me)
+            TransientGeometry = New TransientGeometry()
+            TransientObjects = New TransientObjects()
+            CommandManager = New CommandManager(Me)
+            UserInterfaceManager = New UserInterfaceManager()
+            DesignProjectManager = New DesignProjectManager()
+            ApplicationEvents = New ApplicationEvents()
+            ApplicationAddIns = New ApplicationAddIns(Me)
+            FileOptions = New FileOptions()
+        End Sub
+
+        Public ReadOnly Property Documents As Documents
+        Public ReadOnly Property TransientGeometry As TransientGeometry
+        Public ReadOnly Property TransientObjects As TransientObjects
+        Public ReadOnly Property CommandManager As CommandManager
+        Public ReadOnly Property UserInterfaceManager As UserInterfaceManager
+        Public ReadOnly Property DesignProjectManager As DesignProjectManager
+        Public ReadOnly Property ApplicationEvents As ApplicationEvents
+        Public ReadOnly Property ApplicationAddIns As ApplicationAddIns
+        Public ReadOnly Property FileOptions As FileOptions
+
+        ' No frame window exists here.
+        Public Property MainFrameHWND As Integer
+        Public Property SilentOperation As Boolean
+        Public Property ScreenUpdating As Boolean = True
+        Public Property StatusBarText As String = ""
+
+        ' The document last added, opened or activated; Nothing once every visible one is closed.
+        Public Property ActiveDocument As Document
+            Get
+                Return _activeDocument
+            End Get
+            Set(value As Document)
+                _activeDocument = value
+                _activeEditDocument = _activeDocument
+            End Set
+        End Property
+        Private _activeDocument As Document
+
+        ' The document being edited in place; the active document unless set otherwise.
+        Public Property ActiveEditDocument As Document
+            Get
+                Return If(_activeEditDocument, _activeDocument)
+            End Get
+            Set(value As Document)
+                _activeEditDocument = value
+            End Set
+        End Property
+        Private _activeEditDocument As Document
+    End Class
+
+    ' The open documents, visible or opened only as references of others.
+    Public Class Documents
+        Inherits StubCollection
+
+        Private ReadOnly _app As Application
+
+        Friend Sub New(app As Application)
+            _app = app
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As Document
+            Get
+                Return DirectCast(MyBase.Item(index), Document)
+            End Get
+        End Property
+
+        ' A new document of the given type; a template path, when it names a stand-in file, gives
+        ' its content. The new document has no file until it is saved.
+        Public Function Add(documentType As DocumentTypeEnum, Optional templateFileName As String = "", Optional createVisible As Boolean = True) As Document
+            Dim doc As Document = Document.Create(documentType)
+            doc.App = _app
+            If Not String.IsNullOrEmpty(templateFileName) AndAlso File.Exists(templateFileName) Then
+                DocumentStore.Load(doc, templateFileName)
+            End If
+            _newCount(documentType) = If(_newCount.ContainsKey(documentType), _newCount(documentType), 0) + 1
+            doc.FullFileName = ""
+            doc.NewName = NewNameStem(documentType) & _newCount(documentType)
+            doc.Dirty = True
+            Register(doc, createVisible)
+            Return doc
+        End Function
+        Private ReadOnly _newCount As New Dictionary(Of DocumentTypeEnum, Integer)
+
+        Private Shared Function NewNameStem(t As DocumentTypeEnum) As String
+            Select Case t
+                Case DocumentTypeEnum.kAssemblyDocumentObject : Return "Assembly"
+                Case DocumentTypeEnum.kDrawingDocumentObject : Return "Drawing"
+                Case Else : Return "Part"
+            End Select
+        End Function
+
+        ' Opens the stand-in's file at the path (or returns the document already open from it).
+        Public Function Open(fullDocumentName As String, Optional openVisible As Boolean = True) As Document
+            Dim doc = FindOpen(fullDocumentName)
+            If doc Is Nothing Then
+                If Not File.Exists(fullDocumentName) Then Throw New FileNotFoundException("File not found: " & fullDocumentName, fullDocumentName)
+                doc = Document.Create(DocumentStore.TypeOfFile(fullDocumentName))
+                doc.App = _app
+                doc.FullFileName = Path.GetFullPath(fullDocumentName)
+                Register(doc, openVisible)
+                DocumentStore.Load(doc, fullDocumentName)
+                doc.Dirty = False
+            ElseIf openVisible AndAlso Not doc.Visible Then
+                doc.Visible = True
+                _app.ActiveDocument = doc
+            ElseIf openVisible Then
+                _app.ActiveDocument = doc
+            End If
+            Return doc
+        End Function
+
+        ' Options are taken as given; the stand-in file holds one representation only.
+        Public Function OpenWithOptions(fullDocumentName As String, options As Object, Optional openVisible As Boolean = True) As Document
+            Return Open(fullDocumentName, openVisible)
+        End Function
+
+        Public Function ItemByName(fullDocumentName As String) As Document
+            Dim doc = FindOpen(fullDocumentName)
+            If doc Is Nothing Then Throw New ArgumentException("No open document " & fullDocumentName)
+            Return doc
+        End Function
+
+        Public ReadOnly Property VisibleDocuments As DocumentsEnumerator
+            Get
+                Return New DocumentsEnumerator(Items.Cast(Of Document)().Where(Function(d) d.Visible))
+            End Get
+        End Property
+
+        ' True closes only the documents no other open document references.
+        Public Sub CloseAll(Optional unreferencedOnly As Boolean = False)
+            For Each doc In Items.Cast(Of Document)().ToList()
+                If unreferencedOnly AndAlso IsReferencedByOther(doc) Then Continue For
+                If Items.Contains(doc) Then doc.Close(True)
+            Next
+        End Sub
+
+        Friend Function FindOpen(fullDocumentName As String) As Document
+            If String.IsNullOrEmpty(fullDocumentName) Then Return Nothing
+            Dim full = Path.GetFullPath(fullDocumentName)
+            Return Items.Cast(Of Document)().FirstOrDefault(Function(d) String.Equals(d.FullFileName, full, StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        ' The open document from the path, or that file opened invisibly; Nothing when there is no such file.
+        Friend Function Reference(fullDocumentName As String) As Document
+            Dim doc = FindOpen(fullDocumentName)
+            If doc IsNot Nothing OrElse Not File.Exists(fullDocumentName) Then Return doc
+            Return Open(fullDocumentName, False)
+        End Function
+
+        Friend Function IsReferencedByOther(doc As Document) As Boolean
+            Return Items.Cast(Of Document)().Any(Function(d) d IsNot doc AndAlso d.ReferencedDocuments.Cast(Of Document)().Contains(doc))
+        End Function
+
+        Private Sub Register(doc As Document, visible As Boolean)
+            doc.Visible = visible
+            Items.Add(doc)
+            If visible Then _app.ActiveDocument = doc
+        End Sub
+
+        Friend Sub Unregister(doc As Document)
+            Items.Remove(doc)
+            If _app.ActiveDocument Is doc Then
+                _app.ActiveDocument = Items.Cast(Of Document)().LastOrDefault(Function(d) d.Visible)
+            End If
+            ' Documents open only as its references go with it.
+            For Each ref In doc.ReferencedDocuments.Cast(Of Document)().ToList()
+                If Not ref.Visible AndAlso Items.Contains(ref) AndAlso Not IsReferencedByOther(ref) Then ref.Close(True)
+            Next
+        End Sub
+    End Class
+
+    Public Class DocumentsEnumerator
+        Inherits StubCollection
+
+        Public Sub New(values As IEnumerable)
+            MyBase.New(values)
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As Document
+            Get
+                Return DirectCast(MyBase.Item(index), Document)
+            End Get
+        End Property
+    End Class
+
+    Public Class FileOptions
+        Inherits StubObject
+        Public Property TemplatesPath As String = ""
+        Public Property SymbolLibraryPath As String = ""
+        Public Property DesignDataPath As String = ""
+    End Class
+
+    Partial Public Class DesignProjectManager
+        Public Sub New()
+            ActiveDesignProject = New DesignProject()
+        End Sub
+
+        Public Property ActiveDesignProject As DesignProject
+
+        ' The file name looked for beside the source document, then in the workspace.
+        Public Function ResolveFile(sourcePath As String, fileName As String) As String
+            Dim candidates As New List(Of String)
+            If Path.IsPathRooted(fileName) Then candidates.Add(fileName)
+            If Not String.IsNullOrEmpty(sourcePath) Then candidates.Add(Path.Combine(Path.GetDirectoryName(sourcePath), fileName))
+            If Not String.IsNullOrEmpty(ActiveDesignProject.WorkspacePath) Then candidates.Add(Path.Combine(ActiveDesignProject.WorkspacePath, fileName))
+            Return candidates.FirstOrDefault(Function(c) File.Exists(c))
+        End Function
+    End Class
+
+    Partial Public Class DesignProject
+        Public Property WorkspacePath As String = ""
+    End Class
+
+    ' Events a host raises (RaiseX) and the add-in handles.
+    Public Delegate Sub ApplicationEventsSink_OnSaveDocumentEventHandler(DocumentObject As _Document, BeforeOrAfter As EventTimingEnum, Context As NameValueMap, ByRef HandlingCode As HandlingCodeEnum)
+    Public Delegate Sub ApplicationEventsSink_OnActivateViewEventHandler(ViewObject As View, BeforeOrAfter As EventTimingEnum, Context As NameValueMap, ByRef HandlingCode As HandlingCodeEnum)
+
+    Partial Public Class ApplicationEvents
+        Public Event OnSaveDocument As ApplicationEventsSink_OnSaveDocumentEventHandler
+        Public Event OnActivateView As ApplicationEventsSink_OnActivateViewEventHandler
+
+        Public Function RaiseSaveDocument(doc As Document, timing As EventTimingEnum) As HandlingCodeEnum
+            Dim code = HandlingCodeEnum.kEventNotHandled
+            RaiseEvent OnSaveDocument(doc, timing, New NameValueMap(), code)
+            Return code
+        End Function
+
+        Public Function RaiseActivateView(view As View, timing As EventTimingEnum) As HandlingCodeEnum
+            Dim code = HandlingCodeEnum.kEventNotHandled
+            RaiseEvent OnActivateView(view, timing, New NameValueMap(), code)
+            Return code
+        End Function
+    End Class
+
+    ' The add-ins the code looks up by id: the PDF, DXF and STEP translators write their output
+    ' file; any other id is a plain add-in.
+    Public Class ApplicationAddIns
+        Inherits StubCollection
+
+        Private ReadOnly _app As Application
+        Friend Const PdfId As String = "{0AC6FD96-2F4D-42CE-8BE0-8AEA580399E4}"
+        Friend Const DxfId As String = "{C24E3AC4-122E-11D5-8E91-0010B541CD80}"
+        Friend Const StepId As String = "{90AF7F40-0C01-11D5-8E83-0010B541CD80}"
+
+        Friend Sub New(app As Application)
+            _app = app
+            For Each t In {Tuple.Create(PdfId, "Translator: PDF", "pdf"), Tuple.Create(DxfId, "Translator: DXF", "dxf"), Tuple.Create(StepId, "Translator: STEP", "stp")}
+                Items.Add(New TranslatorAddIn() With {.ClassIdString = t.Item1, .DisplayName = t.Item2, .Format = t.Item3})
+            Next
+        End Sub
+
+        Public Function ItemById(classIdString As String) As ApplicationAddIn
+            Dim found = Items.Cast(Of ApplicationAddIn)().FirstOrDefault(Function(a) String.Equals(a.ClassIdString, classIdString, StringComparison.OrdinalIgnoreCase))
+            If found Is Nothing Then
+                found = New ApplicationAddIn() With {.ClassIdString = classIdString}
+                Items.Add(found)
+            End If
+            Return found
+        End Function
+    End Class
+
+    Partial Public Class ApplicationAddIn
+        Public Property ClassIdString As String = ""
+        Public Property DisplayName As String = ""
+        Public Property Activated As Boolean
+
+        Public Sub Activate()
+            Activated = True
+        End Sub
+
+        ' The translator writes the file named in the data medium.
+        Public Sub SaveCopyAs(sourceObject As Object, context As TranslationContext, options As NameValueMap, targetData As DataMedium)
+            Dim t = TryCast(Me, TranslatorAddIn)
+            If t Is Nothing Then Throw New InvalidOperationException(ClassIdString & " is not a translator.")
+            DocumentStore.Translate(DirectCast(sourceObject, Document), t.Format, CStr(targetData.FileName), options)
+        End Sub
+    End Class
+
+    Partial Public Class TranslatorAddIn
+        Friend Format As String
+
+        ' Each translator takes options.
+        Public Function HasSaveCopyAsOptions(sourceObject As Object, context As TranslationContext, options As NameValueMap) As Boolean
+            Return True
+        End Function
+    End Class
+End Namespace

@@ -1,0 +1,320 @@
+' Stand-in for Autodesk Inventor's API: the stand-in's own file format. A document is kept as one
+' JSON object (its type, iProperties, attributes, parameters, work features, occurrences or sheets
+' with their referenced files); the translators write plain PDF, DXF and STEP text files.
+Imports System.IO
+Imports Newtonsoft.Json.Linq
+
+Namespace Inventor
+
+    Friend Module DocumentStore
+
+        Friend Function TypeOfFile(fileName As String) As DocumentTypeEnum
+            Try
+                Dim o = JObject.Parse(File.ReadAllText(fileName))
+                Select Case CStr(o("DocumentType"))
+                    Case "Assembly" : Return DocumentTypeEnum.kAssemblyDocumentObject
+                    Case "Drawing" : Return DocumentTypeEnum.kDrawingDocumentObject
+                    Case "Part" : Return DocumentTypeEnum.kPartDocumentObject
+                End Select
+            Catch ex As Newtonsoft.Json.JsonException
+            End Try
+            Select Case Path.GetExtension(fileName).ToLowerInvariant()
+                Case ".iam" : Return DocumentTypeEnum.kAssemblyDocumentObject
+                Case ".idw", ".dwg" : Return DocumentTypeEnum.kDrawingDocumentObject
+                Case ".ipt" : Return DocumentTypeEnum.kPartDocumentObject
+            End Select
+            Throw New InvalidDataException("Not a document file: " & fileName)
+        End Function
+
+        ' The format an exchange file's extension asks for, or Nothing for the stand-in's own file.
+        Friend Function ExchangeFormat(fileName As String) As String
+            Select Case Path.GetExtension(fileName).ToLowerInvariant()
+                Case ".stp", ".step" : Return "stp"
+                Case ".pdf" : Return "pdf"
+                Case ".dxf" : Return "dxf"
+                Case Else : Return Nothing
+            End Select
+        End Function
+
+        Private Function TypeName(doc As Document) As String
+            If TypeOf doc Is AssemblyDocument Then Return "Assembly"
+            If TypeOf doc Is DrawingDocument Then Return "Drawing"
+            Return "Part"
+        End Function
+
+        Private Function Token(v As Object) As JToken
+            If v Is Nothing Then Return JValue.CreateNull()
+            If TypeOf v Is [Enum] Then Return New JValue(Convert.ToInt64(v))
+            Return JToken.FromObject(v)
+        End Function
+
+        Private Function Value(t As JToken) As Object
+            If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
+            Select Case t.Type
+                Case JTokenType.Integer
+                    Dim l = t.Value(Of Long)()
+                    If l >= Integer.MinValue AndAlso l <= Integer.MaxValue Then Return CInt(l)
+                    Return l
+                Case JTokenType.Float : Return t.Value(Of Double)()
+                Case JTokenType.Boolean : Return t.Value(Of Boolean)()
+                Case JTokenType.Date : Return t.Value(Of DateTime)()
+                Case Else : Return t.ToString()
+            End Select
+        End Function
+
+        Friend Sub Write(doc As Document, fileName As String)
+            Dim o As New JObject From {{"DocumentType", TypeName(doc)}, {"SubType", doc.SubType}}
+
+            Dim sets As New JObject
+            For Each ps As PropertySet In doc.PropertySets
+                Dim props As New JObject
+                For Each p As [Property] In ps
+                    props(p.Name) = Token(p.Value)
+                Next
+                sets(ps.Name) = props
+            Next
+            o("PropertySets") = sets
+
+            Dim attrs As New JObject
+            For Each a As AttributeSet In doc.AttributeSets
+                If a.Transient Then Continue For
+                Dim values As New JObject
+                For Each kv In a.Values
+                    values(kv.Key) = Token(kv.Value)
+                Next
+                attrs(a.Name) = values
+            Next
+            o("AttributeSets") = attrs
+
+            Dim def = TryCast(CallByName(doc, "ComponentDefinition", CallType.Get), ComponentDefinition)
+            If def IsNot Nothing Then WriteDefinition(def, o)
+            Dim drawing = TryCast(doc, DrawingDocument)
+            If drawing IsNot Nothing Then WriteSheets(drawing, o)
+
+            File.WriteAllText(fileName, o.ToString())
+        End Sub
+
+        Private Sub WriteDefinition(def As ComponentDefinition, o As JObject)
+            o("BOMStructure") = CInt(def.BOMStructure)
+            o("Parameters") = New JArray(def.Parameters.Cast(Of Parameter)().Select(Function(p) New JObject From {
+                {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
+            o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
+            o("WorkAxes") = New JArray(def.WorkAxes.Cast(Of WorkAxis)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
+            o("WorkPoints") = New JArray(def.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
+            Dim asm = TryCast(def, AssemblyComponentDefinition)
+            If asm Is Nothing Then Return
+            o("Occurrences") = New JArray(asm.Occurrences.Cast(Of ComponentOccurrence)().Select(Function(c)
+                                                                                                   Dim m(15) As Double
+                                                                                                   c.Transformation.GetMatrixData(m)
+                                                                                                   Return New JObject From {
+                                                                                                       {"Name", c.Name}, {"File", If(c.ReferencedDocument?.FullFileName, c.FileName)},
+                                                                                                       {"Matrix", New JArray(m)}, {"Visible", c.Visible}, {"Suppressed", c.Suppressed}, {"Grounded", c.Grounded}}
+                                                                                               End Function))
+            o("Constraints") = New JArray(asm.Constraints.Cast(Of AssemblyConstraint)().Select(Function(c) New JObject From {{"Name", c.Name}, {"Suppressed", c.Suppressed}}))
+        End Sub
+
+        Private Sub WriteSheets(drawing As DrawingDocument, o As JObject)
+            o("TitleBlockDefinitions") = New JArray(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) d.Name))
+            o("SketchedSymbolDefinitions") = New JArray(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Select(Function(d) d.Name))
+            Dim sheets As New JArray
+            For Each s As Sheet In drawing.Sheets
+                Dim views = s.DrawingViews.Cast(Of DrawingView)().ToList()
+                sheets.Add(New JObject From {
+                    {"Name", s.Name}, {"Size", CInt(s.Size)}, {"Orientation", CInt(s.Orientation)}, {"Width", s.Width}, {"Height", s.Height},
+                    {"TitleBlock", If(s.TitleBlock?.Definition?.Name, "")},
+                    {"SketchedSymbols", New JArray(s.SketchedSymbols.Cast(Of SketchedSymbol)().Select(Function(y) New JObject From {
+                        {"Definition", If(y.Definition?.Name, "")}, {"X", y.Position.X}, {"Y", y.Position.Y}, {"Rotation", Token(y.Rotation)}, {"Scale", y.Scale}}))},
+                    {"Views", New JArray(views.Select(Function(v) New JObject From {
+                        {"Name", v.Name}, {"File", If(v.ReferencedDocument?.FullFileName, "")}, {"X", v.Position.X}, {"Y", v.Position.Y},
+                        {"Scale", v.Scale}, {"ViewType", CInt(v.ViewType)}, {"Suppressed", v.Suppressed},
+                        {"ModelWidth", v.ModelWidth}, {"ModelHeight", v.ModelHeight}, {"Parent", views.IndexOf(v.ParentView)},
+                        {"Section", TypeOf v Is SectionDrawingView}}))}})
+            Next
+            o("Sheets") = sheets
+        End Sub
+
+        ' Fills the document from the file; referenced files are opened invisibly.
+        Friend Sub Load(doc As Document, fileName As String)
+            Dim o As JObject
+            Try
+                o = JObject.Parse(File.ReadAllText(fileName))
+            Catch ex As Newtonsoft.Json.JsonException
+                Throw New InvalidDataException("Not a stand-in document file: " & fileName, ex)
+            End Try
+            doc.SubType = If(CStr(o("SubType")), "")
+
+            Dim sets = TryCast(o("PropertySets"), JObject)
+            If sets IsNot Nothing Then
+                For Each sp In sets.Properties()
+                    Dim ps = doc.PropertySets.AddSet(sp.Name)
+                    For Each pp In DirectCast(sp.Value, JObject).Properties()
+                        ps.GetOrAdd(pp.Name).SetQuietly(Value(pp.Value))
+                    Next
+                Next
+            End If
+            Dim attrs = TryCast(o("AttributeSets"), JObject)
+            If attrs IsNot Nothing Then
+                For Each ap In attrs.Properties()
+                    Dim a = If(doc.AttributeSets.NameIsUsed(ap.Name), doc.AttributeSets(ap.Name), doc.AttributeSets.Add(ap.Name))
+                    For Each vp In DirectCast(ap.Value, JObject).Properties()
+                        a.Values(vp.Name) = Value(vp.Value)
+                    Next
+                Next
+            End If
+
+            Dim def = TryCast(CallByName(doc, "ComponentDefinition", CallType.Get), ComponentDefinition)
+            If def IsNot Nothing Then LoadDefinition(doc, def, o)
+            Dim drawing = TryCast(doc, DrawingDocument)
+            If drawing IsNot Nothing Then LoadSheets(drawing, o)
+        End Sub
+
+        Private Function OpenReference(doc As Document, fileName As String) As Document
+            If String.IsNullOrEmpty(fileName) OrElse doc.App Is Nothing Then Return Nothing
+            Return doc.App.Documents.Reference(fileName)
+        End Function
+
+        Private Sub LoadFeatures(target As StubCollection, arr As JToken, make As Func(Of String, Object))
+            If arr Is Nothing Then Return
+            For Each t In arr
+                Dim name = CStr(t("Name"))
+                Dim existing = target.Cast(Of Object)().FirstOrDefault(Function(w) CStr(CallByName(w, "Name", CallType.Get)) = name)
+                If existing Is Nothing Then existing = target.AddItem(make(name))
+                CallByName(existing, "Visible", CallType.Set, CBool(t("Visible")))
+            Next
+        End Sub
+
+        Private Sub LoadDefinition(doc As Document, def As ComponentDefinition, o As JObject)
+            If o("BOMStructure") IsNot Nothing Then def._bomStructure = CType(CInt(o("BOMStructure")), BOMStructureEnum)
+            If o("Parameters") IsNot Nothing Then
+                For Each t In o("Parameters")
+                    Dim name = CStr(t("Name"))
+                    Dim p = If(def.Parameters.Cast(Of Parameter)().FirstOrDefault(Function(x) x.Name = name),
+                               def.Parameters.AddParameter(name, CStr(t("Units")), CBool(t("User"))))
+                    p.Restore(Value(t("Value")), CStr(t("Expression")))
+                Next
+            End If
+            LoadFeatures(def.WorkPlanes, o("WorkPlanes"), Function(n) New WorkPlane() With {.Name = n})
+            LoadFeatures(def.WorkAxes, o("WorkAxes"), Function(n) New WorkAxis() With {.Name = n})
+            LoadFeatures(def.WorkPoints, o("WorkPoints"), Function(n) New WorkPoint() With {.Name = n})
+
+            Dim asm = TryCast(def, AssemblyComponentDefinition)
+            If asm Is Nothing Then Return
+            If o("Occurrences") IsNot Nothing Then
+                For Each t In o("Occurrences")
+                    Dim m As New Matrix()
+                    m.PutMatrixData(t("Matrix").Select(Function(x) CDbl(x)).ToArray())
+                    Dim file = CStr(t("File"))
+                    Dim occ As New ComponentOccurrence(asm.Occurrences) With {.Name = CStr(t("Name")), .FileName = file, .Transformation = m,
+                        .ReferencedDocument = OpenReference(doc, file), .Visible = CBool(t("Visible")), .Suppressed = CBool(t("Suppressed")),
+                        .Grounded = CBool(t("Grounded"))}
+                    asm.Occurrences.AddItem(occ)
+                Next
+            End If
+            If o("Constraints") IsNot Nothing Then
+                For Each t In o("Constraints")
+                    asm.Constraints.Add(New AssemblyConstraint() With {.Name = CStr(t("Name")), .Suppressed = CBool(t("Suppressed"))})
+                Next
+            End If
+        End Sub
+
+        Private Sub LoadSheets(drawing As DrawingDocument, o As JObject)
+            If o("TitleBlockDefinitions") IsNot Nothing Then
+                For Each n In o("TitleBlockDefinitions")
+                    drawing.TitleBlockDefinitions.AddItem(New TitleBlockDefinition() With {.Name = CStr(n), .Owner = drawing})
+                Next
+            End If
+            If o("SketchedSymbolDefinitions") IsNot Nothing Then
+                For Each n In o("SketchedSymbolDefinitions")
+                    drawing.SketchedSymbolDefinitions.AddItem(New SketchedSymbolDefinition() With {.Name = CStr(n), .Owner = drawing})
+                Next
+            End If
+            If o("Sheets") Is Nothing Then Return
+            For Each t In o("Sheets")
+                Dim s As New Sheet(drawing) With {.Name = CStr(t("Name"))}
+                s.Orientation = CType(CInt(t("Orientation")), PageOrientationTypeEnum)
+                s.Size = CType(CInt(t("Size")), DrawingSheetSizeEnum)
+                s.Width = CDbl(t("Width")) : s.Height = CDbl(t("Height"))
+                drawing.Sheets.AddItem(s)
+                Dim tb = CStr(t("TitleBlock"))
+                If Not String.IsNullOrEmpty(tb) Then
+                    s.TitleBlock = New TitleBlock() With {.Sheet = s, .Definition = drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().FirstOrDefault(Function(d) d.Name = tb)}
+                End If
+                If t("SketchedSymbols") IsNot Nothing Then
+                    For Each y In t("SketchedSymbols")
+                        Dim defName = CStr(y("Definition"))
+                        s.SketchedSymbols.AddItem(New SketchedSymbol() With {.Sheet = s, .Position = New Point2d(CDbl(y("X")), CDbl(y("Y"))),
+                            .Rotation = Value(y("Rotation")), .Scale = CDbl(y("Scale")),
+                            .Definition = drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().FirstOrDefault(Function(d) d.Name = defName)})
+                    Next
+                End If
+                Dim placed As New List(Of DrawingView)
+                For Each vt In t("Views")
+                    Dim v As DrawingView = If(CBool(vt("Section")), New SectionDrawingView(), New DrawingView())
+                    v.Name = CStr(vt("Name"))
+                    v.ReferencedDocument = OpenReference(drawing, CStr(vt("File")))
+                    v.Position = New Point2d(CDbl(vt("X")), CDbl(vt("Y")))
+                    v.Scale = CDbl(vt("Scale"))
+                    v.ViewType = CType(CInt(vt("ViewType")), DrawingViewTypeEnum)
+                    v.Suppressed = CBool(vt("Suppressed"))
+                    v.ModelWidth = CDbl(vt("ModelWidth")) : v.ModelHeight = CDbl(vt("ModelHeight"))
+                    Dim parent = CInt(vt("Parent"))
+                    If parent >= 0 AndAlso parent < placed.Count Then v.ParentView = placed(parent)
+                    placed.Add(v)
+                    v.Sheet = s
+                    s.DrawingViews.AddItem(v)
+                Next
+            Next
+        End Sub
+
+        ' PDF and DXF list the drawing's sheets and views; STEP names the model. Each is plain text.
+        Friend Sub Translate(doc As Document, format As String, fileName As String, options As NameValueMap)
+            Dim lines As New List(Of String)
+            Dim drawing = TryCast(doc, DrawingDocument)
+            Select Case format
+                Case "pdf"
+                    lines.Add("%PDF-1.4")
+                    lines.Add("% " & doc.FullFileName)
+                    If drawing IsNot Nothing Then
+                        For Each s As Sheet In drawing.Sheets
+                            lines.Add("% sheet " & s.Name & " " & s.Width & " x " & s.Height)
+                            For Each v As DrawingView In s.DrawingViews
+                                If Not v.Suppressed Then lines.Add("%   view " & v.Name)
+                            Next
+                        Next
+                    End If
+                    lines.Add("%%EOF")
+                Case "dxf"
+                    ' Layer names a test sets under "Layers" on the document, after layer 0.
+                    Dim layers As New List(Of String) From {"0"}
+                    Dim extra = TryCast(doc.GetValue("Layers"), IEnumerable)
+                    If extra IsNot Nothing Then layers.AddRange(extra.Cast(Of Object)().Select(Function(x) CStr(x)))
+                    lines.AddRange({"0", "SECTION", "2", "HEADER", "0", "ENDSEC", "0", "SECTION", "2", "TABLES", "0", "TABLE", "2", "LAYER", "70", CStr(layers.Count)})
+                    For Each l In layers
+                        lines.AddRange({"0", "LAYER", "2", l, "70", "0"})
+                    Next
+                    lines.AddRange({"0", "ENDTAB", "0", "ENDSEC", "0", "SECTION", "2", "ENTITIES"})
+                    If drawing IsNot Nothing Then
+                        For Each v As DrawingView In drawing.ActiveSheet.DrawingViews
+                            If Not v.Suppressed Then lines.AddRange({"999", v.Name})
+                        Next
+                    End If
+                    lines.AddRange({"0", "ENDSEC", "0", "EOF"})
+                Case "stp"
+                    lines.Add("ISO-10303-21;")
+                    lines.Add("HEADER;")
+                    lines.Add("FILE_DESCRIPTION(('" & TypeName(doc) & "'),'2;1');")
+                    lines.Add("FILE_NAME('" & fileName & "',")
+                    lines.Add("'" & DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss") & "',(''),(''),'','','');")
+                    lines.Add("FILE_SCHEMA(('AUTOMOTIVE_DESIGN'));")
+                    lines.Add("ENDSEC;")
+                    lines.Add("DATA;")
+                    lines.Add("#1=PRODUCT('" & CStr(doc.PropertySets("Design Tracking Properties")("Part Number").Value) & "','','',());")
+                    lines.Add("ENDSEC;")
+                    lines.Add("END-ISO-10303-21;")
+                Case Else
+                    Throw New ArgumentException("Unknown format " & format)
+            End Select
+            File.WriteAllLines(fileName, lines)
+        End Sub
+    End Module
+End Namespace

@@ -1,0 +1,377 @@
+' Stand-in for Autodesk Inventor's API: sheets and drawing views of a drawing document, written from
+' the add-in's calls. A view shows a model document at a position and scale; its size is the model's
+' extent on the sheet (10 x 10 cm unless a test sets it). Curves and annotations hold what is set.
+Namespace Inventor
+
+    Public Class Sheets
+        Inherits StubCollection
+        Private ReadOnly _owner As DrawingDocument
+
+        Friend Sub New(owner As DrawingDocument)
+            _owner = owner
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As Sheet
+            Get
+                Return DirectCast(MyBase.Item(index), Sheet)
+            End Get
+        End Property
+
+        Public Function Add(Optional sheetSize As DrawingSheetSizeEnum = DrawingSheetSizeEnum.kA3DrawingSheetSize,
+                            Optional orientation As PageOrientationTypeEnum = PageOrientationTypeEnum.kLandscapePageOrientation,
+                            Optional sheetName As String = "", Optional width As Double = 0, Optional height As Double = 0) As Sheet
+            Dim s As New Sheet(_owner)
+            s.Name = If(String.IsNullOrEmpty(sheetName), "Sheet", sheetName) & ":" & (Count + 1)
+            s.Orientation = orientation
+            s.Size = sheetSize
+            If width > 0 AndAlso height > 0 Then s.Width = width : s.Height = height
+            Items.Add(s)
+            _owner.Dirty = True
+            Return s
+        End Function
+    End Class
+
+    ' Width and Height in cm follow the size and orientation (ISO A sizes) unless set.
+    Partial Public Class Sheet
+        Friend ReadOnly Owner As DrawingDocument
+
+        Public Sub New()
+            DrawingViews = New DrawingViews(Me)
+            SketchedSymbols = New SketchedSymbols(Me)
+        End Sub
+
+        Friend Sub New(owner As DrawingDocument)
+            Me.New()
+            Me.Owner = owner
+        End Sub
+
+        Public Property Name As String = ""
+        Public ReadOnly Property DrawingViews As DrawingViews
+        Public ReadOnly Property SketchedSymbols As SketchedSymbols
+        Public Property TitleBlock As TitleBlock
+
+        Public Function AddTitleBlock(titleBlockDefinition As TitleBlockDefinition, Optional titleBlockLocation As Object = Nothing,
+                                      Optional promptStrings As Object = Nothing) As TitleBlock
+            TitleBlock = New TitleBlock() With {.Definition = titleBlockDefinition, .Sheet = Me}
+            If Owner IsNot Nothing Then Owner.Dirty = True
+            Return TitleBlock
+        End Function
+        Public ReadOnly Property Parent As Object
+            Get
+                Return Owner
+            End Get
+        End Property
+
+        Public Property Orientation As PageOrientationTypeEnum
+            Get
+                Return _orientation
+            End Get
+            Set(value As PageOrientationTypeEnum)
+                If value <> _orientation Then
+                    Dim w = _width : _width = _height : _height = w
+                End If
+                _orientation = value
+            End Set
+        End Property
+        Private _orientation As PageOrientationTypeEnum = PageOrientationTypeEnum.kLandscapePageOrientation
+
+        Public Property Size As DrawingSheetSizeEnum
+            Get
+                Return _size
+            End Get
+            Set(value As DrawingSheetSizeEnum)
+                _size = value
+                Dim longSide, shortSide As Double
+                Select Case value
+                    Case DrawingSheetSizeEnum.kA0DrawingSheetSize : longSide = 118.9 : shortSide = 84.1
+                    Case DrawingSheetSizeEnum.kA1DrawingSheetSize : longSide = 84.1 : shortSide = 59.4
+                    Case DrawingSheetSizeEnum.kA2DrawingSheetSize : longSide = 59.4 : shortSide = 42.0
+                    Case DrawingSheetSizeEnum.kA4DrawingSheetSize : longSide = 29.7 : shortSide = 21.0
+                    Case Else : longSide = 42.0 : shortSide = 29.7
+                End Select
+                If _orientation = PageOrientationTypeEnum.kPortraitPageOrientation Then
+                    _width = shortSide : _height = longSide
+                Else
+                    _width = longSide : _height = shortSide
+                End If
+            End Set
+        End Property
+        Private _size As DrawingSheetSizeEnum = DrawingSheetSizeEnum.kA3DrawingSheetSize
+        Private _width As Double = 42.0, _height As Double = 29.7
+
+        Public Property Width As Double
+            Get
+                Return _width
+            End Get
+            Set(value As Double)
+                _width = value
+            End Set
+        End Property
+
+        Public Property Height As Double
+            Get
+                Return _height
+            End Get
+            Set(value As Double)
+                _height = value
+            End Set
+        End Property
+
+        Public Sub Activate()
+            If Owner IsNot Nothing Then Owner._activeSheet = Me
+        End Sub
+
+        Public Sub Delete()
+            If Owner Is Nothing Then Return
+            Owner.Sheets.RemoveItem(Me)
+            Owner.Dirty = True
+        End Sub
+    End Class
+
+    Partial Public Class DrawingViews
+        Private ReadOnly _sheet As Sheet
+
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(sheet As Sheet)
+            _sheet = sheet
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As DrawingView
+            Get
+                Return DirectCast(MyBase.Item(index), DrawingView)
+            End Get
+        End Property
+
+        Friend Function Place(v As DrawingView) As DrawingView
+            v.Sheet = _sheet
+            If String.IsNullOrEmpty(v.Name) Then v.Name = "VIEW" & (Count + 1)
+            Items.Add(v)
+            If _sheet?.Owner IsNot Nothing Then _sheet.Owner.Dirty = True
+            Return v
+        End Function
+
+        Public Function AddBaseView(model As Object, position As Point2d, scale As Double, viewOrientation As ViewOrientationTypeEnum,
+                                    viewStyle As DrawingViewStyleEnum, Optional modelViewName As String = "", Optional arbitraryCamera As Object = Nothing,
+                                    Optional additionalOptions As Object = Nothing) As DrawingView
+            Dim doc = TryCast(model, Document)
+            If doc Is Nothing Then Throw New ArgumentException("A base view needs a model document.")
+            Return Place(New DrawingView() With {.ReferencedDocument = doc, .Position = position.Copy(), .Scale = scale,
+                                                 .ViewType = DrawingViewTypeEnum.kStandardDrawingViewType})
+        End Function
+
+        ' Shows the parent's model at the parent's scale.
+        Public Function AddProjectedView(parentView As DrawingView, position As Point2d, Optional viewStyle As DrawingViewStyleEnum = DrawingViewStyleEnum.kFromBaseDrawingViewStyle,
+                                         Optional scale As Object = Nothing) As DrawingView
+            Return Place(New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
+                                                 .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kProjectedDrawingViewType})
+        End Function
+
+        Public Function AddAuxiliaryView(parentView As DrawingView, lineOrEdge As Object, position As Point2d, Optional viewStyle As DrawingViewStyleEnum = DrawingViewStyleEnum.kFromBaseDrawingViewStyle,
+                                         Optional label As Object = Nothing, Optional showLabel As Object = Nothing, Optional scale As Object = Nothing,
+                                         Optional additionalOptions As Object = Nothing) As DrawingView
+            Return Place(New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
+                                                 .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kAuxiliaryDrawingViewType})
+        End Function
+
+        Public Function AddSectionView(parentView As DrawingView, sketch As Object, position As Point2d, Optional viewStyle As DrawingViewStyleEnum = DrawingViewStyleEnum.kFromBaseDrawingViewStyle,
+                                       Optional scale As Object = Nothing, Optional showLabel As Object = Nothing, Optional label As Object = Nothing,
+                                       Optional sliceOnly As Object = Nothing, Optional additionalOptions As Object = Nothing) As DrawingView
+            Return Place(New SectionDrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
+                                                        .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kSectionDrawingViewType})
+        End Function
+    End Class
+
+    Partial Public Class DrawingView
+        Friend Sheet As Sheet
+        Friend ReferencedDocument As Document
+        Friend ModelWidth As Double = 10.0
+        Friend ModelHeight As Double = 10.0
+
+        Public Property Name As String = ""
+        Public Property Position As Point2d = New Point2d()
+        Public Property Scale As Double = 1.0
+        Public Property ParentView As DrawingView
+        Public Property ViewType As DrawingViewTypeEnum
+        Public Property Suppressed As Boolean
+
+        Public ReadOnly Property Parent As Object
+            Get
+                Return Sheet
+            End Get
+        End Property
+
+        Public ReadOnly Property ReferencedDocumentDescriptor As DocumentDescriptor
+            Get
+                Return New DocumentDescriptor(If(ReferencedDocument?.FullFileName, ""), ReferencedDocument)
+            End Get
+        End Property
+
+        Public Property Width As Double
+            Get
+                Return ModelWidth * Scale
+            End Get
+            Set(value As Double)
+                ModelWidth = value / Scale
+            End Set
+        End Property
+
+        Public Property Height As Double
+            Get
+                Return ModelHeight * Scale
+            End Get
+            Set(value As Double)
+                ModelHeight = value / Scale
+            End Set
+        End Property
+
+        ' Left edge and top edge on the sheet, from the centre.
+        Public Property Left As Double
+            Get
+                Return Position.X - Width / 2
+            End Get
+            Set(value As Double)
+                Position = New Point2d(value + Width / 2, Position.Y)
+            End Set
+        End Property
+
+        Public Property Top As Double
+            Get
+                Return Position.Y + Height / 2
+            End Get
+            Set(value As Double)
+                Position = New Point2d(Position.X, value - Height / 2)
+            End Set
+        End Property
+
+        Public ReadOnly Property Center As Point2d
+            Get
+                Return Position.Copy()
+            End Get
+        End Property
+
+        Public Sub Delete()
+            If Sheet Is Nothing Then Return
+            Sheet.DrawingViews.RemoveItem(Me)
+            If Sheet.Owner IsNot Nothing Then Sheet.Owner.Dirty = True
+        End Sub
+    End Class
+    ' Title block and sketched symbol definitions of a drawing, by name.
+    Public Class TitleBlockDefinitions
+        Inherits StubCollection
+        Default Public Shadows ReadOnly Property Item(index As Object) As TitleBlockDefinition
+            Get
+                Return DirectCast(MyBase.Item(index), TitleBlockDefinition)
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class TitleBlockDefinition
+        Friend Owner As DrawingDocument
+        Public Property Name As String = ""
+
+        ' The same definition in another drawing, replacing one of that name.
+        Public Function CopyTo(targetDocument As DrawingDocument, Optional replaceExisting As Boolean = False) As TitleBlockDefinition
+            Dim existing = targetDocument.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().FirstOrDefault(Function(d) d.Name = Name)
+            If existing IsNot Nothing Then
+                If Not replaceExisting Then Return existing
+                targetDocument.TitleBlockDefinitions.RemoveItem(existing)
+            End If
+            Dim copy As New TitleBlockDefinition() With {.Name = Name, .Owner = targetDocument}
+            targetDocument.TitleBlockDefinitions.AddItem(copy)
+            targetDocument.Dirty = True
+            Return copy
+        End Function
+
+        Public Sub Delete()
+            If Owner Is Nothing Then Return
+            Owner.TitleBlockDefinitions.RemoveItem(Me)
+            Owner.Dirty = True
+        End Sub
+    End Class
+
+    Public Class SketchedSymbolDefinitions
+        Inherits StubCollection
+        Friend Owner As DrawingDocument
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As SketchedSymbolDefinition
+            Get
+                Return DirectCast(MyBase.Item(index), SketchedSymbolDefinition)
+            End Get
+        End Property
+
+        ' The symbol of that name taken from a symbol library into the drawing.
+        Public Function AddFromLibrary(library As Object, symbolName As String, Optional replaceExisting As Boolean = False) As SketchedSymbolDefinition
+            Dim existing = Me.Cast(Of SketchedSymbolDefinition)().FirstOrDefault(Function(d) d.Name = symbolName)
+            If existing IsNot Nothing AndAlso Not replaceExisting Then Return existing
+            If existing IsNot Nothing Then RemoveItem(existing)
+            Dim d As New SketchedSymbolDefinition() With {.Name = symbolName, .Owner = Owner}
+            AddItem(d)
+            If Owner IsNot Nothing Then Owner.Dirty = True
+            Return d
+        End Function
+    End Class
+
+    Partial Public Class SketchedSymbolDefinition
+        Friend Owner As DrawingDocument
+        Public Property Name As String = ""
+
+        Public Sub Delete()
+            If Owner Is Nothing Then Return
+            Owner.SketchedSymbolDefinitions.RemoveItem(Me)
+            Owner.Dirty = True
+        End Sub
+    End Class
+
+    Partial Public Class TitleBlock
+        Friend Sheet As Sheet
+        Public Property Definition As TitleBlockDefinition
+
+        Public ReadOnly Property Name As String
+            Get
+                Return If(Definition?.Name, "")
+            End Get
+        End Property
+
+        Public Sub Delete()
+            If Sheet Is Nothing Then Return
+            Sheet.TitleBlock = Nothing
+            If Sheet.Owner IsNot Nothing Then Sheet.Owner.Dirty = True
+        End Sub
+    End Class
+
+    Public Class SketchedSymbols
+        Inherits StubCollection
+        Private ReadOnly _sheet As Sheet
+
+        Friend Sub New(sheet As Sheet)
+            _sheet = sheet
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As SketchedSymbol
+            Get
+                Return DirectCast(MyBase.Item(index), SketchedSymbol)
+            End Get
+        End Property
+
+        Public Function Add(definition As SketchedSymbolDefinition, position As Point2d, Optional rotation As Double = 0, Optional scale As Double = 1,
+                            Optional promptStrings As Object = Nothing) As SketchedSymbol
+            Dim s As New SketchedSymbol() With {.Definition = definition, .Position = position.Copy(), .Rotation = rotation, .Scale = scale, .Sheet = _sheet}
+            AddItem(s)
+            If _sheet?.Owner IsNot Nothing Then _sheet.Owner.Dirty = True
+            Return s
+        End Function
+    End Class
+
+    Partial Public Class SketchedSymbol
+        Friend Sheet As Sheet
+        Public Property Definition As SketchedSymbolDefinition
+
+        Public Sub Delete()
+            If Sheet Is Nothing Then Return
+            Sheet.SketchedSymbols.RemoveItem(Me)
+            If Sheet.Owner IsNot Nothing Then Sheet.Owner.Dirty = True
+        End Sub
+    End Class
+End Namespace

@@ -1,0 +1,590 @@
+' Stand-in for Autodesk Inventor's API: component definitions of parts and assemblies (parameters,
+' occurrences, constraints, work features, the BOM), written from the add-in's calls. No CAD kernel:
+' features, sketches and bodies hold what a caller or a test sets.
+Imports System.Globalization
+Imports System.IO
+
+Namespace Inventor
+
+    Partial Public Class ComponentDefinition
+        Public Sub New()
+            Me.New(Nothing)
+        End Sub
+
+        Friend Sub New(owner As Document)
+            Document = owner
+            Parameters = New Parameters(owner)
+            BOM = New BOM(Me)
+            WorkPlanes = New WorkPlanes()
+            WorkAxes = New WorkAxes()
+            WorkPoints = New WorkPoints()
+            For Each n In {"YZ Plane", "XZ Plane", "XY Plane"}
+                WorkPlanes.AddItem(New WorkPlane() With {.Name = n, .Visible = False})
+            Next
+            For Each n In {"X Axis", "Y Axis", "Z Axis"}
+                WorkAxes.AddItem(New WorkAxis() With {.Name = n, .Visible = False})
+            Next
+            WorkPoints.AddItem(New WorkPoint() With {.Name = "Center Point", .Visible = False})
+        End Sub
+
+        Public ReadOnly Property Document As Document
+        Public ReadOnly Property Parameters As Parameters
+        Public ReadOnly Property BOM As BOM
+        Public ReadOnly Property WorkPlanes As WorkPlanes
+        Public ReadOnly Property WorkAxes As WorkAxes
+        Public ReadOnly Property WorkPoints As WorkPoints
+
+        Public Property BOMStructure As BOMStructureEnum
+            Get
+                Return _bomStructure
+            End Get
+            Set(value As BOMStructureEnum)
+                _bomStructure = value
+                If Document IsNot Nothing Then Document.Dirty = True
+            End Set
+        End Property
+        Friend _bomStructure As BOMStructureEnum = BOMStructureEnum.kNormalBOMStructure
+    End Class
+
+    Partial Public Class PartComponentDefinition
+        Public Sub New()
+            MyBase.New(Nothing)
+        End Sub
+
+        Friend Sub New(owner As Document)
+            MyBase.New(owner)
+        End Sub
+    End Class
+
+    Partial Public Class SheetMetalComponentDefinition
+        Public Sub New()
+            MyBase.New(Nothing)
+        End Sub
+
+        Friend Sub New(owner As Document)
+            MyBase.New(owner)
+        End Sub
+    End Class
+
+    Partial Public Class AssemblyComponentDefinition
+        Public Sub New()
+            Me.New(Nothing)
+        End Sub
+
+        Friend Sub New(owner As Document)
+            MyBase.New(owner)
+            Occurrences = New ComponentOccurrences(Me)
+            Constraints = New AssemblyConstraints()
+        End Sub
+
+        Public ReadOnly Property Occurrences As ComponentOccurrences
+        Public ReadOnly Property Constraints As AssemblyConstraints
+    End Class
+
+    Public Class AssemblyConstraints
+        Inherits StubCollection
+        Friend Sub Add(c As AssemblyConstraint)
+            Items.Add(c)
+        End Sub
+
+        Public Function AddInsertConstraint(entityOne As Object, entityTwo As Object, axesOpposed As Boolean, distance As Object,
+                                            Optional biasPointOne As Object = Nothing, Optional biasPointTwo As Object = Nothing) As InsertConstraint
+            Dim c As New InsertConstraint() With {.Name = "Insert:" & (Count + 1).ToString()}
+            c.SetValue("EntityOne", entityOne)
+            c.SetValue("EntityTwo", entityTwo)
+            c.SetValue("AxesOpposed", axesOpposed)
+            c.SetValue("Distance", distance)
+            Items.Add(c)
+            Return c
+        End Function
+    End Class
+
+    Partial Public Class AssemblyConstraint
+        Public Property Name As String = ""
+        Public Property Suppressed As Boolean
+    End Class
+
+    Public Class WorkPlanes
+        Inherits StubCollection
+        Public Function AddFixed(origin As Object, xAxis As Object, yAxis As Object, Optional construction As Boolean = False) As WorkPlane
+            Return DirectCast(AddItem(New WorkPlane() With {.Name = "Work Plane" & (Count + 1).ToString()}), WorkPlane)
+        End Function
+    End Class
+
+    Public Class WorkAxes
+        Inherits StubCollection
+    End Class
+
+    Partial Public Class WorkPlane
+        Public Property Name As String = ""
+        Public Property Visible As Boolean = True
+    End Class
+
+    Public Class WorkAxis
+        Inherits StubObject
+        Public Property Name As String = ""
+        Public Property Visible As Boolean = True
+    End Class
+
+    Partial Public Class WorkPoint
+        Public Property Name As String = ""
+        Public Property Visible As Boolean = True
+    End Class
+
+    ' Every parameter of a part or assembly, by name; user parameters are also in UserParameters.
+    Public Class Parameters
+        Inherits StubCollection
+        Private ReadOnly _owner As Document
+
+        Friend Sub New(owner As Document)
+            _owner = owner
+            UserParameters = New UserParameters(Me)
+        End Sub
+
+        Public ReadOnly Property UserParameters As UserParameters
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As Parameter
+            Get
+                Return DirectCast(MyBase.Item(index), Parameter)
+            End Get
+        End Property
+
+        Friend Function AddParameter(name As String, units As String, isUser As Boolean) As Parameter
+            If Items.Cast(Of Parameter)().Any(Function(x) x.Name = name) Then Throw New ArgumentException("The parameter " & name & " exists already.")
+            Dim p As New Parameter(_owner) With {.Name = name, .Units = units, .IsUserParameter = isUser}
+            Items.Add(p)
+            If isUser Then UserParameters.AddItem(p)
+            If _owner IsNot Nothing Then _owner.Dirty = True
+            Return p
+        End Function
+
+        Friend Sub RemoveParameter(p As Parameter)
+            Items.Remove(p)
+            UserParameters.RemoveItem(p)
+        End Sub
+    End Class
+
+    Partial Public Class UserParameters
+        Private ReadOnly _all As Parameters
+
+        Friend Sub New(all As Parameters)
+            _all = all
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As Parameter
+            Get
+                Return DirectCast(MyBase.Item(index), Parameter)
+            End Get
+        End Property
+
+        Public Function AddByExpression(name As String, expression As String, units As Object) As Parameter
+            Dim p = _all.AddParameter(name, CStr(units), True)
+            p.Expression = expression
+            Return p
+        End Function
+
+        ' A number is in the database units: centimetres for lengths, radians for angles.
+        Public Function AddByValue(name As String, value As Object, units As Object) As Parameter
+            Dim p = _all.AddParameter(name, CStr(units), True)
+            p.Value = value
+            Return p
+        End Function
+    End Class
+
+    ' Value is in database units (cm, rad); Expression is what a user reads, in the parameter's units.
+    ' A quoted expression is text, True/False a yes/no, a number with a unit is converted; any other
+    ' expression is kept and leaves the value as it was.
+    Partial Public Class Parameter
+        Private ReadOnly _owner As Document
+        Private _value As Object = 0.0
+        Private _expression As String = "0"
+
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(owner As Document)
+            _owner = owner
+        End Sub
+
+        Public Property Name As String = ""
+        Public Property Units As String = ""
+        Public Property IsUserParameter As Boolean
+
+        Public Property Value As Object
+            Get
+                Return _value
+            End Get
+            Set(v As Object)
+                _value = v
+                _expression = ExpressionOf(v)
+                If _owner IsNot Nothing Then _owner.Dirty = True
+            End Set
+        End Property
+
+        Public ReadOnly Property ModelValue As Object
+            Get
+                Return _value
+            End Get
+        End Property
+
+        Public Property Expression As String
+            Get
+                Return _expression
+            End Get
+            Set(v As String)
+                _expression = v
+                Dim parsed As Object = Nothing
+                If TryParse(v, parsed) Then _value = parsed
+                If _owner IsNot Nothing Then _owner.Dirty = True
+            End Set
+        End Property
+
+        Friend Sub Restore(value As Object, expression As String)
+            _value = value : _expression = expression
+        End Sub
+
+        Public Sub Delete()
+            If _owner Is Nothing Then Return
+            Dim def = TryCast(CallByName(_owner, "ComponentDefinition", CallType.Get), ComponentDefinition)
+            If def IsNot Nothing Then def.Parameters.RemoveParameter(Me)
+            _owner.Dirty = True
+        End Sub
+
+        Private Shared ReadOnly UnitFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
+            {"mm", 0.1}, {"cm", 1.0}, {"m", 100.0}, {"in", 2.54}, {"ft", 30.48},
+            {"deg", Math.PI / 180.0}, {"rad", 1.0}, {"ul", 1.0}, {"", 1.0}}
+
+        Private Function UnitFactor(unit As String) As Double
+            Dim f As Double
+            If UnitFactors.TryGetValue(If(unit, ""), f) Then Return f
+            Return 1.0
+        End Function
+
+        Private Function TryParse(expr As String, ByRef result As Object) As Boolean
+            Dim t = If(expr, "").Trim()
+            If t.Length >= 2 AndAlso t.StartsWith("""") AndAlso t.EndsWith("""") Then
+                result = t.Substring(1, t.Length - 2).Replace("""""", """")
+                Return True
+            End If
+            Dim b As Boolean
+            If Boolean.TryParse(t, b) Then result = b : Return True
+            Dim parts = t.Split({" "c}, 2, StringSplitOptions.RemoveEmptyEntries)
+            Dim n As Double
+            If parts.Length = 0 OrElse Not Double.TryParse(parts(0).Replace(","c, "."c), NumberStyles.Float, CultureInfo.InvariantCulture, n) Then Return False
+            Dim unit = If(parts.Length > 1, parts(1).Trim(), Units)
+            If Not UnitFactors.ContainsKey(unit) Then Return False
+            result = n * UnitFactor(unit)
+            Return True
+        End Function
+
+        Private Function ExpressionOf(v As Object) As String
+            If TypeOf v Is String Then Return """" & CStr(v).Replace("""", """""") & """"
+            If TypeOf v Is Boolean Then Return If(CBool(v), "True", "False")
+            If v Is Nothing Then Return ""
+            Dim shown = CDbl(v) / UnitFactor(Units)
+            Return (shown.ToString("0.######", CultureInfo.InvariantCulture) & " " & Units).Trim()
+        End Function
+    End Class
+
+    ' The components placed in an assembly. Each refers to a document by its file.
+    Partial Public Class ComponentOccurrences
+        Private ReadOnly _owner As AssemblyComponentDefinition
+
+        Friend Sub New(owner As AssemblyComponentDefinition)
+            _owner = owner
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As ComponentOccurrence
+            Get
+                Return DirectCast(MyBase.Item(index), ComponentOccurrence)
+            End Get
+        End Property
+
+        Public Function ItemByName(name As String) As ComponentOccurrence
+            Dim o = Items.Cast(Of ComponentOccurrence)().FirstOrDefault(Function(c) c.Name = name)
+            If o Is Nothing Then Throw New ArgumentException("No occurrence " & name)
+            Return o
+        End Function
+
+        ' Places the file (opened invisibly if it is not open) with the given transformation.
+        Public Function Add(fullDocumentName As String, position As Matrix) As ComponentOccurrence
+            Dim app = _owner.Document.App
+            Dim doc = If(app IsNot Nothing, app.Documents.Reference(fullDocumentName), Nothing)
+            If doc Is Nothing Then Throw New FileNotFoundException("File not found: " & fullDocumentName, fullDocumentName)
+            Return Place(doc, fullDocumentName, position)
+        End Function
+
+        Public Function AddByComponentDefinition(definition As ComponentDefinition, position As Matrix) As ComponentOccurrence
+            Return Place(definition.Document, definition.Document.FullFileName, position)
+        End Function
+
+        Friend Function Place(doc As Document, fileName As String, position As Matrix) As ComponentOccurrence
+            Dim stem = Path.GetFileNameWithoutExtension(If(String.IsNullOrEmpty(fileName), doc.DisplayName, fileName))
+            Dim n = 1
+            While Items.Cast(Of ComponentOccurrence)().Any(Function(c) c.Name = stem & ":" & n)
+                n += 1
+            End While
+            Dim occ As New ComponentOccurrence(Me) With {.Name = stem & ":" & n, .FileName = fileName, .ReferencedDocument = doc,
+                .Transformation = If(position, New Matrix())}
+            Items.Add(occ)
+            _owner.Document.Dirty = True
+            Return occ
+        End Function
+
+        Friend Sub Remove(occ As ComponentOccurrence)
+            Items.Remove(occ)
+            _owner.Document.Dirty = True
+        End Sub
+
+        ' Part occurrences at every depth, through subassemblies.
+        Public ReadOnly Property AllLeafOccurrences As ComponentOccurrencesEnumerator
+            Get
+                Dim found As New List(Of Object)
+                Dim walk As Action(Of ComponentOccurrences) = Nothing
+                walk = Sub(occs)
+                           For Each o As ComponentOccurrence In occs
+                               Dim asm = TryCast(o.ReferencedDocument, AssemblyDocument)
+                               If asm Is Nothing Then found.Add(o) Else walk(asm.ComponentDefinition.Occurrences)
+                           Next
+                       End Sub
+                walk(Me)
+                Return New ComponentOccurrencesEnumerator(found)
+            End Get
+        End Property
+
+        ' Occurrences at every depth whose document is the given definition's (or the given file's).
+        Public ReadOnly Property AllReferencedOccurrences(target As Object) As ComponentOccurrencesEnumerator
+            Get
+                Dim file = If(TypeOf target Is ComponentDefinition, DirectCast(target, ComponentDefinition).Document.FullFileName, CStr(CallByName(target, "FullFileName", CallType.Get)))
+                Dim found As New List(Of Object)
+                Dim walk As Action(Of ComponentOccurrences) = Nothing
+                walk = Sub(occs)
+                           For Each o As ComponentOccurrence In occs
+                               If o.ReferencedDocument IsNot Nothing AndAlso String.Equals(o.ReferencedDocument.FullFileName, file, StringComparison.OrdinalIgnoreCase) Then found.Add(o)
+                               Dim asm = TryCast(o.ReferencedDocument, AssemblyDocument)
+                               If asm IsNot Nothing Then walk(asm.ComponentDefinition.Occurrences)
+                           Next
+                       End Sub
+                walk(Me)
+                Return New ComponentOccurrencesEnumerator(found)
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class ComponentOccurrencesEnumerator
+        Public Sub New(values As IEnumerable)
+            MyBase.New(values)
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As ComponentOccurrence
+            Get
+                Return DirectCast(MyBase.Item(index), ComponentOccurrence)
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class ComponentOccurrence
+        Private ReadOnly _parent As ComponentOccurrences
+
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(parent As ComponentOccurrences)
+            _parent = parent
+        End Sub
+
+        Public Property Name As String = ""
+        Public Property Suppressed As Boolean
+        Public Property Visible As Boolean = True
+        Public Property Grounded As Boolean
+        Public Property Transformation As Matrix = New Matrix()
+        Friend FileName As String = ""
+        Friend ReferencedDocument As Document
+
+        Public ReadOnly Property Definition As Object
+            Get
+                If ReferencedDocument Is Nothing Then Return Nothing
+                Return CallByName(ReferencedDocument, "ComponentDefinition", CallType.Get)
+            End Get
+        End Property
+
+        Public ReadOnly Property ReferencedDocumentDescriptor As DocumentDescriptor
+            Get
+                Return New DocumentDescriptor(If(ReferencedDocument?.FullFileName, FileName), ReferencedDocument)
+            End Get
+        End Property
+
+        ' The BOM structure of the component's document.
+        Public Property BOMStructure As BOMStructureEnum
+            Get
+                Dim def = TryCast(Definition, ComponentDefinition)
+                Return If(def Is Nothing, BOMStructureEnum.kNormalBOMStructure, def.BOMStructure)
+            End Get
+            Set(value As BOMStructureEnum)
+                Dim def = TryCast(Definition, ComponentDefinition)
+                If def IsNot Nothing Then def.BOMStructure = value
+            End Set
+        End Property
+
+        ' Another file in this place; True replaces every occurrence of the same file.
+        Public Sub Replace(fileName As String, replaceAll As Boolean)
+            Dim app = ReferencedDocument?.App
+            Dim doc = If(app IsNot Nothing, app.Documents.Reference(fileName), Nothing)
+            If doc Is Nothing Then Throw New FileNotFoundException("File not found: " & fileName, fileName)
+            Dim targets = If(replaceAll AndAlso _parent IsNot Nothing,
+                             _parent.Cast(Of ComponentOccurrence)().Where(Function(o) o.ReferencedDocument Is ReferencedDocument).ToList(),
+                             New List(Of ComponentOccurrence) From {Me})
+            For Each o In targets
+                o.ReferencedDocument = doc
+                o.FileName = doc.FullFileName
+            Next
+        End Sub
+
+        Public Sub Delete()
+            If _parent IsNot Nothing Then _parent.Remove(Me)
+        End Sub
+    End Class
+
+    Partial Public Class DocumentDescriptor
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(fullDocumentName As String, doc As Document)
+            Me.FullDocumentName = fullDocumentName
+            ReferencedDocument = doc
+        End Sub
+
+        Public Property FullDocumentName As String = ""
+        Public Property ReferencedDocument As Object
+
+        Public ReadOnly Property DisplayName As String
+            Get
+                Return Path.GetFileName(FullDocumentName)
+            End Get
+        End Property
+        Public ReadOnly Property ReferenceMissing As Boolean
+            Get
+                Return ReferencedDocument Is Nothing
+            End Get
+        End Property
+    End Class
+
+    ' Rows are worked out from the occurrences each time they are read. Reference components are
+    ' left out; a phantom's components count in its place.
+    Partial Public Class BOM
+        Private ReadOnly _def As ComponentDefinition
+
+        Friend Sub New(def As ComponentDefinition)
+            _def = def
+        End Sub
+
+        Public Property StructuredViewEnabled As Boolean
+        Public Property PartsOnlyViewEnabled As Boolean
+
+        ' The views switched on; the model data view is always there.
+        Public ReadOnly Property BOMViews As StubCollection
+            Get
+                Dim views As New List(Of Object) From {New BOMView(_def, BOMViewTypeEnum.kModelDataBOMViewType)}
+                If StructuredViewEnabled Then views.Add(New BOMView(_def, BOMViewTypeEnum.kStructuredBOMViewType))
+                If PartsOnlyViewEnabled Then views.Add(New BOMView(_def, BOMViewTypeEnum.kPartsOnlyBOMViewType))
+                Return New StubCollection(views)
+            End Get
+        End Property
+
+        ' The settings kept here are the two view switches.
+        Public Sub ExportBOMCustomization(fileName As String)
+            File.WriteAllLines(fileName, {"StructuredViewEnabled=" & StructuredViewEnabled, "PartsOnlyViewEnabled=" & PartsOnlyViewEnabled})
+        End Sub
+
+        Public Sub ImportBOMCustomization(fileName As String)
+            For Each line In File.ReadAllLines(fileName)
+                Dim kv = line.Split("="c)
+                If kv.Length <> 2 Then Continue For
+                If kv(0) = "StructuredViewEnabled" Then StructuredViewEnabled = CBool(kv(1))
+                If kv(0) = "PartsOnlyViewEnabled" Then PartsOnlyViewEnabled = CBool(kv(1))
+            Next
+        End Sub
+    End Class
+
+    Partial Public Class BOMView
+        Private ReadOnly _def As ComponentDefinition
+
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(def As ComponentDefinition, type As BOMViewTypeEnum)
+            _def = def
+            ViewType = type
+        End Sub
+
+        Public Property ViewType As BOMViewTypeEnum
+
+        Public ReadOnly Property BOMRows As StubCollection
+            Get
+                Dim rows As New List(Of BOMRow)
+                Dim asm = TryCast(_def, AssemblyComponentDefinition)
+                If asm IsNot Nothing Then Collect(asm.Occurrences, 1, rows)
+                For i = 0 To rows.Count - 1
+                    rows(i).ItemNumber = CStr(i + 1)
+                Next
+                Return New StubCollection(rows)
+            End Get
+        End Property
+
+        Private Sub Collect(occs As ComponentOccurrences, multiplier As Integer, rows As List(Of BOMRow))
+            For Each o As ComponentOccurrence In occs
+                Dim def = TryCast(o.Definition, ComponentDefinition)
+                If def Is Nothing OrElse o.Suppressed Then Continue For
+                Dim s = def.BOMStructure
+                If s = BOMStructureEnum.kReferenceBOMStructure Then Continue For
+                Dim subAsm = TryCast(def, AssemblyComponentDefinition)
+                If subAsm IsNot Nothing AndAlso (s = BOMStructureEnum.kPhantomBOMStructure OrElse ViewType = BOMViewTypeEnum.kPartsOnlyBOMViewType) Then
+                    Collect(subAsm.Occurrences, multiplier, rows)
+                    Continue For
+                End If
+                Dim row = rows.FirstOrDefault(Function(r) r.ComponentDefinitions(1) Is def)
+                If row Is Nothing Then
+                    row = New BOMRow(def)
+                    rows.Add(row)
+                End If
+                row.ItemQuantity += 1
+                row.TotalQuantity += multiplier
+            Next
+        End Sub
+
+        ' A tab-separated text with a header line: Item, Part Number, Quantity, Description, Stock Number.
+        Public Sub Export(fileName As String, format As Object, Optional options As Object = Nothing)
+            Dim lines As New List(Of String) From {String.Join(vbTab, {"Item", "Part Number", "QTY", "Description", "Stock Number"})}
+            For Each r As BOMRow In BOMRows
+                Dim d = DirectCast(r.ComponentDefinitions(1), ComponentDefinition).Document
+                Dim tracking = d.PropertySets("Design Tracking Properties")
+                lines.Add(String.Join(vbTab, {r.ItemNumber, CStr(tracking("Part Number").Value), CStr(r.TotalQuantity),
+                                               CStr(tracking("Description").Value), CStr(tracking("Stock Number").Value)}))
+            Next
+            File.WriteAllLines(fileName, lines)
+        End Sub
+    End Class
+
+    Partial Public Class BOMRow
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(def As ComponentDefinition)
+            ComponentDefinitions = New StubCollection(New Object() {def})
+        End Sub
+
+        Public Property ItemNumber As String = ""
+        Public Property ItemQuantity As Integer
+        Public Property TotalQuantity As Integer
+        Public ReadOnly Property ComponentDefinitions As StubCollection = New StubCollection()
+
+        Public Property BOMStructure As BOMStructureEnum
+            Get
+                Return DirectCast(ComponentDefinitions(1), ComponentDefinition).BOMStructure
+            End Get
+            Set(value As BOMStructureEnum)
+                DirectCast(ComponentDefinitions(1), ComponentDefinition).BOMStructure = value
+            End Set
+        End Property
+    End Class
+End Namespace

@@ -1,0 +1,187 @@
+Imports System.IO
+Imports EVTAVO
+Imports EVTAVO.My
+Imports Inventor
+
+' ROBO drawing jobs of part "drawing-b": each job's work beneath its spinner and windows, on stand-in documents.
+Public Class DrawingJobsTests
+    Implements IDisposable
+
+    Private ReadOnly _ws As String = Path.Combine(Path.GetTempPath(), "evtavo-drawb-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _app As New Inventor.Application()
+
+    Public Sub New()
+        Directory.CreateDirectory(_ws)
+        _app.DesignProjectManager.ActiveDesignProject.WorkspacePath = _ws
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try : Directory.Delete(_ws, True) : Catch : End Try
+    End Sub
+
+    ' A part saved as <ws>\<name>.ipt and its drawing <ws>\<DrawingsName>\<name>.idw with one view of it.
+    Private Function PartWithDrawing(name As String, ParamArray viewNames As String()) As DrawingDocument
+        Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
+        part.PropertySets("Design Tracking Properties")("Part Number").Value = name
+        part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        For Each viewName In If(viewNames.Length = 0, {"WIDOK1"}, viewNames)
+            drawing.ActiveSheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                         DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = viewName
+        Next
+        Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
+        drawing.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, name & ".idw"), False)
+        Return drawing
+    End Function
+
+    ' PDF/DXF, STEP and ROBO END: ExportHelper writes the PDF, the DXF (ini from the add-in, "(TELDENEX)"
+    ' stripped) and the STEP (without its FILE_NAME entry) into the workspace folders RoboFolders names.
+    <Fact>
+    Public Sub ExportHelperWritesPdfDxfAndStepIntoTheFoldersOfRoboFolders()
+        Dim drawing = PartWithDrawing("P100")
+        drawing.SetValue("Layers", New List(Of String) From {"Krawędzie widoczne (TELDENEX)"})
+        Dim helper As New ExportHelper(_app)
+        Dim pdfDir = Path.Combine(_ws, RoboFolders.PdfName), dxfDir = Path.Combine(_ws, RoboFolders.DxfName), stpDir = Path.Combine(_ws, RoboFolders.StpName)
+        Directory.CreateDirectory(pdfDir) : Directory.CreateDirectory(dxfDir)
+
+        helper.ExportPDF(drawing, pdfDir)
+        helper.ExportDXF_WithIni(drawing, dxfDir, "P100")
+        helper.ExportSTP(helper.PobierzModelZArkusza(drawing.Sheets(1)), stpDir, "P100")
+
+        Assert.True(System.IO.File.Exists(Path.Combine(pdfDir, "P100.pdf")))
+        Dim dxf = System.IO.File.ReadAllLines(Path.Combine(dxfDir, "P100.dxf"), System.Text.Encoding.Default)
+        Assert.Contains("Krawędzie widoczne", dxf)
+        Assert.DoesNotContain(dxf, Function(l) l.Contains("TELDENEX"))
+        Dim stp = System.IO.File.ReadAllLines(Path.Combine(stpDir, "P100.stp"))
+        Assert.Contains(stp, Function(l) l.Contains("PRODUCT('P100'"))
+        Assert.DoesNotContain(stp, Function(l) l.Contains("FILE_NAME("))
+    End Sub
+
+    ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused before anything is written,
+    ' by either entry (the laser export, or the DXF export asked for the laser ini).
+    <Fact>
+    Public Sub LaserDxfIsRefusedWithoutItsLicence()
+        Dim drawing = PartWithDrawing("P200")
+        Dim helper As New ExportHelper(_app)
+        Dim dxfDir = Path.Combine(_ws, RoboFolders.DxfName, "LASER")
+        Directory.CreateDirectory(dxfDir)
+
+        Assert.False(RoboLaserAccess.CanExport())
+        Dim ex = Assert.Throws(Of InvalidOperationException)(Sub() helper.ExportDXF_Laser(drawing, dxfDir, "P200_L"))
+        Assert.Contains("ROBO EXTRAS DRAW", ex.Message)
+        Assert.Throws(Of InvalidOperationException)(Sub() helper.ExportDXF_WithIni(drawing, dxfDir, "P200_L", "TELDENEX_L.ini"))
+        Assert.Empty(Directory.GetFiles(dxfDir))
+        Assert.False(drawing.ActiveSheet.DrawingViews(1).Suppressed)
+    End Sub
+
+    ' CENTERLINE: the document's automated-centreline settings get the fixed rule set (holes, cylinders,
+    ' revolutions, circular patterns, both axis projections; no fillets, bends, sketches) and every view
+    ' on every sheet receives them; a view that refuses them does not stop the others.
+    <Fact>
+    Public Sub CenterlineAppliesTheFixedRulesToEveryView()
+        Dim drawing = PartWithDrawing("P300", "WIDOK1", "WIDOK LEWY", "WIDOK ISO")
+        Dim settings As New AutomatedCenterlineSettings()
+        drawing.DrawingSettings = New DrawingSettings With {.AutomatedCenterlineSettings = settings}
+        Dim applied As New List(Of String)
+        For Each v As DrawingView In drawing.ActiveSheet.DrawingViews
+            Dim view = v
+            view.SetValue("SetAutomatedCenterlineSettings", New Func(Of Object(), Object)(
+                Function(a)
+                    If view.Name = "WIDOK LEWY" Then Throw New InvalidOperationException("widok zablokowany")
+                    Assert.Same(settings, a(0))
+                    applied.Add(view.Name)
+                    Return Nothing
+                End Function))
+        Next
+        _app.SilentOperation = False
+
+        Call New ThisRule_ROBOCENTERLINE(_app).ApplyToDocument(drawing)
+
+        Assert.Equal({"WIDOK1", "WIDOK ISO"}, applied)
+        Assert.True(CBool(settings.ApplyToHoles))
+        Assert.True(CBool(settings.ApplyToCylinders))
+        Assert.True(CBool(settings.ApplyToRevolutions))
+        Assert.True(CBool(settings.ApplyToCircularPatterns))
+        Assert.False(CBool(settings.ApplyToFillets))
+        Assert.False(CBool(settings.ApplyToBends))
+        Assert.False(CBool(settings.ApplyToSketches))
+        Assert.True(CBool(settings.ProjectionNormalAxis))
+        Assert.False(_app.SilentOperation)
+    End Sub
+
+    ' PLANE ON/OFF: on a part, showing turns the work planes on while axes, points and sketches are only
+    ' ever hidden; hiding turns the planes off again.
+    <Fact>
+    Public Sub PlaneOnOffShowsPlanesButOnlyHidesAxesAndSketches()
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Dim def = part.ComponentDefinition
+        def.WorkAxes(1).Visible = True
+        Dim sketch As New WorkPlane With {.Name = "Szkic1", .Visible = True}
+        def.SetValue("Sketches", New List(Of Object) From {sketch})
+        For Each n In {"UserCoordinateSystems", "WorkSurfaces", "Sketches3D"}
+            def.SetValue(n, New List(Of Object))
+        Next
+
+        Call New ThisRule_PLANE_ON_OFF(_app, True, True).StartForDocument(part)
+
+        Assert.All(def.WorkPlanes.Cast(Of WorkPlane)(), Sub(p) Assert.True(p.Visible))
+        Assert.False(CBool(def.WorkAxes(1).Visible))
+        Assert.False(sketch.Visible)
+
+        Call New ThisRule_PLANE_ON_OFF(_app, False, True).StartForDocument(part)
+
+        Assert.All(def.WorkPlanes.Cast(Of WorkPlane)(), Sub(p) Assert.False(p.Visible))
+    End Sub
+
+    ' OPEN / CLOSE / NEUTRAL: constraints named OTW or ZAM are switched by the mode (Start itself passes
+    ' WPF colours to the spinner, so the constraint step beneath it is called directly).
+    <Theory>
+    <InlineData(ThisRule_OPEN_CLOSE.StateMode.Open, False, True, True)>
+    <InlineData(ThisRule_OPEN_CLOSE.StateMode.Close, True, False, True)>
+    <InlineData(ThisRule_OPEN_CLOSE.StateMode.Neutral, True, True, True)>
+    Public Sub OpenCloseSwitchesTheOtwAndZamConstraints(mode As ThisRule_OPEN_CLOSE.StateMode, otwSuppressed As Boolean, zamSuppressed As Boolean, bothSuppressed As Boolean)
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        Dim otw As New AssemblyConstraint With {.Name = "Wstawienie_otw:1"}
+        Dim zam As New AssemblyConstraint With {.Name = "ZAM_Kat"}
+        Dim both As New AssemblyConstraint With {.Name = "OTW_ZAM"}
+        Dim other As New AssemblyConstraint With {.Name = "Mate:1", .Suppressed = False}
+        For Each c In {otw, zam, both, other}
+            asm.ComponentDefinition.Constraints.AddItem(c)
+        Next
+        Dim rule As New ThisRule_OPEN_CLOSE(_app, mode, False)
+
+        GetType(ThisRule_OPEN_CLOSE).GetMethod("UpdateConstraints", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(rule, {asm})
+
+        Assert.Equal(otwSuppressed, otw.Suppressed)
+        Assert.Equal(zamSuppressed, zam.Suppressed)
+        Assert.Equal(bothSuppressed, both.Suppressed)
+        Assert.False(other.Suppressed)
+    End Sub
+
+    ' DIM EDIT: a template made in the "new template" dialog is kept in DimFullTextList with its
+    ' text and tolerance, and read back for the manager's list; a ';' in the text survives.
+    <Fact>
+    Public Sub DimEditTemplatesKeepTextAndToleranceInSettings()
+        Dim saved = MySettings.Default.DimFullTextList
+        Try
+            DimTemplate.ZapiszDoUstawien(New List(Of DimTemplate) From {
+                New DimTemplate With {.Formatted = "2x <DimensionValue/> +0,100/-0,050", .ToleranceType = "Odchyłki", .TolUpper = "0.1", .TolLower = "-0.05"},
+                New DimTemplate With {.Formatted = "A;B <DimensionValue/> H7", .ToleranceType = "Pasowanie", .TolUpper = "H7", .TolLower = ""}})
+
+            Dim lista = DimTemplate.WczytajZUstawien()
+
+            Assert.Equal(2, lista.Count)
+            Assert.Equal("2x <DimensionValue/> +0,100/-0,050", lista(0).Formatted)
+            Assert.Equal("Odchyłki", lista(0).ToleranceType)
+            Assert.Equal("0.1", lista(0).TolUpper)
+            Assert.Equal("-0.05", lista(0).TolLower)
+            Assert.Equal("A;B <DimensionValue/> H7", lista(1).Formatted)
+            Assert.Equal("H7", lista(1).TolUpper)
+            Assert.Equal("", lista(1).TolLower)
+            Assert.Equal("A;B 25.00 H7", lista(1).ToString())
+        Finally
+            MySettings.Default.DimFullTextList = saved
+        End Try
+    End Sub
+
+End Class

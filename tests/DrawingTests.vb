@@ -1,0 +1,257 @@
+Imports EVTAVO
+Imports Inventor
+
+' ROBO DRAW of part "drawing-a": the steps beneath its spinner and windows, on stand-in parts
+' built face by face (a plate 10 x 6 cm, 1 cm thick, top face at z = 1).
+Public Class DrawingTests
+
+    Private _key As Integer
+    Private _body As SurfaceBody
+
+    Private Shared Function Col(Of T As {StubCollection, New})(items As IEnumerable) As T
+        Dim c As New T()
+        For Each i In items
+            c.AddItem(i)
+        Next
+        Return c
+    End Function
+
+    Private Function NewFace(surface As SurfaceTypeEnum, Optional normal As UnitVector = Nothing, Optional root As Point = Nothing) As Face
+        _key += 1
+        Dim f As New Face()
+        f.SetValue("SurfaceType", surface)
+        f.SetValue("TransientKey", _key)
+        If normal IsNot Nothing Then f.SetValue("Geometry", New Plane() With {.Normal = normal, .RootPoint = root})
+        f.SetValue("EdgeLoops", New StubCollection())
+        f.SetValue("Edges", New StubCollection())
+        Return f
+    End Function
+
+    Private Function NewEdge(type As CurveTypeEnum, geometry As Object, a As Point, b As Point, ParamArray faces As Face()) As Edge
+        _key += 1
+        Dim e As New Edge()
+        e.SetValue("GeometryType", type)
+        e.SetValue("Geometry", geometry)
+        e.SetValue("TransientKey", _key)
+        e.SetValue("StartVertex", New Vertex() With {.Point = a})
+        e.SetValue("StopVertex", New Vertex() With {.Point = b})
+        e.SetValue("Faces", Col(Of Faces)(faces))
+        For Each f In faces
+            DirectCast(f.GetValue("Edges"), StubCollection).AddItem(e)
+        Next
+        Return e
+    End Function
+
+    Private Shared Sub AddLoop(face As Face, outer As Boolean, edges As IEnumerable(Of Edge))
+        Dim l As New EdgeLoop()
+        l.SetValue("IsOuterEdgeLoop", outer)
+        l.SetValue("Edges", New StubCollection(edges))
+        DirectCast(face.GetValue("EdgeLoops"), StubCollection).AddItem(l)
+    End Sub
+
+    ''' <summary>Slot (or keyhole) loop of two half arcs joined by two lines, at height z.</summary>
+    Private Function SlotLoop(face As Face, x1 As Double, r1 As Double, x2 As Double, r2 As Double, z As Double, sides As Face()) As List(Of Edge)
+        Dim y = 3.0
+        Dim arc1 As New Arc3d() With {.Center = New Point(x1, y, z), .Radius = r1, .StartPoint = New Point(x1, y + r1, z), .EndPoint = New Point(x1, y - r1, z)}
+        Dim arc2 As New Arc3d() With {.Center = New Point(x2, y, z), .Radius = r2, .StartPoint = New Point(x2, y - r2, z), .EndPoint = New Point(x2, y + r2, z)}
+        Return New List(Of Edge) From {
+            NewEdge(CurveTypeEnum.kCircularArcCurve, arc1, arc1.StartPoint, arc1.EndPoint, face, sides(0)),
+            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(x1, y - r1, z), New Point(x2, y - r2, z), face, sides(1)),
+            NewEdge(CurveTypeEnum.kCircularArcCurve, arc2, arc2.StartPoint, arc2.EndPoint, face, sides(2)),
+            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(x2, y + r2, z), New Point(x1, y + r1, z), face, sides(3))}
+    End Function
+
+    Private Function Sides() As Face()
+        Return {NewFace(SurfaceTypeEnum.kCylinderSurface), NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 1, 0), New Point(0, 2.5, 0)),
+                NewFace(SurfaceTypeEnum.kCylinderSurface), NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, -1, 0), New Point(0, 3.5, 0))}
+    End Function
+
+    Private Function Plate(ByRef top As Face, ByRef bottom As Face) As PartDocument
+        top = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, 1), New Point(0, 0, 1))
+        bottom = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, -1), New Point(0, 0, 0))
+        Dim body As New SurfaceBody()
+        _body = body
+        body.SetValue("IsSolid", True)
+        body.SetValue("Volume", 60.0)
+        body.SetValue("Faces", Col(Of Faces)({top, bottom}))
+        Dim part As New PartDocument()
+        part.ComponentDefinition.SetValue("SurfaceBodies", Col(Of SurfaceBodies)({body}))
+        part.SetValue("DisplayName", "plyta.ipt")
+        Return part
+    End Function
+
+    Private Sub AddFaces(part As PartDocument, ParamArray faces As Face())
+        For Each f In faces
+            DirectCast(_body.Faces, StubCollection).AddItem(f)
+        Next
+    End Sub
+
+    ''' <summary>The plate with a through slot (centres x 3 and 6, r 0.5), a keyhole (r 0.6 at x 8, r 0.25 at
+    ''' x 8.8), a square pocket 0.4 deep and a round hole.</summary>
+    Private Function SlotPlate(ByRef top As Face, ByRef bottom As Face) As PartDocument
+        Dim part = Plate(top, bottom)
+
+        Dim s = Sides()
+        AddLoop(top, False, SlotLoop(top, 3, 0.5, 6, 0.5, 1, s))
+        AddLoop(bottom, False, SlotLoop(bottom, 3, 0.5, 6, 0.5, 0, s))
+        AddFaces(part, s)
+
+        Dim k = Sides()
+        AddLoop(top, False, SlotLoop(top, 8, 0.6, 8.8, 0.25, 1, k))
+        AddLoop(bottom, False, SlotLoop(bottom, 8, 0.6, 8.8, 0.25, 0, k))
+        AddFaces(part, k)
+
+        ' A square pocket 1 x 1 cm, 0.4 cm deep: its four walls meet a bottom face by its outer loop.
+        Dim floor = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, 1), New Point(0, 0, 0.6))
+        Dim walls = Enumerable.Range(0, 4).Select(Function(i) NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(1, 0, 0), New Point(1, 1, 0))).ToArray()
+        Dim corners = {New Point(1, 1, 1), New Point(2, 1, 1), New Point(2, 2, 1), New Point(1, 2, 1)}
+        Dim topEdges = Enumerable.Range(0, 4).Select(Function(i) NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, corners(i), corners((i + 1) Mod 4), top, walls(i))).ToList()
+        Dim floorEdges = Enumerable.Range(0, 4).Select(Function(i) NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, corners(i), corners((i + 1) Mod 4), floor, walls(i))).ToList()
+        AddLoop(top, False, topEdges)
+        AddLoop(floor, True, floorEdges)
+        AddFaces(part, floor)
+        AddFaces(part, walls)
+
+        ' A plain round hole is left for the hole table.
+        Dim bore = NewFace(SurfaceTypeEnum.kCylinderSurface)
+        AddLoop(top, False, {NewEdge(CurveTypeEnum.kCircleCurve, Nothing, Nothing, Nothing, top, bore)})
+
+        Return part
+    End Function
+
+    ' A through slot seen from the top and from the bottom face is one cutout: a Slot with the
+    ' other side as its alternative, width 2r, depth the plate thickness and its two arc centres.
+    ' A keyhole (two radii) and a flat-bottomed pocket of other shape are told apart the same way.
+    <Fact>
+    Public Sub CutoutDetectorClassifiesSlotsKeyholesAndPockets()
+        Dim top As Face = Nothing, bottom As Face = Nothing
+        Dim part = SlotPlate(top, bottom)
+
+        Dim found = RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
+
+        Assert.Equal(3, found.Count)
+        Dim slot = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.Slot)
+        Assert.Equal(RoboCutoutDetector.RoboCutoutThroughState.Through, slot.ThroughState)
+        Assert.Equal(1.0, slot.Width, 6)
+        Assert.Equal(1.0, slot.Depth, 6)
+        Assert.Equal(4.0, slot.OverallLength, 6)
+        Assert.Equal(2, slot.CharacteristicPoints.Count)
+        Assert.Single(slot.AlternativeFeatures)
+        Assert.Same(bottom, slot.AlternativeFeatures(0).OpeningFace)
+
+        Dim keyhole = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.Keyhole)
+        Assert.Equal(1.2, keyhole.Diameter1, 6)
+        Assert.Equal(0.5, keyhole.Diameter2, 6)
+
+        Dim pocket = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.BlindCutout)
+        Assert.Equal(RoboCutoutDetector.RoboCutoutThroughState.Blind, pocket.ThroughState)
+        Assert.Equal(0.4, pocket.Depth, 6)
+        Assert.Equal(1.0, pocket.Width, 6)
+
+        ' onlyThrough keeps the slot and the keyhole.
+        Assert.Equal(2, RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, True).Count)
+    End Sub
+
+    ' A slot sunk 0.4 cm into a wider slot is one CounterboreSlot: the through slot is its base,
+    ' the wide one its counterbore, and the base seen from the bottom face is the same cutout.
+    <Fact>
+    Public Sub CutoutDetectorJoinsCounterboreSlot()
+        Dim top As Face = Nothing, bottom As Face = Nothing
+        Dim part = Plate(top, bottom)
+        Dim step1 = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, 1), New Point(0, 0, 0.6))
+        Dim cs = Sides()
+        AddLoop(top, False, SlotLoop(top, 3, 0.8, 6, 0.8, 1, cs))
+        AddLoop(step1, True, SlotLoop(step1, 3, 0.8, 6, 0.8, 0.6, cs))
+        Dim s = Sides()
+        AddLoop(step1, False, SlotLoop(step1, 3, 0.5, 6, 0.5, 0.6, s))
+        AddLoop(bottom, False, SlotLoop(bottom, 3, 0.5, 6, 0.5, 0, s))
+        AddFaces(part, step1)
+        AddFaces(part, cs)
+        AddFaces(part, s)
+
+        Dim found = RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
+
+        Dim f = Assert.Single(found)
+        Assert.Equal(RoboCutoutDetector.RoboCutoutKind.CounterboreSlot, f.Kind)
+        Assert.Equal(1.6, f.CounterboreWidth, 6)
+        Assert.Equal(0.4, f.CounterboreDepth, 6)
+        Assert.Equal(1.0, f.BaseFeature.Width, 6)
+        Assert.Same(top, f.CounterboreFeature.OpeningFace)
+        Assert.Same(bottom, Assert.Single(f.AlternativeFeatures).OpeningFace)
+    End Sub
+
+    ' A U-notch cut from the plate's edge (a half arc whose centre lies off the face) is an
+    ' OpenEdgeCutout; a rounded outer corner (centre on the face) is not; engraved faces are skipped.
+    <Fact>
+    Public Sub CutoutDetectorFindsEdgeNotchesAndSkipsEngravings()
+        Dim top As Face = Nothing, bottom As Face = Nothing
+        Dim part = Plate(top, bottom)
+        Dim notchWall = NewFace(SurfaceTypeEnum.kCylinderSurface)
+        Dim cornerWall = NewFace(SurfaceTypeEnum.kCylinderSurface)
+        Dim wall = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, -1, 0), New Point(0, 0, 0))
+        Dim notch As New Arc3d() With {.Center = New Point(5, 0, 1), .Radius = 0.5, .StartPoint = New Point(4.5, 0, 1), .EndPoint = New Point(5.5, 0, 1)}
+        Dim corner As New Arc3d() With {.Center = New Point(9.5, 5.5, 1), .Radius = 0.5, .StartPoint = New Point(10, 5.5, 1), .EndPoint = New Point(9.5, 6, 1)}
+        AddLoop(top, True, {
+            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(0, 0, 1), New Point(4.5, 0, 1), top, wall),
+            NewEdge(CurveTypeEnum.kCircularArcCurve, notch, notch.StartPoint, notch.EndPoint, top, notchWall),
+            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(5.5, 0, 1), New Point(10, 0, 1), top, wall),
+            NewEdge(CurveTypeEnum.kCircularArcCurve, corner, corner.StartPoint, corner.EndPoint, top, cornerWall)})
+        ' The face answers its closest point: inside the plate outline a point is its own closest
+        ' point, the notch's centre (x 4.5..5.5, y < 0.5) lies in the gap.
+        top.SetValue("GetClosestPointTo", New Func(Of Object(), Object)(
+            Function(args)
+                Dim p = DirectCast(args(0), Point)
+                If p.X > 4.5 AndAlso p.X < 5.5 AndAlso p.Y < 0.5 Then Return New Point(p.X, 0.5 + 0.0, 1)
+                Return New Point(p.X, p.Y, 1)
+            End Function))
+        AddFaces(part, wall, notchWall, cornerWall)
+
+        Dim found = RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
+        Dim f = Assert.Single(found)
+        Assert.Equal(RoboCutoutDetector.RoboCutoutKind.OpenEdgeCutout, f.Kind)
+        Assert.Equal(1.0, f.Width, 6)
+        Assert.Equal(3, f.SourceEdges.Count)
+
+        ' The same notch on a face cut by an Emboss feature belongs to the engraving.
+        Dim emboss As New PartFeature()
+        emboss.SetValue("Type", ObjectTypeEnum.kEmbossFeatureObject)
+        notchWall.SetValue("CreatedByFeature", emboss)
+        Dim grawer As New GrawerDetector(Nothing)
+        grawer.ScanBodyForTextFaces(_body)
+        Assert.True(grawer.IsAnyTextFace(notchWall))
+        Assert.False(grawer.IsAnyTextFace(top))
+        Assert.Same(grawer, GrawerDetector.Current)
+        Assert.Empty(RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False, grawer))
+    End Sub
+
+    ' ROBO DRAW's hole table takes slots and keyholes drawn in true shape on WIDOK1: two rows per
+    ' cutout (its arc centres, left to right, in mm from the origin at model size) sharing one
+    ' description; the pocket is no table cutout, and nothing is taken from any other view.
+    <Fact>
+    Public Sub HoleTableTakesTrueShapeSlotsAndKeyholesOfTheMainView()
+        Dim top As Face = Nothing, bottom As Face = Nothing
+        Dim cutouts = RoboCutoutDetector.AnalyzePart(Nothing, SlotPlate(top, bottom), False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
+
+        Dim view As New DrawingView() With {.Name = "WIDOK1", .Scale = 0.5}
+        view.SetValue("ModelToSheetSpace", New Func(Of Object(), Object)(
+            Function(args) New Point2d(10 + DirectCast(args(0), Point).X * 0.5, 5 + DirectCast(args(0), Point).Y * 0.5)))
+        Dim opt As New RoboCutoutHoleTableAdapter.Options() With {.ClearLog = False}
+
+        Dim rows = RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt)
+
+        Assert.Equal(4, rows.Count)
+        Dim slotRows = rows.Where(Function(r) r.FeatureKind = RoboCutoutDetector.RoboCutoutKind.Slot).OrderBy(Function(r) r.PointIndex).ToList()
+        Assert.Equal({30.0, 60.0}, slotRows.Select(Function(r) Math.Round(r.Xmm, 3)))
+        Assert.All(slotRows, Sub(r) Assert.Equal(30.0, r.Ymm, 6))
+        Assert.All(slotRows, Sub(r) Assert.Equal("FASOLKA Ø10x30" & vbCrLf & "PRZELOT", r.Opis))
+        Dim keyRow = rows.First(Function(r) r.FeatureKind = RoboCutoutDetector.RoboCutoutKind.Keyhole)
+        Assert.Equal("KLUCZ Ø12/Ø5x8" & vbCrLf & "PRZELOT", keyRow.Opis)
+
+        ' A slot seen end-on (its centres drawn at one point) is no true shape.
+        view.SetValue("ModelToSheetSpace", New Func(Of Object(), Object)(Function(args) New Point2d(12, 5)))
+        Assert.Empty(RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt))
+        view.Name = "WIDOK2"
+        Assert.Empty(RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt))
+    End Sub
+
+End Class

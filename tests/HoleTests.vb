@@ -1,0 +1,211 @@
+Imports System.Reflection
+Imports EVTAVO
+Imports Inventor
+
+' ROBO HOLE / ROBO NATIVE (part "hole"): the logic beneath the toolbar, spinner and windows, on
+' stand-in documents and geometry made here.
+Public Class HoleTests
+
+    ' ---- stand-in geometry: a 10 mm plate (z = 0..1 cm) with a round hole on the Z axis ----
+
+    Private Shared Function Stub(Of T As {StubObject, New})(ParamArray values As Object()) As T
+        Dim o As New T()
+        For i = 0 To values.Length - 1 Step 2
+            o.SetValue(CStr(values(i)), values(i + 1))
+        Next
+        Return o
+    End Function
+
+    Private Shared Sub Link(edge As Edge, ParamArray faces As Face())
+        Dim edgeFaces As New Faces()
+        For Each f In faces
+            edgeFaces.AddItem(f)
+        Next
+        edge.SetValue("Faces", edgeFaces)
+        For Each f In faces
+            Dim edges = TryCast(f.GetValue("Edges"), StubCollection)
+            If edges Is Nothing Then
+                edges = New StubCollection()
+                f.SetValue("Edges", edges)
+            End If
+            edges.AddItem(edge)
+        Next
+    End Sub
+
+    ' Builds the hole's faces; bottomDisk closes the hole at z = 0 (a blind hole from the top).
+    Private Shared Function MakePlateHole(radiusCm As Double, bottomDisk As Boolean, Optional shaft As Boolean = False) As Face
+        Dim body As New SurfaceBody()
+        Dim axis As New UnitVector(0, 0, 1)
+        body.SetValue("IsPointInside", New Func(Of Object(), Object)(
+            Function(args)
+                Dim p = DirectCast(args(0), Point)
+                Dim r = Math.Sqrt(p.X * p.X + p.Y * p.Y)
+                Dim inPlate = p.Z > 0 AndAlso p.Z < 1.0 AndAlso (If(shaft, r < radiusCm, r > radiusCm) OrElse (bottomDisk AndAlso p.Z < 0.0001))
+                Return If(inPlate, ContainmentEnum.kInsideContainment, ContainmentEnum.kOutsideContainment)
+            End Function))
+        Dim wall = Stub(Of Face)("TransientKey", 1, "SurfaceType", SurfaceTypeEnum.kCylinderSurface, "SurfaceBody", body,
+            "Geometry", Stub(Of Cylinder)("BasePoint", New Point(0, 0, 0), "AxisVector", axis, "Radius", radiusCm),
+            "PointOnFace", New Point(radiusCm, 0, 0.5))
+        Dim top = Stub(Of Face)("TransientKey", 2, "SurfaceType", SurfaceTypeEnum.kPlaneSurface, "SurfaceBody", body,
+            "Geometry", Stub(Of Plane)("RootPoint", New Point(0, 0, 1), "Normal", axis))
+        Dim bottom = Stub(Of Face)("TransientKey", 3, "SurfaceType", SurfaceTypeEnum.kPlaneSurface, "SurfaceBody", body,
+            "Geometry", Stub(Of Plane)("RootPoint", New Point(0, 0, 0), "Normal", New UnitVector(0, 0, -1)))
+        Link(Stub(Of Edge)("TransientKey", 11, "GeometryType", CurveTypeEnum.kCircleCurve,
+            "Geometry", Stub(Of Circle)("Center", New Point(0, 0, 1), "Normal", axis, "Radius", radiusCm)), wall, top)
+        Link(Stub(Of Edge)("TransientKey", 12, "GeometryType", CurveTypeEnum.kCircleCurve,
+            "Geometry", Stub(Of Circle)("Center", New Point(0, 0, 0), "Normal", axis, "Radius", radiusCm)), wall, bottom)
+        ' The plates' outer boundaries: a straight edge each, so top and bottom are not disks.
+        Link(Stub(Of Edge)("TransientKey", 13, "Geometry", New LineSegment()), top)
+        If Not bottomDisk Then Link(Stub(Of Edge)("TransientKey", 14, "Geometry", New LineSegment()), bottom)
+        Return wall
+    End Function
+
+    Private Shared Function NewEngine() As RoboNativeEngine
+        Dim engine As New RoboNativeEngine(New Inventor.Application())
+        Dim t = GetType(RoboNativeEngine)
+        t.GetField("_opt", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(engine, New RoboNativeOptions())
+        t.GetField("_tol", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(engine, 0.0001)
+        Return engine
+    End Function
+
+    Private Shared Function ReadHole(engine As RoboNativeEngine, face As Face, ByRef reason As String) As Object
+        Dim args As Object() = {face, ""}
+        Dim hole = GetType(RoboNativeEngine).GetMethod("ReadHole", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(engine, args)
+        reason = CStr(args(1))
+        Return hole
+    End Function
+
+    Private Shared Function Field(o As Object, name As String) As Object
+        Return o.GetType().GetField(name).GetValue(o)
+    End Function
+
+    ' ROBO NATIVE: a cylindrical hole through the plate is recognised with its diameter, length and
+    ' entry on the top face; a face made by a hole feature counts as already converted, and the
+    ' runner leaves a part whose last run converted everything.
+    <Fact>
+    Public Sub NativeEngineRecognisesCylindricalHoleAndSkipsConverted()
+        Dim engine = NewEngine()
+        Dim reason As String = Nothing
+        Dim wall = MakePlateHole(0.3, False)
+        Dim hole = ReadHole(engine, wall, reason)
+
+        Assert.True(hole IsNot Nothing, reason)
+        Assert.Equal(0.6, CDbl(Field(hole, "Diameter")), 6)
+        Assert.Equal(1.0, CDbl(Field(hole, "Length")), 6)
+        Assert.False(CBool(Field(hole, "IsBlind")))
+        Assert.Equal("Drilled", Field(hole, "Kind").ToString())
+        Assert.Equal(1.0, DirectCast(Field(hole, "A"), Point).Z, 6)
+
+        Dim hasNativeHole = GetType(RoboNativeEngine).GetMethod("HasNativeHole", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Assert.False(CBool(hasNativeHole.Invoke(engine, {wall})))
+        wall.SetValue("CreatedByFeature", New HoleFeature())
+        Assert.True(CBool(hasNativeHole.Invoke(engine, {wall})))
+
+        Dim app As New Inventor.Application()
+        Dim part As New PartDocument()
+        part.AttributeSets.Add("TELDENEX_ROBONATIVE").Add("Status", ValueTypeEnum.kStringType, "SUCCESS")
+        app.ActiveDocument = part
+        Dim result = New RoboNativeRunner(app) With {.SkipPreviouslyConverted = True}.RunActive(New RoboNativeOptions())
+        Assert.Equal("NO_CHANGE", result.Status)
+        Assert.Equal(0, result.Converted)
+    End Sub
+
+    ' ROBO NATIVE reading rules: a hole closed by a flat bottom is blind and runs from the open
+    ' top into the part; a cylinder with material inside it (a shaft) is no hole.
+    <Fact>
+    Public Sub NativeEngineReadsBlindHoleAndRejectsShaft()
+        Dim engine = NewEngine()
+        Dim reason As String = Nothing
+        Dim blind = ReadHole(engine, MakePlateHole(0.25, True), reason)
+        Assert.True(blind IsNot Nothing, reason)
+        Assert.True(CBool(Field(blind, "IsBlind")))
+        Assert.Equal(1.0, DirectCast(Field(blind, "A"), Point).Z, 6)
+        Assert.Equal(0.0, DirectCast(Field(blind, "B"), Point).Z, 6)
+        Assert.Equal(-1.0, DirectCast(Field(blind, "Direction"), UnitVector).Z, 6)
+
+        Assert.Null(ReadHole(engine, MakePlateHole(0.25, False, shaft:=True), reason))
+        Assert.Equal("EXTERNAL_CYLINDER", reason)
+    End Sub
+
+    ' ROBO HOLE join planning: a screw through a 12 mm plate into an 8 mm thread gets the longest
+    ' catalogue length that fits (20 mm); with only longer lengths in the catalogue it is refused.
+    <Fact>
+    Public Sub JoinPlanningChoosesFastenerLengthOrRefuses()
+        Dim app As New Inventor.Application()
+        Dim engine As New FastenerLengthEngine(app)
+        Dim axis As New RoboJoinAxisLine() With {.Origin = New Point(0, 0, 5), .Direction = New UnitVector(0, 0, -1)}
+        Dim seat = Stub(Of FaceProxy)("SurfaceType", SurfaceTypeEnum.kPlaneSurface,
+            "Geometry", Stub(Of Plane)("RootPoint", New Point(3, 4, 2.0), "Normal", New UnitVector(0, 0, 1)))
+        Dim anchor = Stub(Of FaceProxy)("SurfaceType", SurfaceTypeEnum.kPlaneSurface,
+            "Geometry", Stub(Of Plane)("RootPoint", New Point(-1, 2, 0.8), "Normal", New UnitVector(0, 0, 1)))
+
+        Dim gap = engine.ComputeDirectionAndGap(axis, seat, anchor)
+        Assert.Equal(12.0, gap.GapLengthMm, 6)
+        Assert.Equal(-1.0, gap.InsertDirection.Z, 6)
+
+        Dim request As New FastenerLengthRequest() With {
+            .HoleKind = RoboJoinHoleKind.Thread, .GapLengthMm = gap.GapLengthMm, .ThreadDepthMm = 8.0,
+            .AvailableCatalogLengthsMm = New List(Of Double) From {30, 16, 20, 25}}
+        Dim chosen = engine.ComputeFastenerLength(request)
+        Assert.True(chosen.HasCatalogMatch)
+        Assert.Equal(20.0, chosen.SelectedCatalogLengthMm)
+
+        request.AvailableCatalogLengthsMm = New List(Of Double) From {25, 30}
+        Dim refused = engine.ComputeFastenerLength(request)
+        Assert.False(refused.HasCatalogMatch)
+        Assert.Equal(0.0, refused.SelectedCatalogLengthMm)
+        Assert.Equal(20.0, refused.CalculatedLengthMm, 6)
+    End Sub
+
+    Private Shared Function NewHoleInfo(part As String, name As String, x As Double, z As Double, diameterMm As Double, tapped As Boolean) As HoleInfo
+        Return New HoleInfo() With {
+            .OccurrenceKey = part, .OccurrencePath = part, .FeatureName = name,
+            .AxisPoint = New Vector3(x, 0, z), .AxisDir = New Vector3(0, 0, 1), .AxisMinMm = 0, .AxisMaxMm = 10,
+            .DiameterMm = diameterMm, .IsTapped = tapped, .ThreadDesignation = If(tapped, "M6", Nothing),
+            .GeometryType = HoleGeometryType.Drilled}
+    End Function
+
+    ' Hole pairing (ROBO HOLE / inspector): a tapped hole and a clearance hole of two parts on one
+    ' axis make one threaded joint, here 0.05 mm off axis, which is a warning; holes of one part
+    ' never pair, and single holes whose exit is free or passed through count as free holes.
+    <Fact>
+    Public Sub HoleMatcherPairsHolesAcrossParts()
+        Dim matcher As New HoleMatcher()
+        Dim issues = matcher.Match(New List(Of HoleInfo) From {
+            NewHoleInfo("plate1", "Gwint", 0, 0, 5.0, True), NewHoleInfo("plate2", "Przelot", 0.05, 10, 6.6, False)})
+        Assert.Single(issues)
+        Assert.Equal(IssueType.Misalignment, issues(0).Type)
+        Assert.Equal(IssueSeverity.Warning, issues(0).Severity)
+        Assert.Equal(0.05, issues(0).DeviationMm.Value, 6)
+        Assert.Equal(2, issues(0).Holes.Count)
+
+        Dim singles As New HoleMatcher(Nothing, Function(h) CoverageResult.Of(If(h.FeatureName = "A", CoverageState.Free, CoverageState.PassThrough)))
+        Dim samePart = singles.Match(New List(Of HoleInfo) From {
+            NewHoleInfo("plate1", "A", 0, 0, 5.0, True), NewHoleInfo("plate1", "B", 0, 10, 6.6, False)})
+        Assert.Empty(samePart)
+        Assert.Equal(2, singles.FreeHoleCount)
+    End Sub
+
+    ' Hole map (ROBO NATIVE threads and fits, ROBO HOLE): hole_diameter_mapping.csv from the
+    ' add-in's resources, in cm: an exact tap drill gives its thread, a size between clearance
+    ' holes falls in the range of the smaller screw, and without ranges an unknown size gets its own key.
+    <Fact>
+    Public Sub HoleMapResolverReadsDiameterMapping()
+        Dim map = HoleMapResolver.LoadFromEmbeddedCsv("hole_diameter_mapping.csv", 0.001)
+
+        Dim tap = map.Resolve(0.68, False)
+        Assert.True(tap.IsExact)
+        Assert.Equal("THREADED", tap.HoleType)
+        Assert.Equal("M8x1.25", tap.Spec)
+
+        Dim between = map.Resolve(0.7)
+        Assert.False(between.IsExact)
+        Assert.Equal("THROUGH", between.HoleType)
+        Assert.Equal("M6", between.Spec)
+
+        Dim unknown = map.Resolve(0.71, False)
+        Assert.Equal("UNKNOWN", unknown.HoleType)
+        Assert.Equal(7.1, unknown.KeyDiameter, 6)
+    End Sub
+
+End Class

@@ -1,0 +1,224 @@
+Imports System.IO.Compression
+Imports System.Text
+Imports EVTAVO
+Imports EVTAVO.My
+Imports Newtonsoft.Json
+
+Public Class LibraryTests
+    Implements IDisposable
+
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "evtavo_lib_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _settings As MySettings = MySettings.Default
+    Private ReadOnly _saved As String()
+
+    Public Sub New()
+        Directory.CreateDirectory(_dir)
+        _saved = {_settings.ROBO_LIBRARY_PATH, _settings.ROBO_LIBRARY_FILE_NAME, _settings.ROBO_LIBRARY_REMOTE_FILE,
+                  _settings.ROBO_LIBRARY_REMOTE_MANIFEST, _settings.ROBO_LIBRARY_LAST_SYNC_CHECK, _settings.ROBO_LIBRARY_LAST_SYNC_PROMPT_HASH}
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _settings.ROBO_LIBRARY_PATH = _saved(0)
+        _settings.ROBO_LIBRARY_FILE_NAME = _saved(1)
+        _settings.ROBO_LIBRARY_REMOTE_FILE = _saved(2)
+        _settings.ROBO_LIBRARY_REMOTE_MANIFEST = _saved(3)
+        _settings.ROBO_LIBRARY_LAST_SYNC_CHECK = _saved(4)
+        _settings.ROBO_LIBRARY_LAST_SYNC_PROMPT_HASH = _saved(5)
+        _settings.Save()
+        Try
+            Directory.Delete(_dir, True)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A .mycc library: data.json listing the given model paths, and a file for each path in
+    ''' withFiles.
+    ''' </summary>
+    Private Function MakeLibrary(name As String, items As String(), withFiles As String(), Optional content As String = "model") As String
+        Dim libPath = Path.Combine(_dir, name)
+        Directory.CreateDirectory(Path.GetDirectoryName(libPath))
+        Dim list = items.Select(Function(p) New LibraryItem With {.ModelPath = p, .Type = "ipt", .Tags = New List(Of String) From {"ŚRUBY"}}).ToList()
+        Using zip = ZipFile.Open(libPath, ZipArchiveMode.Create)
+            Using w As New StreamWriter(zip.CreateEntry("data.json").Open())
+                w.Write(JsonConvert.SerializeObject(list))
+            End Using
+            For Each f In withFiles
+                Using w As New StreamWriter(zip.CreateEntry(f).Open())
+                    w.Write(content & ":" & f)
+                End Using
+            Next
+        End Using
+        Return libPath
+    End Function
+
+    Private Sub UseLocalLibrary(libPath As String)
+        _settings.ROBO_LIBRARY_PATH = Path.GetDirectoryName(libPath)
+        _settings.ROBO_LIBRARY_FILE_NAME = Path.GetFileName(libPath)
+    End Sub
+
+    <Fact>
+    Public Sub AddingAnEntryAndAUrlUpdatesTheLibrary()
+        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        Dim nut = Path.Combine(_dir, "Nut.ipt")
+        File.WriteAllText(nut, "nut")
+
+        LibraryRepository.UpdateLibrary(libPath, Sub(ctx)
+                                                     ctx.AddOrReplaceFile(nut, "parts\Nut.ipt")
+                                                     ctx.Items.Add(New LibraryItem With {.ModelPath = "parts/Nut.ipt", .Type = "ipt"})
+                                                 End Sub)
+        UseLocalLibrary(libPath)
+        Assert.True(New LibraryManager(Nothing).AddUrlToLibrary("https://example.com/katalog", "Katalog", "opis", New List(Of String) From {"LINKI"}))
+        Assert.True(New LibraryManager(Nothing).AddUrlToLibrary("https://example.com/inny", "Katalog", "", Nothing))
+
+        Dim items = LibraryRepository.ReadItems(libPath)
+        Assert.Equal({"parts/Bolt.ipt", "parts/Nut.ipt", "urls/Katalog.url.json", "urls/Katalog_2.url.json"}, items.Select(Function(i) i.ModelPath).ToArray())
+        Dim link = items(2)
+        Assert.True(link.IsUrl)
+        Assert.Equal("Katalog", link.FileNameNoExt)
+        Using zip = ZipFile.OpenRead(libPath)
+            Assert.Equal("nut", New StreamReader(zip.GetEntry("parts/Nut.ipt").Open()).ReadToEnd())
+            Dim resource = JsonConvert.DeserializeObject(Of LibraryUrlResource)(New StreamReader(zip.GetEntry(link.ModelPath).Open()).ReadToEnd())
+            Assert.Equal("https://example.com/katalog", resource.Url)
+        End Using
+        Assert.False(LibraryValidator.Validate(libPath).HasErrors)
+    End Sub
+
+    <Fact>
+    Public Sub AdminPasswordIsSetCheckedAndRemoved()
+        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        Assert.False(LibrarySecurity.IsPasswordConfigured(libPath))
+
+        LibrarySecurity.SetAdminPassword(libPath, "tajne")
+        Assert.True(LibrarySecurity.IsPasswordConfigured(libPath))
+        Assert.True(LibrarySecurity.VerifyAdminPassword(libPath, "tajne"))
+        Assert.False(LibrarySecurity.VerifyAdminPassword(libPath, "Tajne"))
+        ' The items survive the edit of security.json.
+        Assert.Single(LibraryRepository.ReadItems(libPath))
+
+        LibrarySecurity.RemoveAdminPassword(libPath)
+        Assert.False(LibrarySecurity.IsPasswordConfigured(libPath))
+        Assert.False(LibrarySecurity.VerifyAdminPassword(libPath, "tajne"))
+    End Sub
+
+    <Fact>
+    Public Sub ValidationFindsAMissingModelAndAnEditThatLeavesOneIsRefused()
+        Dim broken = MakeLibrary("broken.mycc", {"parts/Bolt.ipt", "parts/Gone.ipt"}, {"parts/Bolt.ipt"})
+        Dim result = LibraryValidator.Validate(broken)
+        Assert.True(result.HasErrors)
+        Dim issue = Assert.Single(result.Issues)
+        Assert.Equal("MODEL_MISSING", issue.Code)
+        Assert.Equal("parts/Gone.ipt", issue.ModelPath)
+
+        Dim good = MakeLibrary("good.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        Dim before = File.ReadAllBytes(good)
+        Assert.Throws(Of InvalidOperationException)(Sub() LibraryRepository.UpdateLibrary(good, Sub(ctx) ctx.DeleteEntry("parts/Bolt.ipt")))
+        Assert.Equal(before, File.ReadAllBytes(good))
+        Assert.Empty(Directory.GetFiles(_dir, "*.tmp"))
+    End Sub
+
+    <Fact>
+    Public Sub WarningsAreRepairedWithoutTouchingFiles()
+        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        LibraryRepository.UpdateLibrary(libPath, Sub(ctx)
+                                                     Dim bolt = ctx.FindItem("PARTS/bolt.ipt")
+                                                     bolt.PreviewPath = "previews/Bolt.png"
+                                                     bolt.Children.Add("parts/Washer.ipt")
+                                                 End Sub)
+        Dim result = LibraryValidator.Validate(libPath)
+        Assert.False(result.HasErrors)
+        Assert.Equal({"PREVIEW_MISSING", "CHILD_MISSING"}, result.Issues.Select(Function(i) i.Code).ToArray())
+
+        Assert.Equal(2, LibraryValidator.RepairSafe(libPath))
+        Assert.Empty(LibraryValidator.Validate(libPath).Issues)
+    End Sub
+
+    <Fact>
+    Public Sub AnItemIsTransferredToASecondLibraryAndAConflictBlocksTheTransfer()
+        Dim source = MakeLibrary("src.mycc", {"parts/Bolt.ipt", "parts/Nut.ipt"}, {"parts/Bolt.ipt", "parts/Nut.ipt"})
+        Dim target = MakeLibrary("dst.mycc", {"parts/Pin.ipt"}, {"parts/Pin.ipt"})
+
+        Dim plan = LibraryTransferService.BuildTransferPlan(source, target, {"parts/Nut.ipt"})
+        Dim result = LibraryTransferService.ExecuteTransfer(plan)
+        Assert.True(result.Success, result.Message)
+        Assert.Equal(1, result.CopiedItems)
+        Assert.Equal({"parts/Pin.ipt", "parts/Nut.ipt"}, LibraryRepository.ReadItems(target).Select(Function(i) i.ModelPath).ToArray())
+
+        Dim other = MakeLibrary("other.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"}, "inna zawartość")
+        Dim conflict = LibraryTransferService.BuildTransferPlan(other, source, {"parts/Bolt.ipt"})
+        Assert.True(conflict.HasConflicts)
+        Assert.False(LibraryTransferService.ExecuteTransfer(conflict).Success)
+        Assert.Equal(2, LibraryRepository.ReadItems(source).Count)
+    End Sub
+
+    <Fact>
+    Public Sub APublishedLibraryIsSyncedAndOneWithAWrongHashIsRefused()
+        Dim published = MakeLibrary("admin/lib.mycc", {"parts/Bolt.ipt", "parts/Nut.ipt"}, {"parts/Bolt.ipt", "parts/Nut.ipt"})
+        Dim local = MakeLibrary("local/lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        UseLocalLibrary(local)
+        _settings.ROBO_LIBRARY_REMOTE_FILE = Path.Combine(_dir, "remote", "lib.mycc")
+        _settings.ROBO_LIBRARY_REMOTE_MANIFEST = Path.Combine(_dir, "remote", "lib.manifest.json")
+
+        Dim publish = LibrarySyncPublisher.Publish(published)
+        Assert.Equal(LibraryManifestService.ComputeSha256(published), publish.Sha256)
+        Assert.Equal(publish.Sha256, LibraryManifestService.ReadManifestFile(publish.PublishedManifestPath).Sha256)
+
+        Dim check = LibrarySyncService.CheckForUpdate(True)
+        Assert.True(check.Success, check.Message)
+        Assert.True(check.UpdateAvailable)
+
+        LibrarySyncService.SyncFromRemote()
+        Assert.Equal(publish.Sha256, LibraryManifestService.ComputeSha256(local))
+        Assert.Equal(2, LibraryRepository.ReadItems(local).Count)
+        Assert.False(LibrarySyncService.CheckForUpdate(True).UpdateAvailable)
+
+        ' The remote file changes without a new manifest: the download is refused, the local
+        ' library stays.
+        MakeLibrary("remote/lib.mycc.new", {"parts/Pin.ipt"}, {"parts/Pin.ipt"})
+        File.Copy(Path.Combine(_dir, "remote", "lib.mycc.new"), publish.PublishedLibraryPath, True)
+        Assert.Throws(Of InvalidDataException)(Sub() LibrarySyncService.SyncFromRemote())
+        Assert.Equal(publish.Sha256, LibraryManifestService.ComputeSha256(local))
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyLibraryIsCreatedWithAPasswordAndAManifestBesideIt()
+        Dim name = LibraryBootstrap.NormalizeLibraryFileName(" Moja/biblioteka ")
+        Assert.Equal("Moja_biblioteka.mycc", name)
+        Dim libPath = LibraryBootstrap.BuildLibraryPath(_dir, name)
+
+        LibraryBootstrap.CreateEmptyLibrary(libPath)
+        Assert.Empty(LibraryRepository.ReadItems(libPath))
+        LibrarySecurity.SetAdminPassword(libPath, "admin1")
+        Dim manifestPath = LibraryManifestService.WriteManifestNextToLibrary(libPath)
+
+        Assert.Equal(Path.Combine(_dir, "Moja_biblioteka.manifest.json"), manifestPath)
+        Dim manifest = LibraryManifestService.ReadManifestFile(manifestPath)
+        Assert.Equal(name, manifest.LibraryFile)
+        Assert.Equal(LibraryManifestService.ComputeSha256(libPath), manifest.Sha256)
+        Assert.Equal(New FileInfo(libPath).Length, manifest.SizeBytes)
+        Assert.True(LibrarySecurity.VerifyAdminPassword(libPath, "admin1"))
+        ' An existing library is never overwritten.
+        Assert.Throws(Of IOException)(Sub() LibraryBootstrap.CreateEmptyLibrary(libPath))
+    End Sub
+
+    <Fact>
+    Public Sub FolderNamesAreSavedAndReadBackThroughRoboFolders()
+        Dim saved = _settings.RoboFolderNamesList
+        Try
+            Dim rows = RoboFolderNameRow.LoadAll()
+            rows.First(Function(r) r.Key = "Drawings").Name = " RYSUNKI_2D "
+            rows.First(Function(r) r.Key = "PDF").Name = "Wydruki"
+            ' A blank name falls back to the default.
+            rows.First(Function(r) r.Key = "STP").Name = ""
+            RoboFolderNameRow.SaveAll(rows)
+
+            Assert.Equal("RYSUNKI_2D", RoboFolders.DrawingsName)
+            Assert.Equal("Wydruki", RoboFolders.PdfName)
+            Assert.Equal("STP", RoboFolders.StpName)
+            Assert.Equal("Wydruki", RoboFolderNameRow.LoadAll().First(Function(r) r.Key = "PDF").Name)
+        Finally
+            _settings.RoboFolderNamesList = saved
+            _settings.Save()
+        End Try
+    End Sub
+End Class
