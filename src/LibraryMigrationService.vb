@@ -38,8 +38,14 @@ Public NotInheritable Class LibraryMigrationService
                      End Sub
 
         report("Tworzenie kopii zapasowej biblioteki...", 0, True)
-        result.BackupPath = Path.Combine(Path.GetDirectoryName(libraryPath),
-            Path.GetFileNameWithoutExtension(libraryPath) & "_backup_" & DateTime.Now.ToString("yyyyMMdd_HHmmss") & Path.GetExtension(libraryPath))
+        Dim backupBase = Path.Combine(Path.GetDirectoryName(libraryPath), Path.GetFileNameWithoutExtension(libraryPath) & "_backup_" & DateTime.Now.ToString("yyyyMMdd_HHmmss"))
+        result.BackupPath = backupBase & Path.GetExtension(libraryPath)
+        ' A second migration within the same second gets "_2", "_3"... instead of failing.
+        Dim n As Integer = 2
+        While File.Exists(result.BackupPath)
+            result.BackupPath = backupBase & "_" & n.ToString() & Path.GetExtension(libraryPath)
+            n += 1
+        End While
         File.Copy(libraryPath, result.BackupPath, False)
 
         Dim workFolder = Path.Combine(Path.GetTempPath(), "robo_library_migration_" & Guid.NewGuid().ToString("N"))

@@ -248,11 +248,12 @@ Partial Public Class ROBOCLEANER
 
     Private Shared Sub CopyDirectory(sourceFolder As String, targetFolder As String, Optional reportCopiedFile As Action(Of String) = Nothing)
         Directory.CreateDirectory(targetFolder)
+        Dim inTarget As Func(Of String, String) = Function(p) Path.Combine(targetFolder, p.Substring(sourceFolder.Length).TrimStart(Path.DirectorySeparatorChar))
         For Each subDir In Directory.GetDirectories(sourceFolder, "*", SearchOption.AllDirectories)
-            Directory.CreateDirectory(subDir.Replace(sourceFolder, targetFolder))
+            Directory.CreateDirectory(inTarget(subDir))
         Next
         For Each filePath In Directory.GetFiles(sourceFolder, "*.*", SearchOption.AllDirectories)
-            Dim target = filePath.Replace(sourceFolder, targetFolder)
+            Dim target = inTarget(filePath)
             File.Copy(filePath, target, True)
             reportCopiedFile?.Invoke(Path.GetFileName(target))
         Next
@@ -938,7 +939,9 @@ Partial Public Class ROBOCLEANER
             WithDocument(partPath, True,
                          Sub(doc)
                              Dim definition = CType(doc, PartDocument).ComponentDefinition
-                             Dim belowEop = definition.Features.Cast(Of PartFeature)().Where(Function(f) f.IsBelowEndOfPart).ToList()
+                             ' Cechy poniżej znacznika końca części mają stan „poza węzłem zatrzymania”.
+                             Dim belowEop = CType(definition.Features, IEnumerable).Cast(Of PartFeature)().
+                                 Where(Function(f) f.HealthStatus = HealthStatusEnum.kBeyondStopNodeHealth).ToList()
                              For Each feature In belowEop
                                  feature.Delete()
                              Next

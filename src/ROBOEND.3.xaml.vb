@@ -147,6 +147,7 @@ Partial Public Class ROBOEND
         uiDispatcher.Invoke(Sub()
                                 btnContinue.Visibility = If(waiting, Visibility.Visible, Visibility.Collapsed)
                                 btnCancel.Visibility = If(waiting, Visibility.Visible, Visibility.Collapsed)
+                                btnStart.IsEnabled = Not waiting
                                 Cursor = If(waiting, Nothing, Cursor)
                                 If waiting Then lblDetailProgress4.Text = "Sprawdź PDF-y i kliknij DALEJ (10 s)."
                             End Sub)

@@ -424,11 +424,18 @@ Partial Public Class ROBO_LIBRARY_Browser
 
         Dim pending As New List(Of PendingLibraryAdd)()
         Dim thumbGen As New ThumbnailGenerator(invApp)
+        ' An assembly opened only to read its structure is closed again at the end.
+        Dim openedHere As Document = Nothing
 
         Try
             If String.Equals(System.IO.Path.GetExtension(filePath), ".iam", StringComparison.OrdinalIgnoreCase) Then
+                Dim wasOpen As Boolean = False
+                For Each doc As Document In invApp.Documents
+                    If String.Equals(doc.FullFileName, filePath, StringComparison.OrdinalIgnoreCase) Then wasOpen = True
+                Next
                 Dim asmDoc = TryCast(invApp.Documents.Open(filePath, False), AssemblyDocument)
                 If asmDoc Is Nothing Then Exit Sub
+                If Not wasOpen Then openedHere = asmDoc
 
                 builder = New BudowanieDrzewaIJegoAnaliza(asmDoc, invApp)
                 builder.Build(Nothing, False, Nothing, 0, 100, Nothing)
@@ -500,6 +507,11 @@ Partial Public Class ROBO_LIBRARY_Browser
             MessageBox.Show("Dodano do biblioteki: " & pending.Count.ToString() & " plik(ów).", "ROBO LIBRARY", MessageBoxButton.OK, MessageBoxImage.Information)
         Catch ex As Exception
             MessageBox.Show("Nie udało się dodać pliku do biblioteki:" & vbCrLf & ex.Message, "ROBO LIBRARY", MessageBoxButton.OK, MessageBoxImage.Error)
+        Finally
+            Try
+                If openedHere IsNot Nothing Then openedHere.Close(True)
+            Catch
+            End Try
         End Try
     End Sub
 

@@ -208,7 +208,7 @@ Partial Friend Class RoboHybridRightHoleNotePlacer
                 ' Placed items are checked in list order, box first and then its leaders, so the
                 ' reported localIndex and localLabel belong to the earliest conflicting entry, not
                 ' the worst one.
-                For f = 0 To localPlacedBoxes.Count - 1
+                For f As Integer = 0 To localPlacedBoxes.Count - 1
                     Dim placed As PlacedBoxInfo = localPlacedBoxes(f)
                     If placed Is Nothing Then Continue For
 

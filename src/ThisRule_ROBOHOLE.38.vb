@@ -5,9 +5,9 @@ Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
 
 Partial Public Class ThisRule_ROBOHOLE
-    Implements ILorbetorHoleExecutor
+    Implements IRoboHoleExecutor
 
-    Private Function TryResolveJoinCatalogWindowConflictsByUserChoice(resolvedFasteners As List(Of LorbetorJoinResolvedFastener)) As Boolean
+    Private Function TryResolveJoinCatalogWindowConflictsByUserChoice(resolvedFasteners As List(Of RoboJoinResolvedFastener)) As Boolean
         ' With nothing to resolve, the pipeline is allowed to continue.
         If resolvedFasteners Is Nothing OrElse resolvedFasteners.Count = 0 Then
             Return True
@@ -43,16 +43,16 @@ Partial Public Class ThisRule_ROBOHOLE
             ' The decision and the shorter match come from the first item alone, so every item in
             ' a group is treated as if it had that same resolution.
             Select Case first.WindowResolution.Decision
-                Case LorbetorJoinCatalogWindowDecision.None
+                Case RoboJoinCatalogWindowDecision.None
                     Exit Select
 
-                Case LorbetorJoinCatalogWindowDecision.ExactOrInsideWindow
+                Case RoboJoinCatalogWindowDecision.ExactOrInsideWindow
                     Exit Select
 
                 ' A "No" answer returns False at once, so the groups after this one are neither
                 ' asked nor changed.
-                Case LorbetorJoinCatalogWindowDecision.NoInsideWindow_ShorterAvailable,
-                     LorbetorJoinCatalogWindowDecision.NoInsideWindow_BothSidesAvailable
+                Case RoboJoinCatalogWindowDecision.NoInsideWindow_ShorterAvailable,
+                     RoboJoinCatalogWindowDecision.NoInsideWindow_BothSidesAvailable
                     If Not TryAcceptJoinShorterCatalogAlternativeForGroup(items) Then
                         Return False
                     End If
@@ -60,8 +60,8 @@ Partial Public Class ThisRule_ROBOHOLE
                 ' The first blocking group ends the whole pass. Groups accepted earlier in this
                 ' loop keep their new shorter match on the items, and later groups are never
                 ' shown.
-                Case LorbetorJoinCatalogWindowDecision.NoInsideWindow_LongerAvailable,
-                     LorbetorJoinCatalogWindowDecision.NoCandidateFound
+                Case RoboJoinCatalogWindowDecision.NoInsideWindow_LongerAvailable,
+                     RoboJoinCatalogWindowDecision.NoCandidateFound
                     Dim msg = BuildJoinCatalogWindowConflictMessage(items)
 
                     JoinLog("TryResolveJoinCatalogWindowConflictsByUserChoice | BLOCKED GROUP | key=" & gr.Key & " | count=" & items.Count.ToString())
@@ -90,7 +90,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Return True
     End Function
 
-    Private Function TryAcceptJoinShorterCatalogAlternativeForGroup(items As List(Of LorbetorJoinResolvedFastener)) As Boolean
+    Private Function TryAcceptJoinShorterCatalogAlternativeForGroup(items As List(Of RoboJoinResolvedFastener)) As Boolean
         If items Is Nothing OrElse items.Count = 0 Then Return False
 
         Dim first = items(0)
@@ -137,7 +137,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Return True
     End Function
 
-    Private Function BuildJoinCatalogShorterAlternativeQuestionForGroup(items As List(Of LorbetorJoinResolvedFastener)) As String
+    Private Function BuildJoinCatalogShorterAlternativeQuestionForGroup(items As List(Of RoboJoinResolvedFastener)) As String
         If items Is Nothing OrElse items.Count = 0 Then
             Return "Brak danych konfliktu katalogowego."
         End If
@@ -150,7 +150,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim sb As New StringBuilder()
         Dim resolution = first.WindowResolution
         Dim req = first.SourceFastenerRequest
-        Dim len As LorbetorJoinLengthInfo = Nothing
+        Dim len As RoboJoinLengthInfo = Nothing
 
         If req IsNot Nothing Then
             len = req.Length
@@ -191,7 +191,7 @@ Partial Public Class ThisRule_ROBOHOLE
     ''' This is the per-item form of the group acceptance. It asks the same yes/no question but
     ''' changes only this one item.
     ''' </summary>
-    Private Function TryAcceptJoinShorterCatalogAlternative(item As LorbetorJoinResolvedFastener) As Boolean
+    Private Function TryAcceptJoinShorterCatalogAlternative(item As RoboJoinResolvedFastener) As Boolean
         If item Is Nothing Then Return False
         If item.WindowResolution Is Nothing Then Return False
 
@@ -225,9 +225,9 @@ Partial Public Class ThisRule_ROBOHOLE
     ''' <summary>
     ''' Copies the fields into a new instance, and returns Nothing for Nothing.
     ''' </summary>
-    Private Function CloneJoinCatalogMatch(src As LorbetorJoinCatalogMatch) As LorbetorJoinCatalogMatch
+    Private Function CloneJoinCatalogMatch(src As RoboJoinCatalogMatch) As RoboJoinCatalogMatch
         If src Is Nothing Then Return Nothing
-        Return New LorbetorJoinCatalogMatch() With {
+        Return New RoboJoinCatalogMatch() With {
             .RowIndex = src.RowIndex,
             .PrimaryRaw = src.PrimaryRaw,
             .LengthRaw = src.LengthRaw,
@@ -238,7 +238,7 @@ Partial Public Class ThisRule_ROBOHOLE
         }
     End Function
 
-    Private Function BuildJoinCatalogShorterAlternativeQuestion(item As LorbetorJoinResolvedFastener) As String
+    Private Function BuildJoinCatalogShorterAlternativeQuestion(item As RoboJoinResolvedFastener) As String
         If item Is Nothing Then
             Return "Brak danych konfliktu katalogowego."
         End If
@@ -246,7 +246,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim sb As New StringBuilder()
         Dim resolution = item.WindowResolution
         Dim req = item.SourceFastenerRequest
-        Dim len As LorbetorJoinLengthInfo = Nothing
+        Dim len As RoboJoinLengthInfo = Nothing
 
         If req IsNot Nothing Then
             len = req.Length
@@ -285,7 +285,7 @@ Partial Public Class ThisRule_ROBOHOLE
     ''' Lists only entries that have a resolution and are not yet accepted, numbered from 1 in the
     ''' order they come.
     ''' </summary>
-    Private Function BuildJoinCatalogWindowConflictMessage(resolvedFasteners As List(Of LorbetorJoinResolvedFastener)) As String
+    Private Function BuildJoinCatalogWindowConflictMessage(resolvedFasteners As List(Of RoboJoinResolvedFastener)) As String
         Dim sb As New StringBuilder()
 
         sb.AppendLine("Nie udało się dobrać wszystkich fastenerów w wymaganym oknie katalogowym.")
@@ -303,7 +303,7 @@ Partial Public Class ThisRule_ROBOHOLE
             idx += 1
 
             Dim req = item.SourceFastenerRequest
-            Dim len As LorbetorJoinLengthInfo = Nothing
+            Dim len As RoboJoinLengthInfo = Nothing
 
             If req IsNot Nothing Then
                 len = req.Length
@@ -334,7 +334,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Return sb.ToString().Trim()
     End Function
 
-    Private Function BuildJoinCatalogWindowConflictItemTitle(item As LorbetorJoinResolvedFastener) As String
+    Private Function BuildJoinCatalogWindowConflictItemTitle(item As RoboJoinResolvedFastener) As String
         If item Is Nothing Then Return "UNKNOWN"
 
         Dim req = item.SourceFastenerRequest
@@ -345,9 +345,9 @@ Partial Public Class ThisRule_ROBOHOLE
 
         Dim specText As String = ""
         Select Case req.Kind
-            Case LorbetorJoinFastenerKind.Screw
+            Case RoboJoinFastenerKind.Screw
                 specText = If(req.ThreadDesignation, "").Trim()
-            Case LorbetorJoinFastenerKind.Dowel
+            Case RoboJoinFastenerKind.Dowel
                 Dim diaMm As Double = 0.0
                 ' For dowels the target diameter is preferred and the nominal diameter is the
                 ' fallback. When neither is positive, the title shows no diameter at all.
@@ -370,7 +370,7 @@ Partial Public Class ThisRule_ROBOHOLE
             (If(String.IsNullOrWhiteSpace(bindingText), "", " | " & bindingText)))
     End Function
 
-    Private Function BuildJoinCatalogAlternativeShortText(candidate As LorbetorJoinCatalogMatch) As String
+    Private Function BuildJoinCatalogAlternativeShortText(candidate As RoboJoinCatalogMatch) As String
         If candidate Is Nothing Then Return "BRAK"
         Return "row=" & candidate.RowIndex.ToString() & ", len=" & candidate.LengthMm.ToString("0.###", System.Globalization.CultureInfo.InvariantCulture)
     End Function
@@ -379,7 +379,7 @@ Partial Public Class ThisRule_ROBOHOLE
     ''' Items without a source request all share the key "NULL_REQ" and are therefore grouped
     ''' together.
     ''' </summary>
-    Private Function BuildJoinCatalogConflictGroupKey(item As LorbetorJoinResolvedFastener) As String
+    Private Function BuildJoinCatalogConflictGroupKey(item As RoboJoinResolvedFastener) As String
         If item Is Nothing Then Return "NULL"
 
         Dim req = item.SourceFastenerRequest
@@ -394,7 +394,7 @@ Partial Public Class ThisRule_ROBOHOLE
     ''' This only warns. The selection is never changed, and all affected screws are listed in a
     ''' single dialog.
     ''' </summary>
-    Private Sub ShowJoinSelectedCriticalDepthWarnings(resolvedFasteners As List(Of LorbetorJoinResolvedFastener))
+    Private Sub ShowJoinSelectedCriticalDepthWarnings(resolvedFasteners As List(Of RoboJoinResolvedFastener))
         If resolvedFasteners Is Nothing OrElse resolvedFasteners.Count = 0 Then
             Return
         End If
@@ -439,7 +439,7 @@ Partial Public Class ThisRule_ROBOHOLE
         vbExclamation + vbOKOnly,
         "JOIN MODE - ostrzeżenie długości gwintu")
     End Sub
-    Private Function TryGetJoinSelectedScrewCriticalDepthBelowOneD(item As LorbetorJoinResolvedFastener,
+    Private Function TryGetJoinSelectedScrewCriticalDepthBelowOneD(item As RoboJoinResolvedFastener,
                                                                ByRef selectedCriticalMm As Double,
                                                                ByRef oneDMm As Double) As Boolean
         selectedCriticalMm = 0
@@ -450,7 +450,7 @@ Partial Public Class ThisRule_ROBOHOLE
         If item.CatalogMatch Is Nothing Then Return False
 
         Dim req = item.SourceFastenerRequest
-        If req.Kind <> LorbetorJoinFastenerKind.Screw Then Return False
+        If req.Kind <> RoboJoinFastenerKind.Screw Then Return False
         ' Only screws with a positive nominal diameter and a positive current critical depth take
         ' part. One diameter (1D) is the nominal diameter itself.
         If req.NominalDiameterMm <= 0 Then Return False
@@ -469,7 +469,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Return selectedCriticalMm + 0.001 < oneDMm
     End Function
 
-    Private Function ResolveJoinSelectedCriticalDepthMm(item As LorbetorJoinResolvedFastener) As Double
+    Private Function ResolveJoinSelectedCriticalDepthMm(item As RoboJoinResolvedFastener) As Double
         If item Is Nothing Then Return 0
         If item.SourceFastenerRequest Is Nothing Then Return 0
         If item.CatalogMatch Is Nothing Then Return 0

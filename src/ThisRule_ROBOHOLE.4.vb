@@ -597,7 +597,7 @@ Partial Public Class ThisRule_ROBOHOLE
 
         If req.JoinExtraThroughFaces Is Nothing Then Return
 
-        For Each input In req.JoinExtraThroughFaces
+        For Each input As RoboJoinThroughFaceInput In req.JoinExtraThroughFaces
             If input Is Nothing Then Continue For
             JoinLog("JOIN ENTRY | THROUGH STACK EXTRA | pickIndex=" & input.PickIndex.ToString() &
                     " | role=" & input.Role &

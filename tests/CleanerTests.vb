@@ -2,16 +2,19 @@ Imports EVTAVO
 Imports Inventor
 
 ''' <summary>
-''' ROBO CLEANER's pipeline beneath its window, on a small project made here: an assembly with a
-''' normal part (with its drawing), a purchased part, a reference part and a sub-assembly.
+''' ROBO CLEANER's pipeline beneath its window, on a small project of stand-in documents made here:
+''' Top.iam with a normal part (Plate, with its drawing), a purchased part (Bolt), a reference part
+''' (Ref) and a sub-assembly (Sub, holding Washer).
 ''' </summary>
 Public Class CleanerTests
     Implements IDisposable
 
     Private ReadOnly root As String = Path.Combine(Path.GetTempPath(), "CleanerTests_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly app As New Inventor.Application()
 
     Public Sub New()
         Directory.CreateDirectory(root)
+        app.DesignProjectManager.ActiveDesignProject.WorkspacePath = root
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -21,108 +24,125 @@ Public Class CleanerTests
         End Try
     End Sub
 
-    Private Function MakeFile(ParamArray parts As String()) As String
-        Dim p = Path.Combine({root}.Concat(parts).ToArray())
-        Directory.CreateDirectory(Path.GetDirectoryName(p))
-        System.IO.File.WriteAllText(p, p)
-        Return p
+    Private Function P(ParamArray parts As String()) As String
+        Return Path.Combine({root}.Concat(parts).ToArray())
     End Function
 
-    Private Shared Function Node(filePath As String, level As Integer, parent As AssemblyTreeNode, bomType As String) As AssemblyTreeNode
-        Dim n As New AssemblyTreeNode With {
-            .FilePath = filePath, .Level = level, .BOMType = bomType,
-            .ParentFilePath = If(parent Is Nothing, "", parent.FilePath),
-            .DocumentType = If(filePath.EndsWith(".iam"), DocumentTypeEnum.kAssemblyDocumentObject, DocumentTypeEnum.kPartDocumentObject)}
-        If parent IsNot Nothing Then parent.Children.Add(n)
-        Return n
+    Private Function SavePart(filePath As String, bom As BOMStructureEnum) As String
+        Directory.CreateDirectory(Path.GetDirectoryName(filePath))
+        Dim part = CType(app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        part.ComponentDefinition.BOMStructure = bom
+        part.SaveAs(filePath, False)
+        Return filePath
     End Function
 
-    ''' <summary>Top(Plate+drawing, Bolt purchased, Ref reference, Sub(Washer)); names given by the caller.</summary>
-    Private Function MakeProject(topName As String, plateName As String, subName As String, washerName As String,
-                                 ByRef normal As List(Of String), ByRef allDocs As List(Of String)) As AssemblyTreeNode
-        Dim top = Node(MakeFile(topName), 0, Nothing, "N")
-        Dim plate = Node(MakeFile(plateName), 1, top, "N")
-        plate.DrawingPath = MakeFile("Rysunki", Path.ChangeExtension(plateName, ".idw"))
-        plate.HasDrawing = True
-        Node(MakeFile("Bolt.ipt"), 1, top, "P")
-        Node(MakeFile("Ref.ipt"), 1, top, "R")
-        Dim subAsm = Node(MakeFile(subName), 1, top, "N")
-        Dim washer = Node(MakeFile(washerName), 2, subAsm, "N")
-        normal = {top, plate, subAsm, washer}.Select(Function(n) n.FilePath).ToList()
-        allDocs = normal.Concat({plate.DrawingPath, Path.Combine(root, "Bolt.ipt"), Path.Combine(root, "Ref.ipt")}).ToList()
-        Return top
+    Private Function SaveAssembly(filePath As String, ParamArray children As String()) As AssemblyDocument
+        Directory.CreateDirectory(Path.GetDirectoryName(filePath))
+        Dim asm = CType(app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        For Each child In children
+            asm.ComponentDefinition.Occurrences.Add(child, Nothing)
+        Next
+        asm.SaveAs(filePath, False)
+        Return asm
     End Function
 
-    Private Function Renamer(top As AssemblyTreeNode, normal As List(Of String), allDocs As List(Of String), simple As Boolean) As RenameFilesSmart
-        Return New RenameFilesSmart(Nothing, allDocs, normal.Where(Function(p) p.EndsWith(".ipt")), "",
-                                    allDocs.Where(Function(p) p.EndsWith(".iam")), {top.FilePath}, top, "PRJ", simple)
+    ''' <summary>The project, analysed as ROBOCLEANER's window does when it opens.</summary>
+    Private Function MakeProject(topName As String, plateName As String, subName As String, washerName As String) As BudowanieDrzewaIJegoAnaliza
+        Dim plate = SavePart(P(plateName), BOMStructureEnum.kNormalBOMStructure)
+        Dim bolt = SavePart(P("Bolt.ipt"), BOMStructureEnum.kPurchasedBOMStructure)
+        Dim ref = SavePart(P("Ref.ipt"), BOMStructureEnum.kReferenceBOMStructure)
+        Dim washer = SavePart(P("SUB", washerName), BOMStructureEnum.kNormalBOMStructure)
+        Dim subAsm = SaveAssembly(P("SUB", subName), washer).FullFileName
+        Directory.CreateDirectory(P(RoboFolders.DrawingsName))
+        System.IO.File.WriteAllText(P(RoboFolders.DrawingsName, Path.ChangeExtension(plateName, ".idw")), "drawing")
+        Dim top = SaveAssembly(P(topName), plate, bolt, ref, subAsm)
+        Return New BudowanieDrzewaIJegoAnaliza(top, app)
+    End Function
+
+    ''' <summary>The renamer as StartCopyProcess makes and runs it (rootDirectory: the copy's folder).</summary>
+    Private Function Rename(builder As BudowanieDrzewaIJegoAnaliza, simple As Boolean, isNewProject As Boolean) As Dictionary(Of String, String)
+        Dim renamer As New RenameFilesSmart(app, builder.AllDocumentsSorted, builder.NormalParts, "", builder.AllAssemblyDocuments,
+                                            builder.TopAssemblyPaths, builder.TreeRoot, "PRJ", simple)
+        renamer.DetectUsedNamesForContinuation(docs:=builder.AllPartDocuments, asms1:=builder.AllAssemblyDocuments, isNewProject:=isNewProject)
+        Dim names As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        renamer.ApplySmartRenaming(names, builder.AllDocumentsSorted, asmMap:=builder.ChildParentMap, oldCopyPath:=root, newName:="PRJ")
+        Return names
     End Function
 
     <Fact>
-    Public Sub NewProjectByLevelNamesNormalDocumentsAndTheirDrawingsOnly()
-        Dim normal As List(Of String) = Nothing, allDocs As List(Of String) = Nothing
-        Dim top = MakeProject("Top.iam", "Plate.ipt", "Sub.iam", "Washer.ipt", normal, allDocs)
-        Dim renamer = Me.Renamer(top, normal, allDocs, False)
-        Dim names As New Dictionary(Of String, String)
+    Public Sub ProjectPartsAreSortedIntoNormalPurchasedAndReferenceWithTheDrawingFound()
+        Dim builder = MakeProject("Top.iam", "Plate.ipt", "Sub.iam", "Washer.ipt")
 
-        renamer.DetectUsedNamesForContinuation(allDocs.Where(Function(p) p.EndsWith(".ipt")), allDocs.Where(Function(p) p.EndsWith(".iam")), True)
-        renamer.ApplySmartRenaming(names, allDocs, New Dictionary(Of String, List(Of String)), root, "PRJ")
+        Assert.Equal({P("Plate.ipt"), P("SUB", "Sub.iam"), P("SUB", "Washer.ipt"), P("Top.iam")}, builder.NormalPartsDocuments.OrderBy(Function(x) x))
+        Assert.Equal({P("Bolt.ipt")}, builder.PurchasedPartsDocuments)
+        Assert.Equal({P("Ref.ipt")}, builder.ReferenceOnlyDocuments)
+        Assert.Equal({P(RoboFolders.DrawingsName, "Plate.idw")}, builder.DrawingDocuments)
+    End Sub
 
-        Assert.Equal(Path.Combine(root, "PRJ-00.00.iam"), names(Path.Combine(root, "Top.iam")))
-        Assert.Equal(Path.Combine(root, "PRJ-00.01.ipt"), names(Path.Combine(root, "Plate.ipt")))
-        Assert.Equal(Path.Combine(root, "PRJ-01.00.iam"), names(Path.Combine(root, "Sub.iam")))
-        Assert.Equal(Path.Combine(root, "PRJ-01.01.ipt"), names(Path.Combine(root, "Washer.ipt")))
-        Assert.Equal(Path.Combine(root, RoboFolders.DrawingsName, "PRJ-00.01.idw"), names(Path.Combine(root, "Rysunki", "Plate.idw")))
-        Assert.False(names.ContainsKey(Path.Combine(root, "Bolt.ipt")))
-        Assert.False(names.ContainsKey(Path.Combine(root, "Ref.ipt")))
+    <Fact>
+    Public Sub NewProjectByLevelNamesNormalDocumentsAndTheirDrawingOnly()
+        Dim builder = MakeProject("Top.iam", "Plate.ipt", "Sub.iam", "Washer.ipt")
+
+        Dim names = Rename(builder, simple:=False, isNewProject:=True)
+
+        Assert.Equal(P("PRJ-00.00.iam"), names(P("Top.iam")))
+        Assert.Equal(P("PRJ-00.01.ipt"), names(P("Plate.ipt")))
+        Assert.Equal(P("PRJ-01.00.iam"), names(P("SUB", "Sub.iam")))
+        Assert.Equal(P("PRJ-01.01.ipt"), names(P("SUB", "Washer.ipt")))
+        Assert.Equal(P(RoboFolders.DrawingsName, "PRJ-00.01.idw"), names(P(RoboFolders.DrawingsName, "Plate.idw")))
+        Assert.False(names.ContainsKey(P("Bolt.ipt")))
+        Assert.False(names.ContainsKey(P("Ref.ipt")))
     End Sub
 
     <Fact>
     Public Sub ContinuedSimpleProjectKeepsSchemeNamesAndSkipsTheirNumbers()
-        Dim normal As List(Of String) = Nothing, allDocs As List(Of String) = Nothing
-        Dim top = MakeProject("PRJ-A000.iam", "Plate.ipt", "Sub.iam", "PRJ-P001.ipt", normal, allDocs)
-        MakeFile("PRJ-A001.iam")
-        Dim renamer = Me.Renamer(top, normal, allDocs, True)
-        Dim names As New Dictionary(Of String, String)
+        Dim builder = MakeProject("PRJ-A000.iam", "Plate.ipt", "PRJ-A001.iam", "Washer.ipt")
+        SavePart(P("OLD", "PRJ-P001.ipt"), BOMStructureEnum.kNormalBOMStructure)
+        builder.AllPartDocuments.Add(P("OLD", "PRJ-P001.ipt"))
 
-        renamer.DetectUsedNamesForContinuation(allDocs.Where(Function(p) p.EndsWith(".ipt")),
-                                               allDocs.Where(Function(p) p.EndsWith(".iam")).Concat({Path.Combine(root, "PRJ-A001.iam")}), False)
-        renamer.ApplySmartRenaming(names, allDocs, New Dictionary(Of String, List(Of String)), root, "PRJ")
+        Dim names = Rename(builder, simple:=True, isNewProject:=False)
 
-        Assert.Equal(Path.Combine(root, "PRJ-A000.iam"), names(Path.Combine(root, "PRJ-A000.iam")))
-        Assert.Equal(Path.Combine(root, "PRJ-P001.ipt"), names(Path.Combine(root, "PRJ-P001.ipt")))
-        Assert.Equal(Path.Combine(root, "PRJ-P002.ipt"), names(Path.Combine(root, "Plate.ipt")))
-        Assert.Equal(Path.Combine(root, "PRJ-A002.iam"), names(Path.Combine(root, "Sub.iam")))
+        Assert.Equal(P("PRJ-A000.iam"), names(P("PRJ-A000.iam")))
+        Assert.Equal(P("PRJ-A001.iam"), names(P("SUB", "PRJ-A001.iam")))
+        Assert.Equal(P("PRJ-P002.ipt"), names(P("Plate.ipt")))
+        Assert.Equal(P("PRJ-P003.ipt"), names(P("SUB", "Washer.ipt")))
+    End Sub
+
+    <Fact>
+    Public Sub ContinuedByLevelProjectSkipsUsedNumbersOfEitherPadding()
+        Dim builder = MakeProject("PRJ-00.00.iam", "Plate.ipt", "Sub.iam", "Washer.ipt")
+        builder.AllPartDocuments.Add(SavePart(P("OLD", "PRJ-00.01.ipt"), BOMStructureEnum.kNormalBOMStructure))
+        builder.AllAssemblyDocuments.Add(SaveAssembly(P("OLD", "PRJ-01.00.iam")).FullFileName)
+
+        Dim names = Rename(builder, simple:=False, isNewProject:=False)
+
+        Assert.Equal(P("PRJ-00.00.iam"), names(P("PRJ-00.00.iam")))
+        Assert.Equal(P("PRJ-00.02.ipt"), names(P("Plate.ipt")))
+        Assert.Equal(P("PRJ-02.00.iam"), names(P("SUB", "Sub.iam")))
+        Assert.Equal(P("PRJ-02.01.ipt"), names(P("SUB", "Washer.ipt")))
     End Sub
 
     <Fact>
     Public Sub FileNameUsedInTwoFoldersIsAConflictGroupAndStopsTheFlatCopy()
-        Dim main = MakeFile("Top.iam")
-        Dim mine = MakeFile("Plate.ipt")
-        Dim other = MakeFile("OLD", "Plate.ipt")
-        Dim lone = MakeFile("Bolt.ipt")
+        Dim builder = MakeProject("Top.iam", "Plate.ipt", "Sub.iam", "Plate.ipt")
 
-        Dim groups = ConflictGroup.BuildGroups({main, mine, other, lone}, main)
+        Dim group = Assert.Single(ConflictGroup.BuildGroups(builder.UniqueDocuments, builder.TreeRoot.FilePath))
 
-        Dim group = Assert.Single(groups)
         Assert.Equal("Plate.ipt", group.FileName)
-        Assert.Equal({mine, other}, group.Options.Select(Function(o) o.FullPath).OrderBy(Function(p) p.Length))
-        Assert.True(group.Options.Single(Function(o) o.FullPath = mine).IsInMainFolder)
+        Assert.Equal({P("Plate.ipt"), P("SUB", "Plate.ipt")}, group.Options.Select(Function(o) o.FullPath).OrderBy(Function(x) x))
+        Assert.True(group.Options.Single(Function(o) o.FullPath = P("Plate.ipt")).IsInMainFolder)
         Assert.False(group.IsResolved)
-
-        Assert.Throws(Of IOException)(Function() New FileCopier().CopyFiles({mine, other}, {main}, Path.Combine(root, "NEW")))
+        Assert.Throws(Of IOException)(Function() New FileCopier().CopyFiles(builder.AllPartDocuments, builder.AllAssemblyDocuments, P("NEW")))
     End Sub
 
     <Fact>
     Public Sub FileCopierCopiesPartsAndAssembliesFlatIntoTheNewFolder()
-        Dim main = MakeFile("Top.iam")
-        Dim part = MakeFile("SUB", "Plate.ipt")
-        Dim target = Path.Combine(root, "NEW")
+        Dim builder = MakeProject("Top.iam", "Plate.ipt", "Sub.iam", "Washer.ipt")
 
-        Dim map = New FileCopier().CopyFiles({part, part}, {main}, target)
+        Dim map = New FileCopier().CopyFiles(builder.AllPartDocuments, builder.AllAssemblyDocuments, P("NEW"))
 
-        Assert.Equal(Path.Combine(target, "Plate.ipt"), map(part))
-        Assert.Equal(Path.Combine(target, "Top.iam"), map(main))
-        Assert.Equal(part, System.IO.File.ReadAllText(map(part)))
+        Assert.Equal(P("NEW", "Washer.ipt"), map(P("SUB", "Washer.ipt")))
+        Assert.Equal(P("NEW", "Top.iam"), map(P("Top.iam")))
+        Assert.Equal(6, Directory.GetFiles(P("NEW")).Length)
     End Sub
 End Class

@@ -158,6 +158,31 @@ Public Class DrawingJobsTests
         Assert.False(other.Suppressed)
     End Sub
 
+    ' SAVE COPY WITH DRAWING: the component is copied as <name>_Kopia1 (renumbered), swapped into its
+    ' assembly, and its drawing is copied into the drawings folder, repointed at the copy and named after it.
+    <Fact>
+    Public Sub SaveCopyWithDrawingCopiesTheComponentAndRetargetsItsDrawing()
+        Dim drawing = PartWithDrawing("P400")
+        drawing.Close(True)
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        Dim occ = asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P400.ipt"), New Matrix())
+        asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)
+        Dim tm As New TransactionManager()
+        tm.SetValue("StartTransaction", New Transaction())
+        _app.TransactionManager = tm
+
+        Dim copyPath = New ThisRule_SaveCopyWithDrawing(_app).Start_Automatic(occ)
+
+        Assert.Equal(Path.Combine(_ws, "P400_Kopia1.ipt"), copyPath)
+        Assert.Equal(copyPath, occ.ReferencedDocumentDescriptor.FullDocumentName)
+        Dim copy = _app.Documents.Open(copyPath, False)
+        Assert.Equal("P400_Kopia1", copy.PropertySets("Design Tracking Properties")("Part Number").Value)
+        Dim copyDrawing = CType(_app.Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P400_Kopia1.idw"), False), DrawingDocument)
+        Assert.Equal(copyPath, copyDrawing.Sheets(1).DrawingViews(1).ReferencedDocumentDescriptor.FullDocumentName)
+        Assert.Equal("P400_Kopia1", copyDrawing.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+        Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "P400.idw")))
+    End Sub
+
     ' DIM EDIT: a template made in the "new template" dialog is kept in DimFullTextList with its
     ' text and tolerance, and read back for the manager's list; a ';' in the text survives.
     <Fact>

@@ -88,8 +88,10 @@ Public Class DrawingTests
 
     ''' <summary>The plate with a through slot (centres x 3 and 6, r 0.5), a keyhole (r 0.6 at x 8, r 0.25 at
     ''' x 8.8), a square pocket 0.4 deep and a round hole.</summary>
-    Private Function SlotPlate(ByRef top As Face, ByRef bottom As Face) As PartDocument
+    Private Function SlotPlate(ByRef topOut As Face, ByRef bottomOut As Face) As PartDocument
+        Dim top As Face = Nothing, bottom As Face = Nothing
         Dim part = Plate(top, bottom)
+        topOut = top : bottomOut = bottom
 
         Dim s = Sides()
         AddLoop(top, False, SlotLoop(top, 3, 0.5, 6, 0.5, 1, s))
@@ -232,7 +234,7 @@ Public Class DrawingTests
         Dim top As Face = Nothing, bottom As Face = Nothing
         Dim cutouts = RoboCutoutDetector.AnalyzePart(Nothing, SlotPlate(top, bottom), False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
 
-        Dim view As New DrawingView() With {.Name = "WIDOK1", .Scale = 0.5}
+        Dim view As New DrawingView() With {.Name = "WIDOK1", .Scale = 0.5, .Position = New Point2d(12.5, 6.5), .Width = 5, .Height = 3}
         view.SetValue("ModelToSheetSpace", New Func(Of Object(), Object)(
             Function(args) New Point2d(10 + DirectCast(args(0), Point).X * 0.5, 5 + DirectCast(args(0), Point).Y * 0.5)))
         Dim opt As New RoboCutoutHoleTableAdapter.Options() With {.ClearLog = False}
@@ -252,6 +254,79 @@ Public Class DrawingTests
         Assert.Empty(RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt))
         view.Name = "WIDOK2"
         Assert.Empty(RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt))
+    End Sub
+
+    ''' <summary>A planar face whose outer loop runs through the given corners (line edges, shared by
+    ''' key with any face already holding the same corner pair); area as the contour's evaluator reads it.</summary>
+    Private Function PolygonFace(normal As UnitVector, area As Double, known As Dictionary(Of String, Edge), ParamArray corners As Point()) As Face
+        Dim f = NewFace(SurfaceTypeEnum.kPlaneSurface, normal, corners(0))
+        f.SetValue("Evaluator", New SurfaceEvaluator() With {.Area = area})
+        Dim edges As New List(Of Edge)
+        For i As Integer = 0 To corners.Length - 1
+            Dim a = corners(i), b = corners((i + 1) Mod corners.Length)
+            Dim k1 = a.X & "," & a.Y & "," & a.Z & "|" & b.X & "," & b.Y & "," & b.Z
+            Dim k2 = b.X & "," & b.Y & "," & b.Z & "|" & a.X & "," & a.Y & "," & a.Z
+            Dim e As Edge = Nothing
+            If Not known.TryGetValue(k1, e) AndAlso Not known.TryGetValue(k2, e) Then
+                e = NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, a, b, f)
+                known(k1) = e
+            End If
+            edges.Add(e)
+        Next
+        AddLoop(f, True, edges)
+        Return f
+    End Function
+
+    Private Shared Function Pts(ParamArray xy As Double()) As Point()
+        Return Enumerable.Range(0, xy.Length \ 2).Select(Function(i) New Point(xy(2 * i), xy(2 * i + 1), 1)).ToArray()
+    End Function
+
+    ' ROBO DRAW's contour: the outline of the chosen faces seen along the largest one. A plain
+    ' rectangle (its split edge filtered away) is rectangle-like with 4 points, which the automatic
+    ' run rejects; an L-shaped plate is not; a chamfer face beside the top face adds to the outline
+    ' without its shared edge; an arc in the outline marks it curved.
+    <Fact>
+    Public Sub ContourOutlineOfFacesIsClassifiedAgainstItsRectangle()
+        Dim up As New UnitVector(0, 0, 1)
+        Dim extractor As New ProjectedOuterContourFromFaces(New Inventor.Application(), 0.0001, True)
+
+        Dim plain = extractor.Extract(New ObjectCollection({PolygonFace(up, 60, New Dictionary(Of String, Edge), Pts(0, 0, 5, 0, 10, 0, 10, 6, 0, 6))}), Nothing, False)
+        Assert.Equal(4, plain.OuterLoop.Count)
+        Assert.True(plain.RectangleAnalysisValid)
+        Assert.True(plain.IsRectangleLikeOuterLoop)
+        Assert.Equal(1.0, plain.RectangleFillRatio, 6)
+        Assert.Equal(4, plain.RectangleSupportCount)
+        Assert.False(plain.HasCurvedOuterLoop)
+
+        Dim ell = extractor.Extract(New ObjectCollection({PolygonFace(up, 48, New Dictionary(Of String, Edge), Pts(0, 0, 10, 0, 10, 3, 6, 3, 6, 6, 0, 6))}), Nothing, False)
+        Assert.Equal(6, ell.OuterLoop.Count)
+        Assert.False(ell.IsRectangleLikeOuterLoop)
+        Assert.Equal(0.8, ell.RectangleFillRatio, 6)
+
+        Dim known As New Dictionary(Of String, Edge)
+        Dim topFace = PolygonFace(up, 48, known, Pts(0, 0, 8, 0, 8, 6, 0, 6))
+        Dim chamfer = PolygonFace(New UnitVector(1, 0, 1), 17, known, New Point(8, 0, 1), New Point(10, 0, 0), New Point(10, 6, 0), New Point(8, 6, 1))
+        Dim both = extractor.Extract(New ObjectCollection({chamfer, topFace}), Nothing, False)
+        Assert.Single(both.AllLoops)
+        Assert.Equal({0.0, 0.0, 10.0, 10.0}, both.OuterLoop.Select(Function(p) Math.Round(p.X, 6)).OrderBy(Function(x) x))
+        Assert.True(both.IsRectangleLikeOuterLoop)
+
+        ' The rectangle's right side bulges out as a half ellipse (x = 10 + 5 sin t).
+        Dim curvedFace = PolygonFace(up, 74, New Dictionary(Of String, Edge), Pts(0, 0, 10, 0, 10, 6, 0, 6))
+        Dim arcEdge = DirectCast(DirectCast(curvedFace.EdgeLoops, StubCollection)(1).Edges, StubCollection)(2)
+        Dim ev As New CurveEvaluator()
+        ev.SetValue("GetParamExtents", New Double() {0, Math.PI})
+        ev.SetValue("GetPointAtParam", New Func(Of Object(), Object)(
+            Function(args)
+                Dim t = DirectCast(args(0), Double())(0)
+                Return New Double() {10 + 5 * Math.Sin(t), 3 - 3 * Math.Cos(t), 1}
+            End Function))
+        arcEdge.SetValue("GeometryType", CurveTypeEnum.kCircularArcCurve)
+        arcEdge.SetValue("Evaluator", ev)
+        Dim curved = extractor.Extract(New ObjectCollection({curvedFace}), Nothing, False)
+        Assert.True(curved.HasCurvedOuterLoop)
+        Assert.True(curved.OuterLoop.Count > 8)
+        Assert.False(curved.IsRectangleLikeOuterLoop)
     End Sub
 
 End Class

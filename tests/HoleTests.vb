@@ -60,6 +60,41 @@ Public Class HoleTests
         Return wall
     End Function
 
+    ' A counterbored hole: bore Ø5 from z = 0 to 0.6, counterbore Ø10 from 0.6 to the top at 1.
+    ' Returns the bore's wall; cbWall is the counterbore's.
+    Private Shared Function MakeCounterbore(ByRef cbWall As Face) As Face
+        Dim body As New SurfaceBody()
+        Dim axis As New UnitVector(0, 0, 1)
+        body.SetValue("IsPointInside", New Func(Of Object(), Object)(
+            Function(args)
+                Dim p = DirectCast(args(0), Point)
+                Dim r = Math.Sqrt(p.X * p.X + p.Y * p.Y)
+                Dim inPlate = p.Z > 0 AndAlso p.Z < 1.0 AndAlso r > 0.25 AndAlso Not (r < 0.5 AndAlso p.Z > 0.6)
+                Return If(inPlate, ContainmentEnum.kInsideContainment, ContainmentEnum.kOutsideContainment)
+            End Function))
+        Dim bore = Stub(Of Face)("TransientKey", 1, "SurfaceType", SurfaceTypeEnum.kCylinderSurface, "SurfaceBody", body,
+            "Geometry", Stub(Of Cylinder)("BasePoint", New Point(0, 0, 0), "AxisVector", axis, "Radius", 0.25),
+            "PointOnFace", New Point(0.25, 0, 0.3))
+        cbWall = Stub(Of Face)("TransientKey", 5, "SurfaceType", SurfaceTypeEnum.kCylinderSurface, "SurfaceBody", body,
+            "Geometry", Stub(Of Cylinder)("BasePoint", New Point(0, 0, 0), "AxisVector", axis, "Radius", 0.5),
+            "PointOnFace", New Point(0.5, 0, 0.8))
+        Dim top = Stub(Of Face)("TransientKey", 2, "SurfaceType", SurfaceTypeEnum.kPlaneSurface, "SurfaceBody", body,
+            "Geometry", Stub(Of Plane)("RootPoint", New Point(0, 0, 1), "Normal", axis))
+        Dim bottom = Stub(Of Face)("TransientKey", 3, "SurfaceType", SurfaceTypeEnum.kPlaneSurface, "SurfaceBody", body,
+            "Geometry", Stub(Of Plane)("RootPoint", New Point(0, 0, 0), "Normal", New UnitVector(0, 0, -1)))
+        Dim floor = Stub(Of Face)("TransientKey", 4, "SurfaceType", SurfaceTypeEnum.kPlaneSurface, "SurfaceBody", body,
+            "Geometry", Stub(Of Plane)("RootPoint", New Point(0, 0, 0.6), "Normal", axis))
+        Dim ring = Function(key As Integer, z As Double, r As Double) Stub(Of Edge)("TransientKey", key, "GeometryType", CurveTypeEnum.kCircleCurve,
+            "Geometry", Stub(Of Circle)("Center", New Point(0, 0, z), "Normal", axis, "Radius", r))
+        Link(ring(11, 0, 0.25), bore, bottom)
+        Link(ring(12, 0.6, 0.25), bore, floor)
+        Link(ring(13, 0.6, 0.5), floor, cbWall)
+        Link(ring(14, 1.0, 0.5), cbWall, top)
+        Link(Stub(Of Edge)("TransientKey", 15, "Geometry", New LineSegment()), top)
+        Link(Stub(Of Edge)("TransientKey", 16, "Geometry", New LineSegment()), bottom)
+        Return bore
+    End Function
+
     Private Shared Function NewEngine() As RoboNativeEngine
         Dim engine As New RoboNativeEngine(New Inventor.Application())
         Dim t = GetType(RoboNativeEngine)
@@ -125,6 +160,26 @@ Public Class HoleTests
 
         Assert.Null(ReadHole(engine, MakePlateHole(0.25, False, shaft:=True), reason))
         Assert.Equal("EXTERNAL_CYLINDER", reason)
+    End Sub
+
+    ' ROBO NATIVE reading a counterbore: the bore's reading enters at the counterbore's mouth and
+    ' carries its diameter and depth; the counterbore's own wall is no hole of its own.
+    <Fact>
+    Public Sub NativeEngineReadsCounterboreAndSkipsItsWall()
+        Dim engine = NewEngine()
+        Dim reason As String = Nothing
+        Dim cbWall As Face = Nothing
+        Dim hole = ReadHole(engine, MakeCounterbore(cbWall), reason)
+        Assert.True(hole IsNot Nothing, reason)
+        Assert.Equal("Counterbore", Field(hole, "Kind").ToString())
+        Assert.Equal(1.0, CDbl(Field(hole, "RecessDiameter")), 6)
+        Assert.Equal(0.4, CDbl(Field(hole, "RecessDepth")), 6)
+        Assert.Equal(1.0, DirectCast(Field(hole, "A"), Point).Z, 6)
+        Assert.Equal(1.0, CDbl(Field(hole, "Length")), 6)
+        Assert.Equal(3, DirectCast(Field(hole, "ProfileFaces"), IList).Count)
+
+        Assert.Null(ReadHole(engine, cbWall, reason))
+        Assert.Equal("RECESS_WALL", reason)
     End Sub
 
     ' ROBO HOLE join planning: a screw through a 12 mm plate into an 8 mm thread gets the longest

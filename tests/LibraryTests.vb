@@ -221,4 +221,68 @@ Public Class LibraryTests
             _settings.Save()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub AReplacedFileKeepsItsEntryAndTakesTheNewDate()
+        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        UseLocalLibrary(libPath)
+        Dim newer = Path.Combine(_dir, "Bolt.ipt")
+        File.WriteAllText(newer, "nowa wersja")
+        File.SetLastWriteTime(newer, New Date(2030, 1, 2))
+
+        Dim manager As New LibraryManager(Nothing)
+        manager.ModifyInLibrary("parts/Bolt.ipt", newer)
+        Dim item = Assert.Single(LibraryRepository.ReadItems(libPath))
+        Assert.Equal(New Date(2030, 1, 2), item.DateAdded)
+        Using zip = ZipFile.OpenRead(libPath)
+            Assert.Equal("nowa wersja", New StreamReader(zip.GetEntry("parts/Bolt.ipt").Open()).ReadToEnd())
+        End Using
+        ' An entry the library does not hold is refused and nothing is written.
+        Assert.Throws(Of InvalidOperationException)(Sub() manager.ModifyInLibrary("parts/Gone.ipt", newer))
+        Assert.Single(LibraryRepository.ReadItems(libPath))
+    End Sub
+
+    <Fact>
+    Public Sub UsageCountedForADeleteCoversTheItemAndItsSubassemblies()
+        Dim items As New List(Of LibraryItem) From {
+            New LibraryItem With {.ModelPath = "A.iam", .Children = New List(Of String) From {"B.iam", "C.ipt"}},
+            New LibraryItem With {.ModelPath = "B.iam", .Children = New List(Of String) From {"C.ipt", "D.ipt", "A.iam"}},
+            New LibraryItem With {.ModelPath = "E.iam", .Children = New List(Of String) From {"C.ipt"}}
+        }
+        Dim usage = New LibraryManager(Nothing).GetLocalUsageCount("a.IAM", items)
+        ' B lists A back: the cycle is walked once; E is not below A.
+        Assert.Equal(4, usage.Count)
+        Assert.Equal(1, usage("B.iam"))
+        Assert.Equal(2, usage("C.ipt"))
+        Assert.Equal(1, usage("D.ipt"))
+        Assert.Equal(1, usage("A.iam"))
+    End Sub
+
+    <Fact>
+    Public Sub MigrationResavesEveryModelAndAFailureLeavesTheLibraryAsItWas()
+        Dim app As New Inventor.Application()
+        Dim partPath = Path.Combine(_dir, "Bolt.ipt")
+        CType(app.Documents.Add(Inventor.DocumentTypeEnum.kPartDocumentObject), Inventor.PartDocument).SaveAs(partPath, False)
+        Dim libPath = MakeLibrary("lib.mycc", {"Bolt.ipt"}, {})
+        LibraryRepository.UpdateLibrary(libPath, Sub(ctx) ctx.AddOrReplaceFile(partPath, "Bolt.ipt"))
+
+        Dim steps As New List(Of LibraryMigrationProgress)()
+        Dim result = LibraryMigrationService.MigrateLibraryToCurrentInventor(libPath, app, AddressOf steps.Add)
+        Assert.True(result.Success, result.Message)
+        Assert.Equal(1, result.MigratedFiles)
+        Assert.True(File.Exists(result.BackupPath))
+        Assert.Contains(steps, Function(p) p.Message.Contains("Bolt.ipt"))
+        Assert.False(LibraryValidator.Validate(libPath).HasErrors)
+
+        ' A model file Inventor cannot open stops the migration before anything is packed.
+        LibraryRepository.UpdateLibrary(libPath, Sub(ctx)
+                                                     ctx.AddOrReplaceBytes(Encoding.UTF8.GetBytes("to nie jest model"), "Broken.ipt")
+                                                     ctx.Items.Add(New LibraryItem With {.ModelPath = "Broken.ipt", .Type = "ipt"})
+                                                 End Sub)
+        Dim before = File.ReadAllBytes(libPath)
+        Dim failed = LibraryMigrationService.MigrateLibraryToCurrentInventor(libPath, app)
+        Assert.False(failed.Success)
+        Assert.Contains("Broken.ipt", failed.Message)
+        Assert.Equal(before, File.ReadAllBytes(libPath))
+    End Sub
 End Class

@@ -49,6 +49,33 @@ Public Class StartTests
         End Try
     End Sub
 
+    ' The lock that ROBO START and ROBO CLEANER check: this Inventor's own lock and the lock of an
+    ' ended process are no conflict; the stale one is cleared.
+    <Fact>
+    Public Sub WorkspaceLockIsOwnAndStaleLocksAreNoConflict()
+        Dim app As New Inventor.Application()
+        Dim ws = "C:\Projekty\Start-" & Guid.NewGuid().ToString("N")
+        app.DesignProjectManager.ActiveDesignProject.WorkspacePath = ws
+        Dim lockDir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "TELDENEX", "WorkspaceLocks")
+        Dim key = System.Text.RegularExpressions.Regex.Replace(ws.ToLowerInvariant(), "[^a-z0-9]", "_")
+        Dim ownLock = Path.Combine(lockDir, System.Diagnostics.Process.GetCurrentProcess().Id & "_" & key & ".lock")
+        Dim staleLock = Path.Combine(lockDir, "999999999_" & key & ".lock")
+        Try
+            WorkspaceUsageManager.RegisterCurrentWorkspace(app)
+            Assert.True(File.Exists(ownLock))
+            File.WriteAllText(staleLock, "")
+
+            Assert.False(WorkspaceUsageManager.IsWorkspaceConflicted(app))
+            Assert.False(File.Exists(staleLock))
+
+            WorkspaceUsageManager.Unregister()
+            Assert.False(File.Exists(ownLock))
+        Finally
+            WorkspaceUsageManager.Unregister()
+            If File.Exists(staleLock) Then File.Delete(staleLock)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub EmbeddedResourcesAreReadByTheirNames()
         ' The hole table: 4.2 mm is the M5 tap drill (diameters in cm, as Inventor measures).

@@ -53,6 +53,49 @@ Partial Public Class Okno_ustawien
         LocalizationManager.ApplyLanguageFromSettings()
         RefreshLabels()
         UpdateLibraryPathPreview()
+        LoadSettingsToControls()
+    End Sub
+
+    ' Kazdy przelacznik i lista pokazuje swoje ustawienie z My.Settings.
+    Private Sub LoadSettingsToControls()
+        chkAllColorAsBlack.IsChecked = My.Settings.PDF_AllColorAsBlack
+        chkRemoveLineWeights.IsChecked = My.Settings.PDF_RemoveLineWeights
+        chkRoboPdfDxfGenerateLaser.IsChecked = My.Settings.ROBO_PDF_DXF_GENERUJ_LASER
+        chkRoboEndLaserSheetMetalOnly.IsChecked = My.Settings.ROBOEND_LASER_TYLKO_BLACHY
+        chkRdEnableInternalContourTable.IsChecked = My.Settings.RD_EnableInternalContourTable
+        chkRdEnableSlotHoleTable.IsChecked = My.Settings.RD_EnableSlotHoleTable
+        chkEnableSmartDrawBOM.IsChecked = My.Settings.EnableQuantityBOM
+        chkGeneratingMiniature.IsChecked = My.Settings.GeneratingMiniature
+        chkDoSorting.IsChecked = My.Settings.DoSorting
+        chkEnableAutoBalloon.IsChecked = My.Settings.EnableAutoBalloon
+        chkCleanAfterEOP.IsChecked = My.Settings.CleanFeaturesAfterEOP
+        chkRoboHoleAssociativeProjection.IsChecked = My.Settings.RoboHole_AssociativeProjection
+        chkRoboHoleCompactToolbarUi.IsChecked = My.Settings.RoboHole_CompactToolbarUi
+        chkRoboHoleManualInsertLengthPerMount.IsChecked = My.Settings.RH_ManualInsert_AutoScrewLengthPerMount
+        chkRoboNativeApplyFitTolerances.IsChecked = My.Settings.RN_ApplyFitTolerances
+        ' Index 0 is "off" and index 1 is "on", as in RefreshLabels.
+        cbSaveInterceptor.SelectedIndex = If(My.Settings.EnableSaveInterceptor, 1, 0)
+        cbLanguage.SelectedItem = cbLanguage.Items.OfType(Of ComboBoxItem)().
+            FirstOrDefault(Function(i) String.Equals(CStr(i.Tag), My.Settings.Language, StringComparison.OrdinalIgnoreCase))
+    End Sub
+
+    Private Sub SaveControlsToSettings()
+        My.Settings.PDF_AllColorAsBlack = chkAllColorAsBlack.IsChecked.GetValueOrDefault()
+        My.Settings.PDF_RemoveLineWeights = chkRemoveLineWeights.IsChecked.GetValueOrDefault()
+        My.Settings.ROBO_PDF_DXF_GENERUJ_LASER = chkRoboPdfDxfGenerateLaser.IsChecked.GetValueOrDefault()
+        My.Settings.ROBOEND_LASER_TYLKO_BLACHY = chkRoboEndLaserSheetMetalOnly.IsChecked.GetValueOrDefault()
+        My.Settings.RD_EnableInternalContourTable = chkRdEnableInternalContourTable.IsChecked.GetValueOrDefault()
+        My.Settings.RD_EnableSlotHoleTable = chkRdEnableSlotHoleTable.IsChecked.GetValueOrDefault()
+        My.Settings.EnableQuantityBOM = chkEnableSmartDrawBOM.IsChecked.GetValueOrDefault()
+        My.Settings.GeneratingMiniature = chkGeneratingMiniature.IsChecked.GetValueOrDefault()
+        My.Settings.DoSorting = chkDoSorting.IsChecked.GetValueOrDefault()
+        My.Settings.EnableAutoBalloon = chkEnableAutoBalloon.IsChecked.GetValueOrDefault()
+        My.Settings.CleanFeaturesAfterEOP = chkCleanAfterEOP.IsChecked.GetValueOrDefault()
+        My.Settings.RoboHole_AssociativeProjection = chkRoboHoleAssociativeProjection.IsChecked.GetValueOrDefault()
+        My.Settings.RoboHole_CompactToolbarUi = chkRoboHoleCompactToolbarUi.IsChecked.GetValueOrDefault()
+        My.Settings.RH_ManualInsert_AutoScrewLengthPerMount = chkRoboHoleManualInsertLengthPerMount.IsChecked.GetValueOrDefault()
+        My.Settings.RN_ApplyFitTolerances = chkRoboNativeApplyFitTolerances.IsChecked.GetValueOrDefault()
+        My.Settings.EnableSaveInterceptor = cbSaveInterceptor.SelectedIndex = 1
     End Sub
 
     ' Mapowanie sekcji UI na cechy licencji wymagane do ich odblokowania.
@@ -107,6 +150,7 @@ Partial Public Class Okno_ustawien
             Return
         End If
 
+        SaveControlsToSettings()
         ' Reload re-reads the stored values so memory matches what was just written.
         My.Settings.Save()
         My.Settings.Reload()
@@ -502,6 +546,10 @@ Partial Public Class Okno_ustawien
     End Sub
 
     Private Sub UpdateFolderNamesPreview()
+        If txtFolderNamesPreview Is Nothing Then Return
+        ' Pokazuje aktualne nazwy folderow, np. "Rysunki, PDF, DXF, STP, ...".
+        txtFolderNamesPreview.Text = String.Join(", ", RoboFolderNameRow.LoadAll().Select(Function(r) r.Name))
+        txtFolderNamesPreview.ToolTip = String.Join(vbCrLf, RoboFolderNameRow.LoadAll().Select(Function(r) r.Label & ": " & r.Name))
     End Sub
 
     Private Sub btnCheckLibrarySync_Click(sender As Object, e As RoutedEventArgs)

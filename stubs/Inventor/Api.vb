@@ -24,11 +24,11 @@ Namespace Inventor
                 SetValue("ActiveEditObject", value)
             End Set
         End Property
-        Public Overridable Property ActiveView As Object
+        Public Overridable Property ActiveView As View
             Get
-                Return GetValue("ActiveView")
+                Return DirectCast(GetValue("ActiveView"), View)
             End Get
-            Set(value As Object)
+            Set(value As View)
                 SetValue("ActiveView", value)
             End Set
         End Property
@@ -865,6 +865,14 @@ Namespace Inventor
 
     Partial Public Class ComponentDefinition
         Inherits StubObject
+        Public Overridable Property RangeBox As Object
+            Get
+                Return GetValue("RangeBox")
+            End Get
+            Set(value As Object)
+                SetValue("RangeBox", value)
+            End Set
+        End Property
         Public Overridable Function Sketches(ParamArray args As Object()) As Object
             Return Invoke("Sketches", args)
         End Function
@@ -1069,13 +1077,26 @@ Namespace Inventor
 
     Partial Public Class CurveEvaluator
         Inherits StubObject
-        Public Overridable Function GetParamExtents(ParamArray args As Object()) As Object
-            Return Invoke("GetParamExtents", args)
-        End Function
-        Public Overridable Function GetPointAtParam(ParamArray args As Object()) As Object
-            Return Invoke("GetPointAtParam", args)
-        End Function
+        ' Inventor fills its ByRef arguments: a test sets "GetParamExtents" to {min, max} and
+        ' "GetPointAtParam" to a Func of {params} giving x, y, z per parameter.
+        Public Overridable Sub GetParamExtents(ByRef MinParam As Double, ByRef MaxParam As Double)
+            Dim r = TryCast(Invoke("GetParamExtents", New Object() {}), Double())
+            If r IsNot Nothing Then MinParam = r(0) : MaxParam = r(1)
+        End Sub
+        Public Overridable Sub GetPointAtParam(ByRef Params As Double(), ByRef Points As Double())
+            Dim r = TryCast(Invoke("GetPointAtParam", New Object() {Params}), Double())
+            If r IsNot Nothing Then Points = r
+        End Sub
     End Class
+
+    Public Enum AppearanceSourceTypeEnum
+        kPartAppearance = 1
+    End Enum
+
+    Public Enum AssetValueTypeEnum
+        kAssetValueTypeColor = 1
+        kAssetValueTypeFloat = 2
+    End Enum
 
     Public Enum CurveTypeEnum
         kBSplineCurve2d = 1
@@ -1292,14 +1313,6 @@ Namespace Inventor
 
     Partial Public Class DocumentDescriptor
         Inherits StubObject
-        Public Overridable Property ReferencedFileDescriptor As Object
-            Get
-                Return GetValue("ReferencedFileDescriptor")
-            End Get
-            Set(value As Object)
-                SetValue("ReferencedFileDescriptor", value)
-            End Set
-        End Property
     End Class
 
     Public Enum DocumentTypeEnum
@@ -1487,14 +1500,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("DrawingSettings", value)
-            End Set
-        End Property
-        Public Overridable Property File As Object
-            Get
-                Return GetValue("File")
-            End Get
-            Set(value As Object)
-                SetValue("File", value)
             End Set
         End Property
         Public Overridable Property Parent As Object
@@ -1782,9 +1787,11 @@ Namespace Inventor
                 SetValue("Geometry", value)
             End Set
         End Property
-        Public Overridable Function GeometryType(ParamArray args As Object()) As Object
-            Return Invoke("GeometryType", args)
-        End Function
+        Public Overridable ReadOnly Property GeometryType As CurveTypeEnum
+            Get
+                Return CType(If(GetValue("GeometryType"), 0), CurveTypeEnum)
+            End Get
+        End Property
         Public Overridable Function GetSourceEdge(ParamArray args As Object()) As Object
             Return Invoke("GetSourceEdge", args)
         End Function
@@ -1858,9 +1865,6 @@ Namespace Inventor
                 SetValue("Geometry", value)
             End Set
         End Property
-        Public Overridable Function GeometryType(ParamArray args As Object()) As Object
-            Return Invoke("GeometryType", args)
-        End Function
         Public Overridable Property NativeObject As Object
             Get
                 Return GetValue("NativeObject")
@@ -2030,9 +2034,11 @@ Namespace Inventor
                 SetValue("SurfaceBody", value)
             End Set
         End Property
-        Public Overridable Function SurfaceType(ParamArray args As Object()) As Object
-            Return Invoke("SurfaceType", args)
-        End Function
+        Public Overridable ReadOnly Property SurfaceType As SurfaceTypeEnum
+            Get
+                Return CType(If(GetValue("SurfaceType"), 0), SurfaceTypeEnum)
+            End Get
+        End Property
         Public Overridable Property ThreadInfos As Object
             Get
                 Return GetValue("ThreadInfos")
@@ -2098,9 +2104,6 @@ Namespace Inventor
                 SetValue("NativeObject", value)
             End Set
         End Property
-        Public Overridable Function SurfaceType(ParamArray args As Object()) As Object
-            Return Invoke("SurfaceType", args)
-        End Function
     End Class
 
     Partial Public Class Faces
@@ -2156,17 +2159,6 @@ Namespace Inventor
 
     Partial Public Class FileDescriptor
         Inherits StubObject
-        Public Overridable Property FullFileName As Object
-            Get
-                Return GetValue("FullFileName")
-            End Get
-            Set(value As Object)
-                SetValue("FullFileName", value)
-            End Set
-        End Property
-        Public Overridable Function ReplaceReference(ParamArray args As Object()) As Object
-            Return Invoke("ReplaceReference", args)
-        End Function
     End Class
 
     Partial Public Class FileDescriptorsEnumerator
@@ -2264,6 +2256,7 @@ Namespace Inventor
 
     Public Enum HealthStatusEnum
         kHealthy = 1
+        kBeyondStopNodeHealth = 2
     End Enum
 
     Partial Public Class HighlightSet
@@ -3136,7 +3129,7 @@ Namespace Inventor
     End Class
 
     Partial Public Class NonParametricBaseFeatures
-        Inherits StubObject
+        Inherits StubCollection
         Public Overridable Function AddByDefinition(ParamArray args As Object()) As Object
             Return Invoke("AddByDefinition", args)
         End Function
@@ -3286,6 +3279,14 @@ Namespace Inventor
         Public Overridable Function IsContentMember(ParamArray args As Object()) As Object
             Return Invoke("IsContentMember", args)
         End Function
+        Public Overridable Property Material As Object
+            Get
+                Return GetValue("Material")
+            End Get
+            Set(value As Object)
+                SetValue("Material", value)
+            End Set
+        End Property
         Public Overridable Property ReferenceComponents As Object
             Get
                 Return GetValue("ReferenceComponents")
@@ -4217,6 +4218,14 @@ Namespace Inventor
 
     Partial Public Class SurfaceBody
         Inherits StubObject
+        Public Overridable Property Vertices As Object
+            Get
+                Return GetValue("Vertices")
+            End Get
+            Set(value As Object)
+                SetValue("Vertices", value)
+            End Set
+        End Property
         Public Overridable Function IsPointInside(ParamArray args As Object()) As Object
             Return Invoke("IsPointInside", args)
         End Function
@@ -4268,6 +4277,14 @@ Namespace Inventor
 
     Partial Public Class SurfaceEvaluator
         Inherits StubObject
+        Public Overridable Property Area As Double
+            Get
+                Return GetValue("Area")
+            End Get
+            Set(value As Double)
+                SetValue("Area", value)
+            End Set
+        End Property
         Public Overridable Function GetPointAtParam(ParamArray args As Object()) As Object
             Return Invoke("GetPointAtParam", args)
         End Function
@@ -4516,6 +4533,13 @@ Namespace Inventor
         End Function
     End Class
 
+    Partial Public Class TransactionManager
+        Inherits StubObject
+        Public Overridable Function StartTransaction(ParamArray args As Object()) As Object
+            Return Invoke("StartTransaction", args)
+        End Function
+    End Class
+
     Partial Public Class TransientBRep
         Inherits StubObject
         Public Overridable Function CreateSolidBlock(ParamArray args As Object()) As Object
@@ -4611,6 +4635,12 @@ Namespace Inventor
 
     Partial Public Class View
         Inherits StubObject
+        Public Overridable Function Fit(ParamArray args As Object()) As Object
+            Return Invoke("Fit", args)
+        End Function
+        Public Overridable Function Update(ParamArray args As Object()) As Object
+            Return Invoke("Update", args)
+        End Function
         Public Overridable Function Camera(ParamArray args As Object()) As Object
             Return Invoke("Camera", args)
         End Function
@@ -4738,6 +4768,12 @@ Namespace Inventor
 
 
     ' ROBO CLEANER / ROBO END members (helper cleaner-end).
+    Partial Public Class PartFeature
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
+    End Class
+
     Partial Public Class DesignProjectManager
         Public Overridable Property DesignProjects As Object
             Get
@@ -4797,14 +4833,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("InternalName", value)
-            End Set
-        End Property
-        Public Overridable Property File As Object
-            Get
-                Return GetValue("File")
-            End Get
-            Set(value As Object)
-                SetValue("File", value)
             End Set
         End Property
     End Class

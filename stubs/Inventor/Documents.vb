@@ -103,6 +103,23 @@ Namespace Inventor
             End Get
         End Property
 
+        ' The files this one refers to, each once; Nothing in the list stands for no reference.
+        Friend Overridable Function ReferencedFilePaths() As List(Of String)
+            Return New List(Of String)
+        End Function
+
+        ' Every place that refers to the old file refers to the new one afterwards. A part refers to none.
+        Friend Overridable Sub RepointReference(oldPath As String, newDocument As Document)
+            Throw New InvalidOperationException(DisplayName & " refers to no file " & oldPath)
+        End Sub
+
+        ' The document's file and the files it refers to.
+        Public ReadOnly Property File As DocumentFile
+            Get
+                Return New DocumentFile(Me)
+            End Get
+        End Property
+
         ' Every document used at any depth, each once.
         Public ReadOnly Property AllReferencedDocuments As DocumentsEnumerator
             Get
@@ -244,7 +261,39 @@ Namespace Inventor
         End Property
     End Class
 
+    Partial Public Class AssemblyDocument
+        Friend Overrides Function ReferencedFilePaths() As List(Of String)
+            Return ComponentDefinition.Occurrences.Cast(Of ComponentOccurrence)().Select(Function(o) If(o.ReferencedDocument?.FullFileName, o.FileName)) _
+                .Distinct(StringComparer.OrdinalIgnoreCase).ToList()
+        End Function
+
+        Friend Overrides Sub RepointReference(oldPath As String, newDocument As Document)
+            For Each o As ComponentOccurrence In ComponentDefinition.Occurrences
+                If String.Equals(If(o.ReferencedDocument?.FullFileName, o.FileName), oldPath, StringComparison.OrdinalIgnoreCase) Then
+                    o.ReferencedDocument = newDocument
+                    o.FileName = newDocument.FullFileName
+                End If
+            Next
+            Dirty = True
+        End Sub
+    End Class
+
     Partial Public Class DrawingDocument
+        Friend Overrides Function ReferencedFilePaths() As List(Of String)
+            Return Sheets.Cast(Of Sheet)().SelectMany(Function(s) s.DrawingViews.Cast(Of DrawingView)()) _
+                .Select(Function(v) If(v.ReferencedDocument?.FullFileName, "")).Where(Function(p) p <> "") _
+                .Distinct(StringComparer.OrdinalIgnoreCase).ToList()
+        End Function
+
+        Friend Overrides Sub RepointReference(oldPath As String, newDocument As Document)
+            For Each v In Sheets.Cast(Of Sheet)().SelectMany(Function(s) s.DrawingViews.Cast(Of DrawingView)())
+                If v.ReferencedDocument IsNot Nothing AndAlso String.Equals(v.ReferencedDocument.FullFileName, oldPath, StringComparison.OrdinalIgnoreCase) Then
+                    v.ReferencedDocument = newDocument
+                End If
+            Next
+            Dirty = True
+        End Sub
+
         Public Sub New()
             Sheets = New Sheets(Me)
             TitleBlockDefinitions = New TitleBlockDefinitions()
@@ -275,6 +324,65 @@ Namespace Inventor
             Get
                 Return New DocumentsEnumerator(Sheets.Cast(Of Sheet)().SelectMany(Function(s) s.DrawingViews.Cast(Of DrawingView)()) _
                     .Select(Function(v) v.ReferencedDocument).Where(Function(d) d IsNot Nothing).Distinct().ToList())
+            End Get
+        End Property
+    End Class
+
+    Public Class DocumentFile
+        Inherits StubObject
+        Private ReadOnly _doc As Document
+
+        Friend Sub New(doc As Document)
+            _doc = doc
+        End Sub
+
+        Public ReadOnly Property FullFileName As String
+            Get
+                Return _doc.FullFileName
+            End Get
+        End Property
+
+        Public ReadOnly Property ReferencedFileDescriptors As FileDescriptorsEnumerator
+            Get
+                Return New FileDescriptorsEnumerator(_doc.ReferencedFilePaths().Select(Function(p) New FileDescriptor(_doc, p)).ToList())
+            End Get
+        End Property
+    End Class
+
+    ' One file a document refers to.
+    Partial Public Class FileDescriptor
+        Private ReadOnly _owner As Document
+
+        Friend Sub New(owner As Document, fullFileName As String)
+            _owner = owner
+            Me.FullFileName = fullFileName
+        End Sub
+
+        Public ReadOnly Property FullFileName As String
+
+        Public ReadOnly Property ReferenceMissing As Boolean
+            Get
+                Return Not IO.File.Exists(FullFileName)
+            End Get
+        End Property
+
+        ' The owner refers to the new file everywhere it referred to this one.
+        Public Sub ReplaceReference(fullFileName As String)
+            Dim app = _owner.App
+            Dim doc = If(app IsNot Nothing, app.Documents.Reference(fullFileName), Nothing)
+            If doc Is Nothing Then Throw New FileNotFoundException("File not found: " & fullFileName, fullFileName)
+            _owner.RepointReference(Me.FullFileName, doc)
+        End Sub
+    End Class
+
+    Partial Public Class FileDescriptorsEnumerator
+        Public Sub New(values As IEnumerable)
+            MyBase.New(values)
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As FileDescriptor
+            Get
+                Return DirectCast(MyBase.Item(index), FileDescriptor)
             End Get
         End Property
     End Class

@@ -38,6 +38,11 @@ Namespace Inventor
         Public Sub New()
             DrawingViews = New DrawingViews(Me)
             SketchedSymbols = New SketchedSymbols(Me)
+            ' Collections without behaviour of their own start empty; a test fills them.
+            For Each n In {"Balloons", "Centerlines", "Centermarks", "DrawingDimensions", "HoleTables", "Sketches"}
+                SetValue(n, New StubCollection())
+            Next
+            SetValue("PartsLists", New PartsLists())
         End Sub
 
         Friend Sub New(owner As DrawingDocument)
@@ -204,7 +209,7 @@ Namespace Inventor
 
         Public ReadOnly Property ReferencedDocumentDescriptor As DocumentDescriptor
             Get
-                Return New DocumentDescriptor(If(ReferencedDocument?.FullFileName, ""), ReferencedDocument)
+                Return New DocumentDescriptor(If(ReferencedDocument?.FullFileName, ""), ReferencedDocument, Sheet?.Owner)
             End Get
         End Property
 
@@ -303,7 +308,7 @@ Namespace Inventor
 
         ' The symbol of that name taken from a symbol library into the drawing.
         Public Function AddFromLibrary(library As Object, symbolName As String, Optional replaceExisting As Boolean = False) As SketchedSymbolDefinition
-            Dim existing = Me.Cast(Of SketchedSymbolDefinition)().FirstOrDefault(Function(d) d.Name = symbolName)
+            Dim existing = Me.Cast(Of SketchedSymbolDefinition)().FirstOrDefault(Function(x) x.Name = symbolName)
             If existing IsNot Nothing AndAlso Not replaceExisting Then Return existing
             If existing IsNot Nothing Then RemoveItem(existing)
             Dim d As New SketchedSymbolDefinition() With {.Name = symbolName, .Owner = Owner}
@@ -316,6 +321,16 @@ Namespace Inventor
     Partial Public Class SketchedSymbolDefinition
         Friend Owner As DrawingDocument
         Public Property Name As String = ""
+
+        ' The symbol's sketch, as a caller or a test sets it.
+        Public Property Sketch As Object
+            Get
+                Return GetValue("Sketch")
+            End Get
+            Set(value As Object)
+                SetValue("Sketch", value)
+            End Set
+        End Property
 
         Public Sub Delete()
             If Owner Is Nothing Then Return

@@ -3,6 +3,7 @@
 ' features, sketches and bodies hold what a caller or a test sets.
 Imports System.Globalization
 Imports System.IO
+Imports System.Xml.Linq
 
 Namespace Inventor
 
@@ -25,6 +26,10 @@ Namespace Inventor
                 WorkAxes.AddItem(New WorkAxis() With {.Name = n, .Visible = False})
             Next
             WorkPoints.AddItem(New WorkPoint() With {.Name = "Center Point", .Visible = False})
+            ' Collections without behaviour of their own start empty; a test fills them.
+            SetValue("Sketches", New StubCollection())
+            SetValue("UserCoordinateSystems", New StubCollection())
+            SetValue("SurfaceBodies", New SurfaceBodies())
         End Sub
 
         Public ReadOnly Property Document As Document
@@ -53,6 +58,9 @@ Namespace Inventor
 
         Friend Sub New(owner As Document)
             MyBase.New(owner)
+            SetValue("Features", New PartFeatures())
+            SetValue("WorkSurfaces", New StubCollection())
+            SetValue("Sketches3D", New StubCollection())
         End Sub
     End Class
 
@@ -290,6 +298,12 @@ Namespace Inventor
     Partial Public Class ComponentOccurrences
         Private ReadOnly _owner As AssemblyComponentDefinition
 
+        Friend ReadOnly Property Owner As AssemblyComponentDefinition
+            Get
+                Return _owner
+            End Get
+        End Property
+
         Friend Sub New(owner As AssemblyComponentDefinition)
             _owner = owner
         End Sub
@@ -410,7 +424,7 @@ Namespace Inventor
 
         Public ReadOnly Property ReferencedDocumentDescriptor As DocumentDescriptor
             Get
-                Return New DocumentDescriptor(If(ReferencedDocument?.FullFileName, FileName), ReferencedDocument)
+                Return New DocumentDescriptor(If(ReferencedDocument?.FullFileName, FileName), ReferencedDocument, _parent?.Owner.Document)
             End Get
         End Property
 
@@ -449,10 +463,19 @@ Namespace Inventor
         Public Sub New()
         End Sub
 
-        Friend Sub New(fullDocumentName As String, doc As Document)
+        Friend Sub New(fullDocumentName As String, doc As Document, owner As Document)
             Me.FullDocumentName = fullDocumentName
             ReferencedDocument = doc
+            _owner = owner
         End Sub
+        Private ReadOnly _owner As Document
+
+        ' The file as the referring document holds it.
+        Public ReadOnly Property ReferencedFileDescriptor As FileDescriptor
+            Get
+                Return New FileDescriptor(_owner, FullDocumentName)
+            End Get
+        End Property
 
         Public Property FullDocumentName As String = ""
         Public Property ReferencedDocument As Object
@@ -470,9 +493,13 @@ Namespace Inventor
     End Class
 
     ' Rows are worked out from the occurrences each time they are read. Reference components are
-    ' left out; a phantom's components count in its place.
+    ' left out; a phantom's components count in its place. The columns an export writes come from
+    ' the customization file (<BOMCustomization><Columns><Column Index Property>Header</Column>).
     Partial Public Class BOM
         Private ReadOnly _def As ComponentDefinition
+        Friend Columns As New List(Of KeyValuePair(Of String, String)) From {
+            New KeyValuePair(Of String, String)("Item", "Item"), New KeyValuePair(Of String, String)("Part Number", "Part Number"),
+            New KeyValuePair(Of String, String)("Description", "Description"), New KeyValuePair(Of String, String)("QTY", "QTY")}
 
         Friend Sub New(def As ComponentDefinition)
             _def = def
@@ -491,18 +518,15 @@ Namespace Inventor
             End Get
         End Property
 
-        ' The settings kept here are the two view switches.
         Public Sub ExportBOMCustomization(fileName As String)
-            File.WriteAllLines(fileName, {"StructuredViewEnabled=" & StructuredViewEnabled, "PartsOnlyViewEnabled=" & PartsOnlyViewEnabled})
+            Dim elements = Columns.Select(Function(c, i) New XElement("Column", New XAttribute("Index", i + 1), New XAttribute("Property", c.Key), c.Value))
+            Call New XDocument(New XElement("BOMCustomization", New XElement("Columns", elements))).Save(fileName)
         End Sub
 
         Public Sub ImportBOMCustomization(fileName As String)
-            For Each line In File.ReadAllLines(fileName)
-                Dim kv = line.Split("="c)
-                If kv.Length <> 2 Then Continue For
-                If kv(0) = "StructuredViewEnabled" Then StructuredViewEnabled = CBool(kv(1))
-                If kv(0) = "PartsOnlyViewEnabled" Then PartsOnlyViewEnabled = CBool(kv(1))
-            Next
+            Dim read = XDocument.Load(fileName).Descendants("Column").OrderBy(Function(c) CInt(c.Attribute("Index"))) _
+                .Select(Function(c) New KeyValuePair(Of String, String)(CStr(c.Attribute("Property")), c.Value)).ToList()
+            If read.Count > 0 Then Columns = read
         End Sub
     End Class
 
@@ -552,17 +576,31 @@ Namespace Inventor
             Next
         End Sub
 
-        ' A tab-separated text with a header line: Item, Part Number, Quantity, Description, Stock Number.
+        ' A tab-separated text: the column headers, then a line per row. Item and QTY (the total) come
+        ' from the row; any other column is the iProperty of that name, "Unit QTY" being "szt" when
+        ' the document has none.
         Public Sub Export(fileName As String, format As Object, Optional options As Object = Nothing)
-            Dim lines As New List(Of String) From {String.Join(vbTab, {"Item", "Part Number", "QTY", "Description", "Stock Number"})}
+            Dim bom = _def.BOM
+            Dim lines As New List(Of String) From {String.Join(vbTab, bom.Columns.Select(Function(c) c.Value))}
             For Each r As BOMRow In BOMRows
                 Dim d = DirectCast(r.ComponentDefinitions(1), ComponentDefinition).Document
-                Dim tracking = d.PropertySets("Design Tracking Properties")
-                lines.Add(String.Join(vbTab, {r.ItemNumber, CStr(tracking("Part Number").Value), CStr(r.TotalQuantity),
-                                               CStr(tracking("Description").Value), CStr(tracking("Stock Number").Value)}))
+                lines.Add(String.Join(vbTab, bom.Columns.Select(Function(c) CellText(r, d, c.Key))))
             Next
             File.WriteAllLines(fileName, lines)
         End Sub
+
+        Private Shared Function CellText(r As BOMRow, d As Document, propertyName As String) As String
+            Select Case propertyName
+                Case "Item" : Return r.ItemNumber
+                Case "QTY" : Return CStr(r.TotalQuantity)
+            End Select
+            For Each ps As PropertySet In d.PropertySets
+                For Each p As [Property] In ps
+                    If String.Equals(p.Name, propertyName, StringComparison.OrdinalIgnoreCase) Then Return If(p.Value Is Nothing, "", CStr(p.Value))
+                Next
+            Next
+            Return If(propertyName = "Unit QTY", "szt", "")
+        End Function
     End Class
 
     Partial Public Class BOMRow

@@ -21,9 +21,11 @@ Namespace Inventor
             Return _values.ContainsKey(name)
         End Function
 
+        ' A collection set under the name answers an index or a name given with the call by its item.
         Protected Overridable Function Invoke(name As String, args As Object()) As Object
             Dim v As Object = GetValue(name)
             If TypeOf v Is Func(Of Object(), Object) Then Return DirectCast(v, Func(Of Object(), Object))(args)
+            If args IsNot Nothing AndAlso args.Length = 1 AndAlso TypeOf v Is StubCollection Then Return DirectCast(v, StubCollection)(args(0))
             Return v
         End Function
     End Class
