@@ -35,9 +35,12 @@ Namespace Inventor
         Public Overridable Function AssetLibraries(ParamArray args As Object()) As Object
             Return Invoke("AssetLibraries", args)
         End Function
-        Public Overridable Function ColorSchemes(ParamArray args As Object()) As Object
-            Return Invoke("ColorSchemes", args)
-        End Function
+        Public Overridable ReadOnly Property ColorSchemes As ColorSchemes
+            Get
+                If Not HasValue("ColorSchemes") Then SetValue("ColorSchemes", New ColorSchemes(Me))
+                Return GetValue("ColorSchemes")
+            End Get
+        End Property
         Public Overridable Sub CreateFileDialog(ByRef dialog As FileDialog)
             dialog = If(TryCast(GetValue("FileDialog"), FileDialog), New FileDialog())
         End Sub
@@ -617,6 +620,10 @@ Namespace Inventor
 
     Partial Public Class Camera
         Inherits StubObject
+        ' The picture is a small text file naming what it shows.
+        Public Overridable Sub SaveAsBitmap(fileName As String, width As Integer, height As Integer, Optional topColor As Object = Nothing, Optional bottomColor As Object = Nothing)
+            IO.File.WriteAllText(fileName, "bitmap " & width & " x " & height & " eye " & If(Eye Is Nothing, "", Eye.X & "," & Eye.Y & "," & Eye.Z))
+        End Sub
         Public Overridable Function Apply(ParamArray args As Object()) As Object
             Return Invoke("Apply", args)
         End Function
@@ -839,11 +846,34 @@ Namespace Inventor
         End Property
     End Class
 
+    ' The application's colour schemes; activating one makes it the application's active scheme.
+    Partial Public Class ColorSchemes
+        Inherits StubCollection
+        Friend ReadOnly App As Application
+        Public Sub New(app As Application)
+            Me.App = app
+        End Sub
+        Public Overrides Function AddItem(value As Object) As Object
+            Dim scheme = TryCast(value, ColorScheme)
+            If scheme IsNot Nothing Then scheme.Owner = Me
+            Return MyBase.AddItem(value)
+        End Function
+        Public Overridable Property BackgroundType As Object
+            Get
+                Return GetValue("BackgroundType")
+            End Get
+            Set(value As Object)
+                SetValue("BackgroundType", value)
+            End Set
+        End Property
+    End Class
+
     Partial Public Class ColorScheme
         Inherits StubObject
-        Public Overridable Function Activate(ParamArray args As Object()) As Object
-            Return Invoke("Activate", args)
-        End Function
+        Friend Owner As ColorSchemes
+        Public Overridable Sub Activate()
+            If Owner IsNot Nothing Then Owner.App.ActiveColorScheme = Me
+        End Sub
         Public Overridable Property Name As Object
             Get
                 Return GetValue("Name")
@@ -1480,6 +1510,18 @@ Namespace Inventor
         End Property
     End Class
 
+    Partial Public Class DisplayOptions
+        Inherits StubObject
+        Public Overridable Property Show3DIndicator As Boolean
+            Get
+                Return CBool(If(GetValue("Show3DIndicator"), True))
+            End Get
+            Set(value As Boolean)
+                SetValue("Show3DIndicator", value)
+            End Set
+        End Property
+    End Class
+
     Partial Public Class DrawingSettings
         Inherits StubObject
         Public Overridable Property AutomatedCenterlineSettings As Object
@@ -1749,10 +1791,10 @@ Namespace Inventor
     End Enum
 
     Public Enum DrawingViewTypeEnum
-        kAuxiliaryDrawingViewType = 5
+        kAuxiliaryDrawingViewType = 10503
         kStandardDrawingViewType = 0
         kDetailDrawingViewType = 1
-        kProjectedDrawingViewType = 2
+        kProjectedDrawingViewType = 10504
         kSectionDrawingViewType = 3
         kSimpleDrawingViewType = 4
     End Enum

@@ -1,0 +1,199 @@
+Imports System.IO
+Imports EVTAVO
+Imports EVTAVO.My
+Imports Inventor
+
+' Pieces many jobs share (part "common"): folder names, ROBO SAVE, template bindings, the assembly tree.
+Public Class CommonTests
+    Implements IDisposable
+
+    Private ReadOnly _ws As String = Path.Combine(Path.GetTempPath(), "evtavo-common-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _app As New Inventor.Application()
+
+    Public Sub New()
+        Directory.CreateDirectory(_ws)
+        _app.DesignProjectManager.ActiveDesignProject.WorkspacePath = _ws
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try : Directory.Delete(_ws, True) : Catch : End Try
+    End Sub
+
+    Private Function SavedDocument(type As DocumentTypeEnum, name As String, Optional bom As BOMStructureEnum = BOMStructureEnum.kNormalBOMStructure) As Document
+        Dim doc = _app.Documents.Add(type)
+        doc.PropertySets("Design Tracking Properties")("Part Number").Value = Path.GetFileNameWithoutExtension(name)
+        CType(doc.ComponentDefinition, ComponentDefinition).BOMStructure = bom
+        doc.SaveAs(Path.Combine(_ws, name), False)
+        Return doc
+    End Function
+
+    Private Function DrawingOf(model As Document) As DrawingDocument
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        drawing.ActiveSheet.DrawingViews.AddBaseView(model, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                     DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        _app.ActiveDocument = drawing
+        Return drawing
+    End Function
+
+    Private Function Config() As SaveConfig
+        Return New SaveConfig With {.WorkPath = _ws, .FolderRysunkow = RoboFolders.DrawingsName,
+                                    .MaterialMapString = "S235;ulepszanie;30 - 35" & vbCrLf & "C45;hartowanie;50 - 55", .AdditionalSuffixes = ""}
+    End Function
+
+    ' ROBO SAVE of an assembly drawing: the model's part number goes into NAZWA and the drawing's own part
+    ' number, and the drawing is saved as <workspace>\<DrawingsName>\<Part Number>.idw.
+    <Fact>
+    Public Sub ExecuteSaveWritesTheDrawingUnderItsPartNumber()
+        Dim asm = SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "A-100.iam")
+        DrawingOf(asm)
+
+        Dim result = RoboSaveManager.ExecuteSave(_app, Config())
+
+        Assert.True(result.IsValid)
+        Assert.False(result.BrakBom Or result.BrakWBom Or result.BladZapisu)
+        Dim target = Path.Combine(_ws, RoboFolders.DrawingsName, "A-100.idw")
+        Assert.True(File.Exists(target))
+        Dim saved As Document = New Inventor.Application().Documents.Open(target)
+        Assert.Equal("A-100", saved.PropertySets("Design Tracking Properties")("Part Number").Value)
+        Assert.Equal("A-100", saved.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+    End Sub
+
+    ' A part drawing gets the machining and hardness of its material, but without BOM.xls the BOM check
+    ' fails and the drawing is not saved.
+    <Fact>
+    Public Sub PartDrawingIsNotSavedWithoutBomFile()
+        Dim part = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-200.ipt")
+        CType(part.ComponentDefinition, PartComponentDefinition).Material = New MaterialAsset() With {.Name = "C45"}
+        _app.ActiveDocument = part
+        Dim check = RoboSaveManager.CheckBomOnly(_app, Config())
+        Assert.True(check.IsValid)
+        Assert.True(check.BrakBom)
+
+        Dim drawing = DrawingOf(part)
+        Dim result = RoboSaveManager.ExecuteSave(_app, Config())
+        Assert.True(result.BrakBom)
+        Dim userProps = drawing.PropertySets("Inventor User Defined Properties")
+        Assert.Equal("P-200", userProps("NAZWA").Value)
+        Assert.Equal("C45", userProps("MATERIAL").Value)
+        Assert.Equal("hartowanie", userProps("OBROBKA").Value)
+        Assert.Equal("50 - 55", userProps("TWARDOSC").Value)
+        Assert.False(File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "P-200.idw")))
+    End Sub
+
+    ' A save already running (or a blocked guard) refuses another one, which then writes nothing.
+    <Fact>
+    Public Sub SaveGuardRefusesReEntry()
+        Dim part = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-300.ipt")
+        DrawingOf(part)
+        Assert.True(RoboSaveGuard.TryEnter())
+        Try
+            Assert.False(RoboSaveGuard.TryEnter())
+            Assert.False(RoboSaveManager.ExecuteSave(_app, Config()).IsValid)
+        Finally
+            RoboSaveGuard.ExitGuard()
+        End Try
+        RoboSaveGuard.Blocked = True
+        Try
+            Assert.False(RoboSaveGuard.TryEnter())
+        Finally
+            RoboSaveGuard.Blocked = False
+        End Try
+        Assert.False(Directory.Exists(Path.Combine(_ws, RoboFolders.DrawingsName)))
+        Assert.True(RoboSaveGuard.TryEnter())
+        RoboSaveGuard.ExitGuard()
+    End Sub
+
+    <Fact>
+    Public Sub FolderNamesComeFromRoboFolderNamesList()
+        Dim settings = MySettings.Default
+        Dim saved = (settings.RoboFolderNamesList, settings.Language, settings.DrawingFolderName)
+        Try
+            settings.RoboFolderNamesList = "Drawings;Rysunki 2D" & vbCrLf & "PDF,Wydruki" & vbCrLf & "Purchased;"
+            settings.Language = "en"
+            Assert.Equal("Rysunki 2D", RoboFolders.DrawingsName)
+            Assert.Equal("Wydruki", RoboFolders.PdfName)
+            Assert.Equal("PURCHASED", RoboFolders.PurchasedName)
+            Assert.Equal("DXF", RoboFolders.DxfName)
+            settings.RoboFolderNamesList = ""
+            settings.Language = "pl"
+            settings.DrawingFolderName = "Rys"
+            Assert.Equal("Rys", RoboFolders.DrawingsName)
+            Assert.Equal("KUPNE", RoboFolders.PurchasedName)
+        Finally
+            settings.RoboFolderNamesList = saved.Item1
+            settings.Language = saved.Item2
+            settings.DrawingFolderName = saved.Item3
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TemplateBindingIsTheRowOfTheActiveMaterialLibrary()
+        Dim settings = MySettings.Default
+        Dim saved = settings.TemplateBindingList
+        Try
+            settings.TemplateBindingList = "_;;Standard.idw;;;;;TELDENEX_LIBRARY" & vbCrLf &
+                                           "C:\Mat\Stal.adsklib;TB;Stal.idw;;;;;STAL_LIB;;;;;POZ;False;0|2"
+            Dim library = New MaterialAsset() With {.Name = "STAL"}
+            _app.DesignProjectManager.ActiveDesignProject.SetValue("ActiveMaterialLibrary", library)
+            Dim row = TemplateBindingResolver.ResolveForInventor(_app)
+            Assert.Equal("Stal.idw", row.Col3)
+            Assert.Equal("STAL_LIB", row.Col8)
+            Assert.False(row.PartsListSortAscending)
+            Assert.Equal("0|2", row.LaserDxfLayers)
+            Assert.Equal("Standard.idw", TemplateBindingResolver.ResolveByMaterialLibrary("Inny").Col3)
+            settings.TemplateBindingList = "Stal;;Stal.idw"
+            Assert.Null(TemplateBindingResolver.ResolveByMaterialLibrary("Inny"))
+        Finally
+            settings.TemplateBindingList = saved
+        End Try
+    End Sub
+
+    ' The tree sorts parts into normal, purchased (their insides skipped) and reference ones, with the
+    ' drawings found for them; a drawing outside the drawings folder is reported.
+    <Fact>
+    Public Sub AssemblyTreeSortsPartsAndFindsTheirDrawings()
+        Dim normal = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "N1.ipt")
+        Dim bought = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "K1.ipt", BOMStructureEnum.kPurchasedBOMStructure)
+        Dim reference = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "R1.ipt", BOMStructureEnum.kReferenceBOMStructure)
+        Dim inner = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "N2.ipt")
+        Dim sub1 = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "SUB.iam"), AssemblyDocument)
+        sub1.ComponentDefinition.Occurrences.Add(inner.FullFileName, Nothing)
+        sub1.Save()
+        Dim boughtInside = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "KW.ipt")
+        Dim boughtAsm = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "KZ.iam", BOMStructureEnum.kPurchasedBOMStructure), AssemblyDocument)
+        boughtAsm.ComponentDefinition.Occurrences.Add(boughtInside.FullFileName, Nothing)
+        boughtAsm.Save()
+        Dim top = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "TOP.iam"), AssemblyDocument)
+        For Each d In New Document() {normal, normal, bought, reference, sub1, boughtAsm}
+            top.ComponentDefinition.Occurrences.Add(d.FullFileName, Nothing)
+        Next
+        top.Save()
+        Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName)
+        Directory.CreateDirectory(drawings)
+        Directory.CreateDirectory(Path.Combine(_ws, "stare"))
+        File.WriteAllText(Path.Combine(drawings, "N1.idw"), "")
+        File.WriteAllText(Path.Combine(_ws, "stare", "N2.idw"), "")
+        File.WriteAllText(Path.Combine(drawings, "R1.idw"), "")
+
+        Dim analyzer As New BudowanieDrzewaIJegoAnaliza(top, _app)
+        Dim outside As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        analyzer.Build(Nothing, True, outside, 0, 100, Nothing)
+
+        Dim names = Function(paths As IEnumerable(Of String)) paths.Select(AddressOf Path.GetFileName).OrderBy(Function(n) n).ToArray()
+        Assert.Equal({"N1.ipt", "N2.ipt", "SUB.iam", "TOP.iam"}, names(analyzer.NormalPartsDocuments))
+        Assert.Equal({"K1.ipt", "KZ.iam"}, names(analyzer.PurchasedPartsDocuments))
+        Assert.Equal({"KW.ipt"}, names(analyzer.SkippedPurchasedSubcomponents))
+        Assert.Equal({"R1.ipt"}, names(analyzer.ReferenceOnlyDocuments))
+        Assert.Equal({"N1.idw", "N2.idw", "R1.idw"}, names(analyzer.DrawingDocuments))
+        Assert.Equal(Path.Combine(drawings, "N1.idw"), analyzer.DrawingCache("N1"))
+        Assert.Equal({"N2.idw"}, names(outside))
+
+        Dim root = analyzer.TreeRoot
+        Assert.Equal(6, root.Children.Count)
+        Assert.Equal({"N", "N", "P", "R", "N", "P"}, root.Children.Select(Function(n) n.BOMType).ToArray())
+        Assert.True(root.Children(0).HasDrawing)
+        Assert.Empty(root.Children(5).Children)
+        Assert.Equal("TOP/SUB:1/N2:1", root.Children(4).Children(0).LocalPathKey)
+        Assert.Equal(2, root.Children(4).Children(0).Level)
+    End Sub
+End Class
