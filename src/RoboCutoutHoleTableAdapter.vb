@@ -2498,7 +2498,7 @@ Module RoboCutoutHoleTableAdapter
     End Function
 
 
-    Private Function TryResolveFitFromEdge(edge As Edge, targetDiameterCm As Double) As HoleFitResolution
+    Friend Function TryResolveFitFromEdge(edge As Edge, targetDiameterCm As Double) As HoleFitResolution
         If edge Is Nothing Then Return Nothing
 
         Dim hole As HoleFeature = TryResolveHoleFeatureFromEdge(edge)
@@ -2565,7 +2565,7 @@ Module RoboCutoutHoleTableAdapter
         Return Nothing
     End Function
 
-    Private Function TryResolveSketchArcFitFromFace(
+    Friend Function TryResolveSketchArcFitFromFace(
             face As Face,
             targetDiameterCm As Double) As HoleFitResolution
 

@@ -214,13 +214,13 @@ Public Class RoboSaver
         Finally
             ' Runs on every exit, including the early Return and thrown exceptions, so the
             ' workbook closes unsaved and the Excel instance quits.
-            If ws IsNot Nothing Then Marshal.ReleaseComObject(ws)
+            If ws IsNot Nothing Then ZwolnijCom(ws)
             If wb IsNot Nothing Then
                 wb.Close(False)
-                Marshal.ReleaseComObject(wb)
+                ZwolnijCom(wb)
             End If
             excelApp.Quit()
-            Marshal.ReleaseComObject(excelApp)
+            ZwolnijCom(excelApp)
         End Try
     End Function
 
@@ -356,13 +356,13 @@ Public Class RoboSaver
                     wynik.BrakWBom = True
                 End If
             Finally
-                If ws IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ws)
+                If ws IsNot Nothing Then ZwolnijCom(ws)
                 If wb IsNot Nothing Then
                     wb.Close(False)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(wb)
+                    ZwolnijCom(wb)
                 End If
                 excelApp.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(excelApp)
+                ZwolnijCom(excelApp)
             End Try
         Catch ex As Exception
             ' Any exception marks the result invalid as well as BrakBom, while a missing file
@@ -538,4 +538,8 @@ Public Class RoboSaver
         Public BrakWBom As Boolean
         Public IsValid As Boolean
     End Structure
+    ' Zwalnia obiekt Excela tylko wtedy, gdy jest obiektem COM (jak SafeFinalRelease w ThisRule_BOM).
+    Private Shared Sub ZwolnijCom(obj As Object)
+        If Marshal.IsComObject(obj) Then Marshal.ReleaseComObject(obj)
+    End Sub
 End Class

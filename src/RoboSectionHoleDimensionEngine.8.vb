@@ -397,6 +397,18 @@ Partial Public Class RoboSectionHoleDimensionEngine
         Public Scale As Double
 
         ''' <summary>
+        ''' Where the line starts on the sheet along its own direction: lowest Y for a vertical line,
+        ''' lowest X otherwise. Without endpoints it sorts last.
+        ''' </summary>
+        Public ReadOnly Property SheetMin As Double
+            Get
+                If StartPoint Is Nothing OrElse EndPoint Is Nothing Then Return Double.MaxValue
+                If Kind = CurveKind.Vertical Then Return Math.Min(StartPoint.Y, EndPoint.Y)
+                Return Math.Min(StartPoint.X, EndPoint.X)
+            End Get
+        End Property
+
+        ''' <summary>
         ''' Non-line curves come back as Other, with no points and zero length. A line with a
         ''' missing endpoint, a sheet length of 1e-6 or less, or a zero scale returns Nothing.
         ''' </summary>

@@ -425,7 +425,7 @@ Partial Public Class RoboSectionHoleDimensionEngine
 
         added += RunDimensionStep(req, "COUNTERBORE", "THREAD_NOTE", Function() TryAddThreadNote(req, analysis))
         added += RunDimensionStep(req, "COUNTERBORE", "THREAD_DEPTH", Function() TryAddThreadDepth(req, analysis))
-        added += RunDimensionStep(req, "COUNTERBORE", "CBORE_DEPTH", Function() TryAddCounterBoreBlindDepth(req, analysis))
+        added += RunDimensionStep(req, "COUNTERBORE", "CBORE_DEPTH", Function() TryAddCounterBoreDepth(req, analysis))
         added += RunDimensionStep(req, "COUNTERBORE", "MAIN_BLIND_DEPTH", Function() TryAddMainHoleBlindDepth(req, analysis))
         added += RunDimensionStep(req, "COUNTERBORE", "HOLE_DIAMETER", Function() TryAddMainHoleDiameter(req, analysis))
         added += RunDimensionStep(req, "COUNTERBORE", "CBORE_DIAMETER", Function() TryAddCounterBoreDiameter(req, analysis))

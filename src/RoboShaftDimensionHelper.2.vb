@@ -216,7 +216,7 @@ Partial Module RoboShaftDimensionHelper
                      Math.Abs(th.MajorDiameter - seg2.DiameterOnSheet),
                      Math.Abs(th.MinorDiameter - seg2.DiameterOnSheet),
                      Math.Abs(th.MajorDiameter - seg2.DiameterOnSheet)),
-               Overlap = Math.Max(0.0, Math.Min(th.ToX, seg2.X2) - Math.Max(th.FromX, seg2.X1))
+               Overlap = Math.Max(0.0, Math.Min(th.MaxX, seg2.X2) - Math.Max(th.MinX, seg2.X1))
         Where DiaError <= tol2 * 12.0
         Order By DiaError, Overlap Descending
         ).ToList()

@@ -390,7 +390,7 @@ Partial Module RoboShaftDimensionHelper
     ''' <summary>
     ''' HasThread requires a candidate whose text is not blank.
     ''' </summary>
-    Private Class ShaftDiameterReference
+    Friend Class ShaftDiameterReference
         Public Curve As Inventor.DrawingCurve
         Public Center As Inventor.Point2d
         Public DiameterOnSheet As Double
@@ -432,6 +432,14 @@ Partial Module RoboShaftDimensionHelper
                 Return (Y1 + Y2) / 2.0R
             End Get
         End Property
+
+        ''' <summary>
+        ''' True when the line's Y range reaches into [yMin, yMax], allowing a gap of tol. Example:
+        ''' a line over 2..3 and the range 3.04..5 with tol 0.05 overlap.
+        ''' </summary>
+        Public Function OverlapsRangeY(yMin As Double, yMax As Double, tol As Double) As Boolean
+            Return Math.Min(MaxY, Math.Max(yMin, yMax)) + tol >= Math.Max(MinY, Math.Min(yMin, yMax))
+        End Function
     End Class
 
     Private Class ShaftSegment

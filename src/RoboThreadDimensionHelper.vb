@@ -22,7 +22,76 @@ Module RoboThreadDimensionHelper
         Public Center As Point2d
         Public Radius As Double
         Public NominalDiameterMm As Double
+
+        ''' <summary>
+        ''' Set by ThreadMatchesDiameterRef: how far the thread's diameters lie from the matched
+        ''' diameter reference, in sheet units.
+        ''' </summary>
+        Public DiameterDistance As Double
+
+        ''' <summary>
+        ''' Half the height of the curve's box; for a thread outline seen from the side, its distance
+        ''' from the axis.
+        ''' </summary>
+        Public ReadOnly Property HalfHeight As Double
+            Get
+                Return (MaxY - MinY) / 2.0
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Diameter of the drawn thread curve on the sheet: twice the radius of a circular curve,
+        ''' otherwise the height of its box.
+        ''' </summary>
+        Public ReadOnly Property MinorDiameter As Double
+            Get
+                Return If(Radius > 0, 2.0 * Radius, MaxY - MinY)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The drawn diameter scaled by the ISO basic profile, D / (D - 1.0825 P), when the text
+        ''' gives size and pitch. Example: "M12x1.25" drawn at 1.0647 gives 1.2. Without a pitch it
+        ''' is the drawn diameter.
+        ''' </summary>
+        Public ReadOnly Property MajorDiameter As Double
+            Get
+                Dim pitch As Double = PobierzSkokGwintuMm(Text)
+                Dim minorMm As Double = NominalDiameterMm - 1.0825 * pitch
+                If NominalDiameterMm <= 0 OrElse pitch <= 0 OrElse minorMm <= 0 Then Return MinorDiameter
+                Return MinorDiameter * NominalDiameterMm / minorMm
+            End Get
+        End Property
     End Class
+
+    ''' <summary>
+    ''' Pitch from a designation with an explicit pitch: "M12x1.25" gives 1.25, "M8" gives 0.
+    ''' </summary>
+    Friend Function PobierzSkokGwintuMm(text As String) As Double
+        If String.IsNullOrWhiteSpace(text) Then Return 0
+        Dim m = System.Text.RegularExpressions.Regex.Match(text, "M\s*\d+(?:[.,]\d+)?\s*[xX\u00D7]\s*(\d+(?:[.,]\d+)?)", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        If Not m.Success Then Return 0
+        Dim v As Double
+        If Double.TryParse(m.Groups(1).Value.Replace(",", "."), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, v) Then Return v
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' A thread belongs to a diameter reference of the round view when it is concentric with it
+    ''' (where both centres are known) and one of its diameters lies within max(12·tol, 15 %) of
+    ''' the reference diameter. The distance found is kept in DiameterDistance.
+    ''' </summary>
+    Friend Function ThreadMatchesDiameterRef(t As ThreadCurveCandidate, ref As RoboShaftDimensionHelper.ShaftDiameterReference, tol As Double) As Boolean
+        If t Is Nothing OrElse ref Is Nothing OrElse ref.DiameterOnSheet <= 0 Then Return False
+
+        If t.Center IsNot Nothing AndAlso ref.Center IsNot Nothing AndAlso
+           RoboDimensionGeometryHelper.Dystans2d(t.Center, ref.Center) > Math.Max(tol * 5.0, ref.DiameterOnSheet * 0.05) Then
+            Return False
+        End If
+
+        t.DiameterDistance = Math.Min(Math.Abs(t.MajorDiameter - ref.DiameterOnSheet), Math.Abs(t.MinorDiameter - ref.DiameterOnSheet))
+        Return t.DiameterDistance <= Math.Max(tol * 12.0, ref.DiameterOnSheet * 0.15)
+    End Function
 
     ''' <summary>
     ''' A curve counts as a thread if its edge type says so, or if any face of its model edge was

@@ -65,8 +65,8 @@ Public Module WzSettingsHelper
         ' If reading the connection kind throws, the joint is treated as not fitted.
         Try
             Select Case tb.SelectedConnectionKind
-                Case RoboJoinConnectionKind.ClassicJoin,
-                     RoboJoinConnectionKind.ClassicJoinWithThread,
+                Case RoboJoinConnectionKind.PodSrubeFit,
+                     RoboJoinConnectionKind.GwintFit,
                      RoboJoinConnectionKind.PrzelotFit
                     isClassicFitJoin = True
             End Select
@@ -96,8 +96,8 @@ Public Module WzSettingsHelper
         If tb Is Nothing Then Return False
         Try
             Select Case tb.SelectedConnectionKind
-                Case RoboJoinConnectionKind.ClassicJoin,
-                     RoboJoinConnectionKind.ClassicJoinWithThread,
+                Case RoboJoinConnectionKind.PodSrubeFit,
+                     RoboJoinConnectionKind.GwintFit,
                      RoboJoinConnectionKind.PrzelotFit
                     Return True
             End Select

@@ -133,7 +133,7 @@ Public Class CommonTests
         Try
             settings.TemplateBindingList = "_;;Standard.idw;;;;;TELDENEX_LIBRARY" & vbCrLf &
                                            "C:\Mat\Stal.adsklib;TB;Stal.idw;;;;;STAL_LIB;;;;;POZ;False;0|2"
-            Dim library = New MaterialAsset() With {.Name = "STAL"}
+            Dim library = New AssetLibrary() With {.Name = "STAL"}
             _app.DesignProjectManager.ActiveDesignProject.SetValue("ActiveMaterialLibrary", library)
             Dim row = TemplateBindingResolver.ResolveForInventor(_app)
             Assert.Equal("Stal.idw", row.Col3)
@@ -146,6 +146,38 @@ Public Class CommonTests
         Finally
             settings.TemplateBindingList = saved
         End Try
+    End Sub
+
+    ' ROBO INSPECTOR collisions: the top assembly's components (fasteners left out) go to Inventor's
+    ' interference analysis; each clash becomes an error issue with its volume in mm³.
+    <Fact>
+    Public Sub CollisionReportListsClashesAndLeavesOutFasteners()
+        Dim plate = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "Plyta.ipt")
+        Dim bracket = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "Wspornik.ipt")
+        Dim screw = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "Śruba M8.ipt")
+        Dim top = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "TOP.iam"), AssemblyDocument)
+        Dim occs = New Document() {plate, bracket, screw}.Select(Function(d) top.ComponentDefinition.Occurrences.Add(d.FullFileName, Nothing)).ToList()
+        Dim analysedSet As ObjectCollection = Nothing
+        top.ComponentDefinition.SetValue("AnalyzeInterference", New Func(Of Object(), Object)(
+            Function(args)
+                analysedSet = CType(args(0), ObjectCollection)
+                Dim clash As New InterferenceResult() With {.OccurrenceOne = occs(0), .OccurrenceTwo = occs(1), .Volume = 0.002}
+                Dim results As New InterferenceResults()
+                results.AddItem(clash)
+                Return results
+            End Function))
+
+        Dim analyzer As New CollisionAnalyzer(_app)
+        Dim issues = analyzer.Analyze(top, New CollisionSettings())
+
+        Assert.Equal(2, analysedSet.Count)
+        Assert.Equal(1, analyzer.IgnoredCount)
+        Dim issue = Assert.Single(issues)
+        Assert.Equal(IssueType.Collision, issue.Type)
+        Assert.Equal(IssueSeverity.Error, issue.Severity)
+        Assert.Contains("Plyta:1", issue.Message)
+        Assert.Contains("Wspornik:1", issue.Message)
+        Assert.Contains("2 mm³", issue.Message)
     End Sub
 
     ' The tree sorts parts into normal, purchased (their insides skipped) and reference ones, with the

@@ -39,7 +39,7 @@ Public Class DrawingJobsTests
     <Fact>
     Public Sub ExportHelperWritesPdfDxfAndStepIntoTheFoldersOfRoboFolders()
         Dim drawing = PartWithDrawing("P100")
-        drawing.SetValue("Layers", New List(Of String) From {"Krawędzie widoczne (TELDENEX)"})
+        drawing.SetValue("Layers", New List(Of String) From {"Krawędzie widoczne (TELDENEX)", "Kabacki"})
         Dim helper As New ExportHelper(_app)
         Dim pdfDir = Path.Combine(_ws, RoboFolders.PdfName), dxfDir = Path.Combine(_ws, RoboFolders.DxfName), stpDir = Path.Combine(_ws, RoboFolders.StpName)
         Directory.CreateDirectory(pdfDir) : Directory.CreateDirectory(dxfDir)
@@ -51,7 +51,9 @@ Public Class DrawingJobsTests
         Assert.True(System.IO.File.Exists(Path.Combine(pdfDir, "P100.pdf")))
         Dim dxf = System.IO.File.ReadAllLines(Path.Combine(dxfDir, "P100.dxf"), System.Text.Encoding.Default)
         Assert.Contains("Krawędzie widoczne", dxf)
-        Assert.DoesNotContain(dxf, Function(l) l.Contains("TELDENEX"))
+        Assert.DoesNotContain(dxf, Function(l) l.Contains("TELDENEX") OrElse l.Contains("abacki"))
+        Assert.Contains("", dxf)
+        Assert.Throws(Of FileNotFoundException)(Sub() helper.ExportDXF_WithIni(drawing, dxfDir, "P100", "BRAK.ini"))
         Dim stp = System.IO.File.ReadAllLines(Path.Combine(stpDir, "P100.stp"))
         Assert.Contains(stp, Function(l) l.Contains("PRODUCT('P100'"))
         Assert.DoesNotContain(stp, Function(l) l.Contains("FILE_NAME("))
@@ -72,6 +74,18 @@ Public Class DrawingJobsTests
         Assert.Throws(Of InvalidOperationException)(Sub() helper.ExportDXF_WithIni(drawing, dxfDir, "P200_L", "TELDENEX_L.ini"))
         Assert.Empty(Directory.GetFiles(dxfDir))
         Assert.False(drawing.ActiveSheet.DrawingViews(1).Suppressed)
+    End Sub
+
+    ' LASER DXF's part-drawing rule: only a drawing whose every view shows a part qualifies.
+    <Fact>
+    Public Sub LaserDxfCountsOnlyDrawingsOfPartsAlone()
+        Dim drawing = PartWithDrawing("P210")
+        Assert.True(RoboLaserAccess.IsPartDrawing(drawing))
+        Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
+        drawing.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(30, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                     DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        Assert.False(RoboLaserAccess.IsPartDrawing(drawing))
+        Assert.False(RoboLaserAccess.IsPartDrawing(CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)))
     End Sub
 
     ' CENTERLINE: the document's automated-centreline settings get the fixed rule set (holes, cylinders,
@@ -167,9 +181,6 @@ Public Class DrawingJobsTests
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         Dim occ = asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P400.ipt"), New Matrix())
         asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)
-        Dim tm As New TransactionManager()
-        tm.SetValue("StartTransaction", New Transaction())
-        _app.TransactionManager = tm
 
         Dim copyPath = New ThisRule_SaveCopyWithDrawing(_app).Start_Automatic(occ)
 
@@ -181,6 +192,75 @@ Public Class DrawingJobsTests
         Assert.Equal(copyPath, copyDrawing.Sheets(1).DrawingViews(1).ReferencedDocumentDescriptor.FullDocumentName)
         Assert.Equal("P400_Kopia1", copyDrawing.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
         Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "P400.idw")))
+        Assert.Null(_app.TransactionManager.CurrentTransaction)
+    End Sub
+
+    ' SAVE COPY WITH DRAWING's rules: a purchased component is only copied and swapped (its numbers and
+    ' drawing stay as they are), and a copy takes the first free number.
+    <Fact>
+    Public Sub SaveCopyOfAPurchasedComponentKeepsItsNumbersAndDrawing()
+        Dim drawing = PartWithDrawing("P410")
+        drawing.Close(True)
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        Dim occ = asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P410.ipt"), New Matrix())
+        occ.BOMStructure = BOMStructureEnum.kPurchasedBOMStructure
+
+        Dim copyPath = New ThisRule_SaveCopyWithDrawing(_app).Start_Automatic(occ, "Zakup")
+
+        Assert.Equal(Path.Combine(_ws, "P410_Zakup1.ipt"), copyPath)
+        Assert.Equal(copyPath, occ.ReferencedDocumentDescriptor.FullDocumentName)
+        Assert.Equal("P410", _app.Documents.Open(copyPath, False).PropertySets("Design Tracking Properties")("Part Number").Value)
+        Assert.False(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "P410_Zakup1.idw")))
+        Dim second = asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P410.ipt"), New Matrix())
+        Assert.Equal(Path.Combine(_ws, "P410_Zakup2.ipt"), New ThisRule_SaveCopyWithDrawing(_app).Start_Automatic(second, "Zakup"))
+    End Sub
+
+    ' IMAGE: the active view is pictured in the "Prezentacja" scheme on a one-colour background without
+    ' the 3D indicator, saved under the asked name; the user's scheme and indicator come back afterwards.
+    <Fact>
+    Public Sub ImageSavesTheViewInThePresentationSchemeAndRestoresTheUsers()
+        Dim own As New ColorScheme With {.Name = "Moje"}
+        _app.ColorSchemes.AddItem(own)
+        _app.ColorSchemes.AddItem(New ColorScheme With {.Name = "Prezentacja"})
+        own.Activate()
+        _app.DisplayOptions = New DisplayOptions With {.Show3DIndicator = True}
+        Dim atPicture As String = Nothing
+        Dim camera As New Camera()
+        camera.SetValue("Fit", New Func(Of Object(), Object)(Function(a)
+                                                                  atPicture = $"{_app.ActiveColorScheme.Name} {_app.ColorSchemes.BackgroundType} {_app.DisplayOptions.Show3DIndicator}"
+                                                                  Return Nothing
+                                                              End Function))
+        Dim view As New View()
+        view.SetValue("Camera", camera)
+        _app.ActiveView = view
+        Dim folder = Path.Combine(_ws, "JPG")
+
+        Call New ThisRule_IMAGE(_app).SaveImage(folder, "P500_VIEW.png")
+
+        Assert.True(System.IO.File.Exists(Path.Combine(folder, "P500_VIEW.png")))
+        Assert.Equal($"Prezentacja {BackgroundTypeEnum.kOneColorBackgroundType} False", atPicture)
+        Assert.Same(own, _app.ActiveColorScheme)
+        Assert.True(_app.DisplayOptions.Show3DIndicator)
+    End Sub
+
+    ' CLOSE MODEL: the drawing goes through ROBO SAVE (saved as <DrawingsName>\<Part Number>.idw), then the
+    ' model it shows is closed and the drawing itself is closed.
+    <Fact>
+    Public Sub CloseModelSavesTheDrawingThenClosesItsModelAndItself()
+        Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
+        asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z100"
+        asm.SaveAs(Path.Combine(_ws, "Z100.iam"), False)
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        drawing.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                     DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+
+        Call New ThisRule_ROBOCLOSEMODEL(_app).Start()
+
+        Dim saved = Path.Combine(_ws, RoboFolders.DrawingsName, "Z100.idw")
+        Assert.True(System.IO.File.Exists(saved))
+        Assert.Equal(0, _app.Documents.Count)
+        Dim reopened = CType(_app.Documents.Open(saved, False), DrawingDocument)
+        Assert.Equal("Z100", reopened.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
     End Sub
 
     ' DIM EDIT: a template made in the "new template" dialog is kept in DimFullTextList with its

@@ -329,4 +329,48 @@ Public Class DrawingTests
         Assert.False(curved.IsRectangleLikeOuterLoop)
     End Sub
 
+    Private Shared Function ViewLooking(name As String, eye As Point) As DrawingView
+        Dim v As New DrawingView() With {.Name = name}
+        v.SetValue("Camera", New Camera() With {.Eye = eye, .Target = New Point(0, 0, 0)})
+        Return v
+    End Function
+
+    ' ROBO DRAW's auxiliary-view audit: a face with holes that no view looks at square-on needs an
+    ' auxiliary view, made from a view that sees the face edge-on; a view about to be deleted that
+    ' alone shows a face with holes is kept.
+    <Fact>
+    Public Sub AuxViewAuditPlansUncoveredHoleFacesAndKeepsTheirOnlyView()
+        Dim top As Face = Nothing, bottom As Face = Nothing
+        Dim part = Plate(top, bottom)
+        For i As Integer = 1 To 2
+            AddLoop(top, False, {NewEdge(CurveTypeEnum.kCircleCurve, Nothing, Nothing, Nothing, top, NewFace(SurfaceTypeEnum.kCylinderSurface))})
+        Next
+        Dim slope = PolygonFace(New UnitVector(0, -1, 1), 20, New Dictionary(Of String, Edge), New Point(0, 0, 1), New Point(10, 0, 1), New Point(10, -1, 0), New Point(0, -1, 0))
+        AddLoop(slope, False, {NewEdge(CurveTypeEnum.kCircleCurve, Nothing, Nothing, Nothing, slope, NewFace(SurfaceTypeEnum.kCylinderSurface))})
+        AddFaces(part, slope)
+
+        Dim drawing As New DrawingDocument()
+        Dim sheet = drawing.Sheets.Add()
+        sheet.DrawingViews.AddItem(ViewLooking("WIDOK1", New Point(0, 0, 10)))
+        sheet.DrawingViews.AddItem(ViewLooking("WIDOK2", New Point(0, -10, 0)))
+        sheet.DrawingViews.AddItem(ViewLooking("WIDOK3", New Point(10, 0, 0)))
+
+        Dim plans = RoboAuxiliaryViewAuditHelper.PobierzPlanRzutowPomocniczych(Nothing, drawing, part, Nothing, "WIDOK1", 7.0, 12.0, 1, True, Nothing)
+        Assert.Equal(2, plans.Count)
+        Dim plateTop = plans.Single(Function(p) p.SourceFace Is top)
+        Assert.True(plateTop.IsAlreadyCovered)
+        Assert.Equal({"WIDOK1"}, plateTop.CoveringViewNames)
+        Dim slopePlan = plans.Single(Function(p) p.SourceFace Is slope)
+        Assert.False(slopePlan.IsAlreadyCovered)
+        Assert.Equal("WIDOK3", slopePlan.ParentViewName)
+        Assert.True(slopePlan.ParentViewCanCreateAux)
+        Assert.Equal(10.0, slopePlan.SourceEdge.StartVertex.Point.DistanceTo(slopePlan.SourceEdge.StopVertex.Point), 6)
+
+        Assert.Equal(1, RoboAuxiliaryViewAuditHelper.LogujBrakujaceRzutyScianZOtworami(Nothing, drawing, part, 7.0, 1, False, Nothing))
+
+        Dim doUsuniecia As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"WIDOK1", "WIDOK3"}
+        Assert.Equal(1, RoboAuxiliaryViewAuditHelper.ChronWidokiWymaganePrzezAudyt(Nothing, drawing, part, doUsuniecia, 7.0, 1, "WIDOK1", 12.0, Nothing))
+        Assert.Equal({"WIDOK3"}, doUsuniecia)
+    End Sub
+
 End Class

@@ -80,14 +80,6 @@ Namespace Inventor
                 SetValue("SoftwareVersion", value)
             End Set
         End Property
-        Public Overridable Property TransactionManager As Object
-            Get
-                Return GetValue("TransactionManager")
-            End Get
-            Set(value As Object)
-                SetValue("TransactionManager", value)
-            End Set
-        End Property
         Public Overridable Property TransientBRep As Object
             Get
                 Return GetValue("TransientBRep")
@@ -278,6 +270,14 @@ Namespace Inventor
 
     Partial Public Class AssetLibrary
         Inherits StubObject
+        Public Overridable Property Name As String
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As String)
+                SetValue("Name", value)
+            End Set
+        End Property
         Public Overridable Function AppearanceAssets(ParamArray args As Object()) As Object
             Return Invoke("AppearanceAssets", args)
         End Function
@@ -670,29 +670,36 @@ Namespace Inventor
         End Property
     End Class
 
+    Partial Public Class Centerlines
+        Inherits StubCollection
+        Public Overridable Function Add(ParamArray args As Object()) As Object
+            Return Invoke("Add", args)
+        End Function
+    End Class
+
     Partial Public Class Centerline
         Inherits StubObject
-        Public Overridable Property EndPoint As Object
+        Public Overridable Property EndPoint As Point2d
             Get
                 Return GetValue("EndPoint")
             End Get
-            Set(value As Object)
+            Set(value As Point2d)
                 SetValue("EndPoint", value)
             End Set
         End Property
-        Public Overridable Property StartPoint As Object
+        Public Overridable Property StartPoint As Point2d
             Get
                 Return GetValue("StartPoint")
             End Get
-            Set(value As Object)
+            Set(value As Point2d)
                 SetValue("StartPoint", value)
             End Set
         End Property
-        Public Overridable Property Visible As Object
+        Public Overridable Property Visible As Boolean
             Get
                 Return GetValue("Visible")
             End Get
-            Set(value As Object)
+            Set(value As Boolean)
                 SetValue("Visible", value)
             End Set
         End Property
@@ -1128,6 +1135,19 @@ Namespace Inventor
         kAssetValueTypeFloat = 2
     End Enum
 
+    Public Enum DimensionOrientationEnum
+        kHorizontalDim = 1
+        kVerticalDim = 2
+    End Enum
+
+    Public Enum HorizontalTextAlignmentEnum
+        kAlignTextCenter = 1
+    End Enum
+
+    Public Enum VerticalTextAlignmentEnum
+        kAlignTextUpper = 1
+    End Enum
+
     Public Enum CurveTypeEnum
         kBSplineCurve2d = 1
         kCircleArcCurve = 2
@@ -1224,11 +1244,11 @@ Namespace Inventor
 
     Partial Public Class DesignProject
         Inherits StubObject
-        Public Overridable Property ActiveMaterialLibrary As Object
+        Public Overridable Property ActiveMaterialLibrary As AssetLibrary
             Get
                 Return GetValue("ActiveMaterialLibrary")
             End Get
-            Set(value As Object)
+            Set(value As AssetLibrary)
                 SetValue("ActiveMaterialLibrary", value)
             End Set
         End Property
@@ -1331,14 +1351,6 @@ Namespace Inventor
         Public Overridable Function AppearanceAssets(ParamArray args As Object()) As Object
             Return Invoke("AppearanceAssets", args)
         End Function
-        Public Overridable Property UnitsOfMeasure As Object
-            Get
-                Return GetValue("UnitsOfMeasure")
-            End Get
-            Set(value As Object)
-                SetValue("UnitsOfMeasure", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class DocumentDescriptor
@@ -1366,9 +1378,14 @@ Namespace Inventor
 
     Partial Public Class DrawingCurve
         Inherits StubObject
-        Public Overridable Function CenterPoint(ParamArray args As Object()) As Object
-            Return Invoke("CenterPoint", args)
-        End Function
+        Public Overridable Property CenterPoint As Point2d
+            Get
+                Return GetValue("CenterPoint")
+            End Get
+            Set(value As Point2d)
+                SetValue("CenterPoint", value)
+            End Set
+        End Property
         Public Overridable Function CurveType(ParamArray args As Object()) As Object
             Return Invoke("CurveType", args)
         End Function
@@ -1380,9 +1397,14 @@ Namespace Inventor
                 SetValue("EdgeType", value)
             End Set
         End Property
-        Public Overridable Function EndPoint(ParamArray args As Object()) As Object
-            Return Invoke("EndPoint", args)
-        End Function
+        Public Overridable Property EndPoint As Point2d
+            Get
+                Return GetValue("EndPoint")
+            End Get
+            Set(value As Point2d)
+                SetValue("EndPoint", value)
+            End Set
+        End Property
         Public Overridable Property Evaluator2D As Object
             Get
                 Return GetValue("Evaluator2D")
@@ -1391,9 +1413,14 @@ Namespace Inventor
                 SetValue("Evaluator2D", value)
             End Set
         End Property
-        Public Overridable Function MidPoint(ParamArray args As Object()) As Object
-            Return Invoke("MidPoint", args)
-        End Function
+        Public Overridable Property MidPoint As Point2d
+            Get
+                Return GetValue("MidPoint")
+            End Get
+            Set(value As Point2d)
+                SetValue("MidPoint", value)
+            End Set
+        End Property
         Public Overridable Property ModelGeometry As Object
             Get
                 Return GetValue("ModelGeometry")
@@ -1418,21 +1445,35 @@ Namespace Inventor
                 SetValue("ProjectedCurveType", value)
             End Set
         End Property
-        Public Overridable Function Segments(ParamArray args As Object()) As Object
-            Return Invoke("Segments", args)
-        End Function
-        Public Overridable Function StartPoint(ParamArray args As Object()) As Object
-            Return Invoke("StartPoint", args)
-        End Function
+        Public Overridable Property Segments As DrawingCurveSegments
+            Get
+                Return GetValue("Segments")
+            End Get
+            Set(value As DrawingCurveSegments)
+                SetValue("Segments", value)
+            End Set
+        End Property
+        Public Overridable Property StartPoint As Point2d
+            Get
+                Return GetValue("StartPoint")
+            End Get
+            Set(value As Point2d)
+                SetValue("StartPoint", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DrawingCurveSegments
+        Inherits StubCollection
     End Class
 
     Partial Public Class DrawingCurveSegment
         Inherits StubObject
-        Public Overridable Property EndPoint As Object
+        Public Overridable Property EndPoint As Point2d
             Get
                 Return GetValue("EndPoint")
             End Get
-            Set(value As Object)
+            Set(value As Point2d)
                 SetValue("EndPoint", value)
             End Set
         End Property
@@ -1452,11 +1493,11 @@ Namespace Inventor
                 SetValue("Parent", value)
             End Set
         End Property
-        Public Overridable Property StartPoint As Object
+        Public Overridable Property StartPoint As Point2d
             Get
                 Return GetValue("StartPoint")
             End Get
-            Set(value As Object)
+            Set(value As Point2d)
                 SetValue("StartPoint", value)
             End Set
         End Property
@@ -1473,6 +1514,8 @@ Namespace Inventor
     Public Enum DrawingCurveTypeEnum
         kLineCurve = 1
         kLineSegmentCurve = 2
+        kCircleCurve = 3
+        kCircularArcCurve = 4
     End Enum
 
     Partial Public Class DrawingCurvesEnumerator
@@ -1698,6 +1741,9 @@ Namespace Inventor
 
     Partial Public Class DrawingView
         Inherits StubObject
+        Public Overridable Function ReverseDirection(ParamArray args As Object()) As Object
+            Return Invoke("ReverseDirection", args)
+        End Function
         Public Overridable Property Aligned As Object
             Get
                 Return GetValue("Aligned")
@@ -2280,11 +2326,11 @@ Namespace Inventor
                 SetValue("PointIntentType", value)
             End Set
         End Property
-        Public Overridable Property PointOnSheet As Object
+        Public Overridable Property PointOnSheet As Point2d
             Get
                 Return GetValue("PointOnSheet")
             End Get
-            Set(value As Object)
+            Set(value As Point2d)
                 SetValue("PointOnSheet", value)
             End Set
         End Property
@@ -2333,35 +2379,35 @@ Namespace Inventor
                 SetValue("AttributeSets", value)
             End Set
         End Property
-        Public Overridable Property CBoreDepth As Object
+        Public Overridable Property CBoreDepth As Parameter
             Get
                 Return GetValue("CBoreDepth")
             End Get
-            Set(value As Object)
+            Set(value As Parameter)
                 SetValue("CBoreDepth", value)
             End Set
         End Property
-        Public Overridable Property CBoreDiameter As Object
+        Public Overridable Property CBoreDiameter As Parameter
             Get
                 Return GetValue("CBoreDiameter")
             End Get
-            Set(value As Object)
+            Set(value As Parameter)
                 SetValue("CBoreDiameter", value)
             End Set
         End Property
-        Public Overridable Property CSinkAngle As Object
+        Public Overridable Property CSinkAngle As Parameter
             Get
                 Return GetValue("CSinkAngle")
             End Get
-            Set(value As Object)
+            Set(value As Parameter)
                 SetValue("CSinkAngle", value)
             End Set
         End Property
-        Public Overridable Property CSinkDiameter As Object
+        Public Overridable Property CSinkDiameter As Parameter
             Get
                 Return GetValue("CSinkDiameter")
             End Get
-            Set(value As Object)
+            Set(value As Parameter)
                 SetValue("CSinkDiameter", value)
             End Set
         End Property
@@ -2392,17 +2438,22 @@ Namespace Inventor
                 SetValue("HealthStatus", value)
             End Set
         End Property
-        Public Overridable Property HoleDiameter As Object
+        Public Overridable Property HoleDiameter As Parameter
             Get
                 Return GetValue("HoleDiameter")
             End Get
-            Set(value As Object)
+            Set(value As Parameter)
                 SetValue("HoleDiameter", value)
             End Set
         End Property
-        Public Overridable Function HoleType(ParamArray args As Object()) As Object
-            Return Invoke("HoleType", args)
-        End Function
+        Public Overridable Property HoleType As HoleTypeEnum
+            Get
+                Return CType(If(GetValue("HoleType"), 0), HoleTypeEnum)
+            End Get
+            Set(value As HoleTypeEnum)
+                SetValue("HoleType", value)
+            End Set
+        End Property
         Public Overridable Property Name As Object
             Get
                 Return GetValue("Name")
@@ -2422,19 +2473,19 @@ Namespace Inventor
         Public Overridable Function SetDistanceExtent(ParamArray args As Object()) As Object
             Return Invoke("SetDistanceExtent", args)
         End Function
-        Public Overridable Property SpotFaceDepth As Object
+        Public Overridable Property SpotFaceDepth As Parameter
             Get
                 Return GetValue("SpotFaceDepth")
             End Get
-            Set(value As Object)
+            Set(value As Parameter)
                 SetValue("SpotFaceDepth", value)
             End Set
         End Property
-        Public Overridable Property SpotFaceDiameter As Object
+        Public Overridable Property SpotFaceDiameter As Parameter
             Get
                 Return GetValue("SpotFaceDiameter")
             End Get
-            Set(value As Object)
+            Set(value As Parameter)
                 SetValue("SpotFaceDiameter", value)
             End Set
         End Property
@@ -3018,36 +3069,6 @@ Namespace Inventor
 
     Partial Public Class MiniToolbarComboBox
         Inherits MiniToolbarControl
-        Public Overridable Function AddItem(ParamArray args As Object()) As Object
-            Return Invoke("AddItem", args)
-        End Function
-        Public Overridable Function Clear(ParamArray args As Object()) As Object
-            Return Invoke("Clear", args)
-        End Function
-        Public Overridable Property Count As Object
-            Get
-                Return GetValue("Count")
-            End Get
-            Set(value As Object)
-                SetValue("Count", value)
-            End Set
-        End Property
-        Public Overridable Property SelectedIndex As Object
-            Get
-                Return GetValue("SelectedIndex")
-            End Get
-            Set(value As Object)
-                SetValue("SelectedIndex", value)
-            End Set
-        End Property
-        Public Overridable Property SelectedItem As Object
-            Get
-                Return GetValue("SelectedItem")
-            End Get
-            Set(value As Object)
-                SetValue("SelectedItem", value)
-            End Set
-        End Property
         Public Overridable Property Visible As Object
             Get
                 Return GetValue("Visible")
@@ -3399,14 +3420,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("ModelingSettings", value)
-            End Set
-        End Property
-        Public Overridable Property UnitsOfMeasure As Object
-            Get
-                Return GetValue("UnitsOfMeasure")
-            End Get
-            Set(value As Object)
-                SetValue("UnitsOfMeasure", value)
             End Set
         End Property
         Public Overridable Property Views As Object
@@ -3950,13 +3963,13 @@ Namespace Inventor
                 SetValue("Border", value)
             End Set
         End Property
-        Public Overridable Function Centerlines(ParamArray args As Object()) As Object
+        Public Overridable Function Centerlines(ParamArray args As Object()) As Centerlines
             Return Invoke("Centerlines", args)
         End Function
         Public Overridable Function Centermarks(ParamArray args As Object()) As Object
             Return Invoke("Centermarks", args)
         End Function
-        Public Overridable Function CreateGeometryIntent(ParamArray args As Object()) As Object
+        Public Overridable Function CreateGeometryIntent(ParamArray args As Object()) As GeometryIntent
             Return Invoke("CreateGeometryIntent", args)
         End Function
         Public Overridable Function DrawingDimensions(ParamArray args As Object()) As Object
@@ -4217,6 +4230,14 @@ Namespace Inventor
 
     Partial Public Class SketchedSymbol
         Inherits StubObject
+        Public Overridable Property Name As String
+            Get
+                Return GetValue("Name")
+            End Get
+            Set(value As String)
+                SetValue("Name", value)
+            End Set
+        End Property
         Public Overridable Function GetResultText(ParamArray args As Object()) As Object
             Return Invoke("GetResultText", args)
         End Function
@@ -4567,19 +4588,10 @@ Namespace Inventor
 
     Partial Public Class Transaction
         Inherits StubObject
-        Public Overridable Function Abort(ParamArray args As Object()) As Object
-            Return Invoke("Abort", args)
-        End Function
-        Public Overridable Function [End](ParamArray args As Object()) As Object
-            Return Invoke("End", args)
-        End Function
     End Class
 
     Partial Public Class TransactionManager
         Inherits StubObject
-        Public Overridable Function StartTransaction(ParamArray args As Object()) As Object
-            Return Invoke("StartTransaction", args)
-        End Function
     End Class
 
     Partial Public Class TransientBRep
@@ -4618,15 +4630,6 @@ Namespace Inventor
 
     Partial Public Class UnitsOfMeasure
         Inherits StubObject
-        Public Overridable Function ConvertUnits(ParamArray args As Object()) As Object
-            Return Invoke("ConvertUnits", args)
-        End Function
-        Public Overridable Function GetStringFromValue(ParamArray args As Object()) As Object
-            Return Invoke("GetStringFromValue", args)
-        End Function
-        Public Overridable Function GetValueFromExpression(ParamArray args As Object()) As Object
-            Return Invoke("GetValueFromExpression", args)
-        End Function
     End Class
 
     Public Enum UnitsTypeEnum

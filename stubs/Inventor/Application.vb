@@ -16,6 +16,7 @@ Namespace Inventor
             ApplicationEvents = New ApplicationEvents()
             ApplicationAddIns = New ApplicationAddIns(Me)
             FileOptions = New FileOptions()
+            TransactionManager = New TransactionManager()
         End Sub
 
         Public ReadOnly Property Documents As Documents
@@ -27,6 +28,7 @@ Namespace Inventor
         Public ReadOnly Property ApplicationEvents As ApplicationEvents
         Public ReadOnly Property ApplicationAddIns As ApplicationAddIns
         Public ReadOnly Property FileOptions As FileOptions
+        Public ReadOnly Property TransactionManager As TransactionManager
 
         ' No frame window exists here.
         Public Property MainFrameHWND As Integer
@@ -191,6 +193,61 @@ Namespace Inventor
                 Return DirectCast(MyBase.Item(index), Document)
             End Get
         End Property
+    End Class
+
+    ' Transactions name a group of changes. Nothing is recorded to undo: Abort only ends one.
+    Partial Public Class TransactionManager
+        Private ReadOnly _open As New Stack(Of Transaction)
+        Private _nextId As Integer
+
+        Public ReadOnly Property CurrentTransaction As Transaction
+            Get
+                Return If(_open.Count > 0, _open.Peek(), Nothing)
+            End Get
+        End Property
+
+        Public Function StartTransaction(document As _Document, displayName As String) As Transaction
+            _nextId += 1
+            Dim t As New Transaction(Me) With {.DisplayName = displayName, .Id = _nextId, .Document = document}
+            _open.Push(t)
+            Return t
+        End Function
+
+        Friend Sub Finish(t As Transaction, state As String)
+            If t.State <> "Open" Then Throw New InvalidOperationException("The transaction " & t.DisplayName & " has ended already.")
+            t.State = state
+            ' A transaction ends the ones started inside it.
+            While _open.Count > 0
+                Dim top = _open.Pop()
+                If top Is t Then Exit While
+                top.State = state
+            End While
+        End Sub
+    End Class
+
+    Partial Public Class Transaction
+        Private ReadOnly _manager As TransactionManager
+
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(manager As TransactionManager)
+            _manager = manager
+        End Sub
+
+        Public Property DisplayName As String = ""
+        Public Property Id As Integer
+        Public Property Document As _Document
+        ' Open, Committed or Aborted.
+        Public Property State As String = "Open"
+
+        Public Sub [End]()
+            _manager?.Finish(Me, "Committed")
+        End Sub
+
+        Public Sub Abort()
+            _manager?.Finish(Me, "Aborted")
+        End Sub
     End Class
 
     Public Class FileOptions

@@ -15,6 +15,7 @@ Namespace Inventor
             PropertySets = New PropertySets(Me)
             AttributeSets = New AttributeSets()
             SelectSet = New SelectSet()
+            UnitsOfMeasure = New UnitsOfMeasure()
         End Sub
 
         Friend Shared Function Create(documentType As DocumentTypeEnum) As Document
@@ -71,6 +72,7 @@ Namespace Inventor
         Public ReadOnly Property PropertySets As PropertySets
         Public ReadOnly Property AttributeSets As AttributeSets
         Public ReadOnly Property SelectSet As SelectSet
+        Public ReadOnly Property UnitsOfMeasure As UnitsOfMeasure
         ' A part whose subtype is sheet metal gets a sheet metal definition.
         Public Property SubType As String
             Get
@@ -181,10 +183,16 @@ Namespace Inventor
         End Sub
 
         ' Closing a changed document that has a file saves it first, as a user answering Yes would,
-        ' unless skipSave is True.
+        ' unless skipSave is True. A document another open one uses stays open, unseen.
         Public Sub Close(Optional skipSave As Boolean = False)
             If Not skipSave AndAlso Dirty AndAlso Not String.IsNullOrEmpty(FullFileName) Then Save()
-            If App IsNot Nothing Then App.Documents.Unregister(Me)
+            If App Is Nothing Then Return
+            If App.Documents.IsReferencedByOther(Me) Then
+                Visible = False
+                If App.ActiveDocument Is Me Then App.ActiveDocument = App.Documents.VisibleDocuments.Cast(Of Document)().LastOrDefault()
+            Else
+                App.Documents.Unregister(Me)
+            End If
         End Sub
 
         ' Nothing is computed from features here: an update only marks a part as up to date.

@@ -39,7 +39,8 @@ Namespace Inventor
             DrawingViews = New DrawingViews(Me)
             SketchedSymbols = New SketchedSymbols(Me)
             ' Collections without behaviour of their own start empty; a test fills them.
-            For Each n In {"Balloons", "Centerlines", "Centermarks", "DrawingDimensions", "HoleTables", "Sketches"}
+            SetValue("Centerlines", New Centerlines())
+            For Each n In {"Balloons", "Centermarks", "DrawingDimensions", "HoleTables", "Sketches"}
                 SetValue(n, New StubCollection())
             Next
             SetValue("PartsLists", New PartsLists())

@@ -350,18 +350,21 @@ Namespace Inventor
             _owner.Document.Dirty = True
         End Sub
 
-        ' Part occurrences at every depth, through subassemblies.
+        ' Part occurrences at every depth, through subassemblies. One inside a subassembly is seen
+        ' from this assembly: a copy placed by both transformations, its ParentOccurrence the
+        ' subassembly's occurrence.
         Public ReadOnly Property AllLeafOccurrences As ComponentOccurrencesEnumerator
             Get
                 Dim found As New List(Of Object)
-                Dim walk As Action(Of ComponentOccurrences) = Nothing
-                walk = Sub(occs)
+                Dim walk As Action(Of ComponentOccurrences, ComponentOccurrence) = Nothing
+                walk = Sub(occs, parent)
                            For Each o As ComponentOccurrence In occs
+                               Dim seen = If(parent Is Nothing, o, o.SeenFrom(parent))
                                Dim asm = TryCast(o.ReferencedDocument, AssemblyDocument)
-                               If asm Is Nothing Then found.Add(o) Else walk(asm.ComponentDefinition.Occurrences)
+                               If asm Is Nothing Then found.Add(seen) Else walk(asm.ComponentDefinition.Occurrences, seen)
                            Next
                        End Sub
-                walk(Me)
+                walk(Me, Nothing)
                 Return New ComponentOccurrencesEnumerator(found)
             End Get
         End Property
@@ -457,6 +460,15 @@ Namespace Inventor
         Public Sub Delete()
             If _parent IsNot Nothing Then _parent.Remove(Me)
         End Sub
+
+        Friend Function SeenFrom(parentOccurrence As ComponentOccurrence) As ComponentOccurrence
+            Dim m = Transformation.Copy()
+            m.TransformBy(parentOccurrence.Transformation)
+            Dim proxy As New ComponentOccurrence(_parent) With {.Name = Name, .FileName = FileName, .ReferencedDocument = ReferencedDocument,
+                .Transformation = m, .Suppressed = Suppressed, .Visible = Visible, .Grounded = Grounded}
+            proxy.SetValue("ParentOccurrence", parentOccurrence)
+            Return proxy
+        End Function
     End Class
 
     Partial Public Class DocumentDescriptor
@@ -624,5 +636,38 @@ Namespace Inventor
                 DirectCast(ComponentDefinitions(1), ComponentDefinition).BOMStructure = value
             End Set
         End Property
+    End Class
+    ' Lengths are kept in centimetres (database units); the document shows millimetres.
+    Partial Public Class UnitsOfMeasure
+        Private Shared Function CmPer(units As UnitsTypeEnum) As Double
+            Select Case units
+                Case UnitsTypeEnum.kMillimeterLengthUnits, UnitsTypeEnum.kDefaultDisplayLengthUnits : Return 0.1
+                Case Else : Return 1.0
+            End Select
+        End Function
+
+        Public Function ConvertUnits(value As Double, fromUnits As UnitsTypeEnum, toUnits As UnitsTypeEnum) As Double
+            Return value * CmPer(fromUnits) / CmPer(toUnits)
+        End Function
+
+        ' A number, with or without its unit (mm, cm, m, in), in the given units' scale afterwards
+        ' converted to database units.
+        Public Function GetValueFromExpression(expression As String, unitsSpecifier As UnitsTypeEnum) As Double
+            Dim t = If(expression, "").Trim().Replace(","c, "."c)
+            Dim factor = CmPer(unitsSpecifier)
+            For Each u In {Tuple.Create("mm", 0.1), Tuple.Create("cm", 1.0), Tuple.Create("in", 2.54), Tuple.Create("m", 100.0)}
+                If t.EndsWith(u.Item1, StringComparison.OrdinalIgnoreCase) Then
+                    t = t.Substring(0, t.Length - u.Item1.Length).Trim()
+                    factor = u.Item2
+                    Exit For
+                End If
+            Next
+            Return Double.Parse(t, NumberStyles.Float, CultureInfo.InvariantCulture) * factor
+        End Function
+
+        Public Function GetStringFromValue(value As Double, unitsSpecifier As UnitsTypeEnum) As String
+            If unitsSpecifier = UnitsTypeEnum.kDatabaseLengthUnits Then Return value.ToString("0.###", CultureInfo.InvariantCulture) & " cm"
+            Return (value / CmPer(unitsSpecifier)).ToString("0.###", CultureInfo.InvariantCulture) & " mm"
+        End Function
     End Class
 End Namespace

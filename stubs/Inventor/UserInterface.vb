@@ -9,7 +9,7 @@ Namespace Inventor
         kDisplayTextInLearningMode = 0
     End Enum
 
-    Public Class CommandManager
+    Partial Public Class CommandManager
         Inherits StubObject
 
         Private ReadOnly _app As Application
