@@ -16,6 +16,7 @@ Public Class HoleResolveResult
     Public Property HoleType As String        ' THROUGH / TAPPED / REAMER / F7 / IMBUS90 ...
     Public Property Spec As String            ' M4 / ...
     Public Property IsExact As Boolean        ' czy trafiliśmy wpis z tabeli
+    Public Property TargetDiameter As Double  ' Ø do grupowania, w jednostkach pomiaru
 End Class
 
 
@@ -94,7 +95,8 @@ Public Class HoleMapResolver
             .KeyDiameter = best.Diameter,
             .HoleType = best.HoleType,
             .Spec = best.Spec,
-            .IsExact = True
+            .IsExact = True,
+            .TargetDiameter = best.Diameter
         }
         End If
 
@@ -108,7 +110,8 @@ Public Class HoleMapResolver
                     .KeyDiameter = rg.Entry.Diameter,
                     .HoleType = rg.Entry.HoleType,
                     .Spec = rg.Entry.Spec,
-                    .IsExact = False
+                    .IsExact = False,
+                    .TargetDiameter = rg.Entry.Diameter
                 }
                 End If
             Next
@@ -126,7 +129,8 @@ Public Class HoleMapResolver
     .KeyDiameter = d0,
     .HoleType = "UNKNOWN",
     .Spec = "",
-    .IsExact = False
+    .IsExact = False,
+    .TargetDiameter = d1
 }
 
     End Function

@@ -160,7 +160,6 @@ Public Class RoboSectionDimensionLayoutEngine
                 If IsCircular(request.Curve) Then
                     Return sheet.DrawingDimensions.GeneralDimensions.AddDiameter(textPoint, intent)
                 End If
-                request.ApplyManualDiameterPrefix = True
                 Dim dimType As DimensionTypeEnum
                 If TryCurveDimensionType(request.Curve, dimType) Then
                     Return sheet.DrawingDimensions.GeneralDimensions.AddLinear(textPoint, intent, , dimType)
@@ -234,6 +233,11 @@ Public Class RoboSectionDimensionLayoutEngine
             expectedText = "<=" & Fmt(request.MaxDepthFrom3D)
         ElseIf Not Double.IsNaN(request.ExpectedValue) Then
             ok = Math.Abs(actual - request.ExpectedValue) <= VALUE_TOL
+            ' A wall-to-axis dimension shows the diameter but may report the radius it spans.
+            If Not ok AndAlso (request.CreateMode = SectionDimensionCreateMode.LinearDiameterCenterline OrElse
+                               request.CreateMode = SectionDimensionCreateMode.LinearDiameterCenterlinePoint) Then
+                ok = Math.Abs(2 * actual - request.ExpectedValue) <= VALUE_TOL
+            End If
             expectedText = Fmt(request.ExpectedValue)
         End If
 
@@ -266,8 +270,13 @@ Public Class RoboSectionDimensionLayoutEngine
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A linear dimension standing for a diameter (asked for, or a diameter taken on a line) shows Ø.
+    ''' </summary>
     Private Sub ApplyDiameterPrefix(request As SectionDimensionPlacementRequest, created As Object)
-        If Not request.ApplyManualDiameterPrefix Then Return
+        Dim linearDiameter As Boolean = request.CreateMode = SectionDimensionCreateMode.DiameterSingleCurve AndAlso
+                                        Not IsCircular(request.Curve)
+        If Not request.ApplyManualDiameterPrefix AndAlso Not linearDiameter Then Return
         Try
             created.Text.FormattedText = "Ø<DimensionValue/>"
         Catch ex As Exception

@@ -609,8 +609,8 @@ Partial Public Class ThisRule_ROBOHOLE
 
     End Function
     ''' <summary>
-    ''' Only AirForm and Confirmat holes count as main candidates. Other kinds and null entries are
-    ''' dropped without a log entry.
+    ''' Only Clearance and Thread holes (the screws' holes) count as main candidates. Other kinds
+    ''' and null entries are dropped without a log entry.
     ''' </summary>
     Private Function FilterJoinPrzelotMainCandidates(ByVal sessionHoles As List(Of SessionHole), ByVal side As RoboJoinLogicalSide) As List(Of SessionHole)
         Dim result As New List(Of SessionHole)
@@ -624,8 +624,8 @@ Partial Public Class ThisRule_ROBOHOLE
             If kvp Is Nothing Then Continue For
 
             Select Case kvp.HoleKind
-                Case RoboJoinHoleKind.AirForm,
-                     RoboJoinHoleKind.Confirmat
+                Case RoboJoinHoleKind.Clearance,
+                     RoboJoinHoleKind.Thread
 
                     result.Add(kvp)
 

@@ -62,8 +62,8 @@ Partial Public Class ThisRule_ROBOHOLE
                 Select Case connectionKind
                     ' Przelot-style thread joins always use the clearance type "BRAK". Every other
                     ' kind follows the current toolbar choice.
-                    Case RoboJoinConnectionKind.GwintPrzelot,
-                         RoboJoinConnectionKind.PodSrubePrzelot
+                    Case RoboJoinConnectionKind.Przelot,
+                         RoboJoinConnectionKind.PrzelotFit
                         req.ClearanceHoleType = "BRAK"
                     Case Else
                         req.ClearanceHoleType = ResolveJoinClearanceHoleTypeFromToolbar()

@@ -708,7 +708,7 @@ Partial Public Class ThisRule_ROBOHOLE
         If targetReq Is Nothing Then Return RoboJoinFastenerKind.Unknown
 
         Select Case targetReq.Intent
-            Case RoboJoinTargetHoleIntent.ScrewBothSides, RoboJoinTargetHoleIntent.ScrewOnTargetOnly
+            Case RoboJoinTargetHoleIntent.ThreadOnTarget, RoboJoinTargetHoleIntent.ClearanceOnTarget
                 Return RoboJoinFastenerKind.Screw
 
             Case RoboJoinTargetHoleIntent.DowelOnTarget

@@ -248,8 +248,7 @@ Partial Public Class ThisRule_ROBOHOLE
         If targetReq Is Nothing Then Return 0.0#
 
         Select Case targetReq.Intent
-            Case RoboJoinTargetHoleIntent.ThreadBlind,
-             RoboJoinTargetHoleIntent.ThreadThrough
+            Case RoboJoinTargetHoleIntent.ThreadOnTarget
 
                 Dim threadDesignation As String = If(targetReq.ThreadDesignation, "")
 

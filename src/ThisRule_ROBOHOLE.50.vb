@@ -127,8 +127,8 @@ Partial Public Class ThisRule_ROBOHOLE
                     End If
                 ' These intents need a positive target diameter, but TargetFitName is not checked
                 ' for them. Intents not listed here need no size data at all.
-                Case RoboJoinTargetHoleIntent.PrzelotTarget,
-                     RoboJoinTargetHoleIntent.PilotTarget
+                Case RoboJoinTargetHoleIntent.FitOnTarget,
+                     RoboJoinTargetHoleIntent.DowelOnTarget
                     If TargetDiameterMm <= 0.0 Then
                         Return False
                     End If

@@ -160,4 +160,60 @@ Partial Public Class UtworzWidoki
         End If
     End Sub
 
+    ''' <summary>Ścieżka linii półprzekroju C wałka (punkty arkusza), pusta gdy C nie powstał.</summary>
+    Public ReadOnly Property PolprzekrojWalkaCPath As List(Of Point2d)
+        Get
+            Return _polprzekrojWalkaCPath
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Osiowe otwory wałka pokazuje półprzekrój C zamiast widoku lewego: linia z widoku kołowego
+    ''' schodzi z góry do osi i wychodzi w prawo (połowa przekrojona, połowa w widoku). C staje w
+    ''' miejscu widoku lewego, który jest usuwany. False, gdy nie udało się go utworzyć.
+    ''' </summary>
+    Public Function TryZastapWidokLewyPolprzekrojemC(shaftView As DrawingView, centralIntent As GeometryIntent) As Boolean
+        _polprzekrojWalkaCPath.Clear()
+        _polprzekrojWalkaCActive = False
+        _polprzekrojWalkaCBaseView = Nothing
+        If shaftView Is Nothing OrElse centralIntent Is Nothing OrElse centralIntent.PointOnSheet Is Nothing Then Return False
+
+        Dim tg As TransientGeometry = _inventor.TransientGeometry
+        Dim c As Point2d = centralIntent.PointOnSheet
+        Dim reach As Double = Math.Max(shaftView.Width, shaftView.Height) / 2.0 + 0.9
+        Dim points As New List(Of Point2d) From {tg.CreatePoint2d(c.X, c.Y + reach), tg.CreatePoint2d(c.X, c.Y), tg.CreatePoint2d(c.X + reach, c.Y)}
+
+        Dim sketch As DrawingSketch = CreateSectionSketch(shaftView, points)
+        If sketch Is Nothing Then Return False
+
+        Dim leftView As DrawingView = ZnajdzWidokPoNazwie(_oSheet, "WIDOK LEWY")
+        Dim position As Point2d = If(leftView IsNot Nothing, leftView.Position, tg.CreatePoint2d(shaftView.Position.X + shaftView.Width + 2.0, shaftView.Position.Y))
+
+        Try
+            Dim sectionView As SectionDrawingView = _oSheet.DrawingViews.AddSectionView(shaftView, sketch, position, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle, shaftView.ScaleString, True, , True, True)
+            sectionView.Name = "C"
+            CzekajNaAktualizacjeWidoku(sectionView, "półprzekrój C", 120)
+            SectionSketches.Add(sketch)
+            ListaPrzekrojow.Add(sectionView)
+            sectionView.SetAutomatedCenterlineSettings()
+            UstawEtykietePrzekroju(sectionView, tg, 2.7)
+
+            If leftView IsNot Nothing Then
+                leftView.Delete()
+                If ListaWidokow IsNot Nothing Then ListaWidokow.RemoveAll(Function(n) String.Equals(n, "WIDOK LEWY", StringComparison.OrdinalIgnoreCase))
+            End If
+            If ListaWidokow IsNot Nothing AndAlso Not ListaWidokow.Contains("C") Then ListaWidokow.Add("C")
+
+            _polprzekrojWalkaCPath.AddRange(points)
+            _polprzekrojWalkaCActive = True
+            _polprzekrojWalkaCBaseView = shaftView
+            If RoboLog.ENABLE_VIEW_DELETE_LOG Then LogViewDelete("HALF SECTION C OK | parent=" & shaftView.Name & " | replacedLeft=" & (leftView IsNot Nothing).ToString())
+            Return True
+        Catch ex As Exception
+            Try : sketch.Delete() : Catch : End Try
+            If RoboLog.ENABLE_VIEW_DELETE_LOG Then LogViewDelete("HALF SECTION C FAIL | " & ex.Message)
+            Return False
+        End Try
+    End Function
+
 End Class

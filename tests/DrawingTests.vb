@@ -281,6 +281,23 @@ Public Class DrawingTests
         Return Enumerable.Range(0, xy.Length \ 2).Select(Function(i) New Point(xy(2 * i), xy(2 * i + 1), 1)).ToArray()
     End Function
 
+    ' The hole table gives up on cutout rows past 130 points; centres within 0.05 mm of one
+    ' already counted are one row.
+    <Fact>
+    Public Sub HoleTablePointLimitCountsDistinctCutoutCentres()
+        Dim pts = Enumerable.Range(0, 130).Select(Function(i) New RoboCutoutHoleTableAdapter.RoboCutoutHoleTablePoint With {
+            .SheetPoint = New Point2d(i, 0), .Xmm = i * 10.0, .Ymm = 5.0}).ToList()
+        pts.Add(New RoboCutoutHoleTableAdapter.RoboCutoutHoleTablePoint With {.SheetPoint = New Point2d(0, 0), .Xmm = 0.03, .Ymm = 5.02})
+        Dim counted As Integer = -1
+
+        Assert.False(RoboCutoutHoleTableAdapter.ExceedsCutoutTablePointLimit(Nothing, Nothing, Nothing, Nothing, False, pts, counted))
+        Assert.Equal(130, counted)
+
+        pts.Add(New RoboCutoutHoleTableAdapter.RoboCutoutHoleTablePoint With {.SheetPoint = New Point2d(0, 1), .Xmm = 0.0, .Ymm = 15.0})
+        Assert.True(RoboCutoutHoleTableAdapter.ExceedsCutoutTablePointLimit(Nothing, Nothing, Nothing, Nothing, False, pts, counted))
+        Assert.Equal(131, counted)
+    End Sub
+
     ' ROBO DRAW's contour: the outline of the chosen faces seen along the largest one. A plain
     ' rectangle (its split edge filtered away) is rectangle-like with 4 points, which the automatic
     ' run rejects; an L-shaped plate is not; a chamfer face beside the top face adds to the outline

@@ -252,15 +252,42 @@ Public Class HoleTests
         Assert.True(tap.IsExact)
         Assert.Equal("THREADED", tap.HoleType)
         Assert.Equal("M8x1.25", tap.Spec)
+        Assert.Equal(0.68, tap.TargetDiameter, 6)
 
         Dim between = map.Resolve(0.7)
         Assert.False(between.IsExact)
         Assert.Equal("THROUGH", between.HoleType)
         Assert.Equal("M6", between.Spec)
+        Assert.Equal(0.66, between.TargetDiameter, 6)
 
         Dim unknown = map.Resolve(0.71, False)
         Assert.Equal("UNKNOWN", unknown.HoleType)
         Assert.Equal(7.1, unknown.KeyDiameter, 6)
+        Assert.Equal(0.71, unknown.TargetDiameter, 6)
+    End Sub
+
+    ' ROBO HOLE toolbar: in POŁĄCZENIE with GWINT FIT the pattern settings the rule reads come from
+    ' the toolbar's controls: the fitted screw Ø10 as M10, its fit and an H7 counterbore fit.
+    <Fact>
+    Public Sub ToolbarGivesPatternSettingsOfTheChosenJoin()
+        Dim toolbar As New Toolbar_ROBOHOLE(New Inventor.Application())
+        Dim changes = 0
+        AddHandler toolbar.ToolbarChanged, Sub(sender, e) changes += 1
+        Dim controls = toolbar._toolBar.Controls.Cast(Of Object)().ToList()
+        Dim named = Function(name As String) controls.First(Function(c) CStr(DirectCast(c, StubObject).GetValue("InternalName")) = name)
+
+        DirectCast(named("RH_JoinMode"), MiniToolbarButton).Click()
+        DirectCast(named("RH_WzGwintFit"), MiniToolbarButton).Click()
+        Dim fitSize = DirectCast(named("RH_WzFitScrewSize"), MiniToolbarComboBox)
+        fitSize.SelectItem(3)
+
+        Assert.Equal(RoboHoleMode.JoinMode, toolbar.ActiveMode)
+        Assert.Equal(RoboJoinConnectionKind.GwintFit, toolbar.SelectedConnectionKind)
+        Assert.True(changes >= 3)
+        Dim wz = WzSettingsHelper.GetWzSettingsFromToolbar(toolbar)
+        Assert.Equal("M10", wz.ScrewSize)
+        Assert.Equal("GWINT", wz.FastenerFamily)
+        Assert.Equal("H7", wz.CounterboreFitName)
     End Sub
 
 End Class

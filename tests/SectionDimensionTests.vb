@@ -2,8 +2,9 @@ Imports EVTAVO
 Imports Inventor
 
 ''' <summary>
-''' The section-view hole dimensioning of ROBO DRAW (RoboSectionHoleDimensionEngine with its layout
-''' engine), on a stand-in section view whose hole edges the test draws. Scale 1, sheet cm.
+''' The section-view hole dimensioning of ROBO DRAW (WymiarowaniePrzekrojowNowe running
+''' RoboSectionHoleDimensionEngine and its layout engine), on a stand-in section view whose hole
+''' edges the test draws. Scale 1, sheet cm.
 ''' A hole seen in a horizontal section: the walls run down the sheet, its rims show as lines
 ''' across it.
 ''' </summary>
@@ -42,7 +43,13 @@ Public Class SectionDimensionTests
 
         Public Function AddLinear(textOrigin As Point2d, intent1 As Object, Optional intent2 As Object = Nothing, Optional dimType As Object = Nothing) As FakeDimension
             Dim value As Double
-            If intent2 Is Nothing Then
+            If dimType IsNot Nothing AndAlso CType(dimType, DimensionTypeEnum) = DimensionTypeEnum.kSymmetricDimensionType Then
+                ' Wall to axis, shown doubled: the distance of the wall point from the centerline, twice.
+                Dim p As Point2d = PointOf(intent1)
+                Dim cl As Centerline = CType(intent2.Geometry, Centerline)
+                Dim a As Point2d = cl.StartPoint, b As Point2d = cl.EndPoint
+                value = 2 * Math.Abs((b.X - a.X) * (p.Y - a.Y) - (b.Y - a.Y) * (p.X - a.X)) / a.DistanceTo(b)
+            ElseIf intent2 Is Nothing Then
                 Dim c As DrawingCurve = CType(intent1.Geometry, DrawingCurve)
                 value = Measure(CType(c.StartPoint, Point2d), CType(c.EndPoint, Point2d), dimType)
             Else
@@ -84,6 +91,28 @@ Public Class SectionDimensionTests
 
     Public Class FakeExtent
         Public Property Distance As Parameter
+    End Class
+
+    ''' <summary>Thread data of a tapped hole; diameters in mm as Inventor gives them.</summary>
+    Public Class FakeTapInfo
+        Public Property MinorDiameterMin As Double
+        Public Property MajorDiameterMax As Double
+        Public Property ThreadDepth As Parameter
+        Public Property FullThreadDepth As Boolean
+        Public Property ThreadDesignation As String = "M10x1.5"
+    End Class
+
+    Public Class FakeThreadNotes
+        Public ReadOnly Created As New List(Of Object)
+        Public Function Add(textOrigin As Point2d, curve As Object, Optional useDefault As Boolean = False) As FakeDimension
+            Dim note As New FakeDimension("thread", 0, textOrigin)
+            Created.Add(curve)
+            Return note
+        End Function
+    End Class
+
+    Public Class FakeNotes
+        Public ReadOnly Property HoleThreadNotes As New FakeThreadNotes()
     End Class
 
     Private ReadOnly app As New Inventor.Application()
@@ -146,9 +175,25 @@ Public Class SectionDimensionTests
     End Function
 
     <Fact>
-    Public Sub BlindHole_GetsDiameterAcrossAndDepthAlongTheWall()
-        Dim made = Run(New RoboSectionHoleDimensionEngine(app), DrilledHole("Otwór1", 2.0))
+    Public Sub RoboDrawSections_BlindHoleGetsDiameterAcrossAndDepthAlongTheWall()
+        view.ViewType = DrawingViewTypeEnum.kSectionDrawingViewType
+        sheet.DrawingViews.AddItem(view)
+        Dim hole = DrilledHole("Otwór1", 2.0)
+        ' The hole's edges lie on faces the hole made; the part's outline does not.
+        For Each c In HoleCurves(hole, New Dictionary(Of DrawingCurve, HoleFeature))
+            Dim face As New Face()
+            face.CreatedByFeature = hole
+            Dim faces As New Faces()
+            faces.AddItem(face)
+            Dim edge As New Edge()
+            edge.SetValue("Faces", faces)
+            c.ModelGeometry = edge
+        Next
+        Line(0, 8, 10, 8)
 
+        Call New WymiarowaniePrzekrojowNowe(sheet, app).UruchomWymiarowanie()
+
+        Dim made = dims.GeneralDimensions.Created.Where(Function(d) Not d.Deleted).ToList()
         Assert.Equal(2, made.Count)
         Dim diameter = made.Single(Function(d) CType(d.Text, FakeText).FormattedText.StartsWith("Ø"))
         Assert.Equal(1.0, diameter.ModelValue, 6)
@@ -166,6 +211,78 @@ Public Class SectionDimensionTests
         ' The same hole met again (another bucket or view) gets no second diameter.
         Dim again = Run(engine, DrilledHole("Otwór2"))
         Assert.Single(again)
+    End Sub
+
+    <Fact>
+    Public Sub HoleWithoutRimLines_TakesItsDiameterFromAWallToTheAxisCenterline()
+        Dim axis As New Centerline()
+        axis.StartPoint = New Point2d(3, 7) : axis.EndPoint = New Point2d(7, 7) : axis.Visible = True
+        sheet.Centerlines.AddItem(axis)
+        Dim hole = DrilledHole("Otwór5")
+        ' A Ø1 hole lying along its axis centerline: two walls half a diameter either side of it and
+        ' its rims seen edge-on, but no line across it that a diameter could take.
+        Dim curves As New HashSet(Of DrawingCurve) From {
+            Line(4, 7.5, 6, 7.5), Line(4, 6.5, 6, 6.5), Line(4, 6.5, 4, 7.5), Line(6, 6.5, 6, 7.5)}
+
+        Call New RoboSectionHoleDimensionEngine(app).ProcessHoles(curves, sheet, view, True, 1.0, curves.ToDictionary(Function(c) c, Function(c) hole), Nothing)
+
+        Dim made = dims.GeneralDimensions.Created.Where(Function(d) Not d.Deleted).ToList()
+        Assert.Single(made)
+        Assert.Equal(1.0, made(0).ModelValue, 6)
+        Assert.Equal("Ø<DimensionValue/>", CType(made(0).Text, FakeText).FormattedText)
+    End Sub
+
+    <Fact>
+    Public Sub CounterboreThroughHole_GetsRecessDepthAndBothDiameters_ButNoHoleDepth()
+        Dim h As New HoleFeature()
+        h.Name = "Pogłębienie1"
+        h.HoleType = HoleTypeEnum.kCounterBoreHole
+        h.HoleDiameter = Param(1.0)
+        h.CBoreDiameter = Param(2.0)
+        h.CBoreDepth = Param(1.0)
+        h.ExtentType = PartFeatureExtentEnum.kThroughAllExtent
+        ' Counterbore Ø2 1 deep from y=8, then the Ø1 hole down to y=5.
+        Dim curves As New HashSet(Of DrawingCurve) From {
+            Line(4, 8, 6, 8), Line(4, 8, 4, 7), Line(6, 8, 6, 7), Line(4, 7, 6, 7),
+            Line(4.5, 7, 5.5, 7), Line(4.5, 7, 4.5, 5), Line(5.5, 7, 5.5, 5), Line(4.5, 5, 5.5, 5)}
+        Dim map = curves.ToDictionary(Function(c) c, Function(c) h)
+
+        Call New RoboSectionHoleDimensionEngine(app).ProcessHoles(curves, sheet, view, True, 1.0, map, Nothing)
+
+        Dim made = dims.GeneralDimensions.Created.Where(Function(d) Not d.Deleted).ToList()
+        Assert.Equal({1.0, 1.0, 2.0}, made.Select(Function(d) Math.Round(d.ModelValue, 6)).OrderBy(Function(v) v).ToArray())
+        Assert.Equal(1.0, made.Single(Function(d) CType(d.Text, FakeText).FormattedText.StartsWith("Ø")).ModelValue, 6)
+    End Sub
+
+    <Fact>
+    Public Sub TappedBlindHole_GetsThreadNoteAndThreadDepth_BesideDrillDiameterAndDepth()
+        Dim notes As New FakeNotes()
+        sheet.DrawingNotes = notes
+        Dim h = DrilledHole("Gwint1", 2.0)
+        h.Tapped = True
+        h.TapInfo = New FakeTapInfo With {.MinorDiameterMin = 8.5, .MajorDiameterMax = 10, .ThreadDepth = Param(1.5)}
+        ' M10 thread 1.5 deep over a Ø8.5 drilling 2 deep.
+        Dim threadLine = Line(4.5, 8, 5.5, 8)
+        Dim curves As New HashSet(Of DrawingCurve) From {
+            threadLine, Line(4.5, 8, 4.5, 6.5), Line(5.5, 8, 5.5, 6.5), Line(4.5, 6.5, 5.5, 6.5),
+            Line(4.575, 8, 4.575, 6), Line(5.425, 8, 5.425, 6), Line(4.575, 6, 5.425, 6)}
+        Dim map = curves.ToDictionary(Function(c) c, Function(c) h)
+
+        Call New RoboSectionHoleDimensionEngine(app).ProcessHoles(curves, sheet, view, True, 1.0, map, Nothing)
+
+        Assert.Equal({threadLine}, notes.HoleThreadNotes.Created.ToArray())
+        Dim made = dims.GeneralDimensions.Created.Where(Function(d) Not d.Deleted).ToList()
+        Assert.Equal({0.85, 1.5, 2.0}, made.Select(Function(d) Math.Round(d.ModelValue, 6)).OrderBy(Function(v) v).ToArray())
+
+        ' A thread through the whole hole gets its note but no thread depth.
+        Dim through = DrilledHole("Gwint2", 2.0)
+        through.Tapped = True
+        through.TapInfo = New FakeTapInfo With {.MinorDiameterMin = 8.5, .MajorDiameterMax = 10, .ThreadDepth = Param(1.5), .FullThreadDepth = True}
+        Dim before = made.Count
+        Call New RoboSectionHoleDimensionEngine(app).ProcessHoles(curves, sheet, view, True, 1.0, curves.ToDictionary(Function(c) c, Function(c) through), Nothing)
+        Dim after = dims.GeneralDimensions.Created.Where(Function(d) Not d.Deleted).Skip(before).Select(Function(d) Math.Round(d.ModelValue, 6)).OrderBy(Function(v) v).ToArray()
+        Assert.Equal({0.85, 2.0}, after)
+        Assert.Equal(2, notes.HoleThreadNotes.Created.Count)
     End Sub
 
     <Fact>
@@ -228,22 +345,32 @@ Public Class SectionDimensionTests
     End Sub
 
     <Fact>
-    Public Sub Layout_MovesTextOffModelEdges_KeepingAHardSide()
-        ' A model edge runs right through where the text would go (0.5 left of the anchor).
-        Line(4.0, 9, 4.0, 5)
+    Public Sub Layout_MovesTextToAFreeSpot_OnlyOnItsOwnSideWhenTheSideIsHard()
+        ' Model edges fill everything left of the wall; right of it is free.
+        For Each x In {4.0, 3.3, 2.6, 1.9}
+            Line(x, 3, x, 11)
+        Next
         Dim wall = Line(4.5, 8, 4.5, 6)
-        Dim layout As New RoboSectionDimensionLayoutEngine(app, Nothing)
-        layout.BeginSectionViewPlacement(sheet, view)
 
-        Dim made = layout.TryPlace(New SectionDimensionPlacementRequest With {
-            .Sheet = sheet, .View = view, .CreateMode = SectionDimensionCreateMode.LinearSingleCurve, .Curve = wall,
-            .AnchorPoint = New Point2d(4.5, 7), .ShiftAmount = 0, .OffsetNear = 0.5, .ExpectedValue = 2.0,
-            .PreferredSide = SectionPlacementSide.Left, .PlacementPolicyTag = "HARD_SIDE"}).CreatedDimension
+        Dim place = Function(tag As String)
+                        Dim layout As New RoboSectionDimensionLayoutEngine(app, Nothing)
+                        layout.BeginSectionViewPlacement(sheet, view)
+                        Dim made = layout.TryPlace(New SectionDimensionPlacementRequest With {
+                            .Sheet = sheet, .View = view, .CreateMode = SectionDimensionCreateMode.LinearSingleCurve, .Curve = wall,
+                            .AnchorPoint = New Point2d(4.5, 7), .ShiftAmount = 0, .OffsetNear = 0.5, .ExpectedValue = 2.0,
+                            .PreferredSide = SectionPlacementSide.Left, .PlacementPolicyTag = tag}).CreatedDimension
+                        layout.EndSectionViewPlacement()
+                        Return CType(CType(made, FakeDimension).Text, FakeText).Origin
+                    End Function
 
-        Dim origin = CType(CType(made, FakeDimension).Text, FakeText).Origin
-        Assert.True(origin.X + 0.5 < 4.0 OrElse origin.X - 0.5 > 4.0 OrElse origin.Y - 0.2 > 9 OrElse origin.Y + 0.2 < 5)
-        Assert.True(origin.X <= 4.0 + 0.000001)
-        layout.EndSectionViewPlacement()
+        ' Hard side: no probe crosses to the right, so the text stays at its first place.
+        Dim hard = place("HARD_SIDE")
+        Assert.Equal(4.0, hard.X, 6)
+        Assert.Equal(7.0, hard.Y, 6)
+
+        ' Soft side: the text goes to the nearest clean spot, right of the wall.
+        Dim soft = place("SOFT_SIDE_THROUGH_NON_COUNTERED")
+        Assert.True(soft.X - 0.5 > 4.5, "text box must clear the wall, at x=" & soft.X.ToString())
     End Sub
 
 End Class

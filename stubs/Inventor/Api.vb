@@ -923,6 +923,12 @@ Namespace Inventor
 
     Partial Public Class ComponentOccurrence
         Inherits StubObject
+        Public Overridable Function ExitEdit(ParamArray args As Object()) As Object
+            Return Invoke("ExitEdit", args)
+        End Function
+        Public Overridable Function Edit(ParamArray args As Object()) As Object
+            Return Invoke("Edit", args)
+        End Function
         Public Overridable Property Adaptive As Object
             Get
                 Return GetValue("Adaptive")
@@ -940,14 +946,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("OccurrencePath", value)
-            End Set
-        End Property
-        Public Overridable Property Parent As Object
-            Get
-                Return GetValue("Parent")
-            End Get
-            Set(value As Object)
-                SetValue("Parent", value)
             End Set
         End Property
         Public Overridable Property ParentOccurrence As Object
@@ -970,14 +968,6 @@ Namespace Inventor
 
     Partial Public Class ComponentOccurrences
         Inherits StubCollection
-        Public Overridable Property Parent As Object
-            Get
-                Return GetValue("Parent")
-            End Get
-            Set(value As Object)
-                SetValue("Parent", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class ComponentOccurrencesEnumerator
@@ -1587,14 +1577,6 @@ Namespace Inventor
                 SetValue("DrawingSettings", value)
             End Set
         End Property
-        Public Overridable Property Parent As Object
-            Get
-                Return GetValue("Parent")
-            End Get
-            Set(value As Object)
-                SetValue("Parent", value)
-            End Set
-        End Property
         Public Overridable Property StylesManager As Object
             Get
                 Return GetValue("StylesManager")
@@ -1743,6 +1725,9 @@ Namespace Inventor
         Inherits StubObject
         Public Overridable Function ReverseDirection(ParamArray args As Object()) As Object
             Return Invoke("ReverseDirection", args)
+        End Function
+        Public Overridable Function CreateOriginIndicator(ParamArray args As Object()) As Object
+            Return Invoke("CreateOriginIndicator", args)
         End Function
         Public Overridable Property Aligned As Object
             Get
@@ -2349,6 +2334,9 @@ Namespace Inventor
 
     Partial Public Class HighlightSet
         Inherits StubObject
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
         Public Overridable Function AddItem(ParamArray args As Object()) As Object
             Return Invoke("AddItem", args)
         End Function
@@ -2720,6 +2708,14 @@ Namespace Inventor
 
     Partial Public Class HoleTag
         Inherits StubObject
+        Public Overridable Property ShowLeader As Object
+            Get
+                Return GetValue("ShowLeader")
+            End Get
+            Set(value As Object)
+                SetValue("ShowLeader", value)
+            End Set
+        End Property
         Public Overridable Property Leader As Object
             Get
                 Return GetValue("Leader")
@@ -3173,6 +3169,14 @@ Namespace Inventor
 
     Partial Public Class NonParametricBaseFeatureDefinition
         Inherits StubObject
+        Public Overridable Property IsAssociative As Object
+            Get
+                Return GetValue("IsAssociative")
+            End Get
+            Set(value As Object)
+                SetValue("IsAssociative", value)
+            End Set
+        End Property
         Public Overridable Property BRepEntities As Object
             Get
                 Return GetValue("BRepEntities")
@@ -3595,6 +3599,14 @@ Namespace Inventor
 
     Partial Public Class PlanarSketch
         Inherits Sketch
+        Public Overridable Property PlanarEntityGeometry As Object
+            Get
+                Return GetValue("PlanarEntityGeometry")
+            End Get
+            Set(value As Object)
+                SetValue("PlanarEntityGeometry", value)
+            End Set
+        End Property
         Public Overridable Property SketchArcs As Object
             Get
                 Return GetValue("SketchArcs")
@@ -4894,14 +4906,6 @@ Namespace Inventor
     End Class
 
     Partial Public Class Application
-        Public Overridable Property FileManager As Object
-            Get
-                Return GetValue("FileManager")
-            End Get
-            Set(value As Object)
-                SetValue("FileManager", value)
-            End Set
-        End Property
     End Class
 
     Public Class SoftwareVersion
@@ -4910,6 +4914,11 @@ Namespace Inventor
     End Class
 
     Public Enum FileFormatEnum
+        kCSVFileFormat = 1
         kMicrosoftExcelFormat = 0
     End Enum
+    Public Enum ExitTypeEnum
+        kExitToParent = 1
+    End Enum
+
 End Namespace

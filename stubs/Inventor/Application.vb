@@ -17,6 +17,7 @@ Namespace Inventor
             ApplicationAddIns = New ApplicationAddIns(Me)
             FileOptions = New FileOptions()
             TransactionManager = New TransactionManager()
+            FileManager = New FileManager(Me)
         End Sub
 
         Public ReadOnly Property Documents As Documents
@@ -29,6 +30,7 @@ Namespace Inventor
         Public ReadOnly Property ApplicationAddIns As ApplicationAddIns
         Public ReadOnly Property FileOptions As FileOptions
         Public ReadOnly Property TransactionManager As TransactionManager
+        Public ReadOnly Property FileManager As FileManager
 
         ' No frame window exists here.
         Public Property MainFrameHWND As Integer
@@ -110,7 +112,12 @@ Namespace Inventor
                 doc.App = _app
                 doc.FullFileName = Path.GetFullPath(fullDocumentName)
                 Register(doc, openVisible)
-                DocumentStore.Load(doc, fullDocumentName)
+                Try
+                    DocumentStore.Load(doc, fullDocumentName)
+                Catch
+                    Unregister(doc)
+                    Throw
+                End Try
                 doc.Dirty = False
             ElseIf openVisible AndAlso Not doc.Visible Then
                 doc.Visible = True
@@ -248,6 +255,27 @@ Namespace Inventor
         Public Sub Abort()
             _manager?.Finish(Me, "Aborted")
         End Sub
+    End Class
+
+    Public Class FileManager
+        Inherits StubObject
+        Private ReadOnly _app As Application
+
+        Friend Sub New(app As Application)
+            _app = app
+        End Sub
+
+        ' The standard template of the type in the templates folder (FileOptions.TemplatesPath).
+        Public Function GetTemplateFile(documentType As DocumentTypeEnum, Optional systemOfMeasure As Object = Nothing,
+                                        Optional draftingStandard As Object = Nothing, Optional documentSubType As Object = Nothing) As String
+            Dim ext As String
+            Select Case documentType
+                Case DocumentTypeEnum.kAssemblyDocumentObject : ext = ".iam"
+                Case DocumentTypeEnum.kDrawingDocumentObject : ext = ".idw"
+                Case Else : ext = ".ipt"
+            End Select
+            Return Path.Combine(_app.FileOptions.TemplatesPath, "Standard" & ext)
+        End Function
     End Class
 
     Public Class FileOptions

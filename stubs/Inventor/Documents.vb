@@ -27,6 +27,13 @@ Namespace Inventor
             End Select
         End Function
 
+        ' The application the document is open in.
+        Public ReadOnly Property Parent As Application
+            Get
+                Return App
+            End Get
+        End Property
+
         Public Overridable ReadOnly Property DocumentType As DocumentTypeEnum
             Get
                 Return DocumentTypeEnum.kUnknownDocumentObject
@@ -170,7 +177,7 @@ Namespace Inventor
                 DocumentStore.Write(Me, fileName)
             Else
                 FullFileName = fileName
-                WriteFile(FullFileName)
+                Save()
             End If
         End Sub
 

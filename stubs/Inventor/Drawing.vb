@@ -251,10 +251,13 @@ Namespace Inventor
             End Set
         End Property
 
-        Public ReadOnly Property Center As Point2d
+        Public Property Center As Point2d
             Get
                 Return Position.Copy()
             End Get
+            Set(value As Point2d)
+                Position = value.Copy()
+            End Set
         End Property
 
         Public Sub Delete()

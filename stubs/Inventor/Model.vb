@@ -304,6 +304,13 @@ Namespace Inventor
             End Get
         End Property
 
+        ' The assembly's definition.
+        Public ReadOnly Property Parent As Object
+            Get
+                Return _owner
+            End Get
+        End Property
+
         Friend Sub New(owner As AssemblyComponentDefinition)
             _owner = owner
         End Sub
@@ -414,6 +421,13 @@ Namespace Inventor
         Public Property Suppressed As Boolean
         Public Property Visible As Boolean = True
         Public Property Grounded As Boolean
+
+        ' The occurrences this one is among.
+        Public ReadOnly Property Parent As Object
+            Get
+                Return _parent
+            End Get
+        End Property
         Public Property Transformation As Matrix = New Matrix()
         Friend FileName As String = ""
         Friend ReferencedDocument As Document
