@@ -180,10 +180,11 @@ Partial Public Class UtworzWidoki
 
         Dim tg As TransientGeometry = _inventor.TransientGeometry
         Dim c As Point2d = centralIntent.PointOnSheet
-        Dim reach As Double = Math.Max(shaftView.Width, shaftView.Height) / 2.0 + 0.9
-        Dim points As New List(Of Point2d) From {tg.CreatePoint2d(c.X, c.Y + reach), tg.CreatePoint2d(c.X, c.Y), tg.CreatePoint2d(c.X + reach, c.Y)}
+        Dim pionowy As Double = shaftView.Height / 2.0 + 0.9
+        Dim poziomy As Double = shaftView.Width / 2.0 + 0.9
+        Dim points As New List(Of Point2d) From {tg.CreatePoint2d(c.X, c.Y + pionowy), tg.CreatePoint2d(c.X, c.Y), tg.CreatePoint2d(c.X + poziomy, c.Y)}
 
-        Dim sketch As DrawingSketch = CreateSectionSketch(shaftView, points)
+        Dim sketch As DrawingSketch = CreateDimensionedHalfSectionSketchC(shaftView, points, pionowy, poziomy)
         If sketch Is Nothing Then Return False
 
         Dim leftView As DrawingView = ZnajdzWidokPoNazwie(_oSheet, "WIDOK LEWY")
