@@ -160,7 +160,7 @@ Partial Public Class ThisRule_ROBOHOLE
         req.GeometryFlavor = targetReq.GeometryFlavor
         ' The source hole's flavour is used only when the target request leaves the flavour
         ' Unknown.
-        If req.GeometryFlavor = JoinGeometryFlavor.Unknown AndAlso sh IsNot Nothing Then
+        If req.GeometryFlavor = RoboJoinHoleGeometryFlavor.Unknown AndAlso sh IsNot Nothing Then
             req.GeometryFlavor = sh.GeometryFlavor
         End If
 

@@ -20,8 +20,11 @@ Partial Public Class UtworzWidoki
         If walek AndAlso doZachowania IsNot Nothing Then chronione.Add(doZachowania.Name)
 
         KasujNiepotrzebneWidoki(ListaWidokow, _oSheet, True, doZachowania, chronione)
-        KasujDublowaneWidokiRzuty(ZnajdzWidokPoNazwie(_oSheet, "WIDOK LEWY"), ZnajdzWidokPoNazwie(_oSheet, "WIDOK PRAWY"), True, doZachowania)
-        KasujDublowaneWidokiRzuty(ZnajdzWidokPoNazwie(_oSheet, "WIDOK GÓRA"), ZnajdzWidokPoNazwie(_oSheet, "WIDOK DÓŁ"), True, doZachowania)
+        ' The right view is only preferred when neither side shows anything; a right view that
+        ' repeats less than the left one is still dropped as a duplicate.
+        Dim chronionyDuplikat As DrawingView = If(walek, doZachowania, Nothing)
+        KasujDublowaneWidokiRzuty(ZnajdzWidokPoNazwie(_oSheet, "WIDOK LEWY"), ZnajdzWidokPoNazwie(_oSheet, "WIDOK PRAWY"), True, chronionyDuplikat)
+        KasujDublowaneWidokiRzuty(ZnajdzWidokPoNazwie(_oSheet, "WIDOK GÓRA"), ZnajdzWidokPoNazwie(_oSheet, "WIDOK DÓŁ"), True, chronionyDuplikat)
         For Each name In chronione
             DoUsuniecia.Remove(name)
         Next

@@ -263,6 +263,81 @@ Public Class DrawingJobsTests
         Assert.Equal("Z100", reopened.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
     End Sub
 
+    ' TITLE BLOCK FIX: a drawing whose title block and PD symbol are the ones the active material library's
+    ' settings name is only cleaned (unused title blocks and symbols purged) and saved through ROBO SAVE.
+    <Fact>
+    Public Sub TitleBlockFixPurgesUnusedDefinitionsAndSavesAMatchingDrawing()
+        Dim saved = MySettings.Default.TemplateBindingList
+        Try
+            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+            Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
+            asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z200"
+            asm.SaveAs(Path.Combine(_ws, "Z200.iam"), False)
+            Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+            drawing.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                         DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+            Dim tb = (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
+            Call (New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(drawing)
+            drawing.ActiveSheet.AddTitleBlock(tb)
+            Dim pd = drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_A")
+            drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "NIEUZYWANY")
+            drawing.ActiveSheet.SketchedSymbols.Add(pd, New Point2d(40, 1))
+
+            Call New ThisRule_ROBOTITLEBLOCK(_app).Start()
+
+            Assert.Equal({"TB1"}, drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) d.Name))
+            Assert.Equal({"PD_A"}, drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Select(Function(d) d.Name))
+            Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "Z200.idw")))
+        Finally
+            MySettings.Default.TemplateBindingList = saved
+        End Try
+    End Sub
+
+    ' COPY IDW: the source hole table is read through its CSV export (columns put in Tag, X, Y, Description
+    ' order first): Polish decimals in mm become sheet cm, "\A<n>;" is dropped from the description, rows
+    ' that do not parse are skipped, and the table's own column order comes back afterwards.
+    <Fact>
+    Public Sub CopyIdwReadsTheHoleTablePointsFromItsCsvExport()
+        Dim titles As New Dictionary(Of HolePropertyEnum, String) From {
+            {HolePropertyEnum.kDescriptionHoleProperty, "OPIS"}, {HolePropertyEnum.kHoleTagHoleProperty, "OTWÓR"},
+            {HolePropertyEnum.kXDimHoleProperty, "X"}, {HolePropertyEnum.kYDimHoleProperty, "Y"}}
+        Dim rows = {
+            New Dictionary(Of String, String) From {{"OTWÓR", "A1"}, {"X", "25,5"}, {"Y", "10"}, {"OPIS", "\A2;Ø6,6 WSKROŚ"}},
+            New Dictionary(Of String, String) From {{"OTWÓR", "A2"}, {"X", "40"}, {"Y", "-12,25"}, {"OPIS", "M8 - 6H"}},
+            New Dictionary(Of String, String) From {{"OTWÓR", "A3"}, {"X", "?"}, {"Y", "5"}, {"OPIS", "Ø5"}}}
+        Dim order As New List(Of HoleTableColumn)
+        For Each kv In titles
+            Dim col As New HoleTableColumn()
+            col.SetValue("PropertyType", kv.Key)
+            col.SetValue("Title", kv.Value)
+            col.SetValue("Reposition", New Func(Of Object(), Object)(Function(a)
+                                                                         order.Remove(col)
+                                                                         order.Insert(CInt(a(0)) - 1, col)
+                                                                         Return Nothing
+                                                                     End Function))
+            order.Add(col)
+        Next
+        Dim original = order.ToList()
+        Dim table As New HoleTable With {.Application = _app}
+        table.SetValue("HoleTableColumns", New Func(Of Object(), Object)(Function(a) If(a.Length = 0, New StubCollection(order.ToList()), order(CInt(a(0)) - 1))))
+        table.SetValue("Export", New Func(Of Object(), Object)(
+            Function(a)
+                Dim heads = order.Select(Function(c) CStr(c.GetValue("Title"))).ToList()
+                Dim lines As New List(Of String) From {"TABELA OTWORÓW", String.Join(",", heads)}
+                lines.AddRange(rows.Select(Function(r) String.Join(",", heads.Select(Function(h) """" & r(h) & """"))))
+                System.IO.File.WriteAllLines(CStr(a(0)), lines, System.Text.Encoding.Default)
+                Return Nothing
+            End Function))
+
+        Dim points = New ThisRule_ROBOCOPYIDW(_app, True).PobierzPunktyZTabeli(table, _app.TransientGeometry)
+
+        Assert.Equal(2, points.Count)
+        Assert.Contains(points, Function(p) Math.Abs(p.Key.X - 2.55) < 0.000001 AndAlso Math.Abs(p.Key.Y - 1.0) < 0.000001 AndAlso p.Value = "Ø6,6 WSKROŚ")
+        Assert.Contains(points, Function(p) Math.Abs(p.Key.X - 4.0) < 0.000001 AndAlso Math.Abs(p.Key.Y + 1.225) < 0.000001 AndAlso p.Value = "M8 - 6H")
+        Assert.Equal(original, order)
+    End Sub
+
     ' DIM EDIT: a template made in the "new template" dialog is kept in DimFullTextList with its
     ' text and tolerance, and read back for the manager's list; a ';' in the text survives.
     <Fact>

@@ -352,6 +352,57 @@ Public Class DrawingTests
         Return v
     End Function
 
+    ''' <summary>A drilled hole's circle as a view shows it: its edge's face was made by a hole feature.</summary>
+    Private Shared Function HoleCircle(x As Double, y As Double) As DrawingCurve
+        Dim hole As New HoleFeature()
+        hole.SetValue("Name", "Otwór1")
+        hole.SetValue("Type", ObjectTypeEnum.kHoleFeatureObject)
+        Dim face As New Face()
+        face.SetValue("CreatedByFeature", hole)
+        Dim edge As New Edge()
+        edge.SetValue("Type", ObjectTypeEnum.kEdgeObject)
+        edge.SetValue("Faces", Col(Of Faces)({face}))
+        Dim curve As New DrawingCurve()
+        curve.SetValue("Type", ObjectTypeEnum.kDrawingCurveObject)
+        curve.SetValue("ProjectedCurveType", Curve2dTypeEnum.kCircleCurve2d)
+        curve.SetValue("ModelGeometry", edge)
+        curve.CenterPoint = New Point2d(x, y)
+        Return curve
+    End Function
+
+    ''' <summary>Standard views of a part on a sheet; the named ones show the given curves.</summary>
+    Private Shared Function ViewsOnSheet(curves As Dictionary(Of String, DrawingCurve)) As Tuple(Of Sheet, UtworzWidoki)
+        Dim drawing As New DrawingDocument()
+        Dim sheet = drawing.Sheets.Add()
+        sheet.SetValue("CreateGeometryIntent", New Func(Of Object(), Object)(
+            Function(args) New GeometryIntent() With {.Geometry = args(0), .PointOnSheet = DirectCast(args(0), DrawingCurve).CenterPoint}))
+        Dim part As New PartDocument()
+        Dim widoki As New UtworzWidoki(New Inventor.Application(), sheet, part)
+        For Each name In {"WIDOK1", "WIDOK PRAWY", "WIDOK LEWY", "WIDOK GÓRA", "WIDOK DÓŁ"}
+            Dim v = sheet.DrawingViews.AddBaseView(part, New Point2d(0, 0), 1, ViewOrientationTypeEnum.kCurrentViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
+            v.Name = name
+            Dim c As New DrawingCurvesEnumerator()
+            If curves.ContainsKey(name) Then c.AddItem(curves(name))
+            v.SetValue("DrawingCurves", New Func(Of Object(), Object)(Function(a) c))
+            widoki.ListaWidokow.Add(name)
+        Next
+        Return Tuple.Create(sheet, widoki)
+    End Function
+
+    ' ROBO DRAW keeps the projected views that show holes and drops the rest, but always keeps one
+    ' side view (the right one when none shows anything) so the part's depth is drawn.
+    <Fact>
+    Public Sub ViewsWithoutHolesAreDeletedButOneSideViewStays()
+        Dim plain = ViewsOnSheet(New Dictionary(Of String, DrawingCurve))
+        plain.Item2.AnalizujIKasujWidoki(New AnalizaTabeliIRzutow(Nothing, plain.Item2))
+        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, plain.Item1.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray())
+        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, plain.Item2.ListaWidokow)
+
+        Dim drilled = ViewsOnSheet(New Dictionary(Of String, DrawingCurve) From {{"WIDOK LEWY", HoleCircle(3, 2)}, {"WIDOK GÓRA", HoleCircle(5, 1)}})
+        drilled.Item2.AnalizujIKasujWidoki(New AnalizaTabeliIRzutow(Nothing, drilled.Item2))
+        Assert.Equal({"WIDOK1", "WIDOK LEWY", "WIDOK GÓRA"}, drilled.Item1.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray())
+    End Sub
+
     ' ROBO DRAW's auxiliary-view audit: a face with holes that no view looks at square-on needs an
     ' auxiliary view, made from a view that sees the face edge-on; a view about to be deleted that
     ' alone shows a face with holes is kept.

@@ -290,4 +290,33 @@ Public Class HoleTests
         Assert.Equal("H7", wz.CounterboreFitName)
     End Sub
 
+    ' ROBO HOLE toolbar settings: closing the toolbar stores its choices in the RH_* settings and
+    ' the next toolbar starts with them; the closed toolbar has no MiniToolbar left.
+    <Fact>
+    Public Sub ToolbarKeepsItsChoicesForTheNextSession()
+        Dim settings = Global.EVTAVO.My.MySettings.Default
+        Dim saved = GetType(Global.EVTAVO.My.MySettings).GetProperties().Where(Function(p) p.Name.StartsWith("RH_") AndAlso p.CanWrite).
+            ToDictionary(Function(p) p, Function(p) p.GetValue(settings))
+        Try
+            Dim first As New Toolbar_ROBOHOLE(New Inventor.Application())
+            Dim named = Function(tb As Toolbar_ROBOHOLE, name As String) tb._toolBar.Controls.Cast(Of StubObject)().First(Function(c) CStr(c.GetValue("InternalName")) = name)
+            DirectCast(named(first, "RH_Wzorce"), MiniToolbarButton).Click()
+            DirectCast(named(first, "RH_WzPodSrube"), MiniToolbarButton).Click()
+            DirectCast(named(first, "RH_WzDowels"), MiniToolbarCheckBox).Click()
+            Dim dowelsOn = first.WzUseDowels
+            first.CloseToolbar()
+            Assert.Null(first._toolBar)
+
+            Dim second As New Toolbar_ROBOHOLE(New Inventor.Application())
+            Assert.Equal(RoboHoleMode.Wzorce, second.ActiveMode)
+            Assert.Equal(RoboHoleFastenerFamily.PodSrube, second.WzFastenerFamily)
+            Assert.Equal(dowelsOn, second.WzUseDowels)
+        Finally
+            For Each kv In saved
+                kv.Key.SetValue(settings, kv.Value)
+            Next
+            settings.Save()
+        End Try
+    End Sub
+
 End Class

@@ -1368,6 +1368,9 @@ Namespace Inventor
 
     Partial Public Class DrawingCurve
         Inherits StubObject
+        Public Overridable Function Type(ParamArray args As Object()) As Object
+            Return Invoke("Type", args)
+        End Function
         Public Overridable Property CenterPoint As Point2d
             Get
                 Return GetValue("CenterPoint")
@@ -1836,6 +1839,9 @@ Namespace Inventor
 
     Partial Public Class Edge
         Inherits StubObject
+        Public Overridable Function Type(ParamArray args As Object()) As Object
+            Return Invoke("Type", args)
+        End Function
         Public Overridable Function EdgeUses(ParamArray args As Object()) As Object
             Return Invoke("EdgeUses", args)
         End Function
@@ -3967,9 +3973,11 @@ Namespace Inventor
                 SetValue("Balloons", value)
             End Set
         End Property
+        ' The frame follows the sheet's size, 1 cm inside its edges, unless one is set.
         Public Overridable Property Border As Object
             Get
-                Return GetValue("Border")
+                If HasValue("Border") Then Return GetValue("Border")
+                Return New Border() With {.RangeBox = New Box2d() With {.MinPoint = New Point2d(1, 1), .MaxPoint = New Point2d(Width - 1, Height - 1)}}
             End Get
             Set(value As Object)
                 SetValue("Border", value)
@@ -4057,6 +4065,22 @@ Namespace Inventor
 
     Partial Public Class SketchArc
         Inherits SketchEntity
+        Public Overridable Property EndSketchPoint As Object
+            Get
+                Return GetValue("EndSketchPoint")
+            End Get
+            Set(value As Object)
+                SetValue("EndSketchPoint", value)
+            End Set
+        End Property
+        Public Overridable Property StartSketchPoint As Object
+            Get
+                Return GetValue("StartSketchPoint")
+            End Get
+            Set(value As Object)
+                SetValue("StartSketchPoint", value)
+            End Set
+        End Property
         Public Overridable Property CenterSketchPoint As Object
             Get
                 Return GetValue("CenterSketchPoint")
@@ -4242,9 +4266,10 @@ Namespace Inventor
 
     Partial Public Class SketchedSymbol
         Inherits StubObject
+        ' The symbol's own name; its definition's name unless one is set.
         Public Overridable Property Name As String
             Get
-                Return GetValue("Name")
+                Return If(CStr(GetValue("Name")), Definition?.Name)
             End Get
             Set(value As String)
                 SetValue("Name", value)
