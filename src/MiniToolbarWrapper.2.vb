@@ -7,6 +7,9 @@ Partial Public Class MiniToolbarWrapper
     ''' </summary>
     Private _appEvents As Inventor.ApplicationEvents
 
+    ''' <summary>Pokazany pasek został zamknięty (Anuluj, zmiana widoku albo ponowne pokazanie).</summary>
+    Public Event ToolbarClosed As EventHandler
+
     Public Sub New(app As Inventor.Application, myButton As MyButton)
         _inventor = app
         _myButton = myButton
@@ -40,6 +43,7 @@ Partial Public Class MiniToolbarWrapper
     ''' Odpina zdarzenia i usuwa pasek; bez pokazanego paska nic nie robi.
     ''' </summary>
     Public Sub CloseToolbar()
+        Dim bylPokazany As Boolean = _toolBar IsNot Nothing
         Try
             If _appEvents IsNot Nothing Then RemoveHandler _appEvents.OnActivateView, AddressOf OnActivateView
             If _checkboxTrybAutomatyczny IsNot Nothing Then RemoveHandler _checkboxTrybAutomatyczny.OnClick, AddressOf OnCheckboxClicked
@@ -56,5 +60,6 @@ Partial Public Class MiniToolbarWrapper
             _toolBar = Nothing
             _activeView = Nothing
         End Try
+        If bylPokazany Then RaiseEvent ToolbarClosed(Me, EventArgs.Empty)
     End Sub
 End Class

@@ -234,7 +234,7 @@ Module RoboSideHoleDimensionHelper
     ''' This is the format callback passed to the note placer. Any error is swallowed, and the note
     ''' keeps whatever settings were applied before the error.
     ''' </summary>
-    Private Sub UstawFormatOpisuOtworuBocznego(ByVal oThreadNote As Inventor.HoleThreadNote,
+    Friend Sub UstawFormatOpisuOtworuBocznego(ByVal oThreadNote As Inventor.HoleThreadNote,
                                                      ByVal oEdge As Inventor.DrawingCurve)
 
         Try

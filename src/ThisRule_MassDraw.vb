@@ -52,6 +52,7 @@ Public Class ThisRule_MassDraw
         ' Apply on the mini toolbar is the only trigger for ExecuteOperation apart from
         ' ExecuteSilent.
         AddHandler miniToolBar.ApplyPressed, AddressOf ExecuteOperation
+        AddHandler miniToolBar.ToolbarClosed, Sub(s, e) RaiseEvent OnMiniToolbarClosed(Me, EventArgs.Empty)
     End Sub
 
     Private Sub MassDrawCleanupAfterDocumentBoundary()

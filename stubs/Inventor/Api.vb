@@ -3248,6 +3248,9 @@ Namespace Inventor
 
     Partial Public Class OrdinateDimensionSet
         Inherits StubObject
+        Public Overridable Function AddMember(ParamArray args As Object()) As Object
+            Return Invoke("AddMember", args)
+        End Function
         Public Overridable Property AlignMembers As Object
             Get
                 Return GetValue("AlignMembers")
@@ -3952,6 +3955,7 @@ Namespace Inventor
     End Enum
 
     Public Enum SelectionFilterEnum
+        kPartEdgeLinearFilter = 10
         kAllEntitiesFilter = 1
         kDrawingDimensionFilter = 2
         kDrawingViewFilter = 3
@@ -4717,6 +4721,9 @@ Namespace Inventor
 
     Partial Public Class View
         Inherits StubObject
+        Public Overridable Function SetCurrentAsFront(ParamArray args As Object()) As Object
+            Return Invoke("SetCurrentAsFront", args)
+        End Function
         Public Overridable Function Fit(ParamArray args As Object()) As Object
             Return Invoke("Fit", args)
         End Function
