@@ -108,6 +108,11 @@ Friend Module RoboRadiusDimensionHelper
     Friend Function WymiarujPromienieRaz(oSheet As Inventor.Sheet, luki As IEnumerable(Of DrawingCurve), Optional maxWymiarow As Integer = 0) As Integer
         Dim wymiarowane As New List(Of Double)
         Dim dodane As Integer = 0
+        ' Łuk, który ma już wymiar (np. zaokrąglenie z WymiarowaniePromieniBaseView), ma już swój promień.
+        Dim juzWymiarowane = KrzyweZWymiarem(oSheet)
+        For Each luk In luki
+            If juzWymiarowane.Contains(luk) Then wymiarowane.Add(PromienNaArkuszu(luk))
+        Next
         For Each luk In luki
             If maxWymiarow > 0 AndAlso dodane >= maxWymiarow Then Exit For
             Dim r As Double = PromienNaArkuszu(luk)
@@ -140,6 +145,20 @@ Friend Module RoboRadiusDimensionHelper
         Catch
             Return False
         End Try
+    End Function
+
+    Private Function KrzyweZWymiarem(oSheet As Inventor.Sheet) As HashSet(Of Object)
+        Dim result As New HashSet(Of Object)
+        Try
+            For Each d In oSheet.DrawingDimensions.GeneralDimensions
+                Try
+                    result.Add(d.Intent.Geometry)
+                Catch
+                End Try
+            Next
+        Catch
+        End Try
+        Return result
     End Function
 
     Friend Function CzyLuk(curve As DrawingCurve) As Boolean

@@ -8,11 +8,21 @@ Imports Inventor
 ''' </summary>
 Public Class DrawingDimsTests
 
+    Public Class FakeRadius
+        Public Property Intent As GeometryIntent
+    End Class
+
     Public Class FakeGeneralDimensions
+        Implements IEnumerable
         Public ReadOnly Radii As New List(Of Object)
+        ''' <summary>Dimensions already on the sheet before a step runs.</summary>
+        Public ReadOnly Existing As New List(Of FakeRadius)
         Public Function AddRadius(textOrigin As Point2d, intent As Object, Optional a As Object = Nothing, Optional b As Object = Nothing, Optional c As Object = Nothing) As Object
             Radii.Add(intent.Geometry)
             Return New DrawingDimension()
+        End Function
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Existing.GetEnumerator()
         End Function
     End Class
 
@@ -162,6 +172,12 @@ Public Class DrawingDimsTests
         RoboRadiusDimensionHelper.WymiarowaniePromieniZewnetrznegoObrysuBezTabeli(app, sheet, v, 0.03)
         Assert.Equal({corner}, dims.GeneralDimensions.Radii.ToArray())
         Assert.DoesNotContain(window, dims.GeneralDimensions.Radii)
+
+        ' A corner the fillet step has dimensioned already gets no second radius.
+        dims.GeneralDimensions.Radii.Clear()
+        dims.GeneralDimensions.Existing.Add(New FakeRadius With {.Intent = New GeometryIntent() With {.Geometry = corner}})
+        RoboRadiusDimensionHelper.WymiarowaniePromieniZewnetrznegoObrysuBezTabeli(app, sheet, v, 0.03)
+        Assert.Empty(dims.GeneralDimensions.Radii)
     End Sub
 
     ' ---------- chamfers ----------

@@ -294,6 +294,34 @@ Public Class DrawingJobsTests
         End Try
     End Sub
 
+    ' TITLE BLOCK FIX's repair branch: the template's default title block TABELKA is swapped in place for the
+    ' expected one (whose definition the drawing holds) instead of sending the drawing to COPY IDW.
+    <Fact>
+    Public Sub TitleBlockFixSwapsTheDefaultTabelkaForTheExpectedTitleBlock()
+        Dim saved = MySettings.Default.TemplateBindingList
+        Try
+            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+            Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
+            asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z210"
+            asm.SaveAs(Path.Combine(_ws, "Z210.iam"), False)
+            Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+            drawing.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                         DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+            Call (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
+            drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TABELKA"}).CopyTo(drawing))
+            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_A"), New Point2d(40, 1))
+
+            Call New ThisRule_ROBOTITLEBLOCK(_app).Start()
+
+            Assert.Equal("TB1", drawing.ActiveSheet.TitleBlock.Name)
+            Assert.Equal({"TB1"}, drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) d.Name))
+            Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "Z210.idw")))
+        Finally
+            MySettings.Default.TemplateBindingList = saved
+        End Try
+    End Sub
+
     ' COPY IDW: the source hole table is read through its CSV export (columns put in Tag, X, Y, Description
     ' order first): Polish decimals in mm become sheet cm, "\A<n>;" is dropped from the description, rows
     ' that do not parse are skipped, and the table's own column order comes back afterwards.
