@@ -45,23 +45,31 @@ Partial Public Class ThisRule_ROBOHOLE
 
     Private Function ExecutePlainThroughHole(def As PartComponentDefinition, pts As ObjectCollection, diameterCm As Double) As HoleFeature
         If def Is Nothing OrElse pts Is Nothing OrElse pts.Count = 0 OrElse diameterCm <= 0.0 Then Return Nothing
-        Return def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, diameterCm, HOLE_DIRECTION)
+        Dim hf As HoleFeature = def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, diameterCm, HOLE_DIRECTION)
+        RegisterJoinPlainThroughHolesFromObjectCollection(hf, pts)
+        Return hf
     End Function
 
     Private Function ExecutePlainThroughHoleWithFit(def As PartComponentDefinition, pts As ObjectCollection, diameterCm As Double, fit As String) As HoleFeature
-        Dim hf = ExecutePlainThroughHole(def, pts, diameterCm)
+        If def Is Nothing OrElse pts Is Nothing OrElse pts.Count = 0 OrElse diameterCm <= 0.0 Then Return Nothing
+        Dim hf As HoleFeature = def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, diameterCm, HOLE_DIRECTION)
         ApplyHoleFit(hf, hf?.HoleDiameter, fit)
+        RegisterJoinFittedThroughHolesFromObjectCollection(hf, pts, fit)
         Return hf
     End Function
 
     Private Function ExecutePlainBlindHole(def As PartComponentDefinition, pts As ObjectCollection, diameterCm As Double, depthMm As Double) As HoleFeature
         If def Is Nothing OrElse pts Is Nothing OrElse pts.Count = 0 OrElse diameterCm <= 0.0 OrElse depthMm <= 0.0 Then Return Nothing
-        Return def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, diameterCm, depthMm / 10.0, HOLE_DIRECTION)
+        Dim hf As HoleFeature = def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, diameterCm, depthMm / 10.0, HOLE_DIRECTION)
+        RegisterJoinPlainBlindHolesFromObjectCollection(hf, pts, depthMm)
+        Return hf
     End Function
 
     Private Function ExecutePlainBlindHoleWithFit(def As PartComponentDefinition, pts As ObjectCollection, diameterCm As Double, depthMm As Double, fit As String) As HoleFeature
-        Dim hf = ExecutePlainBlindHole(def, pts, diameterCm, depthMm)
+        If def Is Nothing OrElse pts Is Nothing OrElse pts.Count = 0 OrElse diameterCm <= 0.0 OrElse depthMm <= 0.0 Then Return Nothing
+        Dim hf As HoleFeature = def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, diameterCm, depthMm / 10.0, HOLE_DIRECTION)
         ApplyHoleFit(hf, hf?.HoleDiameter, fit)
+        RegisterJoinFittedBlindHolesFromObjectCollection(hf, pts, depthMm, fit)
         Return hf
     End Function
 
@@ -69,7 +77,10 @@ Partial Public Class ThisRule_ROBOHOLE
         If def Is Nothing OrElse pts Is Nothing OrElse pts.Count = 0 Then Return Nothing
         Dim tap = CreateTapInfoSafe(def, threadDesignation, True, Nothing)
         If tap Is Nothing Then Return Nothing
-        Return def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, tap, HOLE_DIRECTION)
+        Dim hf As HoleFeature = def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, tap, HOLE_DIRECTION)
+        RegisterJoinTappedThroughHolesFromObjectCollection(hf, pts, threadDesignation)
+        RememberJoinCreatedThreadFeature(hf)
+        Return hf
     End Function
 
     ''' <summary>
@@ -80,7 +91,10 @@ Partial Public Class ThisRule_ROBOHOLE
         If def Is Nothing OrElse pts Is Nothing OrElse pts.Count = 0 OrElse threadDepthMm <= 0.0 Then Return Nothing
         Dim tap = CreateTapInfoSafe(def, threadDesignation, False, FormatLengthMmInvariant(threadDepthMm))
         If tap Is Nothing Then Return Nothing
-        Return def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, tap, (threadDepthMm + JOIN_THREAD_BLIND_EXTRA_DRILL_MM) / 10.0, HOLE_DIRECTION)
+        Dim hf As HoleFeature = def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, tap, (threadDepthMm + JOIN_THREAD_BLIND_EXTRA_DRILL_MM) / 10.0, HOLE_DIRECTION)
+        RegisterJoinTappedBlindHolesFromObjectCollection(hf, pts, threadDepthMm, threadDesignation)
+        RememberJoinCreatedThreadFeature(hf)
+        Return hf
     End Function
 
     ''' <summary>
@@ -94,6 +108,8 @@ Partial Public Class ThisRule_ROBOHOLE
         If tap Is Nothing Then Return Nothing
         Dim hf = def.Features.HoleFeatures.AddCBoreByThroughAllExtent(pts, tap, HOLE_DIRECTION, cboreDiameterMm / 10.0, cboreDepthMm / 10.0)
         ApplyHoleFit(hf, hf?.CBoreDiameter, fit)
+        RegisterJoinFittedTappedThroughHolesFromObjectCollection(hf, pts, threadDesignation, fit)
+        RememberJoinCreatedThreadFeature(hf)
         Return hf
     End Function
 
@@ -106,6 +122,8 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim totalMm = cboreDepthMm + threadDepthMm + JOIN_THREAD_BLIND_EXTRA_DRILL_MM
         Dim hf = def.Features.HoleFeatures.AddCBoreByDistanceExtent(pts, tap, totalMm / 10.0, HOLE_DIRECTION, cboreDiameterMm / 10.0, cboreDepthMm / 10.0)
         ApplyHoleFit(hf, hf?.CBoreDiameter, fit)
+        RegisterJoinFittedTappedBlindHolesFromObjectCollection(hf, pts, threadDesignation, threadDepthMm, fit)
+        RememberJoinCreatedThreadFeature(hf)
         Return hf
     End Function
 
@@ -136,8 +154,20 @@ Partial Public Class ThisRule_ROBOHOLE
                 hf = holes.AddDrilledByThroughAllExtent(pts, clearance, HOLE_DIRECTION)
         End Select
         JoinLog("ExecuteClearanceHole | spec=" & screwSize & " | head=" & head & " | feature=" & SafeGetHoleFeatureName(hf))
+        RegisterJoinClearanceHolesFromObjectCollection(hf, pts, headType, screwSize)
         Return hf
     End Function
+
+    ''' <summary>
+    ''' A threaded hole made while a join runs is remembered for the later rewrite of its side (the
+    ''' thread insert of side A or B, POD ŚRUBĘ FIT side B); each hook checks its own side and kind.
+    ''' </summary>
+    Private Sub RememberJoinCreatedThreadFeature(hf As HoleFeature)
+        If hf Is Nothing OrElse Not HasJoinExecutionContext() Then Exit Sub
+        RememberJoinThreadInsertSideACreatedFeature(hf)
+        RememberJoinThreadInsertSideBCreatedFeature(hf)
+        RememberJoinPodSrubeFitSideBCreatedFeature(hf)
+    End Sub
 
     Private Sub ApplyHoleFit(hf As HoleFeature, diameterParameter As Parameter, fit As String)
         If hf Is Nothing OrElse diameterParameter Is Nothing OrElse String.IsNullOrWhiteSpace(fit) Then Exit Sub

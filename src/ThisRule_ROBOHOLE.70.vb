@@ -6,14 +6,18 @@ Partial Public Class ThisRule_ROBOHOLE
 #Region "JOIN_STAGES_SESSION_AND_CATALOG"
 
     ''' <summary>
-    ''' Fixes the session the later stages work from (the active side's executable holes) on the
+    ''' Fixes the session the later stages work from (the head side's executable holes) on the
     ''' context and returns it; an empty or incomplete session stops the pipeline.
     ''' </summary>
     Private Function ExecuteJoinModeSelectActiveSession(ctx As RoboHoleExecutionContext, ByRef activeList As List(Of SessionHole)) As Boolean
         activeList = Nothing
         If ctx Is Nothing OrElse ctx.Req Is Nothing Then Return False
 
-        Dim side As RoboJoinLogicalSide = ResolveActiveJoinSourceSide(ctx)
+        ' The connection recipe names the side the fasteners are driven from, unless an earlier
+        ' stage (a projection side swap) has fixed the side already.
+        Dim side As RoboJoinLogicalSide = ctx.ActiveJoinSourceSide
+        If side = RoboJoinLogicalSide.Unknown Then side = ResolvePreferredActiveSourceSide(ResolveJoinConnectionKindFromContext(ctx))
+        If side = RoboJoinLogicalSide.Unknown Then side = RoboJoinLogicalSide.SideA
         Dim snapshot As List(Of SessionHole) = BuildExecutableJoinSessionSnapshotForSide(side, False)
         If snapshot Is Nothing OrElse snapshot.Count = 0 Then snapshot = ResolveActiveJoinSourceSession(ctx)
 
@@ -41,6 +45,7 @@ Partial Public Class ThisRule_ROBOHOLE
         End If
 
         JoinLogSep("CATALOG RESOLUTION")
+        ResetJoinCatalogResolutionLastError()
         For Each fr In fastenerRequests
             If fr Is Nothing OrElse Not fr.IsValid() Then Continue For
 
@@ -49,7 +54,7 @@ Partial Public Class ThisRule_ROBOHOLE
             If fr.Kind = RoboJoinFastenerKind.Dowel Then
                 displayName = If(ctx.Req.JoinSelectedDowelBindingDisplayName, "")
                 connectionType = RoboJoinInsertConnectionType.Dowel
-            ElseIf fr.SourceSessionHole IsNot Nothing AndAlso fr.SourceSessionHole.Countersink IsNot Nothing AndAlso
+            ElseIf HasSessionHoleCountersink(fr.SourceSessionHole) AndAlso
                    Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedCountersunkScrewBindingDisplayName) Then
                 displayName = ctx.Req.JoinSelectedCountersunkScrewBindingDisplayName
                 connectionType = RoboJoinInsertConnectionType.ScrewCountersunk
@@ -64,10 +69,11 @@ Partial Public Class ThisRule_ROBOHOLE
 
             If rf Is Nothing Then
                 JoinLog("ExecuteJoinModeCatalogResolution | FAILED | " & fr.DebugName & " | binding=" & displayName)
-                MsgBox("JOIN MODE: nie znaleziono w Content Center elementu dla " & If(fr.Kind = RoboJoinFastenerKind.Dowel, "kołka Ø", "śruby ") &
-                       If(fr.Kind = RoboJoinFastenerKind.Dowel, fr.TargetDiameterMm.ToString("0.###", CultureInfo.InvariantCulture), fr.ThreadDesignation) &
-                       " (binding: " & displayName & ", wymagana długość " & ResolveJoinRequiredLengthMm(fr).ToString("0.###", CultureInfo.InvariantCulture) & " mm).",
-                       MsgBoxStyle.Exclamation, "JOIN MODE")
+                Dim userMessage As String = GetJoinCatalogResolutionLastErrorUserMessage()
+                If userMessage = "" Then
+                    userMessage = "Nie znaleziono bindingu '" & displayName & "' albo jego rodziny w Content Center."
+                End If
+                MsgBox("JOIN MODE: " & userMessage, MsgBoxStyle.Exclamation, "JOIN MODE")
                 Return False
             End If
             resolvedFasteners.Add(rf)
@@ -108,7 +114,10 @@ Partial Public Class ThisRule_ROBOHOLE
         Try : rf.ResolvedFamilyInternalName = If(CStr(fam.InternalName), "") : Catch : End Try
 
         rf.CatalogMatch = ResolveJoinBestCatalogMatch(fam, rf)
-        If rf.CatalogMatch Is Nothing Then Return Nothing
+        If rf.CatalogMatch Is Nothing Then
+            SetJoinCatalogResolutionLastError(BuildJoinCatalogMatchNotFoundUserMessage(rf), "no catalog row | " & rf.DebugName)
+            Return Nothing
+        End If
         rf.CatalogLengthMm = rf.CatalogMatch.LengthMm
         If fr.Length IsNot Nothing Then
             fr.Length.CatalogLengthMm = rf.CatalogLengthMm
@@ -118,6 +127,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim reason As String = ""
         If Not ValidateJoinSelectedCatalogMatchAgainstWindow(rf, reason) Then
             JoinLog("ResolveJoinFastenerRequestAgainstBinding | window rejected | " & reason)
+            SetJoinCatalogResolutionLastError(BuildJoinCatalogMatchNotFoundUserMessage(rf), reason)
             Return Nothing
         End If
         If Not EnsureJoinPurchasedFileForResolvedFastener(rf) Then Return Nothing
@@ -394,6 +404,7 @@ Partial Public Class ThisRule_ROBOHOLE
             End If
             _joinPrzelotFitResolvedPairs.Add(pair)
         Next
+        _joinPrzelotFitLastRequirements = BuildJoinPrzelotFitRequirements(ctx)
         JoinLog("ExecuteJoinPrzelotFitPreResolution | pairs=" & _joinPrzelotFitResolvedPairs.Count.ToString() &
                 " | shoulderMinMm=" & ResolveJoinPrzelotFitRequiredShoulderLengthMm().ToString("0.###", CultureInfo.InvariantCulture))
         Return _joinPrzelotFitResolvedPairs.Count > 0 OrElse GetJoinPrzelotResolvedDowelPairsSnapshot().Count > 0
@@ -410,13 +421,16 @@ Partial Public Class ThisRule_ROBOHOLE
         End If
 
         Dim binding As FastenerBindingRow = ResolveJoinPrzelotSelectedScrewBinding(ctx)
-        Dim shoulderMm As Double = ResolveJoinPrzelotFitRequiredShoulderLengthMm()
         Dim screwSize As String = ResolveJoinPrzelotFitRepresentativeScrewSizeText()
-        Dim screw As RoboJoinResolvedFastener = BuildJoinSelectedResolvedByPrimary(binding, screwSize, shoulderMm, RoboJoinInsertConnectionType.ScrewSocket,
-                                                                                     "JOIN_PRZELOTFIT_SCREW_RESOLVED_SELECTED_ROW", "PRZELOT FIT SCREW RESOLUTION")
+        Dim chosen As RoboJoinPrzelotFitScrewCandidate = SelectJoinPrzelotFitScrewCandidate(binding, screwSize, _joinPrzelotFitLastRequirements)
+        Dim screw As RoboJoinResolvedFastener = Nothing
+        If chosen IsNot Nothing Then
+            screw = BuildJoinSelectedResolvedByPrimary(binding, screwSize, chosen.Match.LengthMm, RoboJoinInsertConnectionType.ScrewSocket,
+                                                       "JOIN_PRZELOTFIT_SCREW_RESOLVED_SELECTED_ROW", "PRZELOT FIT SCREW RESOLUTION")
+        End If
         If screw Is Nothing Then
-            MsgBox("PRZELOT FIT: nie znaleziono śruby pasowanej " & screwSize & " o części pasowanej >= " &
-                   shoulderMm.ToString("0.###", CultureInfo.InvariantCulture) & " mm.", MsgBoxStyle.Exclamation, "PRZELOT FIT")
+            MsgBox("PRZELOT FIT: nie znaleziono śruby pasowanej " & screwSize & " spełniającej wymagania połączenia (część pasowana >= " &
+                   ResolveJoinPrzelotFitRequiredShoulderLengthMm().ToString("0.###", CultureInfo.InvariantCulture) & " mm).", MsgBoxStyle.Exclamation, "PRZELOT FIT")
             Return False
         End If
         Dim nut As RoboJoinResolvedFastener = BuildJoinPrzelotFitSelectedResolvedNut(ctx)
@@ -455,6 +469,75 @@ Partial Public Class ThisRule_ROBOHOLE
             Return False
         End If
         Return ExecuteJoinPrzelotInsertPlansLocal(ctx, plans)
+    End Function
+
+    ''' <summary>
+    ''' What the fitted screw of PRZELOT FIT must meet: the nut (KOH) and washers (SD) of the chosen
+    ''' members plus the protrusion on the thread; the span as the fitted minimum of a floating pin,
+    ''' or the clamp window below the span (policy offsets) when mounting is on.
+    ''' </summary>
+    Private Function BuildJoinPrzelotFitRequirements(ctx As RoboHoleExecutionContext) As JoinPrzelotFitGlobalRequirements
+        Dim req As New JoinPrzelotFitGlobalRequirements() With {
+            .MountingEnabled = ctx.Req.FitMounting,
+            .Semantics = If(ctx.Req.FitMounting, RoboJoinPrzelotFitSemantics.ClampMounting, RoboJoinPrzelotFitSemantics.FloatingPin),
+            .ProtrusionMm = RoboHoleLimitPolicy.PrzelotMainScrewProtrusionMm,
+            .MinimumVirtualSpacerMm = If(ctx.Req.FitMounting, 0.0, RoboHoleLimitPolicy.PrzelotFitMinVirtualSpacerMm)}
+
+        Dim nut As RoboJoinResolvedFastener = BuildJoinPrzelotFitSelectedResolvedNut(ctx)
+        If nut IsNot Nothing AndAlso EnsureJoinPrzelotResolvedNutKoh(nut) Then req.NutKohMm = nut.AxialStackMm
+        If Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedHeadWasherBindingDisplayName) Then
+            Dim w = BuildJoinPrzelotSelectedResolvedHeadWasher(ctx)
+            If w IsNot Nothing AndAlso EnsureJoinPrzelotResolvedWasherStack(w, "HEAD") Then req.HeadWasherStackMm = w.AxialStackMm
+        End If
+        If Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedNutWasherBindingDisplayName) Then
+            Dim w = BuildJoinPrzelotSelectedResolvedNutWasher(ctx)
+            If w IsNot Nothing AndAlso EnsureJoinPrzelotResolvedWasherStack(w, "NUT") Then req.NutWasherStackMm = w.AxialStackMm
+        End If
+
+        For Each pair In _joinPrzelotFitResolvedPairs
+            Dim spanMm As Double = If(pair.OuterFaceSpanMm > 0.0, pair.OuterFaceSpanMm, pair.SpanMm)
+            Dim pr As New JoinPrzelotFitPairRequirements() With {
+                .GuidedStackMm = spanMm,
+                .RequiredThreadMinMm = req.NutWasherStackMm + req.NutKohMm + req.ProtrusionMm,
+                .FloatingRequiredFittedMinMm = spanMm,
+                .ClampAllowedFittedMinMm = spanMm - RoboHoleLimitPolicy.PrzelotFitClampWindowMinOffsetMm,
+                .ClampAllowedFittedMaxMm = spanMm - RoboHoleLimitPolicy.PrzelotFitClampWindowMaxOffsetMm}
+            pr.RequiredTotalMinMm = req.HeadWasherStackMm + spanMm + pr.RequiredThreadMinMm
+            req.PairRequirements.Add(pr)
+        Next
+        If req.PairRequirements.Count > 0 Then
+            ' One screw serves every pair: the strictest minimum and the narrowest clamp window.
+            req.RequiredTotalMinMm = req.PairRequirements.Max(Function(x) x.RequiredTotalMinMm)
+            req.RequiredThreadMinMm = req.PairRequirements.Max(Function(x) x.RequiredThreadMinMm)
+            req.FloatingRequiredFittedMinMm = req.PairRequirements.Max(Function(x) x.FloatingRequiredFittedMinMm)
+            req.ClampAllowedFittedMinMm = req.PairRequirements.Max(Function(x) x.ClampAllowedFittedMinMm)
+            req.ClampAllowedFittedMaxMm = req.PairRequirements.Min(Function(x) x.ClampAllowedFittedMaxMm)
+        End If
+        Return req
+    End Function
+
+    ''' <summary>
+    ''' The shortest shoulder screw of the size in the binding's family that meets the requirements.
+    ''' </summary>
+    Private Function SelectJoinPrzelotFitScrewCandidate(binding As FastenerBindingRow, screwSize As String,
+                                                        requirements As JoinPrzelotFitGlobalRequirements) As RoboJoinPrzelotFitScrewCandidate
+        If binding Is Nothing OrElse requirements Is Nothing Then Return Nothing
+        Dim snap As FastenerFamilySnapshotDto = FindJoinFamilySnapshotForBinding(binding)
+        If Not IsJoinFamilySnapshotUsable(snap) Then Return Nothing
+        Dim primaryNorm As String = NormalizeJoinCatalogPrimaryRawForBinding(binding, screwSize)
+        Dim passed As New List(Of RoboJoinPrzelotFitScrewCandidate)()
+        For Each rowDto In snap.Rows
+            Dim m As RoboJoinCatalogMatch = BuildJoinCatalogMatchFromSnapshotRowForBinding(rowDto, binding)
+            If m Is Nothing OrElse Not String.Equals(If(m.PrimaryNormalized, ""), primaryNorm, StringComparison.OrdinalIgnoreCase) Then Continue For
+            Dim cand As RoboJoinPrzelotFitScrewCandidate = Nothing
+            If Not TryBuildJoinPrzelotFitScrewCandidate(snap, rowDto, binding, m, cand) Then Continue For
+            Dim reason As String = ""
+            Dim ok As Boolean = EvaluateJoinPrzelotFitScrewCandidate(requirements, cand, reason)
+            JoinLog("PRZELOT FIT CANDIDATE | row=" & m.RowIndex.ToString() & " | fitted=" & cand.FittedLengthMm.ToString("0.###", CultureInfo.InvariantCulture) &
+                    " | thread=" & cand.ThreadLengthMm.ToString("0.###", CultureInfo.InvariantCulture) & " | " & reason)
+            If ok Then passed.Add(cand)
+        Next
+        Return passed.OrderBy(Function(x) x.FittedLengthMm).ThenBy(Function(x) x.TotalLengthMm).ThenBy(Function(x) x.Match.RowIndex).FirstOrDefault()
     End Function
 
 #End Region

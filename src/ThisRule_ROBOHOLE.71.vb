@@ -31,7 +31,7 @@ Partial Public Class ThisRule_ROBOHOLE
 
             Select Case req.ActiveMode
                 Case RoboHoleMode.Otwor, RoboHoleMode.Fasolka
-                    If req.UseProjectionInsertFasteners AndAlso req.ActiveMode = RoboHoleMode.Otwor Then
+                    If IsProjectionInsertPrzelotLikeRequest(req) Then
                         If Not CollectProjectionInsertPrzelotLikeInputs(req) Then Exit Try
                     ElseIf Not CollectSourceInputs(req) Then
                         Exit Try
@@ -103,8 +103,8 @@ Partial Public Class ThisRule_ROBOHOLE
             .DowelFit = wz.DowelFit,
             .PrimaryFitName = wz.PrimaryFitName,
             .CounterboreFitName = wz.CounterboreFitName,
-            .TapDepthMm = CDbl(uom.GetValueFromExpression(prm.TapDepthExpr, UnitsTypeEnum.kMillimeterLengthUnits)),
-            .DowelDepthMm = CDbl(uom.GetValueFromExpression(prm.DowelDepthExpr, UnitsTypeEnum.kMillimeterLengthUnits)),
+            .TapDepthMm = ParseDepthExprToMm(prm.TapDepthExpr, uom, "TapDepth"),
+            .DowelDepthMm = ParseDepthExprToMm(prm.DowelDepthExpr, uom, "DowelDepth"),
             .SelectedPattern = tb.SelectedPattern,
             .PatternAutoPitch = tb.WzAutoPitch,
             .FitMounting = tb.WzFitMounting,
@@ -143,6 +143,7 @@ Partial Public Class ThisRule_ROBOHOLE
                                   req.BuildKey, req.KeyDirectionSign)
 
             If ctx.ActiveMode = RoboHoleMode.Fasolka AndAlso req.UseSlotInsertFasteners Then
+                If Not CaptureSlotInsertHostSeeds(ctx, resolver) Then Return False
                 If Not ExecuteSlotInsertPlanningPreview(ctx, resolver) Then Return False
                 If Not ExecuteSlotInsertResolutionPreview(ctx) Then Return False
                 If Not ExecuteSlotInsertExecution(ctx) Then Return False
@@ -176,6 +177,8 @@ Partial Public Class ThisRule_ROBOHOLE
     ''' holes and fasteners of the chosen connection.
     ''' </summary>
     Private Function ExecuteProjectionInsertMode(ctx As RoboHoleExecutionContext) As Boolean
+        ' The holes made by the run are captured into the join session like a join's.
+        _projectionInsertJoinCaptureActive = True
         Try
             Select Case ctx.Req.ConnectionKind
                 Case RoboJoinConnectionKind.GwintFit
@@ -190,6 +193,7 @@ Partial Public Class ThisRule_ROBOHOLE
                     Return False
             End Select
         Finally
+            _projectionInsertJoinCaptureActive = False
             CleanupAfterSourceDrivenMode(ctx)
         End Try
     End Function
@@ -467,19 +471,28 @@ Partial Public Class ThisRule_ROBOHOLE
                     Next
                     ExecuteManualAutoInsertPlans(ctx, items)
                 Case Else
+                    Dim resolver As HoleMapResolver = HoleMapResolver.LoadFromEmbeddedCsv("hole_diameter_mapping.csv", 0.001)
                     Dim idx As Integer = 0
                     For Each m In session.Mounts
                         idx += 1
-                        Dim item As New RoboManualResolvedMount() With {.Mount = m, .EdgeDiameterMm = m.DiameterMm, .Role = m.DetectedRole,
-                                                                        .SpecText = m.DetectedPrimarySizeText, .BindingDisplayName = req.ManualInsertBindingDisplayName,
-                                                                        .RequiredLengthMm = GetManualMountRequiredLengthMm(m)}
-                        Dim plan As RoboJoinInsertPlan
+                        ' The picked edge is that of the hole or of the fastener already there; its
+                        ' diameter gives the thread the washer, nut or insert is chosen for.
+                        Dim spec As String = "", nominalMm As Double = 0.0, holeType As String = "", fromRange As Boolean = False
+                        If Not TryResolveManualNominalFromHardwareEdge(m.DiameterMm, resolver, spec, nominalMm, holeType, fromRange) Then
+                            AddManualInsertUserMessage("[" & idx.ToString() & "] Nie rozpoznano rozmiaru dla krawędzi Ø" & m.DiameterMm.ToString("0.###", CultureInfo.InvariantCulture) & " mm.")
+                            Continue For
+                        End If
+                        Dim role As RoboManualFastenerRole = RoboManualFastenerRole.Unknown
                         Select Case session.Mode
-                            Case RoboManualInsertMode.Washers : plan = BuildManualWasherInsertPlan(ctx, item, idx)
-                            Case RoboManualInsertMode.Nuts : plan = BuildManualNutInsertPlan(ctx, item, idx)
-                            Case RoboManualInsertMode.ThreadInserts : plan = BuildManualThreadInsertPlan(ctx, item, idx)
-                            Case Else : plan = BuildManualDirectInsertPlan(ctx, item, idx)
+                            Case RoboManualInsertMode.Washers : role = RoboManualFastenerRole.Washer
+                            Case RoboManualInsertMode.Nuts : role = RoboManualFastenerRole.Nut
+                            Case RoboManualInsertMode.ThreadInserts : role = RoboManualFastenerRole.ThreadInsert
                         End Select
+                        Dim item As New RoboManualResolvedMount() With {.Mount = m, .EdgeDiameterMm = m.DiameterMm, .Role = role,
+                                                                        .SpecText = spec, .NominalDiameterMm = nominalMm, .HoleType = holeType,
+                                                                        .ResolvedFromRange = fromRange, .BindingDisplayName = req.ManualInsertBindingDisplayName,
+                                                                        .RequiredLengthMm = GetManualMountRequiredLengthMm(m)}
+                        Dim plan As RoboJoinInsertPlan = BuildManualDirectInsertPlan(ctx, item, idx)
                         If plan Is Nothing Then
                             AddManualInsertUserMessage("[" & idx.ToString() & "] Nie udało się przygotować planu wstawienia.")
                         ElseIf Not ExecuteSingleJoinInsertPlan(ctx, plan) Then
