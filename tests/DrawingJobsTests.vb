@@ -90,7 +90,7 @@ Public Class DrawingJobsTests
 
     ' CENTERLINE: the document's automated-centreline settings get the fixed rule set (holes, cylinders,
     ' revolutions, circular patterns, both axis projections; no fillets, bends, sketches) and every view
-    ' on every sheet receives them; a view that refuses them does not stop the others.
+    ' on every sheet receives them; a view that refuses them does not stop the others; the drawing is saved.
     <Fact>
     Public Sub CenterlineAppliesTheFixedRulesToEveryView()
         Dim drawing = PartWithDrawing("P300", "WIDOK1", "WIDOK LEWY", "WIDOK ISO")
@@ -108,8 +108,9 @@ Public Class DrawingJobsTests
                 End Function))
         Next
         _app.SilentOperation = False
+        drawing.Dirty = True
 
-        Call New ThisRule_ROBOCENTERLINE(_app).ApplyToDocument(drawing)
+        Call New ThisRule_ROBOCENTERLINE(_app).Start()
 
         Assert.Equal({"WIDOK1", "WIDOK ISO"}, applied)
         Assert.True(CBool(settings.ApplyToHoles))
@@ -121,10 +122,12 @@ Public Class DrawingJobsTests
         Assert.False(CBool(settings.ApplyToSketches))
         Assert.True(CBool(settings.ProjectionNormalAxis))
         Assert.False(_app.SilentOperation)
+        Assert.False(drawing.Dirty)
     End Sub
 
     ' PLANE ON/OFF: on a part, showing turns the work planes on while axes, points and sketches are only
-    ' ever hidden; hiding turns the planes off again.
+    ' ever hidden; hiding turns the planes off again. Reached from an assembly, a part's work surfaces are
+    ' hidden even when showing.
     <Fact>
     Public Sub PlaneOnOffShowsPlanesButOnlyHidesAxesAndSketches()
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
@@ -132,7 +135,9 @@ Public Class DrawingJobsTests
         def.WorkAxes(1).Visible = True
         Dim sketch As New WorkPlane With {.Name = "Szkic1", .Visible = True}
         def.SetValue("Sketches", New List(Of Object) From {sketch})
-        For Each n In {"UserCoordinateSystems", "WorkSurfaces", "Sketches3D"}
+        Dim surface As New WorkPlane With {.Name = "Powierzchnia1", .Visible = True}
+        def.SetValue("WorkSurfaces", New List(Of Object) From {surface})
+        For Each n In {"UserCoordinateSystems", "Sketches3D"}
             def.SetValue(n, New List(Of Object))
         Next
 
@@ -145,6 +150,19 @@ Public Class DrawingJobsTests
         Call New ThisRule_PLANE_ON_OFF(_app, False, True).StartForDocument(part)
 
         Assert.All(def.WorkPlanes.Cast(Of WorkPlane)(), Sub(p) Assert.False(p.Visible))
+        Assert.False(surface.Visible)
+
+        surface.Visible = True
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        asm.ComponentDefinition.Occurrences.AddByComponentDefinition(def, New Matrix())
+        For Each n In {"Sketches", "UserCoordinateSystems"}
+            asm.ComponentDefinition.SetValue(n, New List(Of Object))
+        Next
+
+        Call New ThisRule_PLANE_ON_OFF(_app, True, True).StartForDocument(asm, includeReferences:=True)
+
+        Assert.All(def.WorkPlanes.Cast(Of WorkPlane)(), Sub(p) Assert.True(p.Visible))
+        Assert.False(surface.Visible)
     End Sub
 
     ' OPEN / CLOSE / NEUTRAL: constraints named OTW or ZAM are switched by the mode (Start itself passes
