@@ -312,18 +312,7 @@ Public Class ThisRule_MassDraw
 
                 Dim missingIdw As New List(Of String)
                 Dim existingOfferIdw As New List(Of String)
-                For Each fullPartPath In analyzer.NormalPartsDocuments
-                    ' The drawing name is the part file name without its extension plus ".idw",
-                    ' for example Bracket.ipt becomes Bracket.idw. Two parts with the same base
-                    ' name in different folders map to the same drawing.
-                    Dim drawingPath = System.IO.Path.GetFileNameWithoutExtension(fullPartPath) & ".idw"
-                    Dim fullDrawingPath = System.IO.Path.Combine(drawingsPath, drawingPath)
-                    If Not System.IO.File.Exists(fullDrawingPath) Then
-                        missingIdw.Add(drawingPath)
-                    Else
-                        existingOfferIdw.Add(drawingPath)
-                    End If
-                Next
+                PodzielRysunkiCzesci(analyzer.NormalPartsDocuments, drawingsPath, missingIdw, existingOfferIdw)
 
                 ' The spinner may not have started during the BOM stage, so it is started here to
                 ' make sure it runs before the progress updates.
@@ -646,6 +635,25 @@ Public Class ThisRule_MassDraw
     ''' Rebuild and update the assembly so the BOM reflects the current model. A failure comes back
     ''' as (False, message) and is never thrown.
     ''' </summary>
+    ''' <summary>
+    ''' Rysunki części z analizy: brakujące w folderze rysunków (missingIdw) i już istniejące
+    ''' (existingOfferIdw), po nazwie pliku rysunku.
+    ''' </summary>
+    Friend Shared Sub PodzielRysunkiCzesci(normalParts As IEnumerable(Of String), drawingsPath As String, missingIdw As List(Of String), existingOfferIdw As List(Of String))
+        For Each fullPartPath In normalParts
+            ' The drawing name is the part file name without its extension plus ".idw",
+            ' for example Bracket.ipt becomes Bracket.idw. Two parts with the same base
+            ' name in different folders map to the same drawing.
+            Dim drawingPath = System.IO.Path.GetFileNameWithoutExtension(fullPartPath) & ".idw"
+            Dim fullDrawingPath = System.IO.Path.Combine(drawingsPath, drawingPath)
+            If Not System.IO.File.Exists(fullDrawingPath) Then
+                missingIdw.Add(drawingPath)
+            Else
+                existingOfferIdw.Add(drawingPath)
+            End If
+        Next
+    End Sub
+
     Private Function RebuildAssemblyBeforeBom(ByVal oAsm As AssemblyDocument) As (Rebuilded As Boolean, Message As String)
         If oAsm Is Nothing Then
             Return (False, "Brak aktywnego złożenia do przebudowy.")

@@ -937,9 +937,6 @@ Namespace Inventor
                 SetValue("Adaptive", value)
             End Set
         End Property
-        Public Overridable Function CreateGeometryProxy(ParamArray args As Object()) As Object
-            Return Invoke("CreateGeometryProxy", args)
-        End Function
         Public Overridable Property OccurrencePath As Object
             Get
                 Return GetValue("OccurrencePath")
