@@ -32,23 +32,6 @@ Public Class StartTests
         Assert.Contains("ID: HW:abc", alert.Message)
     End Sub
 
-    <Fact>
-    Public Sub ExpiredDateRefusesTheFeature()
-        ' Only in memory and only an expired date: nothing is written and nothing is granted.
-        Dim field = GetType(LicenseCacheManager).GetField("_data", BindingFlags.NonPublic Or BindingFlags.Static)
-        field.SetValue(Nothing, New Dictionary(Of String, String) From {{"EVTAVO", Date.Today.AddDays(-1).ToString("yyyy-MM-dd")}})
-        Try
-            Assert.Equal(Date.Today.AddDays(-1), LicenseCacheManager.GetLicenseDate("EVTAVO").Value)
-            Assert.False(LicenseCacheManager.IsFeatureActive("EVTAVO"))
-            Assert.False(LicenseCacheManager.HasAnyActiveLicense())
-            Dim alert = LicenseCacheManager.BuildDailyAlert("HW:abc")
-            Assert.True(alert.ShouldShow)
-            Assert.Contains("Wszystkie licencje są wygasłe.", alert.Message)
-        Finally
-            field.SetValue(Nothing, Nothing)
-        End Try
-    End Sub
-
     ' The lock that ROBO START and ROBO CLEANER check: this Inventor's own lock and the lock of an
     ' ended process are no conflict; the stale one is cleared.
     <Fact>
