@@ -4,6 +4,7 @@ Imports EVTAVO.My
 Imports Inventor
 
 ' Pieces many jobs share (part "common"): folder names, ROBO SAVE, template bindings, the assembly tree.
+<Collection(RunsLast.Name)>
 Public Class CommonTests
     Implements IDisposable
 
@@ -78,6 +79,31 @@ Public Class CommonTests
         Assert.Equal("hartowanie", userProps("OBROBKA").Value)
         Assert.Equal("50 - 55", userProps("TWARDOSC").Value)
         Assert.False(File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "P-200.idw")))
+    End Sub
+
+    ' With BOM.xls in the workspace a part drawing takes its SZTUKI from the row of its part number (and
+    ' the derived counts), passes the BOM check and is saved under its part number.
+    <Fact>
+    Public Sub PartDrawingTakesSztukiFromBomFileAndIsSaved()
+        Dim part = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-300.ipt")
+        CType(part.ComponentDefinition, PartComponentDefinition).Material = New MaterialAsset() With {.Name = "S235"}
+        File.WriteAllText(Path.Combine(_ws, "BOM.xls"), "Pozycja" & vbTab & "Numer części" & vbTab & "ILOŚĆ" & vbLf &
+                          "1" & vbTab & "P-299" & vbTab & "5" & vbLf & "2" & vbTab & "P-300" & vbTab & "3" & vbLf)
+        _app.ActiveDocument = part
+        Dim check = RoboSaveManager.CheckBomOnly(_app, Config())
+        Assert.True(check.IsValid)
+        Assert.False(check.BrakBom Or check.BrakWBom)
+
+        Dim drawing = DrawingOf(part)
+        Dim result = RoboSaveManager.ExecuteSave(_app, Config())
+
+        Assert.True(result.IsValid)
+        Assert.False(result.BrakBom Or result.BrakWBom Or result.BladZapisu)
+        Dim saved As Document = New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P-300.idw"))
+        Dim userProps = saved.PropertySets("Inventor User Defined Properties")
+        Assert.Equal("3", CStr(userProps("SZTUKI").Value))
+        Assert.Equal("6", CStr(userProps("SZTUKI_PC").Value))
+        Assert.Equal("27", CStr(userProps("SZTUKI_PG").Value))
     End Sub
 
     ' A save already running (or a blocked guard) refuses another one, which then writes nothing.
