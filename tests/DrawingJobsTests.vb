@@ -384,6 +384,69 @@ Public Class DrawingJobsTests
         Assert.Equal(original, order)
     End Sub
 
+    ' A drawing of a part on a sheet of the given size, its view WIDOK1 at (25, 20); material library STAL.
+    Private Function PartDrawingOnSheet(size As DrawingSheetSizeEnum) As DrawingDocument
+        _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+        MySettings.Default.TemplateBindingList = "STAL;;Standard.idw;;;;;LIB"
+        Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        drawing.ActiveSheet.Size = size
+        drawing.ActiveSheet.DrawingViews.AddBaseView(part, New Point2d(25, 20), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                     DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = "WIDOK1"
+        Return drawing
+    End Function
+
+    ' SHEET UP: A3 becomes A2 (name and FORMAT property follow); views keep their place against the frame
+    ' centre and hole tables against the frame's top-left corner; at A0 nothing changes.
+    <Fact>
+    Public Sub SheetUpEnlargesTheSheetAndKeepsTheContentInPlace()
+        Dim saved = MySettings.Default.TemplateBindingList
+        Try
+            Dim drawing = PartDrawingOnSheet(DrawingSheetSizeEnum.kA3DrawingSheetSize)
+            Dim table As New HoleTable With {.Position = New Point2d(5, 25)}
+            drawing.ActiveSheet.HoleTables.AddItem(table)
+            Dim rule As New ThisRule_SheetUp(_app, Nothing)
+
+            Assert.True(rule.ZwiekszArkuszAutomatycznie(drawing))
+
+            Dim sheet = drawing.ActiveSheet
+            Assert.Equal(DrawingSheetSizeEnum.kA2DrawingSheetSize, sheet.Size)
+            Assert.Equal("A2 POZIOMO", sheet.Name)
+            Assert.Equal("A2 POZIOMO", drawing.PropertySets("Inventor User Defined Properties")("FORMAT").Value)
+            Dim view = sheet.DrawingViews("WIDOK1")
+            Assert.Equal(29.7 + 4, view.Position.X, 6)
+            Assert.Equal(21 + 5.15, view.Position.Y, 6)
+            Assert.Equal(5, CDbl(table.Position.X), 6)
+            Assert.Equal(41 - 3.7, CDbl(table.Position.Y), 6)
+
+            sheet.Size = DrawingSheetSizeEnum.kA0DrawingSheetSize
+            Assert.False(rule.ZwiekszArkuszAutomatycznie(drawing))
+            Assert.Equal(DrawingSheetSizeEnum.kA0DrawingSheetSize, sheet.Size)
+        Finally
+            MySettings.Default.TemplateBindingList = saved
+        End Try
+    End Sub
+
+    ' SHEET DOWN: A2 becomes A3 and the view keeps its offset from the frame centre.
+    <Fact>
+    Public Sub SheetDownShrinksTheSheetAndKeepsTheViewsAroundTheCentre()
+        Dim saved = MySettings.Default.TemplateBindingList
+        Try
+            Dim drawing = PartDrawingOnSheet(DrawingSheetSizeEnum.kA2DrawingSheetSize)
+
+            Call New ThisRule_SheetDown(_app, Nothing).Main()
+
+            Dim sheet = drawing.ActiveSheet
+            Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, sheet.Size)
+            Assert.Equal("A3 POZIOMO", sheet.Name)
+            Dim view = sheet.DrawingViews("WIDOK1")
+            Assert.Equal(21 - 4.7, view.Position.X, 6)
+            Assert.Equal(14.85 - 1, view.Position.Y, 6)
+        Finally
+            MySettings.Default.TemplateBindingList = saved
+        End Try
+    End Sub
+
     ' DIM EDIT: a template made in the "new template" dialog is kept in DimFullTextList with its
     ' text and tolerance, and read back for the manager's list; a ';' in the text survives.
     <Fact>
