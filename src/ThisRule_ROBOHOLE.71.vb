@@ -174,13 +174,23 @@ Partial Public Class ThisRule_ROBOHOLE
 
     ''' <summary>
     ''' OTWORY RZUTY with fasteners: the existing holes become side B and the new side A gets the
-    ''' holes and fasteners of the chosen connection.
+    ''' holes and fasteners of the chosen connection (GWINT: the projected threads are side B).
     ''' </summary>
     Private Function ExecuteProjectionInsertMode(ctx As RoboHoleExecutionContext) As Boolean
         ' The holes made by the run are captured into the join session like a join's.
         _projectionInsertJoinCaptureActive = True
         Try
             Select Case ctx.Req.ConnectionKind
+                Case RoboJoinConnectionKind.Gwint
+                    ' GWINT: the projected threads in the target are side B, and the thread inserts
+                    ' (when ticked) go into them through the bridge.
+                    BeginJoinExecutionContext(ctx.Req, RoboJoinLogicalSide.SideB)
+                    Try
+                        If Not ExecuteProjectionMode(ctx) Then Return False
+                    Finally
+                        EndJoinExecutionContext()
+                    End Try
+                    Return ExecuteProjectionInsertGwintThreadInsertBridge(ctx)
                 Case RoboJoinConnectionKind.GwintFit
                     Return ExecuteProjectionInsertGwintFitMode(ctx)
                 Case RoboJoinConnectionKind.Przelot
