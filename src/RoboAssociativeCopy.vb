@@ -38,14 +38,7 @@ Public Class RoboAssociativeCopy
         Try
             For Each group In RoboNonAssociativeCopy.GroupFacesByBody(sourceFaces)
                 Try
-                    Dim features As NonParametricBaseFeatures = targetDef.Features.NonParametricBaseFeatures
-                    Dim definition As NonParametricBaseFeatureDefinition = features.CreateDefinition()
-                    Dim entities As ObjectCollection = _app.TransientObjects.CreateObjectCollection()
-                    entities.Add(group.Key)
-                    definition.BRepEntities = entities
-                    definition.OutputType = BaseFeatureOutputTypeEnum.kSurfaceType
-                    definition.IsAssociative = True
-                    Dim feature As NonParametricBaseFeature = features.AddByDefinition(definition)
+                    Dim feature = RoboNonAssociativeCopy.AddBaseFeature(_app, targetDef, group.Key, isAssociative:=True)
                     index += 1
                     Dim name = namePrefix & index.ToString(Globalization.CultureInfo.InvariantCulture)
                     Dim copiedBody As SurfaceBody = feature.SurfaceBodies(1)

@@ -39,7 +39,7 @@ Public Class RoboNonAssociativeCopy
             Try
                 Dim copy As SurfaceBody = _app.TransientBRep.Copy(group.Key)
                 _app.TransientBRep.Transform(copy, toTarget)
-                Dim feature = AddBaseFeature(targetDef, copy)
+                Dim feature = AddBaseFeature(_app, targetDef, copy)
                 index += 1
                 Dim name = namePrefix & index.ToString(Globalization.CultureInfo.InvariantCulture)
                 Dim copiedBody As SurfaceBody = feature.SurfaceBodies(1)
@@ -74,13 +74,19 @@ Public Class RoboNonAssociativeCopy
         Return groups
     End Function
 
-    Private Function AddBaseFeature(targetDef As PartComponentDefinition, body As Object) As NonParametricBaseFeature
+    ''' <summary>
+    ''' A surface base feature of the body in the target part; an associative one follows its
+    ''' source body (RoboAssociativeCopy).
+    ''' </summary>
+    Friend Shared Function AddBaseFeature(app As Inventor.Application, targetDef As PartComponentDefinition, body As Object,
+                                          Optional isAssociative As Boolean = False) As NonParametricBaseFeature
         Dim features As NonParametricBaseFeatures = targetDef.Features.NonParametricBaseFeatures
         Dim definition As NonParametricBaseFeatureDefinition = features.CreateDefinition()
-        Dim entities As ObjectCollection = _app.TransientObjects.CreateObjectCollection()
+        Dim entities As ObjectCollection = app.TransientObjects.CreateObjectCollection()
         entities.Add(body)
         definition.BRepEntities = entities
         definition.OutputType = BaseFeatureOutputTypeEnum.kSurfaceType
+        If isAssociative Then definition.IsAssociative = True
         Return features.AddByDefinition(definition)
     End Function
 
