@@ -93,4 +93,29 @@ Public Class HoleRuleTests
         Assert.Empty(holes.Made)
     End Sub
 
+    ' OTWORY NOWE, METODA SZKICU: the pattern class ExecutePatternMode starts, on this rule.
+    <Fact>
+    Public Sub SketchPattern_TapsTheScrewPointsAndDrillsFittedDowelHoles()
+        Dim holes As New RecordingHoleFeatures()
+        Dim part As New PartDocument()
+        part.ComponentDefinition.SetValue("Features", New PartFeaturesStandIn() With {.HoleFeatures = holes})
+        Dim app As New Inventor.Application()
+        Dim rule As New ThisRule_ROBOHOLE(app, Nothing)
+        Dim wz As New WzSettings() With {.FastenerFamily = "GWINT", .ScrewSize = "M8", .DowelSize = "Ø6 H7", .Through = False}
+        Dim prm As New RoboHolePatternParams() With {.TapDepthExpr = "12 mm", .DowelDepthExpr = "15 mm", .UseDowels = True}
+
+        Dim made = New RoboHolePattern_FromSketch(app, rule).Execute(part.ComponentDefinition, New FaceProxy(), wz, prm,
+            New List(Of SketchPoint) From {New SketchPoint(), New SketchPoint()}, New List(Of SketchPoint) From {New SketchPoint()})
+
+        Assert.True(made)
+        Assert.Equal(2, holes.Made.Count)
+        Dim tap = DirectCast(holes.Made(0)(2), HoleTapInfo)
+        Assert.Equal("M8x1.25", CStr(tap.GetValue("ThreadDesignation")))
+        Assert.Equal(2, DirectCast(holes.Made(0)(1), ObjectCollection).Count)
+        ' The dowel hole: Ø6 (0.6 cm), 15 mm deep.
+        Assert.Equal("DISTANCE", holes.Made(1)(0))
+        Assert.Equal(0.6, CDbl(holes.Made(1)(2)), 6)
+        Assert.Equal(1.5, CDbl(holes.Made(1)(3)), 6)
+    End Sub
+
 End Class
