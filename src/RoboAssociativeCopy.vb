@@ -41,12 +41,7 @@ Public Class RoboAssociativeCopy
                     Dim feature = RoboNonAssociativeCopy.AddBaseFeature(_app, targetDef, group.Key, isAssociative:=True)
                     index += 1
                     Dim name = namePrefix & index.ToString(Globalization.CultureInfo.InvariantCulture)
-                    Dim copiedBody As SurfaceBody = feature.SurfaceBodies(1)
-                    copiedBody.Name = name
-                    copiedBody.Visible = showCopies
-                    result(name) = group.Value
-                    If bodiesByName IsNot Nothing Then bodiesByName(name) = copiedBody
-                    If featuresByBodyName IsNot Nothing Then featuresByBodyName(name) = feature
+                    RoboNonAssociativeCopy.RegisterCopy(feature, name, showCopies, group.Value, result, bodiesByName, featuresByBodyName)
                     Log("COPY | body=" & name & " | faces=" & group.Value.Count.ToString())
                 Catch ex As Exception
                     Log("COPY ERROR | " & ex.Message)

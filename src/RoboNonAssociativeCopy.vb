@@ -42,12 +42,7 @@ Public Class RoboNonAssociativeCopy
                 Dim feature = AddBaseFeature(_app, targetDef, copy)
                 index += 1
                 Dim name = namePrefix & index.ToString(Globalization.CultureInfo.InvariantCulture)
-                Dim copiedBody As SurfaceBody = feature.SurfaceBodies(1)
-                copiedBody.Name = name
-                copiedBody.Visible = False
-                result(name) = group.Value
-                If bodiesByName IsNot Nothing Then bodiesByName(name) = copiedBody
-                If featuresByBodyName IsNot Nothing Then featuresByBodyName(name) = feature
+                RegisterCopy(feature, name, False, group.Value, result, bodiesByName, featuresByBodyName)
                 Log("COPY | body=" & name & " | faces=" & group.Value.Count.ToString())
             Catch ex As Exception
                 Log("COPY ERROR | " & ex.Message)
@@ -89,5 +84,21 @@ Public Class RoboNonAssociativeCopy
         If isAssociative Then definition.IsAssociative = True
         Return features.AddByDefinition(definition)
     End Function
+
+    ''' <summary>
+    ''' Names the copy's body, shows or hides it, and enters it in the result (name → source faces)
+    ''' and in both registries when given.
+    ''' </summary>
+    Friend Shared Sub RegisterCopy(feature As NonParametricBaseFeature, name As String, visible As Boolean, faces As List(Of FaceProxy),
+                                   result As Dictionary(Of String, List(Of FaceProxy)),
+                                   bodiesByName As Dictionary(Of String, SurfaceBody),
+                                   featuresByBodyName As Dictionary(Of String, NonParametricBaseFeature))
+        Dim copiedBody As SurfaceBody = feature.SurfaceBodies(1)
+        copiedBody.Name = name
+        copiedBody.Visible = visible
+        result(name) = faces
+        If bodiesByName IsNot Nothing Then bodiesByName(name) = copiedBody
+        If featuresByBodyName IsNot Nothing Then featuresByBodyName(name) = feature
+    End Sub
 
 End Class
