@@ -34,6 +34,17 @@ Public Class DrawingJobsTests
         Return drawing
     End Function
 
+    ' An assembly saved as <ws>\<partNumber>.iam and a new, unsaved drawing with one view of it.
+    Private Function AssemblyDrawing(partNumber As String) As DrawingDocument
+        Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
+        asm.PropertySets("Design Tracking Properties")("Part Number").Value = partNumber
+        asm.SaveAs(Path.Combine(_ws, partNumber & ".iam"), False)
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        drawing.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                     DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        Return drawing
+    End Function
+
     ' PDF/DXF, STEP and ROBO END: ExportHelper writes the PDF, the DXF (ini from the add-in, "(TELDENEX)"
     ' stripped) and the STEP (without its FILE_NAME entry) into the workspace folders RoboFolders names.
     <Fact>
@@ -265,12 +276,7 @@ Public Class DrawingJobsTests
     ' model it shows is closed and the drawing itself is closed.
     <Fact>
     Public Sub CloseModelSavesTheDrawingThenClosesItsModelAndItself()
-        Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
-        asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z100"
-        asm.SaveAs(Path.Combine(_ws, "Z100.iam"), False)
-        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        drawing.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
-                                                     DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        Dim drawing = AssemblyDrawing("Z100")
 
         Call New ThisRule_ROBOCLOSEMODEL(_app).Start()
 
@@ -289,12 +295,7 @@ Public Class DrawingJobsTests
         Try
             MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
-            Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
-            asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z200"
-            asm.SaveAs(Path.Combine(_ws, "Z200.iam"), False)
-            Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-            drawing.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
-                                                         DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+            Dim drawing = AssemblyDrawing("Z200")
             Dim tb = (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             Call (New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(drawing)
             drawing.ActiveSheet.AddTitleBlock(tb)
@@ -320,12 +321,7 @@ Public Class DrawingJobsTests
         Try
             MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
-            Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
-            asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z210"
-            asm.SaveAs(Path.Combine(_ws, "Z210.iam"), False)
-            Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-            drawing.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
-                                                         DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+            Dim drawing = AssemblyDrawing("Z210")
             Call (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TABELKA"}).CopyTo(drawing))
             drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_A"), New Point2d(40, 1))
