@@ -165,6 +165,25 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     ''' <summary>
+    ''' A resolved fastener of the binding: its names, family, columns and iMates, trimmed.
+    ''' </summary>
+    Private Function NewJoinResolvedFastenerFromBinding(binding As FastenerBindingRow, connectionType As RoboJoinInsertConnectionType) As RoboJoinResolvedFastener
+        Return New RoboJoinResolvedFastener() With {
+            .Binding = binding,
+            .ConnectionType = connectionType,
+            .BindingDisplayName = If(binding.DisplayName, "").Trim(),
+            .BindingKind = If(binding.Kind, "").Trim(),
+            .FamilyDisplayName = If(binding.FamilyDisplayName, "").Trim(),
+            .FamilyFullPath = If(binding.FamilyFullPath, "").Trim(),
+            .FamilyInternalName = If(binding.FamilyInternalName, "").Trim(),
+            .FamilyContentIdentifier = If(binding.FamilyContentIdentifier, "").Trim(),
+            .PrimaryColumnName = If(binding.PrimaryColumnName, "").Trim(),
+            .LengthColumnName = If(binding.LengthColumnName, "").Trim(),
+            .PrimaryIMateName = If(binding.InsertiMateName, "").Trim(),
+            .SecondaryIMateName = If(binding.SeatiMateName, "").Trim()}
+    End Function
+
+    ''' <summary>
     ''' A member of a binding chosen by primary value (and length when the binding has a length
     ''' column): the row of that diameter whose length is the shortest at least requiredLengthMm.
     ''' </summary>
@@ -204,23 +223,11 @@ Partial Public Class ThisRule_ROBOHOLE
                 " | SelectedRow=" & If(selected Is Nothing, "-", selected.RowIndex.ToString(CultureInfo.InvariantCulture)))
         If selected Is Nothing Then Return Nothing
 
-        Dim res As New RoboJoinResolvedFastener() With {
-            .Binding = binding,
-            .ConnectionType = connectionType,
-            .BindingDisplayName = If(binding.DisplayName, "").Trim(),
-            .BindingKind = If(binding.Kind, "").Trim(),
-            .FamilyDisplayName = If(binding.FamilyDisplayName, "").Trim(),
-            .FamilyFullPath = If(binding.FamilyFullPath, "").Trim(),
-            .FamilyInternalName = If(binding.FamilyInternalName, "").Trim(),
-            .FamilyContentIdentifier = If(binding.FamilyContentIdentifier, "").Trim(),
-            .PrimaryColumnName = If(binding.PrimaryColumnName, "").Trim(),
-            .LengthColumnName = If(binding.LengthColumnName, "").Trim(),
-            .CatalogMatch = selected,
-            .PrimaryNormalized = primaryNorm,
-            .CatalogLengthMm = If(hasLength AndAlso selected.LengthMm > 0.0, selected.LengthMm, 1.0),
-            .PrimaryIMateName = If(binding.InsertiMateName, "").Trim(),
-            .SecondaryIMateName = If(binding.SeatiMateName, "").Trim(),
-            .DebugName = debugName}
+        Dim res As RoboJoinResolvedFastener = NewJoinResolvedFastenerFromBinding(binding, connectionType)
+        res.CatalogMatch = selected
+        res.PrimaryNormalized = primaryNorm
+        res.CatalogLengthMm = If(hasLength AndAlso selected.LengthMm > 0.0, selected.LengthMm, 1.0)
+        res.DebugName = debugName
 
         Dim fam As ContentFamily = ResolveJoinContentFamilyForBinding(binding)
         If fam Is Nothing Then

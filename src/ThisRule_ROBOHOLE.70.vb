@@ -87,24 +87,12 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim primaryRaw As String = If(fr.Kind = RoboJoinFastenerKind.Dowel,
                                       Math.Round(If(fr.TargetDiameterMm > 0.0, fr.TargetDiameterMm, fr.NominalDiameterMm), 3).ToString(CultureInfo.InvariantCulture),
                                       fr.ThreadDesignation)
-        Dim rf As New RoboJoinResolvedFastener() With {
-            .SourceFastenerRequest = fr,
-            .Binding = binding,
-            .ConnectionType = connectionType,
-            .GeometryFlavor = fr.GeometryFlavor,
-            .BindingDisplayName = If(binding.DisplayName, "").Trim(),
-            .BindingKind = If(binding.Kind, "").Trim(),
-            .FamilyDisplayName = If(binding.FamilyDisplayName, "").Trim(),
-            .FamilyFullPath = If(binding.FamilyFullPath, "").Trim(),
-            .FamilyInternalName = If(binding.FamilyInternalName, "").Trim(),
-            .FamilyContentIdentifier = If(binding.FamilyContentIdentifier, "").Trim(),
-            .PrimaryColumnName = If(binding.PrimaryColumnName, "").Trim(),
-            .LengthColumnName = If(binding.LengthColumnName, "").Trim(),
-            .PrimaryNormalized = NormalizeJoinCatalogPrimaryRawForBinding(binding, primaryRaw),
-            .PrimaryIMateName = If(binding.InsertiMateName, "").Trim(),
-            .SecondaryIMateName = If(binding.SeatiMateName, "").Trim(),
-            .AxialStackMm = fr.HeadWasherStackMm,
-            .DebugName = "JOIN_RESOLVED_" & fr.DebugName}
+        Dim rf As RoboJoinResolvedFastener = NewJoinResolvedFastenerFromBinding(binding, connectionType)
+        rf.SourceFastenerRequest = fr
+        rf.GeometryFlavor = fr.GeometryFlavor
+        rf.PrimaryNormalized = NormalizeJoinCatalogPrimaryRawForBinding(binding, primaryRaw)
+        rf.AxialStackMm = fr.HeadWasherStackMm
+        rf.DebugName = "JOIN_RESOLVED_" & fr.DebugName
 
         Dim fam As ContentFamily = ResolveJoinContentFamilyForBinding(binding)
         If fam Is Nothing Then Return Nothing
