@@ -307,55 +307,12 @@ Partial Public Class RoboSectionHoleDimensionEngine
     End Function
 
     ''' <summary>
-    ''' Same as FindCounterBoreMinimumDepthCarrier, for the spot face: the longer of the first pair of
-    ''' local side edges, centred on the hole, that stand the spot face diameter apart.
+    ''' The spot face's carrier, found as FindCounterBoreMinimumDepthCarrier finds the counterbore's.
     ''' </summary>
     Private Function FindSpotFaceMinimumDepthCarrier(req As SectionHoleDimensionRequest,
                                                      analysis As SectionHoleAnalysis) As CurveInfo
-        If req Is Nothing Then Return Nothing
-        If analysis Is Nothing OrElse analysis.Profile Is Nothing Then Return Nothing
-        If analysis.SpotFaceDiameter <= 0 Then Return Nothing
-
-        Dim localCandidates = analysis.Profile.LineCurves _
-            .Where(Function(c) c IsNot Nothing) _
-            .Where(Function(c) c.Kind = CurveKind.Vertical OrElse c.Kind = CurveKind.Horizontal) _
-            .Where(Function(c) c.ModelLength > LENGTH_TOL) _
-            .Where(Function(c) IsAtRelativeSectionLevel(req, analysis, c)) _
-            .ToList()
-
-        For i = 0 To localCandidates.Count - 2
-            For j = i + 1 To localCandidates.Count - 1
-                Dim first = localCandidates(i)
-                Dim second = localCandidates(j)
-
-                If first.Kind <> second.Kind Then Continue For
-                If Not PairCenteredOnCurrentHole(req, analysis, first, second) Then Continue For
-
-                Dim sideDistance As Double =
-                    If(first.Kind = CurveKind.Vertical,
-                       Math.Abs(first.StartPoint.X - second.StartPoint.X) / first.Scale,
-                       Math.Abs(first.StartPoint.Y - second.StartPoint.Y) / first.Scale)
-
-                If Not IsClose(sideDistance, analysis.SpotFaceDiameter, LENGTH_TOL) Then Continue For
-
-                Dim selected = If(second.ModelLength > first.ModelLength, second, first)
-
-                If RoboLog.ENABLE_SECTION_VIEW_DIMENSION_LOG Then
-                    Log("SPOTFACE MIN LOCAL CARRIER OK | spotDia=" & Fmt(analysis.SpotFaceDiameter) &
-                        " | carrierLen=" & Fmt(selected.ModelLength) &
-                        " | curve=" & selected.ToLogText())
-                End If
-
-                Return selected
-            Next
-        Next
-
-        If RoboLog.ENABLE_SECTION_VIEW_DIMENSION_LOG Then
-            Log("SPOTFACE MIN LOCAL CARRIER FAIL | spotDia=" & Fmt(analysis.SpotFaceDiameter) &
-                " | localCandidates=" & localCandidates.Count.ToString())
-        End If
-
-        Return Nothing
+        If analysis Is Nothing Then Return Nothing
+        Return FindMinimumDepthCarrier(req, analysis, analysis.SpotFaceDiameter, "SPOTFACE", "spotDia")
     End Function
 
 #End Region

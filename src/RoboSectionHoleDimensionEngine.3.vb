@@ -129,12 +129,22 @@ Partial Public Class RoboSectionHoleDimensionEngine
     ''' </summary>
     Private Function FindCounterBoreMinimumDepthCarrier(req As SectionHoleDimensionRequest,
                                                         analysis As SectionHoleAnalysis) As CurveInfo
+        If analysis Is Nothing Then Return Nothing
+        Return FindMinimumDepthCarrier(req, analysis, analysis.CBoreDiameter, "CBORE", "cboreDia")
+    End Function
+
+    ''' <summary>
+    ''' The carrier of a recess of the given diameter (counterbore or spot face): the longer of the
+    ''' first pair of local side edges, centred on the hole, that stand the diameter apart.
+    ''' </summary>
+    Private Function FindMinimumDepthCarrier(req As SectionHoleDimensionRequest, analysis As SectionHoleAnalysis,
+                                             diameter As Double, logTag As String, diameterName As String) As CurveInfo
 
         If req Is Nothing Then Return Nothing
         If analysis Is Nothing OrElse analysis.Profile Is Nothing Then Return Nothing
         ' Only the diameter is required here, unlike levels 2 and 3. This lets the carrier be
         ' found when no usable depth is known.
-        If analysis.CBoreDiameter <= 0 Then Return Nothing
+        If diameter <= 0 Then Return Nothing
 
         ''' <summary>
         ''' 1) Mức 4 vẫn phải là candidate local theo hole.
@@ -149,7 +159,7 @@ Partial Public Class RoboSectionHoleDimensionEngine
             .ToList()
 
         ''' <summary>
-        ''' 2) Với cặp cạnh có khoảng bằng CBoreDiameter: chọn đoạn dài nhất.
+        ''' 2) Với cặp cạnh có khoảng bằng diameter: chọn đoạn dài nhất.
         ''' </summary>
         For i = 0 To localCandidates.Count - 2
             For j = i + 1 To localCandidates.Count - 1
@@ -167,7 +177,7 @@ Partial Public Class RoboSectionHoleDimensionEngine
                        Abs(first.StartPoint.X - second.StartPoint.X) / first.Scale,
                        Abs(first.StartPoint.Y - second.StartPoint.Y) / first.Scale)
 
-                If Not IsClose(sideDistance, analysis.CBoreDiameter, LENGTH_TOL) Then Continue For
+                If Not IsClose(sideDistance, diameter, LENGTH_TOL) Then Continue For
 
                 ' The carrier is the longer of the two matched side edges. On equal lengths the
                 ' stable sort keeps the first one.
@@ -180,7 +190,7 @@ Partial Public Class RoboSectionHoleDimensionEngine
                     .First()
 
                 If RoboLog.ENABLE_SECTION_VIEW_DIMENSION_LOG Then
-                    Log("CBORE MIN LOCAL CARRIER OK | cboreDia=" & Fmt(analysis.CBoreDiameter) &
+                    Log(logTag & " MIN LOCAL CARRIER OK | " & diameterName & "=" & Fmt(diameter) &
                         " | carrierLen=" & Fmt(selected.ModelLength) &
                         " | curve=" & selected.ToLogText())
                 End If
@@ -192,7 +202,7 @@ Partial Public Class RoboSectionHoleDimensionEngine
         Next
 
         If RoboLog.ENABLE_SECTION_VIEW_DIMENSION_LOG Then
-            Log("CBORE MIN LOCAL CARRIER FAIL | cboreDia=" & Fmt(analysis.CBoreDiameter) &
+            Log(logTag & " MIN LOCAL CARRIER FAIL | " & diameterName & "=" & Fmt(diameter) &
                 " | localCandidates=" & localCandidates.Count.ToString())
         End If
 
