@@ -6,18 +6,10 @@ Imports Inventor
 ' Pieces many jobs share (part "common"): folder names, ROBO SAVE, template bindings, the assembly tree.
 <Collection(RunsLast.Name)>
 Public Class CommonTests
-    Implements IDisposable
-
-    Private ReadOnly _ws As String = Path.Combine(Path.GetTempPath(), "evtavo-common-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _app As New Inventor.Application()
+    Inherits StandInWorkspace
 
     Public Sub New()
-        Directory.CreateDirectory(_ws)
-        _app.DesignProjectManager.ActiveDesignProject.WorkspacePath = _ws
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try : Directory.Delete(_ws, True) : Catch : End Try
+        MyBase.New("evtavo-common-")
     End Sub
 
     Private Function SavedDocument(type As DocumentTypeEnum, name As String, Optional bom As BOMStructureEnum = BOMStructureEnum.kNormalBOMStructure) As Document

@@ -331,18 +331,10 @@ End Class
 ''' drawings folder of the workspace.
 ''' </summary>
 Public Class MassDrawChoiceTests
-    Implements IDisposable
-
-    Private ReadOnly _ws As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "evtavo-dims-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _app As New Inventor.Application()
+    Inherits StandInWorkspace
 
     Public Sub New()
-        System.IO.Directory.CreateDirectory(_ws)
-        _app.DesignProjectManager.ActiveDesignProject.WorkspacePath = _ws
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try : System.IO.Directory.Delete(_ws, True) : Catch : End Try
+        MyBase.New("evtavo-dims-")
     End Sub
 
     Private Function Saved(type As DocumentTypeEnum, name As String, Optional bom As BOMStructureEnum = BOMStructureEnum.kNormalBOMStructure) As Document

@@ -5,18 +5,10 @@ Imports Inventor
 
 ' ROBO drawing jobs of part "drawing-b": each job's work beneath its spinner and windows, on stand-in documents.
 Public Class DrawingJobsTests
-    Implements IDisposable
-
-    Private ReadOnly _ws As String = Path.Combine(Path.GetTempPath(), "evtavo-drawb-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _app As New Inventor.Application()
+    Inherits StandInWorkspace
 
     Public Sub New()
-        Directory.CreateDirectory(_ws)
-        _app.DesignProjectManager.ActiveDesignProject.WorkspacePath = _ws
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Try : Directory.Delete(_ws, True) : Catch : End Try
+        MyBase.New("evtavo-drawb-")
     End Sub
 
     ' A part saved as <ws>\<name>.ipt and its drawing <ws>\<DrawingsName>\<name>.idw with one view of it.
