@@ -1,4 +1,4 @@
-Imports System.Collections.ObjectModel
+﻿Imports System.Collections.ObjectModel
 Imports System.IO
 
 Imports System.Runtime.InteropServices
@@ -65,13 +65,11 @@ Partial Public Class ROBOCLEANER
                 ' Tworzymy nowy folder dla użytkownika
                 newFolderPath = CreateNewProjectFolder(builder)
 
-                ' Tworzymy obiekt kopii plików
-                Dim copier As New FileCopier()
+                ' Kopiujemy pliki: normalne (przy zmianie nazw przez folder TEMP), kupne, odniesienia, dane wejściowe i rysunki
+                CopyFilesToSelectedFolder(newFolderPath, activeAssemblyDoc, userPrefix, useSmartRename, Sub(p) Spinner_UpdateProgress(p), Sub(s) Spinner_UpdateStatus(s))
 
-                ' Słownik: starePełnaŚcieżka -> noweImięPliku
-                Dim newNamesDict As Dictionary(Of String, String) = copier.CopyFiles(builder.AllPartDocuments, builder.AllAssemblyDocuments, newFolderPath)
-                documentNewPaths = newNamesDict
-                failNow = newNamesDict.Count = 0
+                ' Słownik: starePełnaŚcieżka -> nowaPełnaŚcieżka (documentNewPaths)
+                failNow = documentNewPaths.Count = 0
 
             End Sub,
             "Błąd podczas kopiowania plików."

@@ -818,7 +818,7 @@ Partial Public Class ROBOCLEANER
 
     ''' <summary>
     ''' Nowy folder projektu w folderze docelowym (domyślnie obok projektu źródłowego), nazwany jak
-    ''' projekt; zajęta nazwa dostaje _2, _3... W folderze powstaje .ipj nazwany prefixem.
+    ''' projekt; zajęta nazwa dostaje _2, _3... (.ipj nazwany prefixem kopiuje CopyFilesToSelectedFolder).
     ''' </summary>
     Private Function CreateNewProjectFolder(builder As BudowanieDrzewaIJegoAnaliza) As String
         Dim baseName = If(String.IsNullOrWhiteSpace(fullName), userPrefix, fullName)
@@ -830,7 +830,6 @@ Partial Public Class ROBOCLEANER
             folder = Path.Combine(parent, $"{baseName}_{n}")
         Loop
         Directory.CreateDirectory(folder)
-        CopyProjectIpjWithLocalWorkspace(_sourceProjectIpjPath, Path.Combine(folder, userPrefix & ".ipj"))
         If Not radioOption3.IsChecked.GetValueOrDefault(False) OrElse Not isNewProject Then
             Directory.CreateDirectory(Path.Combine(folder, RoboFolders.DrawingsName))
         End If
@@ -1062,7 +1061,10 @@ Partial Public Class ROBOCLEANER
         doc.Save2(True)
     End Sub
 
-    ''' <summary>Przenosi foldery TEMP i OldVersions nowego projektu do folderu USUN.</summary>
+    ''' <summary>
+    ''' Przenosi foldery TEMP i OldVersions nowego projektu do folderu USUN, a piaskownicę w TEMP
+    ''' usuwa razem z jej projektem z listy projektów (aktywny jest już nowy projekt).
+    ''' </summary>
     Private Sub CleanUpProjectFolders(projectFolder As String, reportProgress As Action(Of Integer), reportStatus As Action(Of String))
         Dim usun = Path.Combine(projectFolder, "USUN")
         Dim folders = {RoboFolders.TempName, "OldVersions"}.Select(Function(n) Path.Combine(projectFolder, n)).Where(AddressOf Directory.Exists).ToList()
@@ -1076,6 +1078,12 @@ Partial Public Class ROBOCLEANER
             done += 1
             reportProgress?.Invoke(CInt(done * 100.0 / folders.Count))
         Next
+        Dim sandboxProject As Object = Nothing
+        For Each p As DesignProject In _inventor.DesignProjectManager.DesignProjects
+            If SamePathForConflictReplace(p.FullFileName, _sandboxIpjPath) Then sandboxProject = p
+        Next
+        sandboxProject?.Remove()
+        If Directory.Exists(_sandboxFolder) Then Directory.Delete(_sandboxFolder, True)
     End Sub
 
 #End Region
