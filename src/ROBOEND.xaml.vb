@@ -105,6 +105,8 @@ Partial Public Class ROBOEND
         Dim dxfpath = IO.Path.Combine(Me.SelectedFolderPath, RoboFolders.DxfName)
         Dim targetFolder = If(laserMode, IO.Path.Combine(dxfpath, "LASER"), dxfpath)
         Dim progressLabelPrefix = If(laserMode, "DXF LASER", "DXF")
+        ' ExportDXF_WithIni writes into an existing folder, so DXF (and DXF\LASER) is made first.
+        If Not IO.Directory.Exists(targetFolder) Then IO.Directory.CreateDirectory(targetFolder)
 
         Dim total = drawingDocuments.Count
         Dim index = 0
