@@ -162,10 +162,11 @@ Partial Public Class ROBO_LIBRARY_Browser
                                                 item.ModifiedAt = DateTime.Now
                                                 item.ModifiedBy = ctx.EnsureCurrentUser()
 
-                                                ' The tag list is rebuilt when a non-blank CSV is
-                                                ' given or the entry already has a list. A blank CSV
-                                                ' with no list leaves TAGS as Nothing.
-                                                If Not String.IsNullOrWhiteSpace(newTagsCsv) OrElse target.TAGS IsNot Nothing Then
+                                                ' The tag list is rebuilt only when tags are given
+                                                ' (Nothing, from the description editor, keeps them):
+                                                ' a non-blank CSV, or a blank one over an existing
+                                                ' list. A blank CSV with no list leaves TAGS as Nothing.
+                                                If newTagsCsv IsNot Nothing AndAlso (Not String.IsNullOrWhiteSpace(newTagsCsv) OrElse target.TAGS IsNot Nothing) Then
                                                     If target.TAGS Is Nothing Then target.TAGS = New List(Of String)()
                                                     target.TAGS.Clear()
 

@@ -461,8 +461,12 @@ Partial Public Class ROBO_LIBRARY_Browser
                     pending.Add(add)
                 Next
             Else
+                ' Its drawing, as the assembly's tree finds them: "<name>.idw" in the workspace, the
+                ' one in the drawings folder first.
+                Dim drawing = System.IO.Directory.GetFiles(invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath, System.IO.Path.GetFileNameWithoutExtension(filePath) & ".idw", System.IO.SearchOption.AllDirectories).
+                    OrderBy(Function(d) Not d.Contains(System.IO.Path.DirectorySeparatorChar & RoboFolders.DrawingsName & System.IO.Path.DirectorySeparatorChar)).FirstOrDefault()
                 Dim add As New PendingLibraryAdd With {
-                    .Node = New AssemblyTreeNode With {.FilePath = filePath},
+                    .Node = New AssemblyTreeNode With {.FilePath = filePath, .HasDrawing = drawing IsNot Nothing, .DrawingPath = drawing},
                     .Children = New List(Of String)(),
                     .IsVisible = True,
                     .PreviewBytes = ReadPreviewBytes(thumbGen, filePath)
