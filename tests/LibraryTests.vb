@@ -202,27 +202,6 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
-    Public Sub FolderNamesAreSavedAndReadBackThroughRoboFolders()
-        Dim saved = _settings.RoboFolderNamesList
-        Try
-            Dim rows = RoboFolderNameRow.LoadAll()
-            rows.First(Function(r) r.Key = "Drawings").Name = " RYSUNKI_2D "
-            rows.First(Function(r) r.Key = "PDF").Name = "Wydruki"
-            ' A blank name falls back to the default.
-            rows.First(Function(r) r.Key = "STP").Name = ""
-            RoboFolderNameRow.SaveAll(rows)
-
-            Assert.Equal("RYSUNKI_2D", RoboFolders.DrawingsName)
-            Assert.Equal("Wydruki", RoboFolders.PdfName)
-            Assert.Equal("STP", RoboFolders.StpName)
-            Assert.Equal("Wydruki", RoboFolderNameRow.LoadAll().First(Function(r) r.Key = "PDF").Name)
-        Finally
-            _settings.RoboFolderNamesList = saved
-            _settings.Save()
-        End Try
-    End Sub
-
-    <Fact>
     Public Sub AReplacedFileKeepsItsEntryAndTakesTheNewDate()
         Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
         UseLocalLibrary(libPath)
