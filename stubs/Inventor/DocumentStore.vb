@@ -141,7 +141,7 @@ Namespace Inventor
             Catch ex As Newtonsoft.Json.JsonException
                 Throw New InvalidDataException("Not a stand-in document file: " & fileName, ex)
             End Try
-            doc.SubType = If(CStr(o("SubType")), "")
+            If Not String.IsNullOrEmpty(CStr(o("SubType"))) Then doc.SubType = CStr(o("SubType"))
 
             Dim sets = TryCast(o("PropertySets"), JObject)
             If sets IsNot Nothing Then

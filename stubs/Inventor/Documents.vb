@@ -80,7 +80,8 @@ Namespace Inventor
         Public ReadOnly Property AttributeSets As AttributeSets
         Public ReadOnly Property SelectSet As SelectSet
         Public ReadOnly Property UnitsOfMeasure As UnitsOfMeasure
-        ' A part whose subtype is sheet metal gets a sheet metal definition.
+        ' A new part or assembly has the plain part or assembly subtype; a part whose subtype is
+        ' sheet metal gets a sheet metal definition.
         Public Property SubType As String
             Get
                 Return _subType
@@ -95,6 +96,8 @@ Namespace Inventor
         End Property
         Private _subType As String = ""
         Friend Const SheetMetalSubType As String = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
+        Friend Const PartSubType As String = "{4D29B490-49B2-11D0-93C3-7E0706000000}"
+        Friend Const AssemblySubType As String = "{E60F81E1-49B3-11D0-93C3-7E0706000000}"
         Public Property Dirty As Boolean
         ' Shown in a window (opened or added visible), or open only as another document's reference.
         Public Property Visible As Boolean
@@ -236,6 +239,7 @@ Namespace Inventor
     Partial Public Class PartDocument
         Public Sub New()
             Definition = New PartComponentDefinition(Me)
+            SubType = PartSubType
         End Sub
 
         Public Overrides ReadOnly Property DocumentType As DocumentTypeEnum
@@ -254,6 +258,7 @@ Namespace Inventor
     Partial Public Class AssemblyDocument
         Public Sub New()
             Definition = New AssemblyComponentDefinition(Me)
+            SubType = AssemblySubType
         End Sub
 
         Public Overrides ReadOnly Property DocumentType As DocumentTypeEnum
