@@ -145,10 +145,10 @@ Namespace Inventor
             End Get
         End Property
 
-        ' True closes only the documents no other open document references.
+        ' True closes only the hidden documents no other open document references.
         Public Sub CloseAll(Optional unreferencedOnly As Boolean = False)
             For Each doc In Items.Cast(Of Document)().ToList()
-                If unreferencedOnly AndAlso IsReferencedByOther(doc) Then Continue For
+                If unreferencedOnly AndAlso (doc.Visible OrElse IsReferencedByOther(doc)) Then Continue For
                 If Items.Contains(doc) Then doc.Close(True)
             Next
         End Sub
