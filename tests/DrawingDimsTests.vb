@@ -373,7 +373,6 @@ Public Class MassDrawChoiceTests
 
     <Fact>
     Public Sub ClosingTheToolbarRaisesOnMiniToolbarClosedOnce()
-        _app.ActiveView = New View()
         _app.ActiveEditDocument = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
         Dim rule As New ThisRule_MassDraw(_app, Nothing)
         Dim closed As Integer = 0

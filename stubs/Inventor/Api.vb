@@ -24,12 +24,18 @@ Namespace Inventor
                 SetValue("ActiveEditObject", value)
             End Set
         End Property
+        ' The view in the active document's window (made, with its camera, when first asked for).
         Public Overridable Property ActiveView As View
             Get
-                Return DirectCast(GetValue("ActiveView"), View)
+                If ActiveDocument Is Nothing Then Return DirectCast(GetValue("ActiveView"), View)
+                If ActiveDocument.Window Is Nothing Then
+                    ActiveDocument.Window = New View()
+                    ActiveDocument.Window.SetValue("Camera", New Camera())
+                End If
+                Return ActiveDocument.Window
             End Get
             Set(value As View)
-                SetValue("ActiveView", value)
+                If ActiveDocument Is Nothing Then SetValue("ActiveView", value) Else ActiveDocument.Window = value
             End Set
         End Property
         Public Overridable Function AssetLibraries(ParamArray args As Object()) As Object

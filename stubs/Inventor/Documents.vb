@@ -101,6 +101,8 @@ Namespace Inventor
         Public Property Dirty As Boolean
         ' Shown in a window (opened or added visible), or open only as another document's reference.
         Public Property Visible As Boolean
+        ' The view in the document's window: Application.ActiveView while the document is active.
+        Friend Window As View
 
         Public ReadOnly Property Open As Boolean
             Get
