@@ -151,8 +151,7 @@ Public Class CommonTests
         Try
             settings.TemplateBindingList = "_;;Standard.idw;;;;;TELDENEX_LIBRARY" & vbCrLf &
                                            "C:\Mat\Stal.adsklib;TB;Stal.idw;;;;;STAL_LIB;;;;;POZ;False;0|2"
-            Dim library = New AssetLibrary() With {.Name = "STAL"}
-            _app.DesignProjectManager.ActiveDesignProject.SetValue("ActiveMaterialLibrary", library)
+            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
             Dim row = TemplateBindingResolver.ResolveForInventor(_app)
             Assert.Equal("Stal.idw", row.Col3)
             Assert.Equal("STAL_LIB", row.Col8)

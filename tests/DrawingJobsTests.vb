@@ -286,7 +286,7 @@ Public Class DrawingJobsTests
         Dim saved = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
             Dim drawing = AssemblyDrawing("Z200")
             Dim tb = (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             Call (New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(drawing)
@@ -312,7 +312,7 @@ Public Class DrawingJobsTests
         Dim saved = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
             Dim drawing = AssemblyDrawing("Z210")
             Call (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TABELKA"}).CopyTo(drawing))
@@ -374,7 +374,7 @@ Public Class DrawingJobsTests
 
     ' A drawing of a part on a sheet of the given size, its view WIDOK1 at (25, 20); material library STAL.
     Private Function PartDrawingOnSheet(size As DrawingSheetSizeEnum) As DrawingDocument
-        _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+        _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
         MySettings.Default.TemplateBindingList = "STAL;;Standard.idw;;;;;LIB"
         Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)

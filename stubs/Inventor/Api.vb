@@ -1237,14 +1237,6 @@ Namespace Inventor
 
     Partial Public Class DesignProject
         Inherits StubObject
-        Public Overridable Property ActiveMaterialLibrary As AssetLibrary
-            Get
-                Return GetValue("ActiveMaterialLibrary")
-            End Get
-            Set(value As AssetLibrary)
-                SetValue("ActiveMaterialLibrary", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class DesignProjectManager
@@ -4866,30 +4858,6 @@ Namespace Inventor
         End Function
     End Class
 
-    Partial Public Class DesignProjectManager
-        Public Overridable Property DesignProjects As Object
-            Get
-                Return GetValue("DesignProjects")
-            End Get
-            Set(value As Object)
-                SetValue("DesignProjects", value)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class DesignProject
-        Public Overridable Property FullFileName As Object
-            Get
-                Return GetValue("FullFileName")
-            End Get
-            Set(value As Object)
-                SetValue("FullFileName", value)
-            End Set
-        End Property
-        Public Overridable Function Activate(ParamArray args As Object()) As Object
-            Return Invoke("Activate", args)
-        End Function
-    End Class
 
     Partial Public Class AssemblyDocument
         Public Overridable Property FilePath As Object

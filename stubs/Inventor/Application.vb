@@ -12,7 +12,7 @@ Namespace Inventor
             TransientObjects = New TransientObjects()
             CommandManager = New CommandManager(Me)
             UserInterfaceManager = New UserInterfaceManager()
-            DesignProjectManager = New DesignProjectManager()
+            DesignProjectManager = New DesignProjectManager() With {.App = Me}
             ApplicationEvents = New ApplicationEvents()
             ApplicationAddIns = New ApplicationAddIns(Me)
             FileOptions = New FileOptions()
@@ -285,12 +285,19 @@ Namespace Inventor
         Public Property DesignDataPath As String = ""
     End Class
 
+    ' The projects Inventor knows; the active one gives the workspace. It starts with a project
+    ' that has no file; an .ipj is added with DesignProjects.AddExisting and activated.
     Partial Public Class DesignProjectManager
+        Friend App As Application
+
         Public Sub New()
-            ActiveDesignProject = New DesignProject()
+            ActiveDesignProject = New DesignProject() With {.Manager = Me}
+            DesignProjects = New DesignProjects(Me)
+            DesignProjects.AddItem(ActiveDesignProject)
         End Sub
 
         Public Property ActiveDesignProject As DesignProject
+        Public ReadOnly Property DesignProjects As DesignProjects
 
         ' The file name looked for beside the source document, then in the workspace.
         Public Function ResolveFile(sourcePath As String, fileName As String) As String
@@ -302,8 +309,53 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A project read from its .ipj: named after the file; its workspace is the Path under Workspace,
+    ' taken from the file's folder when relative.
     Partial Public Class DesignProject
+        Friend Manager As DesignProjectManager
+        Public Property Name As String = ""
+        Public Property FullFileName As String = ""
         Public Property WorkspacePath As String = ""
+        Public Property ActiveMaterialLibrary As AssetLibrary = New AssetLibrary()
+
+        ' Inventor switches projects only while no document is open.
+        Public Sub Activate(Optional setAsDefault As Boolean = True)
+            If Manager.App IsNot Nothing AndAlso Manager.App.Documents.Count > 0 Then
+                Throw New InvalidOperationException("The project " & Name & " cannot be activated while documents are open.")
+            End If
+            Manager.ActiveDesignProject = Me
+        End Sub
+    End Class
+
+    Public Class DesignProjects
+        Inherits StubCollection
+        Private ReadOnly _manager As DesignProjectManager
+
+        Friend Sub New(manager As DesignProjectManager)
+            _manager = manager
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As DesignProject
+            Get
+                Return DirectCast(MyBase.Item(index), DesignProject)
+            End Get
+        End Property
+
+        ' The project of the .ipj, read from it; a file added before gives its project again.
+        Public Function AddExisting(fullFileName As String) As DesignProject
+            Dim full = Path.GetFullPath(fullFileName)
+            Dim known = Items.Cast(Of DesignProject)().FirstOrDefault(Function(p) String.Equals(p.FullFileName, full, StringComparison.OrdinalIgnoreCase))
+            If known IsNot Nothing Then Return known
+            Dim workspace = Xml.Linq.XDocument.Load(full).Descendants().Where(Function(e) e.Name.LocalName = "Workspace") _
+                .SelectMany(Function(w) w.Elements().Where(Function(e) e.Name.LocalName = "Path")).Select(Function(e) e.Value).FirstOrDefault()
+            Dim project As New DesignProject() With {.Manager = _manager, .Name = Path.GetFileNameWithoutExtension(full), .FullFileName = full}
+            If Not String.IsNullOrWhiteSpace(workspace) Then
+                workspace = workspace.Trim().Replace("\"c, Path.DirectorySeparatorChar)
+                project.WorkspacePath = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(full), workspace)).TrimEnd(Path.DirectorySeparatorChar)
+            End If
+            Items.Add(project)
+            Return project
+        End Function
     End Class
 
     ' Events a host raises (RaiseX) and the add-in handles.
