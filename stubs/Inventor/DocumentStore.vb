@@ -1,6 +1,6 @@
 ' Stand-in for Autodesk Inventor's API: the stand-in's own file format. A document is kept as one
 ' JSON object (its type, iProperties, attributes, parameters, work features, occurrences or sheets
-' with their referenced files); the translators write plain PDF, DXF and STEP text files.
+' with their referenced files, the workspace it was saved in); the translators write plain PDF, DXF and STEP text files.
 Imports System.IO
 Imports Newtonsoft.Json.Linq
 
@@ -63,7 +63,8 @@ Namespace Inventor
         End Function
 
         Friend Sub Write(doc As Document, fileName As String)
-            Dim o As New JObject From {{"DocumentType", TypeName(doc)}, {"SubType", doc.SubType}}
+            Dim o As New JObject From {{"DocumentType", TypeName(doc)}, {"SubType", doc.SubType},
+                {"Workspace", If(doc.App?.DesignProjectManager.ActiveDesignProject.WorkspacePath, "")}}
 
             Dim sets As New JObject
             For Each ps As PropertySet In doc.PropertySets
@@ -168,6 +169,17 @@ Namespace Inventor
             If drawing IsNot Nothing Then LoadSheets(drawing, o)
         End Sub
 
+        ' A file under the workspace the document was saved with is looked up under the active
+        ' project's workspace first, by the same relative path.
+        Private Function ResolveReference(doc As Document, fileName As String, savedWorkspace As String) As String
+            Dim active = doc.App?.DesignProjectManager.ActiveDesignProject.WorkspacePath
+            If String.IsNullOrEmpty(fileName) OrElse String.IsNullOrEmpty(savedWorkspace) OrElse String.IsNullOrEmpty(active) Then Return fileName
+            Dim saved = savedWorkspace.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+            If Not fileName.StartsWith(saved, StringComparison.OrdinalIgnoreCase) Then Return fileName
+            Dim moved = Path.Combine(active, fileName.Substring(saved.Length))
+            Return If(File.Exists(moved), moved, fileName)
+        End Function
+
         Private Function OpenReference(doc As Document, fileName As String) As Document
             If String.IsNullOrEmpty(fileName) OrElse doc.App Is Nothing Then Return Nothing
             Return doc.App.Documents.Reference(fileName)
@@ -203,7 +215,7 @@ Namespace Inventor
                 For Each t In o("Occurrences")
                     Dim m As New Matrix()
                     m.PutMatrixData(t("Matrix").Select(Function(x) CDbl(x)).ToArray())
-                    Dim file = CStr(t("File"))
+                    Dim file = ResolveReference(doc, CStr(t("File")), CStr(o("Workspace")))
                     Dim occ As New ComponentOccurrence(asm.Occurrences) With {.Name = CStr(t("Name")), .FileName = file, .Transformation = m,
                         .ReferencedDocument = OpenReference(doc, file), .Visible = CBool(t("Visible")), .Suppressed = CBool(t("Suppressed")),
                         .Grounded = CBool(t("Grounded"))}
@@ -251,7 +263,7 @@ Namespace Inventor
                 For Each vt In t("Views")
                     Dim v As DrawingView = If(CBool(vt("Section")), New SectionDrawingView(), New DrawingView())
                     v.Name = CStr(vt("Name"))
-                    v.ReferencedDocument = OpenReference(drawing, CStr(vt("File")))
+                    v.ReferencedDocument = OpenReference(drawing, ResolveReference(drawing, CStr(vt("File")), CStr(o("Workspace"))))
                     v.Position = New Point2d(CDbl(vt("X")), CDbl(vt("Y")))
                     v.Scale = CDbl(vt("Scale"))
                     v.ViewType = CType(CInt(vt("ViewType")), DrawingViewTypeEnum)
