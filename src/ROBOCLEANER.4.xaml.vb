@@ -859,8 +859,15 @@ Partial Public Class ROBOCLEANER
         builder.AssemblyDocument = CType(mainDoc, AssemblyDocument)
     End Sub
 
-    ''' <summary>Ścieżka po wszystkich krokach: mapa nazw, a przez kopię z piaskownicy także stare pliki.</summary>
-    Private Shared Function MapToNewPath(oldPath As String, names As Dictionary(Of String, String)) As String
+    ''' <summary>
+    ''' Ścieżka po wszystkich krokach: mapa nazw, a przez kopię z piaskownicy także stare pliki. Plik
+    ''' piaskownicy, który nie był w niej zapisany, wskazuje jeszcze plik projektu źródłowego: liczy się
+    ''' jego kopia w piaskownicy.
+    ''' </summary>
+    Private Function MapToNewPath(oldPath As String, names As Dictionary(Of String, String)) As String
+        If Not String.IsNullOrWhiteSpace(_sandboxFolder) AndAlso IsPathInsideFolderForCleaner(oldPath, _sourceProjectFolder) Then
+            oldPath = Path.Combine(_sandboxFolder, oldPath.Substring(_sourceProjectFolder.Length).TrimStart(Path.DirectorySeparatorChar))
+        End If
         If names.ContainsKey(oldPath) Then Return names(oldPath)
         If documentNewPaths.ContainsKey(oldPath) Then
             Dim copied = documentNewPaths(oldPath)
@@ -869,7 +876,7 @@ Partial Public Class ROBOCLEANER
         Return Nothing
     End Function
 
-    Private Shared Function ReplaceReferencesInDocumentCounted(doc As Document, names As Dictionary(Of String, String)) As Integer
+    Private Function ReplaceReferencesInDocumentCounted(doc As Document, names As Dictionary(Of String, String)) As Integer
         Dim replaced As Integer = 0
         For Each fd As FileDescriptor In doc.File.ReferencedFileDescriptors
             Dim oldPath As String = fd.FullFileName
