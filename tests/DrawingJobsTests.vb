@@ -97,8 +97,7 @@ Public Class DrawingJobsTests
     <Fact>
     Public Sub CenterlineAppliesTheFixedRulesToEveryView()
         Dim drawing = PartWithDrawing("P300", "WIDOK1", "WIDOK LEWY", "WIDOK ISO")
-        Dim settings As New AutomatedCenterlineSettings()
-        drawing.DrawingSettings = New DrawingSettings With {.AutomatedCenterlineSettings = settings}
+        Dim settings = drawing.DrawingSettings.AutomatedCenterlineSettings
         Dim applied As New List(Of String)
         For Each v As DrawingView In drawing.ActiveSheet.DrawingViews
             Dim view = v

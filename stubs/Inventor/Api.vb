@@ -1245,36 +1245,14 @@ Namespace Inventor
 
     Partial Public Class DesignViewRepresentation
         Inherits StubObject
-        Public Overridable Function Activate(ParamArray args As Object()) As Object
-            Return Invoke("Activate", args)
-        End Function
-        Public Overridable Property Name As Object
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(value As Object)
-                SetValue("Name", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class DesignViewRepresentations
         Inherits StubCollection
-        Public Overridable Function Cast(ParamArray args As Object()) As Object
-            Return Invoke("Cast", args)
-        End Function
     End Class
 
     Partial Public Class DesignViewRepresentationsManager
-        Inherits StubObject
-        Public Overridable Property ActiveDesignViewRepresentation As Object
-            Get
-                Return GetValue("ActiveDesignViewRepresentation")
-            End Get
-            Set(value As Object)
-                SetValue("ActiveDesignViewRepresentation", value)
-            End Set
-        End Property
+        Inherits RepresentationsManager
     End Class
 
     Partial Public Class DiameterDimConstraint
@@ -1555,34 +1533,13 @@ Namespace Inventor
 
     Partial Public Class DrawingSettings
         Inherits StubObject
-        Public Overridable Property AutomatedCenterlineSettings As Object
-            Get
-                Return GetValue("AutomatedCenterlineSettings")
-            End Get
-            Set(value As Object)
-                SetValue("AutomatedCenterlineSettings", value)
-            End Set
-        End Property
+        Public Overridable Property AutomatedCenterlineSettings As AutomatedCenterlineSettings = New AutomatedCenterlineSettings()
     End Class
 
     Partial Public Class DrawingDocument
         Inherits Document
-        Public Overridable Property DrawingSettings As Object
-            Get
-                Return GetValue("DrawingSettings")
-            End Get
-            Set(value As Object)
-                SetValue("DrawingSettings", value)
-            End Set
-        End Property
-        Public Overridable Property StylesManager As Object
-            Get
-                Return GetValue("StylesManager")
-            End Get
-            Set(value As Object)
-                SetValue("StylesManager", value)
-            End Set
-        End Property
+        Public Overridable Property DrawingSettings As DrawingSettings = New DrawingSettings()
+        Public Overridable Property StylesManager As StylesManager = New StylesManager()
     End Class
 
     Public Enum DrawingEdgeTypeEnum
@@ -3390,12 +3347,13 @@ Namespace Inventor
                 SetValue("RequiresUpdate", value)
             End Set
         End Property
+        ' The part's material: its definition's.
         Public Overridable Property ActiveMaterial As Object
             Get
-                Return GetValue("ActiveMaterial")
+                Return ComponentDefinition.Material
             End Get
             Set(value As Object)
-                SetValue("ActiveMaterial", value)
+                ComponentDefinition.Material = value
             End Set
         End Property
         Public Overridable Property Assets As Object
@@ -3406,14 +3364,8 @@ Namespace Inventor
                 SetValue("Assets", value)
             End Set
         End Property
-        Public Overridable Property IsModifiable As Object
-            Get
-                Return GetValue("IsModifiable")
-            End Get
-            Set(value As Object)
-                SetValue("IsModifiable", value)
-            End Set
-        End Property
+        ' A part can be changed unless its file is read-only.
+        Public Overridable Property IsModifiable As Boolean = True
         Public Overridable Property MaterialAssets As Object
             Get
                 Return GetValue("MaterialAssets")
@@ -3866,22 +3818,6 @@ Namespace Inventor
 
     Partial Public Class RepresentationsManager
         Inherits StubObject
-        Public Overridable Property ActiveDesignViewRepresentation As Object
-            Get
-                Return GetValue("ActiveDesignViewRepresentation")
-            End Get
-            Set(value As Object)
-                SetValue("ActiveDesignViewRepresentation", value)
-            End Set
-        End Property
-        Public Overridable Property DesignViewRepresentations As Object
-            Get
-                Return GetValue("DesignViewRepresentations")
-            End Get
-            Set(value As Object)
-                SetValue("DesignViewRepresentations", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class Ribbon
@@ -4877,33 +4813,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("BrowserPanes", value)
-            End Set
-        End Property
-        Public Overridable Property ReferencedOLEFileDescriptors As Object
-            Get
-                Return GetValue("ReferencedOLEFileDescriptors")
-            End Get
-            Set(value As Object)
-                SetValue("ReferencedOLEFileDescriptors", value)
-            End Set
-        End Property
-        Public Overridable Property InternalName As Object
-            Get
-                Return GetValue("InternalName")
-            End Get
-            Set(value As Object)
-                SetValue("InternalName", value)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class AssemblyComponentDefinition
-        Public Overridable Property RepresentationsManager As Object
-            Get
-                Return GetValue("RepresentationsManager")
-            End Get
-            Set(value As Object)
-                SetValue("RepresentationsManager", value)
             End Set
         End Property
     End Class

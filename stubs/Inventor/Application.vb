@@ -380,7 +380,7 @@ Namespace Inventor
     End Class
 
     ' The add-ins the code looks up by id: the PDF, DXF and STEP translators write their output
-    ' file; any other id is a plain add-in.
+    ' file; iLogic's automation keeps rules; any other id is a plain add-in.
     Public Class ApplicationAddIns
         Inherits StubCollection
 
@@ -388,12 +388,14 @@ Namespace Inventor
         Friend Const PdfId As String = "{0AC6FD96-2F4D-42CE-8BE0-8AEA580399E4}"
         Friend Const DxfId As String = "{C24E3AC4-122E-11D5-8E91-0010B541CD80}"
         Friend Const StepId As String = "{90AF7F40-0C01-11D5-8E83-0010B541CD80}"
+        Friend Const ILogicId As String = "{3BDD8D79-2179-4B11-8A5A-257B1C0263AC}"
 
         Friend Sub New(app As Application)
             _app = app
             For Each t In {Tuple.Create(PdfId, "Translator: PDF", "pdf"), Tuple.Create(DxfId, "Translator: DXF", "dxf"), Tuple.Create(StepId, "Translator: STEP", "stp")}
                 Items.Add(New TranslatorAddIn() With {.ClassIdString = t.Item1, .DisplayName = t.Item2, .Format = t.Item3})
             Next
+            Items.Add(New ApplicationAddIn() With {.ClassIdString = ILogicId, .DisplayName = "iLogic", .Automation = New iLogicAutomation()})
         End Sub
 
         Public Function ItemById(classIdString As String) As ApplicationAddIn

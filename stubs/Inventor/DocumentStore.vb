@@ -1,6 +1,8 @@
 ' Stand-in for Autodesk Inventor's API: the stand-in's own file format. A document is kept as one
-' JSON object (its type, iProperties, attributes, parameters, work features, occurrences or sheets
-' with their referenced files, the workspace it was saved in); the translators write plain PDF, DXF and STEP text files.
+' JSON object (its type, internal name, iProperties, attributes, iLogic rules, parameters, work
+' features, model states, a part's material, an assembly's view representations, occurrences or
+' sheets with their referenced files, the workspace it was saved in); the translators write plain
+' PDF, DXF and STEP text files.
 Imports System.IO
 Imports Newtonsoft.Json.Linq
 
@@ -63,7 +65,7 @@ Namespace Inventor
         End Function
 
         Friend Sub Write(doc As Document, fileName As String)
-            Dim o As New JObject From {{"DocumentType", TypeName(doc)}, {"SubType", doc.SubType},
+            Dim o As New JObject From {{"DocumentType", TypeName(doc)}, {"SubType", doc.SubType}, {"InternalName", doc.InternalName},
                 {"Workspace", If(doc.App?.DesignProjectManager.ActiveDesignProject.WorkspacePath, "")}}
 
             Dim sets As New JObject
@@ -86,6 +88,7 @@ Namespace Inventor
                 attrs(a.Name) = values
             Next
             o("AttributeSets") = attrs
+            o("Rules") = New JArray(doc.Rules.Select(Function(r) New JObject From {{"Name", r.Name}, {"Text", r.Text}}))
 
             Dim def = TryCast(CallByName(doc, "ComponentDefinition", CallType.Get), ComponentDefinition)
             If def IsNot Nothing Then WriteDefinition(def, o)
@@ -97,6 +100,10 @@ Namespace Inventor
 
         Private Sub WriteDefinition(def As ComponentDefinition, o As JObject)
             o("BOMStructure") = CInt(def.BOMStructure)
+            o("ModelStates") = New JArray(def.ModelStates.Cast(Of ModelState)().Select(Function(m) m.Name))
+            o("ActiveModelState") = def.ModelStates.ActiveModelState.Name
+            Dim part = TryCast(def, PartComponentDefinition)
+            If part IsNot Nothing Then o("Material") = New JObject From {{"Name", Token(part.Material.Name)}, {"DisplayName", Token(part.Material.DisplayName)}}
             o("Parameters") = New JArray(def.Parameters.Cast(Of Parameter)().Select(Function(p) New JObject From {
                 {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
             o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
@@ -104,6 +111,8 @@ Namespace Inventor
             o("WorkPoints") = New JArray(def.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
             Dim asm = TryCast(def, AssemblyComponentDefinition)
             If asm Is Nothing Then Return
+            o("Representations") = New JArray(asm.RepresentationsManager.DesignViewRepresentations.Cast(Of DesignViewRepresentation)().Select(Function(r) r.Name))
+            o("ActiveRepresentation") = asm.RepresentationsManager.ActiveDesignViewRepresentation.Name
             o("Occurrences") = New JArray(asm.Occurrences.Cast(Of ComponentOccurrence)().Select(Function(c)
                                                                                                    Dim m(15) As Double
                                                                                                    c.Transformation.GetMatrixData(m)
@@ -143,6 +152,7 @@ Namespace Inventor
                 Throw New InvalidDataException("Not a stand-in document file: " & fileName, ex)
             End Try
             If Not String.IsNullOrEmpty(CStr(o("SubType"))) Then doc.SubType = CStr(o("SubType"))
+            If Not String.IsNullOrEmpty(CStr(o("InternalName"))) Then doc.InternalName = CStr(o("InternalName"))
 
             Dim sets = TryCast(o("PropertySets"), JObject)
             If sets IsNot Nothing Then
@@ -160,6 +170,12 @@ Namespace Inventor
                     For Each vp In DirectCast(ap.Value, JObject).Properties()
                         a.Values(vp.Name) = Value(vp.Value)
                     Next
+                Next
+            End If
+
+            If o("Rules") IsNot Nothing Then
+                For Each t In o("Rules")
+                    doc.Rules.Add(New iLogicRule(doc) With {.Name = CStr(t("Name")), .Text = CStr(t("Text"))})
                 Next
             End If
 
@@ -197,6 +213,16 @@ Namespace Inventor
 
         Private Sub LoadDefinition(doc As Document, def As ComponentDefinition, o As JObject)
             If o("BOMStructure") IsNot Nothing Then def._bomStructure = CType(CInt(o("BOMStructure")), BOMStructureEnum)
+            If o("ModelStates") IsNot Nothing Then
+                For Each n In o("ModelStates").Select(Function(x) CStr(x)).Where(Function(x) Not def.ModelStates.Cast(Of ModelState)().Any(Function(m) m.Name = x))
+                    def.ModelStates.Add(n)
+                Next
+                def.ModelStates(CStr(o("ActiveModelState"))).Activate()
+            End If
+            Dim part = TryCast(def, PartComponentDefinition)
+            If part IsNot Nothing AndAlso o("Material") IsNot Nothing Then
+                part.Material = New MaterialAsset() With {.Name = Value(o("Material")("Name")), .DisplayName = Value(o("Material")("DisplayName"))}
+            End If
             If o("Parameters") IsNot Nothing Then
                 For Each t In o("Parameters")
                     Dim name = CStr(t("Name"))
@@ -211,6 +237,13 @@ Namespace Inventor
 
             Dim asm = TryCast(def, AssemblyComponentDefinition)
             If asm Is Nothing Then Return
+            If o("Representations") IsNot Nothing Then
+                Dim reps = asm.RepresentationsManager
+                For Each n In o("Representations").Select(Function(x) CStr(x)).Where(Function(x) Not reps.DesignViewRepresentations.Cast(Of DesignViewRepresentation)().Any(Function(r) r.Name = x))
+                    reps.Add(n)
+                Next
+                reps.DesignViewRepresentations(CStr(o("ActiveRepresentation"))).Activate()
+            End If
             If o("Occurrences") IsNot Nothing Then
                 For Each t In o("Occurrences")
                     Dim m As New Matrix()

@@ -76,6 +76,10 @@ Namespace Inventor
         End Property
         Friend Definition As ComponentDefinition
 
+        ' Made with the document and kept in its file, so a copy of the file keeps it.
+        Public Property InternalName As String = Guid.NewGuid().ToString("B").ToUpperInvariant()
+        ' Files from outside Inventor the document links to; the stand-in links none.
+        Public ReadOnly Property ReferencedOLEFileDescriptors As New StubCollection()
         Public ReadOnly Property PropertySets As PropertySets
         Public ReadOnly Property AttributeSets As AttributeSets
         Public ReadOnly Property SelectSet As SelectSet
@@ -90,7 +94,9 @@ Namespace Inventor
                 _subType = If(value, "")
                 If TypeOf Me Is PartDocument AndAlso String.Equals(_subType, SheetMetalSubType, StringComparison.OrdinalIgnoreCase) AndAlso
                    Not TypeOf Definition Is SheetMetalComponentDefinition Then
+                    Dim material = DirectCast(Definition, PartComponentDefinition).Material
                     Definition = New SheetMetalComponentDefinition(Me)
+                    DirectCast(Definition, PartComponentDefinition).Material = material
                 End If
             End Set
         End Property
@@ -241,6 +247,7 @@ Namespace Inventor
     Partial Public Class PartDocument
         Public Sub New()
             Definition = New PartComponentDefinition(Me)
+            ComponentDefinition.Material = New MaterialAsset() With {.Name = "", .DisplayName = ""}
             SubType = PartSubType
         End Sub
 

@@ -1,0 +1,40 @@
+' Stand-in for Autodesk Inventor's API: a drawing's styles, written from the add-in's calls. The
+' stand-in's drawing holds no styles of its own until a caller adds them; each style is up to date
+' with the style library unless marked otherwise.
+Namespace Inventor
+
+    Public Class StylesManager
+        Inherits StubObject
+        Public ReadOnly Property Styles As New StubCollection()
+        Public ReadOnly Property CentermarkStyles As New StubCollection()
+        Public ReadOnly Property HoleTableStyles As New StubCollection()
+        Public ReadOnly Property Layers As New StubCollection()
+        Public Property ActiveStandardStyle As New DrawingStandardStyle()
+    End Class
+
+    Public Class Style
+        Inherits StubObject
+        Public Property Name As String = ""
+        Public Property UpToDate As Boolean = True
+
+        Public Sub UpdateFromGlobal()
+            UpToDate = True
+        End Sub
+    End Class
+
+    Public Class DrawingStandardStyle
+        Inherits Style
+        Public Property ActiveObjectDefaults As New ObjectDefaultsStyle()
+    End Class
+
+    Public Class ObjectDefaultsStyle
+        Inherits Style
+        Public Property BalloonStyle As New BalloonStyle()
+    End Class
+
+    ' The diameter is what the drawing's standard sets; the stand-in keeps what is set.
+    Public Class BalloonStyle
+        Inherits Style
+        Public Property BalloonDiameter As Double
+    End Class
+End Namespace
