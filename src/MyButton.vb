@@ -142,6 +142,7 @@ Partial Public Class MyButton
         AddIfNotExists(asmPanel, _featuresOffButton)   ' ROBO OFF
         AddIfNotExists(asmPanel, _roboEndButton)       ' ROBO END
         AddIfNotExists(asmPanel, _roboHoleButton)      ' ROBO HOLE
+        AddIfNotExists(asmPanel, _roboInsertButton)    ' ROBO INSERT
         AddIfNotExists(asmPanel, _roboInspectorButton) ' ROBO INSPECTOR
         AddIfNotExists(asmPanel, _roboCleanerButton)   ' ROBO CLEANER
         AddIfNotExists(asmPanel, _saveCopyWithDrawingButton)

@@ -4,7 +4,7 @@ Imports Inventor
 ''' Saves go through here so a marker attribute set is in place before the document is written.
 ''' </summary>
 Public Class RoboApiSaveHelper
-    Private Const ApiFlagName As String = "ROBOAPI"
+    Public Const ApiFlagName As String = "ROBOAPI"
 
     Public Shared Sub Save(ByVal doc As Document)
         AddTransientApiFlag(doc)

@@ -1,7 +1,8 @@
 ''' <summary>
 ''' Przechwytuje zapis rysunku w Inventorze (Ctrl+S) i zamiast niego uruchamia ROBO SAVE.
-''' Włączany ustawieniem EnableSaveInterceptor; przez blokadę RoboSaveProxy nie działa w trakcie
-''' MASS DRAW ani wewnątrz zapisu, który sam ROBO SAVE wykonuje.
+''' Włączany ustawieniem EnableSaveInterceptor, tylko z licencją EVTAVO (jak przycisk ROBO SAVE); przez
+''' blokadę RoboSaveProxy nie działa w trakcie MASS DRAW ani wewnątrz zapisu, który sam ROBO SAVE wykonuje,
+''' a zapisów samego dodatku (znacznik ROBOAPI z RoboApiSaveHelper) nie dotyka.
 ''' </summary>
 Public Class RoboSaveInterceptor
     Private ReadOnly _inventor As Inventor.Application
@@ -33,26 +34,31 @@ Public Class RoboSaveInterceptor
                                Context As Inventor.NameValueMap,
                                ByRef HandlingCode As Inventor.HandlingCodeEnum)
         HandlingCode = Inventor.HandlingCodeEnum.kEventNotHandled
+        If Not LicenseCacheManager.IsFeatureActive("EVTAVO") Then Exit Sub
+        PrzechwycZapis(DocumentObject, BeforeOrAfter, HandlingCode)
+    End Sub
+
+    Private Sub PrzechwycZapis(DocumentObject As Inventor._Document, BeforeOrAfter As Inventor.EventTimingEnum,
+                               ByRef HandlingCode As Inventor.HandlingCodeEnum)
         If Not My.Settings.EnableSaveInterceptor Then Exit Sub
 
         ' Tylko przed zapisem aktywnego rysunku: ROBO SAVE pracuje na aktywnym dokumencie.
         If BeforeOrAfter <> Inventor.EventTimingEnum.kBefore Then Exit Sub
         If TypeOf DocumentObject IsNot Inventor.DrawingDocument Then Exit Sub
         If DocumentObject IsNot _inventor.ActiveDocument Then Exit Sub
+        If CType(DocumentObject, Inventor.Document).AttributeSets.NameIsUsed(RoboApiSaveHelper.ApiFlagName) Then Exit Sub
 
         ' MASS DRAW zapisuje rysunki sam; zablokowany albo już trwający zapis (także zapis
         ' wykonywany przez sam ROBO SAVE) przechodzi zwykłą drogą Inventora.
         If RoboSaveProxy.IsMassDrawScopeActive Then Exit Sub
+        ' Blokada jest tylko sprawdzana: ROBO SAVE zajmuje ją sam.
         If Not RoboSaveProxy.TryEnter() Then Exit Sub
+        RoboSaveProxy.ExitGuard()
 
-        Try
-            ' Udany ROBO SAVE już zapisał rysunek, więc Inventor nie zapisuje go drugi raz. Po
-            ' błędzie zapis idzie dalej zwykłą drogą, żeby zmiany nie przepadły.
-            If _runRoboSave(_inventor) Then
-                HandlingCode = Inventor.HandlingCodeEnum.kEventHandled
-            End If
-        Finally
-            RoboSaveProxy.ExitGuard()
-        End Try
+        ' Udany ROBO SAVE już zapisał rysunek (i zamknął go, jeśli otworzył kopię), więc zapis
+        ' Inventora jest anulowany. Po błędzie zapis idzie dalej zwykłą drogą, żeby zmiany nie przepadły.
+        If _runRoboSave(_inventor) Then
+            HandlingCode = Inventor.HandlingCodeEnum.kEventCanceled
+        End If
     End Sub
 End Class

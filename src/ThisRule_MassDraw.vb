@@ -819,7 +819,7 @@ Public Class ThisRule_MassDraw
                                                  Dim fileNames As List(Of String) = errorList.Select(
                                                 Function(entry As String) As String
                                                     ' Pobieramy tylko część z nazwą pliku po dwukropku
-                                                    Dim parts() As String = entry.Split(":"c)
+                                                    Dim parts() As String = entry.Split(New Char() {":"c}, 2)
                                                     If parts.Length > 1 Then
                                                         Return parts(1).Trim()
                                                     Else

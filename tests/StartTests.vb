@@ -1,8 +1,11 @@
 Imports System.Reflection
+Imports System.Text.RegularExpressions
 Imports EVTAVO
+Imports EVTAVO.My
+Imports Inventor
 
 ' The add-in's start as far as it runs without WPF: the login id, the licence cache that gates the
-' buttons, and the resources the add-in reads.
+' buttons, the resources the add-in reads, the ribbon's panels and the settings kept across a save.
 Public Class StartTests
 
     Public Class InventorWithLogin
@@ -73,87 +76,150 @@ Public Class StartTests
         Assert.Equal(16, Global.EVTAVO.My.Resources.Resources.ROBO_SAVE_16x16.Width)
     End Sub
 
-    ' Ctrl+S on the active drawing runs ROBO SAVE instead, when the setting is on, through
-    ' RoboSaveProxy's guard.
+    ' MyButton cannot load under Mono (WPF fields), so its panel list is read from EnsureRibbonControls'
+    ' source: ROBO INSERT stands on the assembly panel beside ROBO HOLE.
     <Fact>
-    Public Sub SaveOfTheActiveDrawingRunsRoboSaveInstead()
+    Public Sub RoboInsertStandsOnTheAssemblyPanelBesideRoboHole()
+        Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until System.IO.File.Exists(Path.Combine(dir.FullName, "src", "MyButton.vb"))
+            dir = dir.Parent
+        Loop
+        Dim source = System.IO.File.ReadAllText(Path.Combine(dir.FullName, "src", "MyButton.vb"))
+        Dim body = source.Substring(source.IndexOf("Private Sub EnsureRibbonControls()"))
+        Dim asmPanel = Regex.Matches(body.Substring(0, body.IndexOf("'--- CZĘŚĆ ---")), "AddIfNotExists\(asmPanel, (\w+)\)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
+        Assert.Equal(asmPanel.IndexOf("_roboHoleButton") + 1, asmPanel.IndexOf("_roboInsertButton"))
+    End Sub
+
+    ' ROBO BACKGROUND saves the settings on every press; the next run still reads each string setting at
+    ' its default (Mono writes one left at its default as empty unless it is set before the save).
+    <Fact>
+    Public Sub SettingsAtTheirDefaultsSurviveASave()
+        Dim s = MySettings.Default
+        Dim saved = (s.BgToggle_IsWhiteMode, s.BgToggle_PreviousSchemeName, s.BgToggle_PreviousBackgroundTypeValue)
         Dim app As New Inventor.Application()
-        Dim dwg = app.Documents.Add(Inventor.DocumentTypeEnum.kDrawingDocumentObject)
-        Dim path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "start-" & Guid.NewGuid().ToString("N") & ".idw")
-        Dim runs As Integer = 0
-        Dim interceptor As New RoboSaveInterceptor(app, Function(a)
-                                                            runs += 1
-                                                            Return True
-                                                        End Function)
-        Dim saved = Global.EVTAVO.My.MySettings.Default.EnableSaveInterceptor
+        app.ColorSchemes.AddItem(New ColorScheme() With {.Name = "Millennium"})
+        CType(app.ColorSchemes(1), ColorScheme).Activate()
         Try
-            Global.EVTAVO.My.MySettings.Default.EnableSaveInterceptor = True
-            interceptor.Attach()
-            Assert.Equal(Inventor.HandlingCodeEnum.kEventHandled, app.ApplicationEvents.RaiseSaveDocument(dwg, Inventor.EventTimingEnum.kBefore))
-            dwg.SaveAs(path, False)
-            Assert.Equal(2, runs)
-
-            ' Only before the save, and only of the active drawing.
-            app.ApplicationEvents.RaiseSaveDocument(dwg, Inventor.EventTimingEnum.kAfter)
-            app.ApplicationEvents.RaiseSaveDocument(app.Documents.Add(Inventor.DocumentTypeEnum.kPartDocumentObject), Inventor.EventTimingEnum.kBefore)
-            Assert.Equal(2, runs)
-
-            interceptor.Detach()
-            app.ActiveDocument = dwg
-            app.ApplicationEvents.RaiseSaveDocument(dwg, Inventor.EventTimingEnum.kBefore)
-            Assert.Equal(2, runs)
+            Call New ThisRule_BACKGROUND(app).Start()
+            s.Reload()
+            For Each name In {"TemplateBindingList", "MaterialPropertiesList", "Language"}
+                Assert.Equal(CStr(s.Properties(name).DefaultValue), CStr(s(name)))
+            Next
         Finally
-            interceptor.Detach()
-            Global.EVTAVO.My.MySettings.Default.EnableSaveInterceptor = saved
-            If System.IO.File.Exists(path) Then System.IO.File.Delete(path)
+            s.BgToggle_IsWhiteMode = saved.Item1
+            s.BgToggle_PreviousSchemeName = saved.Item2
+            s.BgToggle_PreviousBackgroundTypeValue = saved.Item3
+            s.Save()
         End Try
     End Sub
 
+    ' MASS DRAW's error window: its copy button copies each entry's whole text after the first ":" (the
+    ' missing file with its path). The window and the box that follows are closed by a timer.
     <Fact>
-    Public Sub TheGuardKeepsRoboSaveOutOfMassDrawBlockedOrNestedSaves()
-        Dim app As New Inventor.Application()
-        Dim dwg = app.Documents.Add(Inventor.DocumentTypeEnum.kDrawingDocumentObject)
-        Dim runs As Integer = 0
-        Dim inner As Inventor.HandlingCodeEnum = Inventor.HandlingCodeEnum.kEventHandled
-        ' ROBO SAVE saves the drawing itself: that nested save goes Inventor's own way.
-        Dim interceptor As New RoboSaveInterceptor(app, Function(a)
-                                                            runs += 1
-                                                            inner = app.ApplicationEvents.RaiseSaveDocument(dwg, Inventor.EventTimingEnum.kBefore)
-                                                            Return False
-                                                        End Function)
-        Dim saved = Global.EVTAVO.My.MySettings.Default.EnableSaveInterceptor
+    Public Sub MassDrawErrorCopyTakesTheWholeTextAfterTheFirstColon()
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
+        Dim copied As String = Nothing
+        AddHandler timer.Tick, Sub()
+                                   Dim forms = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
+                                   Dim box = forms.FirstOrDefault(Function(f) f.Text <> Strings.ListOfErrors)
+                                   If box IsNot Nothing Then box.Close() : Return
+                                   If forms.Count = 0 OrElse copied IsNot Nothing Then Return
+                                   copied = ""
+                                   forms(0).BeginInvoke(New Action(Sub()
+                                                                       forms(0).Controls.OfType(Of System.Windows.Forms.Button)().Single().PerformClick()
+                                                                       copied = System.Windows.Forms.Clipboard.GetText()
+                                                                       forms(0).Close()
+                                                                   End Sub))
+                               End Sub
+        timer.Start()
         Try
-            Global.EVTAVO.My.MySettings.Default.EnableSaveInterceptor = True
-            interceptor.Attach()
-
-            ' A failed ROBO SAVE leaves the save to Inventor.
-            Assert.Equal(Inventor.HandlingCodeEnum.kEventNotHandled, app.ApplicationEvents.RaiseSaveDocument(dwg, Inventor.EventTimingEnum.kBefore))
-            Assert.Equal(1, runs)
-            Assert.Equal(Inventor.HandlingCodeEnum.kEventNotHandled, inner)
-
-            RoboSaveProxy.BeginMassDrawScope()
-            Try
-                app.ApplicationEvents.RaiseSaveDocument(dwg, Inventor.EventTimingEnum.kBefore)
-            Finally
-                RoboSaveProxy.EndMassDrawScope()
-            End Try
-            RoboSaveProxy.Blocked = True
-            Try
-                app.ApplicationEvents.RaiseSaveDocument(dwg, Inventor.EventTimingEnum.kBefore)
-            Finally
-                RoboSaveProxy.Blocked = False
-            End Try
-            Global.EVTAVO.My.MySettings.Default.EnableSaveInterceptor = False
-            app.ApplicationEvents.RaiseSaveDocument(dwg, Inventor.EventTimingEnum.kBefore)
-            Assert.Equal(1, runs)
-
-            ' The guard was released: the next save runs ROBO SAVE again.
-            Global.EVTAVO.My.MySettings.Default.EnableSaveInterceptor = True
-            app.ApplicationEvents.RaiseSaveDocument(dwg, Inventor.EventTimingEnum.kBefore)
-            Assert.Equal(2, runs)
+            Call New ThisRule_MassDraw(New Inventor.Application(), Nothing).ShowErrorDialog(
+                New List(Of String) From {"Brak pliku: C:\Projekt\P-1.ipt", "bez dwukropka"}, "0 s")
         Finally
-            interceptor.Detach()
-            Global.EVTAVO.My.MySettings.Default.EnableSaveInterceptor = saved
+            timer.Dispose()
         End Try
+        Assert.Equal("C:\Projekt\P-1.ipt" & vbCrLf & "bez dwukropka", copied)
+    End Sub
+End Class
+
+' Ctrl+S on the active drawing (EnableSaveInterceptor on) goes through RoboSaveInterceptor with the ROBO SAVE
+' the add-in hands it. No EVTAVO licence can be had here, so the save gets past the licence check only
+' beneath it: PrzechwycZapis, called as OnSaveDocument calls it.
+Public Class SaveInterceptorTests
+    Inherits StandInWorkspace
+
+    Private ReadOnly _interceptor As RoboSaveInterceptor
+
+    Public Sub New()
+        MyBase.New("evtavo-ctrls-")
+        MySettings.Default.EnableSaveInterceptor = True ' its default
+        LicenseCacheManager.InitFromCache("HW:no-licence-test-" & Guid.NewGuid().ToString("N"))
+        _interceptor = New RoboSaveInterceptor(_app, AddressOf RoboSave)
+        _interceptor.Attach()
+    End Sub
+
+    ' MyButton.TryUruchomRoboSave's calls, minus its spinner (ExecuteSaveManual), which needs WPF.
+    Private Shared Function RoboSave(app As Inventor.Application) As Boolean
+        Dim r = RoboSaveProxy.ExecuteSave(app, app.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName,
+                                          Regex.Replace(MySettings.Default.MaterialPropertiesList, "[;,]", ";"),
+                                          Regex.Replace(MySettings.Default.AdditionalDrawingSuffixes, "[;,]", ";"))
+        Return Not (r.BrakBom OrElse r.BrakWBom OrElse r.BladZapisu)
+    End Function
+
+    Private Function BeneathTheLicence(doc As Document) As HandlingCodeEnum
+        Dim args As Object() = {doc, EventTimingEnum.kBefore, HandlingCodeEnum.kEventNotHandled}
+        GetType(RoboSaveInterceptor).GetMethod("PrzechwycZapis", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_interceptor, args)
+        Return CType(args(2), HandlingCodeEnum)
+    End Function
+
+    ' The drawing <ws>\Szkic.idw of assembly A-200, active.
+    Private Function Drawing() As DrawingDocument
+        Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
+        asm.PropertySets("Design Tracking Properties")("Part Number").Value = "A-200"
+        asm.SaveAs(Path.Combine(_ws, "A-200.iam"), False)
+        Dim dwg = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        dwg.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                 DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        dwg.SaveAs(Path.Combine(_ws, "Szkic.idw"), False)
+        _app.ActiveDocument = dwg
+        Return dwg
+    End Function
+
+    ' Without the licence Ctrl+S is Inventor's own save; beneath it ROBO SAVE writes Drawings\A-200.idw,
+    ' leaves that open, and Inventor's save of the closed drawing is cancelled.
+    <Fact>
+    Public Sub CtrlSRunsRoboSaveAndCancelsInventorsSave()
+        Dim dwg = Drawing()
+        System.IO.File.Delete(dwg.FullFileName)
+        dwg.Save()
+        Assert.True(System.IO.File.Exists(Path.Combine(_ws, "Szkic.idw")))
+        Assert.False(Directory.Exists(Path.Combine(_ws, RoboFolders.DrawingsName)))
+
+        Assert.Equal(HandlingCodeEnum.kEventCanceled, BeneathTheLicence(dwg))
+        Dim target = Path.Combine(_ws, RoboFolders.DrawingsName, "A-200.idw")
+        Assert.Equal(target, CType(_app.ActiveDocument, Document).FullFileName)
+        Assert.Equal("A-200", New Inventor.Application().Documents.Open(target).PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+    End Sub
+
+    ' The add-in's own save (marked ROBOAPI by RoboApiSaveHelper), a save while ROBO SAVE is saving, and
+    ' MASS DRAW's saves go to Inventor untouched.
+    <Fact>
+    Public Sub OwnNestedAndMassDrawSavesGoToInventor()
+        Dim dwg = Drawing()
+        RoboSaveGuard.TryEnter()
+        Try
+            Assert.Equal(HandlingCodeEnum.kEventNotHandled, BeneathTheLicence(dwg))
+        Finally
+            RoboSaveGuard.ExitGuard()
+        End Try
+        RoboSaveProxy.BeginMassDrawScope()
+        Try
+            Assert.Equal(HandlingCodeEnum.kEventNotHandled, BeneathTheLicence(dwg))
+        Finally
+            RoboSaveProxy.EndMassDrawScope()
+        End Try
+        RoboApiSaveHelper.Save(dwg)
+        Assert.Equal(HandlingCodeEnum.kEventNotHandled, BeneathTheLicence(dwg))
+        Assert.False(Directory.Exists(Path.Combine(_ws, RoboFolders.DrawingsName)))
     End Sub
 End Class
