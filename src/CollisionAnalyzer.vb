@@ -192,10 +192,10 @@ Public NotInheritable Class CollisionAnalyzer
                 Log($"RESULT #{k}: A={pathA} | B={pathB} | VolumeMm3={volMm3.ToString("0.######")}")
 
                 ' Ukrywamy trywialne podkolizje w tym samym zespole nadrzędnym.
-                If scope = AnalysisScope.AllParts AndAlso
+                If scope = AnalysisScope.TopAssembly AndAlso
                    OccurrenceUtil.TopLevelName(cA) = OccurrenceUtil.TopLevelName(cB) Then
-                    ' Applies only to the AllParts scope. Collisions between parts under the
-                    ' same top-level occurrence are counted here but not reported.
+                    ' Applies only to the TopAssembly scope, as in HoleMatcher. Collisions between
+                    ' parts under the same top-level occurrence are counted here but not reported.
                     _InternalSkippedCount += 1
                     Log("  -> POMINIĘTY: kolizja wewnątrz tego samego podzłożenia")
                     Continue For

@@ -167,35 +167,47 @@ Public Class CommonTests
     End Sub
 
     ' ROBO INSPECTOR collisions: the top assembly's components (fasteners left out) go to Inventor's
-    ' interference analysis; each clash becomes an error issue with its volume in mm³.
+    ' interference analysis; each clash becomes an error issue with its volume in mm³. Under TOP ASSEMBLY a
+    ' clash inside one subassembly is skipped and counted, under SUBASSEMBLY (AllParts) it is reported.
     <Fact>
     Public Sub CollisionReportListsClashesAndLeavesOutFasteners()
         Dim plate = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "Plyta.ipt")
         Dim bracket = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "Wspornik.ipt")
         Dim screw = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "Śruba M8.ipt")
+        Dim sub1 = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "SUB.iam"), AssemblyDocument)
+        sub1.ComponentDefinition.Occurrences.Add(plate.FullFileName, Nothing)
+        sub1.ComponentDefinition.Occurrences.Add(bracket.FullFileName, Nothing)
+        sub1.Save()
         Dim top = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "TOP.iam"), AssemblyDocument)
-        Dim occs = New Document() {plate, bracket, screw}.Select(Function(d) top.ComponentDefinition.Occurrences.Add(d.FullFileName, Nothing)).ToList()
+        For Each d In New Document() {plate, bracket, screw, sub1}
+            top.ComponentDefinition.Occurrences.Add(d.FullFileName, Nothing)
+        Next
+        Dim leaves = top.ComponentDefinition.Occurrences.AllLeafOccurrences.Cast(Of ComponentOccurrence)().ToList()
         Dim analysedSet As ObjectCollection = Nothing
         top.ComponentDefinition.SetValue("AnalyzeInterference", New Func(Of Object(), Object)(
             Function(args)
                 analysedSet = CType(args(0), ObjectCollection)
-                Dim clash As New InterferenceResult() With {.OccurrenceOne = occs(0), .OccurrenceTwo = occs(1), .Volume = 0.002}
                 Dim results As New InterferenceResults()
-                results.AddItem(clash)
+                results.AddItem(New InterferenceResult() With {.OccurrenceOne = leaves(0), .OccurrenceTwo = leaves(1), .Volume = 0.002})
+                results.AddItem(New InterferenceResult() With {.OccurrenceOne = leaves(3), .OccurrenceTwo = leaves(4), .Volume = 0.001})
                 Return results
             End Function))
 
         Dim analyzer As New CollisionAnalyzer(_app)
-        Dim issues = analyzer.Analyze(top, New CollisionSettings())
+        Dim issues = analyzer.Analyze(top, New CollisionSettings(), AnalysisScope.TopAssembly)
 
-        Assert.Equal(2, analysedSet.Count)
+        Assert.Equal(3, analysedSet.Count)
         Assert.Equal(1, analyzer.IgnoredCount)
+        Assert.Equal(1, analyzer.InternalSkippedCount)
         Dim issue = Assert.Single(issues)
         Assert.Equal(IssueType.Collision, issue.Type)
         Assert.Equal(IssueSeverity.Error, issue.Severity)
         Assert.Contains("Plyta:1", issue.Message)
         Assert.Contains("Wspornik:1", issue.Message)
         Assert.Contains("2 mm³", issue.Message)
+
+        Assert.Equal(2, analyzer.Analyze(top, New CollisionSettings(), AnalysisScope.AllParts).Count)
+        Assert.Equal(0, analyzer.InternalSkippedCount)
     End Sub
 
     ' The tree sorts parts into normal, purchased (their insides skipped) and reference ones, with the
