@@ -49,6 +49,9 @@ Public Class ThisRule_PDF_DXF
                 spinnerManager.StopForInventor(Color.FromRgb(200, 0, 0), "Błąd LORBETOR SAVE – brak wyniku")
                 Return
             End If
+            ' ROBO SAVE zapisuje rysunek jako Drawings\<PartNumber>.idw, zamyka oryginał i otwiera kopię:
+            ' dalej pracuje się na rysunku, który ROBO SAVE zostawił otwarty.
+            drawDoc = CType(_invApp.ActiveDocument, DrawingDocument)
             ' A missing BOM is only a warning. The drawing is reopened from its path, the
             ' reference is replaced, and export goes on.
             If o.BrakBom OrElse o.BrakWBom Then

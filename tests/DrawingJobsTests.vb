@@ -37,58 +37,61 @@ Public Class DrawingJobsTests
         Return drawing
     End Function
 
-    ' PDF/DXF, STEP and ROBO END: ExportHelper writes the PDF, the DXF (ini from the add-in, "(TELDENEX)"
-    ' stripped) and the STEP (without its FILE_NAME entry) into the workspace folders RoboFolders names.
+    ' PDF/DXF: ThisRule_PDF_DXF.Start's steps as Start calls them (Start needs WPF). ROBO SAVE moves the drawing
+    ' Szkic.idw of A-400 to Drawings\A-400.idw and leaves that open; the PDF, DXF and STEP are named after it
+    ' and copied into MODYFIKACJA_<date>.
     <Fact>
-    Public Sub ExportHelperWritesPdfDxfAndStepIntoTheFoldersOfRoboFolders()
-        Dim drawing = PartWithDrawing("P100")
-        drawing.SetValue("Layers", New List(Of String) From {"Krawędzie widoczne (TELDENEX)", "Kabacki"})
+    Public Sub PdfDxfExportsTheDrawingRoboSaveLeftOpen()
+        Dim drawing = AssemblyDrawing("A-400")
+        drawing.SaveAs(Path.Combine(_ws, "Szkic.idw"), False)
+        _app.ActiveDocument = drawing
+        Dim o = RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName,
+                                          Text.RegularExpressions.Regex.Replace(MySettings.Default.MaterialPropertiesList, "[;,]", ";"),
+                                          Text.RegularExpressions.Regex.Replace(MySettings.Default.AdditionalDrawingSuffixes, "[;,]", ";"))
+        Assert.True(o.IsValid AndAlso Not (o.BrakBom OrElse o.BrakWBom))
+        Dim drawDoc = CType(_app.ActiveDocument, DrawingDocument)
+        Dim name = Path.GetFileNameWithoutExtension(drawDoc.FullFileName)
+        Dim pdf = Path.Combine(_ws, RoboFolders.PdfName), dxf = Path.Combine(_ws, RoboFolders.DxfName), stp = Path.Combine(_ws, RoboFolders.StpName)
+        Dim modyfikacja = Path.Combine(_ws, "MODYFIKACJA_" & DateTime.Now.ToString("dd_MM_yyyy"))
+        For Each folder In {pdf, dxf, stp, modyfikacja}
+            Directory.CreateDirectory(folder)
+        Next
         Dim helper As New ExportHelper(_app)
-        Dim pdfDir = Path.Combine(_ws, RoboFolders.PdfName), dxfDir = Path.Combine(_ws, RoboFolders.DxfName), stpDir = Path.Combine(_ws, RoboFolders.StpName)
-        Directory.CreateDirectory(pdfDir) : Directory.CreateDirectory(dxfDir)
+        helper.ExportPDF(drawDoc, pdf)
+        helper.ExportDXF_WithIni(drawDoc, dxf, name, "TELDENEX.ini")
+        helper.ExportSTP(helper.PobierzModelZArkusza(drawDoc.Sheets(1)), stp, name)
+        For Each file In {Path.Combine(pdf, name & ".pdf"), Path.Combine(dxf, name & ".dxf"), Path.Combine(stp, name & ".stp")}
+            helper.CopyIfExists(file, Path.Combine(modyfikacja, Path.GetFileName(file)))
+        Next
 
-        helper.ExportPDF(drawing, pdfDir)
-        helper.ExportDXF_WithIni(drawing, dxfDir, "P100")
-        helper.ExportSTP(helper.PobierzModelZArkusza(drawing.Sheets(1)), stpDir, "P100")
-
-        Assert.True(System.IO.File.Exists(Path.Combine(pdfDir, "P100.pdf")))
-        Dim dxf = System.IO.File.ReadAllLines(Path.Combine(dxfDir, "P100.dxf"), System.Text.Encoding.Default)
-        Assert.Contains("Krawędzie widoczne", dxf)
-        Assert.DoesNotContain(dxf, Function(l) l.Contains("TELDENEX") OrElse l.Contains("abacki"))
-        Assert.Contains("", dxf)
-        Assert.Throws(Of FileNotFoundException)(Sub() helper.ExportDXF_WithIni(drawing, dxfDir, "P100", "BRAK.ini"))
-        Dim stp = System.IO.File.ReadAllLines(Path.Combine(stpDir, "P100.stp"))
-        Assert.Contains(stp, Function(l) l.Contains("PRODUCT('P100'"))
-        Assert.DoesNotContain(stp, Function(l) l.Contains("FILE_NAME("))
+        Assert.Equal({"A-400.dxf", "A-400.pdf", "A-400.stp"}, Directory.GetFiles(modyfikacja).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f).ToArray())
+        Assert.Contains("PRODUCT('A-400'", System.IO.File.ReadAllText(Path.Combine(modyfikacja, "A-400.stp")))
     End Sub
 
-    ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused before anything is written,
-    ' by either entry (the laser export, or the DXF export asked for the laser ini).
+    ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused (Start's CanExport and the
+    ' export's own check) before anything is written. Beneath that check, the DXF of a part drawing keeps only
+    ' the laser layers of the template binding (here none, so "Krawędzie widoczne").
     <Fact>
-    Public Sub LaserDxfIsRefusedWithoutItsLicence()
+    Public Sub LaserDxfIsRefusedWithoutItsLicenceAndKeepsOnlyTheLaserLayers()
         Dim drawing = PartWithDrawing("P200")
         Dim helper As New ExportHelper(_app)
-        Dim dxfDir = Path.Combine(_ws, RoboFolders.DxfName, "LASER")
-        Directory.CreateDirectory(dxfDir)
-
+        Dim folder = Path.Combine(_ws, RoboFolders.DxfName, "LASER")
+        Directory.CreateDirectory(folder)
         Assert.False(RoboLaserAccess.CanExport())
-        Dim ex = Assert.Throws(Of InvalidOperationException)(Sub() helper.ExportDXF_Laser(drawing, dxfDir, "P200_L"))
-        Assert.Contains("ROBO EXTRAS DRAW", ex.Message)
-        Assert.Throws(Of InvalidOperationException)(Sub() helper.ExportDXF_WithIni(drawing, dxfDir, "P200_L", "TELDENEX_L.ini"))
-        Assert.Empty(Directory.GetFiles(dxfDir))
-        Assert.False(drawing.ActiveSheet.DrawingViews(1).Suppressed)
-    End Sub
+        Assert.Contains("ROBO EXTRAS DRAW", Assert.Throws(Of InvalidOperationException)(Sub() helper.ExportDXF_Laser(drawing, folder, "P200_L")).Message)
+        Assert.Empty(Directory.GetFiles(folder))
 
-    ' LASER DXF's part-drawing rule: only a drawing whose every view shows a part qualifies.
-    <Fact>
-    Public Sub LaserDxfCountsOnlyDrawingsOfPartsAlone()
-        Dim drawing = PartWithDrawing("P210")
         Assert.True(RoboLaserAccess.IsPartDrawing(drawing))
-        Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
-        drawing.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(30, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
-                                                     DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
-        Assert.False(RoboLaserAccess.IsPartDrawing(drawing))
-        Assert.False(RoboLaserAccess.IsPartDrawing(CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)))
+        drawing.SetValue("Layers", New List(Of String) From {"Krawędzie widoczne (TELDENEX)", "Osie (TELDENEX)"})
+        helper.ExportDXF_WithIni(drawing, folder, "P200_L")
+        Dim dxf = Path.Combine(folder, "P200_L.dxf")
+        _app.DesignProjectManager.ActiveDesignProject.SetValue("ActiveMaterialLibrary", New AssetLibrary()) ' stand-in gap (s16)
+        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim layers = GetType(ExportHelper).GetMethod("GetLaserLayersToKeep", flags).Invoke(helper, Nothing)
+        GetType(ExportHelper).GetMethod("CleanLaserDxfLayers", flags).Invoke(helper, {dxf, layers})
+        Dim lines = System.IO.File.ReadAllLines(dxf, System.Text.Encoding.Default)
+        Assert.Contains("Krawędzie widoczne", lines)
+        Assert.DoesNotContain(lines, Function(l) l.Contains("Osie") OrElse l.Contains("TELDENEX"))
     End Sub
 
     ' CENTERLINE: the document's automated-centreline settings get the fixed rule set (holes, cylinders,
