@@ -78,16 +78,7 @@ Namespace Inventor
             Next
             o("PropertySets") = sets
 
-            Dim attrs As New JObject
-            For Each a As AttributeSet In doc.AttributeSets
-                If a.Transient Then Continue For
-                Dim values As New JObject
-                For Each kv In a.Values
-                    values(kv.Key) = Token(kv.Value)
-                Next
-                attrs(a.Name) = values
-            Next
-            o("AttributeSets") = attrs
+            o("AttributeSets") = WriteAttributes(doc.AttributeSets)
             o("Rules") = New JArray(doc.Rules.Select(Function(r) New JObject From {{"Name", r.Name}, {"Text", r.Text}}))
 
             Dim def = TryCast(CallByName(doc, "ComponentDefinition", CallType.Get), ComponentDefinition)
@@ -96,6 +87,29 @@ Namespace Inventor
             If drawing IsNot Nothing Then WriteSheets(drawing, o)
 
             File.WriteAllText(fileName, o.ToString())
+        End Sub
+
+        Private Function WriteAttributes(sets As AttributeSets) As JObject
+            Dim attrs As New JObject
+            For Each a As AttributeSet In sets
+                If a.Transient Then Continue For
+                Dim values As New JObject
+                For Each kv In a.Values
+                    values(kv.Key) = Token(kv.Value)
+                Next
+                attrs(a.Name) = values
+            Next
+            Return attrs
+        End Function
+
+        Private Sub LoadAttributes(sets As AttributeSets, attrs As JObject)
+            If attrs Is Nothing Then Return
+            For Each ap In attrs.Properties()
+                Dim a = If(sets.NameIsUsed(ap.Name), sets(ap.Name), sets.Add(ap.Name))
+                For Each vp In DirectCast(ap.Value, JObject).Properties()
+                    a.Values(vp.Name) = Value(vp.Value)
+                Next
+            Next
         End Sub
 
         Private Sub WriteDefinition(def As ComponentDefinition, o As JObject)
@@ -118,7 +132,8 @@ Namespace Inventor
                                                                                                    c.Transformation.GetMatrixData(m)
                                                                                                    Return New JObject From {
                                                                                                        {"Name", c.Name}, {"File", If(c.ReferencedDocument?.FullFileName, c.FileName)},
-                                                                                                       {"Matrix", New JArray(m)}, {"Visible", c.Visible}, {"Suppressed", c.Suppressed}, {"Grounded", c.Grounded}}
+                                                                                                       {"Matrix", New JArray(m)}, {"Visible", c.Visible}, {"Suppressed", c.Suppressed}, {"Grounded", c.Grounded},
+                                                                                                       {"AttributeSets", WriteAttributes(c.AttributeSets)}}
                                                                                                End Function))
             o("Constraints") = New JArray(asm.Constraints.Cast(Of AssemblyConstraint)().Select(Function(c) New JObject From {{"Name", c.Name}, {"Suppressed", c.Suppressed}}))
         End Sub
@@ -163,15 +178,7 @@ Namespace Inventor
                     Next
                 Next
             End If
-            Dim attrs = TryCast(o("AttributeSets"), JObject)
-            If attrs IsNot Nothing Then
-                For Each ap In attrs.Properties()
-                    Dim a = If(doc.AttributeSets.NameIsUsed(ap.Name), doc.AttributeSets(ap.Name), doc.AttributeSets.Add(ap.Name))
-                    For Each vp In DirectCast(ap.Value, JObject).Properties()
-                        a.Values(vp.Name) = Value(vp.Value)
-                    Next
-                Next
-            End If
+            LoadAttributes(doc.AttributeSets, TryCast(o("AttributeSets"), JObject))
 
             If o("Rules") IsNot Nothing Then
                 For Each t In o("Rules")
@@ -252,6 +259,7 @@ Namespace Inventor
                     Dim occ As New ComponentOccurrence(asm.Occurrences) With {.Name = CStr(t("Name")), .FileName = file, .Transformation = m,
                         .ReferencedDocument = OpenReference(doc, file), .Visible = CBool(t("Visible")), .Suppressed = CBool(t("Suppressed")),
                         .Grounded = CBool(t("Grounded"))}
+                    LoadAttributes(occ.AttributeSets, TryCast(t("AttributeSets"), JObject))
                     asm.Occurrences.AddItem(occ)
                 Next
             End If

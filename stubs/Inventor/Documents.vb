@@ -538,7 +538,7 @@ Namespace Inventor
 
         Public Function Add(name As String, Optional copyWithOwner As Boolean = False) As AttributeSet
             If NameIsUsed(name) Then Throw New ArgumentException("The attribute set " & name & " exists already.")
-            Dim s As New AttributeSet() With {.Name = name}
+            Dim s As New AttributeSet() With {.Name = name, .Owner = Me}
             Items.Add(s)
             Return s
         End Function
@@ -553,9 +553,26 @@ Namespace Inventor
 
     ' Attributes by name: each is a name and a value.
     Partial Public Class AttributeSet
+        Implements IEnumerable
+        Friend Owner As AttributeSets
         Public Property Name As String = ""
         Public Property Transient As Boolean
         Friend ReadOnly Values As New Dictionary(Of String, Object)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Values.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Values.Keys.Select(Function(n) New [Attribute](Me, n)).ToList().GetEnumerator()
+        End Function
+
+        ' The set leaves its owner, attributes and all.
+        Public Sub Delete()
+            Owner?.RemoveItem(Me)
+        End Sub
 
         Public Function NameIsUsed(name As String) As Boolean
             Return Values.ContainsKey(name)
@@ -596,6 +613,11 @@ Namespace Inventor
         Public Sub Delete()
             _set.Values.Remove(Name)
         End Sub
+    End Class
+
+    ' An occurrence's own attributes, kept in its assembly's file.
+    Partial Public Class ComponentOccurrence
+        Public ReadOnly Property AttributeSets As New AttributeSets()
     End Class
 
     ' What is selected in the document's window; a host or a test selects.
