@@ -24,12 +24,18 @@ Namespace Inventor
                 SetValue("ActiveEditObject", value)
             End Set
         End Property
+        ' The view in the active document's window (made, with its camera, when first asked for).
         Public Overridable Property ActiveView As View
             Get
-                Return DirectCast(GetValue("ActiveView"), View)
+                If ActiveDocument Is Nothing Then Return DirectCast(GetValue("ActiveView"), View)
+                If ActiveDocument.Window Is Nothing Then
+                    ActiveDocument.Window = New View()
+                    ActiveDocument.Window.SetValue("Camera", New Camera())
+                End If
+                Return ActiveDocument.Window
             End Get
             Set(value As View)
-                SetValue("ActiveView", value)
+                If ActiveDocument Is Nothing Then SetValue("ActiveView", value) Else ActiveDocument.Window = value
             End Set
         End Property
         Public Overridable Function AssetLibraries(ParamArray args As Object()) As Object
@@ -1231,14 +1237,6 @@ Namespace Inventor
 
     Partial Public Class DesignProject
         Inherits StubObject
-        Public Overridable Property ActiveMaterialLibrary As AssetLibrary
-            Get
-                Return GetValue("ActiveMaterialLibrary")
-            End Get
-            Set(value As AssetLibrary)
-                SetValue("ActiveMaterialLibrary", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class DesignProjectManager
@@ -1247,36 +1245,14 @@ Namespace Inventor
 
     Partial Public Class DesignViewRepresentation
         Inherits StubObject
-        Public Overridable Function Activate(ParamArray args As Object()) As Object
-            Return Invoke("Activate", args)
-        End Function
-        Public Overridable Property Name As Object
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(value As Object)
-                SetValue("Name", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class DesignViewRepresentations
         Inherits StubCollection
-        Public Overridable Function Cast(ParamArray args As Object()) As Object
-            Return Invoke("Cast", args)
-        End Function
     End Class
 
     Partial Public Class DesignViewRepresentationsManager
-        Inherits StubObject
-        Public Overridable Property ActiveDesignViewRepresentation As Object
-            Get
-                Return GetValue("ActiveDesignViewRepresentation")
-            End Get
-            Set(value As Object)
-                SetValue("ActiveDesignViewRepresentation", value)
-            End Set
-        End Property
+        Inherits RepresentationsManager
     End Class
 
     Partial Public Class DiameterDimConstraint
@@ -1557,34 +1533,13 @@ Namespace Inventor
 
     Partial Public Class DrawingSettings
         Inherits StubObject
-        Public Overridable Property AutomatedCenterlineSettings As Object
-            Get
-                Return GetValue("AutomatedCenterlineSettings")
-            End Get
-            Set(value As Object)
-                SetValue("AutomatedCenterlineSettings", value)
-            End Set
-        End Property
+        Public Overridable Property AutomatedCenterlineSettings As AutomatedCenterlineSettings = New AutomatedCenterlineSettings()
     End Class
 
     Partial Public Class DrawingDocument
         Inherits Document
-        Public Overridable Property DrawingSettings As Object
-            Get
-                Return GetValue("DrawingSettings")
-            End Get
-            Set(value As Object)
-                SetValue("DrawingSettings", value)
-            End Set
-        End Property
-        Public Overridable Property StylesManager As Object
-            Get
-                Return GetValue("StylesManager")
-            End Get
-            Set(value As Object)
-                SetValue("StylesManager", value)
-            End Set
-        End Property
+        Public Overridable Property DrawingSettings As DrawingSettings = New DrawingSettings()
+        Public Overridable Property StylesManager As StylesManager = New StylesManager()
     End Class
 
     Public Enum DrawingEdgeTypeEnum
@@ -3392,12 +3347,13 @@ Namespace Inventor
                 SetValue("RequiresUpdate", value)
             End Set
         End Property
+        ' The part's material: its definition's.
         Public Overridable Property ActiveMaterial As Object
             Get
-                Return GetValue("ActiveMaterial")
+                Return ComponentDefinition.Material
             End Get
             Set(value As Object)
-                SetValue("ActiveMaterial", value)
+                ComponentDefinition.Material = value
             End Set
         End Property
         Public Overridable Property Assets As Object
@@ -3408,14 +3364,8 @@ Namespace Inventor
                 SetValue("Assets", value)
             End Set
         End Property
-        Public Overridable Property IsModifiable As Object
-            Get
-                Return GetValue("IsModifiable")
-            End Get
-            Set(value As Object)
-                SetValue("IsModifiable", value)
-            End Set
-        End Property
+        ' A part can be changed unless its file is read-only.
+        Public Overridable Property IsModifiable As Boolean = True
         Public Overridable Property MaterialAssets As Object
             Get
                 Return GetValue("MaterialAssets")
@@ -3868,22 +3818,6 @@ Namespace Inventor
 
     Partial Public Class RepresentationsManager
         Inherits StubObject
-        Public Overridable Property ActiveDesignViewRepresentation As Object
-            Get
-                Return GetValue("ActiveDesignViewRepresentation")
-            End Get
-            Set(value As Object)
-                SetValue("ActiveDesignViewRepresentation", value)
-            End Set
-        End Property
-        Public Overridable Property DesignViewRepresentations As Object
-            Get
-                Return GetValue("DesignViewRepresentations")
-            End Get
-            Set(value As Object)
-                SetValue("DesignViewRepresentations", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class Ribbon
@@ -4860,30 +4794,6 @@ Namespace Inventor
         End Function
     End Class
 
-    Partial Public Class DesignProjectManager
-        Public Overridable Property DesignProjects As Object
-            Get
-                Return GetValue("DesignProjects")
-            End Get
-            Set(value As Object)
-                SetValue("DesignProjects", value)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class DesignProject
-        Public Overridable Property FullFileName As Object
-            Get
-                Return GetValue("FullFileName")
-            End Get
-            Set(value As Object)
-                SetValue("FullFileName", value)
-            End Set
-        End Property
-        Public Overridable Function Activate(ParamArray args As Object()) As Object
-            Return Invoke("Activate", args)
-        End Function
-    End Class
 
     Partial Public Class AssemblyDocument
         Public Overridable Property FilePath As Object
@@ -4903,33 +4813,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("BrowserPanes", value)
-            End Set
-        End Property
-        Public Overridable Property ReferencedOLEFileDescriptors As Object
-            Get
-                Return GetValue("ReferencedOLEFileDescriptors")
-            End Get
-            Set(value As Object)
-                SetValue("ReferencedOLEFileDescriptors", value)
-            End Set
-        End Property
-        Public Overridable Property InternalName As Object
-            Get
-                Return GetValue("InternalName")
-            End Get
-            Set(value As Object)
-                SetValue("InternalName", value)
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class AssemblyComponentDefinition
-        Public Overridable Property RepresentationsManager As Object
-            Get
-                Return GetValue("RepresentationsManager")
-            End Get
-            Set(value As Object)
-                SetValue("RepresentationsManager", value)
             End Set
         End Property
     End Class

@@ -76,11 +76,16 @@ Namespace Inventor
         End Property
         Friend Definition As ComponentDefinition
 
+        ' Made with the document and kept in its file, so a copy of the file keeps it.
+        Public Property InternalName As String = Guid.NewGuid().ToString("B").ToUpperInvariant()
+        ' Files from outside Inventor the document links to; the stand-in links none.
+        Public ReadOnly Property ReferencedOLEFileDescriptors As New StubCollection()
         Public ReadOnly Property PropertySets As PropertySets
         Public ReadOnly Property AttributeSets As AttributeSets
         Public ReadOnly Property SelectSet As SelectSet
         Public ReadOnly Property UnitsOfMeasure As UnitsOfMeasure
-        ' A part whose subtype is sheet metal gets a sheet metal definition.
+        ' A new part or assembly has the plain part or assembly subtype; a part whose subtype is
+        ' sheet metal gets a sheet metal definition.
         Public Property SubType As String
             Get
                 Return _subType
@@ -89,15 +94,21 @@ Namespace Inventor
                 _subType = If(value, "")
                 If TypeOf Me Is PartDocument AndAlso String.Equals(_subType, SheetMetalSubType, StringComparison.OrdinalIgnoreCase) AndAlso
                    Not TypeOf Definition Is SheetMetalComponentDefinition Then
+                    Dim material = DirectCast(Definition, PartComponentDefinition).Material
                     Definition = New SheetMetalComponentDefinition(Me)
+                    DirectCast(Definition, PartComponentDefinition).Material = material
                 End If
             End Set
         End Property
         Private _subType As String = ""
         Friend Const SheetMetalSubType As String = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
+        Friend Const PartSubType As String = "{4D29B490-49B2-11D0-93C3-7E0706000000}"
+        Friend Const AssemblySubType As String = "{E60F81E1-49B3-11D0-93C3-7E0706000000}"
         Public Property Dirty As Boolean
         ' Shown in a window (opened or added visible), or open only as another document's reference.
         Public Property Visible As Boolean
+        ' The view in the document's window: Application.ActiveView while the document is active.
+        Friend Window As View
 
         Public ReadOnly Property Open As Boolean
             Get
@@ -236,6 +247,8 @@ Namespace Inventor
     Partial Public Class PartDocument
         Public Sub New()
             Definition = New PartComponentDefinition(Me)
+            ComponentDefinition.Material = New MaterialAsset() With {.Name = "", .DisplayName = ""}
+            SubType = PartSubType
         End Sub
 
         Public Overrides ReadOnly Property DocumentType As DocumentTypeEnum
@@ -254,6 +267,7 @@ Namespace Inventor
     Partial Public Class AssemblyDocument
         Public Sub New()
             Definition = New AssemblyComponentDefinition(Me)
+            SubType = AssemblySubType
         End Sub
 
         Public Overrides ReadOnly Property DocumentType As DocumentTypeEnum
@@ -524,7 +538,7 @@ Namespace Inventor
 
         Public Function Add(name As String, Optional copyWithOwner As Boolean = False) As AttributeSet
             If NameIsUsed(name) Then Throw New ArgumentException("The attribute set " & name & " exists already.")
-            Dim s As New AttributeSet() With {.Name = name}
+            Dim s As New AttributeSet() With {.Name = name, .Owner = Me}
             Items.Add(s)
             Return s
         End Function
@@ -539,9 +553,26 @@ Namespace Inventor
 
     ' Attributes by name: each is a name and a value.
     Partial Public Class AttributeSet
+        Implements IEnumerable
+        Friend Owner As AttributeSets
         Public Property Name As String = ""
         Public Property Transient As Boolean
         Friend ReadOnly Values As New Dictionary(Of String, Object)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Values.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Values.Keys.Select(Function(n) New [Attribute](Me, n)).ToList().GetEnumerator()
+        End Function
+
+        ' The set leaves its owner, attributes and all.
+        Public Sub Delete()
+            Owner?.RemoveItem(Me)
+        End Sub
 
         Public Function NameIsUsed(name As String) As Boolean
             Return Values.ContainsKey(name)
@@ -582,6 +613,11 @@ Namespace Inventor
         Public Sub Delete()
             _set.Values.Remove(Name)
         End Sub
+    End Class
+
+    ' An occurrence's own attributes, kept in its assembly's file.
+    Partial Public Class ComponentOccurrence
+        Public ReadOnly Property AttributeSets As New AttributeSets()
     End Class
 
     ' What is selected in the document's window; a host or a test selects.
