@@ -85,7 +85,6 @@ Public Class DrawingJobsTests
         drawing.SetValue("Layers", New List(Of String) From {"Krawędzie widoczne (TELDENEX)", "Osie (TELDENEX)"})
         helper.ExportDXF_WithIni(drawing, folder, "P200_L")
         Dim dxf = Path.Combine(folder, "P200_L.dxf")
-        _app.DesignProjectManager.ActiveDesignProject.SetValue("ActiveMaterialLibrary", New AssetLibrary()) ' stand-in gap (s16)
         Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Dim layers = GetType(ExportHelper).GetMethod("GetLaserLayersToKeep", flags).Invoke(helper, Nothing)
         GetType(ExportHelper).GetMethod("CleanLaserDxfLayers", flags).Invoke(helper, {dxf, layers})
