@@ -428,8 +428,11 @@ Namespace Inventor
     Partial Public Class TranslatorAddIn
         Friend Format As String
 
-        ' Each translator takes options.
+        ' The options the translator reads, each put into the map at its default unless set there: the
+        ' DXF translator reads the export ini file (see DocumentStore.Translate); PDF and STEP read none.
         Public Function HasSaveCopyAsOptions(sourceObject As Object, context As TranslationContext, options As NameValueMap) As Boolean
+            If Format <> "dxf" Then Return False
+            If options.Value("Export_Acad_IniFile") Is Nothing Then options.Value("Export_Acad_IniFile") = ""
             Return True
         End Function
     End Class

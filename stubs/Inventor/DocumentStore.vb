@@ -346,9 +346,15 @@ Namespace Inventor
                         lines.AddRange({"0", "LAYER", "2", l, "70", "0"})
                     Next
                     lines.AddRange({"0", "ENDTAB", "0", "ENDSEC", "0", "SECTION", "2", "ENTITIES"})
+                    ' The export ini's ALL SHEETS=Yes writes every sheet's views, else the active sheet's.
+                    Dim ini = If(CStr(options?.Value("Export_Acad_IniFile")), "")
+                    Dim allSheets = ini <> "" AndAlso File.Exists(ini) AndAlso
+                        File.ReadAllLines(ini).Any(Function(l) l.Replace(" ", "").Equals("ALLSHEETS=Yes", StringComparison.OrdinalIgnoreCase))
                     If drawing IsNot Nothing Then
-                        For Each v As DrawingView In drawing.ActiveSheet.DrawingViews
-                            If Not v.Suppressed Then lines.AddRange({"999", v.Name})
+                        For Each s As Sheet In If(allSheets, drawing.Sheets.Cast(Of Sheet)(), {drawing.ActiveSheet})
+                            For Each v As DrawingView In s.DrawingViews
+                                If Not v.Suppressed Then lines.AddRange({"999", v.Name})
+                            Next
                         Next
                     End If
                     lines.AddRange({"0", "ENDSEC", "0", "EOF"})

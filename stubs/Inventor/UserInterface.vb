@@ -19,14 +19,15 @@ Namespace Inventor
             ControlDefinitions = New ControlDefinitions()
             UserInputEvents = New UserInputEvents()
             ' Inventor's own commands the add-in runs by name. Each counts its runs; placing a
-            ' component and closing the file act on the active document.
+            ' component, closing the file and updating copied model iProperties act on the active document.
             For Each name In {"AppCancelCmd", "AppContextual_CancelCmd", "AppCopyCmd", "AppPasteCmd", "AppMeasureCmd",
                               "AppViewCubeHomeCmd", "AppZoomSelectedCmd", "AssemblyBonusTools_AlphaSortComponentsCmd",
-                              "DrawingArrangeDimensionsCmd", "UpdateCopiedModeliPropertiesCmd"}
+                              "DrawingArrangeDimensionsCmd"}
                 ControlDefinitions.Register(New ControlDefinition() With {.InternalName = name})
             Next
             ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppFileCloseCmd", .Action = AddressOf CloseActive})
             ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AssemblyPlaceComponentCmd", .Action = AddressOf PlacePostedFile})
+            ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "UpdateCopiedModeliPropertiesCmd", .Action = AddressOf UpdateCopiedModelProperties})
         End Sub
 
         Public ReadOnly Property ControlDefinitions As ControlDefinitions
@@ -61,6 +62,20 @@ Namespace Inventor
             Dim asm = TryCast(_app.ActiveEditDocument, AssemblyDocument)
             If asm Is Nothing OrElse String.IsNullOrEmpty(fileName) Then Return
             asm.ComponentDefinition.Occurrences.Add(fileName, New Matrix())
+        End Sub
+
+        ' The active drawing's custom iProperties that its model has too take the model's values
+        ' (the model is the one its first sheet's first view shows).
+        Private Sub UpdateCopiedModelProperties()
+            Dim drawing = TryCast(_app.ActiveDocument, DrawingDocument)
+            If drawing Is Nothing OrElse drawing.Sheets.Count = 0 OrElse drawing.Sheets(1).DrawingViews.Count = 0 Then Return
+            Dim model = drawing.Sheets(1).DrawingViews(1).ReferencedDocument
+            If model Is Nothing Then Return
+            Dim own = drawing.PropertySets("Inventor User Defined Properties")
+            For Each p As [Property] In model.PropertySets("Inventor User Defined Properties")
+                Dim copied = own.Cast(Of [Property])().FirstOrDefault(Function(x) String.Equals(x.Name, p.Name, StringComparison.OrdinalIgnoreCase))
+                If copied IsNot Nothing AndAlso Not Equals(copied.Value, p.Value) Then copied.Value = p.Value
+            Next
         End Sub
     End Class
 
