@@ -1085,7 +1085,7 @@ Partial Public Class ROBOCLEANER
             done += 1
             reportProgress?.Invoke(CInt(done * 100.0 / folders.Count))
         Next
-        Dim sandboxProject As Object = Nothing
+        Dim sandboxProject As DesignProject = Nothing
         For Each p As DesignProject In _inventor.DesignProjectManager.DesignProjects
             If SamePathForConflictReplace(p.FullFileName, _sandboxIpjPath) Then sandboxProject = p
         Next

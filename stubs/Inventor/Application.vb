@@ -325,6 +325,12 @@ Namespace Inventor
             End If
             Manager.ActiveDesignProject = Me
         End Sub
+
+        ' Takes the project off the list; the active one cannot be removed.
+        Public Sub Remove()
+            If Manager.ActiveDesignProject Is Me Then Throw New InvalidOperationException("The active project " & Name & " cannot be removed.")
+            Manager.DesignProjects.RemoveItem(Me)
+        End Sub
     End Class
 
     Public Class DesignProjects
