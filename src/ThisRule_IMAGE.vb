@@ -20,13 +20,8 @@ Public Class ThisRule_IMAGE
         ' Używamy ActiveEditDocument, aby poprawnie obsłużyć edycję w kontekście złożenia
         Dim doc = _invApp.ActiveEditDocument
         If doc Is Nothing Then Return
-        ' Output goes to the JPG folder under the workspace. The name is the document's file name
-        ' plus "_VIEW.png", e.g. "Frame.ipt" gives "Frame_VIEW.png".
-        Dim ws = _invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath
-        Dim outDir = IO.Path.Combine(ws, "JPG")
-        Directory.CreateDirectory(outDir)
-        Dim file = IO.Path.GetFileNameWithoutExtension(doc.FullFileName) & "_VIEW.png"
-        Dim full = IO.Path.Combine(outDir, file)
+        Dim full = SciezkaObrazu(doc)
+        Dim file = IO.Path.GetFileName(full)
 
         Dim ok As Boolean = False
         Dim err As String = Nothing
@@ -59,6 +54,16 @@ Public Class ThisRule_IMAGE
         Dim full = IO.Path.Combine(outputFolder, fileName)
         SaveImageInternal(full)
     End Sub
+
+    Private Function SciezkaObrazu(doc As Document) As String
+        ' Output goes to the JPG folder under the workspace. The name is the document's file name
+        ' plus "_VIEW.png", e.g. "Frame.ipt" gives "Frame_VIEW.png".
+        Dim ws = _invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath
+        Dim outDir = IO.Path.Combine(ws, "JPG")
+        Directory.CreateDirectory(outDir)
+        Dim file = IO.Path.GetFileNameWithoutExtension(doc.FullFileName) & "_VIEW.png"
+        Return IO.Path.Combine(outDir, file)
+    End Function
 
     ' ----------------- common worker ------------------------------------
     Private Sub SaveImageInternal(ByVal fullPath As String)

@@ -67,23 +67,7 @@ Public Class ThisRule_PLANE_ON_OFF
 
             SpinnerStart(If(_showFeatures, "Włączanie płaszczyzn/elementów pomocniczych…", "Wyłączanie płaszczyzn/elementów pomocniczych…"))
 
-            ' The part/assembly context comes from the active document, not from each referenced
-            ' one. From an assembly, part surfaces and 3D sketches are only hidden, even when
-            ' showing.
-            Dim isPartContext As Boolean = (activeDoc.DocumentType = DocumentTypeEnum.kPartDocumentObject)
-
-            Dim stats As New ToggleStats()
-
-            ' aktywny
-            ToggleFeatures(activeDoc, isPartContext, stats)
-
-            ' referencje
-            For Each oRefDoc As Document In activeDoc.AllReferencedDocuments
-                ToggleFeatures(oRefDoc, isPartContext, stats)
-            Next
-
-            ' Only the active document is updated, once, after every document has been changed.
-            activeDoc.Update()
+            Dim stats As ToggleStats = ToggleActiveAndReferences(activeDoc)
 
             ' Podsumowanie + status koloru
             Dim mainMsg As String = If(_showFeatures, "włączono", "wyłączono")
@@ -107,6 +91,27 @@ Public Class ThisRule_PLANE_ON_OFF
             SpinnerStop(System.Windows.Media.Color.FromRgb(200, 0, 0), "Błąd krytyczny: " & ex.Message)
         End Try
     End Sub
+
+    Private Function ToggleActiveAndReferences(activeDoc As Document) As ToggleStats
+        ' The part/assembly context comes from the active document, not from each referenced
+        ' one. From an assembly, part surfaces and 3D sketches are only hidden, even when
+        ' showing.
+        Dim isPartContext As Boolean = (activeDoc.DocumentType = DocumentTypeEnum.kPartDocumentObject)
+
+        Dim stats As New ToggleStats()
+
+        ' aktywny
+        ToggleFeatures(activeDoc, isPartContext, stats)
+
+        ' referencje
+        For Each oRefDoc As Document In activeDoc.AllReferencedDocuments
+            ToggleFeatures(oRefDoc, isPartContext, stats)
+        Next
+
+        ' Only the active document is updated, once, after every document has been changed.
+        activeDoc.Update()
+        Return stats
+    End Function
 
     ''' <summary>
     ''' A call with only the document picks this overload, because VB prefers it over the one with

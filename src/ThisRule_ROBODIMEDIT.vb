@@ -41,8 +41,10 @@ Public Class ThisRule_ROBODIMEDIT
         ' No template means the manager window was closed without a choice, so the dimensions are
         ' left as they are.
         If dimTemplateForm.SelectedTemplate Is Nothing Then Exit Sub
-        Dim selectedTemplate As DimTemplate = dimTemplateForm.SelectedTemplate
+        ZastosujSzablon(selectedDimensions, dimTemplateForm.SelectedTemplate)
+    End Sub
 
+    Private Sub ZastosujSzablon(selectedDimensions As List(Of DrawingDimension), selectedTemplate As DimTemplate)
         ' Zastosowanie do wszystkich wybranych wymiarów
         For Each drawingDimension As DrawingDimension In selectedDimensions
             ' Sformatowany tekst

@@ -42,11 +42,11 @@ Public Class ThisRule_ROBOFORM
         If Not (wynik.HasValue AndAlso wynik.Value) Then Exit Sub ' Użytkownik anulował
 
         ' Pobierz dane z formularza
-        Dim u6 = formularz.Uwaga6
-        Dim u7 = formularz.Uwaga7
-        Dim u8 = formularz.Uwaga8
-        Dim rogUwag = formularz.RogUwag
+        ZastosujFormularz(oDrawDoc, ustawienia, oTG, formularz.Uwaga6, formularz.Uwaga7, formularz.Uwaga8, formularz.RogUwag)
+    End Sub
 
+    Private Sub ZastosujFormularz(oDrawDoc As DrawingDocument, ustawienia As SymbolSettings, oTG As TransientGeometry,
+                                  u6 As String, u7 As String, u8 As String, rogUwag As String)
         ' Obsługa właściwości użytkownika
         Dim oPropSet As PropertySet = oDrawDoc.PropertySets.Item("Inventor User Defined Properties")
         ' Zastosowanie uwag zgodnie z wymaganiami

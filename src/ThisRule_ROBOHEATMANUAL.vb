@@ -39,14 +39,18 @@ Public Class ThisRule_ROBOHEATMANUAL
             Exit Sub
         End If
 
+        ZapiszObrobke(oDrawDoc, oPropSet, oknoRobo.Obróbka, oknoRobo.Twardość)
+    End Sub
+
+    Private Sub ZapiszObrobke(oDrawDoc As DrawingDocument, oPropSet As PropertySet, obrobka As String, twardosc As String)
         ' Zapisujemy punkt startowy z okna
-        PropertyHelper.UstawPropertyBezpiecznie(oPropSet, "OBROBKA_Z_REKI", oknoRobo.Obróbka)
+        PropertyHelper.UstawPropertyBezpiecznie(oPropSet, "OBROBKA_Z_REKI", obrobka)
         ' The same values are written to both the *_Z_REKI properties and the plain
         ' OBROBKA/TWARDOSC ones.
-        PropertyHelper.UstawPropertyBezpiecznie(oPropSet, "TWARDOSC_Z_REKI", oknoRobo.Twardość)
+        PropertyHelper.UstawPropertyBezpiecznie(oPropSet, "TWARDOSC_Z_REKI", twardosc)
 
-        PropertyHelper.UstawPropertyBezpiecznie(oPropSet, "OBROBKA", oknoRobo.Obróbka)
-        PropertyHelper.UstawPropertyBezpiecznie(oPropSet, "TWARDOSC", oknoRobo.Twardość)
+        PropertyHelper.UstawPropertyBezpiecznie(oPropSet, "OBROBKA", obrobka)
+        PropertyHelper.UstawPropertyBezpiecznie(oPropSet, "TWARDOSC", twardosc)
 
         ' The document is updated so fields that read these properties refresh before saving.
         oDrawDoc.Update()

@@ -193,24 +193,7 @@ Public Class ThisRule_ROBOINSERT
                 ' =======================
                 ' 4) Dla reszty wybranych otworów: DODAJ KOLEJNY WZORZEC (pełny occurrence) + wstaw do folderu
                 ' =======================
-                For j = 1 To edgesPresent.Count - 1
-
-                    ' The copy starts at the pattern's current position, and the insert constraint
-                    ' then moves it onto its hole.
-                    Dim Patternmanufac As ComponentOccurrence = AddOccurrenceInstanceLike(patternOcc, oDef)
-                    Dim targetEdgeProxy2_ As EdgeProxy = CreateEdgeProxyForOccurrence(Patternmanufac, nativeEdge1)
-
-                    Dim discriminator2 As InsertConstraint = AddInsert(oDef, edgesPresent(j), targetEdgeProxy2_, axesOpposed, offCm)
-
-                    TrySetLockRotation(discriminator2, True)
-
-                    If modelPane IsNot Nothing AndAlso folderNormalia IsNot Nothing Then
-                        AddOccurrenceToFolder(modelPane, folderNormalia, Patternmanufac)
-                    End If
-
-
-
-                Next
+                WstawKopie(oDef, edgesPresent, patternOcc, nativeEdge1, axesOpposed, offCm, modelPane, folderNormalia)
                 ' =======================
                 ' 5) Zakończ
                 ' =======================
@@ -234,6 +217,28 @@ Public Class ThisRule_ROBOINSERT
         End Try
     End Sub
 
+
+    Private Sub WstawKopie(oDef As AssemblyComponentDefinition, edgesPresent As List(Of EdgeProxy), patternOcc As ComponentOccurrence, nativeEdge1 As Edge,
+                           axesOpposed As Boolean, offCm As Double, modelPane As BrowserPane, folderNormalia As BrowserFolder)
+        For j = 1 To edgesPresent.Count - 1
+
+            ' The copy starts at the pattern's current position, and the insert constraint
+            ' then moves it onto its hole.
+            Dim Patternmanufac As ComponentOccurrence = AddOccurrenceInstanceLike(patternOcc, oDef)
+            Dim targetEdgeProxy2_ As EdgeProxy = CreateEdgeProxyForOccurrence(Patternmanufac, nativeEdge1)
+
+            Dim discriminator2 As InsertConstraint = AddInsert(oDef, edgesPresent(j), targetEdgeProxy2_, axesOpposed, offCm)
+
+            TrySetLockRotation(discriminator2, True)
+
+            If modelPane IsNot Nothing AndAlso folderNormalia IsNot Nothing Then
+                AddOccurrenceToFolder(modelPane, folderNormalia, Patternmanufac)
+            End If
+
+
+
+        Next
+    End Sub
 
 #Region "Pomocniki Inventor"
 

@@ -141,34 +141,7 @@ Public Class ThisRule_ROBOQUANTITY
                 End If
             End If
 
-            ' Drawings to update come from DrawingCache, keyed by part file name without
-            ' extension. Parts with no entry are skipped.
-            For Each partPath As String In analyzer.NormalPartsDocuments
-
-                Dim partName As String = System.IO.Path.GetFileNameWithoutExtension(partPath)
-                Dim drawingPath As String = Nothing
-
-                If analyzer.DrawingCache.ContainsKey(partName) Then
-                    drawingPath = analyzer.DrawingCache(partName)
-                End If
-
-                If Not String.IsNullOrEmpty(drawingPath) Then
-                    Try
-                        ' The drawing is opened visible, so it becomes the active view that Fit
-                        ' acts on. A failure on one drawing is ignored and the loop continues.
-                        Dim drawingDoc As DrawingDocument = DirectCast(_invApp.Documents.Open(drawingPath, True), DrawingDocument)
-
-                        spinnerManager.UpdateStatus("Aktualizuję rysunek: " & System.IO.Path.GetFileName(drawingPath) & "…")
-
-                        _invApp.ActiveView.Fit(True)
-
-                        Dim rule As New ThisRule_ROBOTITLEBLOCK(_invApp, True)
-                        rule.Start()
-
-                    Catch ex As Exception
-                    End Try
-                End If
-            Next
+            AktualizujRysunki(analyzer, AddressOf spinnerManager.UpdateStatus)
 
             ' === KONIEC ===
             spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(0, 180, 0), "Ilość sztuk została uaktualniona.")
@@ -185,6 +158,37 @@ Public Class ThisRule_ROBOQUANTITY
 
         End Try
 
+    End Sub
+
+    Private Sub AktualizujRysunki(analyzer As BudowanieDrzewaIJegoAnaliza, status As Action(Of String))
+        ' Drawings to update come from DrawingCache, keyed by part file name without
+        ' extension. Parts with no entry are skipped.
+        For Each partPath As String In analyzer.NormalPartsDocuments
+
+            Dim partName As String = System.IO.Path.GetFileNameWithoutExtension(partPath)
+            Dim drawingPath As String = Nothing
+
+            If analyzer.DrawingCache.ContainsKey(partName) Then
+                drawingPath = analyzer.DrawingCache(partName)
+            End If
+
+            If Not String.IsNullOrEmpty(drawingPath) Then
+                Try
+                    ' The drawing is opened visible, so it becomes the active view that Fit
+                    ' acts on. A failure on one drawing is ignored and the loop continues.
+                    Dim drawingDoc As DrawingDocument = DirectCast(_invApp.Documents.Open(drawingPath, True), DrawingDocument)
+
+                    status("Aktualizuję rysunek: " & System.IO.Path.GetFileName(drawingPath) & "…")
+
+                    _invApp.ActiveView.Fit(True)
+
+                    Dim rule As New ThisRule_ROBOTITLEBLOCK(_invApp, True)
+                    rule.Start()
+
+                Catch ex As Exception
+                End Try
+            End If
+        Next
     End Sub
 
     ''' <summary>

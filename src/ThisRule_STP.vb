@@ -38,13 +38,6 @@ Public Class ThisRule_STP
             Exit Sub
         End If
 
-        ' Kontynuacja logiki exportu (folder w przestrzeni roboczej projektu)
-        Dim wsPath As String = invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath
-        Dim outFolder As String = System.IO.Path.Combine(wsPath, RoboFolders.StpName)
-        ' The output folder is created on first use under the workspace path.
-        If Not Directory.Exists(outFolder) Then Directory.CreateDirectory(outFolder)
-        Dim outFileName As String = System.IO.Path.GetFileNameWithoutExtension(doc.FullFileName) & ".stp"
-
         spinnerManager.StartForInventor(_inventor, "Generowanie pliku STEP...")
         ' Gives the spinner time to appear before the export blocks the UI thread.
         DoSpinnerFriendlyDelay(300)
@@ -52,11 +45,20 @@ Public Class ThisRule_STP
         Try
             ' Any export exception becomes a red status message carrying its text. Success
             ' shows green.
-            _exportHelper.ExportSTP(doc, outFolder, System.IO.Path.GetFileNameWithoutExtension(doc.FullFileName))
+            EksportujStep(doc)
             spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(0, 180, 0), "Zakończono pomyślnie")
         Catch ex As Exception
             spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Błąd eksportu STEP: " & ex.Message)
         End Try
+    End Sub
+
+    Private Sub EksportujStep(doc As Inventor.Document)
+        ' Kontynuacja logiki exportu (folder w przestrzeni roboczej projektu)
+        Dim wsPath As String = _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath
+        Dim outFolder As String = System.IO.Path.Combine(wsPath, RoboFolders.StpName)
+        ' The output folder is created on first use under the workspace path.
+        If Not Directory.Exists(outFolder) Then Directory.CreateDirectory(outFolder)
+        _exportHelper.ExportSTP(doc, outFolder, System.IO.Path.GetFileNameWithoutExtension(doc.FullFileName))
     End Sub
 
     ''' <summary>

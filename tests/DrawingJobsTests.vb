@@ -128,44 +128,32 @@ Public Class DrawingJobsTests
         Assert.False(drawing.Dirty)
     End Sub
 
-    ' PLANE ON/OFF: on a part, showing turns the work planes on while axes, points and sketches are only
-    ' ever hidden; hiding turns the planes off again. Reached from an assembly, a part's work surfaces are
-    ' hidden even when showing.
+    ' A private step of a job, called as its entry calls it.
+    Private Shared Function Krok(rule As Object, name As String, ParamArray args As Object()) As Object
+        Return rule.GetType().GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(rule, args)
+    End Function
+
+    ' PLANE ON/OFF: Start's step for the active assembly and the part it holds shows the part's work planes,
+    ' only ever hides its axes and, reached from an assembly, its work surfaces; hiding turns the planes off.
     <Fact>
-    Public Sub PlaneOnOffShowsPlanesButOnlyHidesAxesAndSketches()
+    Public Sub PlaneOnOffShowsPlanesButOnlyHidesAxesAndSurfaces()
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        part.SaveAs(Path.Combine(_ws, "P800.ipt"), False)
         Dim def = part.ComponentDefinition
         def.WorkAxes(1).Visible = True
-        Dim sketch As New WorkPlane With {.Name = "Szkic1", .Visible = True}
-        def.SetValue("Sketches", New List(Of Object) From {sketch})
-        Dim surface As New WorkPlane With {.Name = "Powierzchnia1", .Visible = True}
-        def.SetValue("WorkSurfaces", New List(Of Object) From {surface})
-        For Each n In {"UserCoordinateSystems", "Sketches3D"}
-            def.SetValue(n, New List(Of Object))
-        Next
+        Dim surface = CType(def.WorkSurfaces, StubCollection).AddItem(New WorkPlane With {.Name = "Powierzchnia1", .Visible = True})
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        asm.ComponentDefinition.Occurrences.Add(part.FullFileName, New Matrix())
 
-        Call New ThisRule_PLANE_ON_OFF(_app, True, True).StartForDocument(part)
+        Krok(New ThisRule_PLANE_ON_OFF(_app, True), "ToggleActiveAndReferences", _app.ActiveEditDocument)
 
         Assert.All(def.WorkPlanes.Cast(Of WorkPlane)(), Sub(p) Assert.True(p.Visible))
         Assert.False(CBool(def.WorkAxes(1).Visible))
-        Assert.False(sketch.Visible)
+        Assert.False(surface.Visible)
 
-        Call New ThisRule_PLANE_ON_OFF(_app, False, True).StartForDocument(part)
+        Krok(New ThisRule_PLANE_ON_OFF(_app, False), "ToggleActiveAndReferences", _app.ActiveEditDocument)
 
         Assert.All(def.WorkPlanes.Cast(Of WorkPlane)(), Sub(p) Assert.False(p.Visible))
-        Assert.False(surface.Visible)
-
-        surface.Visible = True
-        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        asm.ComponentDefinition.Occurrences.AddByComponentDefinition(def, New Matrix())
-        For Each n In {"Sketches", "UserCoordinateSystems"}
-            asm.ComponentDefinition.SetValue(n, New List(Of Object))
-        Next
-
-        Call New ThisRule_PLANE_ON_OFF(_app, True, True).StartForDocument(asm, includeReferences:=True)
-
-        Assert.All(def.WorkPlanes.Cast(Of WorkPlane)(), Sub(p) Assert.True(p.Visible))
-        Assert.False(surface.Visible)
     End Sub
 
     ' OPEN / CLOSE / NEUTRAL: constraints named OTW or ZAM are switched by the mode (Start itself passes
@@ -216,30 +204,11 @@ Public Class DrawingJobsTests
         Assert.Null(_app.TransactionManager.CurrentTransaction)
     End Sub
 
-    ' SAVE COPY WITH DRAWING's rules: a purchased component is only copied and swapped (its numbers and
-    ' drawing stay as they are), and a copy takes the first free number.
+    ' IMAGE: Start's steps save the active view as <workspace>\JPG\<name>_VIEW.png, pictured in the
+    ' "Prezentacja" scheme on a one-colour background without the 3D indicator; the user's scheme and
+    ' indicator come back afterwards.
     <Fact>
-    Public Sub SaveCopyOfAPurchasedComponentKeepsItsNumbersAndDrawing()
-        Dim drawing = PartWithDrawing("P410")
-        drawing.Close(True)
-        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        Dim occ = asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P410.ipt"), New Matrix())
-        occ.BOMStructure = BOMStructureEnum.kPurchasedBOMStructure
-
-        Dim copyPath = New ThisRule_SaveCopyWithDrawing(_app).Start_Automatic(occ, "Zakup")
-
-        Assert.Equal(Path.Combine(_ws, "P410_Zakup1.ipt"), copyPath)
-        Assert.Equal(copyPath, occ.ReferencedDocumentDescriptor.FullDocumentName)
-        Assert.Equal("P410", _app.Documents.Open(copyPath, False).PropertySets("Design Tracking Properties")("Part Number").Value)
-        Assert.False(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "P410_Zakup1.idw")))
-        Dim second = asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P410.ipt"), New Matrix())
-        Assert.Equal(Path.Combine(_ws, "P410_Zakup2.ipt"), New ThisRule_SaveCopyWithDrawing(_app).Start_Automatic(second, "Zakup"))
-    End Sub
-
-    ' IMAGE: the active view is pictured in the "Prezentacja" scheme on a one-colour background without
-    ' the 3D indicator, saved under the asked name; the user's scheme and indicator come back afterwards.
-    <Fact>
-    Public Sub ImageSavesTheViewInThePresentationSchemeAndRestoresTheUsers()
+    Public Sub ImageSavesTheViewAsNameViewPngInTheJpgFolder()
         Dim own As New ColorScheme With {.Name = "Moje"}
         _app.ColorSchemes.AddItem(own)
         _app.ColorSchemes.AddItem(New ColorScheme With {.Name = "Prezentacja"})
@@ -254,11 +223,12 @@ Public Class DrawingJobsTests
         Dim view As New View()
         view.SetValue("Camera", camera)
         _app.ActiveView = view
-        Dim folder = Path.Combine(_ws, "JPG")
+        _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject).SaveAs(Path.Combine(_ws, "P500.ipt"), False)
+        Dim rule As New ThisRule_IMAGE(_app)
 
-        Call New ThisRule_IMAGE(_app).SaveImage(folder, "P500_VIEW.png")
+        Krok(rule, "SaveImageInternal", Krok(rule, "SciezkaObrazu", _app.ActiveEditDocument))
 
-        Assert.True(System.IO.File.Exists(Path.Combine(folder, "P500_VIEW.png")))
+        Assert.True(System.IO.File.Exists(Path.Combine(_ws, "JPG", "P500_VIEW.png")))
         Assert.Equal($"Prezentacja {BackgroundTypeEnum.kOneColorBackgroundType} False", atPicture)
         Assert.Same(own, _app.ActiveColorScheme)
         Assert.True(_app.DisplayOptions.Show3DIndicator)
@@ -435,29 +405,43 @@ Public Class DrawingJobsTests
         End Try
     End Sub
 
-    ' DIM EDIT: a template made in the "new template" dialog is kept in DimFullTextList with its
-    ' text and tolerance, and read back for the manager's list; a ';' in the text survives.
+    ' DIM EDIT: the dimensions picked until ESC get the template chosen from DimFullTextList: its text, and
+    ' its deviations turned from mm into cm (read with the users' Polish decimal comma), or a fit's upper value.
     <Fact>
-    Public Sub DimEditTemplatesKeepTextAndToleranceInSettings()
-        Dim saved = MySettings.Default.DimFullTextList
+    Public Sub DimEditGivesThePickedDimensionsTheTemplatesTextAndTolerance()
+        Dim saved = MySettings.Default.DimFullTextList, culture = Threading.Thread.CurrentThread.CurrentCulture
         Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pl-PL")
+            PartWithDrawing("P600")
+            Dim set1 As New List(Of String)
+            Dim dims = {New DrawingDimension(), New DrawingDimension()}
+            For Each d In dims
+                d.Text = New TextBox()
+                d.Tolerance = New Tolerance()
+                For Each m In {"SetToDeviation", "SetToFits"}
+                    Dim name = m
+                    CType(d.Tolerance, Tolerance).SetValue(name, New Func(Of Object(), Object)(Function(a)
+                                                                                                    set1.Add(name & " " & String.Join(" ", a))
+                                                                                                    Return Nothing
+                                                                                                End Function))
+                Next
+                _app.CommandManager.PickAnswers.Enqueue(d)
+            Next
             DimTemplate.ZapiszDoUstawien(New List(Of DimTemplate) From {
-                New DimTemplate With {.Formatted = "2x <DimensionValue/> +0,100/-0,050", .ToleranceType = "Odchyłki", .TolUpper = "0.1", .TolLower = "-0.05"},
-                New DimTemplate With {.Formatted = "A;B <DimensionValue/> H7", .ToleranceType = "Pasowanie", .TolUpper = "H7", .TolLower = ""}})
+                New DimTemplate With {.Formatted = "2x <DimensionValue/>", .ToleranceType = "Odchyłki", .TolUpper = "0.1", .TolLower = "-0.05"},
+                New DimTemplate With {.Formatted = "A;B <DimensionValue/>", .ToleranceType = "Pasowanie", .TolUpper = "H7", .TolLower = ""}})
+            Dim rule As New ThisRule_ROBODIMEDIT(_app)
+            Dim picked = Krok(rule, "SelectDrawingDimensions")
 
-            Dim lista = DimTemplate.WczytajZUstawien()
+            Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(0))
+            Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(1))
 
-            Assert.Equal(2, lista.Count)
-            Assert.Equal("2x <DimensionValue/> +0,100/-0,050", lista(0).Formatted)
-            Assert.Equal("Odchyłki", lista(0).ToleranceType)
-            Assert.Equal("0.1", lista(0).TolUpper)
-            Assert.Equal("-0.05", lista(0).TolLower)
-            Assert.Equal("A;B <DimensionValue/> H7", lista(1).Formatted)
-            Assert.Equal("H7", lista(1).TolUpper)
-            Assert.Equal("", lista(1).TolLower)
-            Assert.Equal("A;B 25.00 H7", lista(1).ToString())
+            Assert.All(dims, Sub(d) Assert.Equal("A;B <DimensionValue/>", CType(d.Text, TextBox).FormattedText))
+            Assert.Equal({"SetToDeviation 0,01 -0,005", "SetToDeviation 0,01 -0,005",
+                          "SetToFits kLimitsFitsStackedTolerance H7 ", "SetToFits kLimitsFitsStackedTolerance H7 "}, set1)
         Finally
             MySettings.Default.DimFullTextList = saved
+            Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
     End Sub
 

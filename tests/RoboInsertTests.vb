@@ -3,7 +3,7 @@ Imports Inventor
 
 ' ROBO INSERT (job 14): ThisRule_ROBOINSERT.Start puts a picked fastener into each picked hole of an
 ' assembly. Start passes WPF colours to the spinner and opens ROBO_INSERT_OKNO, so the tests run the steps
-' beneath it, the same methods in the same order, with the window's answer (axes, offset) given directly.
+' beneath it, with the window's answer (axes, offset) given directly.
 Public Class RoboInsertTests
     Implements IDisposable
 
@@ -74,9 +74,9 @@ Public Class RoboInsertTests
         Return held
     End Function
 
-    ' Three holes picked (one twice, ESC ends), then the screw's edge as pattern: the pattern goes into the
-    ' first hole and a copy of the screw, placed where the pattern stands, into each further hole, all with
-    ' the window's axes and offset, and every fastener into the NORMALIA folder.
+    ' Three holes picked (one twice, ESC ends), then the screw's edge as pattern: Start's steps put the pattern
+    ' into the first hole and (WstawKopie) a copy of the screw, placed where the pattern stands, into each
+    ' further hole, all with the window's axes and offset, and every fastener into the NORMALIA folder.
     <Fact>
     Public Sub InsertFillsEveryPickedHole()
         Dim def = _asm.ComponentDefinition
@@ -87,8 +87,6 @@ Public Class RoboInsertTests
         For Each answer In {holes(0), holes(1), holes(0), holes(2), Nothing, patternPick}
             _app.CommandManager.PickAnswers.Enqueue(answer)
         Next
-
-        ' Start's steps up to the window.
         Dim pane = CType(Run("GetModelBrowserPane", _asm), BrowserPane)
         Dim folder = CType(Run("GetOrCreateFolder", pane, "NORMALIA"), BrowserFolder)
         Dim held = Holding(folder)
@@ -96,36 +94,18 @@ Public Class RoboInsertTests
         Dim pattern = CType(Run("PickCircularEdgeSingle", "wzorzec"), EdgeProxy)
         Dim patternOcc As ComponentOccurrence = pattern.ContainingOccurrence
         Dim nativeEdge As Edge = pattern.NativeObject
-        Dim targetProxy = Run("CreateEdgeProxyForOccurrence", patternOcc, nativeEdge)
-        Dim first = Run("AddInsert", def, picked(0), targetProxy, True, 0.0)
-        Run("TrySetLockRotation", first, True)
-        Run("AddOccurrenceToFolder", pane, folder, patternOcc)
-        Run("ZoomToOccurrence", patternOcc, 2.5)
-
         ' The window answers: axes aligned, 4 mm.
-        Dim axesOpposed = False
         Dim offCm = CDbl(Run("MmToInternalLength", _asm, 4.0))
-        Dim deleted As New List(Of InsertConstraint)
-        Dim firstOne As InsertConstraint = first
-        first.SetValue("Delete", New Func(Of Object(), Object)(Function(a)
-                                                                   deleted.Add(firstOne)
-                                                                   Return Nothing
-                                                               End Function))
-        first.Delete()
-        first = Run("AddInsert", def, picked(0), targetProxy, axesOpposed, offCm)
-        Run("TrySetLockRotation", first, True)
-        For j = 1 To picked.Count - 1
-            Dim copy = CType(Run("AddOccurrenceInstanceLike", patternOcc, def), ComponentOccurrence)
-            Dim copyProxy = Run("CreateEdgeProxyForOccurrence", copy, nativeEdge)
-            Run("TrySetLockRotation", Run("AddInsert", def, picked(j), copyProxy, axesOpposed, offCm), True)
-            Run("AddOccurrenceToFolder", pane, folder, copy)
-        Next
+        Run("AddInsert", def, picked(0), Run("CreateEdgeProxyForOccurrence", patternOcc, nativeEdge), False, offCm)
+        Run("AddOccurrenceToFolder", pane, folder, patternOcc)
+
+        Run("WstawKopie", def, picked, patternOcc, nativeEdge, False, offCm, pane, folder)
 
         Assert.Equal(holes, picked.ToArray())
         Assert.Same(_screw, patternOcc)
         Assert.Equal(4, def.Occurrences.Count)
         Dim fasteners = def.Occurrences.Cast(Of ComponentOccurrence)().Where(Function(o) o IsNot _plate).ToList()
-        Dim inserts = def.Constraints.Cast(Of InsertConstraint)().Except(deleted).ToList()
+        Dim inserts = def.Constraints.Cast(Of InsertConstraint)().ToList()
         Assert.Equal(3, inserts.Count)
         For j = 0 To 2
             Dim other = CType(inserts(j).GetValue("EntityTwo"), EdgeProxy)
