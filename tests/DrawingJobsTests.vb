@@ -209,21 +209,17 @@ Public Class DrawingJobsTests
     ' indicator come back afterwards.
     <Fact>
     Public Sub ImageSavesTheViewAsNameViewPngInTheJpgFolder()
+        _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject).SaveAs(Path.Combine(_ws, "P500.ipt"), False)
         Dim own As New ColorScheme With {.Name = "Moje"}
         _app.ColorSchemes.AddItem(own)
         _app.ColorSchemes.AddItem(New ColorScheme With {.Name = "Prezentacja"})
         own.Activate()
         _app.DisplayOptions = New DisplayOptions With {.Show3DIndicator = True}
         Dim atPicture As String = Nothing
-        Dim camera As New Camera()
-        camera.SetValue("Fit", New Func(Of Object(), Object)(Function(a)
-                                                                  atPicture = $"{_app.ActiveColorScheme.Name} {_app.ColorSchemes.BackgroundType} {_app.DisplayOptions.Show3DIndicator}"
-                                                                  Return Nothing
-                                                              End Function))
-        Dim view As New View()
-        view.SetValue("Camera", camera)
-        _app.ActiveView = view
-        _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject).SaveAs(Path.Combine(_ws, "P500.ipt"), False)
+        _app.ActiveView.Camera.SetValue("Fit", New Func(Of Object(), Object)(Function(a)
+                                                                                  atPicture = $"{_app.ActiveColorScheme.Name} {_app.ColorSchemes.BackgroundType} {_app.DisplayOptions.Show3DIndicator}"
+                                                                                  Return Nothing
+                                                                              End Function))
         Dim rule As New ThisRule_IMAGE(_app)
 
         Krok(rule, "SaveImageInternal", Krok(rule, "SciezkaObrazu", _app.ActiveEditDocument))

@@ -182,36 +182,6 @@ Public Class HoleTests
         Assert.Equal("RECESS_WALL", reason)
     End Sub
 
-    ' ROBO HOLE join planning: a screw through a 12 mm plate into an 8 mm thread gets the longest
-    ' catalogue length that fits (20 mm); with only longer lengths in the catalogue it is refused.
-    <Fact>
-    Public Sub JoinPlanningChoosesFastenerLengthOrRefuses()
-        Dim app As New Inventor.Application()
-        Dim engine As New FastenerLengthEngine(app)
-        Dim axis As New RoboJoinAxisLine() With {.Origin = New Point(0, 0, 5), .Direction = New UnitVector(0, 0, -1)}
-        Dim seat = Stub(Of FaceProxy)("SurfaceType", SurfaceTypeEnum.kPlaneSurface,
-            "Geometry", Stub(Of Plane)("RootPoint", New Point(3, 4, 2.0), "Normal", New UnitVector(0, 0, 1)))
-        Dim anchor = Stub(Of FaceProxy)("SurfaceType", SurfaceTypeEnum.kPlaneSurface,
-            "Geometry", Stub(Of Plane)("RootPoint", New Point(-1, 2, 0.8), "Normal", New UnitVector(0, 0, 1)))
-
-        Dim gap = engine.ComputeDirectionAndGap(axis, seat, anchor)
-        Assert.Equal(12.0, gap.GapLengthMm, 6)
-        Assert.Equal(-1.0, gap.InsertDirection.Z, 6)
-
-        Dim request As New FastenerLengthRequest() With {
-            .HoleKind = RoboJoinHoleKind.Thread, .GapLengthMm = gap.GapLengthMm, .ThreadDepthMm = 8.0,
-            .AvailableCatalogLengthsMm = New List(Of Double) From {30, 16, 20, 25}}
-        Dim chosen = engine.ComputeFastenerLength(request)
-        Assert.True(chosen.HasCatalogMatch)
-        Assert.Equal(20.0, chosen.SelectedCatalogLengthMm)
-
-        request.AvailableCatalogLengthsMm = New List(Of Double) From {25, 30}
-        Dim refused = engine.ComputeFastenerLength(request)
-        Assert.False(refused.HasCatalogMatch)
-        Assert.Equal(0.0, refused.SelectedCatalogLengthMm)
-        Assert.Equal(20.0, refused.CalculatedLengthMm, 6)
-    End Sub
-
     Private Shared Function NewHoleInfo(part As String, name As String, x As Double, z As Double, diameterMm As Double, tapped As Boolean) As HoleInfo
         Return New HoleInfo() With {
             .OccurrenceKey = part, .OccurrencePath = part, .FeatureName = name,

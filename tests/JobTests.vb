@@ -125,6 +125,7 @@ Public Class JobTests
             MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
             Dim drawing = PartDrawing("P750")
+            CType(_app.Documents(1).ComponentDefinition, PartComponentDefinition).Material = New MaterialAsset With {.Name = "S235"}
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
             drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_P"), New Point2d(40, 1))
             drawing.Close(True)
@@ -140,9 +141,8 @@ Public Class JobTests
             Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
             Dim analyzer As New BudowanieDrzewaIJegoAnaliza(asm, _app)
             analyzer.Build(Nothing, True, New HashSet(Of String)(StringComparer.OrdinalIgnoreCase), 0, 100, Nothing)
-            Krok(rule, "AktualizujRysunki", analyzer, New Action(Of String)(AddressOf statuses.Add))
+            ClosingMessageBoxes(Sub() Krok(rule, "AktualizujRysunki", analyzer, New Action(Of String)(AddressOf statuses.Add)))
 
-            Assert.Equal("", $"{_app.ActiveView Is Nothing} {System.IO.File.Exists(Path.Combine(_ws, "BOM.xls"))} {_app.Documents.Count}")
             Assert.Equal({"Aktualizuję rysunek: P750.idw…"}, statuses)
             Assert.Equal(2.0, CDbl(Saved(Path.Combine(_ws, RoboFolders.DrawingsName, "P750.idw"), "SZTUKI")))
         Finally
