@@ -104,7 +104,7 @@ Public Class JobTests
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;LD_P|LD_A|LD_S;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
             Dim drawing = PartDrawing("P740")
 
             Krok(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, SymbolSettings.PobierzUstawieniaSymboli("STAL"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
@@ -123,9 +123,8 @@ Public Class JobTests
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
             Dim drawing = PartDrawing("P750")
-            CType(_app.Documents(1).ComponentDefinition, PartComponentDefinition).Material = New MaterialAsset With {.Name = "S235"}
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
             drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_P"), New Point2d(40, 1))
             drawing.Close(True)
