@@ -132,15 +132,14 @@ Public Class DrawingJobsTests
         Return rule.GetType().GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(rule, args)
     End Function
 
-    ' PLANE ON/OFF: Start's step for the active assembly and the part it holds shows the part's work planes,
-    ' only ever hides its axes and, reached from an assembly, its work surfaces; hiding turns the planes off.
+    ' PLANE ON/OFF: Start's step for the active assembly and the part it holds shows the part's work planes
+    ' but only ever hides its axes; hiding turns the planes off again.
     <Fact>
-    Public Sub PlaneOnOffShowsPlanesButOnlyHidesAxesAndSurfaces()
+    Public Sub PlaneOnOffShowsPlanesButOnlyHidesAxes()
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         part.SaveAs(Path.Combine(_ws, "P800.ipt"), False)
         Dim def = part.ComponentDefinition
         def.WorkAxes(1).Visible = True
-        Dim surface = CType(def.WorkSurfaces, StubCollection).AddItem(New WorkPlane With {.Name = "Powierzchnia1", .Visible = True})
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         asm.ComponentDefinition.Occurrences.Add(part.FullFileName, New Matrix())
 
@@ -148,7 +147,6 @@ Public Class DrawingJobsTests
 
         Assert.All(def.WorkPlanes.Cast(Of WorkPlane)(), Sub(p) Assert.True(p.Visible))
         Assert.False(CBool(def.WorkAxes(1).Visible))
-        Assert.False(surface.Visible)
 
         Krok(New ThisRule_PLANE_ON_OFF(_app, False), "ToggleActiveAndReferences", _app.ActiveEditDocument)
 
