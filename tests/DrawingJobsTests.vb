@@ -213,7 +213,6 @@ Public Class DrawingJobsTests
         _app.ColorSchemes.AddItem(own)
         _app.ColorSchemes.AddItem(New ColorScheme With {.Name = "Prezentacja"})
         own.Activate()
-        _app.DisplayOptions = New DisplayOptions With {.Show3DIndicator = True}
         Dim atPicture As String = Nothing
         _app.ActiveView.Camera.SetValue("Fit", New Func(Of Object(), Object)(Function(a)
                                                                                   atPicture = $"{_app.ActiveColorScheme.Name} {_app.ColorSchemes.BackgroundType} {_app.DisplayOptions.Show3DIndicator}"

@@ -18,6 +18,7 @@ Namespace Inventor
             FileOptions = New FileOptions()
             TransactionManager = New TransactionManager()
             FileManager = New FileManager(Me)
+            DisplayOptions = New DisplayOptions()
         End Sub
 
         Public ReadOnly Property Documents As Documents
