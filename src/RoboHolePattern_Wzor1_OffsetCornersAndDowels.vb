@@ -8,9 +8,9 @@ Imports System.Globalization
 ''' </summary>
 Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
     ' Prywatne zmienne no dostępu do aplikacji invnetor oraz obszaru narzędziowego
-    Private ReadOnly _inv As Inventor.Application
+    Protected ReadOnly _inv As Inventor.Application
     Private ReadOnly _exec As IRoboHoleExecutor
-    Private ReadOnly _tg As Inventor.TransientGeometry
+    Protected ReadOnly _tg As Inventor.TransientGeometry
 
     ''' <summary>
     ''' This is the probe distance used to decide which side of a border line faces the interior. It
@@ -81,53 +81,8 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
                 Throw New Exception("WZOR1: offset musi być > 0.")
             End If
 
-            Dim fastenerFamily As String = NzStr(wz?.FastenerFamily, "GWINT").Trim().ToUpperInvariant()
-            Dim screwSize As String = NzStr(wz?.ScrewSize, "M8").Trim().ToUpperInvariant()
-            Dim gniazdo As String = NzStr(wz?.Gniazdo, "BRAK").Trim().ToUpperInvariant()
-            ' With no settings, holes default to through.
-            Dim through As Boolean = (wz Is Nothing OrElse wz.Through)
-            Dim useDowels As Boolean = (prm IsNot Nothing AndAlso prm.UseDowels)
-
-            Dim tapDepthCm_internal As Double = 0.0
-            Dim dowelDepthCm_internal As Double = 0.0
-            Dim executionMode As RoboHoleFastHoleExecutionMode = ResolveFastHoleExecutionMode(fastenerFamily)
-            ' A depth is needed only for blind threaded holes. Through holes and clearance holes
-            ' never read it.
-            Dim needTapDepth As Boolean = (executionMode = RoboHoleFastHoleExecutionMode.Thread AndAlso Not through)
-            Dim needDowelDepth As Boolean = (useDowels AndAlso Not through)
-
-            If needTapDepth Then
-                Dim tapExpr As String = NzStr(prm.TapDepthExpr, "10 mm")
-                Dim tapVal As Double = CDbl(uom.GetValueFromExpression(tapExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
-                ' The converted value is in millimetres, not database units: "10 mm" parses to 1.0
-                ' and converts to 10. The executor receives this millimetre number.
-                tapDepthCm_internal = uom.ConvertUnits(tapVal, Inventor.UnitsTypeEnum.kDatabaseLengthUnits, Inventor.UnitsTypeEnum.kMillimeterLengthUnits)
-                If tapDepthCm_internal <= 0 Then
-                    Throw New Exception("WZOR1: Głębokość ↓GWINT musi być > 0.")
-                End If
-            End If
-
-            If needDowelDepth Then
-                Dim dowelDepthExpr As String = NzStr(prm.DowelDepthExpr, "10 mm")
-                Dim ddVal As Double = CDbl(uom.GetValueFromExpression(dowelDepthExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
-                dowelDepthCm_internal = uom.ConvertUnits(ddVal, Inventor.UnitsTypeEnum.kDatabaseLengthUnits, Inventor.UnitsTypeEnum.kMillimeterLengthUnits)
-                If dowelDepthCm_internal <= 0 Then
-                    Throw New Exception("WZOR1: Głębokość ↓KOŁEK musi być > 0.")
-                End If
-            End If
-
-            Dim dowelDia_internalCm As Double = 0.0
-            If useDowels Then
-                Dim dowelSize As String = NzStr(wz?.DowelSize, "Ø8 H7")
-                ' The dowel diameter is taken in millimetres and formatted with the invariant
-                ' culture, so 6.5 becomes "6.5 mm" and never "6,5 mm" under a comma locale. 8 mm
-                ' evaluates to 0.8 database units.
-                Dim parsed = WzSettingsHelper.ParseDowelSpec(dowelSize)
-                Dim dowelDiaMm As Double = parsed.Item1
-                Dim dowelFit As String = parsed.Item2
-                Dim dowelDiaCadExpr As String = dowelDiaMm.ToString(CultureInfo.InvariantCulture) & " mm"
-                dowelDia_internalCm = CDbl(uom.GetValueFromExpression(dowelDiaCadExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
-            End If
+            Dim hs As PatternHoleSettings = ReadHoleSettings(uom, wz, prm, "WZOR1")
+            Dim useDowels As Boolean = hs.UseDowels
 
             Dim allEdges() As Inventor.Edge = {e1.NativeObject, e2.NativeObject, e3.NativeObject, e4.NativeObject}
 
@@ -146,15 +101,7 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
 
             Dim borderLines As New List(Of Inventor.SketchLine)
             For Each ed In allEdges
-                Dim proj = sk.AddByProjectingEntity(ed)
-                Dim ln As Inventor.SketchLine = TryCast(proj, Inventor.SketchLine)
-                If ln Is Nothing Then
-                    Throw New Exception("WZOR1: rzutowanie nie dało SketchLine.")
-                End If
-                ' Projected edges are construction geometry, so they are only references and not
-                ' sketch profile geometry.
-                ln.Construction = True
-                borderLines.Add(ln)
+                borderLines.Add(ProjectConstructionLine(sk, ed, "WZOR1"))
             Next
 
             Dim centroid As Inventor.Point2d = ComputeCentroid(borderLines)
@@ -293,49 +240,14 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
                 externalColl.Add(dwl)
             Next
 
-            If internalColl.Count > 0 Then
-                If executionMode = RoboHoleFastHoleExecutionMode.Clearance Then
-                    ' Seat types are normalised to three values: both spellings of the cone seat
-                    ' map to "STOŻEK", and anything unrecognised becomes "BRAK".
-                    Dim selectedClearanceSeatType As String =
-                        If(gniazdo = "IMBUS", "IMBUS",
-                           If(gniazdo = "STOŻEK" OrElse gniazdo = "STOZEK", "STOŻEK", "BRAK"))
-                    _exec.WykonajOtwZClearanceInfo(targetDef, internalColl, screwSize, selectedClearanceSeatType)
-                ElseIf through Then
-                    _exec.WykonajOtwGwintowanyPrzechodni(targetDef, internalColl, screwSize)
-                Else
-                    _exec.WykonajOtwGwintowanyNieprzechodni(targetDef, internalColl, screwSize, tapDepthCm_internal)
-                End If
-            End If
-
-            If externalColl.Count > 0 Then
-                ' The fit comes only from wz.DowelFit, upper-cased, and defaults to H7 when it is
-                ' blank.
-                Dim dowelFit As String = "H7"
-                If wz IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(wz.DowelFit) Then
-                    dowelFit = wz.DowelFit.Trim().ToUpperInvariant()
-                End If
-                If through Then
-                    _exec.WykonajOtwZwyklyPrzechodniZPasowaniem(targetDef, externalColl, dowelDia_internalCm, dowelFit)
-                Else
-                    _exec.WykonajOtwZwyklyNieprzechodniZPasowaniem(targetDef, externalColl, dowelDia_internalCm, dowelDepthCm_internal, dowelFit)
-                End If
-            End If
+            MakeHoles(targetDef, hs, internalColl, externalColl)
 
             ' The sketch is solved and the document updated only after all hole features exist.
             sk.Solve()
             doc.Update()
 
         Catch ex As Exception
-            ' Errors are never rethrown; the caller sees only the message box, and any sketch
-            ' created before the failure stays in the part. The not-supported message is shown
-            ' unchanged as a warning, and every other error is prefixed with the method name.
-            If IsClearanceInfoNotSupportedMessage(ex.Message) Then
-                MsgBox(ex.Message, MsgBoxStyle.Exclamation, "ROBOHOLE")
-            Else
-                MsgBox("Błąd w RoboHolePattern_Wzor1_OffsetCornersAndDowels.ExecuteLinear: " & ex.Message,
-                       MsgBoxStyle.Critical, "ROBOHOLE")
-            End If
+            ReportError(ex, "ExecuteLinear")
         End Try
     End Sub
 
@@ -387,45 +299,8 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
                 Throw New Exception("WZOR1(CIRCLE): offset musi być > 0.")
             End If
 
-            Dim fastenerFamily As String = NzStr(wz?.FastenerFamily, "GWINT").Trim().ToUpperInvariant()
-            Dim screwSize As String = NzStr(wz?.ScrewSize, "M8").Trim().ToUpperInvariant()
-            Dim gniazdo As String = NzStr(wz?.Gniazdo, "BRAK").Trim().ToUpperInvariant()
-            Dim through As Boolean = (wz Is Nothing OrElse wz.Through)
-            Dim useDowels As Boolean = (prm IsNot Nothing AndAlso prm.UseDowels)
-
-            Dim tapDepthCm_internal As Double = 0.0
-            Dim dowelDepthCm_internal As Double = 0.0
-            Dim executionMode As RoboHoleFastHoleExecutionMode = ResolveFastHoleExecutionMode(fastenerFamily)
-            Dim needTapDepth As Boolean = (executionMode = RoboHoleFastHoleExecutionMode.Thread AndAlso Not through)
-            Dim needDowelDepth As Boolean = (useDowels AndAlso Not through)
-
-            If needTapDepth Then
-                Dim tapExpr As String = NzStr(prm.TapDepthExpr, "10 mm")
-                Dim tapVal As Double = CDbl(uom.GetValueFromExpression(tapExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
-                tapDepthCm_internal = uom.ConvertUnits(tapVal, Inventor.UnitsTypeEnum.kDatabaseLengthUnits, Inventor.UnitsTypeEnum.kMillimeterLengthUnits)
-                If tapDepthCm_internal <= 0 Then
-                    Throw New Exception("WZOR1: Głębokość ↓GWINT musi być > 0.")
-                End If
-            End If
-
-            If needDowelDepth Then
-                Dim ddExpr As String = NzStr(prm.DowelDepthExpr, "10 mm")
-                Dim ddVal As Double = CDbl(uom.GetValueFromExpression(ddExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
-                dowelDepthCm_internal = uom.ConvertUnits(ddVal, Inventor.UnitsTypeEnum.kDatabaseLengthUnits, Inventor.UnitsTypeEnum.kMillimeterLengthUnits)
-                If dowelDepthCm_internal <= 0 Then
-                    Throw New Exception("WZOR1: Głębokość ↓KOŁEK musi być > 0.")
-                End If
-            End If
-
-            Dim dowelDia_internalCm As Double = 0.0
-            If useDowels Then
-                Dim dowelSize As String = NzStr(wz?.DowelSize, "Ø8 H7")
-                Dim parsed = WzSettingsHelper.ParseDowelSpec(dowelSize)
-                Dim dowelDiaMm As Double = parsed.Item1
-                Dim dowelFit As String = parsed.Item2
-                Dim dowelDiaCadExpr As String = dowelDiaMm.ToString(CultureInfo.InvariantCulture) & " mm"
-                dowelDia_internalCm = CDbl(uom.GetValueFromExpression(dowelDiaCadExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
-            End If
+            Dim hs As PatternHoleSettings = ReadHoleSettings(uom, wz, prm, "WZOR1")
+            Dim useDowels As Boolean = hs.UseDowels
 
             Dim sk As Inventor.PlanarSketch = targetDef.Sketches.Add(face, False)
 
@@ -578,49 +453,161 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
                 End Try
             Next
 
-            If internalColl.Count > 0 Then
-                If executionMode = RoboHoleFastHoleExecutionMode.Clearance Then
-                    Dim selectedClearanceSeatType As String =
-                        If(gniazdo = "IMBUS", "IMBUS",
-                           If(gniazdo = "STOŻEK" OrElse gniazdo = "STOZEK", "STOŻEK", "BRAK"))
-                    _exec.WykonajOtwZClearanceInfo(targetDef, internalColl, screwSize, selectedClearanceSeatType)
-                ElseIf through Then
-                    _exec.WykonajOtwGwintowanyPrzechodni(targetDef, internalColl, screwSize)
-                Else
-                    _exec.WykonajOtwGwintowanyNieprzechodni(targetDef, internalColl, screwSize, tapDepthCm_internal)
-                End If
-            End If
-
-            If externalColl.Count > 0 Then
-                Dim dowelFit As String = "H7"
-                If wz IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(wz.DowelFit) Then
-                    dowelFit = wz.DowelFit.Trim().ToUpperInvariant()
-                End If
-                If through Then
-                    _exec.WykonajOtwZwyklyPrzechodniZPasowaniem(targetDef, externalColl, dowelDia_internalCm, dowelFit)
-                Else
-                    _exec.WykonajOtwZwyklyNieprzechodniZPasowaniem(targetDef, externalColl, dowelDia_internalCm, dowelDepthCm_internal, dowelFit)
-                End If
-            End If
+            MakeHoles(targetDef, hs, internalColl, externalColl)
 
             sk.Solve()
             doc.Update()
 
         Catch ex As Exception
-            If IsClearanceInfoNotSupportedMessage(ex.Message) Then
-                MsgBox(ex.Message, MsgBoxStyle.Exclamation, "ROBOHOLE")
-            Else
-                MsgBox("Błąd w RoboHolePattern_Wzor1_OffsetCornersAndDowels.ExecuteCircle: " & ex.Message,
-               MsgBoxStyle.Critical, "ROBOHOLE")
-            End If
+            ReportError(ex, "ExecuteCircle")
         End Try
     End Sub
+
+    ' ============================================================
+    '  Shared by the patterns (METODA CENTERLINE and METODA LINI inherit them)
+    ' ============================================================
+
+    ''' <summary>
+    ''' The screw and dowel settings a pattern's holes are made with: depths in millimetres, as the
+    ''' executor takes them, and the dowel diameter in database units.
+    ''' </summary>
+    Protected Class PatternHoleSettings
+        Public ExecutionMode As RoboHoleFastHoleExecutionMode
+        Public ScrewSize As String
+        Public Gniazdo As String
+        Public Through As Boolean
+        Public UseDowels As Boolean
+        Public TapDepthMm As Double
+        Public DowelDepthMm As Double
+        Public DowelDiaInternal As Double
+        Public DowelFit As String
+    End Class
+
+    ''' <summary>
+    ''' Reads the settings before any sketch is made, so a bad depth leaves nothing behind. tag
+    ''' starts each error message ("WZOR1").
+    ''' </summary>
+    Protected Function ReadHoleSettings(uom As Inventor.UnitsOfMeasure, wz As WzSettings, prm As RoboHolePatternParams, tag As String) As PatternHoleSettings
+        Dim fastenerFamily As String = NzStr(wz?.FastenerFamily, "GWINT").Trim().ToUpperInvariant()
+        Dim screwSize As String = NzStr(wz?.ScrewSize, "M8").Trim().ToUpperInvariant()
+        Dim gniazdo As String = NzStr(wz?.Gniazdo, "BRAK").Trim().ToUpperInvariant()
+        ' With no settings, holes default to through.
+        Dim through As Boolean = (wz Is Nothing OrElse wz.Through)
+        Dim useDowels As Boolean = (prm IsNot Nothing AndAlso prm.UseDowels)
+
+        Dim tapDepthCm_internal As Double = 0.0
+        Dim dowelDepthCm_internal As Double = 0.0
+        Dim executionMode As RoboHoleFastHoleExecutionMode = ResolveFastHoleExecutionMode(fastenerFamily)
+        ' A depth is needed only for blind threaded holes. Through holes and clearance holes
+        ' never read it.
+        Dim needTapDepth As Boolean = (executionMode = RoboHoleFastHoleExecutionMode.Thread AndAlso Not through)
+        Dim needDowelDepth As Boolean = (useDowels AndAlso Not through)
+
+        If needTapDepth Then
+            Dim tapExpr As String = NzStr(prm.TapDepthExpr, "10 mm")
+            Dim tapVal As Double = CDbl(uom.GetValueFromExpression(tapExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
+            ' The converted value is in millimetres, not database units: "10 mm" parses to 1.0
+            ' and converts to 10. The executor receives this millimetre number.
+            tapDepthCm_internal = uom.ConvertUnits(tapVal, Inventor.UnitsTypeEnum.kDatabaseLengthUnits, Inventor.UnitsTypeEnum.kMillimeterLengthUnits)
+            If tapDepthCm_internal <= 0 Then
+                Throw New Exception(tag & ": Głębokość ↓GWINT musi być > 0.")
+            End If
+        End If
+
+        If needDowelDepth Then
+            Dim dowelDepthExpr As String = NzStr(prm.DowelDepthExpr, "10 mm")
+            Dim ddVal As Double = CDbl(uom.GetValueFromExpression(dowelDepthExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
+            dowelDepthCm_internal = uom.ConvertUnits(ddVal, Inventor.UnitsTypeEnum.kDatabaseLengthUnits, Inventor.UnitsTypeEnum.kMillimeterLengthUnits)
+            If dowelDepthCm_internal <= 0 Then
+                Throw New Exception(tag & ": Głębokość ↓KOŁEK musi być > 0.")
+            End If
+        End If
+
+        Dim dowelDia_internalCm As Double = 0.0
+        If useDowels Then
+            Dim dowelSize As String = NzStr(wz?.DowelSize, "Ø8 H7")
+            ' The dowel diameter is taken in millimetres and formatted with the invariant
+            ' culture, so 6.5 becomes "6.5 mm" and never "6,5 mm" under a comma locale. 8 mm
+            ' evaluates to 0.8 database units.
+            Dim parsed = WzSettingsHelper.ParseDowelSpec(dowelSize)
+            Dim dowelDiaMm As Double = parsed.Item1
+            Dim dowelDiaCadExpr As String = dowelDiaMm.ToString(CultureInfo.InvariantCulture) & " mm"
+            dowelDia_internalCm = CDbl(uom.GetValueFromExpression(dowelDiaCadExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
+        End If
+
+        ' The fit comes only from wz.DowelFit, upper-cased, and defaults to H7 when it is blank.
+        Dim hs As New PatternHoleSettings() With {
+            .ExecutionMode = executionMode, .ScrewSize = screwSize, .Gniazdo = gniazdo, .Through = through,
+            .UseDowels = useDowels, .TapDepthMm = tapDepthCm_internal, .DowelDepthMm = dowelDepthCm_internal,
+            .DowelDiaInternal = dowelDia_internalCm, .DowelFit = "H7"}
+        If wz IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(wz.DowelFit) Then
+            hs.DowelFit = wz.DowelFit.Trim().ToUpperInvariant()
+        End If
+        Return hs
+    End Function
+
+    ''' <summary>
+    ''' Screw holes at the internal points (clearance, through or blind thread by the settings),
+    ''' fitted dowel holes at the external ones.
+    ''' </summary>
+    Protected Sub MakeHoles(targetDef As Inventor.PartComponentDefinition, hs As PatternHoleSettings,
+                            internalColl As Inventor.ObjectCollection, externalColl As Inventor.ObjectCollection)
+        If internalColl.Count > 0 Then
+            If hs.ExecutionMode = RoboHoleFastHoleExecutionMode.Clearance Then
+                ' Seat types are normalised to three values: both spellings of the cone seat
+                ' map to "STOŻEK", and anything unrecognised becomes "BRAK".
+                Dim selectedClearanceSeatType As String =
+                    If(hs.Gniazdo = "IMBUS", "IMBUS",
+                       If(hs.Gniazdo = "STOŻEK" OrElse hs.Gniazdo = "STOZEK", "STOŻEK", "BRAK"))
+                _exec.WykonajOtwZClearanceInfo(targetDef, internalColl, hs.ScrewSize, selectedClearanceSeatType)
+            ElseIf hs.Through Then
+                _exec.WykonajOtwGwintowanyPrzechodni(targetDef, internalColl, hs.ScrewSize)
+            Else
+                _exec.WykonajOtwGwintowanyNieprzechodni(targetDef, internalColl, hs.ScrewSize, hs.TapDepthMm)
+            End If
+        End If
+
+        If externalColl.Count > 0 Then
+            If hs.Through Then
+                _exec.WykonajOtwZwyklyPrzechodniZPasowaniem(targetDef, externalColl, hs.DowelDiaInternal, hs.DowelFit)
+            Else
+                _exec.WykonajOtwZwyklyNieprzechodniZPasowaniem(targetDef, externalColl, hs.DowelDiaInternal, hs.DowelDepthMm, hs.DowelFit)
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Errors are never rethrown; the caller sees only the message box, and any sketch created
+    ''' before the failure stays in the part. The not-supported message is shown unchanged as a
+    ''' warning, and every other error is prefixed with the class and method name.
+    ''' </summary>
+    Protected Sub ReportError(ex As Exception, methodName As String)
+        If IsClearanceInfoNotSupportedMessage(ex.Message) Then
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "ROBOHOLE")
+        Else
+            MsgBox("Błąd w " & Me.GetType().Name & "." & methodName & ": " & ex.Message,
+                   MsgBoxStyle.Critical, "ROBOHOLE")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Projected edges are construction geometry, so they are only references and not sketch
+    ''' profile geometry.
+    ''' </summary>
+    Protected Function ProjectConstructionLine(sk As Inventor.PlanarSketch, ed As Inventor.Edge, tag As String) As Inventor.SketchLine
+        Dim ln As Inventor.SketchLine = TryCast(sk.AddByProjectingEntity(ed), Inventor.SketchLine)
+        If ln Is Nothing Then
+            Throw New Exception(tag & ": rzutowanie nie dało SketchLine.")
+        End If
+        ln.Construction = True
+        Return ln
+    End Function
 
     ' ============================================================
     '  Helper functions
     ' ============================================================
 
-    Private Function NzStr(v As Object, fallback As String) As String
+    Protected Function NzStr(v As Object, fallback As String) As String
         ' Nothing and whitespace-only values both return the fallback. Non-string values are
         ' compared by their ToString text.
         If v Is Nothing Then Return fallback
@@ -630,11 +617,11 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
         Return s
     End Function
 
-    Private Function IsPlanarFace(f As Inventor.Face) As Boolean
+    Protected Function IsPlanarFace(f As Inventor.Face) As Boolean
         Return TypeOf f.Geometry Is Inventor.Plane
     End Function
 
-    Private Function IsLinearEdge(e As Inventor.Edge) As Boolean
+    Protected Function IsLinearEdge(e As Inventor.Edge) As Boolean
         Return TypeOf e.Geometry Is Inventor.LineSegment OrElse TypeOf e.Geometry Is Inventor.Line
     End Function
 
@@ -723,7 +710,7 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
 
     ' następne helpery
 
-    Private Function LineDir(sl As Inventor.SketchLine) As Inventor.Vector2d
+    Protected Function LineDir(sl As Inventor.SketchLine) As Inventor.Vector2d
         Dim p1 = sl.StartSketchPoint.Geometry
         Dim p2 = sl.EndSketchPoint.Geometry
         Dim v = _tg.CreateVector2d(p2.X - p1.X, p2.Y - p1.Y)
@@ -819,17 +806,17 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
         Return False
     End Function
 
-    Private Function Dot2(a As Inventor.Vector2d, b As Inventor.Vector2d) As Double
+    Protected Function Dot2(a As Inventor.Vector2d, b As Inventor.Vector2d) As Double
         Return a.X * b.X + a.Y * b.Y
     End Function
 
-    Private Function Distance(a As Inventor.Point2d, b As Inventor.Point2d) As Double
+    Protected Function Distance(a As Inventor.Point2d, b As Inventor.Point2d) As Double
         Dim dx = a.X - b.X
         Dim dy = a.Y - b.Y
         Return Math.Sqrt(dx * dx + dy * dy)
     End Function
 
-    Private Function MidPointOfLine(sl As Inventor.SketchLine) As Inventor.Point2d
+    Protected Function MidPointOfLine(sl As Inventor.SketchLine) As Inventor.Point2d
         Dim p1 = sl.StartSketchPoint.Geometry
         Dim p2 = sl.EndSketchPoint.Geometry
         Return _tg.CreatePoint2d((p1.X + p2.X) / 2.0, (p1.Y + p2.Y) / 2.0)

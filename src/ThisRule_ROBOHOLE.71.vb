@@ -348,7 +348,8 @@ Partial Public Class ThisRule_ROBOHOLE
 
     ''' <summary>
     ''' OTWORY NOWE: the pattern input the chosen method needs. METODA OFFSETU takes four edges of
-    ''' the face (a circular first edge selects the circle variant); METODA SZKICU takes the hole
+    ''' the face (a circular first edge selects the circle variant); METODA CENTERLINE nothing more;
+    ''' METODA LINI two parallel edges and the edge its line runs along; METODA SZKICU takes the hole
     ''' points, then the dowel points, from a sketch on the target face.
     ''' </summary>
     Private Function CollectPatternSelectionInputs(req As RoboHoleOperationRequest) As Boolean
@@ -366,6 +367,15 @@ Partial Public Class ThisRule_ROBOHOLE
                 If req.WzorEdge3 Is Nothing Then Return False
                 req.WzorEdge4 = PickEdgeProxy(SelectionFilterEnum.kPartEdgeLinearFilter, "WZÓR 1: wskaż krawędź 4")
                 Return req.WzorEdge4 IsNot Nothing
+            Case RoboHolePattern.Wzor2
+                ' The face's centre lines come from its own edges: nothing more to pick.
+                Return True
+            Case RoboHolePattern.Wzor3
+                ' Each pick runs only when the one before it was made (ESC ends them all).
+                req.WzorEdge1 = PickEdgeProxy(SelectionFilterEnum.kPartEdgeLinearFilter, "WZÓR 3: wskaż krawędź 1")
+                req.WzorEdge2 = If(req.WzorEdge1 Is Nothing, Nothing, PickEdgeProxy(SelectionFilterEnum.kPartEdgeLinearFilter, "WZÓR 3: wskaż krawędź 2 (równoległą do 1)"))
+                req.WzorEdge3 = If(req.WzorEdge2 Is Nothing, Nothing, PickEdgeProxy(SelectionFilterEnum.kPartEdgeLinearFilter, "WZÓR 3: wskaż krawędź 3 (kierunek i długość linii)"))
+                Return req.WzorEdge3 IsNot Nothing
             Case RoboHolePattern.FromSketch
                 Dim holes = PickSketchPointBatch(req.TargetFace, Nothing, "SZKIC: punkty otworów", SketchPointBatchHighlightKind.Screws)
                 If holes Is Nothing OrElse holes.Count = 0 Then Return False
@@ -430,6 +440,12 @@ Partial Public Class ThisRule_ROBOHOLE
                     wz1.ExecuteLinear(ctx.TargetDefinition, ctx.TargetFace, req.Wz, req.Prm, req.WzorEdge1, req.WzorEdge2, req.WzorEdge3, req.WzorEdge4)
                 End If
                 Return True
+            Case RoboHolePattern.Wzor2
+                Return New RoboHolePattern_Wzor2_CenterLines(ThisApplication, Me).Execute(ctx.TargetDefinition, ctx.TargetFace, req.Wz, req.Prm,
+                                                                                          req.PatternAutoPitch)
+            Case RoboHolePattern.Wzor3
+                Return New RoboHolePattern_Wzor3_LineBetweenEdges(ThisApplication, Me).Execute(ctx.TargetDefinition, ctx.TargetFace, req.Wz, req.Prm,
+                                                                                               req.PatternAutoPitch, req.WzorEdge1, req.WzorEdge2, req.WzorEdge3)
             Case RoboHolePattern.FromSketch
                 Return New RoboHolePattern_FromSketch(ThisApplication, Me).Execute(ctx.TargetDefinition, ctx.TargetFace, req.Wz, req.Prm,
                                                                                      req.FromSketchHolePoints, req.FromSketchDowelPoints)

@@ -1096,20 +1096,21 @@ Partial Public Class Toolbar_ROBOHOLE
     End Sub
 
     ''' <summary>
-    ''' Hole count, auto pitch, pitches and offset: the METODA CENTERLINE / LINII layouts use the
-    ''' count and pitches, OFFSET and LINII the offset; SZKIC uses none of them.
+    ''' Hole count, auto pitch, pitches and offset: the METODA CENTERLINE / LINII rows use the
+    ''' count and pitches (PITCH k for the k-th pair from the middle), METODA OFFSETU the offset;
+    ''' SZKIC uses none of them.
     ''' </summary>
     Private Sub UpdateWzGeometryControlsVisibility(show As Boolean)
         Dim linePattern = (_selectedPattern = RoboHolePattern.Wzor2 OrElse _selectedPattern = RoboHolePattern.Wzor3)
-        Dim offsetPattern = (_selectedPattern = RoboHolePattern.Wzor1 OrElse _selectedPattern = RoboHolePattern.Wzor3)
+        Dim offsetPattern = (_selectedPattern = RoboHolePattern.Wzor1)
         Dim autoPitch = _checkboxWzAutoPitch IsNot Nothing AndAlso CBool(_checkboxWzAutoPitch.Checked)
         If _lblWzHoleCount IsNot Nothing Then _lblWzHoleCount.Visible = show AndAlso linePattern
         If _comboBoxWzHoleCount IsNot Nothing Then _comboBoxWzHoleCount.Visible = show AndAlso linePattern
         If _checkboxWzAutoPitch IsNot Nothing Then _checkboxWzAutoPitch.Visible = show AndAlso linePattern
         Dim count = WzHoleCount
         If _veWzPitch1 IsNot Nothing Then _veWzPitch1.Visible = show AndAlso linePattern AndAlso Not autoPitch AndAlso count >= 2
-        If _veWzPitch2 IsNot Nothing Then _veWzPitch2.Visible = show AndAlso linePattern AndAlso Not autoPitch AndAlso count >= 3
-        If _veWzPitch3 IsNot Nothing Then _veWzPitch3.Visible = show AndAlso linePattern AndAlso Not autoPitch AndAlso count >= 4
+        If _veWzPitch2 IsNot Nothing Then _veWzPitch2.Visible = show AndAlso linePattern AndAlso Not autoPitch AndAlso count >= 4
+        If _veWzPitch3 IsNot Nothing Then _veWzPitch3.Visible = show AndAlso linePattern AndAlso Not autoPitch AndAlso count >= 6
         If _veWzOffset IsNot Nothing Then _veWzOffset.Visible = show AndAlso offsetPattern
     End Sub
 

@@ -106,7 +106,7 @@ Public Module WzSettingsHelper
         Return False
     End Function
 
-    Private Function TryParseNominalMmFromSpec(raw As String, ByRef nominalMm As Double) As Boolean
+    Friend Function TryParseNominalMmFromSpec(raw As String, ByRef nominalMm As Double) As Boolean
         nominalMm = 0.0
         If String.IsNullOrWhiteSpace(raw) Then Return False
 
