@@ -82,6 +82,7 @@ Namespace Inventor
         End Property
         Public Overridable Property TransientBRep As Object
             Get
+                If Not HasValue("TransientBRep") Then SetValue("TransientBRep", New TransientBRep())
                 Return GetValue("TransientBRep")
             End Get
             Set(value As Object)
@@ -3200,12 +3201,6 @@ Namespace Inventor
 
     Partial Public Class NonParametricBaseFeatures
         Inherits StubCollection
-        Public Overridable Function AddByDefinition(ParamArray args As Object()) As Object
-            Return Invoke("AddByDefinition", args)
-        End Function
-        Public Overridable Function CreateDefinition(ParamArray args As Object()) As Object
-            Return Invoke("CreateDefinition", args)
-        End Function
     End Class
 
     Partial Public Class ObjectCollection
@@ -4336,9 +4331,6 @@ Namespace Inventor
         Public Overridable Function Faces(ParamArray args As Object()) As Object
             Return Invoke("Faces", args)
         End Function
-        Public Overridable Function FindUsingRay(ParamArray args As Object()) As Object
-            Return Invoke("FindUsingRay", args)
-        End Function
         Public Overridable Property IsSolid As Object
             Get
                 Return GetValue("IsSolid")
@@ -4357,7 +4349,7 @@ Namespace Inventor
         End Property
         Public Overridable Property RangeBox As Object
             Get
-                Return GetValue("RangeBox")
+                Return If(GetValue("RangeBox"), PiecesBox)
             End Get
             Set(value As Object)
                 SetValue("RangeBox", value)
@@ -4634,9 +4626,6 @@ Namespace Inventor
 
     Partial Public Class TransientBRep
         Inherits StubObject
-        Public Overridable Function CreateSolidBlock(ParamArray args As Object()) As Object
-            Return Invoke("CreateSolidBlock", args)
-        End Function
         Public Overridable Function Transform(ParamArray args As Object()) As Object
             Return Invoke("Transform", args)
         End Function

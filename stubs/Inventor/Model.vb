@@ -19,15 +19,16 @@ Namespace Inventor
             WorkPlanes = New WorkPlanes()
             WorkAxes = New WorkAxes()
             WorkPoints = New WorkPoints()
-            For Each n In {"YZ Plane", "XZ Plane", "XY Plane"}
-                WorkPlanes.AddItem(New WorkPlane() With {.Name = n, .Visible = False})
-            Next
+            Dim o = {0.0, 0.0, 0.0}, x = {1.0, 0.0, 0.0}, y = {0.0, 1.0, 0.0}, z = {0.0, 0.0, 1.0}
+            WorkPlanes.AddItem(New WorkPlane({o, y, z, x}) With {.Name = "YZ Plane", .Visible = False})
+            WorkPlanes.AddItem(New WorkPlane({o, z, x, y}) With {.Name = "XZ Plane", .Visible = False})
+            WorkPlanes.AddItem(New WorkPlane({o, x, y, z}) With {.Name = "XY Plane", .Visible = False})
             For Each n In {"X Axis", "Y Axis", "Z Axis"}
                 WorkAxes.AddItem(New WorkAxis() With {.Name = n, .Visible = False})
             Next
             WorkPoints.AddItem(New WorkPoint() With {.Name = "Center Point", .Visible = False})
             ' Collections without behaviour of their own start empty; a test fills them.
-            SetValue("Sketches", New StubCollection())
+            SetValue("Sketches", New PlanarSketches(Me))
             SetValue("UserCoordinateSystems", New StubCollection())
             SetValue("SurfaceBodies", New SurfaceBodies())
         End Sub
@@ -58,7 +59,7 @@ Namespace Inventor
 
         Friend Sub New(owner As Document)
             MyBase.New(owner)
-            SetValue("Features", New PartFeatures())
+            SetValue("Features", New PartFeatures(Me))
             SetValue("WorkSurfaces", New StubCollection())
             SetValue("Sketches3D", New StubCollection())
         End Sub
@@ -115,7 +116,8 @@ Namespace Inventor
     Public Class WorkPlanes
         Inherits StubCollection
         Public Function AddFixed(origin As Object, xAxis As Object, yAxis As Object, Optional construction As Boolean = False) As WorkPlane
-            Return DirectCast(AddItem(New WorkPlane() With {.Name = "Work Plane" & (Count + 1).ToString()}), WorkPlane)
+            Dim x = Unit(Xyz(xAxis)), y = Unit(Xyz(yAxis))
+            Return DirectCast(AddItem(New WorkPlane({Xyz(origin), x, y, Unit(Cross(x, y))}) With {.Name = "Work Plane" & (Count + 1).ToString()}), WorkPlane)
         End Function
     End Class
 
@@ -123,7 +125,19 @@ Namespace Inventor
         Inherits StubCollection
     End Class
 
+    ' A work plane: its origin, X and Y axes and normal in model space.
     Partial Public Class WorkPlane
+        Friend ReadOnly Frame As Double()()
+
+        Public Sub New()
+            Me.New({New Double() {0, 0, 0}, New Double() {1, 0, 0}, New Double() {0, 1, 0}, New Double() {0, 0, 1}})
+        End Sub
+
+        Friend Sub New(frame As Double()())
+            Me.Frame = frame
+            SetValue("Plane", NewPlane(frame(0), frame(3)))
+        End Sub
+
         Public Property Name As String = ""
         Public Property Visible As Boolean = True
     End Class

@@ -1,0 +1,517 @@
+' Stand-in for Autodesk Inventor's API: solid bodies, their faces and edges, written from the add-in's
+' calls. No CAD kernel: a body is the blocks and cylinders it was made of, each added or taken away;
+' its faces are planes and cylinders, its edges lines and circles, found by plain geometry.
+Namespace Inventor
+
+    ' One block (Min..Max) or cylinder (Base, Axis, Radius, Height) a body is made of.
+    Friend Class BodyPiece
+        Public IsBlock As Boolean
+        Public Subtract As Boolean
+        Public Min, Max, Base As Double()
+        Public Axis As Double()
+        Public Radius, Height As Double
+        Public ReadOnly Faces As New List(Of Face)
+        Public ReadOnly Edges As New List(Of Edge)
+
+        Public Function Copy() As BodyPiece
+            Return New BodyPiece() With {.IsBlock = IsBlock, .Subtract = Subtract, .Min = Min, .Max = Max, .Base = Base, .Axis = Axis, .Radius = Radius, .Height = Height}
+        End Function
+
+        ' 1 inside, 0 on the boundary, -1 outside.
+        Public Function Where(p As Double(), tol As Double) As Integer
+            If IsBlock Then
+                Dim r = 1
+                For i = 0 To 2
+                    If p(i) < Min(i) - tol OrElse p(i) > Max(i) + tol Then Return -1
+                    If p(i) < Min(i) + tol OrElse p(i) > Max(i) - tol Then r = 0
+                Next
+                Return r
+            End If
+            Dim d = Sub3(p, Base), t = Dot(d, Axis)
+            Dim radial = Norm(Sub3(d, Scale(Axis, t)))
+            If t < -tol OrElse t > Height + tol OrElse radial > Radius + tol Then Return -1
+            If t < tol OrElse t > Height - tol OrElse radial > Radius - tol Then Return 0
+            Return 1
+        End Function
+
+        Public ReadOnly Property Volume As Double
+            Get
+                If IsBlock Then Return (Max(0) - Min(0)) * (Max(1) - Min(1)) * (Max(2) - Min(2))
+                Return Math.PI * Radius * Radius * Height
+            End Get
+        End Property
+    End Class
+
+    Friend Module BodyMath
+        Friend Function Sub3(a As Double(), b As Double()) As Double()
+            Return {a(0) - b(0), a(1) - b(1), a(2) - b(2)}
+        End Function
+        Friend Function Add3(a As Double(), b As Double()) As Double()
+            Return {a(0) + b(0), a(1) + b(1), a(2) + b(2)}
+        End Function
+        Friend Function Scale(a As Double(), f As Double) As Double()
+            Return {a(0) * f, a(1) * f, a(2) * f}
+        End Function
+        Friend Function Unit(a As Double()) As Double()
+            Return Scale(a, 1 / Norm(a))
+        End Function
+        Friend Function ToPoint(a As Double()) As Point
+            Return New Point(a(0), a(1), a(2))
+        End Function
+        ' Any unit vector square to n.
+        Friend Function Perpendicular(n As Double()) As Double()
+            Return Unit(Cross(n, If(Math.Abs(n(0)) < 0.9, New Double() {1, 0, 0}, New Double() {0, 1, 0})))
+        End Function
+
+        Private _key As Integer
+        Friend Function NewFace(body As SurfaceBody, geometry As Object, type As SurfaceTypeEnum, pointOnFace As Double()) As Face
+            _key += 1
+            Dim f As New Face()
+            f.SetValue("SurfaceType", type)
+            f.Geometry = geometry
+            f.SurfaceBody = body
+            f.Parent = body
+            f.PointOnFace = ToPoint(pointOnFace)
+            f.TransientKey = _key
+            f.InternalName = "F" & _key.ToString()
+            f.SetValue("Edges", New Edges())
+            f.SetValue("Vertices", New StubCollection())
+            Return f
+        End Function
+
+        Friend Function NewPlane(root As Double(), normal As Double()) As Plane
+            Dim pl As New Plane()
+            pl.RootPoint = ToPoint(root)
+            pl.Normal = New UnitVector(normal(0), normal(1), normal(2))
+            Return pl
+        End Function
+
+        Friend Function NewCylinder(base As Double(), axis As Double(), radius As Double) As Cylinder
+            Return New Cylinder() With {.BasePoint = ToPoint(base), .AxisVector = New UnitVector(axis(0), axis(1), axis(2)), .Radius = radius}
+        End Function
+
+        ' An edge between the given faces: its geometry a LineSegment or a Circle.
+        Friend Function NewEdge(geometry As Object, type As CurveTypeEnum, ParamArray faces As Face()) As Edge
+            _key += 1
+            Dim e As New Edge()
+            e.Geometry = geometry
+            e.SetValue("GeometryType", type)
+            e.TransientKey = _key
+            e.SetValue("Faces", New Faces(faces))
+            For Each f In faces
+                DirectCast(f.GetValue("Edges"), Edges).AddItem(e)
+            Next
+            Return e
+        End Function
+
+        Friend Function NewLine(a As Double(), b As Double()) As LineSegment
+            Dim l As New LineSegment()
+            l.StartPoint = ToPoint(a)
+            l.EndPoint = ToPoint(b)
+            Dim d = Unit(Sub3(b, a))
+            l.Direction = New UnitVector(d(0), d(1), d(2))
+            Return l
+        End Function
+
+        Friend Function NewCircle(center As Double(), normal As Double(), radius As Double) As Circle
+            Dim c As New Circle()
+            c.Center = ToPoint(center)
+            c.Normal = New UnitVector(normal(0), normal(1), normal(2))
+            c.Radius = radius
+            Return c
+        End Function
+    End Module
+
+    Partial Public Class SurfaceBody
+        Friend ReadOnly Pieces As New List(Of BodyPiece)
+
+        ' Faces, edges, containment and volume are the pieces' until a caller sets its own.
+        Public Sub New()
+            IsSolid = True
+            Visible = True
+            Name = ""
+            SetValue("Faces", New Faces())
+            SetValue("Edges", New Edges())
+            SetValue("IsPointInside", New Func(Of Object(), Object)(Function(a) Containment(a(0))))
+            SetValue("Volume", New Func(Of Object(), Object)(Function(a) Pieces.Sum(Function(x) If(x.Subtract, -x.Volume, x.Volume))))
+        End Sub
+
+        Friend ReadOnly Property FaceList As StubCollection
+            Get
+                Return DirectCast(GetValue("Faces"), StubCollection)
+            End Get
+        End Property
+
+        Friend ReadOnly Property EdgeList As StubCollection
+            Get
+                Return DirectCast(GetValue("Edges"), StubCollection)
+            End Get
+        End Property
+
+        ' A block's six faces and twelve edges.
+        Friend Shared Function Block(min As Double(), max As Double()) As SurfaceBody
+            Dim b As New SurfaceBody()
+            b.AddBlock(New BodyPiece() With {.IsBlock = True, .Min = min, .Max = max})
+            Return b
+        End Function
+
+        Friend Sub AddBlock(piece As BodyPiece)
+            Pieces.Add(piece)
+            Dim lo = piece.Min, hi = piece.Max
+            Dim sides As New List(Of Face)
+            For axis = 0 To 2
+                For Each top In {False, True}
+                    Dim n = {0.0, 0.0, 0.0}
+                    n(axis) = If(top, 1.0, -1.0)
+                    Dim root = If(top, hi, lo)
+                    Dim centre = Scale(Add3(lo, hi), 0.5)
+                    centre(axis) = root(axis)
+                    Dim f = NewFace(Me, NewPlane(root, n), SurfaceTypeEnum.kPlaneSurface, centre)
+                    sides.Add(f)
+                Next
+            Next
+            piece.Faces.AddRange(sides)
+            ' Each edge runs along one axis, between the two sides it borders.
+            For axis = 0 To 2
+                Dim a1 = (axis + 1) Mod 3, a2 = (axis + 2) Mod 3
+                For Each s1 In {False, True}
+                    For Each s2 In {False, True}
+                        Dim start = {0.0, 0.0, 0.0}
+                        start(axis) = lo(axis) : start(a1) = If(s1, hi(a1), lo(a1)) : start(a2) = If(s2, hi(a2), lo(a2))
+                        Dim finish = CType(start.Clone(), Double())
+                        finish(axis) = hi(axis)
+                        piece.Edges.Add(NewEdge(NewLine(start, finish), CurveTypeEnum.kLineSegmentCurve, sides(a1 * 2 + If(s1, 1, 0)), sides(a2 * 2 + If(s2, 1, 0))))
+                    Next
+                Next
+            Next
+            Collect(piece)
+        End Sub
+
+        ' A cylinder's wall, with a circle edge at each end.
+        Friend Sub AddCylinder(piece As BodyPiece)
+            Pieces.Add(piece)
+            Dim across = Perpendicular(piece.Axis)
+            Dim wall = NewFace(Me, NewCylinder(piece.Base, piece.Axis, piece.Radius), SurfaceTypeEnum.kCylinderSurface,
+                               Add3(Add3(piece.Base, Scale(across, piece.Radius)), Scale(piece.Axis, piece.Height / 2)))
+            piece.Faces.Add(wall)
+            For Each t In {0.0, piece.Height}
+                Dim center = Add3(piece.Base, Scale(piece.Axis, t))
+                Dim onPlane = FaceList.Cast(Of Face)().FirstOrDefault(Function(f) f.SurfaceType = SurfaceTypeEnum.kPlaneSurface AndAlso ContainsOnPlane(f, center))
+                If onPlane Is Nothing AndAlso piece.Subtract AndAlso t > 0 Then
+                    ' A blind hole's flat bottom.
+                    onPlane = NewFace(Me, NewPlane(center, Scale(piece.Axis, -1)), SurfaceTypeEnum.kPlaneSurface, center)
+                    piece.Faces.Add(onPlane)
+                End If
+                Dim ends = If(onPlane Is Nothing, {wall}, {wall, onPlane})
+                piece.Edges.Add(NewEdge(NewCircle(center, piece.Axis, piece.Radius), CurveTypeEnum.kCircleCurve, ends))
+            Next
+            Collect(piece)
+        End Sub
+
+        Private Function ContainsOnPlane(f As Face, p As Double()) As Boolean
+            Dim pl = DirectCast(f.Geometry, Plane)
+            If Math.Abs(Dot(Sub3(p, Xyz(pl.RootPoint)), Xyz(pl.Normal))) > 0.00001 Then Return False
+            Return Where(p) >= 0
+        End Function
+
+        Private Sub Collect(piece As BodyPiece)
+            For Each f In piece.Faces
+                FaceList.AddItem(f)
+            Next
+            For Each e In piece.Edges
+                EdgeList.AddItem(e)
+            Next
+        End Sub
+
+        ' The hole's wall (and bottom) from a point along an axis: a depth, or through the body
+        ' (depth < 0). Nothing when the body is not there.
+        Friend Function Cut(at As Point, axis As Double(), radius As Double, depth As Double) As Face
+            Dim base = Xyz(at)
+            If depth < 0 Then
+                Dim box = PiecesBox
+                depth = 0
+                For Each x In {box.MinPoint.X, box.MaxPoint.X}
+                    For Each y In {box.MinPoint.Y, box.MaxPoint.Y}
+                        For Each z In {box.MinPoint.Z, box.MaxPoint.Z}
+                            depth = Math.Max(depth, Dot(Sub3({x, y, z}, base), axis))
+                        Next
+                    Next
+                Next
+            End If
+            If depth <= 0 Then Return Nothing
+            Dim piece As New BodyPiece() With {.Subtract = True, .Base = base, .Axis = Unit(axis), .Radius = radius, .Height = depth}
+            AddCylinder(piece)
+            Return piece.Faces(0)
+        End Function
+
+        ' The same pieces, made again: new faces and edges of the same geometry.
+        Friend Function CopyBody() As SurfaceBody
+            Dim copy As New SurfaceBody() With {.Name = Name}
+            For Each piece In Pieces
+                If piece.IsBlock Then copy.AddBlock(piece.Copy()) Else copy.AddCylinder(piece.Copy())
+            Next
+            Return copy
+        End Function
+
+        ' A boolean on the pieces. A union fills a piece taken away that is the same as the tool's
+        ' and adds the others; a difference takes the tool's pieces away (from the same block, what
+        ' is left is the blank's material in the tool's gaps); an intersection keeps the tool's
+        ' pieces where the blank has material.
+        Friend Sub Combine(tool As SurfaceBody, kind As BooleanTypeEnum)
+            Dim mine = Pieces.ToList()
+            Dim added = mine.Where(Function(x) Not x.Subtract).ToList(), taken = mine.Where(Function(x) x.Subtract).ToList()
+            Dim toolAdded = tool.Pieces.Where(Function(x) Not x.Subtract).ToList(), toolTaken = tool.Pieces.Where(Function(x) x.Subtract).ToList()
+            Dim result As New List(Of BodyPiece)
+            Select Case kind
+                Case BooleanTypeEnum.kBooleanTypeUnion
+                    result.AddRange(mine.Select(Function(x) x.Copy()))
+                    For Each t In toolAdded
+                        Dim filled = result.FirstOrDefault(Function(x) x.Subtract AndAlso SamePiece(x, t))
+                        If filled IsNot Nothing Then
+                            result.Remove(filled)
+                        ElseIf Not result.Any(Function(x) Not x.Subtract AndAlso SamePiece(x, t)) Then
+                            result.Add(t.Copy())
+                        End If
+                    Next
+                Case BooleanTypeEnum.kBooleanTypeDifference
+                    If toolAdded.Count > 0 AndAlso toolAdded.All(Function(t) added.Any(Function(x) SamePiece(x, t))) Then
+                        For Each x In added.Where(Function(a) Not toolAdded.Any(Function(t) SamePiece(a, t)))
+                            result.Add(x.Copy())
+                        Next
+                        For Each t In toolTaken.Where(Function(g) Not taken.Any(Function(x) SamePiece(x, g)))
+                            Dim c = t.Copy() : c.Subtract = False : result.Add(c)
+                        Next
+                    Else
+                        result.AddRange(mine.Select(Function(x) x.Copy()))
+                        For Each t In toolAdded
+                            Dim same = result.FirstOrDefault(Function(x) Not x.Subtract AndAlso SamePiece(x, t))
+                            If same IsNot Nothing Then result.Remove(same) : Continue For
+                            Dim c = Clip(t.Copy(), added) : c.Subtract = True
+                            If c.Height > 0 Then result.Add(c)
+                        Next
+                    End If
+                Case Else
+                    For Each t In toolAdded
+                        If taken.Any(Function(x) SamePiece(x, t)) Then Continue For
+                        Dim c = Clip(t.Copy(), added)
+                        If c.Height > 0 Then result.Add(c)
+                    Next
+            End Select
+            Pieces.Clear()
+            For Each item In FaceList.Cast(Of Object)().Concat(EdgeList.Cast(Of Object)()).ToList()
+                FaceList.RemoveItem(item) : EdgeList.RemoveItem(item)
+            Next
+            For Each piece In result.Where(Function(x) x.IsBlock)
+                AddBlock(piece)
+            Next
+            For Each piece In result.Where(Function(x) Not x.IsBlock)
+                AddCylinder(piece)
+            Next
+        End Sub
+
+        ' The same block, or a cylinder of the same radius between the same end centres.
+        Private Shared Function SamePiece(a As BodyPiece, b As BodyPiece, Optional tol As Double = 0.0001) As Boolean
+            If a.IsBlock <> b.IsBlock Then Return False
+            If a.IsBlock Then Return Norm(Sub3(a.Min, b.Min)) <= tol AndAlso Norm(Sub3(a.Max, b.Max)) <= tol
+            If Math.Abs(a.Radius - b.Radius) > tol Then Return False
+            Dim a1 = a.Base, a2 = Add3(a.Base, Scale(a.Axis, a.Height)), b1 = b.Base, b2 = Add3(b.Base, Scale(b.Axis, b.Height))
+            Return (Norm(Sub3(a1, b1)) <= tol AndAlso Norm(Sub3(a2, b2)) <= tol) OrElse (Norm(Sub3(a1, b2)) <= tol AndAlso Norm(Sub3(a2, b1)) <= tol)
+        End Function
+
+        ' A cylinder cut to the span of its axis inside the blocks given.
+        Private Shared Function Clip(c As BodyPiece, blocks As List(Of BodyPiece)) As BodyPiece
+            If c.IsBlock OrElse Not blocks.Any(Function(b) b.IsBlock) Then Return c
+            Dim lo = Double.MaxValue, hi = Double.MinValue
+            For Each b In blocks.Where(Function(x) x.IsBlock)
+                Dim t0 = 0.0, t1 = c.Height
+                For i = 0 To 2
+                    If Math.Abs(c.Axis(i)) < 0.000000001 Then
+                        If c.Base(i) < b.Min(i) OrElse c.Base(i) > b.Max(i) Then t1 = -1
+                    Else
+                        Dim ta = (b.Min(i) - c.Base(i)) / c.Axis(i), tb = (b.Max(i) - c.Base(i)) / c.Axis(i)
+                        t0 = Math.Max(t0, Math.Min(ta, tb)) : t1 = Math.Min(t1, Math.Max(ta, tb))
+                    End If
+                Next
+                If t1 > t0 Then lo = Math.Min(lo, t0) : hi = Math.Max(hi, t1)
+            Next
+            If hi <= lo Then c.Height = 0 : Return c
+            c.Base = Add3(c.Base, Scale(c.Axis, lo))
+            c.Height = hi - lo
+            Return c
+        End Function
+
+        ' Takes away what the piece of this face made.
+        Friend Sub Uncut(face As Face)
+            Dim piece = Pieces.FirstOrDefault(Function(x) x.Faces.Contains(face))
+            If piece Is Nothing Then Return
+            Pieces.Remove(piece)
+            For Each f In piece.Faces
+                FaceList.RemoveItem(f)
+            Next
+            For Each e In piece.Edges
+                EdgeList.RemoveItem(e)
+                For Each f As Face In e.Faces
+                    DirectCast(f.GetValue("Edges"), Edges).RemoveItem(e)
+                Next
+            Next
+        End Sub
+
+        ' In the body: in an added piece and in no piece taken away.
+        Friend Function Where(p As Double(), Optional tol As Double = 0.00001) As Integer
+            Dim best = -1
+            For Each piece In Pieces.Where(Function(x) Not x.Subtract)
+                best = Math.Max(best, piece.Where(p, tol))
+            Next
+            For Each piece In Pieces.Where(Function(x) x.Subtract)
+                Dim w = piece.Where(p, tol)
+                If w = 1 Then Return -1
+                If w = 0 AndAlso best = 1 Then best = 0
+            Next
+            Return best
+        End Function
+
+        Private Function Containment(point As Object) As ContainmentEnum
+            Select Case Where(Xyz(point))
+                Case 1 : Return ContainmentEnum.kInsideContainment
+                Case 0 : Return ContainmentEnum.kOnContainment
+                Case Else : Return ContainmentEnum.kOutsideContainment
+            End Select
+        End Function
+
+        Friend ReadOnly Property PiecesBox As Box
+            Get
+                Dim box As New Box() With {.IsEmpty = True}
+                For Each piece In Pieces.Where(Function(x) Not x.Subtract)
+                    If piece.IsBlock Then
+                        box.Extend(ToPoint(piece.Min)) : box.Extend(ToPoint(piece.Max))
+                    Else
+                        For Each t In {0.0, piece.Height}
+                            Dim c = Add3(piece.Base, Scale(piece.Axis, t))
+                            box.Extend(ToPoint(Sub3(c, {piece.Radius, piece.Radius, piece.Radius})))
+                            box.Extend(ToPoint(Add3(c, {piece.Radius, piece.Radius, piece.Radius})))
+                        Next
+                    End If
+                Next
+                Return box
+            End Get
+        End Property
+
+        ' The faces a ray from start along direction meets, nearest first, with the points met.
+        Public Sub FindUsingRay(startPoint As Point, direction As UnitVector, radius As Double, ByRef locatedEntities As ObjectsEnumerator,
+                                ByRef locationPoints As ObjectsEnumerator, Optional findFirstOnly As Boolean = False)
+            Dim hits = RayHits(Xyz(startPoint), Xyz(direction), Math.Max(radius, 0.00001))
+            If findFirstOnly AndAlso hits.Count > 1 Then hits.RemoveRange(1, hits.Count - 1)
+            locatedEntities = New ObjectsEnumerator(hits.Select(Function(h) h.Item2))
+            locationPoints = New ObjectsEnumerator(hits.Select(Function(h) ToPoint(h.Item3)))
+        End Sub
+
+        Friend Function RayHits(o As Double(), d As Double(), tol As Double) As List(Of Tuple(Of Double, Face, Double()))
+            Dim hits As New List(Of Tuple(Of Double, Face, Double()))
+            For Each f As Face In FaceList
+                For Each t In RayMeets(f, o, d)
+                    If t < -tol Then Continue For
+                    Dim p = Add3(o, Scale(d, t))
+                    If OnFace(f, p, tol) Then hits.Add(Tuple.Create(t, f, p))
+                Next
+            Next
+            Return hits.OrderBy(Function(h) h.Item1).ToList()
+        End Function
+
+        ' Where the ray meets the face's surface (plane or cylinder), as distances along it.
+        Private Shared Function RayMeets(f As Face, o As Double(), d As Double()) As List(Of Double)
+            Dim found As New List(Of Double)
+            If TypeOf f.Geometry Is Plane Then
+                Dim pl = DirectCast(f.Geometry, Plane)
+                Dim n = Xyz(pl.Normal), dn = Dot(d, n)
+                If Math.Abs(dn) > 0.000000001 Then found.Add(Dot(Sub3(Xyz(pl.RootPoint), o), n) / dn)
+            ElseIf TypeOf f.Geometry Is Cylinder Then
+                Dim c = DirectCast(f.Geometry, Cylinder)
+                Dim a = Xyz(c.AxisVector), w = Sub3(o, Xyz(c.BasePoint))
+                Dim dp = Sub3(d, Scale(a, Dot(d, a))), wp = Sub3(w, Scale(a, Dot(w, a)))
+                Dim qa = Dot(dp, dp), qb = 2 * Dot(dp, wp), qc = Dot(wp, wp) - c.Radius * c.Radius
+                Dim disc = qb * qb - 4 * qa * qc
+                If qa > 0.000000001 AndAlso disc >= 0 Then
+                    found.Add((-qb - Math.Sqrt(disc)) / (2 * qa))
+                    found.Add((-qb + Math.Sqrt(disc)) / (2 * qa))
+                End If
+            End If
+            Return found
+        End Function
+
+        ' A point of the face's surface on the body's boundary, within the piece that made it.
+        Private Function OnFace(f As Face, p As Double(), tol As Double) As Boolean
+            Dim piece = Pieces.FirstOrDefault(Function(x) x.Faces.Contains(f))
+            If piece IsNot Nothing AndAlso Not piece.IsBlock Then
+                Dim t = Dot(Sub3(p, piece.Base), piece.Axis)
+                If t < -tol OrElse t > piece.Height + tol Then Return False
+            End If
+            Return Where(p, tol) = 0
+        End Function
+    End Class
+
+    ' Transient bodies: a block, a cylinder, a copy, and booleans that add or take away the
+    ' tool's pieces (an intersection keeps only what lies in both).
+    Partial Public Class TransientBRep
+        Public Function CreateSolidBlock(box As Box) As SurfaceBody
+            Return SurfaceBody.Block(Xyz(box.MinPoint), Xyz(box.MaxPoint))
+        End Function
+
+        ' A cylinder (the radii equal) from the bottom centre to the top centre.
+        Public Function CreateSolidCylinderCone(bottomCenter As Point, topCenter As Point, majorRadius As Double, minorRadius As Double,
+                                                topMajorRadius As Double, Optional majorAxisDirection As Object = Nothing) As SurfaceBody
+            Dim a = Xyz(bottomCenter), b = Xyz(topCenter)
+            Dim body As New SurfaceBody()
+            body.AddCylinder(New BodyPiece() With {.Base = a, .Axis = Unit(Sub3(b, a)), .Radius = majorRadius, .Height = Norm(Sub3(b, a))})
+            Return body
+        End Function
+
+        Public Function Copy(body As SurfaceBody) As SurfaceBody
+            Return body.CopyBody()
+        End Function
+
+        Public Sub DoBoolean(blank As SurfaceBody, tool As SurfaceBody, booleanType As BooleanTypeEnum)
+            blank.Combine(tool, booleanType)
+        End Sub
+    End Class
+
+    Partial Public Class Edges
+        Inherits StubCollection
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(values As IEnumerable)
+            MyBase.New(values)
+        End Sub
+    End Class
+
+    Partial Public Class Faces
+        Public Sub New()
+        End Sub
+
+        Public Sub New(values As IEnumerable)
+            MyBase.New(values)
+        End Sub
+    End Class
+
+    Partial Public Class ObjectsEnumerator
+        Public Sub New()
+        End Sub
+
+        Public Sub New(values As IEnumerable)
+            MyBase.New(values)
+        End Sub
+    End Class
+
+    Partial Public Class LineSegment
+        Public Property EndPoint As Object
+            Get
+                Return GetValue("EndPoint")
+            End Get
+            Set(value As Object)
+                SetValue("EndPoint", value)
+            End Set
+        End Property
+    End Class
+
+End Namespace

@@ -1,0 +1,365 @@
+' Stand-in for Autodesk Inventor's API: a part's features (holes, base features of imported bodies,
+' deleted faces), written from the add-in's calls. No CAD kernel: a feature keeps what it was made
+' with; a hole adds its cylindrical face to the part's body by plain geometry (Bodies.vb).
+Imports System.Globalization
+
+Namespace Inventor
+
+    Partial Public Class PartFeatures
+        Friend Sub New(def As PartComponentDefinition)
+            HoleFeatures = New HoleFeatures(def)
+            NonParametricBaseFeatures = New NonParametricBaseFeatures(def)
+            DeleteFaceFeatures = New DeleteFaceFeatures(def)
+        End Sub
+
+        Public ReadOnly Property HoleFeatures As HoleFeatures
+        Public ReadOnly Property NonParametricBaseFeatures As NonParametricBaseFeatures
+        Public ReadOnly Property DeleteFaceFeatures As DeleteFaceFeatures
+    End Class
+
+    ' Holes at sketch points. A diameter is a number (cm), a tap info or a clearance info; a hole
+    ' runs from its point against (negative) or along the sketch's normal.
+    Public Class HoleFeatures
+        Inherits StubCollection
+        Private ReadOnly _def As PartComponentDefinition
+
+        Friend Sub New(def As PartComponentDefinition)
+            _def = def
+        End Sub
+
+        Public Function AddDrilledByThroughAllExtent(placement As Object, diameter As Object, direction As PartFeatureExtentDirectionEnum) As HoleFeature
+            Return Make(HoleTypeEnum.kDrilledHole, placement, diameter, Nothing, direction, Nothing, Nothing)
+        End Function
+
+        Public Function AddDrilledByDistanceExtent(placement As Object, diameter As Object, depth As Object, direction As PartFeatureExtentDirectionEnum,
+                                                   Optional flatBottom As Boolean = False, Optional bottomTipAngle As Object = Nothing) As HoleFeature
+            Return Make(HoleTypeEnum.kDrilledHole, placement, diameter, depth, direction, Nothing, Nothing)
+        End Function
+
+        Public Function AddDrilledByToFaceExtent(placement As Object, diameter As Object, toFace As Object, Optional extendToFace As Boolean = False) As HoleFeature
+            Return Make(HoleTypeEnum.kDrilledHole, placement, diameter, Nothing, PartFeatureExtentDirectionEnum.kNegativeExtentDirection, Nothing, Nothing)
+        End Function
+
+        Public Function AddCBoreByThroughAllExtent(placement As Object, diameter As Object, direction As PartFeatureExtentDirectionEnum,
+                                                   Optional cboreDiameter As Object = Nothing, Optional cboreDepth As Object = Nothing) As HoleFeature
+            Return Make(HoleTypeEnum.kCounterBoreHole, placement, diameter, Nothing, direction, cboreDiameter, cboreDepth)
+        End Function
+
+        Public Function AddCBoreByDistanceExtent(placement As Object, diameter As Object, depth As Object, direction As PartFeatureExtentDirectionEnum,
+                                                 Optional cboreDiameter As Object = Nothing, Optional cboreDepth As Object = Nothing,
+                                                 Optional flatBottom As Boolean = False, Optional bottomTipAngle As Object = Nothing) As HoleFeature
+            Return Make(HoleTypeEnum.kCounterBoreHole, placement, diameter, depth, direction, cboreDiameter, cboreDepth)
+        End Function
+
+        Public Function AddCSinkByThroughAllExtent(placement As Object, diameter As Object, direction As PartFeatureExtentDirectionEnum,
+                                                   Optional csinkDiameter As Object = Nothing, Optional csinkAngle As Object = Nothing) As HoleFeature
+            Return Make(HoleTypeEnum.kCounterSinkHole, placement, diameter, Nothing, direction, csinkDiameter, csinkAngle)
+        End Function
+
+        Public Function AddCSinkByDistanceExtent(placement As Object, diameter As Object, depth As Object, direction As PartFeatureExtentDirectionEnum,
+                                                 Optional csinkDiameter As Object = Nothing, Optional csinkAngle As Object = Nothing,
+                                                 Optional flatBottom As Boolean = False, Optional bottomTipAngle As Object = Nothing) As HoleFeature
+            Return Make(HoleTypeEnum.kCounterSinkHole, placement, diameter, depth, direction, csinkDiameter, csinkAngle)
+        End Function
+
+        ' ISO metric threads: the designation's nominal size and pitch ("M8x1.25").
+        Public Function CreateTapInfo(rightHanded As Boolean, threadType As String, threadDesignation As String, threadClass As String,
+                                      fullThreadDepth As Boolean, Optional threadDepth As Object = Nothing) As HoleTapInfo
+            Dim nominal = 0.0, pitch = 0.0
+            If Not ReadMetric(threadDesignation, nominal, pitch) Then Throw New ArgumentException("Unknown thread designation " & threadDesignation)
+            Dim tap As New HoleTapInfo()
+            tap.SetValue("RightHanded", rightHanded)
+            tap.SetValue("ThreadType", threadType)
+            tap.SetValue("ThreadDesignation", threadDesignation)
+            tap.SetValue("ThreadClass", threadClass)
+            tap.SetValue("NominalSize", "M" & nominal.ToString("0.###", CultureInfo.InvariantCulture))
+            tap.SetValue("FullThreadDepth", fullThreadDepth)
+            tap.SetValue("MajorDiameterMax", nominal / 10.0)
+            tap.SetValue("MinorDiameterMin", (nominal - pitch) / 10.0)
+            If Not fullThreadDepth AndAlso threadDepth IsNot Nothing Then tap.ThreadDepth = LengthParameter(threadDepth)
+            Return tap
+        End Function
+
+        ' ISO 273 medium clearance, DIN 974 counterbore (cm), by the screw's size.
+        Public Function CreateClearanceInfo(standard As String, fastenerType As String, size As String) As HoleClearanceInfo
+            Dim row As Double() = Nothing
+            If Not Clearances.TryGetValue(If(size, "").Trim(), row) Then Throw New ArgumentException("No clearance hole for " & size)
+            Dim info As New HoleClearanceInfo()
+            info.SetValue("Standard", standard)
+            info.SetValue("FastenerType", fastenerType)
+            info.SetValue("FastenerSize", size)
+            info.SetValue("Diameter", row(0) / 10.0)
+            info.SetValue("CBoreDiameter", row(1) / 10.0)
+            info.SetValue("CBoreDepth", row(2) / 10.0)
+            Return info
+        End Function
+
+        Private Shared ReadOnly Clearances As New Dictionary(Of String, Double())(StringComparer.OrdinalIgnoreCase) From {
+            {"M3", {3.4, 6.5, 3.5}}, {"M4", {4.5, 8.0, 4.5}}, {"M5", {5.5, 10.0, 5.5}}, {"M6", {6.6, 11.0, 6.5}},
+            {"M8", {9.0, 15.0, 8.5}}, {"M10", {11.0, 18.0, 10.5}}, {"M12", {13.5, 20.0, 12.5}}, {"M16", {17.5, 26.0, 16.5}},
+            {"M20", {22.0, 33.0, 20.5}}, {"M24", {26.0, 40.0, 24.5}}}
+
+        Friend Shared Function ReadMetric(designation As String, ByRef nominalMm As Double, ByRef pitchMm As Double) As Boolean
+            Dim m = System.Text.RegularExpressions.Regex.Match(If(designation, "").Trim().ToUpperInvariant(), "^M(\d+(?:\.\d+)?)X(\d+(?:\.\d+)?)$")
+            If Not m.Success Then Return False
+            nominalMm = Double.Parse(m.Groups(1).Value, CultureInfo.InvariantCulture)
+            pitchMm = Double.Parse(m.Groups(2).Value, CultureInfo.InvariantCulture)
+            Return True
+        End Function
+
+        ' A number is in cm; text is an expression ("12 mm").
+        Friend Shared Function LengthParameter(value As Object) As Parameter
+            Dim p As New Parameter() With {.Units = "mm"}
+            If TypeOf value Is String Then p.Expression = CStr(value) Else p.Value = CDbl(value)
+            Return p
+        End Function
+
+        Private Function Make(kind As HoleTypeEnum, placement As Object, diameter As Object, depth As Object, direction As PartFeatureExtentDirectionEnum,
+                              recessDiameter As Object, recessDepthOrAngle As Object) As HoleFeature
+            Dim hole As New HoleFeature(Me, _def)
+            hole.Name = "Hole" & (Count + 1).ToString()
+            hole.HoleType = kind
+            hole.SetValue("PlacementDefinition", placement)
+            hole.SetValue("Direction", direction)
+            Dim holeDiameter As Double
+            If TypeOf diameter Is HoleTapInfo Then
+                Dim tap = DirectCast(diameter, HoleTapInfo)
+                hole.TapInfo = tap
+                hole.Tapped = True
+                holeDiameter = CDbl(tap.GetValue("MinorDiameterMin"))
+            ElseIf TypeOf diameter Is HoleClearanceInfo Then
+                Dim info = DirectCast(diameter, HoleClearanceInfo)
+                hole.SetValue("ClearanceInfo", info)
+                holeDiameter = CDbl(info.GetValue("Diameter"))
+                If recessDiameter Is Nothing AndAlso kind = HoleTypeEnum.kCounterBoreHole Then
+                    recessDiameter = info.GetValue("CBoreDiameter") : recessDepthOrAngle = info.GetValue("CBoreDepth")
+                End If
+                If recessDiameter Is Nothing AndAlso kind = HoleTypeEnum.kCounterSinkHole Then
+                    recessDiameter = 2 * holeDiameter : recessDepthOrAngle = Math.PI / 2
+                End If
+            Else
+                holeDiameter = CDbl(diameter)
+            End If
+            If holeDiameter <= 0 Then Throw New ArgumentException("The hole diameter must be positive.")
+            hole.Tapped = hole.TapInfo IsNot Nothing
+            hole.HoleDiameter = LengthParameter(holeDiameter)
+            Select Case kind
+                Case HoleTypeEnum.kCounterBoreHole
+                    hole.CBoreDiameter = LengthParameter(If(recessDiameter, 2 * holeDiameter))
+                    hole.CBoreDepth = LengthParameter(If(recessDepthOrAngle, holeDiameter))
+                Case HoleTypeEnum.kCounterSinkHole
+                    hole.CSinkDiameter = LengthParameter(If(recessDiameter, 2 * holeDiameter))
+                    hole.CSinkAngle = New Parameter() With {.Units = "deg", .Value = CDbl(If(recessDepthOrAngle, Math.PI / 2))}
+            End Select
+            If depth Is Nothing Then
+                hole.ExtentType = PartFeatureExtentEnum.kThroughAllExtent
+                hole.Extent = New ThroughAllExtent()
+            Else
+                hole.SetDistanceExtent(depth)
+            End If
+            Items.Add(hole)
+            hole.MakeFaces()
+            Return hole
+        End Function
+    End Class
+
+    Partial Public Class HoleClearanceInfo
+    End Class
+
+    ' A base feature puts a copy of each body of its definition into the part; its faces are the
+    ' feature's.
+    Partial Public Class NonParametricBaseFeatures
+        Private ReadOnly _def As PartComponentDefinition
+
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(def As PartComponentDefinition)
+            _def = def
+        End Sub
+
+        Public Function CreateDefinition() As NonParametricBaseFeatureDefinition
+            Return New NonParametricBaseFeatureDefinition()
+        End Function
+
+        Public Function AddByDefinition(definition As NonParametricBaseFeatureDefinition) As NonParametricBaseFeature
+            Dim feature As New NonParametricBaseFeature()
+            feature.Name = "Base" & (Count + 1).ToString()
+            feature.Parent = _def
+            feature.HealthStatus = HealthStatusEnum.kHealthy
+            feature.Suppressed = False
+            feature.IsAssociative = CBool(If(definition.IsAssociative, False))
+            Dim bodies As New SurfaceBodies()
+            Dim faces As New Faces()
+            For Each source In DirectCast(definition.BRepEntities, IEnumerable)
+                Dim copy = DirectCast(source, SurfaceBody).CopyBody()
+                For Each f As Face In copy.FaceList
+                    f.CreatedByFeature = feature
+                    faces.AddItem(f)
+                Next
+                bodies.AddItem(copy)
+                DirectCast(_def.SurfaceBodies(), StubCollection).AddItem(copy)
+            Next
+            feature.SetValue("SurfaceBodies", bodies)
+            feature.SetValue("Faces", faces)
+            feature.SetValue("Delete", New Func(Of Object(), Object)(Function(a) Remove(feature)))
+            Items.Add(feature)
+            Return feature
+        End Function
+
+        Private Function Remove(feature As NonParametricBaseFeature) As Object
+            For Each b In DirectCast(feature.SurfaceBodies(), IEnumerable)
+                DirectCast(_def.SurfaceBodies(), StubCollection).RemoveItem(b)
+            Next
+            Items.Remove(feature)
+            Return Nothing
+        End Function
+    End Class
+
+    ' Deleting faces with healing fills what they bounded: a hole's wall takes its hole away.
+    Public Class DeleteFaceFeatures
+        Inherits StubCollection
+        Private ReadOnly _def As PartComponentDefinition
+
+        Friend Sub New(def As PartComponentDefinition)
+            _def = def
+        End Sub
+
+        Public Function Add(faces As Object, Optional heal As Boolean = False) As DeleteFaceFeature
+            Dim feature As New DeleteFaceFeature()
+            feature.Name = "Delete Face" & (Count + 1).ToString()
+            feature.HealthStatus = HealthStatusEnum.kHealthy
+            feature.SetValue("Faces", faces)
+            For Each f As Face In DirectCast(faces, IEnumerable)
+                Dim body = TryCast(f.SurfaceBody, SurfaceBody)
+                If body IsNot Nothing Then body.Uncut(f)
+            Next
+            Items.Add(feature)
+            Return feature
+        End Function
+    End Class
+
+    ' What CreateTapInfo was given, with the thread's nominal size and its diameters (cm).
+    Partial Public Class HoleTapInfo
+        Public ReadOnly Property ThreadDesignation As String
+            Get
+                Return CStr(GetValue("ThreadDesignation"))
+            End Get
+        End Property
+        Public ReadOnly Property NominalSize As String
+            Get
+                Return CStr(GetValue("NominalSize"))
+            End Get
+        End Property
+        Public ReadOnly Property ThreadType As String
+            Get
+                Return CStr(GetValue("ThreadType"))
+            End Get
+        End Property
+        Public ReadOnly Property ThreadClass As String
+            Get
+                Return CStr(GetValue("ThreadClass"))
+            End Get
+        End Property
+        Public ReadOnly Property RightHanded As Boolean
+            Get
+                Return CBool(GetValue("RightHanded"))
+            End Get
+        End Property
+        Public ReadOnly Property FullThreadDepth As Boolean
+            Get
+                Return CBool(GetValue("FullThreadDepth"))
+            End Get
+        End Property
+        Public ReadOnly Property MajorDiameterMax As Double
+            Get
+                Return CDbl(GetValue("MajorDiameterMax"))
+            End Get
+        End Property
+        Public ReadOnly Property MinorDiameterMin As Double
+            Get
+                Return CDbl(GetValue("MinorDiameterMin"))
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class HoleFeature
+        Private ReadOnly _holes As HoleFeatures
+        Private ReadOnly _def As PartComponentDefinition
+        Private ReadOnly _faces As New Faces()
+
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(holes As HoleFeatures, def As PartComponentDefinition)
+            _holes = holes
+            _def = def
+            Parent = def
+            HealthStatus = HealthStatusEnum.kHealthy
+            Suppressed = False
+            SetValue("Type", ObjectTypeEnum.kHoleFeatureObject)
+            SetValue("Faces", _faces)
+            SetValue("SetDistanceExtent", New Func(Of Object(), Object)(Function(a) SetDistance(a(0))))
+        End Sub
+
+        Private Function SetDistance(depth As Object) As Object
+            ExtentType = PartFeatureExtentEnum.kDistanceExtent
+            Me.Extent = New DistanceExtent() With {.Distance = HoleFeatures.LengthParameter(depth)}
+            If _faces.Count > 0 Then Remove() : _holes.AddItem(Me) : MakeFaces()
+            Return Nothing
+        End Function
+
+        ' A cylinder at each point, from the sketch plane into the part: the given depth, or through
+        ' the part's body.
+        Friend Sub MakeFaces()
+            If _def Is Nothing Then Return
+            Dim body = DirectCast(_def.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().FirstOrDefault()
+            Dim pts = TryCast(GetValue("PlacementDefinition"), IEnumerable)
+            If body Is Nothing OrElse pts Is Nothing Then Return
+            Dim radius = CDbl(HoleDiameter.Value) / 2
+            Dim depth As Double = -1
+            If ExtentType = PartFeatureExtentEnum.kDistanceExtent Then depth = CDbl(DirectCast(Extent, DistanceExtent).Distance.Value)
+            For Each sp In pts
+                Dim sketch = TryCast(CallByName(sp, "Parent", CallType.Get), PlanarSketch)
+                If sketch Is Nothing Then Continue For
+                Dim at = sketch.SketchToModelSpace(CallByName(sp, "Geometry", CallType.Get))
+                Dim n = sketch.Frame(3)
+                Dim axis = If(CInt(GetValue("Direction")) = PartFeatureExtentDirectionEnum.kPositiveExtentDirection, n, {-n(0), -n(1), -n(2)})
+                Dim face = body.Cut(DirectCast(at, Point), axis, radius, depth)
+                If face Is Nothing Then Continue For
+                face.CreatedByFeature = Me
+                _faces.AddItem(face)
+            Next
+        End Sub
+
+        Public Sub Delete()
+            Remove()
+        End Sub
+
+        Private Function Remove() As Object
+            For Each f As Face In _faces
+                Dim body = TryCast(f.SurfaceBody, SurfaceBody)
+                If body IsNot Nothing Then body.Uncut(f)
+            Next
+            _faces.Clear()
+            _holes?.RemoveItem(Me)
+            Return Nothing
+        End Function
+    End Class
+
+    Public Class DistanceExtent
+        Inherits StubObject
+        Public Property Distance As Parameter
+    End Class
+
+    Public Class ThroughAllExtent
+        Inherits StubObject
+    End Class
+
+    Partial Public Class Faces
+        Friend Sub Clear()
+            Items.Clear()
+        End Sub
+    End Class
+
+End Namespace
