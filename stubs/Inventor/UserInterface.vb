@@ -26,6 +26,9 @@ Namespace Inventor
                 ControlDefinitions.Register(New ControlDefinition() With {.InternalName = name})
             Next
             ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppFileCloseCmd", .Action = AddressOf CloseActive})
+            ' Return to the top: there is somewhere to return from only while a component is edited.
+            ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppReturnTopCmd", .Action = AddressOf ReturnToTop,
+                .EnabledWhen = Function() _app.ActiveDocument IsNot Nothing AndAlso _app.ActiveEditDocument IsNot _app.ActiveDocument})
             ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AssemblyPlaceComponentCmd", .Action = AddressOf PlacePostedFile})
         End Sub
 
@@ -48,6 +51,10 @@ Namespace Inventor
             _postedFileName = CStr(data)
         End Sub
         Private _postedFileName As String
+
+        Private Sub ReturnToTop()
+            _app.ActiveEditDocument = _app.ActiveDocument
+        End Sub
 
         Private Sub CloseActive()
             Dim doc = TryCast(_app.ActiveDocument, Document)
@@ -98,9 +105,20 @@ Namespace Inventor
         Public Property DisplayName As String = ""
         Public Property DescriptionText As String = ""
         Public Property ToolTipText As String = ""
-        Public Property Enabled As Boolean = True
         Public Property ExecutionCount As Integer
         Friend Action As Action
+        Friend EnabledWhen As Func(Of Boolean)
+
+        ' A command of Inventor's own may be enabled only in some states.
+        Public Property Enabled As Boolean
+            Get
+                Return If(EnabledWhen Is Nothing, _enabled, EnabledWhen())
+            End Get
+            Set(value As Boolean)
+                _enabled = value
+            End Set
+        End Property
+        Private _enabled As Boolean = True
 
         Public Sub Execute()
             Execute2(True)
