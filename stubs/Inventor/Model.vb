@@ -125,7 +125,7 @@ Namespace Inventor
         Inherits StubCollection
     End Class
 
-    ' A work plane: its origin, X and Y axes and normal in model space.
+    ' A work plane: its origin, X and Y axes and normal in model space; up to date once made.
     Partial Public Class WorkPlane
         Friend ReadOnly Frame As Double()()
 
@@ -135,6 +135,7 @@ Namespace Inventor
 
         Friend Sub New(frame As Double()())
             Me.Frame = frame
+            HealthStatus = HealthStatusEnum.kHealthy
             SetValue("Plane", NewPlane(frame(0), frame(3)))
         End Sub
 
