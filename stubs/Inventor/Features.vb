@@ -15,6 +15,14 @@ Namespace Inventor
         Public ReadOnly Property HoleFeatures As HoleFeatures
         Public ReadOnly Property NonParametricBaseFeatures As NonParametricBaseFeatures
         Public ReadOnly Property DeleteFaceFeatures As DeleteFaceFeatures
+
+        ' A new feature, sketch or work plane leaves the part changed and waiting for its update.
+        Friend Shared Sub Changed(def As ComponentDefinition)
+            Dim part = TryCast(def?.Document, PartDocument)
+            If part Is Nothing Then Return
+            part.RequiresUpdate = True
+            part.Dirty = True
+        End Sub
     End Class
 
     ' Holes at sketch points. A diameter is a number (cm), a tap info or a clearance info; a hole
@@ -159,6 +167,7 @@ Namespace Inventor
             End If
             Items.Add(hole)
             hole.MakeFaces()
+            PartFeatures.Changed(_def)
             Return hole
         End Function
     End Class
@@ -204,6 +213,7 @@ Namespace Inventor
             feature.SetValue("Faces", faces)
             feature.SetValue("Delete", New Func(Of Object(), Object)(Function(a) Remove(feature)))
             Items.Add(feature)
+            PartFeatures.Changed(_def)
             Return feature
         End Function
 
@@ -235,6 +245,7 @@ Namespace Inventor
                 If body IsNot Nothing Then body.Uncut(f)
             Next
             Items.Add(feature)
+            PartFeatures.Changed(_def)
             Return feature
         End Function
     End Class

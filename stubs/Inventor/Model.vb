@@ -16,7 +16,7 @@ Namespace Inventor
             Document = owner
             Parameters = New Parameters(owner)
             BOM = New BOM(Me)
-            WorkPlanes = New WorkPlanes()
+            WorkPlanes = New WorkPlanes() With {.Owner = Me}
             WorkAxes = New WorkAxes()
             WorkPoints = New WorkPoints()
             Dim o = {0.0, 0.0, 0.0}, x = {1.0, 0.0, 0.0}, y = {0.0, 1.0, 0.0}, z = {0.0, 0.0, 1.0}
@@ -103,8 +103,14 @@ Namespace Inventor
             c.SetValue("EntityTwo", entityTwo)
             c.SetValue("AxesOpposed", axesOpposed)
             c.SetValue("Distance", distance)
+            c.SetValue("Delete", New Func(Of Object(), Object)(Function(a) RemoveConstraint(c)))
             Items.Add(c)
             Return c
+        End Function
+
+        Private Function RemoveConstraint(c As AssemblyConstraint) As Object
+            Items.Remove(c)
+            Return Nothing
         End Function
     End Class
 
@@ -115,8 +121,11 @@ Namespace Inventor
 
     Public Class WorkPlanes
         Inherits StubCollection
+        Friend Owner As ComponentDefinition
+
         Public Function AddFixed(origin As Object, xAxis As Object, yAxis As Object, Optional construction As Boolean = False) As WorkPlane
             Dim x = Unit(Xyz(xAxis)), y = Unit(Xyz(yAxis))
+            PartFeatures.Changed(Owner)
             Return DirectCast(AddItem(New WorkPlane({Xyz(origin), x, y, Unit(Cross(x, y))}) With {.Name = "Work Plane" & (Count + 1).ToString()}), WorkPlane)
         End Function
     End Class

@@ -16,6 +16,7 @@ Namespace Inventor
         Public Function Add(planarEntity As Object, Optional useFaceEdges As Boolean = False) As PlanarSketch
             Dim sk As New PlanarSketch(Me, planarEntity) With {.Name = "Sketch" & (Count + 1).ToString()}
             Items.Add(sk)
+            PartFeatures.Changed(_def)
             Return sk
         End Function
 
