@@ -39,9 +39,10 @@ Partial Public Class ThisRule_ROBOHOLE
         ExecutePlainBlindHoleWithFit(targetDef, pts, diameterInternal, depth, fit)
     End Sub
 
-    ' ---- hole features: holes go into the part, against the placement sketch's normal ----
+    ' ---- hole features: holes go into the part, against the placement sketch's normal (the
+    ' positive direction, as the join code extends these holes) ----
 
-    Private Const HOLE_DIRECTION As PartFeatureExtentDirectionEnum = PartFeatureExtentDirectionEnum.kNegativeExtentDirection
+    Private Const HOLE_DIRECTION As PartFeatureExtentDirectionEnum = PartFeatureExtentDirectionEnum.kPositiveExtentDirection
 
     Private Function ExecutePlainThroughHole(def As PartComponentDefinition, pts As ObjectCollection, diameterCm As Double) As HoleFeature
         If def Is Nothing OrElse pts Is Nothing OrElse pts.Count = 0 OrElse diameterCm <= 0.0 Then Return Nothing
