@@ -6,8 +6,6 @@ Imports Inventor
 ' stand-in documents and geometry made here.
 Public Class HoleTests
 
-    ' ---- stand-in geometry: a 10 mm plate (z = 0..1 cm) with a round hole on the Z axis ----
-
     Private Shared Function Stub(Of T As {StubObject, New})(ParamArray values As Object()) As T
         Dim o As New T()
         For i = 0 To values.Length - 1 Step 2
@@ -16,83 +14,34 @@ Public Class HoleTests
         Return o
     End Function
 
-    Private Shared Sub Link(edge As Edge, ParamArray faces As Face())
-        Dim edgeFaces As New Faces()
-        For Each f In faces
-            edgeFaces.AddItem(f)
-        Next
-        edge.SetValue("Faces", edgeFaces)
-        For Each f In faces
-            Dim edges = TryCast(f.GetValue("Edges"), StubCollection)
-            If edges Is Nothing Then
-                edges = New StubCollection()
-                f.SetValue("Edges", edges)
-            End If
-            edges.AddItem(edge)
-        Next
-    End Sub
+    ' ---- an imported part: a 10 mm plate (-5..5, -3..3, z = 0..1 cm) made by the stand-in's
+    ' transient bodies, holes cut (and shafts added) as cylinders given by from, to and radius,
+    ' imported as a base feature ----
 
-    ' Builds the hole's faces; bottomDisk closes the hole at z = 0 (a blind hole from the top).
-    Private Shared Function MakePlateHole(radiusCm As Double, bottomDisk As Boolean, Optional shaft As Boolean = False) As Face
-        Dim body As New SurfaceBody()
-        Dim axis As New UnitVector(0, 0, 1)
-        body.SetValue("IsPointInside", New Func(Of Object(), Object)(
-            Function(args)
-                Dim p = DirectCast(args(0), Point)
-                Dim r = Math.Sqrt(p.X * p.X + p.Y * p.Y)
-                Dim inPlate = p.Z > 0 AndAlso p.Z < 1.0 AndAlso (If(shaft, r < radiusCm, r > radiusCm) OrElse (bottomDisk AndAlso p.Z < 0.0001))
-                Return If(inPlate, ContainmentEnum.kInsideContainment, ContainmentEnum.kOutsideContainment)
-            End Function))
-        Dim wall = Stub(Of Face)("TransientKey", 1, "SurfaceType", SurfaceTypeEnum.kCylinderSurface, "SurfaceBody", body,
-            "Geometry", Stub(Of Cylinder)("BasePoint", New Point(0, 0, 0), "AxisVector", axis, "Radius", radiusCm),
-            "PointOnFace", New Point(radiusCm, 0, 0.5))
-        Dim top = Stub(Of Face)("TransientKey", 2, "SurfaceType", SurfaceTypeEnum.kPlaneSurface, "SurfaceBody", body,
-            "Geometry", Stub(Of Plane)("RootPoint", New Point(0, 0, 1), "Normal", axis))
-        Dim bottom = Stub(Of Face)("TransientKey", 3, "SurfaceType", SurfaceTypeEnum.kPlaneSurface, "SurfaceBody", body,
-            "Geometry", Stub(Of Plane)("RootPoint", New Point(0, 0, 0), "Normal", New UnitVector(0, 0, -1)))
-        Link(Stub(Of Edge)("TransientKey", 11, "GeometryType", CurveTypeEnum.kCircleCurve,
-            "Geometry", Stub(Of Circle)("Center", New Point(0, 0, 1), "Normal", axis, "Radius", radiusCm)), wall, top)
-        Link(Stub(Of Edge)("TransientKey", 12, "GeometryType", CurveTypeEnum.kCircleCurve,
-            "Geometry", Stub(Of Circle)("Center", New Point(0, 0, 0), "Normal", axis, "Radius", radiusCm)), wall, bottom)
-        ' The plates' outer boundaries: a straight edge each, so top and bottom are not disks.
-        Link(Stub(Of Edge)("TransientKey", 13, "Geometry", New LineSegment()), top)
-        If Not bottomDisk Then Link(Stub(Of Edge)("TransientKey", 14, "Geometry", New LineSegment()), bottom)
-        Return wall
+    Private Shared Function ImportedPlate(app As Inventor.Application, cuts As Object(), Optional added As Object() = Nothing) As PartDocument
+        Dim brep = app.TransientBRep
+        Dim box = app.TransientGeometry.CreateBox()
+        box.Extend(New Point(-5, -3, 0))
+        box.Extend(New Point(5, 3, 1))
+        Dim plate = brep.CreateSolidBlock(box)
+        For Each kind In {BooleanTypeEnum.kBooleanTypeDifference, BooleanTypeEnum.kBooleanTypeUnion}
+            Dim c = If(kind = BooleanTypeEnum.kBooleanTypeUnion, If(added, {}), cuts)
+            For i = 0 To c.Length - 1 Step 3
+                brep.DoBoolean(plate, brep.CreateSolidCylinderCone(c(i), c(i + 1), c(i + 2), c(i + 2), c(i + 2)), kind)
+            Next
+        Next
+        Dim part As New PartDocument()
+        Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
+        Dim definition = features.CreateDefinition()
+        definition.BRepEntities = app.TransientObjects.CreateObjectCollection({plate})
+        features.AddByDefinition(definition)
+        Return part
     End Function
 
-    ' A counterbored hole: bore Ø5 from z = 0 to 0.6, counterbore Ø10 from 0.6 to the top at 1.
-    ' Returns the bore's wall; cbWall is the counterbore's.
-    Private Shared Function MakeCounterbore(ByRef cbWall As Face) As Face
-        Dim body As New SurfaceBody()
-        Dim axis As New UnitVector(0, 0, 1)
-        body.SetValue("IsPointInside", New Func(Of Object(), Object)(
-            Function(args)
-                Dim p = DirectCast(args(0), Point)
-                Dim r = Math.Sqrt(p.X * p.X + p.Y * p.Y)
-                Dim inPlate = p.Z > 0 AndAlso p.Z < 1.0 AndAlso r > 0.25 AndAlso Not (r < 0.5 AndAlso p.Z > 0.6)
-                Return If(inPlate, ContainmentEnum.kInsideContainment, ContainmentEnum.kOutsideContainment)
-            End Function))
-        Dim bore = Stub(Of Face)("TransientKey", 1, "SurfaceType", SurfaceTypeEnum.kCylinderSurface, "SurfaceBody", body,
-            "Geometry", Stub(Of Cylinder)("BasePoint", New Point(0, 0, 0), "AxisVector", axis, "Radius", 0.25),
-            "PointOnFace", New Point(0.25, 0, 0.3))
-        cbWall = Stub(Of Face)("TransientKey", 5, "SurfaceType", SurfaceTypeEnum.kCylinderSurface, "SurfaceBody", body,
-            "Geometry", Stub(Of Cylinder)("BasePoint", New Point(0, 0, 0), "AxisVector", axis, "Radius", 0.5),
-            "PointOnFace", New Point(0.5, 0, 0.8))
-        Dim top = Stub(Of Face)("TransientKey", 2, "SurfaceType", SurfaceTypeEnum.kPlaneSurface, "SurfaceBody", body,
-            "Geometry", Stub(Of Plane)("RootPoint", New Point(0, 0, 1), "Normal", axis))
-        Dim bottom = Stub(Of Face)("TransientKey", 3, "SurfaceType", SurfaceTypeEnum.kPlaneSurface, "SurfaceBody", body,
-            "Geometry", Stub(Of Plane)("RootPoint", New Point(0, 0, 0), "Normal", New UnitVector(0, 0, -1)))
-        Dim floor = Stub(Of Face)("TransientKey", 4, "SurfaceType", SurfaceTypeEnum.kPlaneSurface, "SurfaceBody", body,
-            "Geometry", Stub(Of Plane)("RootPoint", New Point(0, 0, 0.6), "Normal", axis))
-        Dim ring = Function(key As Integer, z As Double, r As Double) Stub(Of Edge)("TransientKey", key, "GeometryType", CurveTypeEnum.kCircleCurve,
-            "Geometry", Stub(Of Circle)("Center", New Point(0, 0, z), "Normal", axis, "Radius", r))
-        Link(ring(11, 0, 0.25), bore, bottom)
-        Link(ring(12, 0.6, 0.25), bore, floor)
-        Link(ring(13, 0.6, 0.5), floor, cbWall)
-        Link(ring(14, 1.0, 0.5), cbWall, top)
-        Link(Stub(Of Edge)("TransientKey", 15, "Geometry", New LineSegment()), top)
-        Link(Stub(Of Edge)("TransientKey", 16, "Geometry", New LineSegment()), bottom)
-        Return bore
+    ' The part's cylindrical faces of the given radius.
+    Private Shared Function Walls(part As PartDocument, radius As Double) As List(Of Face)
+        Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
+        Return faces.Cast(Of Face)().Where(Function(f) TypeOf f.Geometry Is Cylinder AndAlso Math.Abs(f.Geometry.Radius - radius) < 0.000001).ToList()
     End Function
 
     Private Shared Function NewEngine() As RoboNativeEngine
@@ -115,14 +64,14 @@ Public Class HoleTests
     End Function
 
     ' ROBO NATIVE: a cylindrical hole through the plate is recognised with its diameter, length and
-    ' entry on the top face; a face made by a hole feature counts as already converted, and the
-    ' runner leaves a part whose last run converted everything.
+    ' entry on the top face; the runner leaves a part whose last run converted everything.
     <Fact>
     Public Sub NativeEngineRecognisesCylindricalHoleAndSkipsConverted()
         Dim engine = NewEngine()
         Dim reason As String = Nothing
-        Dim wall = MakePlateHole(0.3, False)
-        Dim hole = ReadHole(engine, wall, reason)
+        Dim app As New Inventor.Application()
+        Dim part = ImportedPlate(app, {New Point(0, 0, 1), New Point(0, 0, 0), 0.3})
+        Dim hole = ReadHole(engine, Walls(part, 0.3).Single(), reason)
 
         Assert.True(hole IsNot Nothing, reason)
         Assert.Equal(0.6, CDbl(Field(hole, "Diameter")), 6)
@@ -131,13 +80,6 @@ Public Class HoleTests
         Assert.Equal("Drilled", Field(hole, "Kind").ToString())
         Assert.Equal(1.0, DirectCast(Field(hole, "A"), Point).Z, 6)
 
-        Dim hasNativeHole = GetType(RoboNativeEngine).GetMethod("HasNativeHole", BindingFlags.Instance Or BindingFlags.NonPublic)
-        Assert.False(CBool(hasNativeHole.Invoke(engine, {wall})))
-        wall.SetValue("CreatedByFeature", New HoleFeature())
-        Assert.True(CBool(hasNativeHole.Invoke(engine, {wall})))
-
-        Dim app As New Inventor.Application()
-        Dim part As New PartDocument()
         part.AttributeSets.Add("TELDENEX_ROBONATIVE").Add("Status", ValueTypeEnum.kStringType, "SUCCESS")
         app.ActiveDocument = part
         Dim result = New RoboNativeRunner(app) With {.SkipPreviouslyConverted = True}.RunActive(New RoboNativeOptions())
@@ -151,14 +93,17 @@ Public Class HoleTests
     Public Sub NativeEngineReadsBlindHoleAndRejectsShaft()
         Dim engine = NewEngine()
         Dim reason As String = Nothing
-        Dim blind = ReadHole(engine, MakePlateHole(0.25, True), reason)
+        Dim part = ImportedPlate(New Inventor.Application(), {New Point(0, 0, 1), New Point(0, 0, 0.4), 0.25},
+                                 {New Point(3, 0, 1), New Point(3, 0, 2), 0.25})
+        Dim found = Walls(part, 0.25)
+        Dim blind = ReadHole(engine, found(0), reason)
         Assert.True(blind IsNot Nothing, reason)
         Assert.True(CBool(Field(blind, "IsBlind")))
         Assert.Equal(1.0, DirectCast(Field(blind, "A"), Point).Z, 6)
-        Assert.Equal(0.0, DirectCast(Field(blind, "B"), Point).Z, 6)
+        Assert.Equal(0.4, DirectCast(Field(blind, "B"), Point).Z, 6)
         Assert.Equal(-1.0, DirectCast(Field(blind, "Direction"), UnitVector).Z, 6)
 
-        Assert.Null(ReadHole(engine, MakePlateHole(0.25, False, shaft:=True), reason))
+        Assert.Null(ReadHole(engine, found(1), reason))
         Assert.Equal("EXTERNAL_CYLINDER", reason)
     End Sub
 
@@ -168,8 +113,8 @@ Public Class HoleTests
     Public Sub NativeEngineReadsCounterboreAndSkipsItsWall()
         Dim engine = NewEngine()
         Dim reason As String = Nothing
-        Dim cbWall As Face = Nothing
-        Dim hole = ReadHole(engine, MakeCounterbore(cbWall), reason)
+        Dim part = ImportedPlate(New Inventor.Application(), {New Point(0, 0, 1), New Point(0, 0, 0.6), 0.5, New Point(0, 0, 0.6), New Point(0, 0, 0), 0.25})
+        Dim hole = ReadHole(engine, Walls(part, 0.25).Single(), reason)
         Assert.True(hole IsNot Nothing, reason)
         Assert.Equal("Counterbore", Field(hole, "Kind").ToString())
         Assert.Equal(1.0, CDbl(Field(hole, "RecessDiameter")), 6)
@@ -178,9 +123,38 @@ Public Class HoleTests
         Assert.Equal(1.0, CDbl(Field(hole, "Length")), 6)
         Assert.Equal(3, DirectCast(Field(hole, "ProfileFaces"), IList).Count)
 
-        Assert.Null(ReadHole(engine, cbWall, reason))
+        Assert.Null(ReadHole(engine, Walls(part, 0.5).Single(), reason))
         Assert.Equal("RECESS_WALL", reason)
     End Sub
+
+    ' ROBO NATIVE's grouping and rebuild, the steps its run takes: the imported plate's holes
+    ' (Ø6.8 twice, Ø9) are read, grouped by size and rebuilt as two hole features whose faces
+    ' replace the imported ones.
+    <Fact>
+    Public Sub NativeEngineRebuildsImportedHolesAsHoleFeatures()
+        Dim engine = NewEngine()
+        Dim t = GetType(RoboNativeEngine)
+        Dim part = ImportedPlate(New Inventor.Application(), {New Point(-3, 0, 1), New Point(-3, 0, 0), 0.34,
+            New Point(0, 0, 1), New Point(0, 0, 0), 0.34, New Point(3, 0, 1), New Point(3, 0, 0), 0.45})
+        Dim holes = DirectCast(Activator.CreateInstance(GetType(List(Of )).MakeGenericType(t.GetNestedType("Hole", BindingFlags.NonPublic))), IList)
+        For Each wall In Walls(part, 0.34).Concat(Walls(part, 0.45))
+            holes.Add(ReadHole(engine, wall, Nothing))
+        Next
+        Dim groups = DirectCast(Method("GroupHoles").Invoke(engine, {holes}), IList)
+        For Each g In groups
+            Method("ExecuteGroup").Invoke(engine, {part, g})
+        Next
+
+        Assert.Equal(2, groups.Count)
+        Dim made = DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable).Cast(Of HoleFeature)().ToList()
+        Assert.Equal({0.68, 0.9}, made.Select(Function(h) Math.Round(CDbl(h.HoleDiameter.Value), 6)).OrderBy(Function(d) d))
+        Assert.Equal(2, DirectCast(made.First(Function(h) h.HoleDiameter.Value < 0.7).Faces, IEnumerable).Cast(Of Face)().Count())
+        Assert.All(Walls(part, 0.34).Concat(Walls(part, 0.45)), Sub(f) Assert.IsType(Of HoleFeature)(f.CreatedByFeature))
+    End Sub
+
+    Private Shared Function Method(name As String) As MethodInfo
+        Return GetType(RoboNativeEngine).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic)
+    End Function
 
     ' ROBO HOLE join planning: a screw through a 12 mm plate into an 8 mm thread gets the longest
     ' catalogue length that fits (20 mm); with only longer lengths in the catalogue it is refused.

@@ -25,8 +25,9 @@ Namespace Inventor
         End Sub
     End Class
 
-    ' Holes at sketch points. A diameter is a number (cm), a tap info or a clearance info; a hole
-    ' runs from its point against (negative) or along the sketch's normal.
+    ' Holes at sketch points. A diameter is a number (cm), a tap info or a clearance info. A hole
+    ' runs from its point against the sketch plane's normal (positive: into a face sketched on) or
+    ' along it (negative).
     Public Class HoleFeatures
         Inherits StubCollection
         Private ReadOnly _def As PartComponentDefinition
@@ -239,6 +240,7 @@ Namespace Inventor
             Dim feature As New DeleteFaceFeature()
             feature.Name = "Delete Face" & (Count + 1).ToString()
             feature.HealthStatus = HealthStatusEnum.kHealthy
+            feature.AttributeSets = New AttributeSets()
             feature.SetValue("Faces", faces)
             For Each f As Face In DirectCast(faces, IEnumerable)
                 Dim body = TryCast(f.SurfaceBody, SurfaceBody)
@@ -308,12 +310,14 @@ Namespace Inventor
             Parent = def
             HealthStatus = HealthStatusEnum.kHealthy
             Suppressed = False
+            AttributeSets = New AttributeSets()
             SetValue("Type", ObjectTypeEnum.kHoleFeatureObject)
             SetValue("Faces", _faces)
-            SetValue("SetDistanceExtent", New Func(Of Object(), Object)(Function(a) SetDistance(a(0))))
+            SetValue("SetDistanceExtent", New Func(Of Object(), Object)(Function(a) SetDistance(a(0), If(a.Length > 1, a(1), Nothing))))
         End Sub
 
-        Private Function SetDistance(depth As Object) As Object
+        Private Function SetDistance(depth As Object, Optional direction As Object = Nothing) As Object
+            If direction IsNot Nothing Then SetValue("Direction", direction)
             ExtentType = PartFeatureExtentEnum.kDistanceExtent
             Me.Extent = New DistanceExtent() With {.Distance = HoleFeatures.LengthParameter(depth)}
             If _faces.Count > 0 Then Remove() : _holes.AddItem(Me) : MakeFaces()
@@ -335,7 +339,7 @@ Namespace Inventor
                 If sketch Is Nothing Then Continue For
                 Dim at = sketch.SketchToModelSpace(CallByName(sp, "Geometry", CallType.Get))
                 Dim n = sketch.Frame(3)
-                Dim axis = If(CInt(GetValue("Direction")) = PartFeatureExtentDirectionEnum.kPositiveExtentDirection, n, {-n(0), -n(1), -n(2)})
+                Dim axis = If(CInt(GetValue("Direction")) = PartFeatureExtentDirectionEnum.kNegativeExtentDirection, n, {-n(0), -n(1), -n(2)})
                 Dim face = body.Cut(DirectCast(at, Point), axis, radius, depth)
                 If face Is Nothing Then Continue For
                 face.CreatedByFeature = Me
