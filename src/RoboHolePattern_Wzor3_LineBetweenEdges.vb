@@ -1,10 +1,11 @@
 ''' <summary>
 ''' METODA LINI: holes in a row on the line midway between two parallel edges, running along a third
 ''' edge. The row (shared with METODA CENTERLINE) is symmetric about the middle of its working axis:
-''' an odd count puts a hole in the middle, and PITCH k is the distance between the two holes of the
-''' k-th pair counted from the middle. With KOŁKI the outermost pair are the dowels (so the toolbar's
-''' count, 3-6 with dowels, holds them). Holes, dowels and sketch are made as METODA OFFSETU makes
-''' them.
+''' an odd count puts a hole in the middle (so the request's PatternMiddleMode, which no control
+''' sets, is not read), and PITCH k is the distance between the two holes of the k-th pair counted
+''' from the middle. With KOŁKI the outermost pair are the dowels (so the toolbar's count, 3-6 with
+''' dowels, holds them). OFFSET is METODA OFFSETU's alone. Holes, dowels and sketch are made as
+''' METODA OFFSETU makes them.
 ''' </summary>
 Public Class RoboHolePattern_Wzor3_LineBetweenEdges
     Inherits RoboHolePattern_Wzor1_OffsetCornersAndDowels
