@@ -88,6 +88,7 @@ Namespace Inventor
         End Property
         Public Overridable Property TransientBRep As Object
             Get
+                If Not HasValue("TransientBRep") Then SetValue("TransientBRep", New TransientBRep())
                 Return GetValue("TransientBRep")
             End Get
             Set(value As Object)
@@ -3155,12 +3156,6 @@ Namespace Inventor
 
     Partial Public Class NonParametricBaseFeatures
         Inherits StubCollection
-        Public Overridable Function AddByDefinition(ParamArray args As Object()) As Object
-            Return Invoke("AddByDefinition", args)
-        End Function
-        Public Overridable Function CreateDefinition(ParamArray args As Object()) As Object
-            Return Invoke("CreateDefinition", args)
-        End Function
     End Class
 
     Partial Public Class ObjectCollection
@@ -4270,9 +4265,6 @@ Namespace Inventor
         Public Overridable Function Faces(ParamArray args As Object()) As Object
             Return Invoke("Faces", args)
         End Function
-        Public Overridable Function FindUsingRay(ParamArray args As Object()) As Object
-            Return Invoke("FindUsingRay", args)
-        End Function
         Public Overridable Property IsSolid As Object
             Get
                 Return GetValue("IsSolid")
@@ -4291,7 +4283,7 @@ Namespace Inventor
         End Property
         Public Overridable Property RangeBox As Object
             Get
-                Return GetValue("RangeBox")
+                Return If(GetValue("RangeBox"), PiecesBox)
             End Get
             Set(value As Object)
                 SetValue("RangeBox", value)
@@ -4568,9 +4560,6 @@ Namespace Inventor
 
     Partial Public Class TransientBRep
         Inherits StubObject
-        Public Overridable Function CreateSolidBlock(ParamArray args As Object()) As Object
-            Return Invoke("CreateSolidBlock", args)
-        End Function
         Public Overridable Function Transform(ParamArray args As Object()) As Object
             Return Invoke("Transform", args)
         End Function
