@@ -156,6 +156,30 @@ Public Class HoleTests
         Return GetType(RoboNativeEngine).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic)
     End Function
 
+    ' ROBO INSPECTOR's hole check, its steps: the lonely Ø9 hole of plate A is covered by plate B
+    ' lying on it, so it is reported as a possibly forgotten fastener, B named as the cover.
+    <Fact>
+    Public Sub InspectorFindsTheHoleCoveredByAnotherPart()
+        Dim app As New Inventor.Application()
+        Dim asm As New AssemblyDocument()
+        Dim onTop = app.TransientGeometry.CreateMatrix()
+        onTop.SetTranslation(New Vector(0, 0, 1))
+        Dim a = ImportedPlate(app, {New Point(2, 0, 1), New Point(2, 0, 0), 0.45})
+        Dim b = ImportedPlate(app, {})
+        a.FullFileName = "A.ipt" : b.FullFileName = "B.ipt"
+        asm.ComponentDefinition.Occurrences.AddByComponentDefinition(a.ComponentDefinition, New Matrix())
+        asm.ComponentDefinition.Occurrences.AddByComponentDefinition(b.ComponentDefinition, onTop)
+
+        Dim holes = New AssemblyTraverser(app).Collect(asm)
+        Dim thresholds As New MatcherThresholds()
+        Dim coverage As New HoleCoverageChecker(app, asm, thresholds.CoverDistanceMm)
+        Dim issues = New HoleMatcher(thresholds, AddressOf coverage.Check).Match(holes)
+
+        Dim issue = Assert.Single(issues)
+        Assert.Equal(IssueType.Orphan, issue.Type)
+        Assert.Contains("zasłania 'B:1'", issue.Message)
+    End Sub
+
     ' ROBO HOLE join planning: a screw through a 12 mm plate into an 8 mm thread gets the longest
     ' catalogue length that fits (20 mm); with only longer lengths in the catalogue it is refused.
     <Fact>

@@ -203,12 +203,6 @@ Namespace Inventor
                 SetValue("ClientGraphicsCollection", value)
             End Set
         End Property
-        Public Overridable Function AnalyzeInterference(ParamArray args As Object()) As Object
-            Return Invoke("AnalyzeInterference", args)
-        End Function
-        Public Overridable Function FindUsingRay(ParamArray args As Object()) As Object
-            Return Invoke("FindUsingRay", args)
-        End Function
     End Class
 
     Partial Public Class AssemblyConstraint

@@ -34,6 +34,13 @@ Namespace Inventor
             Return 1
         End Function
 
+        ' Within the cylinder's cross-section along its length: a hole's mouth, not the face it opens in.
+        Public Function Covers(p As Double(), tol As Double) As Boolean
+            If IsBlock Then Return False
+            Dim d = Sub3(p, Base), t = Dot(d, Axis)
+            Return t >= -tol AndAlso t <= Height + tol AndAlso Norm(Sub3(d, Scale(Axis, t))) < Radius - tol
+        End Function
+
         Public ReadOnly Property Volume As Double
             Get
                 If IsBlock Then Return (Max(0) - Min(0)) * (Max(1) - Min(1)) * (Max(2) - Min(2))
@@ -76,6 +83,7 @@ Namespace Inventor
             f.InternalName = "F" & _key.ToString()
             f.SetValue("Edges", New Edges())
             f.SetValue("Vertices", New StubCollection())
+            f.Evaluator = New SurfaceEvaluator(f)
             Return f
         End Function
 
@@ -187,12 +195,13 @@ Namespace Inventor
             Collect(piece)
         End Sub
 
-        ' A cylinder's wall, with a circle edge at each end.
+        ' A cylinder's wall (facing its axis when taken away), with a circle edge at each end.
         Friend Sub AddCylinder(piece As BodyPiece)
             Pieces.Add(piece)
             Dim across = Perpendicular(piece.Axis)
             Dim wall = NewFace(Me, NewCylinder(piece.Base, piece.Axis, piece.Radius), SurfaceTypeEnum.kCylinderSurface,
                                Add3(Add3(piece.Base, Scale(across, piece.Radius)), Scale(piece.Axis, piece.Height / 2)))
+            DirectCast(wall.Evaluator, SurfaceEvaluator).Inward = piece.Subtract
             piece.Faces.Add(wall)
             For Each t In {0.0, piece.Height}
                 Dim center = Add3(piece.Base, Scale(piece.Axis, t))
@@ -445,7 +454,96 @@ Namespace Inventor
                 Dim t = Dot(Sub3(p, piece.Base), piece.Axis)
                 If t < -tol OrElse t > piece.Height + tol Then Return False
             End If
+            If Pieces.Any(Function(x) x.Subtract AndAlso x IsNot piece AndAlso x.Covers(p, tol)) Then Return False
             Return Where(p, tol) = 0
+        End Function
+    End Class
+
+    ' An assembly's parts seen through their occurrences: rays meet their bodies' faces, range
+    ' boxes that overlap interfere.
+    Partial Public Class AssemblyComponentDefinition
+        ' Each part body the ray meets, in the occurrence's place: the faces as proxies and the
+        ' points met, nearest first.
+        Public Sub FindUsingRay(startPoint As Point, direction As UnitVector, radius As Double, ByRef locatedEntities As ObjectsEnumerator,
+                                ByRef locationPoints As ObjectsEnumerator, Optional findFirstOnly As Boolean = False)
+            Dim hits As New List(Of Tuple(Of Double, Object, Point))
+            For Each occ In PlacedBodies()
+                Dim back = occ.Item1.Transformation.Copy()
+                back.Invert()
+                Dim o = startPoint.Copy() : o.TransformBy(back)
+                Dim d = direction.Copy() : d.TransformBy(back)
+                For Each h In occ.Item2.RayHits(Xyz(o), Xyz(d), Math.Max(radius, 0.00001))
+                    Dim proxy As Object = Nothing
+                    occ.Item1.CreateGeometryProxy(h.Item2, proxy)
+                    Dim at = ToPoint(h.Item3) : at.TransformBy(occ.Item1.Transformation)
+                    hits.Add(Tuple.Create(h.Item1, proxy, at))
+                Next
+            Next
+            hits = hits.OrderBy(Function(h) h.Item1).Take(If(findFirstOnly, 1, Integer.MaxValue)).ToList()
+            locatedEntities = New ObjectsEnumerator(hits.Select(Function(h) h.Item2))
+            locationPoints = New ObjectsEnumerator(hits.Select(Function(h) h.Item3))
+        End Sub
+
+        ' Pairs of the given occurrences (within one set, or one from each) whose bodies' range
+        ' boxes overlap; the overlap is the interference body. An answer set by a caller is kept.
+        Public Function AnalyzeInterference(setOne As ObjectCollection, Optional setTwo As ObjectCollection = Nothing) As InterferenceResults
+            If HasValue("AnalyzeInterference") Then Return Invoke("AnalyzeInterference", {setOne, setTwo})
+            Dim results As New InterferenceResults()
+            Dim firsts = setOne.Cast(Of ComponentOccurrence)().ToList()
+            Dim seconds = If(setTwo Is Nothing, firsts, setTwo.Cast(Of ComponentOccurrence)().ToList())
+            For i = 0 To firsts.Count - 1
+                For j = If(setTwo Is Nothing, i + 1, 0) To seconds.Count - 1
+                    Dim a = PlacedBox(firsts(i)), b = PlacedBox(seconds(j))
+                    If a Is Nothing OrElse b Is Nothing OrElse firsts(i) Is seconds(j) Then Continue For
+                    Dim lo = {Math.Max(a.MinPoint.X, b.MinPoint.X), Math.Max(a.MinPoint.Y, b.MinPoint.Y), Math.Max(a.MinPoint.Z, b.MinPoint.Z)}
+                    Dim hi = {Math.Min(a.MaxPoint.X, b.MaxPoint.X), Math.Min(a.MaxPoint.Y, b.MaxPoint.Y), Math.Min(a.MaxPoint.Z, b.MaxPoint.Z)}
+                    If Enumerable.Range(0, 3).Any(Function(k) hi(k) - lo(k) <= 0.000001) Then Continue For
+                    Dim r As New InterferenceResult()
+                    r.OccurrenceOne = firsts(i)
+                    r.OccurrenceTwo = seconds(j)
+                    r.InterferenceBody = SurfaceBody.Block(lo, hi)
+                    r.Volume = (hi(0) - lo(0)) * (hi(1) - lo(1)) * (hi(2) - lo(2))
+                    results.AddItem(r)
+                Next
+            Next
+            Return results
+        End Function
+
+        ' The part bodies of every leaf occurrence that is not suppressed.
+        Private Function PlacedBodies() As List(Of Tuple(Of ComponentOccurrence, SurfaceBody))
+            Dim found As New List(Of Tuple(Of ComponentOccurrence, SurfaceBody))
+            For Each occ As ComponentOccurrence In Occurrences.AllLeafOccurrences
+                If occ.Suppressed Then Continue For
+                For Each b In BodiesOf(occ)
+                    found.Add(Tuple.Create(occ, b))
+                Next
+            Next
+            Return found
+        End Function
+
+        Private Shared Function BodiesOf(occ As ComponentOccurrence) As List(Of SurfaceBody)
+            Dim def = TryCast(occ.Definition, PartComponentDefinition)
+            If def Is Nothing Then Return New List(Of SurfaceBody)
+            Return DirectCast(def.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
+        End Function
+
+        ' The occurrence's bodies' range box, in the assembly.
+        Private Shared Function PlacedBox(occ As ComponentOccurrence) As Box
+            Dim box As New Box() With {.IsEmpty = True}
+            For Each b In BodiesOf(occ)
+                Dim r = DirectCast(b.RangeBox, Box)
+                If r.IsEmpty Then Continue For
+                For Each x In {r.MinPoint.X, r.MaxPoint.X}
+                    For Each y In {r.MinPoint.Y, r.MaxPoint.Y}
+                        For Each z In {r.MinPoint.Z, r.MaxPoint.Z}
+                            Dim c As New Point(x, y, z)
+                            c.TransformBy(occ.Transformation)
+                            box.Extend(c)
+                        Next
+                    Next
+                Next
+            Next
+            Return If(box.IsEmpty, Nothing, box)
         End Function
     End Class
 
@@ -472,6 +570,53 @@ Namespace Inventor
         Public Sub DoBoolean(blank As SurfaceBody, tool As SurfaceBody, booleanType As BooleanTypeEnum)
             blank.Combine(tool, booleanType)
         End Sub
+    End Class
+
+    ' A face's normals (out of the material) and its range box.
+    Partial Public Class SurfaceEvaluator
+        Private ReadOnly _face As Face
+        Friend Inward As Boolean
+
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(face As Face)
+            _face = face
+        End Sub
+
+        ' Points and normals are given as x, y, z in a row.
+        Public Sub GetNormalAtPoint(points As Double(), ByRef normals As Double())
+            ReDim normals(points.Length - 1)
+            For i = 0 To points.Length - 1 Step 3
+                Dim n As Double()
+                If TypeOf _face.Geometry Is Cylinder Then
+                    Dim c = DirectCast(_face.Geometry, Cylinder)
+                    Dim a = Xyz(c.AxisVector), d = Sub3({points(i), points(i + 1), points(i + 2)}, Xyz(c.BasePoint))
+                    n = Unit(Sub3(d, Scale(a, Dot(d, a))))
+                    If Inward Then n = Scale(n, -1)
+                Else
+                    n = Xyz(DirectCast(_face.Geometry, Plane).Normal)
+                End If
+                normals(i) = n(0) : normals(i + 1) = n(1) : normals(i + 2) = n(2)
+            Next
+        End Sub
+
+        ' The box of the face's edges' end points and circles.
+        Public ReadOnly Property RangeBox As Box
+            Get
+                Dim box As New Box() With {.IsEmpty = True}
+                For Each e As Edge In DirectCast(_face.GetValue("Edges"), IEnumerable)
+                    If TypeOf e.Geometry Is LineSegment Then
+                        box.Extend(DirectCast(e.Geometry, LineSegment).StartPoint) : box.Extend(DirectCast(e.Geometry, LineSegment).EndPoint)
+                    ElseIf TypeOf e.Geometry Is Circle Then
+                        Dim c = DirectCast(e.Geometry, Circle)
+                        Dim r = CDbl(c.Radius), o = Xyz(c.Center)
+                        box.Extend(ToPoint(Sub3(o, {r, r, r}))) : box.Extend(ToPoint(Add3(o, {r, r, r})))
+                    End If
+                Next
+                Return box
+            End Get
+        End Property
     End Class
 
     Partial Public Class Edges
