@@ -4620,9 +4620,6 @@ Namespace Inventor
 
     Partial Public Class TransientBRep
         Inherits StubObject
-        Public Overridable Function Transform(ParamArray args As Object()) As Object
-            Return Invoke("Transform", args)
-        End Function
     End Class
 
     Partial Public Class TransientGeometry

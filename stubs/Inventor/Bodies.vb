@@ -306,16 +306,7 @@ Namespace Inventor
                         If c.Height > 0 Then result.Add(c)
                     Next
             End Select
-            Pieces.Clear()
-            For Each item In FaceList.Cast(Of Object)().Concat(EdgeList.Cast(Of Object)()).ToList()
-                FaceList.RemoveItem(item) : EdgeList.RemoveItem(item)
-            Next
-            For Each piece In result.Where(Function(x) x.IsBlock)
-                AddBlock(piece)
-            Next
-            For Each piece In result.Where(Function(x) Not x.IsBlock)
-                AddCylinder(piece)
-            Next
+            Rebuild(result)
         End Sub
 
         ' The same block, or a cylinder of the same radius between the same end centres.
@@ -348,6 +339,45 @@ Namespace Inventor
             c.Height = hi - lo
             Return c
         End Function
+
+        ' Every piece moved by the matrix (a block stays square to the axes: it becomes the box of
+        ' its moved corners); the faces are made again.
+        Friend Sub MoveBy(m As Matrix)
+            Dim moved = Pieces.Select(Function(x) x.Copy()).ToList()
+            For Each piece In moved
+                If piece.IsBlock Then
+                    Dim box As New Box() With {.IsEmpty = True}
+                    For Each x In {piece.Min(0), piece.Max(0)}
+                        For Each y In {piece.Min(1), piece.Max(1)}
+                            For Each z In {piece.Min(2), piece.Max(2)}
+                                Dim c As New Point(x, y, z)
+                                c.TransformBy(m)
+                                box.Extend(c)
+                            Next
+                        Next
+                    Next
+                    piece.Min = Xyz(box.MinPoint) : piece.Max = Xyz(box.MaxPoint)
+                Else
+                    Dim b = ToPoint(piece.Base) : b.TransformBy(m)
+                    Dim a As New UnitVector(piece.Axis(0), piece.Axis(1), piece.Axis(2)) : a.TransformBy(m)
+                    piece.Base = Xyz(b) : piece.Axis = Xyz(a)
+                End If
+            Next
+            Rebuild(moved)
+        End Sub
+
+        Private Sub Rebuild(result As List(Of BodyPiece))
+            Pieces.Clear()
+            For Each item In FaceList.Cast(Of Object)().Concat(EdgeList.Cast(Of Object)()).ToList()
+                FaceList.RemoveItem(item) : EdgeList.RemoveItem(item)
+            Next
+            For Each piece In result.Where(Function(x) x.IsBlock)
+                AddBlock(piece)
+            Next
+            For Each piece In result.Where(Function(x) Not x.IsBlock)
+                AddCylinder(piece)
+            Next
+        End Sub
 
         ' Takes away what the piece of this face made.
         Friend Sub Uncut(face As Face)
@@ -569,6 +599,10 @@ Namespace Inventor
 
         Public Sub DoBoolean(blank As SurfaceBody, tool As SurfaceBody, booleanType As BooleanTypeEnum)
             blank.Combine(tool, booleanType)
+        End Sub
+
+        Public Sub Transform(body As SurfaceBody, transformation As Matrix)
+            body.MoveBy(transformation)
         End Sub
     End Class
 

@@ -27,9 +27,16 @@ Namespace Inventor
                 proxy.SetValue("Faces", New Faces(If(e.Faces, New Faces()).Cast(Of Object)().Select(Function(f) ProxyOf(f)).ToList()))
                 Return proxy
             End If
+            If TypeOf native Is SurfaceBody Then
+                ' The body seen in the assembly: its pieces placed by the transformation.
+                Dim body = DirectCast(native, SurfaceBody).CopyBody()
+                body.MoveBy(Transformation)
+                _proxies(native) = body
+                Return body
+            End If
             Dim face = DirectCast(native, Face)
             Dim fp As New FaceProxy() With {.ContainingOccurrence = Me, .NativeObject = face, .Geometry = Placed(face.Geometry),
-                .SurfaceBody = face.SurfaceBody, .CreatedByFeature = face.CreatedByFeature, .InternalName = face.InternalName,
+                .SurfaceBody = If(TypeOf face.SurfaceBody Is SurfaceBody, ProxyOf(face.SurfaceBody), face.SurfaceBody), .CreatedByFeature = face.CreatedByFeature, .InternalName = face.InternalName,
                 .TransientKey = face.TransientKey, .PointOnFace = Placed(face.PointOnFace)}
             _proxies(native) = fp
             fp.SetValue("SurfaceType", face.SurfaceType)
