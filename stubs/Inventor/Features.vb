@@ -134,7 +134,6 @@ Namespace Inventor
             If TypeOf diameter Is HoleTapInfo Then
                 Dim tap = DirectCast(diameter, HoleTapInfo)
                 hole.TapInfo = tap
-                hole.Tapped = True
                 holeDiameter = CDbl(tap.GetValue("MinorDiameterMin"))
             ElseIf TypeOf diameter Is HoleClearanceInfo Then
                 Dim info = DirectCast(diameter, HoleClearanceInfo)

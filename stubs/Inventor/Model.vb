@@ -1,6 +1,6 @@
 ' Stand-in for Autodesk Inventor's API: component definitions of parts and assemblies (parameters,
 ' occurrences, constraints, work features, the BOM), written from the add-in's calls. No CAD kernel:
-' features, sketches and bodies hold what a caller or a test sets.
+' features, sketches and bodies (Features.vb, Sketches.vb, Bodies.vb) do plain geometry only.
 Imports System.Globalization
 Imports System.IO
 Imports System.Xml.Linq

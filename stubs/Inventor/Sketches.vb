@@ -124,7 +124,6 @@ Namespace Inventor
             Dim sp As New SketchPoint()
             sp.Geometry = New Point2d(Xyz(point)(0), Xyz(point)(1))
             sp.Parent = _sketch
-            sp.SetValue("Geometry3d", _sketch.ToModel(sp.Geometry))
             sp.SetValue("Delete", New Func(Of Object(), Object)(Function(a) RemoveAndNothing(sp)))
             Items.Add(sp)
             Return sp
