@@ -289,7 +289,8 @@ Namespace Inventor
         End Function
 
         Public Function AddRadius(entity As Object, textPoint As Object, Optional driven As Boolean = False) As RadiusDimConstraint
-            Return Keep(Of RadiusDimConstraint)(CDbl(CallByName(entity, "Radius", CallType.Get)), "mm", entity)
+            Dim radius = If(TypeOf entity Is StubObject, DirectCast(entity, StubObject).GetValue("Radius"), CallByName(entity, "Radius", CallType.Get))
+            Return Keep(Of RadiusDimConstraint)(CDbl(radius), "mm", entity)
         End Function
 
         Public Function AddThreePointAngle(pointOne As Object, pointTwo As Object, pointThree As Object, textPoint As Object, Optional driven As Boolean = False) As ThreePointAngleDimConstraint
