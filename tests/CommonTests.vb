@@ -165,37 +165,41 @@ Public Class CommonTests
         End Try
     End Sub
 
+    ' A saved part whose body is a 1 cm cube.
+    Private Function Cube(name As String) As Document
+        Dim part = CType(SavedDocument(DocumentTypeEnum.kPartDocumentObject, name), PartDocument)
+        Dim box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, 0))
+        box.Extend(New Point(1, 1, 1))
+        Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
+        Dim definition = features.CreateDefinition()
+        definition.BRepEntities = _app.TransientObjects.CreateObjectCollection({_app.TransientBRep.CreateSolidBlock(box)})
+        features.AddByDefinition(definition)
+        Return part
+    End Function
+
+    ' Places the document in the assembly, moved x cm along X.
+    Private Sub Place(asm As AssemblyDocument, doc As Document, x As Double)
+        Dim at = _app.TransientGeometry.CreateMatrix()
+        at.SetTranslation(New Vector(x, 0, 0))
+        asm.ComponentDefinition.Occurrences.Add(doc.FullFileName, at)
+    End Sub
+
     ' ROBO INSPECTOR collisions: the top assembly's components (fasteners left out) go to Inventor's
     ' interference analysis; each clash becomes an error issue with its volume in mm³. Under TOP ASSEMBLY a
     ' clash inside one subassembly is skipped and counted, under SUBASSEMBLY (AllParts) it is reported.
     <Fact>
     Public Sub CollisionReportListsClashesAndLeavesOutFasteners()
-        Dim plate = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "Plyta.ipt")
-        Dim bracket = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "Wspornik.ipt")
-        Dim screw = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "Śruba M8.ipt")
+        Dim plate = Cube("Plyta.ipt"), bracket = Cube("Wspornik.ipt"), screw = Cube("Śruba M8.ipt")
         Dim sub1 = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "SUB.iam"), AssemblyDocument)
-        sub1.ComponentDefinition.Occurrences.Add(plate.FullFileName, Nothing)
-        sub1.ComponentDefinition.Occurrences.Add(bracket.FullFileName, Nothing)
+        Place(sub1, plate, 0) : Place(sub1, bracket, 0.999)
         sub1.Save()
         Dim top = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "TOP.iam"), AssemblyDocument)
-        For Each d In New Document() {plate, bracket, screw, sub1}
-            top.ComponentDefinition.Occurrences.Add(d.FullFileName, Nothing)
-        Next
-        Dim leaves = top.ComponentDefinition.Occurrences.AllLeafOccurrences.Cast(Of ComponentOccurrence)().ToList()
-        Dim analysedSet As ObjectCollection = Nothing
-        top.ComponentDefinition.SetValue("AnalyzeInterference", New Func(Of Object(), Object)(
-            Function(args)
-                analysedSet = CType(args(0), ObjectCollection)
-                Dim results As New InterferenceResults()
-                results.AddItem(New InterferenceResult() With {.OccurrenceOne = leaves(0), .OccurrenceTwo = leaves(1), .Volume = 0.002})
-                results.AddItem(New InterferenceResult() With {.OccurrenceOne = leaves(3), .OccurrenceTwo = leaves(4), .Volume = 0.001})
-                Return results
-            End Function))
+        Place(top, plate, 0) : Place(top, bracket, 0.998) : Place(top, screw, 0.5) : Place(top, sub1, 5)
 
         Dim analyzer As New CollisionAnalyzer(_app)
         Dim issues = analyzer.Analyze(top, New CollisionSettings(), AnalysisScope.TopAssembly)
 
-        Assert.Equal(3, analysedSet.Count)
         Assert.Equal(1, analyzer.IgnoredCount)
         Assert.Equal(1, analyzer.InternalSkippedCount)
         Dim issue = Assert.Single(issues)

@@ -515,12 +515,17 @@ Namespace Inventor
         End Sub
 
         ' Pairs of the given occurrences (within one set, or one from each) whose bodies' range
-        ' boxes overlap; the overlap is the interference body. An answer set by a caller is kept.
+        ' boxes overlap; the overlap is the interference body. A subassembly's occurrence stands
+        ' for its parts, seen through it. An answer set by a caller is kept.
         Public Function AnalyzeInterference(setOne As ObjectCollection, Optional setTwo As ObjectCollection = Nothing) As InterferenceResults
             If HasValue("AnalyzeInterference") Then Return Invoke("AnalyzeInterference", {setOne, setTwo})
             Dim results As New InterferenceResults()
-            Dim firsts = setOne.Cast(Of ComponentOccurrence)().ToList()
-            Dim seconds = If(setTwo Is Nothing, firsts, setTwo.Cast(Of ComponentOccurrence)().ToList())
+            Dim parts = Function(occs As ObjectCollection) occs.Cast(Of ComponentOccurrence)().SelectMany(
+                Function(o) If(TypeOf o.ReferencedDocument Is AssemblyDocument,
+                               DirectCast(o.ReferencedDocument, AssemblyDocument).ComponentDefinition.Occurrences.Leaves(o).Cast(Of ComponentOccurrence)(),
+                               {o})).ToList()
+            Dim firsts = parts(setOne)
+            Dim seconds = If(setTwo Is Nothing, firsts, parts(setTwo))
             For i = 0 To firsts.Count - 1
                 For j = If(setTwo Is Nothing, i + 1, 0) To seconds.Count - 1
                     Dim a = PlacedBox(firsts(i)), b = PlacedBox(seconds(j))

@@ -386,19 +386,25 @@ Namespace Inventor
         ' subassembly's occurrence.
         Public ReadOnly Property AllLeafOccurrences As ComponentOccurrencesEnumerator
             Get
-                Dim found As New List(Of Object)
-                Dim walk As Action(Of ComponentOccurrences, ComponentOccurrence) = Nothing
-                walk = Sub(occs, parent)
-                           For Each o As ComponentOccurrence In occs
-                               Dim seen = If(parent Is Nothing, o, o.SeenFrom(parent))
-                               Dim asm = TryCast(o.ReferencedDocument, AssemblyDocument)
-                               If asm Is Nothing Then found.Add(seen) Else walk(asm.ComponentDefinition.Occurrences, seen)
-                           Next
-                       End Sub
-                walk(Me, Nothing)
-                Return New ComponentOccurrencesEnumerator(found)
+                Return New ComponentOccurrencesEnumerator(Leaves(Nothing))
             End Get
         End Property
+
+        ' The part occurrences at every depth, seen through the given occurrence of this assembly
+        ' in another one (Nothing: seen from this assembly).
+        Friend Function Leaves(from As ComponentOccurrence) As List(Of Object)
+            Dim found As New List(Of Object)
+            Dim walk As Action(Of ComponentOccurrences, ComponentOccurrence) = Nothing
+            walk = Sub(occs, parent)
+                       For Each o As ComponentOccurrence In occs
+                           Dim seen = If(parent Is Nothing, o, o.SeenFrom(parent))
+                           Dim asm = TryCast(o.ReferencedDocument, AssemblyDocument)
+                           If asm Is Nothing Then found.Add(seen) Else walk(asm.ComponentDefinition.Occurrences, seen)
+                       Next
+                   End Sub
+            walk(Me, from)
+            Return found
+        End Function
 
         ' Occurrences at every depth whose document is the given definition's (or the given file's).
         Public ReadOnly Property AllReferencedOccurrences(target As Object) As ComponentOccurrencesEnumerator
