@@ -518,7 +518,6 @@ Namespace Inventor
         ' boxes overlap; the overlap is the interference body. A subassembly's occurrence stands
         ' for its parts, seen through it. An answer set by a caller is kept.
         Public Function AnalyzeInterference(setOne As ObjectCollection, Optional setTwo As ObjectCollection = Nothing) As InterferenceResults
-            If HasValue("AnalyzeInterference") Then Return Invoke("AnalyzeInterference", {setOne, setTwo})
             Dim results As New InterferenceResults()
             Dim parts = Function(occs As ObjectCollection) occs.Cast(Of ComponentOccurrence)().SelectMany(
                 Function(o) If(TypeOf o.ReferencedDocument Is AssemblyDocument,
