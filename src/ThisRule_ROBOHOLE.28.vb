@@ -94,8 +94,8 @@ Partial Public Class ThisRule_ROBOHOLE
 
     ''' <summary>
     ''' Captures the already existing cylinders in sourceFaceList as SideB holes. A single face that
-    ''' cannot be captured, or a hole that is neither Clearance nor Dowel, makes the whole capture
-    ''' return False.
+    ''' cannot be captured, or a hole that is neither Clearance (POD ŚRUBĘ: Thread) nor Dowel, makes
+    ''' the whole capture return False.
     ''' </summary>
     Private Function CaptureExistingProjectionSideB_Przelot(ctx As RoboHoleExecutionContext) As Boolean
         If ctx Is Nothing OrElse ctx.Req Is Nothing Then Return False
@@ -107,6 +107,7 @@ Partial Public Class ThisRule_ROBOHOLE
         End If
 
         Dim executableSideBHoles As New List(Of SessionHole)
+        Dim screwHoleKind As RoboJoinHoleKind = If(ctx.Req.ConnectionKind = RoboJoinConnectionKind.PodSrube, RoboJoinHoleKind.Thread, RoboJoinHoleKind.Clearance)
 
         ' The session is cleared before capture, and the holes are added only after the loop. A
         ' failure inside the loop therefore leaves the session empty.
@@ -124,14 +125,15 @@ Partial Public Class ThisRule_ROBOHOLE
                 End If
                 If capturedHole Is Nothing Then Return False
 
-                If capturedHole.HoleKind = RoboJoinHoleKind.Clearance Then
+                If capturedHole.HoleKind = screwHoleKind Then
                     capturedHole.DebugName = "PROJ_EXISTING_SIDEB_PRZELOT_CLEARANCE"
                     capturedHole.CaptureSource = "PROJ_INSERT_PRZELOT_SIDEB"
                 ElseIf capturedHole.HoleKind = RoboJoinHoleKind.Dowel Then
                     capturedHole.DebugName = "PROJ_EXISTING_SIDEB_PRZELOT_DOWEL"
                     capturedHole.CaptureSource = "PROJ_INSERT_PRZELOT_SIDEB"
                 Else
-                    MsgBox("PROJ-INSERT PRZELOT: source musi być THROUGH albo KOŁEK.", vbExclamation, "ROBOHOLE")
+                    MsgBox("PROJ-INSERT " & RoboJoinConnectionMeta.Caption(ctx.Req.ConnectionKind) & ": source musi być " &
+                           If(screwHoleKind = RoboJoinHoleKind.Thread, "GWINTEM", "THROUGH") & " albo KOŁEK.", vbExclamation, "ROBOHOLE")
                     Return False
                 End If
 
@@ -154,7 +156,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim sideBClearance As SessionHole = executableSideBHoles.FirstOrDefault(
         Function(x)
             Return x IsNot Nothing AndAlso
-               x.HoleKind = RoboJoinHoleKind.Clearance AndAlso
+               x.HoleKind = screwHoleKind AndAlso
                Not String.IsNullOrWhiteSpace(x.ThreadDesignation)
         End Function)
 
@@ -215,7 +217,8 @@ Partial Public Class ThisRule_ROBOHOLE
 
             ' A THROUGH result with a blank spec aborts the whole method rather than skipping the
             ' group.
-            If nType = "THROUGH" Then
+            ' A threaded source (POD ŚRUBĘ) takes the clearance hole of its screw, as a through one.
+            If nType = "THROUGH" OrElse nType = "THREADED" Then
                 If String.IsNullOrWhiteSpace(nSpec) Then Return False
 
                 Dim headType As String = NormalizeProjectionInsertHeadType(ctx.Req.TypOtworu)

@@ -534,7 +534,10 @@ Partial Public Class ThisRule_ROBOHOLE
         If Not ShouldUseJoinThreadInsert(ctx) Then Return True
 
         Dim threadInserts As List(Of ProjectionGwintInsertGroup) = BuildProjectionGwintInsertGroups()
-        If threadInserts Is Nothing OrElse threadInserts.Count = 0 Then Return True
+        If threadInserts Is Nothing OrElse threadInserts.Count = 0 Then
+            MsgBox("PROJ-INSERT GWINT: projekcja nie zrobiła gwintów strony B, w które weszłyby wkładki.", vbExclamation, "ROBOHOLE")
+            Return False
+        End If
 
         Dim oldRequestedThread As String = _joinThreadInsertRequestedThreadOverride
         ' ToList takes a separate list, so the per-group reassignments below cannot change the

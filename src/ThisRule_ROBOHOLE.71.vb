@@ -31,6 +31,7 @@ Partial Public Class ThisRule_ROBOHOLE
 
             Select Case req.ActiveMode
                 Case RoboHoleMode.Otwor, RoboHoleMode.Fasolka
+                    If Not ResolveRequestAssociativeProjection(req) Then Exit Try
                     If IsProjectionInsertPrzelotLikeRequest(req) Then
                         If Not CollectProjectionInsertPrzelotLikeInputs(req) Then Exit Try
                     ElseIf Not CollectSourceInputs(req) Then
@@ -50,7 +51,7 @@ Partial Public Class ThisRule_ROBOHOLE
                     If ctx IsNot Nothing Then ExecutePatternMode(ctx)
 
                 Case RoboHoleMode.JoinMode
-                    If Not CollectJoinModeInputs(req) Then Exit Try
+                    If Not CollectJoinModeInputs(req) OrElse Not ResolveRequestAssociativeProjection(req) Then Exit Try
                     Dim ctx As RoboHoleExecutionContext = CreateExecutionContext(req)
                     If ctx IsNot Nothing Then ExecuteJoinModeOrchestrator(ctx)
             End Select
@@ -87,7 +88,7 @@ Partial Public Class ThisRule_ROBOHOLE
             .TargetDefinition = def,
             .TargetFaceSeed = Nothing,
             .ActiveMode = tb.ActiveMode,
-            .UseAssociative = False,
+            .UseAssociative = My.Settings.RoboHole_AssociativeProjection,
             .ThroughHoles = tb.ThroughHoles,
             .TypOtworu = tb.SelectedGniazdo,
             .TypFasolka = tb.SelectedFasolkaText,
@@ -121,6 +122,18 @@ Partial Public Class ThisRule_ROBOHOLE
             .UseRegulation = tb.UseJoinRegulation,
             .ManualInsertMode = tb.SelectedManualInsertMode}
         Return req
+    End Function
+
+    ''' <summary>
+    ''' The associative-projection setting of the request stands only where the target's adaptive
+    ''' diagnostics allow it (ResolveAssociativeProjectionByAdaptiveDiagnostics); False when the
+    ''' operation is aborted.
+    ''' </summary>
+    Private Function ResolveRequestAssociativeProjection(req As RoboHoleOperationRequest) As Boolean
+        If Not req.UseAssociative Then Return True
+        BuildTopAssemblyTreeSnapshotForDiagnostics()
+        Dim verdict = New RoboHoleAdaptiveDiagnostics(_lastAsmTreeAnalysis).DebugVerifyTargetAndPathAdaptive(req.TargetOccurrence, False)
+        Return ResolveAssociativeProjectionByAdaptiveDiagnostics(req.UseAssociative, verdict)
     End Function
 
     ''' <summary>
@@ -182,21 +195,17 @@ Partial Public Class ThisRule_ROBOHOLE
         Try
             Select Case ctx.Req.ConnectionKind
                 Case RoboJoinConnectionKind.Gwint
-                    ' GWINT: the projected threads in the target are side B, and the thread inserts
-                    ' (when ticked) go into them through the bridge.
-                    BeginJoinExecutionContext(ctx.Req, RoboJoinLogicalSide.SideB)
-                    Try
-                        If Not ExecuteProjectionMode(ctx) Then Return False
-                    Finally
-                        EndJoinExecutionContext()
-                    End Try
-                    Return ExecuteProjectionInsertGwintThreadInsertBridge(ctx)
+                    Return ExecuteProjectionInsertGwintMode(ctx)
                 Case RoboJoinConnectionKind.GwintFit
                     Return ExecuteProjectionInsertGwintFitMode(ctx)
                 Case RoboJoinConnectionKind.Przelot
                     Return ExecuteProjectionInsertPrzelotMode(ctx)
                 Case RoboJoinConnectionKind.PrzelotFit
                     Return ExecuteProjectionInsertPrzelotFitMode(ctx)
+                Case RoboJoinConnectionKind.PodSrube
+                    Return ExecuteProjectionInsertPodSrubeMode(ctx)
+                Case RoboJoinConnectionKind.PodSrubeFit
+                    Return ExecuteProjectionInsertPodSrubeFitMode(ctx)
                 Case Else
                     MsgBox("OTWORY RZUTY z normaliami: połączenie " & RoboJoinConnectionMeta.Caption(ctx.Req.ConnectionKind) &
                            " nie jest obsługiwane w tym trybie.", MsgBoxStyle.Information, "ROBO HOLE")
@@ -206,6 +215,147 @@ Partial Public Class ThisRule_ROBOHOLE
             _projectionInsertJoinCaptureActive = False
             CleanupAfterSourceDrivenMode(ctx)
         End Try
+    End Function
+
+    ''' <summary>
+    ''' GWINT: the existing holes are captured (side B, the screw heads' side), the projection cuts
+    ''' their threads into the target and the thread inserts (when ticked) go into them through the
+    ''' bridge; then each existing hole takes its screw into its thread.
+    ''' </summary>
+    Private Function ExecuteProjectionInsertGwintMode(ctx As RoboHoleExecutionContext) As Boolean
+        If Not HasProjectionInsertSourceCylinders(ctx) Then Return False
+        Dim resolver As HoleMapResolver = HoleMapResolver.LoadFromEmbeddedCsv("hole_diameter_mapping.csv", 0.001)
+        If resolver Is Nothing Then Return False
+
+        Dim existingHoles As New List(Of SessionHole)()
+        BeginJoinExecutionContext(ctx.Req, RoboJoinLogicalSide.SideB)
+        Try
+            For Each sourceFace As FaceProxy In sourceFaceList
+                Dim sh As SessionHole = Nothing
+                If Not TryBuildExistingProjectionGwintSessionHole(ctx, sourceFace, resolver, sh) Then Return False
+                existingHoles.Add(sh)
+            Next
+            If Not ExecuteProjectionMode(ctx) Then Return False
+        Finally
+            EndJoinExecutionContext()
+        End Try
+
+        If Not ExecuteProjectionInsertGwintThreadInsertBridge(ctx) Then Return False
+        Return ExecuteProjectionInsertFastenerPipeline(ctx, RoboJoinLogicalSide.SideB, existingHoles,
+                                                       GetJoinSessionHolesSnapshotBySide(RoboJoinLogicalSide.SideB))
+    End Function
+
+    ''' <summary>
+    ''' POD ŚRUBĘ: the existing threads (and dowel holes) are side B, the target gets the clearance
+    ''' holes (side A, the screw heads' side), and each screw goes from the target into its thread.
+    ''' </summary>
+    Private Function ExecuteProjectionInsertPodSrubeMode(ctx As RoboHoleExecutionContext) As Boolean
+        If Not HasProjectionInsertSourceCylinders(ctx) Then Return False
+        JoinLogSep("PROJ-INSERT POD SRUBE START")
+        If Not CaptureExistingProjectionSideB_Przelot(ctx) Then Return False
+        If Not ExecuteProjectionInsertPodSrube_CreateSideA(ctx) Then Return False
+        Return ExecuteProjectionInsertFastenerPipeline(ctx, RoboJoinLogicalSide.SideA,
+                                                       BuildExecutableJoinSessionSnapshotForSide(RoboJoinLogicalSide.SideA, True),
+                                                       GetJoinSessionHolesSnapshotBySide(RoboJoinLogicalSide.SideB))
+    End Function
+
+    ''' <summary>
+    ''' POD ŚRUBĘ FIT: the existing holes (thread under a fitted counterbore, picked by the
+    ''' counterbore's cylinder) fix the fitted screw and are side B, recaptured from their features;
+    ''' the target gets the fitted through holes (side A). The join's POD ŚRUBĘ FIT stages then
+    ''' choose the screw, bring the counterbores to it and insert it.
+    ''' </summary>
+    Private Function ExecuteProjectionInsertPodSrubeFitMode(ctx As RoboHoleExecutionContext) As Boolean
+        ClearJoinPodSrubeFitRuntimeResolutionState()
+        If Not HasProjectionInsertSourceCylinders(ctx) Then Return False
+        JoinLogSep("PROJ-INSERT POD SRUBE FIT START")
+        If Not CaptureExistingProjectionSideB_PrzelotFit(ctx) Then Return False
+        If Not RememberProjectionInsertPodSrubeFitSideBFeatures(ctx) Then Return False
+        If Not RefreshJoinPodSrubeFitSideBSessionAfterApply(ctx) Then Return False
+        If Not ExecuteProjectionInsertPodSrube_CreateSideA(ctx) Then Return False
+        If Not ExecuteJoinPodSrubeFitPreResolution(ctx) Then Return False
+        If Not ApplyJoinPodSrubeFitSelectedRowToSideBGeometry(ctx) Then Return False
+        If Not RefreshJoinPodSrubeFitSideBSessionAfterApply(ctx) Then Return False
+        Dim activeList As List(Of SessionHole) = Nothing
+        If Not ExecuteJoinModeSelectActiveSession(ctx, activeList) Then Return False
+        Return ExecuteJoinPodSrubeFitDirectInsert(ctx)
+    End Function
+
+    Private Function HasProjectionInsertSourceCylinders(ctx As RoboHoleExecutionContext) As Boolean
+        If sourceFaceList IsNot Nothing AndAlso sourceFaceList.Count > 0 Then Return True
+        MsgBox("PROJ-INSERT " & RoboJoinConnectionMeta.Caption(ctx.Req.ConnectionKind) & ": brak wskazanych cylindrów otworów.", vbExclamation, "ROBOHOLE")
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' The hole features of the picked existing holes stand as the POD ŚRUBĘ FIT side B, remembered
+    ''' as the join remembers the side B holes it makes: in their own part, entered from the face
+    ''' nearest the target.
+    ''' </summary>
+    Private Function RememberProjectionInsertPodSrubeFitSideBFeatures(ctx As RoboHoleExecutionContext) As Boolean
+        For Each sourceFace As FaceProxy In sourceFaceList
+            Dim hole As HoleFeature = TryCast(sourceFace.CreatedByFeature, HoleFeature)
+            Dim entryEdge As EdgeProxy = Nothing
+            Dim entrySeatFace As FaceProxy = Nothing
+            Dim entryCenter As Point = Nothing
+            If hole Is Nothing OrElse Not TryResolveProjectionInsertEntryMountRefsClosestToTargetFace(sourceFace, ctx.TargetFace, entryEdge, entrySeatFace, entryCenter) Then
+                MsgBox("PROJ-INSERT POD ŚRUBĘ FIT: wskazany cylinder nie należy do otworu z pogłębieniem.", vbExclamation, "ROBOHOLE")
+                Return False
+            End If
+            BeginJoinExecutionContext(New RoboHoleOperationRequest() With {
+                .TargetOccurrence = sourceFace.ContainingOccurrence,
+                .TargetFace = entrySeatFace,
+                .ConnectionKind = ctx.Req.ConnectionKind,
+                .PrimaryFitName = ctx.Req.PrimaryFitName,
+                .CounterboreFitName = ctx.Req.CounterboreFitName}, RoboJoinLogicalSide.SideB)
+            Try
+                RememberJoinPodSrubeFitSideBCreatedFeature(hole)
+            Finally
+                EndJoinExecutionContext()
+            End Try
+        Next
+        Return _joinPodSrubeFitSideBFeatureNames IsNot Nothing AndAlso _joinPodSrubeFitSideBFeatureNames.Count > 0
+    End Function
+
+    ''' <summary>
+    ''' A projection insert's screws and dowels, placed as the join places them: each hole of the
+    ''' heads' side is paired with the hole on its axis on the other side (its opposite seed), and
+    ''' the fasteners are planned, resolved in the catalogue and inserted.
+    ''' </summary>
+    Private Function ExecuteProjectionInsertFastenerPipeline(ctx As RoboHoleExecutionContext, headSide As RoboJoinLogicalSide,
+                                                             headHoles As List(Of SessionHole), oppositeHoles As List(Of SessionHole)) As Boolean
+        Dim targetRequests As New List(Of RoboJoinTargetHoleRequest)()
+        For Each head As SessionHole In If(headHoles, New List(Of SessionHole)())
+            Dim opposite As SessionHole = ResolveFastenerSourceSessionHole(New RoboJoinTargetHoleRequest() With {.SourceSessionHole = head}, oppositeHoles)
+            If opposite Is Nothing Then Continue For
+            Dim tr As New RoboJoinTargetHoleRequest() With {
+                .SourceSessionHole = head,
+                .OppositeSeedSessionHole = opposite,
+                .Intent = ResolveJoinTargetHoleIntent(ctx, head),
+                .GeometryFlavor = head.GeometryFlavor,
+                .DiameterMm = head.DiameterMm,
+                .ThreadDesignation = If(String.IsNullOrWhiteSpace(head.ThreadDesignation), If(opposite.ThreadDesignation, ""), head.ThreadDesignation),
+                .IsThrough = opposite.IsThrough,
+                .ThreadDepthMm = opposite.ThreadDepthMm,
+                .EngagementMm = opposite.EngagementMm,
+                .DowelEmbedmentMm = opposite.DowelEmbedmentMm,
+                .TargetDiameterMm = If(head.HoleKind = RoboJoinHoleKind.Dowel, head.DiameterMm, 0.0),
+                .TargetFitName = If(head.FitName, ""),
+                .DebugName = "PROJ_INSERT_TARGETREQ_" & head.HoleKind.ToString().ToUpperInvariant()}
+            If tr.IsValid() Then targetRequests.Add(tr)
+        Next
+        If targetRequests.Count = 0 Then
+            MsgBox("PROJ-INSERT: żaden otwór nie ma pary na tej samej osi po drugiej stronie.", vbExclamation, "ROBOHOLE")
+            Return False
+        End If
+
+        ctx.ActiveJoinSourceSide = headSide
+        ctx.ActiveJoinSourceSession = headHoles
+        Dim fastenerRequests As List(Of RoboJoinFastenerRequest) = Nothing
+        Dim resolvedFasteners As List(Of RoboJoinResolvedFastener) = Nothing
+        If Not ExecuteJoinModeFastenerPlanning(ctx, targetRequests, fastenerRequests) Then Return False
+        If Not ExecuteJoinModeCatalogResolution(ctx, fastenerRequests, resolvedFasteners) Then Return False
+        Return ExecuteJoinModeInsertExecutionFromCatalogResolution(ctx, resolvedFasteners)
     End Function
 
     ''' <summary>
@@ -229,7 +379,7 @@ Partial Public Class ThisRule_ROBOHOLE
             Select Case ctx.Req.ConnectionKind
                 Case RoboJoinConnectionKind.GwintFit
                     Return CreateProjectionInsertGwintFitSideAHolesFromGroupedSketch(ctx)
-                Case RoboJoinConnectionKind.PrzelotFit
+                Case RoboJoinConnectionKind.PrzelotFit, RoboJoinConnectionKind.PodSrubeFit
                     Return CreateProjectionInsertPrzelotFitSideAHolesFromGroupedSketch(ctx)
                 Case Else
                     Return CreateProjectionInsertPrzelotSideAHolesFromGroupedSketch(ctx, resolver)
@@ -241,8 +391,8 @@ Partial Public Class ThisRule_ROBOHOLE
 
     ''' <summary>
     ''' An existing hole of the projection's side B, from its cylinder: a dowel hole when the hole
-    ''' map says reamer/fit, otherwise a clearance hole of the mapped screw; mounted on its edge
-    ''' farthest from the target face.
+    ''' map says reamer/fit, a thread when it says threaded, otherwise a clearance hole of the mapped
+    ''' screw; mounted on its edge farthest from the target face.
     ''' </summary>
     Private Function TryBuildExistingProjectionGwintSessionHole(ctx As RoboHoleExecutionContext, sourceFace As FaceProxy,
                                                                 resolver As HoleMapResolver, ByRef sessionHole As SessionHole) As Boolean
@@ -281,9 +431,10 @@ Partial Public Class ThisRule_ROBOHOLE
         If lengthMm <= 0.0 Then Return False
 
         Dim kind As RoboJoinHoleKind = If(isDowel, RoboJoinHoleKind.Dowel, RoboJoinHoleKind.Clearance)
+        If NormalizeProjectionInsertHoleType(hit.HoleType) = "THREADED" Then kind = RoboJoinHoleKind.Thread
         sessionHole = BuildSessionHoleFromKnownData(occ, If(seatFace, sourceFace), Nothing, anchor, cylinder.AxisDirection, kind,
                                                     diameterMm, True, NormalizeProjectionInsertSpec(hit.Spec), If(isDowel, "H7", ""),
-                                                    0.0, If(isDowel, lengthMm, 0.0), 0.0, lengthMm, RoboJoinHeadSide.StartSide, seatFace,
+                                                    If(kind = RoboJoinHoleKind.Thread, lengthMm, 0.0), If(isDowel, lengthMm, 0.0), 0.0, lengthMm, RoboJoinHeadSide.StartSide, seatFace,
                                                     False, 0.0, 0.0, False, 0.0, 0.0,
                                                     If(isDowel, "PROJ_EXISTING_SIDEB_DOWEL", "PROJ_EXISTING_SIDEB_CLEARANCE"),
                                                     "EXISTING_SOURCE", "PROJ_INSERT_SIDEB",

@@ -525,6 +525,7 @@ Partial Public Class ThisRule_ROBOHOLE
         targetLooksFake,
         v)
 
+        MsgBox(msgBlocked, MsgBoxStyle.Exclamation, "ROBOHOLE")
         AbortRoboHoleOperationAfterAdaptiveDecision()
         Return False
     End Function
