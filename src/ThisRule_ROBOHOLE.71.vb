@@ -318,12 +318,32 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     ''' <summary>
-    ''' A projection insert's screws and dowels, placed as the join places them: each hole of the
-    ''' heads' side is paired with the hole on its axis on the other side (its opposite seed), and
-    ''' the fasteners are planned, resolved in the catalogue and inserted.
+    ''' A projection insert's screws and dowels, placed as the join places them: planned from the
+    ''' heads' side, resolved in the catalogue and inserted.
     ''' </summary>
     Private Function ExecuteProjectionInsertFastenerPipeline(ctx As RoboHoleExecutionContext, headSide As RoboJoinLogicalSide,
                                                              headHoles As List(Of SessionHole), oppositeHoles As List(Of SessionHole)) As Boolean
+        Dim targetRequests As List(Of RoboJoinTargetHoleRequest) = BuildProjectionInsertTargetRequests(ctx, headHoles, oppositeHoles)
+        If targetRequests.Count = 0 Then
+            MsgBox("PROJ-INSERT: żaden otwór nie ma pary na tej samej osi po drugiej stronie.", vbExclamation, "ROBOHOLE")
+            Return False
+        End If
+
+        ctx.ActiveJoinSourceSide = headSide
+        ctx.ActiveJoinSourceSession = headHoles
+        Dim fastenerRequests As List(Of RoboJoinFastenerRequest) = Nothing
+        Dim resolvedFasteners As List(Of RoboJoinResolvedFastener) = Nothing
+        If Not ExecuteJoinModeFastenerPlanning(ctx, targetRequests, fastenerRequests) Then Return False
+        If Not ExecuteJoinModeCatalogResolution(ctx, fastenerRequests, resolvedFasteners) Then Return False
+        Return ExecuteJoinModeInsertExecutionFromCatalogResolution(ctx, resolvedFasteners)
+    End Function
+
+    ''' <summary>
+    ''' The target requests of a projection insert: each hole of the heads' side paired with the hole
+    ''' on its axis on the other side (its opposite seed), which gives the thread or dowel depth.
+    ''' </summary>
+    Private Function BuildProjectionInsertTargetRequests(ctx As RoboHoleExecutionContext, headHoles As List(Of SessionHole),
+                                                         oppositeHoles As List(Of SessionHole)) As List(Of RoboJoinTargetHoleRequest)
         Dim targetRequests As New List(Of RoboJoinTargetHoleRequest)()
         For Each head As SessionHole In If(headHoles, New List(Of SessionHole)())
             Dim opposite As SessionHole = ResolveFastenerSourceSessionHole(New RoboJoinTargetHoleRequest() With {.SourceSessionHole = head}, oppositeHoles)
@@ -344,18 +364,7 @@ Partial Public Class ThisRule_ROBOHOLE
                 .DebugName = "PROJ_INSERT_TARGETREQ_" & head.HoleKind.ToString().ToUpperInvariant()}
             If tr.IsValid() Then targetRequests.Add(tr)
         Next
-        If targetRequests.Count = 0 Then
-            MsgBox("PROJ-INSERT: żaden otwór nie ma pary na tej samej osi po drugiej stronie.", vbExclamation, "ROBOHOLE")
-            Return False
-        End If
-
-        ctx.ActiveJoinSourceSide = headSide
-        ctx.ActiveJoinSourceSession = headHoles
-        Dim fastenerRequests As List(Of RoboJoinFastenerRequest) = Nothing
-        Dim resolvedFasteners As List(Of RoboJoinResolvedFastener) = Nothing
-        If Not ExecuteJoinModeFastenerPlanning(ctx, targetRequests, fastenerRequests) Then Return False
-        If Not ExecuteJoinModeCatalogResolution(ctx, fastenerRequests, resolvedFasteners) Then Return False
-        Return ExecuteJoinModeInsertExecutionFromCatalogResolution(ctx, resolvedFasteners)
+        Return targetRequests
     End Function
 
     ''' <summary>
