@@ -296,15 +296,18 @@ Partial Public Class ThisRule_ROBOHOLE
         For Each sourceFace As FaceProxy In sourceFaceList
             Dim hole As HoleFeature = TryCast(sourceFace.CreatedByFeature, HoleFeature)
             Dim entryEdge As EdgeProxy = Nothing
-            Dim entrySeatFace As FaceProxy = Nothing
             Dim entryCenter As Point = Nothing
-            If hole Is Nothing OrElse Not TryResolveProjectionInsertEntryMountRefsClosestToTargetFace(sourceFace, ctx.TargetFace, entryEdge, entrySeatFace, entryCenter) Then
-                MsgBox("PROJ-INSERT POD ŚRUBĘ FIT: wskazany cylinder nie należy do otworu z pogłębieniem.", vbExclamation, "ROBOHOLE")
+            Dim entryFace As FaceProxy = Nothing
+            If hole IsNot Nothing AndAlso TryResolveProjectionInsertClosestCircularEdgeFromTargetFace(sourceFace, ctx.TargetFace, entryEdge, entryCenter) Then
+                entryFace = GetAdjacentPlanarFaceFromEdgeExcludingFace(entryEdge, sourceFace)
+            End If
+            If entryFace Is Nothing Then
+                MsgBox("PROJ-INSERT POD ŚRUBĘ FIT: wskazany cylinder nie należy do otworu wierconego od strony części docelowej.", vbExclamation, "ROBOHOLE")
                 Return False
             End If
             BeginJoinExecutionContext(New RoboHoleOperationRequest() With {
                 .TargetOccurrence = sourceFace.ContainingOccurrence,
-                .TargetFace = entrySeatFace,
+                .TargetFace = entryFace,
                 .ConnectionKind = ctx.Req.ConnectionKind,
                 .PrimaryFitName = ctx.Req.PrimaryFitName,
                 .CounterboreFitName = ctx.Req.CounterboreFitName}, RoboJoinLogicalSide.SideB)
