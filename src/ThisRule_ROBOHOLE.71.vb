@@ -51,7 +51,7 @@ Partial Public Class ThisRule_ROBOHOLE
                     If ctx IsNot Nothing Then ExecutePatternMode(ctx)
 
                 Case RoboHoleMode.JoinMode
-                    If Not CollectJoinModeInputs(req) OrElse Not ResolveRequestAssociativeProjection(req) Then Exit Try
+                    If Not ResolveRequestAssociativeProjection(req) OrElse Not CollectJoinModeInputs(req) Then Exit Try
                     Dim ctx As RoboHoleExecutionContext = CreateExecutionContext(req)
                     If ctx IsNot Nothing Then ExecuteJoinModeOrchestrator(ctx)
             End Select
