@@ -3,7 +3,9 @@ Imports Inventor
 
 ' ROBO HOLE, OTWORY RZUTY (issue 20): a target face picked on one plate, the holes of the plate lying on
 ' it as sources, run through the operation dispatcher's steps as RunExecuteOperationForFace joins them
-' (request from the toolbar, associative setting, context, projection or projection insert).
+' (request from the toolbar, associative setting, context, projection). The source picks are given as
+' CollectSourceInputs leaves them: the stand-in's faces have no EdgeLoops for the pick's checks. The
+' projection inserts (GWINT, POD ŚRUBĘ) stop here at the catalogue: the stand-in has no Content Center.
 Public Class HoleProjectionTests
     Inherits StandInWorkspace
 
