@@ -22,7 +22,7 @@ Public Class DrawingTests
         f.SetValue("SurfaceType", surface)
         f.SetValue("TransientKey", _key)
         If normal IsNot Nothing Then f.SetValue("Geometry", New Plane() With {.Normal = normal, .RootPoint = root})
-        f.SetValue("EdgeLoops", New StubCollection())
+        f.SetValue("EdgeLoops", New EdgeLoops())
         f.SetValue("Edges", New StubCollection())
         Return f
     End Function

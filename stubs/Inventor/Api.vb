@@ -1559,6 +1559,7 @@ Namespace Inventor
         Inherits StubObject
         Public Overridable Property AutomatedCenterlineSettings As Object
             Get
+                If GetValue("AutomatedCenterlineSettings") Is Nothing Then SetValue("AutomatedCenterlineSettings", New AutomatedCenterlineSettings())
                 Return GetValue("AutomatedCenterlineSettings")
             End Get
             Set(value As Object)
@@ -1571,6 +1572,7 @@ Namespace Inventor
         Inherits Document
         Public Overridable Property DrawingSettings As Object
             Get
+                If GetValue("DrawingSettings") Is Nothing Then SetValue("DrawingSettings", New DrawingSettings())
                 Return GetValue("DrawingSettings")
             End Get
             Set(value As Object)
@@ -1753,7 +1755,7 @@ Namespace Inventor
         End Function
         Public Overridable Property HasOriginIndicator As Object
             Get
-                Return GetValue("HasOriginIndicator")
+                Return CBool(If(GetValue("HasOriginIndicator"), False))
             End Get
             Set(value As Object)
                 SetValue("HasOriginIndicator", value)
@@ -1776,14 +1778,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("OriginIndicator", value)
-            End Set
-        End Property
-        Public Overridable Property ScaleString As Object
-            Get
-                Return GetValue("ScaleString")
-            End Get
-            Set(value As Object)
-                SetValue("ScaleString", value)
             End Set
         End Property
         Public Overridable Function SetAutomatedCenterlineSettings(ParamArray args As Object()) As Object
@@ -2050,14 +2044,18 @@ Namespace Inventor
                 SetValue("CreatedByFeature", value)
             End Set
         End Property
-        Public Overridable Function EdgeLoops(ParamArray args As Object()) As Object
-            Return Invoke("EdgeLoops", args)
-        End Function
+        Public Overridable ReadOnly Property EdgeLoops As EdgeLoops
+            Get
+                If GetValue("EdgeLoops") Is Nothing Then SetValue("EdgeLoops", New EdgeLoops())
+                Return DirectCast(GetValue("EdgeLoops"), EdgeLoops)
+            End Get
+        End Property
         Public Overridable Function Edges(ParamArray args As Object()) As Object
             Return Invoke("Edges", args)
         End Function
         Public Overridable Property Evaluator As Object
             Get
+                If GetValue("Evaluator") Is Nothing Then SetValue("Evaluator", New SurfaceEvaluator() With {.Face = Me})
                 Return GetValue("Evaluator")
             End Get
             Set(value As Object)
@@ -2150,9 +2148,6 @@ Namespace Inventor
                 SetValue("ContainingOccurrence", value)
             End Set
         End Property
-        Public Overridable Function EdgeLoops(ParamArray args As Object()) As Object
-            Return Invoke("EdgeLoops", args)
-        End Function
         Public Overridable Function Edges(ParamArray args As Object()) As Object
             Return Invoke("Edges", args)
         End Function
@@ -4330,12 +4325,18 @@ Namespace Inventor
         Public Overridable Function IsPointInside(ParamArray args As Object()) As Object
             Return Invoke("IsPointInside", args)
         End Function
-        Public Overridable Function Edges(ParamArray args As Object()) As Object
-            Return Invoke("Edges", args)
-        End Function
-        Public Overridable Function Faces(ParamArray args As Object()) As Object
-            Return Invoke("Faces", args)
-        End Function
+        Public Overridable ReadOnly Property Edges As Edges
+            Get
+                If GetValue("Edges") Is Nothing Then SetValue("Edges", New Edges())
+                Return DirectCast(GetValue("Edges"), Edges)
+            End Get
+        End Property
+        Public Overridable ReadOnly Property Faces As Faces
+            Get
+                If GetValue("Faces") Is Nothing Then SetValue("Faces", New Faces())
+                Return DirectCast(GetValue("Faces"), Faces)
+            End Get
+        End Property
         Public Overridable Function FindUsingRay(ParamArray args As Object()) As Object
             Return Invoke("FindUsingRay", args)
         End Function
@@ -4509,7 +4510,8 @@ Namespace Inventor
         Inherits StubObject
         Public Overridable Property RangeBox As Object
             Get
-                Return GetValue("RangeBox")
+                If HasValue("RangeBox") Then Return GetValue("RangeBox")
+                Return SketchRange(Definition?.Sketch, Sheet)
             End Get
             Set(value As Object)
                 SetValue("RangeBox", value)

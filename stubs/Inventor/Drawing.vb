@@ -1,6 +1,7 @@
 ' Stand-in for Autodesk Inventor's API: sheets and drawing views of a drawing document, written from
 ' the add-in's calls. A view shows a model document at a position and scale; its size is the model's
-' extent on the sheet (10 x 10 cm unless a test sets it). Curves and annotations hold what is set.
+' extent on the sheet (Projection.vb: the model's range seen along the view, times the scale; 10 x 10 cm
+' for a model with no edges). Title blocks and symbols hold what is set.
 Namespace Inventor
 
     Public Class Sheets
@@ -40,9 +41,11 @@ Namespace Inventor
             SketchedSymbols = New SketchedSymbols(Me)
             ' Collections without behaviour of their own start empty; a test fills them.
             SetValue("Centerlines", New Centerlines())
-            For Each n In {"Balloons", "Centermarks", "DrawingDimensions", "HoleTables", "Sketches"}
+            For Each n In {"Balloons", "Centermarks", "Sketches"}
                 SetValue(n, New StubCollection())
             Next
+            SetValue("DrawingDimensions", New DrawingDimensions())
+            SetValue("HoleTables", New HoleTables())
             SetValue("PartsLists", New PartsLists())
         End Sub
 
@@ -163,29 +166,38 @@ Namespace Inventor
                                     Optional additionalOptions As Object = Nothing) As DrawingView
             Dim doc = TryCast(model, Document)
             If doc Is Nothing Then Throw New ArgumentException("A base view needs a model document.")
-            Return Place(New DrawingView() With {.ReferencedDocument = doc, .Position = position.Copy(), .Scale = scale,
-                                                 .ViewType = DrawingViewTypeEnum.kStandardDrawingViewType})
+            Dim v = New DrawingView() With {.ReferencedDocument = doc, .Position = position.Copy(), .Scale = scale,
+                                            .ViewType = DrawingViewTypeEnum.kStandardDrawingViewType}
+            v.LookAs(viewOrientation)
+            Return Place(v)
         End Function
 
         ' Shows the parent's model at the parent's scale.
         Public Function AddProjectedView(parentView As DrawingView, position As Point2d, Optional viewStyle As DrawingViewStyleEnum = DrawingViewStyleEnum.kFromBaseDrawingViewStyle,
                                          Optional scale As Object = Nothing) As DrawingView
-            Return Place(New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
-                                                 .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kProjectedDrawingViewType})
+            Dim v = New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
+                                            .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kProjectedDrawingViewType,
+                                            .ScaleFromBase = scale Is Nothing}
+            v.LookFrom(parentView)
+            Return Place(v)
         End Function
 
         Public Function AddAuxiliaryView(parentView As DrawingView, lineOrEdge As Object, position As Point2d, Optional viewStyle As DrawingViewStyleEnum = DrawingViewStyleEnum.kFromBaseDrawingViewStyle,
                                          Optional label As Object = Nothing, Optional showLabel As Object = Nothing, Optional scale As Object = Nothing,
                                          Optional additionalOptions As Object = Nothing) As DrawingView
-            Return Place(New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
-                                                 .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kAuxiliaryDrawingViewType})
+            Dim v = New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
+                                            .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kAuxiliaryDrawingViewType}
+            v.LookFrom(parentView)
+            Return Place(v)
         End Function
 
         Public Function AddSectionView(parentView As DrawingView, sketch As Object, position As Point2d, Optional viewStyle As DrawingViewStyleEnum = DrawingViewStyleEnum.kFromBaseDrawingViewStyle,
                                        Optional scale As Object = Nothing, Optional showLabel As Object = Nothing, Optional label As Object = Nothing,
                                        Optional sliceOnly As Object = Nothing, Optional additionalOptions As Object = Nothing) As DrawingView
-            Return Place(New SectionDrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
-                                                        .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kSectionDrawingViewType})
+            Dim v = New SectionDrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
+                                                   .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kSectionDrawingViewType}
+            v.LookFrom(parentView)
+            Return Place(v)
         End Function
     End Class
 
@@ -197,7 +209,29 @@ Namespace Inventor
 
         Public Property Name As String = ""
         Public Property Position As Point2d = New Point2d()
-        Public Property Scale As Double = 1.0
+        ' A view projected from another keeps its parent's scale until it is given its own.
+        Public Property Scale As Double
+            Get
+                Return If(ScaleFromBase AndAlso ParentView IsNot Nothing, ParentView.Scale, _scale)
+            End Get
+            Set(value As Double)
+                _scale = value : ScaleFromBase = False
+            End Set
+        End Property
+        Private _scale As Double = 1.0
+        Friend ScaleFromBase As Boolean
+
+        ' The scale as the sheet writes it ("2:1", "1:5"); setting it sets the scale.
+        Public Property ScaleString As String
+            Get
+                Return If(Scale >= 1, Scale.ToString("0.###", Globalization.CultureInfo.InvariantCulture) & ":1",
+                          "1:" & (1 / Scale).ToString("0.###", Globalization.CultureInfo.InvariantCulture))
+            End Get
+            Set(value As String)
+                Dim parts = value.Split(":"c)
+                Scale = Double.Parse(parts(0), Globalization.CultureInfo.InvariantCulture) / Double.Parse(parts(1), Globalization.CultureInfo.InvariantCulture)
+            End Set
+        End Property
         Public Property ParentView As DrawingView
         Public Property ViewType As DrawingViewTypeEnum
         Public Property Suppressed As Boolean

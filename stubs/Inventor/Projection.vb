@@ -1,0 +1,270 @@
+' Stand-in for Autodesk Inventor's API: what a drawing view shows of its model, by plain orthographic
+' projection (no hidden-line removal, no kernel): each model edge seen along the view's direction,
+' times the view's scale, placed at the view's position, as a drawing curve that keeps its edge.
+' The view's size is the model's range seen the same way. Geometry intents and the sheet's
+' annotations (dimensions, hole tables, parts lists, origin indicators) are made on those curves.
+Namespace Inventor
+
+    Partial Public Class DrawingView
+        ' The model's axes on the sheet: U to the right, V up, W towards the viewer.
+        Friend U As Double() = {1, 0, 0}, V As Double() = {0, 1, 0}, W As Double() = {0, 0, 1}
+        Private _cu, _cv As Double
+        Private ReadOnly _curves As New Dictionary(Of Object, DrawingCurve)
+
+        Private Shared Function Dot(a As Double(), b As Double()) As Double
+            Return a(0) * b(0) + a(1) * b(1) + a(2) * b(2)
+        End Function
+
+        Private Shared Function Cross(a As Double(), b As Double()) As Double()
+            Return {a(1) * b(2) - a(2) * b(1), a(2) * b(0) - a(0) * b(2), a(0) * b(1) - a(1) * b(0)}
+        End Function
+
+        Private Shared Function Neg(a As Double()) As Double()
+            Return {-a(0), -a(1), -a(2)}
+        End Function
+
+        ' Looks at the model with u to the right and v up; the view's size becomes the model's range so seen.
+        Friend Sub LookAlong(uAxis As Double(), vAxis As Double())
+            U = uAxis : V = vAxis : W = Cross(uAxis, vAxis)
+            Dim box = Range()
+            If box Is Nothing Then Return
+            ModelWidth = box(1) - box(0) : ModelHeight = box(3) - box(2)
+            _cu = (box(0) + box(1)) / 2 : _cv = (box(2) + box(3)) / 2
+        End Sub
+
+        Friend Sub LookAs(orientation As ViewOrientationTypeEnum)
+            If orientation = ViewOrientationTypeEnum.kIsoTopRightViewOrientation Then
+                Dim s2 = Math.Sqrt(2), s6 = Math.Sqrt(6)
+                LookAlong({1 / s2, 0, -1 / s2}, {-1 / s6, 2 / s6, -1 / s6})
+            Else
+                LookAlong({1, 0, 0}, {0, 1, 0})
+            End If
+        End Sub
+
+        ' A view projected from its parent towards the side it is placed on (third angle).
+        Friend Sub LookFrom(parent As DrawingView)
+            Dim dx = Position.X - parent.Position.X, dy = Position.Y - parent.Position.Y
+            If Math.Abs(dx) < 0.000001 AndAlso Math.Abs(dy) < 0.000001 Then
+                LookAlong(parent.U, parent.V)
+            ElseIf Math.Min(Math.Abs(dx), Math.Abs(dy)) > 0.5 * Math.Max(Math.Abs(dx), Math.Abs(dy)) Then
+                ' Placed diagonally: an isometric view, the eye moved towards that corner.
+                Dim sx = Math.Sign(dx), sy = Math.Sign(dy)
+                Dim e = {parent.W(0) + sx * parent.U(0) + sy * parent.V(0), parent.W(1) + sx * parent.U(1) + sy * parent.V(1), parent.W(2) + sx * parent.U(2) + sy * parent.V(2)}
+                Dim k = Dot(parent.V, e) / Dot(e, e)
+                Dim up = {parent.V(0) - k * e(0), parent.V(1) - k * e(1), parent.V(2) - k * e(2)}
+                Dim lu = Math.Sqrt(Dot(up, up)), le = Math.Sqrt(Dot(e, e))
+                up = {up(0) / lu, up(1) / lu, up(2) / lu} : e = {e(0) / le, e(1) / le, e(2) / le}
+                LookAlong(Cross(up, e), up)
+            ElseIf Math.Abs(dx) >= Math.Abs(dy) Then
+                LookAlong(If(dx > 0, Neg(parent.W), parent.W), parent.V)
+            Else
+                LookAlong(parent.U, If(dy > 0, Neg(parent.W), parent.W))
+            End If
+        End Sub
+
+        ' The model's edges, each with the transformation of the occurrence that holds it.
+        Friend Function ModelEdges() As List(Of KeyValuePair(Of Edge, Matrix))
+            Dim found As New List(Of KeyValuePair(Of Edge, Matrix))
+            CollectEdges(ReferencedDocument, Nothing, found)
+            Return found
+        End Function
+
+        Private Shared Sub CollectEdges(doc As Object, m As Matrix, found As List(Of KeyValuePair(Of Edge, Matrix)))
+            Dim part = TryCast(doc, PartDocument)
+            If part IsNot Nothing Then
+                Dim bodies = TryCast(part.ComponentDefinition.GetValue("SurfaceBodies"), IEnumerable)
+                If bodies Is Nothing Then Return
+                For Each b As SurfaceBody In bodies
+                    For Each e As Edge In b.Edges
+                        found.Add(New KeyValuePair(Of Edge, Matrix)(e, m))
+                    Next
+                Next
+                Return
+            End If
+            Dim asm = TryCast(doc, AssemblyDocument)
+            If asm Is Nothing Then Return
+            For Each o As ComponentOccurrence In asm.ComponentDefinition.Occurrences
+                If o.Suppressed Then Continue For
+                Dim t = o.Transformation
+                If m IsNot Nothing AndAlso t IsNot Nothing Then t = t.Copy() : t.TransformBy(m)
+                CollectEdges(o.ReferencedDocument, t, found)
+            Next
+        End Sub
+
+        Private Shared Function At(p As Object, m As Matrix) As Double()
+            Dim q = DirectCast(p, Point)
+            If m IsNot Nothing Then q = q.Copy() : q.TransformBy(m)
+            Return {q.X, q.Y, q.Z}
+        End Function
+
+        Private Shared Function Along(vec As Object, m As Matrix) As Double()
+            Dim n = DirectCast(vec, UnitVector)
+            Dim d = {n.X, n.Y, n.Z}
+            If m Is Nothing Then Return d
+            Dim o = At(New Point(0, 0, 0), m), e = At(New Point(d(0), d(1), d(2)), m)
+            Return {e(0) - o(0), e(1) - o(1), e(2) - o(2)}
+        End Function
+
+        ' minU, maxU, minV, maxV of the model seen in this view (model cm), or Nothing for no edges.
+        Private Function Range() As Double()
+            Dim box As Double() = Nothing
+            Dim grow = Sub(u As Double, v As Double)
+                           If box Is Nothing Then box = {u, u, v, v} : Return
+                           box(0) = Math.Min(box(0), u) : box(1) = Math.Max(box(1), u)
+                           box(2) = Math.Min(box(2), v) : box(3) = Math.Max(box(3), v)
+                       End Sub
+            For Each kv In ModelEdges()
+                Dim e = kv.Key
+                Dim circle = TryCast(e.Geometry, Circle)
+                If circle IsNot Nothing Then
+                    Dim c = At(circle.Center, kv.Value), n = Along(circle.Normal, kv.Value), r = CDbl(circle.Radius)
+                    Dim ru = r * Math.Sqrt(Math.Max(0, 1 - Dot(n, U) ^ 2)), rv = r * Math.Sqrt(Math.Max(0, 1 - Dot(n, V) ^ 2))
+                    grow(Dot(c, U) - ru, Dot(c, V) - rv) : grow(Dot(c, U) + ru, Dot(c, V) + rv)
+                    Continue For
+                End If
+                For Each vx In {e.StartVertex, e.StopVertex}
+                    If vx Is Nothing Then Continue For
+                    Dim p = At(vx.Point, kv.Value)
+                    grow(Dot(p, U), Dot(p, V))
+                Next
+            Next
+            Return box
+        End Function
+
+        ' A model point (cm) on the sheet.
+        Friend Function ToSheet(p As Double()) As Point2d
+            Return New Point2d(Position.X + (Dot(p, U) - _cu) * Scale, Position.Y + (Dot(p, V) - _cv) * Scale)
+        End Function
+
+        ' The curves of the model's edges (or of the one edge asked for) as the view shows them now.
+        Friend Function Curves(Optional only As Object = Nothing) As DrawingCurvesEnumerator
+            Dim shown As New DrawingCurvesEnumerator()
+            For Each kv In ModelEdges()
+                Dim e = kv.Key
+                If only IsNot Nothing AndAlso only IsNot e AndAlso Not Object.Equals(TryCast(only, EdgeProxy)?.NativeObject, e) Then Continue For
+                Dim c As DrawingCurve = Nothing
+                If Not _curves.TryGetValue(e, c) Then c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
+                If Project(c, e, kv.Value) Then shown.AddItem(c)
+            Next
+            Return shown
+        End Function
+
+        ' Sets the curve's sheet geometry from its edge; False when the edge is seen end-on (a point).
+        Private Function Project(c As DrawingCurve, e As Edge, m As Matrix) As Boolean
+            Dim circle = TryCast(e.Geometry, Circle)
+            Dim a, b As Point2d
+            If circle IsNot Nothing Then
+                Dim ctr = At(circle.Center, m), n = Along(circle.Normal, m), r = CDbl(circle.Radius)
+                Dim c2 = ToSheet(ctr)
+                c.CenterPoint = c2
+                If Math.Abs(Dot(n, W)) > 0.999999 Then
+                    c.SetValue("CurveType", CurveTypeEnum.kCircleCurve)
+                    c.ProjectedCurveType = Curve2dTypeEnum.kCircleCurve2d
+                    c.SetValue("Radius", r * Scale)
+                    a = New Point2d(c2.X + r * Scale, c2.Y) : b = a
+                    c.MidPoint = New Point2d(c2.X - r * Scale, c2.Y)
+                    Return Finish(c, a, b)
+                End If
+                ' Seen edge-on (or obliquely, taken as its widest chord): a line across the rim.
+                Dim nu = Dot(n, U), nv = Dot(n, V), l = Math.Sqrt(nu * nu + nv * nv)
+                Dim du = -nv / l * r * Scale, dv = nu / l * r * Scale
+                a = New Point2d(c2.X - du, c2.Y - dv) : b = New Point2d(c2.X + du, c2.Y + dv)
+            Else
+                If e.StartVertex Is Nothing OrElse e.StopVertex Is Nothing Then Return False
+                a = ToSheet(At(e.StartVertex.Point, m)) : b = ToSheet(At(e.StopVertex.Point, m))
+                If a.DistanceTo(b) < 0.0000001 Then Return False
+            End If
+            c.SetValue("CurveType", CurveTypeEnum.kLineSegmentCurve)
+            c.ProjectedCurveType = Curve2dTypeEnum.kLineSegmentCurve2d
+            c.MidPoint = New Point2d((a.X + b.X) / 2, (a.Y + b.Y) / 2)
+            Return Finish(c, a, b)
+        End Function
+
+        Private Shared Function Finish(c As DrawingCurve, a As Point2d, b As Point2d) As Boolean
+            c.StartPoint = a : c.EndPoint = b
+            Dim s As New DrawingCurveSegment() With {.Parent = c, .StartPoint = a, .EndPoint = b, .Visible = True}
+            c.Segments = New DrawingCurveSegments() : c.Segments.AddItem(s)
+            Return True
+        End Function
+
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If HasValue(name) Then Return MyBase.Invoke(name, args)
+            Select Case name
+                Case "DrawingCurves" : Return Curves(If(args IsNot Nothing AndAlso args.Length > 0, args(0), Nothing))
+                Case "SetAutomatedCenterlineSettings" : SetValue("AutomatedCenterlineSettings", args(0)) : Return Nothing
+                Case "GetAutomatedCenterlineSettings" : Return GetValue("AutomatedCenterlineSettings")
+                Case "CreateOriginIndicator"
+                    OriginIndicator = New OriginIndicator() With {.Intent = args(0)} : HasOriginIndicator = True : Return Nothing
+            End Select
+            Return MyBase.Invoke(name, args)
+        End Function
+    End Class
+
+    ' A view's origin: the intent it sits on and its offset from it (model cm).
+    Public Class OriginIndicator
+        Inherits StubObject
+        Public Property Intent As Object
+        Public Property RelativeX As Double
+        Public Property RelativeY As Double
+    End Class
+
+    Public Class Edges
+        Inherits StubCollection
+        Public Sub New()
+        End Sub
+        Public Sub New(values As IEnumerable)
+            MyBase.New(values)
+        End Sub
+    End Class
+
+    Public Class EdgeLoops
+        Inherits StubCollection
+    End Class
+
+    ' The normal of its face at a point: a plane's normal, a cylinder's direction from its axis.
+    Partial Public Class SurfaceEvaluator
+        Friend Face As Face
+
+        Public Sub GetNormalAtPoint(ByRef points As Double(), ByRef normals As Double())
+            Dim g = Face?.Geometry
+            Dim plane = TryCast(g, Plane), cyl = TryCast(g, Cylinder)
+            If plane IsNot Nothing Then
+                Dim n = DirectCast(plane.Normal, UnitVector)
+                normals = {n.X, n.Y, n.Z}
+            ElseIf cyl IsNot Nothing Then
+                Dim a = DirectCast(cyl.AxisVector, UnitVector), b = DirectCast(cyl.BasePoint, Point)
+                Dim d = {points(0) - b.X, points(1) - b.Y, points(2) - b.Z}
+                Dim k = d(0) * a.X + d(1) * a.Y + d(2) * a.Z
+                Dim r = {d(0) - k * a.X, d(1) - k * a.Y, d(2) - k * a.Z}
+                Dim l = Math.Sqrt(r(0) ^ 2 + r(1) ^ 2 + r(2) ^ 2)
+                normals = {r(0) / l, r(1) / l, r(2) / l}
+            Else
+                Throw New ArgumentException("No normal for this face's surface.")
+            End If
+        End Sub
+    End Class
+
+    ' A title block's range is its definition's sketch (its lines' end points), set in the frame's
+    ' bottom-right corner; a sketch with no lines takes no room.
+    Partial Public Class TitleBlock
+        Friend Shared Function SketchRange(sketch As DrawingSketch, sheet As Sheet) As Box2d
+            Dim frame As Box2d = If(sheet IsNot Nothing, DirectCast(sheet.Border, Border).RangeBox, New Box2d())
+            Dim minX = 0.0, minY = 0.0, maxX = 0.0, maxY = 0.0, first = True
+            Dim lines = TryCast(sketch?.SketchLines(), IEnumerable)
+            If lines IsNot Nothing Then
+                For Each l In lines
+                    For Each p As Point2d In {l.StartSketchPoint.Geometry, l.EndSketchPoint.Geometry}
+                        If first Then minX = p.X : maxX = p.X : minY = p.Y : maxY = p.Y : first = False
+                        minX = Math.Min(minX, p.X) : maxX = Math.Max(maxX, p.X) : minY = Math.Min(minY, p.Y) : maxY = Math.Max(maxY, p.Y)
+                    Next
+                Next
+            End If
+            Dim x1 = frame.MaxPoint.X, y0 = frame.MinPoint.Y
+            Return New Box2d() With {.MinPoint = New Point2d(x1 - (maxX - minX), y0), .MaxPoint = New Point2d(x1, y0 + maxY - minY)}
+        End Function
+    End Class
+
+    Partial Public Class TitleBlockDefinition
+        Public Property Sketch As New DrawingSketch()
+    End Class
+End Namespace
