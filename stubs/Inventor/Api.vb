@@ -1581,6 +1581,7 @@ Namespace Inventor
         End Property
         Public Overridable Property StylesManager As Object
             Get
+                If GetValue("StylesManager") Is Nothing Then SetValue("StylesManager", New DrawingStylesManager())
                 Return GetValue("StylesManager")
             End Get
             Set(value As Object)

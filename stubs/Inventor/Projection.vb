@@ -187,6 +187,15 @@ Namespace Inventor
             Return True
         End Function
 
+        ' The same view of the same model on another sheet.
+        Friend Function CopyTo(target As Sheet) As DrawingView
+            Dim c = If(TypeOf Me Is SectionDrawingView, New SectionDrawingView(), New DrawingView())
+            c.Name = Name : c.ReferencedDocument = ReferencedDocument : c.Position = Position.Copy() : c._scale = _scale : c.ScaleFromBase = ScaleFromBase
+            c.ViewType = ViewType : c.Suppressed = Suppressed : c.ModelWidth = ModelWidth : c.ModelHeight = ModelHeight
+            c.U = U : c.V = V : c.W = W : c._cu = _cu : c._cv = _cv
+            Return target.DrawingViews.Place(c)
+        End Function
+
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If HasValue(name) Then Return MyBase.Invoke(name, args)
             Select Case name
@@ -206,6 +215,12 @@ Namespace Inventor
         Public Property Intent As Object
         Public Property RelativeX As Double
         Public Property RelativeY As Double
+    End Class
+
+    ' A drawing's styles; the stand-in's drawings keep none of their own.
+    Public Class DrawingStylesManager
+        Inherits StubObject
+        Public ReadOnly Property Styles As New StubCollection()
     End Class
 
     Public Class Edges

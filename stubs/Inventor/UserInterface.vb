@@ -20,12 +20,14 @@ Namespace Inventor
             UserInputEvents = New UserInputEvents()
             ' Inventor's own commands the add-in runs by name. Each counts its runs; placing a
             ' component and closing the file act on the active document.
-            For Each name In {"AppCancelCmd", "AppContextual_CancelCmd", "AppCopyCmd", "AppPasteCmd", "AppMeasureCmd",
+            For Each name In {"AppCancelCmd", "AppContextual_CancelCmd", "AppMeasureCmd",
                               "AppViewCubeHomeCmd", "AppZoomSelectedCmd", "AssemblyBonusTools_AlphaSortComponentsCmd",
                               "DrawingArrangeDimensionsCmd", "UpdateCopiedModeliPropertiesCmd"}
                 ControlDefinitions.Register(New ControlDefinition() With {.InternalName = name})
             Next
             ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppFileCloseCmd", .Action = AddressOf CloseActive})
+            ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppCopyCmd", .Action = AddressOf CopySelectedViews})
+            ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppPasteCmd", .Action = AddressOf PasteViews})
             ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AssemblyPlaceComponentCmd", .Action = AddressOf PlacePostedFile})
         End Sub
 
@@ -52,6 +54,27 @@ Namespace Inventor
         Private Sub CloseActive()
             Dim doc = TryCast(_app.ActiveDocument, Document)
             If doc IsNot Nothing Then doc.Close()
+        End Sub
+
+        ' Copy takes the selected views of the active drawing's active sheet; paste puts copies of them
+        ' on the active sheet of the active drawing (a view's parent stays its parent among them).
+        Private Sub CopySelectedViews()
+            Dim drawing = TryCast(_app.ActiveDocument, DrawingDocument)
+            If drawing Is Nothing Then Return
+            _copiedViews = drawing.SelectSet.Cast(Of Object)().OfType(Of DrawingView)().Where(Function(v) v.Sheet Is drawing.ActiveSheet).ToList()
+        End Sub
+        Private _copiedViews As New List(Of DrawingView)
+
+        Private Sub PasteViews()
+            Dim drawing = TryCast(_app.ActiveDocument, DrawingDocument)
+            If drawing Is Nothing Then Return
+            Dim copies As New Dictionary(Of DrawingView, DrawingView)
+            For Each v In _copiedViews
+                copies(v) = v.CopyTo(drawing.ActiveSheet)
+            Next
+            For Each kv In copies
+                If kv.Key.ParentView IsNot Nothing AndAlso copies.ContainsKey(kv.Key.ParentView) Then kv.Value.ParentView = copies(kv.Key.ParentView)
+            Next
         End Sub
 
         ' The posted file goes into the active assembly at the origin.
