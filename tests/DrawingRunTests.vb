@@ -10,11 +10,14 @@ Imports Inventor
 <Collection(RunsLast.Name)>
 Public Class DrawingRunTests
     Inherits StandInWorkspace
+    Implements IDisposable
 
     Private _saved As String
 
     Public Sub New()
         MyBase.New("evtavo-drawrun-")
+        ' The jobs hold MyButton: load them before the first CreateObject can no longer (see RunsLast).
+        Dim loaded = {GetType(ThisRule_Draw).TypeHandle, GetType(ThisRule_MassDraw).TypeHandle, GetType(ThisRule_BOM).TypeHandle}
         _saved = MySettings.Default.TemplateBindingList
         MySettings.Default.TemplateBindingList = "STAL;TB1;Standard.idw;PD;LD x40x20;LG x40x10;PG;LIB"
         _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
@@ -25,8 +28,9 @@ Public Class DrawingRunTests
         template.Close(True)
     End Sub
 
-    Protected Overrides Sub Finalize()
+    Private Sub Restore() Implements IDisposable.Dispose
         MySettings.Default.TemplateBindingList = _saved
+        Dispose()
     End Sub
 
     Private Shared Function Col(Of T As {StubCollection, New})(items As IEnumerable) As T
@@ -115,21 +119,17 @@ Public Class DrawingRunTests
         Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
     End Function
 
-    ' ROBO DRAW of a part, ThisRule_Draw.Main's steps for a part in auto mode (Main itself passes WPF
-    ' colours to its spinner): the 100 x 60 x 10 mm plate with two holes gets its views, sized by the
-    ' model, the sheet and scale that fit them, dimensions, and is saved as Drawings\P1.idw.
-    <Fact>
-    Public Sub RoboDrawDrawsAPartFromItsModelAndSavesIt()
-        Dim part = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
-        _app.ActiveDocument = part
-        Dim rule As New ThisRule_Draw(_app, Nothing, True)
+    ' ThisRule_Draw.Main's steps for the active part in auto mode (Main itself passes WPF colours to its
+    ' spinner), with the cutouts given as MASS DRAW gives them, or detected.
+    Private Function DrawActivePart(rule As ThisRule_Draw, Optional cutouts As List(Of RoboCutoutDetector.RoboCutoutFeature3D) = Nothing) As DrawingDocument
         Dim drawing As DrawingDocument = Nothing, model As Document = Nothing
-        Run(rule, "PobierzIPodmienModelZRysunku", drawing, model)
-        model = part
+        Dim args = {drawing, model}
+        Run(rule, "PobierzIPodmienModelZRysunku", args)
+        Dim part = CType(args(1), PartDocument)
         Dim symbols = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
         Dim bomCheck = RoboSaveProxy.CheckBomOnly(_app, _ws, RoboFolders.DrawingsName, "", "")
         Assert.False(bomCheck.BrakBom Or bomCheck.BrakWBom)
-        Dim cutouts = CType(Run(rule, "WykryjCutoutyRaz", part, Nothing, True), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
+        If cutouts Is Nothing Then cutouts = CType(Run(rule, "WykryjCutoutyRaz", part, Nothing, True), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
         Dim wynik = New KonturProcessor(part, _app, True).PrzetworzKontury()
         drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _app.FileOptions.TemplatesPath & symbols.Szablon, True), DrawingDocument)
         drawing.Activate()
@@ -156,9 +156,18 @@ Public Class DrawingRunTests
         Dim tabele As New TworzenieTabel(_app, analiza)
         If analiza.TabelaPotrzebna Then tabele.UtworzTabeleOtworow(sheet, widoki.WidokGlowny, False, Nothing, Nothing, symbols.SymbolInfoLG.Wysokosc, widoki)
         symbols.WstawSymbole(drawing, tg, TypSymbolu.part)
-        Dim zapis = RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "")
+        Assert.False(RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "").BladZapisu)
+        Return drawing
+    End Function
 
-        Assert.False(zapis.BladZapisu)
+    ' ROBO DRAW of a part: the 100 x 60 x 10 mm plate with two holes gets its views, sized by the model,
+    ' the sheet and scale that fit them, dimensions, and is saved as Drawings\P1.idw.
+    <Fact>
+    Public Sub RoboDrawDrawsAPartFromItsModelAndSavesIt()
+        _app.ActiveDocument = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
+
+        Dim sheet = DrawActivePart(New ThisRule_Draw(_app, Nothing, True)).Sheets(1)
+
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P1.idw")), DrawingDocument)
         Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, saved.Sheets(1).Size)
         Dim main = saved.Sheets(1).DrawingViews("WIDOK1"), side = saved.Sheets(1).DrawingViews("WIDOK PRAWY")
@@ -166,6 +175,47 @@ Public Class DrawingRunTests
         Assert.Equal({20.0, 12.0, 2.0}, {main.Width, main.Height, side.Width})
         Dim measured = CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) CDbl(d.GetValue("ModelValue")))
         Assert.Equal({10.0, 6.0, 1.0}, measured)
+    End Sub
+
+    ' MASS DRAW, ThisRule_MassDraw.ExecuteOperation's steps in auto mode (it passes WPF colours to its
+    ' spinner): BOM.xls is made from the assembly, P4 (and the assembly) already have drawings, so only P3 and P5 are
+    ' drawn (ThisRule_Draw's steps), each on the sheet and scale its own size asks for, and saved.
+    <Fact>
+    Public Sub MassDrawDrawsTheAssemblysPartsThatHaveNoDrawing()
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        For Each p In {Plate("P3", 10, 6, 1, 0.34, 2, 3), Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 60, 30, 2, 0.9, 10, 10)}
+            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, New Matrix())
+        Next
+        asm.SaveAs(Path.Combine(_ws, "Z1.iam"), False)
+        Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName)
+        Directory.CreateDirectory(drawings)
+        For Each drawn In {"P4.idw", "Z1.idw"}
+            System.IO.File.WriteAllText(Path.Combine(drawings, drawn), "")
+        Next
+        _app.ActiveDocument = asm
+        Dim mass As New ThisRule_MassDraw(_app, Nothing)
+
+        Assert.True(CType(Run(mass, "RebuildAssemblyBeforeBom", asm), ValueTuple(Of Boolean, String)).Item1)
+        Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
+        Dim analyzer As New BudowanieDrzewaIJegoAnaliza(asm, _app)
+        analyzer.Build(Nothing, True, ThisRule_MassDraw.OutOfFolderDrawings, 0, 100, Nothing)
+        Dim missing As New List(Of String), existing As New List(Of String)
+        ThisRule_MassDraw.PodzielRysunkiCzesci(analyzer.NormalPartsDocuments, drawings, missing, existing)
+        For Each partPath In analyzer.NormalPartsDocuments.Where(Function(f) Not existing.Contains(Path.GetFileNameWithoutExtension(f) & ".idw"))
+            Dim part = _app.Documents.Open(partPath, True)
+            part.Activate()
+            Dim drawing = DrawActivePart(New ThisRule_Draw(_app, Nothing, True))
+            RoboSaveProxy.SaveOnly(drawing)
+            drawing.Close(False)
+        Next
+
+        Assert.Equal({"P3.idw", "P5.idw"}, missing)
+        Assert.Equal("", System.IO.File.ReadAllText(Path.Combine(drawings, "P4.idw")))
+        Dim small = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P3.idw")), DrawingDocument).Sheets(1)
+        Dim large = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P5.idw")), DrawingDocument).Sheets(1)
+        Assert.Equal({"2:1", "1:1"}, {small.DrawingViews("WIDOK1").ScaleString, large.DrawingViews("WIDOK1").ScaleString})
+        Assert.Equal({60.0, 30.0}, {large.DrawingViews("WIDOK1").Width, large.DrawingViews("WIDOK1").Height})
+        Assert.Equal({DrawingSheetSizeEnum.kA3DrawingSheetSize, DrawingSheetSizeEnum.kA1DrawingSheetSize}, {small.Size, large.Size})
     End Sub
 
     ' COPY IDW, ThisRule_ROBOCOPYIDW.Start's steps for a part drawing without tables (Start itself passes
