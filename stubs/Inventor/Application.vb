@@ -12,7 +12,7 @@ Namespace Inventor
             TransientObjects = New TransientObjects()
             CommandManager = New CommandManager(Me)
             UserInterfaceManager = New UserInterfaceManager()
-            DesignProjectManager = New DesignProjectManager()
+            DesignProjectManager = New DesignProjectManager() With {.App = Me}
             ApplicationEvents = New ApplicationEvents()
             ApplicationAddIns = New ApplicationAddIns(Me)
             FileOptions = New FileOptions()
@@ -145,10 +145,10 @@ Namespace Inventor
             End Get
         End Property
 
-        ' True closes only the documents no other open document references.
+        ' True closes only the hidden documents no other open document references.
         Public Sub CloseAll(Optional unreferencedOnly As Boolean = False)
             For Each doc In Items.Cast(Of Document)().ToList()
-                If unreferencedOnly AndAlso IsReferencedByOther(doc) Then Continue For
+                If unreferencedOnly AndAlso (doc.Visible OrElse IsReferencedByOther(doc)) Then Continue For
                 If Items.Contains(doc) Then doc.Close(True)
             Next
         End Sub
@@ -285,12 +285,19 @@ Namespace Inventor
         Public Property DesignDataPath As String = ""
     End Class
 
+    ' The projects Inventor knows; the active one gives the workspace. It starts with a project
+    ' that has no file; an .ipj is added with DesignProjects.AddExisting and activated.
     Partial Public Class DesignProjectManager
+        Friend App As Application
+
         Public Sub New()
-            ActiveDesignProject = New DesignProject()
+            ActiveDesignProject = New DesignProject() With {.Manager = Me}
+            DesignProjects = New DesignProjects(Me)
+            DesignProjects.AddItem(ActiveDesignProject)
         End Sub
 
         Public Property ActiveDesignProject As DesignProject
+        Public ReadOnly Property DesignProjects As DesignProjects
 
         ' The file name looked for beside the source document, then in the workspace.
         Public Function ResolveFile(sourcePath As String, fileName As String) As String
@@ -302,8 +309,53 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A project read from its .ipj: named after the file; its workspace is the Path under Workspace,
+    ' taken from the file's folder when relative.
     Partial Public Class DesignProject
+        Friend Manager As DesignProjectManager
+        Public Property Name As String = ""
+        Public Property FullFileName As String = ""
         Public Property WorkspacePath As String = ""
+        Public Property ActiveMaterialLibrary As AssetLibrary = New AssetLibrary()
+
+        ' Inventor switches projects only while no document is open.
+        Public Sub Activate(Optional setAsDefault As Boolean = True)
+            If Manager.App IsNot Nothing AndAlso Manager.App.Documents.Count > 0 Then
+                Throw New InvalidOperationException("The project " & Name & " cannot be activated while documents are open.")
+            End If
+            Manager.ActiveDesignProject = Me
+        End Sub
+    End Class
+
+    Public Class DesignProjects
+        Inherits StubCollection
+        Private ReadOnly _manager As DesignProjectManager
+
+        Friend Sub New(manager As DesignProjectManager)
+            _manager = manager
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As DesignProject
+            Get
+                Return DirectCast(MyBase.Item(index), DesignProject)
+            End Get
+        End Property
+
+        ' The project of the .ipj, read from it; a file added before gives its project again.
+        Public Function AddExisting(fullFileName As String) As DesignProject
+            Dim full = Path.GetFullPath(fullFileName)
+            Dim known = Items.Cast(Of DesignProject)().FirstOrDefault(Function(p) String.Equals(p.FullFileName, full, StringComparison.OrdinalIgnoreCase))
+            If known IsNot Nothing Then Return known
+            Dim workspace = Xml.Linq.XDocument.Load(full).Descendants().Where(Function(e) e.Name.LocalName = "Workspace") _
+                .SelectMany(Function(w) w.Elements().Where(Function(e) e.Name.LocalName = "Path")).Select(Function(e) e.Value).FirstOrDefault()
+            Dim project As New DesignProject() With {.Manager = _manager, .Name = Path.GetFileNameWithoutExtension(full), .FullFileName = full}
+            If Not String.IsNullOrWhiteSpace(workspace) Then
+                workspace = workspace.Trim().Replace("\"c, Path.DirectorySeparatorChar)
+                project.WorkspacePath = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(full), workspace)).TrimEnd(Path.DirectorySeparatorChar)
+            End If
+            Items.Add(project)
+            Return project
+        End Function
     End Class
 
     ' Events a host raises (RaiseX) and the add-in handles.
@@ -328,7 +380,7 @@ Namespace Inventor
     End Class
 
     ' The add-ins the code looks up by id: the PDF, DXF and STEP translators write their output
-    ' file; any other id is a plain add-in.
+    ' file; iLogic's automation keeps rules; any other id is a plain add-in.
     Public Class ApplicationAddIns
         Inherits StubCollection
 
@@ -336,12 +388,14 @@ Namespace Inventor
         Friend Const PdfId As String = "{0AC6FD96-2F4D-42CE-8BE0-8AEA580399E4}"
         Friend Const DxfId As String = "{C24E3AC4-122E-11D5-8E91-0010B541CD80}"
         Friend Const StepId As String = "{90AF7F40-0C01-11D5-8E83-0010B541CD80}"
+        Friend Const ILogicId As String = "{3BDD8D79-2179-4B11-8A5A-257B1C0263AC}"
 
         Friend Sub New(app As Application)
             _app = app
             For Each t In {Tuple.Create(PdfId, "Translator: PDF", "pdf"), Tuple.Create(DxfId, "Translator: DXF", "dxf"), Tuple.Create(StepId, "Translator: STEP", "stp")}
                 Items.Add(New TranslatorAddIn() With {.ClassIdString = t.Item1, .DisplayName = t.Item2, .Format = t.Item3})
             Next
+            Items.Add(New ApplicationAddIn() With {.ClassIdString = ILogicId, .DisplayName = "iLogic", .Automation = New iLogicAutomation()})
         End Sub
 
         Public Function ItemById(classIdString As String) As ApplicationAddIn
@@ -374,8 +428,11 @@ Namespace Inventor
     Partial Public Class TranslatorAddIn
         Friend Format As String
 
-        ' Each translator takes options.
+        ' The options the translator reads, each put into the map at its default unless set there: the
+        ' DXF translator reads the export ini file (see DocumentStore.Translate); PDF and STEP read none.
         Public Function HasSaveCopyAsOptions(sourceObject As Object, context As TranslationContext, options As NameValueMap) As Boolean
+            If Format <> "dxf" Then Return False
+            If options.Value("Export_Acad_IniFile") Is Nothing Then options.Value("Export_Acad_IniFile") = ""
             Return True
         End Function
     End Class

@@ -1,6 +1,8 @@
 ' Stand-in for Autodesk Inventor's API: the stand-in's own file format. A document is kept as one
-' JSON object (its type, iProperties, attributes, parameters, work features, occurrences or sheets
-' with their referenced files); the translators write plain PDF, DXF and STEP text files.
+' JSON object (its type, internal name, iProperties, attributes, iLogic rules, parameters, work
+' features, model states, a part's material, an assembly's view representations, occurrences or
+' sheets with their referenced files, the workspace it was saved in); the translators write plain
+' PDF, DXF and STEP text files.
 Imports System.IO
 Imports Newtonsoft.Json.Linq
 
@@ -63,7 +65,8 @@ Namespace Inventor
         End Function
 
         Friend Sub Write(doc As Document, fileName As String)
-            Dim o As New JObject From {{"DocumentType", TypeName(doc)}, {"SubType", doc.SubType}}
+            Dim o As New JObject From {{"DocumentType", TypeName(doc)}, {"SubType", doc.SubType}, {"InternalName", doc.InternalName},
+                {"Workspace", If(doc.App?.DesignProjectManager.ActiveDesignProject.WorkspacePath, "")}}
 
             Dim sets As New JObject
             For Each ps As PropertySet In doc.PropertySets
@@ -75,16 +78,8 @@ Namespace Inventor
             Next
             o("PropertySets") = sets
 
-            Dim attrs As New JObject
-            For Each a As AttributeSet In doc.AttributeSets
-                If a.Transient Then Continue For
-                Dim values As New JObject
-                For Each kv In a.Values
-                    values(kv.Key) = Token(kv.Value)
-                Next
-                attrs(a.Name) = values
-            Next
-            o("AttributeSets") = attrs
+            o("AttributeSets") = WriteAttributes(doc.AttributeSets)
+            o("Rules") = New JArray(doc.Rules.Select(Function(r) New JObject From {{"Name", r.Name}, {"Text", r.Text}}))
 
             Dim def = TryCast(CallByName(doc, "ComponentDefinition", CallType.Get), ComponentDefinition)
             If def IsNot Nothing Then WriteDefinition(def, o)
@@ -94,8 +89,35 @@ Namespace Inventor
             File.WriteAllText(fileName, o.ToString())
         End Sub
 
+        Private Function WriteAttributes(sets As AttributeSets) As JObject
+            Dim attrs As New JObject
+            For Each a As AttributeSet In sets
+                If a.Transient Then Continue For
+                Dim values As New JObject
+                For Each kv In a.Values
+                    values(kv.Key) = Token(kv.Value)
+                Next
+                attrs(a.Name) = values
+            Next
+            Return attrs
+        End Function
+
+        Private Sub LoadAttributes(sets As AttributeSets, attrs As JObject)
+            If attrs Is Nothing Then Return
+            For Each ap In attrs.Properties()
+                Dim a = If(sets.NameIsUsed(ap.Name), sets(ap.Name), sets.Add(ap.Name))
+                For Each vp In DirectCast(ap.Value, JObject).Properties()
+                    a.Values(vp.Name) = Value(vp.Value)
+                Next
+            Next
+        End Sub
+
         Private Sub WriteDefinition(def As ComponentDefinition, o As JObject)
             o("BOMStructure") = CInt(def.BOMStructure)
+            o("ModelStates") = New JArray(def.ModelStates.Cast(Of ModelState)().Select(Function(m) m.Name))
+            o("ActiveModelState") = def.ModelStates.ActiveModelState.Name
+            Dim part = TryCast(def, PartComponentDefinition)
+            If part IsNot Nothing Then o("Material") = New JObject From {{"Name", Token(part.Material.Name)}, {"DisplayName", Token(part.Material.DisplayName)}}
             o("Parameters") = New JArray(def.Parameters.Cast(Of Parameter)().Select(Function(p) New JObject From {
                 {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
             o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
@@ -103,12 +125,15 @@ Namespace Inventor
             o("WorkPoints") = New JArray(def.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
             Dim asm = TryCast(def, AssemblyComponentDefinition)
             If asm Is Nothing Then Return
+            o("Representations") = New JArray(asm.RepresentationsManager.DesignViewRepresentations.Cast(Of DesignViewRepresentation)().Select(Function(r) r.Name))
+            o("ActiveRepresentation") = asm.RepresentationsManager.ActiveDesignViewRepresentation.Name
             o("Occurrences") = New JArray(asm.Occurrences.Cast(Of ComponentOccurrence)().Select(Function(c)
                                                                                                    Dim m(15) As Double
                                                                                                    c.Transformation.GetMatrixData(m)
                                                                                                    Return New JObject From {
                                                                                                        {"Name", c.Name}, {"File", If(c.ReferencedDocument?.FullFileName, c.FileName)},
-                                                                                                       {"Matrix", New JArray(m)}, {"Visible", c.Visible}, {"Suppressed", c.Suppressed}, {"Grounded", c.Grounded}}
+                                                                                                       {"Matrix", New JArray(m)}, {"Visible", c.Visible}, {"Suppressed", c.Suppressed}, {"Grounded", c.Grounded},
+                                                                                                       {"AttributeSets", WriteAttributes(c.AttributeSets)}}
                                                                                                End Function))
             o("Constraints") = New JArray(asm.Constraints.Cast(Of AssemblyConstraint)().Select(Function(c) New JObject From {{"Name", c.Name}, {"Suppressed", c.Suppressed}}))
         End Sub
@@ -142,6 +167,7 @@ Namespace Inventor
                 Throw New InvalidDataException("Not a stand-in document file: " & fileName, ex)
             End Try
             If Not String.IsNullOrEmpty(CStr(o("SubType"))) Then doc.SubType = CStr(o("SubType"))
+            If Not String.IsNullOrEmpty(CStr(o("InternalName"))) Then doc.InternalName = CStr(o("InternalName"))
 
             Dim sets = TryCast(o("PropertySets"), JObject)
             If sets IsNot Nothing Then
@@ -152,13 +178,11 @@ Namespace Inventor
                     Next
                 Next
             End If
-            Dim attrs = TryCast(o("AttributeSets"), JObject)
-            If attrs IsNot Nothing Then
-                For Each ap In attrs.Properties()
-                    Dim a = If(doc.AttributeSets.NameIsUsed(ap.Name), doc.AttributeSets(ap.Name), doc.AttributeSets.Add(ap.Name))
-                    For Each vp In DirectCast(ap.Value, JObject).Properties()
-                        a.Values(vp.Name) = Value(vp.Value)
-                    Next
+            LoadAttributes(doc.AttributeSets, TryCast(o("AttributeSets"), JObject))
+
+            If o("Rules") IsNot Nothing Then
+                For Each t In o("Rules")
+                    doc.Rules.Add(New iLogicRule(doc) With {.Name = CStr(t("Name")), .Text = CStr(t("Text"))})
                 Next
             End If
 
@@ -167,6 +191,17 @@ Namespace Inventor
             Dim drawing = TryCast(doc, DrawingDocument)
             If drawing IsNot Nothing Then LoadSheets(drawing, o)
         End Sub
+
+        ' A file under the workspace the document was saved with is looked up under the active
+        ' project's workspace first, by the same relative path.
+        Private Function ResolveReference(doc As Document, fileName As String, savedWorkspace As String) As String
+            Dim active = doc.App?.DesignProjectManager.ActiveDesignProject.WorkspacePath
+            If String.IsNullOrEmpty(fileName) OrElse String.IsNullOrEmpty(savedWorkspace) OrElse String.IsNullOrEmpty(active) Then Return fileName
+            Dim saved = savedWorkspace.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+            If Not fileName.StartsWith(saved, StringComparison.OrdinalIgnoreCase) Then Return fileName
+            Dim moved = Path.Combine(active, fileName.Substring(saved.Length))
+            Return If(File.Exists(moved), moved, fileName)
+        End Function
 
         Private Function OpenReference(doc As Document, fileName As String) As Document
             If String.IsNullOrEmpty(fileName) OrElse doc.App Is Nothing Then Return Nothing
@@ -185,6 +220,16 @@ Namespace Inventor
 
         Private Sub LoadDefinition(doc As Document, def As ComponentDefinition, o As JObject)
             If o("BOMStructure") IsNot Nothing Then def._bomStructure = CType(CInt(o("BOMStructure")), BOMStructureEnum)
+            If o("ModelStates") IsNot Nothing Then
+                For Each n In o("ModelStates").Select(Function(x) CStr(x)).Where(Function(x) Not def.ModelStates.Cast(Of ModelState)().Any(Function(m) m.Name = x))
+                    def.ModelStates.Add(n)
+                Next
+                def.ModelStates(CStr(o("ActiveModelState"))).Activate()
+            End If
+            Dim part = TryCast(def, PartComponentDefinition)
+            If part IsNot Nothing AndAlso o("Material") IsNot Nothing Then
+                part.Material = New MaterialAsset() With {.Name = Value(o("Material")("Name")), .DisplayName = Value(o("Material")("DisplayName"))}
+            End If
             If o("Parameters") IsNot Nothing Then
                 For Each t In o("Parameters")
                     Dim name = CStr(t("Name"))
@@ -199,14 +244,22 @@ Namespace Inventor
 
             Dim asm = TryCast(def, AssemblyComponentDefinition)
             If asm Is Nothing Then Return
+            If o("Representations") IsNot Nothing Then
+                Dim reps = asm.RepresentationsManager
+                For Each n In o("Representations").Select(Function(x) CStr(x)).Where(Function(x) Not reps.DesignViewRepresentations.Cast(Of DesignViewRepresentation)().Any(Function(r) r.Name = x))
+                    reps.Add(n)
+                Next
+                reps.DesignViewRepresentations(CStr(o("ActiveRepresentation"))).Activate()
+            End If
             If o("Occurrences") IsNot Nothing Then
                 For Each t In o("Occurrences")
                     Dim m As New Matrix()
                     m.PutMatrixData(t("Matrix").Select(Function(x) CDbl(x)).ToArray())
-                    Dim file = CStr(t("File"))
+                    Dim file = ResolveReference(doc, CStr(t("File")), CStr(o("Workspace")))
                     Dim occ As New ComponentOccurrence(asm.Occurrences) With {.Name = CStr(t("Name")), .FileName = file, .Transformation = m,
                         .ReferencedDocument = OpenReference(doc, file), .Visible = CBool(t("Visible")), .Suppressed = CBool(t("Suppressed")),
                         .Grounded = CBool(t("Grounded"))}
+                    LoadAttributes(occ.AttributeSets, TryCast(t("AttributeSets"), JObject))
                     asm.Occurrences.AddItem(occ)
                 Next
             End If
@@ -251,7 +304,7 @@ Namespace Inventor
                 For Each vt In t("Views")
                     Dim v As DrawingView = If(CBool(vt("Section")), New SectionDrawingView(), New DrawingView())
                     v.Name = CStr(vt("Name"))
-                    v.ReferencedDocument = OpenReference(drawing, CStr(vt("File")))
+                    v.ReferencedDocument = OpenReference(drawing, ResolveReference(drawing, CStr(vt("File")), CStr(o("Workspace"))))
                     v.Position = New Point2d(CDbl(vt("X")), CDbl(vt("Y")))
                     v.Scale = CDbl(vt("Scale"))
                     v.ViewType = CType(CInt(vt("ViewType")), DrawingViewTypeEnum)
@@ -293,9 +346,15 @@ Namespace Inventor
                         lines.AddRange({"0", "LAYER", "2", l, "70", "0"})
                     Next
                     lines.AddRange({"0", "ENDTAB", "0", "ENDSEC", "0", "SECTION", "2", "ENTITIES"})
+                    ' The export ini's ALL SHEETS=Yes writes every sheet's views, else the active sheet's.
+                    Dim ini = If(CStr(options?.Value("Export_Acad_IniFile")), "")
+                    Dim allSheets = ini <> "" AndAlso File.Exists(ini) AndAlso
+                        File.ReadAllLines(ini).Any(Function(l) l.Replace(" ", "").Equals("ALLSHEETS=Yes", StringComparison.OrdinalIgnoreCase))
                     If drawing IsNot Nothing Then
-                        For Each v As DrawingView In drawing.ActiveSheet.DrawingViews
-                            If Not v.Suppressed Then lines.AddRange({"999", v.Name})
+                        For Each s As Sheet In If(allSheets, drawing.Sheets.Cast(Of Sheet)(), {drawing.ActiveSheet})
+                            For Each v As DrawingView In s.DrawingViews
+                                If Not v.Suppressed Then lines.AddRange({"999", v.Name})
+                            Next
                         Next
                     End If
                     lines.AddRange({"0", "ENDSEC", "0", "EOF"})

@@ -76,6 +76,10 @@ Namespace Inventor
         End Property
         Friend Definition As ComponentDefinition
 
+        ' Made with the document and kept in its file, so a copy of the file keeps it.
+        Public Property InternalName As String = Guid.NewGuid().ToString("B").ToUpperInvariant()
+        ' Files from outside Inventor the document links to; the stand-in links none.
+        Public ReadOnly Property ReferencedOLEFileDescriptors As New StubCollection()
         Public ReadOnly Property PropertySets As PropertySets
         Public ReadOnly Property AttributeSets As AttributeSets
         Public ReadOnly Property SelectSet As SelectSet
@@ -90,7 +94,9 @@ Namespace Inventor
                 _subType = If(value, "")
                 If TypeOf Me Is PartDocument AndAlso String.Equals(_subType, SheetMetalSubType, StringComparison.OrdinalIgnoreCase) AndAlso
                    Not TypeOf Definition Is SheetMetalComponentDefinition Then
+                    Dim material = DirectCast(Definition, PartComponentDefinition).Material
                     Definition = New SheetMetalComponentDefinition(Me)
+                    DirectCast(Definition, PartComponentDefinition).Material = material
                 End If
             End Set
         End Property
@@ -101,6 +107,8 @@ Namespace Inventor
         Public Property Dirty As Boolean
         ' Shown in a window (opened or added visible), or open only as another document's reference.
         Public Property Visible As Boolean
+        ' The view in the document's window: Application.ActiveView while the document is active.
+        Friend Window As View
 
         Public ReadOnly Property Open As Boolean
             Get
@@ -239,6 +247,7 @@ Namespace Inventor
     Partial Public Class PartDocument
         Public Sub New()
             Definition = New PartComponentDefinition(Me)
+            ComponentDefinition.Material = New MaterialAsset() With {.Name = "", .DisplayName = ""}
             SubType = PartSubType
         End Sub
 
@@ -529,7 +538,7 @@ Namespace Inventor
 
         Public Function Add(name As String, Optional copyWithOwner As Boolean = False) As AttributeSet
             If NameIsUsed(name) Then Throw New ArgumentException("The attribute set " & name & " exists already.")
-            Dim s As New AttributeSet() With {.Name = name}
+            Dim s As New AttributeSet() With {.Name = name, .Owner = Me}
             Items.Add(s)
             Return s
         End Function
@@ -544,9 +553,26 @@ Namespace Inventor
 
     ' Attributes by name: each is a name and a value.
     Partial Public Class AttributeSet
+        Implements IEnumerable
+        Friend Owner As AttributeSets
         Public Property Name As String = ""
         Public Property Transient As Boolean
         Friend ReadOnly Values As New Dictionary(Of String, Object)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Values.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Values.Keys.Select(Function(n) New [Attribute](Me, n)).ToList().GetEnumerator()
+        End Function
+
+        ' The set leaves its owner, attributes and all.
+        Public Sub Delete()
+            Owner?.RemoveItem(Me)
+        End Sub
 
         Public Function NameIsUsed(name As String) As Boolean
             Return Values.ContainsKey(name)
@@ -587,6 +613,11 @@ Namespace Inventor
         Public Sub Delete()
             _set.Values.Remove(Name)
         End Sub
+    End Class
+
+    ' An occurrence's own attributes, kept in its assembly's file.
+    Partial Public Class ComponentOccurrence
+        Public ReadOnly Property AttributeSets As New AttributeSets()
     End Class
 
     ' What is selected in the document's window; a host or a test selects.

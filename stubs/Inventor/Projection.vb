@@ -217,12 +217,6 @@ Namespace Inventor
         Public Property RelativeY As Double
     End Class
 
-    ' A drawing's styles; the stand-in's drawings keep none of their own.
-    Public Class DrawingStylesManager
-        Inherits StubObject
-        Public ReadOnly Property Styles As New StubCollection()
-    End Class
-
     Public Class Edges
         Inherits StubCollection
         Public Sub New()
