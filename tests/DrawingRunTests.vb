@@ -177,6 +177,49 @@ Public Class DrawingRunTests
         Assert.Equal({10.0, 6.0, 1.0}, measured)
     End Sub
 
+    ' ROBO DRAW of an assembly, Main's assembly steps: two plates side by side make a base view of 20 x 6
+    ' cm at its scale, the analysis finds the parts list it needs, and the drawing is saved as Drawings\Z2.idw.
+    <Fact>
+    Public Sub RoboDrawDrawsAnAssemblyAndSavesIt()
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        Dim shift As New Matrix()
+        shift.SetTranslation(New Vector(10, 0, 0))
+        asm.ComponentDefinition.Occurrences.Add(Plate("P6", 10, 6, 1, 0.34, 2, 3).FullFileName, New Matrix())
+        asm.ComponentDefinition.Occurrences.Add(Plate("P7", 10, 6, 1, 0.34, 2, 3).FullFileName, shift)
+        asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z2"
+        asm.SaveAs(Path.Combine(_ws, "Z2.iam"), False)
+        System.IO.File.AppendAllText(Path.Combine(_ws, "BOM.xls"), "3" & vbTab & "Z2" & vbTab & "1" & vbLf)
+        _app.ActiveDocument = asm
+        Dim rule As New ThisRule_Draw(_app, Nothing, True), tg = _app.TransientGeometry
+
+        Dim symbols = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _app.FileOptions.TemplatesPath & symbols.Szablon, True), DrawingDocument)
+        drawing.Activate()
+        Dim sheet = drawing.Sheets(1)
+        Dim widoki As New UtworzWidoki(_app, sheet, asm)
+        widoki.TworzenieWidokuBazowegoAssembly()
+        Dim analiza As New AnalizaTabeliIRzutow(_app, widoki, Nothing)
+        analiza.WykonajAnalize(sheet, symbols.SymbolInfoLG_ASSY.Wysokosc, Nothing, Nothing, Nothing, True)
+        Dim menadzer As New MenadzerRozmiaruArkusza(tg, analiza, widoki, symbols, _app, TypSiatki.Siatka1x1, TypSymbolu.Assy, analiza.SzerokoscTabeli)
+        menadzer.Dopasuj(sheet, TypSymbolu.Assy)
+        widoki.WidokGlowny.ScaleString = menadzer.Skala
+        widoki.PrzesunWidokiNaPozycje("1x1", menadzer.SrodkiKomorek, menadzer.WidokiIstnieniaPubliczne, sheet, widoki.ListaWidokow)
+        ' TworzenieListyCzesci's own step (its error box is WPF).
+        If analiza.TabelaPotrzebna Then LorbetorPartsListHelper.UtworzPartsList(sheet, sheet.DrawingViews(1), menadzer.Parametry.PozycjaPartsList, TemplateBindingResolver.ResolveForInventor(_app))
+        drawing.Update2(True)
+        Dim balony As New MenadzerBalonow(_app)
+        balony.DodajBalonyDlaWidokuGlownego(drawing, widoki)
+        symbols.WstawSymbole(drawing, tg, TypSymbolu.Assy)
+        symbols.PrzeskalujWszystkieSymboleUniversal(drawing, TypSymbolu.Assy)
+        Run(rule, "SprawdzZajetoscArkuszaZespolu", sheet, widoki.WidokGlowny, widoki, balony, symbols, True, True)
+        Assert.False(RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "").BladZapisu)
+
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "Z2.idw")), DrawingDocument).Sheets(1)
+        Dim main = saved.DrawingViews(1)
+        Assert.Equal({20.0, 6.0}, {main.Width / main.Scale, main.Height / main.Scale})
+        Assert.True(analiza.TabelaPotrzebna)
+    End Sub
+
     ' MASS DRAW, ThisRule_MassDraw.ExecuteOperation's steps in auto mode (it passes WPF colours to its
     ' spinner): BOM.xls is made from the assembly, P4 (and the assembly) already have drawings, so only P3 and P5 are
     ' drawn (ThisRule_Draw's steps), each on the sheet and scale its own size asks for, and saved.

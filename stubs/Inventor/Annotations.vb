@@ -165,6 +165,12 @@ Namespace Inventor
     Public Class HoleTables
         Inherits StubCollection
 
+        Default Public Shadows ReadOnly Property Item(index As Object) As HoleTable
+            Get
+                Return DirectCast(MyBase.Item(index), HoleTable)
+            End Get
+        End Property
+
         Public Function Add(parentView As Object, placementPoint As Point2d, Optional holeTableStyle As Object = Nothing, Optional layer As Object = Nothing) As HoleTable
             Dim t As New HoleTable()
             t.ParentView = parentView : t.Position = placementPoint.Copy() : t.SetValue("Style", holeTableStyle) : t.Layer = layer
@@ -195,13 +201,27 @@ Namespace Inventor
         End Function
     End Class
 
-    ' A parts list placed where asked, of the view or model given.
+    Partial Public Class PartsList
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name = "Delete" AndAlso Not HasValue(name) Then TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me) : Return Nothing
+            Return MyBase.Invoke(name, args)
+        End Function
+    End Class
+
+    ' A parts list placed where asked, of the view or model given (its rows and columns are not filled).
     Partial Public Class PartsLists
+        Default Public Shadows ReadOnly Property Item(index As Object) As PartsList
+            Get
+                Return DirectCast(MyBase.Item(index), PartsList)
+            End Get
+        End Property
+
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If name <> "Add" OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
             Dim l As New PartsList()
             Dim p = DirectCast(args(1), Point2d).Copy()
-            l.SetValue("ParentView", args(0)) : l.Position = p
+            l.SetValue("ParentView", args(0)) : l.Position = p : l.SetValue("Owner", Me)
+            l.SetValue("PartsListRows", New StubCollection()) : l.SetValue("PartsListColumns", New StubCollection())
             l.RangeBox = New Box2d() With {.MinPoint = p.Copy(), .MaxPoint = p.Copy()}
             AddItem(l)
             Return l

@@ -3931,12 +3931,16 @@ Namespace Inventor
                 SetValue("DrawingNotes", value)
             End Set
         End Property
-        Public Overridable Function HoleTables(ParamArray args As Object()) As Object
-            Return Invoke("HoleTables", args)
-        End Function
-        Public Overridable Function PartsLists(ParamArray args As Object()) As Object
-            Return Invoke("PartsLists", args)
-        End Function
+        Public Overridable ReadOnly Property HoleTables As HoleTables
+            Get
+                Return GetValue("HoleTables")
+            End Get
+        End Property
+        Public Overridable ReadOnly Property PartsLists As PartsLists
+            Get
+                Return GetValue("PartsLists")
+            End Get
+        End Property
         Public Overridable Function Sketches(ParamArray args As Object()) As Object
             Return Invoke("Sketches", args)
         End Function

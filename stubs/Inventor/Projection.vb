@@ -11,6 +11,9 @@ Namespace Inventor
         Private _cu, _cv As Double
         Private ReadOnly _curves As New Dictionary(Of Object, DrawingCurve)
 
+        ' The stand-in computes a view when it is made: it is always up to date.
+        Public ReadOnly Property IsUpdateComplete As Boolean = True
+
         Private Shared Function Dot(a As Double(), b As Double()) As Double
             Return a(0) * b(0) + a(1) * b(1) + a(2) * b(2)
         End Function
