@@ -8,41 +8,6 @@ Imports Inventor
 ''' </summary>
 Public Class DrawingDimsTests
 
-    Public Class FakeRadius
-        Public Property Intent As GeometryIntent
-    End Class
-
-    Public Class FakeGeneralDimensions
-        Implements IEnumerable
-        Public ReadOnly Radii As New List(Of Object)
-        ''' <summary>Dimensions already on the sheet before a step runs.</summary>
-        Public ReadOnly Existing As New List(Of FakeRadius)
-        Public Function AddRadius(textOrigin As Point2d, intent As Object, Optional a As Object = Nothing, Optional b As Object = Nothing, Optional c As Object = Nothing) As Object
-            Radii.Add(intent.Geometry)
-            Return New DrawingDimension()
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Existing.GetEnumerator()
-        End Function
-    End Class
-
-    Public Class FakeOrdinateSets
-        Public ReadOnly Created As New List(Of Tuple(Of List(Of Point2d), DimensionTypeEnum))
-        Public Function Add(members As ObjectCollection, place As Point2d, type As DimensionTypeEnum) As OrdinateDimensionSet
-            Dim pts As New List(Of Point2d)
-            For Each i In members
-                pts.Add(CType(i.PointOnSheet, Point2d))
-            Next
-            Created.Add(Tuple.Create(pts, type))
-            Return New OrdinateDimensionSet()
-        End Function
-    End Class
-
-    Public Class FakeDimensions
-        Public ReadOnly Property GeneralDimensions As New FakeGeneralDimensions()
-        Public ReadOnly Property OrdinateDimensionSets As New FakeOrdinateSets()
-    End Class
-
     Public Class FakeChamferNotes
         Public ReadOnly Created As New List(Of Tuple(Of Object, Object))
         Public Function Add(position As Point2d, chamferEdge As Object, referenceEdge As Object) As Object
@@ -61,7 +26,7 @@ Public Class DrawingDimsTests
 
     Private ReadOnly app As New Inventor.Application()
     Private ReadOnly sheet As New Sheet()
-    Private ReadOnly dims As New FakeDimensions()
+    Private dims As New DrawingDimensions()
     Private ReadOnly notes As New FakeNotes()
     Private ReadOnly part As New PartDocument()
     Private ReadOnly features As New FakeFeatures()
@@ -72,23 +37,24 @@ Public Class DrawingDimsTests
     Public Sub New()
         sheet.SetValue("DrawingDimensions", dims)
         sheet.SetValue("DrawingNotes", notes)
-        sheet.SetValue("CreateGeometryIntent", New Func(Of Object(), Object)(Function(a) Intent(CType(a(0), DrawingCurve), If(a.Length > 1, a(1), Nothing))))
         part.ComponentDefinition.SetValue("Features", features)
     End Sub
 
-    Private Shared Function Intent(c As DrawingCurve, where As Object) As GeometryIntent
-        Dim p As Point2d = Nothing
-        If TypeOf where Is Point2d Then
-            p = CType(where, Point2d)
-        ElseIf TypeOf where Is PointIntentEnum Then
-            Select Case CType(where, PointIntentEnum)
-                Case PointIntentEnum.kCenterPointIntent : p = c.CenterPoint
-                Case PointIntentEnum.kStartPointIntent : p = CType(c.StartPoint, Point2d)
-                Case PointIntentEnum.kEndPointIntent : p = CType(c.EndPoint, Point2d)
-            End Select
-        End If
-        Return New GeometryIntent() With {.Geometry = c, .PointOnSheet = p}
+    ' The curves the radius (and diameter) dimensions on the sheet stand on.
+    Private Function Radii() As Object()
+        Return dims.GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) CType(d.GetValue("Intent"), GeometryIntent).Geometry).ToArray()
     End Function
+
+    ' Each ordinate set's member points and its direction.
+    Private Function Ordinates() As List(Of Tuple(Of List(Of Point2d), DimensionTypeEnum))
+        Return dims.OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Select(Function(o) Tuple.Create(
+            CType(o.GetValue("Members"), IEnumerable).Cast(Of GeometryIntent)().Select(Function(i) i.PointOnSheet).ToList(), CType(o.GetValue("DimensionType"), DimensionTypeEnum))).ToList()
+    End Function
+
+    Private Sub ClearDims()
+        dims = New DrawingDimensions()
+        sheet.SetValue("DrawingDimensions", dims)
+    End Sub
 
     Private Function View(name As String, Optional type As DrawingViewTypeEnum = DrawingViewTypeEnum.kProjectedDrawingViewType) As DrawingView
         Dim v = sheet.DrawingViews.AddBaseView(part, New Point2d(5, 5), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
@@ -148,7 +114,7 @@ Public Class DrawingDimsTests
 
         RoboRadiusDimensionHelper.WymiarowaniePromieniWalkaNaWidoku(app, sheet, v)
 
-        Assert.Equal({first, big}, dims.GeneralDimensions.Radii.ToArray())
+        Assert.Equal({first, big}, Radii())
     End Sub
 
     <Fact>
@@ -161,23 +127,23 @@ Public Class DrawingDimsTests
 
         Dim tablePoints = Function(pts As Double()()) pts.Select(Function(p) New Centermark() With {.Position = New Point2d(p(0), p(1))}).ToList()
         RoboRadiusDimensionHelper.WymiarowaniePromieniKonturuNaWidoku(app, sheet, v, tablePoints({New Double() {6, 3}, New Double() {5, 4}, New Double() {0, 0}}), 0.05)
-        Assert.Equal({corner}, dims.GeneralDimensions.Radii.ToArray())
+        Assert.Equal({corner}, Radii())
 
         ' Only one end of the corner arc is a table point: no radius.
-        dims.GeneralDimensions.Radii.Clear()
+        ClearDims()
         RoboRadiusDimensionHelper.WymiarowaniePromieniKonturuNaWidoku(app, sheet, v, tablePoints({New Double() {6, 3}, New Double() {0, 0}, New Double() {6, 0}}), 0.05)
-        Assert.Empty(dims.GeneralDimensions.Radii)
+        Assert.Empty(Radii())
 
         ' Without a table the outer outline's arcs get radii, the window's do not.
         RoboRadiusDimensionHelper.WymiarowaniePromieniZewnetrznegoObrysuBezTabeli(app, sheet, v, 0.03)
-        Assert.Equal({corner}, dims.GeneralDimensions.Radii.ToArray())
-        Assert.DoesNotContain(window, dims.GeneralDimensions.Radii)
+        Assert.Equal({corner}, Radii())
+        Assert.DoesNotContain(window, Radii())
 
         ' A corner the fillet step has dimensioned already gets no second radius.
-        dims.GeneralDimensions.Radii.Clear()
-        dims.GeneralDimensions.Existing.Add(New FakeRadius With {.Intent = New GeometryIntent() With {.Geometry = corner}})
+        ClearDims()
+        dims.GeneralDimensions.AddRadius(New Point2d(5, 5), New GeometryIntent() With {.Geometry = corner})
         RoboRadiusDimensionHelper.WymiarowaniePromieniZewnetrznegoObrysuBezTabeli(app, sheet, v, 0.03)
-        Assert.Empty(dims.GeneralDimensions.Radii)
+        Assert.Single(Radii())
     End Sub
 
     ' ---------- chamfers ----------
@@ -254,11 +220,11 @@ Public Class DrawingDimsTests
         ' The side-hole set gets each new X once: wall, arc centre, wall.
         Assert.Equal({2.0, 2.5, 3.0}, added.Select(Function(p) p.X).OrderBy(Function(x) x).ToArray())
         ' The vertical set is made from the lowest point of the view, then each new Y.
-        Dim made = dims.OrdinateDimensionSets.Created.Single()
+        Dim made = Ordinates().Single()
         Assert.Equal(DimensionTypeEnum.kVerticalDimensionType, made.Item2)
         Assert.Equal({4.0, 6.0, 5.0}, made.Item1.Select(Function(p) p.Y).ToArray())
         ' The notch's radius.
-        Assert.Single(dims.GeneralDimensions.Radii)
+        Assert.Single(Radii())
     End Sub
 
     <Fact>
@@ -273,15 +239,15 @@ Public Class DrawingDimsTests
         Dim list As New List(Of RoboCutoutDetector.RoboCutoutFeature3D) From {slot}
 
         RoboCutoutDimensionHelper.WymiarujWycieciaNaWidoku(app, sheet, v, list, Opts(closed:=False), Nothing, Nothing, Nothing, Nothing)
-        Assert.Empty(dims.OrdinateDimensionSets.Created)
-        Assert.Empty(dims.GeneralDimensions.Radii)
+        Assert.Empty(Ordinates())
+        Assert.Empty(Radii())
 
         RoboCutoutDimensionHelper.WymiarujWycieciaNaWidoku(app, sheet, v, list, Opts(closed:=True, skipClosedOnMain:=True), Nothing, Nothing, Nothing, Nothing)
-        Assert.Empty(dims.OrdinateDimensionSets.Created)
-        Assert.Single(dims.GeneralDimensions.Radii)
+        Assert.Empty(Ordinates())
+        Assert.Single(Radii())
 
         RoboCutoutDimensionHelper.WymiarujWycieciaNaWidoku(app, sheet, v, list, Opts(closed:=True), Nothing, Nothing, Nothing, Nothing)
-        Assert.Equal(2, dims.OrdinateDimensionSets.Created.Count)
+        Assert.Equal(2, Ordinates().Count)
     End Sub
 
     ' ---------- auxiliary views ----------
@@ -320,8 +286,8 @@ Public Class DrawingDimsTests
         RoboAuxHoleDimensionHelper.WymiarujIOpiszRzutyPomocnicze(app, sheet, 1.0, app.TransientGeometry, sets)
 
         Assert.Equal({"AUX 1"}, sets.Keys.ToArray())
-        Assert.Equal({DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kVerticalDimensionType}, dims.OrdinateDimensionSets.Created.Select(Function(s) s.Item2).ToArray())
-        Assert.Equal({2.0, 5.0}, dims.OrdinateDimensionSets.Created(0).Item1.Select(Function(p) p.X).ToArray())
+        Assert.Equal({DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kVerticalDimensionType}, Ordinates().Select(Function(s) s.Item2).ToArray())
+        Assert.Equal({2.0, 5.0}, Ordinates()(0).Item1.Select(Function(p) p.X).ToArray())
     End Sub
 
 End Class

@@ -150,6 +150,23 @@ Namespace Inventor
     Partial Public Class DrawingDimension
         Friend Owners As StubCollection() = {}
 
+        ' What the dimension stands on: one intent (a radius or diameter), or two.
+        Public ReadOnly Property Intent As Object
+            Get
+                Return GetValue("Intent")
+            End Get
+        End Property
+        Public ReadOnly Property IntentOne As Object
+            Get
+                Return GetValue("IntentOne")
+            End Get
+        End Property
+        Public ReadOnly Property IntentTwo As Object
+            Get
+                Return GetValue("IntentTwo")
+            End Get
+        End Property
+
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If name = "Delete" AndAlso Not HasValue(name) Then
                 For Each o In Owners
