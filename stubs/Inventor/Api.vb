@@ -88,6 +88,7 @@ Namespace Inventor
         End Property
         Public Overridable Property TransientBRep As Object
             Get
+                If Not HasValue("TransientBRep") Then SetValue("TransientBRep", New TransientBRep())
                 Return GetValue("TransientBRep")
             End Get
             Set(value As Object)
@@ -208,12 +209,6 @@ Namespace Inventor
                 SetValue("ClientGraphicsCollection", value)
             End Set
         End Property
-        Public Overridable Function AnalyzeInterference(ParamArray args As Object()) As Object
-            Return Invoke("AnalyzeInterference", args)
-        End Function
-        Public Overridable Function FindUsingRay(ParamArray args As Object()) As Object
-            Return Invoke("FindUsingRay", args)
-        End Function
     End Class
 
     Partial Public Class AssemblyConstraint
@@ -2008,7 +2003,7 @@ Namespace Inventor
         End Function
         Public Overridable Property Evaluator As Object
             Get
-                If GetValue("Evaluator") Is Nothing Then SetValue("Evaluator", New SurfaceEvaluator() With {.Face = Me})
+                If GetValue("Evaluator") Is Nothing Then SetValue("Evaluator", New SurfaceEvaluator(Me))
                 Return GetValue("Evaluator")
             End Get
             Set(value As Object)
@@ -3148,12 +3143,6 @@ Namespace Inventor
 
     Partial Public Class NonParametricBaseFeatures
         Inherits StubCollection
-        Public Overridable Function AddByDefinition(ParamArray args As Object()) As Object
-            Return Invoke("AddByDefinition", args)
-        End Function
-        Public Overridable Function CreateDefinition(ParamArray args As Object()) As Object
-            Return Invoke("CreateDefinition", args)
-        End Function
     End Class
 
     Partial Public Class ObjectCollection
@@ -4273,9 +4262,6 @@ Namespace Inventor
                 Return DirectCast(GetValue("Faces"), Faces)
             End Get
         End Property
-        Public Overridable Function FindUsingRay(ParamArray args As Object()) As Object
-            Return Invoke("FindUsingRay", args)
-        End Function
         Public Overridable Property IsSolid As Object
             Get
                 Return GetValue("IsSolid")
@@ -4294,7 +4280,7 @@ Namespace Inventor
         End Property
         Public Overridable Property RangeBox As Object
             Get
-                Return GetValue("RangeBox")
+                Return If(GetValue("RangeBox"), PiecesBox)
             End Get
             Set(value As Object)
                 SetValue("RangeBox", value)
@@ -4572,12 +4558,6 @@ Namespace Inventor
 
     Partial Public Class TransientBRep
         Inherits StubObject
-        Public Overridable Function CreateSolidBlock(ParamArray args As Object()) As Object
-            Return Invoke("CreateSolidBlock", args)
-        End Function
-        Public Overridable Function Transform(ParamArray args As Object()) As Object
-            Return Invoke("Transform", args)
-        End Function
     End Class
 
     Partial Public Class TransientGeometry

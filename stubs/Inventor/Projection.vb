@@ -220,40 +220,8 @@ Namespace Inventor
         Public Property RelativeY As Double
     End Class
 
-    Public Class Edges
-        Inherits StubCollection
-        Public Sub New()
-        End Sub
-        Public Sub New(values As IEnumerable)
-            MyBase.New(values)
-        End Sub
-    End Class
-
     Public Class EdgeLoops
         Inherits StubCollection
-    End Class
-
-    ' The normal of its face at a point: a plane's normal, a cylinder's direction from its axis.
-    Partial Public Class SurfaceEvaluator
-        Friend Face As Face
-
-        Public Sub GetNormalAtPoint(ByRef points As Double(), ByRef normals As Double())
-            Dim g = Face?.Geometry
-            Dim plane = TryCast(g, Plane), cyl = TryCast(g, Cylinder)
-            If plane IsNot Nothing Then
-                Dim n = DirectCast(plane.Normal, UnitVector)
-                normals = {n.X, n.Y, n.Z}
-            ElseIf cyl IsNot Nothing Then
-                Dim a = DirectCast(cyl.AxisVector, UnitVector), b = DirectCast(cyl.BasePoint, Point)
-                Dim d = {points(0) - b.X, points(1) - b.Y, points(2) - b.Z}
-                Dim k = d(0) * a.X + d(1) * a.Y + d(2) * a.Z
-                Dim r = {d(0) - k * a.X, d(1) - k * a.Y, d(2) - k * a.Z}
-                Dim l = Math.Sqrt(r(0) ^ 2 + r(1) ^ 2 + r(2) ^ 2)
-                normals = {r(0) / l, r(1) / l, r(2) / l}
-            Else
-                Throw New ArgumentException("No normal for this face's surface.")
-            End If
-        End Sub
     End Class
 
     ' A title block's range is its definition's sketch (its lines' end points), set in the frame's
