@@ -146,7 +146,10 @@ Namespace Inventor
                 Dim e = kv.Key
                 If only IsNot Nothing AndAlso only IsNot e AndAlso Not Object.Equals(TryCast(only, EdgeProxy)?.NativeObject, e) Then Continue For
                 Dim c As DrawingCurve = Nothing
-                If Not _curves.TryGetValue(e, c) Then c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
+                If Not _curves.TryGetValue(e, c) Then
+                    c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
+                    c.SetValue("Type", ObjectTypeEnum.kDrawingCurveObject)
+                End If
                 If Project(c, e, kv.Value) Then shown.AddItem(c)
             Next
             Return shown
@@ -218,6 +221,14 @@ Namespace Inventor
         Public Property Intent As Object
         Public Property RelativeX As Double
         Public Property RelativeY As Double
+    End Class
+
+    ' A model edge says what it is.
+    Partial Public Class Edge
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name = "Type" AndAlso Not HasValue(name) Then Return ObjectTypeEnum.kEdgeObject
+            Return MyBase.Invoke(name, args)
+        End Function
     End Class
 
     Public Class EdgeLoops
