@@ -4,7 +4,7 @@ Imports Inventor
 ' ROBO DRAW's sheet-size choice (issue 7): after the part's views are laid out and the views without
 ' holes deleted, MenadzerRozmiaruArkusza.Dopasuj (4x4 grid, as ThisRule_Draw calls it for a part)
 ' steps the sheet up one A size at a time until the grid reaches 1:1 (1:2 from the third sheet on).
-' The part is a 10 cm cube (its twelve edges), so each view is 10 x 10 cm at 1:1; the hole table,
+' The part is a 10 cm cube (a solid block), so each view is 10 x 10 cm at 1:1; the hole table,
 ' reserved at the left of the frame, narrows the working area.
 Public Class DrawingSheetSizeTests
     Implements IDisposable
@@ -28,17 +28,9 @@ Public Class DrawingSheetSizeTests
         template.Close(True)
 
         Dim part = CType(app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Dim body As New SurfaceBody()
-        For Each a In {New Point(0, 0, 0), New Point(10, 10, 0), New Point(10, 0, 10), New Point(0, 10, 10)}
-            For Each axis In {0, 1, 2}
-                Dim b = New Point(If(axis = 0, 10 - a.X, a.X), If(axis = 1, 10 - a.Y, a.Y), If(axis = 2, 10 - a.Z, a.Z))
-                Dim e As New Edge()
-                e.SetValue("StartVertex", New Vertex() With {.Point = a})
-                e.SetValue("StopVertex", New Vertex() With {.Point = b})
-                body.Edges.AddItem(e)
-            Next
-        Next
-        body.SetValue("IsSolid", True)
+        Dim cube = app.TransientGeometry.CreateBox()
+        cube.MinPoint = New Point(0, 0, 0) : cube.MaxPoint = New Point(10, 10, 10)
+        Dim body = app.TransientBRep.CreateSolidBlock(cube)
         part.ComponentDefinition.SurfaceBodies.AddItem(body)
         drawing = CType(app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim sheet = drawing.ActiveSheet

@@ -125,13 +125,20 @@ Namespace Inventor
                     grow(Dot(c, U) - ru, Dot(c, V) - rv) : grow(Dot(c, U) + ru, Dot(c, V) + rv)
                     Continue For
                 End If
-                For Each vx In {e.StartVertex, e.StopVertex}
-                    If vx Is Nothing Then Continue For
-                    Dim p = At(vx.Point, kv.Value)
+                For Each q In Ends(e)
+                    Dim p = At(q, kv.Value)
                     grow(Dot(p, U), Dot(p, V))
                 Next
             Next
             Return box
+        End Function
+
+        ' A straight edge's end points: its vertices, or its line segment's.
+        Private Shared Function Ends(e As Edge) As Object()
+            If e.StartVertex IsNot Nothing AndAlso e.StopVertex IsNot Nothing Then Return {e.StartVertex.Point, e.StopVertex.Point}
+            Dim l = TryCast(e.Geometry, LineSegment)
+            If l IsNot Nothing AndAlso l.StartPoint IsNot Nothing Then Return {l.StartPoint, l.EndPoint}
+            Return {}
         End Function
 
         ' A model point (cm) on the sheet.
@@ -176,8 +183,9 @@ Namespace Inventor
                 Dim du = -nv / l * r * Scale, dv = nu / l * r * Scale
                 a = New Point2d(c2.X - du, c2.Y - dv) : b = New Point2d(c2.X + du, c2.Y + dv)
             Else
-                If e.StartVertex Is Nothing OrElse e.StopVertex Is Nothing Then Return False
-                a = ToSheet(At(e.StartVertex.Point, m)) : b = ToSheet(At(e.StopVertex.Point, m))
+                Dim tips = Ends(e)
+                If tips.Length < 2 Then Return False
+                a = ToSheet(At(tips(0), m)) : b = ToSheet(At(tips(1), m))
                 If a.DistanceTo(b) < 0.0000001 Then Return False
             End If
             c.SetValue("CurveType", CurveTypeEnum.kLineSegmentCurve)
