@@ -17,7 +17,7 @@ Public Class DrawingRunTests
     Public Sub New()
         MyBase.New("evtavo-drawrun-")
         ' The jobs hold MyButton: load them before the first CreateObject can no longer (see RunsLast).
-        Dim loaded = {GetType(ThisRule_Draw).TypeHandle, GetType(ThisRule_MassDraw).TypeHandle, GetType(ThisRule_BOM).TypeHandle}
+        Dim loaded = {GetType(ThisRule_Draw).TypeHandle, GetType(ThisRule_MassDraw).TypeHandle, GetType(ThisRule_BOM).TypeHandle, GetType(ThisRule_SheetUp).TypeHandle}
         _saved = MySettings.Default.TemplateBindingList
         MySettings.Default.TemplateBindingList = "STAL;TB1;Standard.idw;PD;LD x40x20;LG x40x10;PG;LIB"
         _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
@@ -33,86 +33,30 @@ Public Class DrawingRunTests
         Dispose()
     End Sub
 
-    Private Shared Function Col(Of T As {StubCollection, New})(items As IEnumerable) As T
-        Dim c As New T()
-        For Each i In items
-            c.AddItem(i)
-        Next
-        Return c
-    End Function
-
-    ' A plate w x d x t cm (x, y, z from 0) with through holes of radius r at the given (x, y), saved
-    ' as <ws>\<name>.ipt with that part number, and listed in BOM.xls.
+    ' A plate w x d x t cm (x, y, z from 0), an imported block with through holes of radius r drilled
+    ' from its top at the given (x, y), saved as <ws>\<name>.ipt with that part number and listed in BOM.xls.
     Private Function Plate(name As String, w As Double, d As Double, t As Double, r As Double, ParamArray holes As Double()) As PartDocument
-        Dim faces As New List(Of Face), edges As New List(Of Edge)
-        Dim newFace = Function(type As SurfaceTypeEnum, nx As Double, ny As Double, nz As Double, root As Point) As Face
-                          Dim f As New Face()
-                          f.SetValue("SurfaceType", type)
-                          f.SetValue("TransientKey", faces.Count + 1)
-                          If type = SurfaceTypeEnum.kPlaneSurface Then f.SetValue("Geometry", New Plane() With {.Normal = New UnitVector(nx, ny, nz), .RootPoint = root})
-                          f.SetValue("EdgeLoops", New EdgeLoops())
-                          f.SetValue("Edges", New Edges())
-                          faces.Add(f)
-                          Return f
-                      End Function
-        Dim newEdge = Function(geometry As Object, a As Point, b As Point, f1 As Face, f2 As Face) As Edge
-                          Dim e As New Edge()
-                          e.SetValue("GeometryType", If(TypeOf geometry Is Circle, CurveTypeEnum.kCircleCurve, CurveTypeEnum.kLineSegmentCurve))
-                          e.SetValue("Geometry", geometry)
-                          e.SetValue("TransientKey", 100 + edges.Count)
-                          e.SetValue("StartVertex", New Vertex() With {.Point = a})
-                          e.SetValue("StopVertex", New Vertex() With {.Point = b})
-                          e.SetValue("Faces", Col(Of Faces)({f1, f2}))
-                          DirectCast(f1.GetValue("Edges"), StubCollection).AddItem(e)
-                          DirectCast(f2.GetValue("Edges"), StubCollection).AddItem(e)
-                          edges.Add(e)
-                          Return e
-                      End Function
-        Dim top = newFace(SurfaceTypeEnum.kPlaneSurface, 0, 0, 1, New Point(0, 0, t))
-        Dim bottom = newFace(SurfaceTypeEnum.kPlaneSurface, 0, 0, -1, New Point(0, 0, 0))
-        Dim corners = {New Point(0, 0, 0), New Point(w, 0, 0), New Point(w, d, 0), New Point(0, d, 0)}
-        Dim sides = {newFace(SurfaceTypeEnum.kPlaneSurface, 0, -1, 0, corners(0)), newFace(SurfaceTypeEnum.kPlaneSurface, 1, 0, 0, corners(1)),
-                     newFace(SurfaceTypeEnum.kPlaneSurface, 0, 1, 0, corners(2)), newFace(SurfaceTypeEnum.kPlaneSurface, -1, 0, 0, corners(3))}
-        Dim up = Function(p As Point) New Point(p.X, p.Y, t)
-        Dim topLoop As New List(Of Edge), bottomLoop As New List(Of Edge)
-        For i = 0 To 3
-            Dim a = corners(i), b = corners((i + 1) Mod 4)
-            bottomLoop.Add(newEdge(New LineSegment(), a, b, bottom, sides(i)))
-            topLoop.Add(newEdge(New LineSegment(), up(a), up(b), top, sides(i)))
-            Dim side = newEdge(New LineSegment(), a, up(a), sides(i), sides((i + 3) Mod 4))
-            sides(i).EdgeLoops.AddItem(New EdgeLoop With {.IsOuterEdgeLoop = True})
-        Next
-        top.EdgeLoops.AddItem(NewLoop(True, topLoop))
-        bottom.EdgeLoops.AddItem(NewLoop(True, bottomLoop))
-        For i = 0 To holes.Length - 2 Step 2
-            Dim bore = newFace(SurfaceTypeEnum.kCylinderSurface, 0, 0, 0, Nothing)
-            bore.SetValue("Geometry", New Cylinder() With {.BasePoint = New Point(holes(i), holes(i + 1), 0), .AxisVector = New UnitVector(0, 0, 1), .Radius = r})
-            For Each z In {0.0, t}
-                Dim c As New Point(holes(i), holes(i + 1), z), rim As New Point(holes(i) + r, holes(i + 1), z)
-                Dim face = If(z = 0, bottom, top)
-                face.EdgeLoops.AddItem(NewLoop(False, {newEdge(New Circle() With {.Center = c, .Normal = New UnitVector(0, 0, 1), .Radius = r}, rim, rim, face, bore)}))
-            Next
-        Next
-        Dim body As New SurfaceBody()
-        body.SetValue("IsSolid", True)
-        body.SetValue("Volume", w * d * t)
-        body.SetValue("Faces", Col(Of Faces)(faces))
-        body.SetValue("Edges", Col(Of Edges)(edges))
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        part.ComponentDefinition.SetValue("SurfaceBodies", Col(Of SurfaceBodies)({body}))
-        part.ComponentDefinition.Material = New MaterialAsset() With {.Name = "S235"}
+        Dim def = part.ComponentDefinition
+        Dim box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(w, d, t))
+        Dim base = def.Features.NonParametricBaseFeatures.CreateDefinition()
+        base.BRepEntities = _app.TransientObjects.CreateObjectCollection({_app.TransientBRep.CreateSolidBlock(box)})
+        def.Features.NonParametricBaseFeatures.AddByDefinition(base)
+        Dim top = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
+        Dim sketch As PlanarSketch = def.Sketches.Add(top)
+        Dim pts As New ObjectCollection()
+        For i = 0 To holes.Length - 1 Step 2
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(holes(i), holes(i + 1), t))))
+        Next
+        def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kNegativeExtentDirection)
+        def.Material = New MaterialAsset() With {.Name = "S235"}
         part.PropertySets("Design Tracking Properties")("Part Number").Value = name
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
         Dim bom = Path.Combine(_ws, "BOM.xls")
         If Not System.IO.File.Exists(bom) Then System.IO.File.WriteAllText(bom, "Pozycja" & vbTab & "Numer części" & vbTab & "ILOŚĆ" & vbLf)
         System.IO.File.AppendAllText(bom, "1" & vbTab & name & vbTab & "1" & vbLf)
         Return part
-    End Function
-
-    Private Shared Function NewLoop(outer As Boolean, edges As IEnumerable(Of Edge)) As EdgeLoop
-        Dim l As New EdgeLoop With {.IsOuterEdgeLoop = outer}
-        l.SetValue("Edges", New Edges(edges))
-        Return l
     End Function
 
     Private Shared Function Run(target As Object, name As String, ParamArray args As Object()) As Object
