@@ -5,7 +5,7 @@ Imports EVTAVO.My
 Imports Inventor
 
 ' ROBO DRAW, MASS DRAW and COPY IDW from model to saved drawing (issue 17): the entries' steps, as they
-' call them, on stand-in parts made face by face, a template and BOM.xls in the workspace. The BOM
+' call them, on plates made with the stand-in's features, a template and BOM.xls in the workspace. The BOM
 ' check opens BOM.xls through CreateObject, so these run last.
 <Collection(RunsLast.Name)>
 Public Class DrawingRunTests
