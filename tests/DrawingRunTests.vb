@@ -5,16 +5,19 @@ Imports EVTAVO.My
 Imports Inventor
 
 ' ROBO DRAW, MASS DRAW and COPY IDW from model to saved drawing (issue 17): the entries' steps, as they
-' call them, on stand-in parts made face by face, a template and BOM.xls in the workspace. The BOM
+' call them, on plates made with the stand-in's features, a template and BOM.xls in the workspace. The BOM
 ' check opens BOM.xls through CreateObject, so these run last.
 <Collection(RunsLast.BeforeLast)>
 Public Class DrawingRunTests
     Inherits StandInWorkspace
+    Implements IDisposable
 
     Private _saved As String
 
     Public Sub New()
         MyBase.New("evtavo-drawrun-")
+        ' The jobs hold MyButton: load them before the first CreateObject can no longer (see RunsLast).
+        Dim loaded = {GetType(ThisRule_Draw).TypeHandle, GetType(ThisRule_MassDraw).TypeHandle, GetType(ThisRule_BOM).TypeHandle, GetType(ThisRule_SheetUp).TypeHandle}
         _saved = MySettings.Default.TemplateBindingList
         MySettings.Default.TemplateBindingList = "STAL;TB1;Standard.idw;PD;LD x40x20;LG x40x10;PG;LIB"
         _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
@@ -25,78 +28,29 @@ Public Class DrawingRunTests
         template.Close(True)
     End Sub
 
-    Protected Overrides Sub Finalize()
+    Private Sub Restore() Implements IDisposable.Dispose
         MySettings.Default.TemplateBindingList = _saved
+        Dispose()
     End Sub
 
-    Private Shared Function Col(Of T As {StubCollection, New})(items As IEnumerable) As T
-        Dim c As New T()
-        For Each i In items
-            c.AddItem(i)
-        Next
-        Return c
-    End Function
-
-    ' A plate w x d x t cm (x, y, z from 0) with through holes of radius r at the given (x, y), saved
-    ' as <ws>\<name>.ipt with that part number, and listed in BOM.xls.
+    ' A plate w x d x t cm (x, y, z from 0), an imported block with through holes of radius r drilled
+    ' from its top at the given (x, y), saved as <ws>\<name>.ipt with that part number and listed in BOM.xls.
     Private Function Plate(name As String, w As Double, d As Double, t As Double, r As Double, ParamArray holes As Double()) As PartDocument
-        Dim faces As New List(Of Face), edges As New List(Of Edge)
-        Dim newFace = Function(type As SurfaceTypeEnum, nx As Double, ny As Double, nz As Double, root As Point) As Face
-                          Dim f As New Face()
-                          f.SetValue("SurfaceType", type)
-                          f.SetValue("TransientKey", faces.Count + 1)
-                          If type = SurfaceTypeEnum.kPlaneSurface Then f.SetValue("Geometry", New Plane() With {.Normal = New UnitVector(nx, ny, nz), .RootPoint = root})
-                          f.SetValue("EdgeLoops", New EdgeLoops())
-                          f.SetValue("Edges", New Edges())
-                          faces.Add(f)
-                          Return f
-                      End Function
-        Dim newEdge = Function(geometry As Object, a As Point, b As Point, f1 As Face, f2 As Face) As Edge
-                          Dim e As New Edge()
-                          e.SetValue("GeometryType", If(TypeOf geometry Is Circle, CurveTypeEnum.kCircleCurve, CurveTypeEnum.kLineSegmentCurve))
-                          e.SetValue("Geometry", geometry)
-                          e.SetValue("TransientKey", 100 + edges.Count)
-                          e.SetValue("StartVertex", New Vertex() With {.Point = a})
-                          e.SetValue("StopVertex", New Vertex() With {.Point = b})
-                          e.SetValue("Faces", Col(Of Faces)({f1, f2}))
-                          DirectCast(f1.GetValue("Edges"), StubCollection).AddItem(e)
-                          DirectCast(f2.GetValue("Edges"), StubCollection).AddItem(e)
-                          edges.Add(e)
-                          Return e
-                      End Function
-        Dim top = newFace(SurfaceTypeEnum.kPlaneSurface, 0, 0, 1, New Point(0, 0, t))
-        Dim bottom = newFace(SurfaceTypeEnum.kPlaneSurface, 0, 0, -1, New Point(0, 0, 0))
-        Dim corners = {New Point(0, 0, 0), New Point(w, 0, 0), New Point(w, d, 0), New Point(0, d, 0)}
-        Dim sides = {newFace(SurfaceTypeEnum.kPlaneSurface, 0, -1, 0, corners(0)), newFace(SurfaceTypeEnum.kPlaneSurface, 1, 0, 0, corners(1)),
-                     newFace(SurfaceTypeEnum.kPlaneSurface, 0, 1, 0, corners(2)), newFace(SurfaceTypeEnum.kPlaneSurface, -1, 0, 0, corners(3))}
-        Dim up = Function(p As Point) New Point(p.X, p.Y, t)
-        Dim topLoop As New List(Of Edge), bottomLoop As New List(Of Edge)
-        For i = 0 To 3
-            Dim a = corners(i), b = corners((i + 1) Mod 4)
-            bottomLoop.Add(newEdge(New LineSegment(), a, b, bottom, sides(i)))
-            topLoop.Add(newEdge(New LineSegment(), up(a), up(b), top, sides(i)))
-            Dim side = newEdge(New LineSegment(), a, up(a), sides(i), sides((i + 3) Mod 4))
-            sides(i).EdgeLoops.AddItem(New EdgeLoop With {.IsOuterEdgeLoop = True})
-        Next
-        top.EdgeLoops.AddItem(NewLoop(True, topLoop))
-        bottom.EdgeLoops.AddItem(NewLoop(True, bottomLoop))
-        For i = 0 To holes.Length - 2 Step 2
-            Dim bore = newFace(SurfaceTypeEnum.kCylinderSurface, 0, 0, 0, Nothing)
-            bore.SetValue("Geometry", New Cylinder() With {.BasePoint = New Point(holes(i), holes(i + 1), 0), .AxisVector = New UnitVector(0, 0, 1), .Radius = r})
-            For Each z In {0.0, t}
-                Dim c As New Point(holes(i), holes(i + 1), z), rim As New Point(holes(i) + r, holes(i + 1), z)
-                Dim face = If(z = 0, bottom, top)
-                face.EdgeLoops.AddItem(NewLoop(False, {newEdge(New Circle() With {.Center = c, .Normal = New UnitVector(0, 0, 1), .Radius = r}, rim, rim, face, bore)}))
-            Next
-        Next
-        Dim body As New SurfaceBody()
-        body.SetValue("IsSolid", True)
-        body.SetValue("Volume", w * d * t)
-        body.SetValue("Faces", Col(Of Faces)(faces))
-        body.SetValue("Edges", Col(Of Edges)(edges))
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        part.ComponentDefinition.SetValue("SurfaceBodies", Col(Of SurfaceBodies)({body}))
-        part.ComponentDefinition.Material = New MaterialAsset() With {.Name = "S235"}
+        Dim def = part.ComponentDefinition
+        Dim box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(w, d, t))
+        Dim base = def.Features.NonParametricBaseFeatures.CreateDefinition()
+        base.BRepEntities = _app.TransientObjects.CreateObjectCollection({_app.TransientBRep.CreateSolidBlock(box)})
+        def.Features.NonParametricBaseFeatures.AddByDefinition(base)
+        Dim top = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
+        Dim sketch As PlanarSketch = def.Sketches.Add(top)
+        Dim pts As New ObjectCollection()
+        For i = 0 To holes.Length - 1 Step 2
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(holes(i), holes(i + 1), t))))
+        Next
+        def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kNegativeExtentDirection)
+        def.Material = New MaterialAsset() With {.Name = "S235"}
         part.PropertySets("Design Tracking Properties")("Part Number").Value = name
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
         Dim bom = Path.Combine(_ws, "BOM.xls")
@@ -105,31 +59,21 @@ Public Class DrawingRunTests
         Return part
     End Function
 
-    Private Shared Function NewLoop(outer As Boolean, edges As IEnumerable(Of Edge)) As EdgeLoop
-        Dim l As New EdgeLoop With {.IsOuterEdgeLoop = outer}
-        l.SetValue("Edges", New Edges(edges))
-        Return l
-    End Function
-
     Private Shared Function Run(target As Object, name As String, ParamArray args As Object()) As Object
         Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
     End Function
 
-    ' ROBO DRAW of a part, ThisRule_Draw.Main's steps for a part in auto mode (Main itself passes WPF
-    ' colours to its spinner): the 100 x 60 x 10 mm plate with two holes gets its views, sized by the
-    ' model, the sheet and scale that fit them, dimensions, and is saved as Drawings\P1.idw.
-    <Fact>
-    Public Sub RoboDrawDrawsAPartFromItsModelAndSavesIt()
-        Dim part = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
-        _app.ActiveDocument = part
-        Dim rule As New ThisRule_Draw(_app, Nothing, True)
+    ' ThisRule_Draw.Main's steps for the active part in auto mode (Main itself passes WPF colours to its
+    ' spinner), with the cutouts given as MASS DRAW gives them, or detected.
+    Private Function DrawActivePart(rule As ThisRule_Draw, Optional cutouts As List(Of RoboCutoutDetector.RoboCutoutFeature3D) = Nothing) As DrawingDocument
         Dim drawing As DrawingDocument = Nothing, model As Document = Nothing
-        Run(rule, "PobierzIPodmienModelZRysunku", drawing, model)
-        model = part
+        Dim args = {drawing, model}
+        Run(rule, "PobierzIPodmienModelZRysunku", args)
+        Dim part = CType(args(1), PartDocument)
         Dim symbols = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
         Dim bomCheck = RoboSaveProxy.CheckBomOnly(_app, _ws, RoboFolders.DrawingsName, "", "")
         Assert.False(bomCheck.BrakBom Or bomCheck.BrakWBom)
-        Dim cutouts = CType(Run(rule, "WykryjCutoutyRaz", part, Nothing, True), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
+        If cutouts Is Nothing Then cutouts = CType(Run(rule, "WykryjCutoutyRaz", part, Nothing, True), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
         Dim wynik = New KonturProcessor(part, _app, True).PrzetworzKontury()
         drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _app.FileOptions.TemplatesPath & symbols.Szablon, True), DrawingDocument)
         drawing.Activate()
@@ -156,9 +100,18 @@ Public Class DrawingRunTests
         Dim tabele As New TworzenieTabel(_app, analiza)
         If analiza.TabelaPotrzebna Then tabele.UtworzTabeleOtworow(sheet, widoki.WidokGlowny, False, Nothing, Nothing, symbols.SymbolInfoLG.Wysokosc, widoki)
         symbols.WstawSymbole(drawing, tg, TypSymbolu.part)
-        Dim zapis = RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "")
+        Assert.False(RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "").BladZapisu)
+        Return drawing
+    End Function
 
-        Assert.False(zapis.BladZapisu)
+    ' ROBO DRAW of a part: the 100 x 60 x 10 mm plate with two holes gets its views, sized by the model,
+    ' the sheet and scale that fit them, dimensions, and is saved as Drawings\P1.idw.
+    <Fact>
+    Public Sub RoboDrawDrawsAPartFromItsModelAndSavesIt()
+        _app.ActiveDocument = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
+
+        Dim sheet = DrawActivePart(New ThisRule_Draw(_app, Nothing, True)).Sheets(1)
+
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P1.idw")), DrawingDocument)
         Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, saved.Sheets(1).Size)
         Dim main = saved.Sheets(1).DrawingViews("WIDOK1"), side = saved.Sheets(1).DrawingViews("WIDOK PRAWY")
@@ -166,6 +119,90 @@ Public Class DrawingRunTests
         Assert.Equal({20.0, 12.0, 2.0}, {main.Width, main.Height, side.Width})
         Dim measured = CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) CDbl(d.GetValue("ModelValue")))
         Assert.Equal({10.0, 6.0, 1.0}, measured)
+    End Sub
+
+    ' ROBO DRAW of an assembly, Main's assembly steps: two plates side by side make a base view of 20 x 6
+    ' cm at its scale, the analysis finds the parts list it needs, and the drawing is saved as Drawings\Z2.idw.
+    <Fact>
+    Public Sub RoboDrawDrawsAnAssemblyAndSavesIt()
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        Dim shift As New Matrix()
+        shift.SetTranslation(New Vector(10, 0, 0))
+        asm.ComponentDefinition.Occurrences.Add(Plate("P6", 10, 6, 1, 0.34, 2, 3).FullFileName, New Matrix())
+        asm.ComponentDefinition.Occurrences.Add(Plate("P7", 10, 6, 1, 0.34, 2, 3).FullFileName, shift)
+        asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z2"
+        asm.SaveAs(Path.Combine(_ws, "Z2.iam"), False)
+        System.IO.File.AppendAllText(Path.Combine(_ws, "BOM.xls"), "3" & vbTab & "Z2" & vbTab & "1" & vbLf)
+        _app.ActiveDocument = asm
+        Dim rule As New ThisRule_Draw(_app, Nothing, True), tg = _app.TransientGeometry
+
+        Dim symbols = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _app.FileOptions.TemplatesPath & symbols.Szablon, True), DrawingDocument)
+        drawing.Activate()
+        Dim sheet = drawing.Sheets(1)
+        Dim widoki As New UtworzWidoki(_app, sheet, asm)
+        widoki.TworzenieWidokuBazowegoAssembly()
+        Dim analiza As New AnalizaTabeliIRzutow(_app, widoki, Nothing)
+        analiza.WykonajAnalize(sheet, symbols.SymbolInfoLG_ASSY.Wysokosc, Nothing, Nothing, Nothing, True)
+        Dim menadzer As New MenadzerRozmiaruArkusza(tg, analiza, widoki, symbols, _app, TypSiatki.Siatka1x1, TypSymbolu.Assy, analiza.SzerokoscTabeli)
+        menadzer.Dopasuj(sheet, TypSymbolu.Assy)
+        widoki.WidokGlowny.ScaleString = menadzer.Skala
+        widoki.PrzesunWidokiNaPozycje("1x1", menadzer.SrodkiKomorek, menadzer.WidokiIstnieniaPubliczne, sheet, widoki.ListaWidokow)
+        ' TworzenieListyCzesci's own step (its error box is WPF).
+        If analiza.TabelaPotrzebna Then LorbetorPartsListHelper.UtworzPartsList(sheet, sheet.DrawingViews(1), menadzer.Parametry.PozycjaPartsList, TemplateBindingResolver.ResolveForInventor(_app))
+        drawing.Update2(True)
+        Dim balony As New MenadzerBalonow(_app)
+        balony.DodajBalonyDlaWidokuGlownego(drawing, widoki)
+        symbols.WstawSymbole(drawing, tg, TypSymbolu.Assy)
+        symbols.PrzeskalujWszystkieSymboleUniversal(drawing, TypSymbolu.Assy)
+        Run(rule, "SprawdzZajetoscArkuszaZespolu", sheet, widoki.WidokGlowny, widoki, balony, symbols, True, True)
+        Assert.False(RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "").BladZapisu)
+
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "Z2.idw")), DrawingDocument).Sheets(1)
+        Dim main = saved.DrawingViews(1)
+        Assert.Equal({20.0, 6.0}, {main.Width / main.Scale, main.Height / main.Scale})
+        Assert.True(analiza.TabelaPotrzebna)
+    End Sub
+
+    ' MASS DRAW, ThisRule_MassDraw.ExecuteOperation's steps in auto mode (it passes WPF colours to its
+    ' spinner): BOM.xls is made from the assembly, P4 (and the assembly) already have drawings, so only P3 and P5 are
+    ' drawn (ThisRule_Draw's steps), each on the sheet and scale its own size asks for, and saved.
+    <Fact>
+    Public Sub MassDrawDrawsTheAssemblysPartsThatHaveNoDrawing()
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        For Each p In {Plate("P3", 10, 6, 1, 0.34, 2, 3), Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 60, 30, 2, 0.9, 10, 10)}
+            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, New Matrix())
+        Next
+        asm.SaveAs(Path.Combine(_ws, "Z1.iam"), False)
+        Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName)
+        Directory.CreateDirectory(drawings)
+        For Each drawn In {"P4.idw", "Z1.idw"}
+            System.IO.File.WriteAllText(Path.Combine(drawings, drawn), "")
+        Next
+        _app.ActiveDocument = asm
+        Dim mass As New ThisRule_MassDraw(_app, Nothing)
+
+        Assert.True(CType(Run(mass, "RebuildAssemblyBeforeBom", asm), ValueTuple(Of Boolean, String)).Item1)
+        Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
+        Dim analyzer As New BudowanieDrzewaIJegoAnaliza(asm, _app)
+        analyzer.Build(Nothing, True, ThisRule_MassDraw.OutOfFolderDrawings, 0, 100, Nothing)
+        Dim missing As New List(Of String), existing As New List(Of String)
+        ThisRule_MassDraw.PodzielRysunkiCzesci(analyzer.NormalPartsDocuments, drawings, missing, existing)
+        For Each partPath In analyzer.NormalPartsDocuments.Where(Function(f) Not existing.Contains(Path.GetFileNameWithoutExtension(f) & ".idw"))
+            Dim part = _app.Documents.Open(partPath, True)
+            part.Activate()
+            Dim drawing = DrawActivePart(New ThisRule_Draw(_app, Nothing, True))
+            RoboSaveProxy.SaveOnly(drawing)
+            drawing.Close(False)
+        Next
+
+        Assert.Equal({"P3.idw", "P5.idw"}, missing)
+        Assert.Equal("", System.IO.File.ReadAllText(Path.Combine(drawings, "P4.idw")))
+        Dim small = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P3.idw")), DrawingDocument).Sheets(1)
+        Dim large = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P5.idw")), DrawingDocument).Sheets(1)
+        Assert.Equal({"2:1", "1:1"}, {small.DrawingViews("WIDOK1").ScaleString, large.DrawingViews("WIDOK1").ScaleString})
+        Assert.Equal({60.0, 30.0}, {large.DrawingViews("WIDOK1").Width, large.DrawingViews("WIDOK1").Height})
+        Assert.Equal({DrawingSheetSizeEnum.kA3DrawingSheetSize, DrawingSheetSizeEnum.kA1DrawingSheetSize}, {small.Size, large.Size})
     End Sub
 
     ' COPY IDW, ThisRule_ROBOCOPYIDW.Start's steps for a part drawing without tables (Start itself passes

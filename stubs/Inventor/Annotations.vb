@@ -150,6 +150,23 @@ Namespace Inventor
     Partial Public Class DrawingDimension
         Friend Owners As StubCollection() = {}
 
+        ' What the dimension stands on: one intent (a radius or diameter), or two.
+        Public ReadOnly Property Intent As Object
+            Get
+                Return GetValue("Intent")
+            End Get
+        End Property
+        Public ReadOnly Property IntentOne As Object
+            Get
+                Return GetValue("IntentOne")
+            End Get
+        End Property
+        Public ReadOnly Property IntentTwo As Object
+            Get
+                Return GetValue("IntentTwo")
+            End Get
+        End Property
+
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If name = "Delete" AndAlso Not HasValue(name) Then
                 For Each o In Owners
@@ -164,6 +181,12 @@ Namespace Inventor
     ' Hole tables of a sheet, placed where asked, each on its view (or on the selected holes' view).
     Public Class HoleTables
         Inherits StubCollection
+
+        Default Public Shadows ReadOnly Property Item(index As Object) As HoleTable
+            Get
+                Return DirectCast(MyBase.Item(index), HoleTable)
+            End Get
+        End Property
 
         Public Function Add(parentView As Object, placementPoint As Point2d, Optional holeTableStyle As Object = Nothing, Optional layer As Object = Nothing) As HoleTable
             Dim t As New HoleTable()
@@ -195,13 +218,27 @@ Namespace Inventor
         End Function
     End Class
 
-    ' A parts list placed where asked, of the view or model given.
+    Partial Public Class PartsList
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name = "Delete" AndAlso Not HasValue(name) Then TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me) : Return Nothing
+            Return MyBase.Invoke(name, args)
+        End Function
+    End Class
+
+    ' A parts list placed where asked, of the view or model given (its rows and columns are not filled).
     Partial Public Class PartsLists
+        Default Public Shadows ReadOnly Property Item(index As Object) As PartsList
+            Get
+                Return DirectCast(MyBase.Item(index), PartsList)
+            End Get
+        End Property
+
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If name <> "Add" OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
             Dim l As New PartsList()
             Dim p = DirectCast(args(1), Point2d).Copy()
-            l.SetValue("ParentView", args(0)) : l.Position = p
+            l.SetValue("ParentView", args(0)) : l.Position = p : l.SetValue("Owner", Me)
+            l.SetValue("PartsListRows", New StubCollection()) : l.SetValue("PartsListColumns", New StubCollection())
             l.RangeBox = New Box2d() With {.MinPoint = p.Copy(), .MaxPoint = p.Copy()}
             AddItem(l)
             Return l

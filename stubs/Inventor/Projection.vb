@@ -11,6 +11,9 @@ Namespace Inventor
         Private _cu, _cv As Double
         Private ReadOnly _curves As New Dictionary(Of Object, DrawingCurve)
 
+        ' The stand-in computes a view when it is made: it is always up to date.
+        Public ReadOnly Property IsUpdateComplete As Boolean = True
+
         Private Shared Function Dot(a As Double(), b As Double()) As Double
             Return a(0) * b(0) + a(1) * b(1) + a(2) * b(2)
         End Function
@@ -122,13 +125,20 @@ Namespace Inventor
                     grow(Dot(c, U) - ru, Dot(c, V) - rv) : grow(Dot(c, U) + ru, Dot(c, V) + rv)
                     Continue For
                 End If
-                For Each vx In {e.StartVertex, e.StopVertex}
-                    If vx Is Nothing Then Continue For
-                    Dim p = At(vx.Point, kv.Value)
+                For Each q In Ends(e)
+                    Dim p = At(q, kv.Value)
                     grow(Dot(p, U), Dot(p, V))
                 Next
             Next
             Return box
+        End Function
+
+        ' A straight edge's end points: its vertices, or its line segment's.
+        Private Shared Function Ends(e As Edge) As Object()
+            If e.StartVertex IsNot Nothing AndAlso e.StopVertex IsNot Nothing Then Return {e.StartVertex.Point, e.StopVertex.Point}
+            Dim l = TryCast(e.Geometry, LineSegment)
+            If l IsNot Nothing AndAlso l.StartPoint IsNot Nothing Then Return {l.StartPoint, l.EndPoint}
+            Return {}
         End Function
 
         ' A model point (cm) on the sheet.
@@ -143,7 +153,10 @@ Namespace Inventor
                 Dim e = kv.Key
                 If only IsNot Nothing AndAlso only IsNot e AndAlso Not Object.Equals(TryCast(only, EdgeProxy)?.NativeObject, e) Then Continue For
                 Dim c As DrawingCurve = Nothing
-                If Not _curves.TryGetValue(e, c) Then c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
+                If Not _curves.TryGetValue(e, c) Then
+                    c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
+                    c.SetValue("Type", ObjectTypeEnum.kDrawingCurveObject)
+                End If
                 If Project(c, e, kv.Value) Then shown.AddItem(c)
             Next
             Return shown
@@ -170,8 +183,9 @@ Namespace Inventor
                 Dim du = -nv / l * r * Scale, dv = nu / l * r * Scale
                 a = New Point2d(c2.X - du, c2.Y - dv) : b = New Point2d(c2.X + du, c2.Y + dv)
             Else
-                If e.StartVertex Is Nothing OrElse e.StopVertex Is Nothing Then Return False
-                a = ToSheet(At(e.StartVertex.Point, m)) : b = ToSheet(At(e.StopVertex.Point, m))
+                Dim tips = Ends(e)
+                If tips.Length < 2 Then Return False
+                a = ToSheet(At(tips(0), m)) : b = ToSheet(At(tips(1), m))
                 If a.DistanceTo(b) < 0.0000001 Then Return False
             End If
             c.SetValue("CurveType", CurveTypeEnum.kLineSegmentCurve)
@@ -215,6 +229,14 @@ Namespace Inventor
         Public Property Intent As Object
         Public Property RelativeX As Double
         Public Property RelativeY As Double
+    End Class
+
+    ' A model edge says what it is.
+    Partial Public Class Edge
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name = "Type" AndAlso Not HasValue(name) Then Return ObjectTypeEnum.kEdgeObject
+            Return MyBase.Invoke(name, args)
+        End Function
     End Class
 
     Public Class EdgeLoops

@@ -19,18 +19,19 @@ Namespace Inventor
             ControlDefinitions = New ControlDefinitions()
             UserInputEvents = New UserInputEvents()
             ' Inventor's own commands the add-in runs by name. Each counts its runs; placing a
-            ' component, closing the file and updating copied model iProperties act on the active document.
+            ' component, closing the file, copying and pasting views and updating copied model iProperties act
+            ' on the active document.
             For Each name In {"AppCancelCmd", "AppContextual_CancelCmd", "AppMeasureCmd",
                               "AppViewCubeHomeCmd", "AppZoomSelectedCmd", "AssemblyBonusTools_AlphaSortComponentsCmd",
                               "DrawingArrangeDimensionsCmd"}
                 ControlDefinitions.Register(New ControlDefinition() With {.InternalName = name})
             Next
             ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppFileCloseCmd", .Action = AddressOf CloseActive})
+            ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppCopyCmd", .Action = AddressOf CopySelectedViews})
+            ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppPasteCmd", .Action = AddressOf PasteViews})
             ' Return to the top: there is somewhere to return from only while a component is edited.
             ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppReturnTopCmd", .Action = AddressOf ReturnToTop,
                 .EnabledWhen = Function() _app.ActiveDocument IsNot Nothing AndAlso _app.ActiveEditDocument IsNot _app.ActiveDocument})
-            ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppCopyCmd", .Action = AddressOf CopySelectedViews})
-            ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AppPasteCmd", .Action = AddressOf PasteViews})
             ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "AssemblyPlaceComponentCmd", .Action = AddressOf PlacePostedFile})
             ControlDefinitions.Register(New ControlDefinition() With {.InternalName = "UpdateCopiedModeliPropertiesCmd", .Action = AddressOf UpdateCopiedModelProperties})
         End Sub
