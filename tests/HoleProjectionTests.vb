@@ -5,7 +5,8 @@ Imports Inventor
 ' it as sources, run through the operation dispatcher's steps as RunExecuteOperationForFace joins them
 ' (request from the toolbar, associative setting, context, projection). The source picks are given as
 ' CollectSourceInputs leaves them: the stand-in's faces have no EdgeLoops for the pick's checks. The
-' projection inserts (GWINT, POD ŚRUBĘ) stop here at the catalogue: the stand-in has no Content Center.
+' projection inserts (GWINT, POD ŚRUBĘ) take their screws from a family the test puts in the stand-in's
+' Content Center, bound in the settings as the settings window writes it.
 Public Class HoleProjectionTests
     Inherits StandInWorkspace
 
@@ -113,6 +114,72 @@ Public Class HoleProjectionTests
         Finally
             settings.RoboHole_AssociativeProjection = was
         End Try
+    End Sub
+
+    ' A socket screw family in the stand-in's Content Center (its template part: a shank Ø8 x 20 mm), found as the
+    ' settings' binding names it (category path and internal name) and chosen on the toolbar as the screw.
+    Private Function ScrewFamily() As ContentFamily
+        Dim shank = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False), PartDocument)
+        Dim features = shank.ComponentDefinition.Features.NonParametricBaseFeatures
+        Dim definition = features.CreateDefinition()
+        definition.BRepEntities = _app.TransientObjects.CreateObjectCollection({_app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4)})
+        features.AddByDefinition(definition)
+        Dim fam As New ContentFamily("ISO 4762", "ISO4762", "", shank, "THREAD", "LENGTH")
+        For Each length In {10, 16, 20, 25, 30, 40, 50}
+            fam.AddRow("M8x1.25", length)
+        Next
+        Dim node As New ContentTreeViewNode("Łączniki")
+        _app.ContentCenter.TreeViewTopNode.ChildNodes.AddItem(node)
+        node.Families.AddItem(fam)
+        Global.EVTAVO.My.MySettings.Default.FastenerBindingList = FastenerBindingHelpers.FormatBindingList({New FastenerBindingRow() With {
+            .Kind = "Screw", .DisplayName = "ŚRUBA ISO 4762", .FamilyDisplayName = "ISO 4762", .FamilyFullPath = "Łączniki\ISO 4762",
+            .FamilyInternalName = "ISO4762", .PrimaryColumnName = "THREAD", .LengthColumnName = "LENGTH", .ScrewProfile = "SocketHead"}})
+        Return fam
+    End Function
+
+    ' OTWORY RZUTY with WSTAW NORMALIA and the connection's button, the source plate's holes of the radius picked: the
+    ' projection insert as the dispatcher runs it, any message box it shows closed (the run then fails).
+    Private Function InsertRun(connection As String, holeRadius As Double) As Boolean
+        Dim settings = Global.EVTAVO.My.MySettings.Default
+        Dim was = settings.FastenerBindingList
+        Try
+            ScrewFamily()
+            Click("RH_Otwor", "RH_OtwInsertFasteners", connection)
+            Dim ctx = PickedOperation(holeRadius)
+            Dim ok = False
+            JobTests.ClosingMessageBoxes(Sub() ok = CBool(Run("ExecuteProjectionInsertMode", ctx)))
+            Return ok
+        Finally
+            settings.FastenerBindingList = was
+        End Try
+    End Function
+
+    ' The screws placed: the catalogue row's member file of each, and the part whose hole edge each is inserted on.
+    Private Function Screws() As List(Of String)
+        Dim occs = DirectCast(_asm.ComponentDefinition.Occurrences, IEnumerable).Cast(Of ComponentOccurrence)()
+        Dim members = occs.Where(Function(o) CBool(CType(o.Definition, PartComponentDefinition).IsContentMember)).ToList()
+        Dim constraints = DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().ToList()
+        Assert.Equal(members.Count, constraints.Count)
+        Return members.Select(Function(o, i) IO.Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " &
+                                             CStr(constraints(i).GetValue("EntityOne").ContainingOccurrence.Name)).ToList()
+    End Function
+
+    ' Item 1: OTWORY RZUTY, GWINT: the target gets the threads, and each clearance hole of the source the screw of the
+    ' catalogue row long enough for the source plate and the thread, its head on the source.
+    <Fact>
+    Public Sub GwintProjectionInsertsItsScrews()
+        Assert.True(InsertRun("RH_WzGwint", 0.45))
+        Assert.Equal("M8x1.25", CStr(Holes(_target).Single().TapInfo.ThreadDesignation))
+        Assert.Equal({"ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 4762 M8x1.25 30.ipt @ A:1"}, Screws())
+    End Sub
+
+    ' Item 2: OTWORY RZUTY, POD ŚRUBĘ, on a source plate with M8 tap drills: the target gets the M8 clearance holes and
+    ' each takes its screw from the target's side into the source's thread.
+    <Fact>
+    Public Sub PodSrubeProjectionInsertMakesClearanceHolesAndScrews()
+        Assert.True(InsertRun("RH_WzPodSrube", 0.34))
+        Assert.Equal(0.9, CDbl(Holes(_target).Single().HoleDiameter.Value), 6)
+        Assert.Equal({"ISO 4762 M8x1.25 20.ipt @ B:1", "ISO 4762 M8x1.25 20.ipt @ B:1"}, Screws())
     End Sub
 
 End Class
