@@ -343,6 +343,12 @@ Namespace Inventor
                 If face Is Nothing Then Continue For
                 face.CreatedByFeature = Me
                 _faces.AddItem(face)
+                ' A counterbore is its own cylinder from the same point, as deep as the hole's CBoreDepth.
+                If HoleType <> HoleTypeEnum.kCounterBoreHole Then Continue For
+                face = body.Cut(DirectCast(at, Point), axis, CDbl(CBoreDiameter.Value) / 2, CDbl(CBoreDepth.Value))
+                If face Is Nothing Then Continue For
+                face.CreatedByFeature = Me
+                _faces.AddItem(face)
             Next
         End Sub
 
