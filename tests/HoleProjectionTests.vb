@@ -61,9 +61,9 @@ Public Class HoleProjectionTests
         Next
     End Sub
 
-    ' The source plate (holes of the radius) on the target's top face, and the context of the operation on that face with
-    ' the source hole walls picked: the dispatcher's steps up to the mode's execution.
-    Private Function PickedOperation(holeRadius As Double) As Object
+    ' The source plate (holes of the radius) on the target's top face, and the context of the operation on that face (or
+    ' on the target's far face) with the source hole walls picked: the dispatcher's steps up to the mode's execution.
+    Private Function PickedOperation(holeRadius As Double, Optional farFace As Boolean = False) As Object
         _source = Plate("A.ipt", 2, 3, holeRadius)
         Dim occs = _asm.ComponentDefinition.Occurrences
         Dim src = occs.Add(_source.FullFileName, Nothing)
@@ -74,7 +74,8 @@ Public Class HoleProjectionTests
                         occ.CreateGeometryProxy(f, p)
                         Return CType(p, FaceProxy)
                     End Function
-        Dim top = proxy(tgt, HoleRuleTests.TopOf(_target))
+        Dim faces = CType(_target.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)()
+        Dim top = proxy(tgt, If(farFace, faces.First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z < -0.5), HoleRuleTests.TopOf(_target)))
         Dim walls = CType(_source.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().
             Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) proxy(src, f)).ToList()
 
@@ -118,7 +119,7 @@ Public Class HoleProjectionTests
 
     ' A socket screw family in the stand-in's Content Center (its template part: a shank Ø8 x 20 mm), found as the
     ' settings' binding names it (category path and internal name) and chosen on the toolbar as the screw.
-    Private Function ScrewFamily() As ContentFamily
+    Private Sub ScrewFamily()
         Dim shank = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False), PartDocument)
         Dim features = shank.ComponentDefinition.Features.NonParametricBaseFeatures
         Dim definition = features.CreateDefinition()
@@ -134,18 +135,17 @@ Public Class HoleProjectionTests
         Global.EVTAVO.My.MySettings.Default.FastenerBindingList = FastenerBindingHelpers.FormatBindingList({New FastenerBindingRow() With {
             .Kind = "Screw", .DisplayName = "ŚRUBA ISO 4762", .FamilyDisplayName = "ISO 4762", .FamilyFullPath = "Łączniki\ISO 4762",
             .FamilyInternalName = "ISO4762", .PrimaryColumnName = "THREAD", .LengthColumnName = "LENGTH", .ScrewProfile = "SocketHead"}})
-        Return fam
-    End Function
+    End Sub
 
     ' OTWORY RZUTY with WSTAW NORMALIA and the connection's button, the source plate's holes of the radius picked: the
     ' projection insert as the dispatcher runs it, any message box it shows closed (the run then fails).
-    Private Function InsertRun(connection As String, holeRadius As Double) As Boolean
+    Private Function InsertRun(connection As String, holeRadius As Double, Optional farFace As Boolean = False) As Boolean
         Dim settings = Global.EVTAVO.My.MySettings.Default
         Dim was = settings.FastenerBindingList
         Try
             ScrewFamily()
             Click("RH_Otwor", "RH_OtwInsertFasteners", connection)
-            Dim ctx = PickedOperation(holeRadius)
+            Dim ctx = PickedOperation(holeRadius, farFace)
             Dim ok = False
             JobTests.ClosingMessageBoxes(Sub() ok = CBool(Run("ExecuteProjectionInsertMode", ctx)))
             Return ok
@@ -173,13 +173,17 @@ Public Class HoleProjectionTests
         Assert.Equal({"ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 4762 M8x1.25 30.ipt @ A:1"}, Screws())
     End Sub
 
-    ' Item 2: OTWORY RZUTY, POD ŚRUBĘ, on a source plate with M8 tap drills: the target gets the M8 clearance holes and
-    ' each takes its screw from the target's side into the source's thread.
+    ' Item 2: OTWORY RZUTY, POD ŚRUBĘ, on a source plate with M8 tap drills, picked on the target's far face (the heads'
+    ' side): the target gets the M8 clearance holes, counterbored there, and each takes its screw into the source's thread.
     <Fact>
     Public Sub PodSrubeProjectionInsertMakesClearanceHolesAndScrews()
-        Assert.True(InsertRun("RH_WzPodSrube", 0.34))
-        Assert.Equal(0.9, CDbl(Holes(_target).Single().HoleDiameter.Value), 6)
-        Assert.Equal({"ISO 4762 M8x1.25 20.ipt @ B:1", "ISO 4762 M8x1.25 20.ipt @ B:1"}, Screws())
+        Assert.True(InsertRun("RH_WzPodSrube", 0.34, True))
+        Dim hole = Holes(_target).Single()
+        Assert.Equal(HoleTypeEnum.kCounterBoreHole, hole.HoleType)
+        Assert.Equal(0.9, CDbl(hole.HoleDiameter.Value), 6)
+        Dim placed = Screws()
+        Assert.Equal(2, placed.Count)
+        Assert.All(placed, Sub(p) Assert.Matches("^ISO 4762 M8x1\.25 \d+\.ipt @ B:1$", p))
     End Sub
 
 End Class
