@@ -134,7 +134,7 @@ Public Class HoleProjectionTests
         node.Families.AddItem(fam)
         Global.EVTAVO.My.MySettings.Default.FastenerBindingList = FastenerBindingHelpers.FormatBindingList({New FastenerBindingRow() With {
             .Kind = "Screw", .DisplayName = "ŚRUBA ISO 4762", .FamilyDisplayName = "ISO 4762", .FamilyFullPath = "Łączniki\ISO 4762",
-            .FamilyInternalName = "ISO4762", .PrimaryColumnName = "THREAD", .LengthColumnName = "LENGTH", .ScrewProfile = "SocketHead"}})
+            .FamilyInternalName = "ISO4762", .PrimaryColumnName = "THREAD", .LengthColumnName = "LENGTH", .InsertiMateName = "iInsert", .ScrewProfile = "SocketHead"}})
     End Sub
 
     ' OTWORY RZUTY with WSTAW NORMALIA and the connection's button, the source plate's holes of the radius picked: the

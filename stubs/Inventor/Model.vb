@@ -63,6 +63,9 @@ Namespace Inventor
             SetValue("WorkSurfaces", New StubCollection())
             SetValue("Sketches3D", New StubCollection())
         End Sub
+
+        ' The part's iMate definitions: none, the stand-in makes no iMates.
+        Public ReadOnly Property iMateDefinitions As New StubCollection()
     End Class
 
     Partial Public Class SheetMetalComponentDefinition
