@@ -1994,7 +1994,7 @@ Namespace Inventor
         End Property
         Public Overridable ReadOnly Property EdgeLoops As EdgeLoops
             Get
-                If GetValue("EdgeLoops") Is Nothing Then SetValue("EdgeLoops", New EdgeLoops())
+                If GetValue("EdgeLoops") Is Nothing Then Return EdgeLoops.OfFace(Me)
                 Return DirectCast(GetValue("EdgeLoops"), EdgeLoops)
             End Get
         End Property
