@@ -59,62 +59,12 @@ Public Class ThisRule_PDF_DXF
                 drawDoc = CType(_invApp.Documents.Open(infoPath, True), DrawingDocument)
             End If
 
-            Dim infoFileName As String = IO.Path.GetFileNameWithoutExtension(drawDoc.FullFileName)
-            ' The folder name uses day_month_year with two-digit day and month, so every run on
-            ' the same day uses the same folder.
-            Dim dateStr As String = DateTime.Now.ToString("dd_MM_yyyy")
-
-            ' === sprawdzenie, czy to rysunek blachy ===
-            Dim isSheetMetal As Boolean = RoboLaserAccess.CanExport() AndAlso
-                              RoboLaserAccess.IsPartDrawing(drawDoc)
-
-            ' Ścieżki docelowe
-            Dim outPDF_ As String = IO.Path.Combine(wspPath, RoboFolders.PdfName)
-            Dim outDXF_ As String = IO.Path.Combine(wspPath, RoboFolders.DxfName)
-            Dim outSTP_ As String = IO.Path.Combine(wspPath, RoboFolders.StpName)
-            Dim outMOD_ As String = IO.Path.Combine(wspPath, "MODYFIKACJA_" & dateStr)
-
-            IO.Directory.CreateDirectory(outPDF_)
-            IO.Directory.CreateDirectory(outDXF_)
-            IO.Directory.CreateDirectory(outSTP_)
-            IO.Directory.CreateDirectory(outMOD_)
-
             spinnerManager.UpdateStatus("Eksport PDF / DXF / STP...")
-
-            ' --- eksport PDF Sheeta ---
-            Dim sheet1 As Sheet = drawDoc.Sheets(1)
-            ' Only the first sheet is checked, and the STEP model is also taken from it. The
-            ' folders above already exist when this returns.
-            If sheet1.DrawingViews.Count = 0 Then
+            Dim outMOD_ As String = EksportujPliki(drawDoc, wspPath)
+            If outMOD_ Is Nothing Then
                 spinnerManager.StopForInventor(Color.FromRgb(200, 0, 0), "Rysunek nie zawiera widoków")
                 Return
             End If
-            _exporterHelper.ExportPDF(drawDoc, outPDF_)
-
-            ' --- eksport DXF z widoku ---
-            _exporterHelper.ExportDXF_WithIni(drawDoc, outDXF_, infoFileName, "TELDENEX.ini")
-
-            ' --- eksport DXF Laser (blacha) ---
-            If isSheetMetal Then
-                _exporterHelper.ExportDXF_Laser(drawDoc, outDXF_, infoFileName & "_L")
-            End If
-
-            ' --- eksport STP ---
-            Dim modelDocu = _exporterHelper.PobierzModelZArkusza(sheet1)
-            If modelDocu IsNot Nothing Then
-                _exporterHelper.ExportSTP(modelDocu, outSTP_, infoFileName)
-            End If
-
-            ' --- kopiowanie plików do folderu MODYFIKACJA ---
-            _exporterHelper.CopyIfExists(IO.Path.Combine(outPDF_, infoFileName & ".pdf"), IO.Path.Combine(outMOD_, infoFileName & ".pdf"))
-            _exporterHelper.CopyIfExists(IO.Path.Combine(outDXF_, infoFileName & ".dxf"), IO.Path.Combine(outMOD_, infoFileName & ".dxf"))
-
-            ' The laser DXF is copied only under the same condition it was exported.
-            If isSheetMetal Then
-                _exporterHelper.CopyIfExists(IO.Path.Combine(outDXF_, infoFileName & "_L.dxf"), IO.Path.Combine(outMOD_, infoFileName & "_L.dxf"))
-            End If
-
-            _exporterHelper.CopyIfExists(IO.Path.Combine(outSTP_, infoFileName & ".stp"), IO.Path.Combine(outMOD_, infoFileName & ".stp"))
 
             ' === SPINNER OK ===
             spinnerManager.StopForInventor(Color.FromRgb(0, 180, 0), "Zakończono pomyślnie")
@@ -126,5 +76,65 @@ Public Class ThisRule_PDF_DXF
             spinnerManager.StopForInventor(Color.FromRgb(200, 0, 0), "Błąd eksportu: " & ex.Message)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' PDF, DXF (and laser DXF for sheet metal) and STEP of the drawing, named after its file, copied into
+    ''' MODYFIKACJA_<date>; that folder, or Nothing when the first sheet has no views.
+    ''' </summary>
+    Private Function EksportujPliki(drawDoc As DrawingDocument, wspPath As String) As String
+        Dim infoFileName As String = IO.Path.GetFileNameWithoutExtension(drawDoc.FullFileName)
+        ' The folder name uses day_month_year with two-digit day and month, so every run on
+        ' the same day uses the same folder.
+        Dim dateStr As String = DateTime.Now.ToString("dd_MM_yyyy")
+
+        ' === sprawdzenie, czy to rysunek blachy ===
+        Dim isSheetMetal As Boolean = RoboLaserAccess.CanExport() AndAlso
+                          RoboLaserAccess.IsPartDrawing(drawDoc)
+
+        ' Ścieżki docelowe
+        Dim outPDF_ As String = IO.Path.Combine(wspPath, RoboFolders.PdfName)
+        Dim outDXF_ As String = IO.Path.Combine(wspPath, RoboFolders.DxfName)
+        Dim outSTP_ As String = IO.Path.Combine(wspPath, RoboFolders.StpName)
+        Dim outMOD_ As String = IO.Path.Combine(wspPath, "MODYFIKACJA_" & dateStr)
+
+        IO.Directory.CreateDirectory(outPDF_)
+        IO.Directory.CreateDirectory(outDXF_)
+        IO.Directory.CreateDirectory(outSTP_)
+        IO.Directory.CreateDirectory(outMOD_)
+
+        ' --- eksport PDF Sheeta ---
+        Dim sheet1 As Sheet = drawDoc.Sheets(1)
+        ' Only the first sheet is checked, and the STEP model is also taken from it. The
+        ' folders above already exist when this returns.
+        If sheet1.DrawingViews.Count = 0 Then Return Nothing
+        _exporterHelper.ExportPDF(drawDoc, outPDF_)
+
+        ' --- eksport DXF z widoku ---
+        _exporterHelper.ExportDXF_WithIni(drawDoc, outDXF_, infoFileName, "TELDENEX.ini")
+
+        ' --- eksport DXF Laser (blacha) ---
+        If isSheetMetal Then
+            _exporterHelper.ExportDXF_Laser(drawDoc, outDXF_, infoFileName & "_L")
+        End If
+
+        ' --- eksport STP ---
+        Dim modelDocu = _exporterHelper.PobierzModelZArkusza(sheet1)
+        If modelDocu IsNot Nothing Then
+            _exporterHelper.ExportSTP(modelDocu, outSTP_, infoFileName)
+        End If
+
+        ' --- kopiowanie plików do folderu MODYFIKACJA ---
+        _exporterHelper.CopyIfExists(IO.Path.Combine(outPDF_, infoFileName & ".pdf"), IO.Path.Combine(outMOD_, infoFileName & ".pdf"))
+        _exporterHelper.CopyIfExists(IO.Path.Combine(outDXF_, infoFileName & ".dxf"), IO.Path.Combine(outMOD_, infoFileName & ".dxf"))
+
+        ' The laser DXF is copied only under the same condition it was exported.
+        If isSheetMetal Then
+            _exporterHelper.CopyIfExists(IO.Path.Combine(outDXF_, infoFileName & "_L.dxf"), IO.Path.Combine(outMOD_, infoFileName & "_L.dxf"))
+        End If
+
+        _exporterHelper.CopyIfExists(IO.Path.Combine(outSTP_, infoFileName & ".stp"), IO.Path.Combine(outMOD_, infoFileName & ".stp"))
+
+        Return outMOD_
+    End Function
 
 End Class

@@ -37,9 +37,9 @@ Public Class DrawingJobsTests
         Return drawing
     End Function
 
-    ' PDF/DXF: ThisRule_PDF_DXF.Start's steps as Start calls them (Start needs WPF). ROBO SAVE moves the drawing
-    ' Szkic.idw of A-400 to Drawings\A-400.idw and leaves that open; the PDF, DXF and STEP are named after it
-    ' and copied into MODYFIKACJA_<date>.
+    ' PDF/DXF: ThisRule_PDF_DXF.Start's steps as Start calls them (Start needs WPF): ROBO SAVE moves the drawing
+    ' Szkic.idw of A-400 to Drawings\A-400.idw and leaves that open; EksportujPliki names the PDF, DXF and STEP
+    ' after it and copies them into MODYFIKACJA_<date>.
     <Fact>
     Public Sub PdfDxfExportsTheDrawingRoboSaveLeftOpen()
         Dim drawing = AssemblyDrawing("A-400")
@@ -49,21 +49,7 @@ Public Class DrawingJobsTests
                                           Text.RegularExpressions.Regex.Replace(MySettings.Default.MaterialPropertiesList, "[;,]", ";"),
                                           Text.RegularExpressions.Regex.Replace(MySettings.Default.AdditionalDrawingSuffixes, "[;,]", ";"))
         Assert.True(o.IsValid AndAlso Not (o.BrakBom OrElse o.BrakWBom))
-        Dim drawDoc = CType(_app.ActiveDocument, DrawingDocument)
-        Dim name = Path.GetFileNameWithoutExtension(drawDoc.FullFileName)
-        Dim pdf = Path.Combine(_ws, RoboFolders.PdfName), dxf = Path.Combine(_ws, RoboFolders.DxfName), stp = Path.Combine(_ws, RoboFolders.StpName)
-        Dim modyfikacja = Path.Combine(_ws, "MODYFIKACJA_" & DateTime.Now.ToString("dd_MM_yyyy"))
-        For Each folder In {pdf, dxf, stp, modyfikacja}
-            Directory.CreateDirectory(folder)
-        Next
-        Dim helper As New ExportHelper(_app)
-        helper.ExportPDF(drawDoc, pdf)
-        helper.ExportDXF_WithIni(drawDoc, dxf, name, "TELDENEX.ini")
-        helper.ExportSTP(helper.PobierzModelZArkusza(drawDoc.Sheets(1)), stp, name)
-        For Each file In {Path.Combine(pdf, name & ".pdf"), Path.Combine(dxf, name & ".dxf"), Path.Combine(stp, name & ".stp")}
-            helper.CopyIfExists(file, Path.Combine(modyfikacja, Path.GetFileName(file)))
-        Next
-
+        Dim modyfikacja = CStr(Krok(New ThisRule_PDF_DXF(_app), "EksportujPliki", CType(_app.ActiveDocument, DrawingDocument), _ws))
         Assert.Equal({"A-400.dxf", "A-400.pdf", "A-400.stp"}, Directory.GetFiles(modyfikacja).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f).ToArray())
         Assert.Contains("PRODUCT('A-400'", System.IO.File.ReadAllText(Path.Combine(modyfikacja, "A-400.stp")))
     End Sub
