@@ -1,8 +1,8 @@
 ' Stand-in for Autodesk Inventor's API: the stand-in's own file format. A document is kept as one
-' JSON object (its type, internal name, iProperties, attributes, iLogic rules, parameters, work
-' features, model states, a part's material, an assembly's view representations, occurrences or
-' sheets with their referenced files, the workspace it was saved in); the translators write plain
-' PDF, DXF and STEP text files.
+' JSON object (its type, subtype, internal name, iProperties, attributes, iLogic rules, parameters,
+' work features, model states, a part's material, bodies and features, an assembly's view
+' representations, occurrences or sheets with their referenced files, the workspace it was saved
+' in); the translators write plain PDF, DXF and STEP text files.
 Imports System.IO
 Imports Newtonsoft.Json.Linq
 
@@ -118,6 +118,7 @@ Namespace Inventor
             o("ActiveModelState") = def.ModelStates.ActiveModelState.Name
             Dim part = TryCast(def, PartComponentDefinition)
             If part IsNot Nothing Then o("Material") = New JObject From {{"Name", Token(part.Material.Name)}, {"DisplayName", Token(part.Material.DisplayName)}}
+            If part IsNot Nothing Then WriteBodies(part, o)
             o("Parameters") = New JArray(def.Parameters.Cast(Of Parameter)().Select(Function(p) New JObject From {
                 {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
             o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
@@ -136,6 +137,143 @@ Namespace Inventor
                                                                                                        {"AttributeSets", WriteAttributes(c.AttributeSets)}}
                                                                                                End Function))
             o("Constraints") = New JArray(asm.Constraints.Cast(Of AssemblyConstraint)().Select(Function(c) New JObject From {{"Name", c.Name}, {"Suppressed", c.Suppressed}}))
+        End Sub
+
+        ' A part's bodies are kept as the pieces they are made of, each face of a piece with the
+        ' feature that made it; the features keep what they were made with.
+        Private Sub WriteBodies(part As PartComponentDefinition, o As JObject)
+            Dim features = DirectCast(part.GetValue("Features"), PartFeatures)
+            Dim bases = features.NonParametricBaseFeatures.Cast(Of Object)().ToList()
+            Dim holes = features.HoleFeatures.Cast(Of HoleFeature)().ToList()
+            Dim madeBy = Function(f As Face) As JToken
+                             If bases.Contains(f.CreatedByFeature) Then Return "Base:" & bases.IndexOf(f.CreatedByFeature)
+                             If holes.Contains(f.CreatedByFeature) Then Return "Hole:" & holes.IndexOf(f.CreatedByFeature)
+                             Return JValue.CreateNull()
+                         End Function
+            Dim bodies = DirectCast(part.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
+            o("Bodies") = New JArray(bodies.Select(Function(b) New JObject From {{"Name", Token(b.Name)}, {"Pieces", New JArray(b.Pieces.Select(Function(x) New JObject From {
+                {"Block", x.IsBlock}, {"Subtract", x.Subtract}, {"Min", Token(x.Min)}, {"Max", Token(x.Max)}, {"Base", Token(x.Base)}, {"Axis", Token(x.Axis)},
+                {"Radius", x.Radius}, {"Height", x.Height}, {"Faces", New JArray(x.Faces.Select(madeBy))}}))}}))
+            o("BaseFeatures") = New JArray(bases.Cast(Of NonParametricBaseFeature)().Select(Function(f) New JObject From {{"Name", Token(f.Name)},
+                {"Associative", CBool(f.IsAssociative)}, {"Bodies", New JArray(DirectCast(f.SurfaceBodies(), IEnumerable).Cast(Of Object)().Select(Function(b) bodies.IndexOf(b)))}}))
+            o("HoleFeatures") = New JArray(holes.Select(Function(h)
+                                                            Dim tap = TryCast(h.TapInfo, HoleTapInfo), clearance = TryCast(h.GetValue("ClearanceInfo"), HoleClearanceInfo)
+                                                            Return New JObject From {{"Name", Token(h.Name)}, {"HoleType", CInt(h.HoleType)}, {"Direction", CInt(h.GetValue("Direction"))},
+                                                                {"Suppressed", CBool(h.Suppressed)}, {"Diameter", ParameterToken(h.HoleDiameter)},
+                                                                {"CBoreDiameter", ParameterToken(h.CBoreDiameter)}, {"CBoreDepth", ParameterToken(h.CBoreDepth)},
+                                                                {"CSinkDiameter", ParameterToken(h.CSinkDiameter)}, {"CSinkAngle", ParameterToken(h.CSinkAngle)},
+                                                                {"Depth", ParameterToken(TryCast(h.Extent, DistanceExtent)?.Distance)},
+                                                                {"Tap", If(tap Is Nothing, JValue.CreateNull(), StubValues(tap, TapNames, {{"ThreadDepth", ParameterToken(tap.ThreadDepth)}}))},
+                                                                {"Clearance", If(clearance Is Nothing, JValue.CreateNull(), StubValues(clearance, ClearanceNames, {}))},
+                                                                {"AttributeSets", WriteAttributes(h.AttributeSets)}}
+                                                        End Function))
+            o("DeleteFaceFeatures") = New JArray(features.DeleteFaceFeatures.Cast(Of DeleteFaceFeature)().Select(Function(f) Token(f.Name)))
+        End Sub
+
+        Private ReadOnly TapNames As String() = {"RightHanded", "ThreadType", "ThreadDesignation", "ThreadClass", "NominalSize", "FullThreadDepth", "MajorDiameterMax", "MinorDiameterMin"}
+        Private ReadOnly ClearanceNames As String() = {"Standard", "FastenerType", "FastenerSize", "Diameter", "CBoreDiameter", "CBoreDepth"}
+
+        Private Function StubValues(x As StubObject, names As String(), more As Object(,)) As JObject
+            Dim values As New JObject
+            For Each n In names
+                values(n) = Token(x.GetValue(n))
+            Next
+            For i = 0 To more.GetLength(0) - 1
+                values(CStr(more(i, 0))) = DirectCast(more(i, 1), JToken)
+            Next
+            Return values
+        End Function
+
+        Private Function ParameterToken(p As Parameter) As JToken
+            If p Is Nothing Then Return JValue.CreateNull()
+            Return New JObject From {{"Units", p.Units}, {"Value", Token(p.Value)}, {"Expression", p.Expression}}
+        End Function
+
+        Private Function ParameterOf(t As JToken) As Parameter
+            If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
+            Dim p As New Parameter() With {.Units = CStr(t("Units"))}
+            p.Restore(Value(t("Value")), CStr(t("Expression")))
+            Return p
+        End Function
+
+        Private Function Doubles(t As JToken) As Double()
+            If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
+            Return t.Select(Function(x) CDbl(x)).ToArray()
+        End Function
+
+        ' The bodies made again from their pieces, in the order they were made; each feature takes
+        ' back the faces it made.
+        Private Sub LoadBodies(part As PartComponentDefinition, o As JObject)
+            If o("Bodies") Is Nothing Then Return
+            Dim made As New Dictionary(Of String, List(Of Face))
+            Dim bodies As New List(Of SurfaceBody)
+            For Each bt In o("Bodies")
+                Dim body As New SurfaceBody() With {.Name = Value(bt("Name"))}
+                For Each pt In bt("Pieces")
+                    Dim piece As New BodyPiece() With {.IsBlock = CBool(pt("Block")), .Subtract = CBool(pt("Subtract")), .Min = Doubles(pt("Min")), .Max = Doubles(pt("Max")),
+                        .Base = Doubles(pt("Base")), .Axis = Doubles(pt("Axis")), .Radius = CDbl(pt("Radius")), .Height = CDbl(pt("Height"))}
+                    If piece.IsBlock Then body.AddBlock(piece) Else body.AddCylinder(piece)
+                    Dim owners = pt("Faces").ToList()
+                    For i = 0 To Math.Min(owners.Count, piece.Faces.Count) - 1
+                        If owners(i).Type = JTokenType.Null Then Continue For
+                        Dim key = CStr(owners(i))
+                        If Not made.ContainsKey(key) Then made(key) = New List(Of Face)
+                        made(key).Add(piece.Faces(i))
+                    Next
+                Next
+                bodies.Add(body)
+                DirectCast(part.SurfaceBodies(), StubCollection).AddItem(body)
+            Next
+            Dim faces = Function(key As String) If(made.ContainsKey(key), made(key), New List(Of Face))
+            Dim features = DirectCast(part.GetValue("Features"), PartFeatures)
+            For Each ft In If(o("BaseFeatures"), New JArray())
+                Dim f = features.NonParametricBaseFeatures.Add(ft("Bodies").Select(Function(i) bodies(CInt(i))), faces("Base:" & features.NonParametricBaseFeatures.Count), CBool(ft("Associative")))
+                f.Name = Value(ft("Name"))
+            Next
+            For Each ht In If(o("HoleFeatures"), New JArray())
+                Dim h As New HoleFeature(features.HoleFeatures, part)
+                h.Name = Value(ht("Name"))
+                h.HoleType = CType(CInt(ht("HoleType")), HoleTypeEnum)
+                h.SetValue("Direction", CType(CInt(ht("Direction")), PartFeatureExtentDirectionEnum))
+                h.Suppressed = CBool(ht("Suppressed"))
+                h.HoleDiameter = ParameterOf(ht("Diameter"))
+                h.CBoreDiameter = ParameterOf(ht("CBoreDiameter")) : h.CBoreDepth = ParameterOf(ht("CBoreDepth"))
+                h.CSinkDiameter = ParameterOf(ht("CSinkDiameter")) : h.CSinkAngle = ParameterOf(ht("CSinkAngle"))
+                If ht("Depth").Type = JTokenType.Null Then
+                    h.ExtentType = PartFeatureExtentEnum.kThroughAllExtent
+                    h.Extent = New ThroughAllExtent()
+                Else
+                    h.ExtentType = PartFeatureExtentEnum.kDistanceExtent
+                    h.Extent = New DistanceExtent() With {.Distance = ParameterOf(ht("Depth"))}
+                End If
+                If ht("Tap").Type <> JTokenType.Null Then
+                    Dim tap As New HoleTapInfo()
+                    For Each n In TapNames
+                        tap.SetValue(n, Value(ht("Tap")(n)))
+                    Next
+                    tap.ThreadDepth = ParameterOf(ht("Tap")("ThreadDepth"))
+                    h.TapInfo = tap
+                End If
+                h.Tapped = h.TapInfo IsNot Nothing
+                If ht("Clearance").Type <> JTokenType.Null Then
+                    Dim info As New HoleClearanceInfo()
+                    For Each n In ClearanceNames
+                        info.SetValue(n, Value(ht("Clearance")(n)))
+                    Next
+                    h.SetValue("ClearanceInfo", info)
+                End If
+                LoadAttributes(DirectCast(h.AttributeSets, AttributeSets), TryCast(ht("AttributeSets"), JObject))
+                For Each face In faces("Hole:" & features.HoleFeatures.Count)
+                    face.CreatedByFeature = h
+                    DirectCast(h.GetValue("Faces"), Faces).AddItem(face)
+                Next
+                features.HoleFeatures.AddItem(h)
+            Next
+            For Each n In If(o("DeleteFaceFeatures"), New JArray())
+                Dim d As New DeleteFaceFeature() With {.Name = Value(n), .HealthStatus = HealthStatusEnum.kHealthy, .AttributeSets = New AttributeSets()}
+                d.SetValue("Faces", New Faces())
+                features.DeleteFaceFeatures.AddItem(d)
+            Next
         End Sub
 
         Private Sub WriteSheets(drawing As DrawingDocument, o As JObject)
@@ -230,6 +368,7 @@ Namespace Inventor
             If part IsNot Nothing AndAlso o("Material") IsNot Nothing Then
                 part.Material = New MaterialAsset() With {.Name = Value(o("Material")("Name")), .DisplayName = Value(o("Material")("DisplayName"))}
             End If
+            If part IsNot Nothing Then LoadBodies(part, o)
             If o("Parameters") IsNot Nothing Then
                 For Each t In o("Parameters")
                     Dim name = CStr(t("Name"))

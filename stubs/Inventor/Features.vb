@@ -192,28 +192,35 @@ Namespace Inventor
         End Function
 
         Public Function AddByDefinition(definition As NonParametricBaseFeatureDefinition) As NonParametricBaseFeature
+            Dim bodies = DirectCast(definition.BRepEntities, IEnumerable).Cast(Of SurfaceBody)().Select(Function(b) b.CopyBody()).ToList()
+            For Each copy In bodies
+                DirectCast(_def.SurfaceBodies(), StubCollection).AddItem(copy)
+            Next
+            Dim feature = Add(bodies, bodies.SelectMany(Function(b) b.FaceList.Cast(Of Face)()), CBool(If(definition.IsAssociative, False)))
+            PartFeatures.Changed(_def)
+            Return feature
+        End Function
+
+        ' The feature of bodies already in the part (copied in, or read from the part's file).
+        Friend Function Add(bodies As IEnumerable(Of SurfaceBody), faces As IEnumerable(Of Face), associative As Boolean) As NonParametricBaseFeature
             Dim feature As New NonParametricBaseFeature()
             feature.Name = "Base" & (Count + 1).ToString()
             feature.Parent = _def
             feature.HealthStatus = HealthStatusEnum.kHealthy
             feature.Suppressed = False
-            feature.IsAssociative = CBool(If(definition.IsAssociative, False))
-            Dim bodies As New SurfaceBodies()
-            Dim faces As New Faces()
-            For Each source In DirectCast(definition.BRepEntities, IEnumerable)
-                Dim copy = DirectCast(source, SurfaceBody).CopyBody()
-                For Each f As Face In copy.FaceList
-                    f.CreatedByFeature = feature
-                    faces.AddItem(f)
-                Next
-                bodies.AddItem(copy)
-                DirectCast(_def.SurfaceBodies(), StubCollection).AddItem(copy)
+            feature.IsAssociative = associative
+            Dim own As New Faces(faces.ToList())
+            For Each f As Face In own
+                f.CreatedByFeature = feature
             Next
-            feature.SetValue("SurfaceBodies", bodies)
-            feature.SetValue("Faces", faces)
+            Dim kept As New SurfaceBodies()
+            For Each b In bodies
+                kept.AddItem(b)
+            Next
+            feature.SetValue("SurfaceBodies", kept)
+            feature.SetValue("Faces", own)
             feature.SetValue("Delete", New Func(Of Object(), Object)(Function(a) Remove(feature)))
             Items.Add(feature)
-            PartFeatures.Changed(_def)
             Return feature
         End Function
 
