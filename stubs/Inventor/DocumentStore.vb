@@ -158,6 +158,8 @@ Namespace Inventor
                 {"Associative", CBool(f.IsAssociative)}, {"Bodies", New JArray(DirectCast(f.SurfaceBodies(), IEnumerable).Cast(Of Object)().Select(Function(b) bodies.IndexOf(b)))}}))
             o("HoleFeatures") = New JArray(holes.Select(Function(h)
                                                             Dim tap = TryCast(h.TapInfo, HoleTapInfo), clearance = TryCast(h.GetValue("ClearanceInfo"), HoleClearanceInfo)
+                                                            Dim pts = If(TryCast(h.GetValue("PlacementDefinition"), IEnumerable), New Object() {}).OfType(Of SketchPoint)().ToList()
+                                                            Dim sketch = pts.Select(Function(p) TryCast(p.Parent, PlanarSketch)).FirstOrDefault(Function(k) k IsNot Nothing)
                                                             Return New JObject From {{"Name", Token(h.Name)}, {"HoleType", CInt(h.HoleType)}, {"Direction", CInt(h.GetValue("Direction"))},
                                                                 {"Suppressed", CBool(h.Suppressed)}, {"Diameter", ParameterToken(h.HoleDiameter)},
                                                                 {"CBoreDiameter", ParameterToken(h.CBoreDiameter)}, {"CBoreDepth", ParameterToken(h.CBoreDepth)},
@@ -165,6 +167,8 @@ Namespace Inventor
                                                                 {"Depth", ParameterToken(TryCast(h.Extent, DistanceExtent)?.Distance)},
                                                                 {"Tap", If(tap Is Nothing, JValue.CreateNull(), StubValues(tap, TapNames, {{"ThreadDepth", ParameterToken(tap.ThreadDepth)}}))},
                                                                 {"Clearance", If(clearance Is Nothing, JValue.CreateNull(), StubValues(clearance, ClearanceNames, {}))},
+                                                                {"Sketch", If(sketch Is Nothing, JValue.CreateNull(), New JObject From {{"Name", Token(sketch.Name)}, {"Frame", Token(sketch.Frame)},
+                                                                    {"Points", New JArray(pts.Select(Function(p) New JArray(p.Geometry.X, p.Geometry.Y)))}})},
                                                                 {"AttributeSets", WriteAttributes(h.AttributeSets)}}
                                                         End Function))
             o("DeleteFaceFeatures") = New JArray(features.DeleteFaceFeatures.Cast(Of DeleteFaceFeature)().Select(Function(f) Token(f.Name)))
@@ -225,6 +229,7 @@ Namespace Inventor
                 DirectCast(part.SurfaceBodies(), StubCollection).AddItem(body)
             Next
             Dim faces = Function(key As String) If(made.ContainsKey(key), made(key), New List(Of Face))
+            Dim sketches As New Dictionary(Of String, PlanarSketch)
             Dim features = DirectCast(part.GetValue("Features"), PartFeatures)
             For Each ft In If(o("BaseFeatures"), New JArray())
                 Dim f = features.NonParametricBaseFeatures.Add(ft("Bodies").Select(Function(i) bodies(CInt(i))), faces("Base:" & features.NonParametricBaseFeatures.Count), CBool(ft("Associative")))
@@ -263,6 +268,16 @@ Namespace Inventor
                     h.SetValue("ClearanceInfo", info)
                 End If
                 LoadAttributes(DirectCast(h.AttributeSets, AttributeSets), TryCast(ht("AttributeSets"), JObject))
+                ' The hole's points, on its sketch made again on a plane of the same frame.
+                Dim st = ht("Sketch")
+                If st IsNot Nothing AndAlso st.Type <> JTokenType.Null Then
+                    Dim name = CStr(st("Name"))
+                    If Not sketches.ContainsKey(name) Then
+                        Dim all = DirectCast(part.GetValue("Sketches"), PlanarSketches)
+                        sketches(name) = DirectCast(all.AddItem(New PlanarSketch(all, New WorkPlane(st("Frame").Select(AddressOf Doubles).ToArray())) With {.Name = name}), PlanarSketch)
+                    End If
+                    h.SetValue("PlacementDefinition", New ObjectCollection(st("Points").Select(Function(q) sketches(name).SketchPoints.Add(New Point2d(CDbl(q(0)), CDbl(q(1))))).ToList()))
+                End If
                 For Each face In faces("Hole:" & features.HoleFeatures.Count)
                     face.CreatedByFeature = h
                     DirectCast(h.GetValue("Faces"), Faces).AddItem(face)
