@@ -165,8 +165,8 @@ Namespace Inventor
                                                                 {"CBoreDiameter", ParameterToken(h.CBoreDiameter)}, {"CBoreDepth", ParameterToken(h.CBoreDepth)},
                                                                 {"CSinkDiameter", ParameterToken(h.CSinkDiameter)}, {"CSinkAngle", ParameterToken(h.CSinkAngle)},
                                                                 {"Depth", ParameterToken(TryCast(h.Extent, DistanceExtent)?.Distance)},
-                                                                {"Tap", If(tap Is Nothing, JValue.CreateNull(), StubValues(tap, TapNames, {{"ThreadDepth", ParameterToken(tap.ThreadDepth)}}))},
-                                                                {"Clearance", If(clearance Is Nothing, JValue.CreateNull(), StubValues(clearance, ClearanceNames, {}))},
+                                                                {"Tap", If(tap Is Nothing, JValue.CreateNull(), StubValues(tap, TapNames, ParameterToken(tap.ThreadDepth)))},
+                                                                {"Clearance", If(clearance Is Nothing, JValue.CreateNull(), StubValues(clearance, ClearanceNames, Nothing))},
                                                                 {"Sketch", If(sketch Is Nothing, JValue.CreateNull(), New JObject From {{"Name", Token(sketch.Name)}, {"Frame", Token(sketch.Frame)},
                                                                     {"Points", New JArray(pts.Select(Function(p) New JArray(p.Geometry.X, p.Geometry.Y)))}})},
                                                                 {"AttributeSets", WriteAttributes(h.AttributeSets)}}
@@ -177,14 +177,13 @@ Namespace Inventor
         Private ReadOnly TapNames As String() = {"RightHanded", "ThreadType", "ThreadDesignation", "ThreadClass", "NominalSize", "FullThreadDepth", "MajorDiameterMax", "MinorDiameterMin"}
         Private ReadOnly ClearanceNames As String() = {"Standard", "FastenerType", "FastenerSize", "Diameter", "CBoreDiameter", "CBoreDepth"}
 
-        Private Function StubValues(x As StubObject, names As String(), more As Object(,)) As JObject
+        ' The values set under the names; a tap info's thread depth with them.
+        Private Function StubValues(x As StubObject, names As String(), threadDepth As JToken) As JObject
             Dim values As New JObject
             For Each n In names
                 values(n) = Token(x.GetValue(n))
             Next
-            For i = 0 To more.GetLength(0) - 1
-                values(CStr(more(i, 0))) = DirectCast(more(i, 1), JToken)
-            Next
+            If threadDepth IsNot Nothing Then values("ThreadDepth") = threadDepth
             Return values
         End Function
 
