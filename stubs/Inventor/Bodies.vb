@@ -220,6 +220,9 @@ Namespace Inventor
         Private Function ContainsOnPlane(f As Face, p As Double()) As Boolean
             Dim pl = DirectCast(f.Geometry, Plane)
             If Math.Abs(Dot(Sub3(p, Xyz(pl.RootPoint)), Xyz(pl.Normal))) > 0.00001 Then Return False
+            ' A blind hole's bottom is only as wide as its hole.
+            Dim hole = Pieces.FirstOrDefault(Function(x) Not x.IsBlock AndAlso x.Subtract AndAlso x.Faces.Contains(f))
+            If hole IsNot Nothing AndAlso hole.Where(p, 0.00001) < 0 Then Return False
             Return Where(p) >= 0
         End Function
 
