@@ -162,6 +162,8 @@ Public Class DrawingRunTests
         Dim main = saved.DrawingViews(1)
         Assert.Equal({20.0, 6.0}, {main.Width / main.Scale, main.Height / main.Scale})
         Assert.True(analiza.TabelaPotrzebna)
+        Dim rows = CType(sheet.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)().Select(Function(r) r(1).Value)
+        Assert.Equal({"P6", "P7"}, rows)
     End Sub
 
     ' MASS DRAW, ThisRule_MassDraw.ExecuteOperation's steps in auto mode (it passes WPF colours to its

@@ -178,7 +178,9 @@ Namespace Inventor
         End Function
     End Class
 
-    ' Hole tables of a sheet, placed where asked, each on its view (or on the selected holes' view).
+    ' Hole tables of a sheet, placed where asked (their top-left corner), each on its view: a row per
+    ' hole the view shows (a circle of a hole feature's edge, seen end-on), or per selected hole curve or
+    ' centermark.
     Public Class HoleTables
         Inherits StubCollection
 
@@ -188,44 +190,176 @@ Namespace Inventor
             End Get
         End Property
 
-        Public Function Add(parentView As Object, placementPoint As Point2d, Optional holeTableStyle As Object = Nothing, Optional layer As Object = Nothing) As HoleTable
+        Private Function Make(parentView As Object, placementPoint As Point2d, holeTableStyle As Object, layer As Object) As HoleTable
             Dim t As New HoleTable()
             t.ParentView = parentView : t.Position = placementPoint.Copy() : t.SetValue("Style", holeTableStyle) : t.Layer = layer
             t.SetValue("Owner", Me)
-            t.HoleTableRows = New HoleTableRows()
-            t.RangeBox = New Box2d() With {.MinPoint = placementPoint.Copy(), .MaxPoint = placementPoint.Copy()}
+            t.HoleTableRows = New HoleTableRows() With {.Table = t}
+            Dim columns As New StubCollection()
+            For Each c In {HolePropertyEnum.kHoleTagHoleProperty, HolePropertyEnum.kXDimHoleProperty, HolePropertyEnum.kYDimHoleProperty, HolePropertyEnum.kDescriptionHoleProperty}
+                Dim col As New HoleTableColumn()
+                col.SetValue("PropertyType", c)
+                columns.AddItem(col)
+            Next
+            t.SetValue("HoleTableColumns", columns)
             AddItem(t)
             Return t
         End Function
 
-        Public Function AddSelected(selection As Object, placementPoint As Point2d, Optional holeTableStyle As Object = Nothing, Optional layer As Object = Nothing) As HoleTable
-            Dim view As Object = Nothing
-            For Each s In DirectCast(selection, IEnumerable)
-                Dim c = TryCast(TryCast(s, GeometryIntent)?.Geometry, DrawingCurve)
-                If c Is Nothing Then c = TryCast(s, DrawingCurve)
-                If c IsNot Nothing Then view = c.Parent : Exit For
+        Public Function Add(parentView As Object, placementPoint As Point2d, Optional holeTableStyle As Object = Nothing, Optional layer As Object = Nothing) As HoleTable
+            Dim t = Make(parentView, placementPoint, holeTableStyle, layer)
+            Dim view = TryCast(parentView, DrawingView)
+            If view Is Nothing Then Return t
+            Dim seen As New List(Of Point2d)
+            For Each c As DrawingCurve In view.Curves()
+                If CType(c.ProjectedCurveType, Curve2dTypeEnum) <> Curve2dTypeEnum.kCircleCurve2d OrElse HoleTable.HoleOf(c) Is Nothing Then Continue For
+                ' A hole's two rims are one circle in the view: listed once.
+                If seen.Any(Function(p) p.DistanceTo(c.CenterPoint) < 0.000001) Then Continue For
+                seen.Add(c.CenterPoint)
+                t.HoleTableRows.Add(c)
             Next
-            Dim t = Add(view, placementPoint, holeTableStyle, layer)
+            Return t
+        End Function
+
+        Public Function AddSelected(selection As Object, placementPoint As Point2d, Optional holeTableStyle As Object = Nothing, Optional layer As Object = Nothing) As HoleTable
+            Dim view As Object = Nothing, holes As New List(Of Object)
+            For Each s In DirectCast(selection, IEnumerable)
+                Dim c = TryCast(If(TryCast(s, GeometryIntent)?.Geometry, s), DrawingCurve)
+                If c IsNot Nothing Then
+                    If view Is Nothing Then view = c.Parent
+                    holes.Add(c)
+                ElseIf TypeOf s Is Centermark Then
+                    holes.Add(s)
+                End If
+            Next
+            Dim t = Make(view, placementPoint, holeTableStyle, layer)
             t.SetValue("Selection", selection)
+            For Each h In holes
+                t.HoleTableRows.Add(h)
+            Next
             Return t
         End Function
     End Class
 
+    ' A row per hole: its tag (a letter per description, numbered), X and Y from the view's origin
+    ' indicator in mm (or from the view's lower-left corner), and the hole's description.
+    Partial Public Class HoleTableRows
+        Friend Table As HoleTable
+
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name <> "Add" OrElse Table Is Nothing OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            Dim hole = args(0)
+            Dim curve = TryCast(hole, DrawingCurve)
+            Dim view = If(TryCast(curve?.Parent, DrawingView), TryCast(Table.ParentView, DrawingView))
+            Dim centre As Point2d = If(curve IsNot Nothing, curve.CenterPoint, TryCast(TryCast(hole, Centermark)?.Position, Point2d))
+            If centre Is Nothing Then Throw New ArgumentException("Not a hole.")
+            Dim scale = If(view?.Scale, 1.0), zero = Origin(view)
+            Dim desc = Description(HoleTable.HoleOf(curve), CDbl(If(curve?.GetValue("Radius"), 0.0)) * 2 / scale)
+            Dim same = Items.Cast(Of HoleTableRow)().FirstOrDefault(Function(r) CStr(r(4).Text) = desc)
+            Dim letter = If(same Is Nothing, ChrW(AscW("A"c) + Items.Cast(Of HoleTableRow)().Select(Function(r) CStr(r(4).Text)).Distinct().Count()).ToString(), CStr(same.HoleTag.Text).Substring(0, 1))
+            Dim tag As New HoleTag() With {.Text = letter & (Items.Cast(Of HoleTableRow)().Count(Function(r) CStr(r(4).Text) = desc) + 1), .Position = centre.Copy(), .ShowLeader = False}
+            tag.RangeBox = New Box2d() With {.MinPoint = New Point2d(centre.X, centre.Y), .MaxPoint = New Point2d(centre.X + 0.7, centre.Y + 0.35)}
+            Dim row As New HoleTableRow() With {.Parent = Table, .ReferencedHole = hole, .HoleTag = tag, .Height = 0.5}
+            Dim mm = Function(v As Double) (v * 10).ToString("0.00", Globalization.CultureInfo.InvariantCulture)
+            For Each cell In {CStr(tag.Text), mm((centre.X - zero.X) / scale), mm((centre.Y - zero.Y) / scale), desc}
+                row.AddItem(New HoleTableCell() With {.Text = cell})
+            Next
+            AddItem(row)
+            Return row
+        End Function
+
+        ' The model's 0,0 on the sheet: the origin indicator's point moved by its offset.
+        Private Shared Function Origin(view As DrawingView) As Point2d
+            If view Is Nothing Then Return New Point2d()
+            If Not view.HasOriginIndicator Then Return New Point2d(view.Left, view.Top - view.Height)
+            Dim o = view.OriginIndicator, p = DirectCast(DirectCast(o.Intent, GeometryIntent).PointOnSheet, Point2d)
+            Return New Point2d(p.X + o.RelativeX * view.Scale, p.Y + o.RelativeY * view.Scale)
+        End Function
+
+        Private Shared Function Description(hole As HoleFeature, diameter As Double) As String
+            Dim inv = Globalization.CultureInfo.InvariantCulture
+            If hole IsNot Nothing Then diameter = CDbl(hole.HoleDiameter.Value)
+            Dim text = "Ø" & (diameter * 10).ToString("0.##", inv)
+            If hole Is Nothing Then Return text
+            If hole.ExtentType = PartFeatureExtentEnum.kThroughAllExtent Then Return text & " THRU"
+            Return text & " x " & (CDbl(DirectCast(hole.Extent, DistanceExtent).Distance.Value) * 10).ToString("0.##", inv)
+        End Function
+    End Class
+
+    Partial Public Class HoleTableCell
+        Public Property Text As String = ""
+    End Class
+
     Partial Public Class HoleTable
+        ' The hole feature behind a drawing curve, through its edge's faces.
+        Friend Shared Function HoleOf(curve As DrawingCurve) As HoleFeature
+            Dim e = TryCast(curve?.ModelGeometry, Edge)
+            If e Is Nothing Then Return Nothing
+            For Each f As Face In e.Faces
+                If TypeOf f.CreatedByFeature Is HoleFeature Then Return DirectCast(f.CreatedByFeature, HoleFeature)
+            Next
+            Return Nothing
+        End Function
+
+        ' From the top-left corner: a title row and a header row, then a row per hole; 2.5 cm per column.
+        Friend Function Extent() As Box2d
+            Dim p = DirectCast(Position, Point2d), rows = HoleTableRows.Cast(Of HoleTableRow)().Sum(Function(r) CDbl(r.Height))
+            Dim columns = DirectCast(HoleTableColumns(), StubCollection).Count
+            Return New Box2d() With {.MinPoint = New Point2d(p.X, p.Y - 1.0 - rows), .MaxPoint = New Point2d(p.X + 2.5 * columns, p.Y)}
+        End Function
+
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If name = "Delete" AndAlso Not HasValue(name) Then TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me) : Return Nothing
             Return MyBase.Invoke(name, args)
         End Function
     End Class
 
+    ' A parts list's height grows with its visible rows (0.5 cm each, under a title and a header row),
+    ' its width is its columns'; it hangs from its position, the top-right corner.
     Partial Public Class PartsList
+        Friend Function Extent() As Box2d
+            Dim p = DirectCast(Position, Point2d)
+            Dim rows = DirectCast(PartsListRows(), StubCollection).Cast(Of PartsListRow)().Count(Function(r) CBool(r.Visible))
+            Dim width = DirectCast(PartsListColumns(), StubCollection).Cast(Of PartsListColumn)().Sum(Function(c) CDbl(c.Width))
+            Return New Box2d() With {.MinPoint = New Point2d(p.X - width, p.Y - 1.0 - 0.5 * rows), .MaxPoint = New Point2d(p.X, p.Y)}
+        End Function
+
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
-            If name = "Delete" AndAlso Not HasValue(name) Then TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me) : Return Nothing
+            If HasValue(name) Then Return MyBase.Invoke(name, args)
+            Select Case name
+                Case "Delete" : TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me) : Return Nothing
+                Case "Sort"
+                    ' By the column of that title, ascending or not (the second argument).
+                    Dim columns = DirectCast(GetValue("PartsListColumns"), StubCollection).Cast(Of PartsListColumn)().ToList()
+                    Dim i = columns.FindIndex(Function(c) c.Title = CStr(args(0))) + 1
+                    If i = 0 Then Throw New ArgumentException("No column " & CStr(args(0)))
+                    Dim rows = DirectCast(GetValue("PartsListRows"), StubCollection).Cast(Of PartsListRow)().OrderBy(Function(r) CStr(r(i).Value), StringComparer.CurrentCulture).ToList()
+                    If args.Length > 1 AndAlso args(1) IsNot Nothing AndAlso Not CBool(args(1)) Then rows.Reverse()
+                    SetValue("PartsListRows", New StubCollection(rows))
+                    Return Nothing
+            End Select
             Return MyBase.Invoke(name, args)
         End Function
     End Class
 
-    ' A parts list placed where asked, of the view or model given (its rows and columns are not filled).
+    ' A column: its title and what it shows (an iProperty by its set's id and its own id, or a quantity).
+    Partial Public Class PartsListColumn
+        Public Property Title As String = ""
+        Friend FormatId As String = ""
+        Friend PropertyId As Long
+
+        Public Sub GetFilePropertyId(ByRef formatId As String, ByRef propertyId As Long)
+            formatId = Me.FormatId : propertyId = Me.PropertyId
+        End Sub
+    End Class
+
+    Public Class PartsListCell
+        Inherits StubObject
+        Public Property Value As String = ""
+    End Class
+
+    ' A parts list placed where asked, of the view's assembly (or the model given): a row per item of
+    ' its structured BOM (parts only for another level), with part number, quantity and material.
     Partial Public Class PartsLists
         Default Public Shadows ReadOnly Property Item(index As Object) As PartsList
             Get
@@ -238,8 +372,33 @@ Namespace Inventor
             Dim l As New PartsList()
             Dim p = DirectCast(args(1), Point2d).Copy()
             l.SetValue("ParentView", args(0)) : l.Position = p : l.SetValue("Owner", Me)
-            l.SetValue("PartsListRows", New StubCollection()) : l.SetValue("PartsListColumns", New StubCollection())
-            l.RangeBox = New Box2d() With {.MinPoint = p.Copy(), .MaxPoint = p.Copy()}
+            l.DataTextStyle = New TextStyle()
+            Dim columns As New StubCollection()
+            For Each c In {Tuple.Create("Part Number", PropertyTypeEnum.kFileProperty), Tuple.Create("QTY", PropertyTypeEnum.kItemQuantityPartsListProperty),
+                           Tuple.Create("Material", PropertyTypeEnum.kMaterialPartsListProperty)}
+                Dim col As New PartsListColumn() With {.Title = c.Item1, .PropertyType = c.Item2, .Width = 2.5}
+                If c.Item2 = PropertyTypeEnum.kFileProperty Then col.FormatId = "{32853F0F-3444-11d1-9E93-0060B03C1CA6}" : col.PropertyId = 5
+                columns.AddItem(col)
+            Next
+            l.SetValue("PartsListColumns", columns)
+            Dim doc = If(TryCast(args(0), DrawingView)?.ReferencedDocument, TryCast(args(0), Document))
+            Dim def = TryCast(TryCast(doc, AssemblyDocument)?.ComponentDefinition, ComponentDefinition)
+            Dim rows As New StubCollection()
+            If def IsNot Nothing Then
+                Dim level = If(args.Length > 2 AndAlso args(2) IsNot Nothing, CType(args(2), PartsListLevelEnum), PartsListLevelEnum.kStructured)
+                Dim bom As New BOMView(def, If(level = PartsListLevelEnum.kStructured, BOMViewTypeEnum.kStructuredBOMViewType, BOMViewTypeEnum.kPartsOnlyBOMViewType))
+                For Each b As BOMRow In bom.BOMRows
+                    Dim d = DirectCast(b.ComponentDefinitions(1), ComponentDefinition).Document
+                    Dim row As New PartsListRow() With {.Visible = True, .Ballooned = False}
+                    row.SetValue("ReferencedRows", New StubCollection({New DrawingBOMRow() With {.BOMRow = b}}))
+                    row.SetValue("ReferencedFiles", New FileDescriptorsEnumerator({New FileDescriptor(doc, d.FullFileName)}))
+                    For Each c In {"Part Number", "Item QTY", "Material"}
+                        row.AddItem(New PartsListCell() With {.Value = If(c = "Item QTY", CStr(b.ItemQuantity), BOMView.CellText(b, d, c))})
+                    Next
+                    rows.AddItem(row)
+                Next
+            End If
+            l.SetValue("PartsListRows", rows)
             AddItem(l)
             Return l
         End Function

@@ -2546,7 +2546,8 @@ Namespace Inventor
         End Property
         Public Overridable Property RangeBox As Object
             Get
-                Return GetValue("RangeBox")
+                If HasValue("RangeBox") Then Return GetValue("RangeBox")
+                Return Extent()
             End Get
             Set(value As Object)
                 SetValue("RangeBox", value)
@@ -3464,7 +3465,8 @@ Namespace Inventor
         End Property
         Public Overridable Property RangeBox As Object
             Get
-                Return GetValue("RangeBox")
+                If HasValue("RangeBox") Then Return GetValue("RangeBox")
+                Return Extent()
             End Get
             Set(value As Object)
                 SetValue("RangeBox", value)
@@ -3477,9 +3479,6 @@ Namespace Inventor
 
     Partial Public Class PartsListColumn
         Inherits StubObject
-        Public Overridable Function GetFilePropertyId(ParamArray args As Object()) As Object
-            Return Invoke("GetFilePropertyId", args)
-        End Function
         Public Overridable Property PropertyType As Object
             Get
                 Return GetValue("PropertyType")

@@ -645,7 +645,7 @@ Namespace Inventor
             File.WriteAllLines(fileName, lines)
         End Sub
 
-        Private Shared Function CellText(r As BOMRow, d As Document, propertyName As String) As String
+        Friend Shared Function CellText(r As BOMRow, d As Document, propertyName As String) As String
             Select Case propertyName
                 Case "Item" : Return r.ItemNumber
                 Case "QTY" : Return CStr(r.TotalQuantity)
