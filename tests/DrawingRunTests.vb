@@ -49,7 +49,7 @@ Public Class DrawingRunTests
         For i = 0 To holes.Length - 1 Step 2
             pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(holes(i), holes(i + 1), t))))
         Next
-        def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kNegativeExtentDirection)
+        def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
         def.Material = New MaterialAsset() With {.Name = "S235"}
         part.PropertySets("Design Tracking Properties")("Part Number").Value = name
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
@@ -105,7 +105,8 @@ Public Class DrawingRunTests
     End Function
 
     ' ROBO DRAW of a part: the 100 x 60 x 10 mm plate with two holes gets its views, sized by the model,
-    ' the sheet and scale that fit them, dimensions, and is saved as Drawings\P1.idw.
+    ' a hole table with a row per hole, the sheet and scale that fit them, dimensions, and is saved as
+    ' Drawings\P1.idw.
     <Fact>
     Public Sub RoboDrawDrawsAPartFromItsModelAndSavesIt()
         _app.ActiveDocument = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
@@ -115,10 +116,12 @@ Public Class DrawingRunTests
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P1.idw")), DrawingDocument)
         Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, saved.Sheets(1).Size)
         Dim main = saved.Sheets(1).DrawingViews("WIDOK1"), side = saved.Sheets(1).DrawingViews("WIDOK PRAWY")
-        Assert.Equal("2:1", main.ScaleString)
-        Assert.Equal({20.0, 12.0, 2.0}, {main.Width, main.Height, side.Width})
+        Assert.Equal("1:1", main.ScaleString)
+        Assert.Equal({10.0, 6.0, 1.0}, {main.Width, main.Height, side.Width})
         Dim measured = CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) CDbl(d.GetValue("ModelValue")))
         Assert.Equal({10.0, 6.0, 1.0}, measured)
+        Dim rows = sheet.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
     ' ROBO DRAW of an assembly, Main's assembly steps: two plates side by side make a base view of 20 x 6
@@ -202,7 +205,7 @@ Public Class DrawingRunTests
         Assert.Equal("", System.IO.File.ReadAllText(Path.Combine(drawings, "P4.idw")))
         Dim small = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P3.idw")), DrawingDocument).Sheets(1)
         Dim large = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P5.idw")), DrawingDocument).Sheets(1)
-        Assert.Equal({"2:1", "1:1"}, {small.DrawingViews("WIDOK1").ScaleString, large.DrawingViews("WIDOK1").ScaleString})
+        Assert.Equal({"1:1", "1:1"}, {small.DrawingViews("WIDOK1").ScaleString, large.DrawingViews("WIDOK1").ScaleString})
         Assert.Equal({60.0, 30.0}, {large.DrawingViews("WIDOK1").Width, large.DrawingViews("WIDOK1").Height})
         Assert.Equal({DrawingSheetSizeEnum.kA3DrawingSheetSize, DrawingSheetSizeEnum.kA1DrawingSheetSize}, {small.Size, large.Size})
     End Sub

@@ -39,12 +39,42 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A drawing curve's range on the sheet: its circle's square, or its two ends.
+    Partial Public Class DrawingCurve
+        Friend Function Extent() As Box2d
+            If CType(ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
+                Dim r = CDbl(GetValue("Radius"))
+                Return New Box2d() With {.MinPoint = New Point2d(CenterPoint.X - r, CenterPoint.Y - r), .MaxPoint = New Point2d(CenterPoint.X + r, CenterPoint.Y + r)}
+            End If
+            Return New Box2d() With {.MinPoint = New Point2d(Math.Min(StartPoint.X, EndPoint.X), Math.Min(StartPoint.Y, EndPoint.Y)),
+                                     .MaxPoint = New Point2d(Math.Max(StartPoint.X, EndPoint.X), Math.Max(StartPoint.Y, EndPoint.Y))}
+        End Function
+    End Class
+
     ' A parameter on a drawing curve exists only for a point on it.
     Partial Public Class Curve2dEvaluator
         Friend Curve As DrawingCurve
 
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
-            If name <> "GetParamAtPoint" OrElse Curve Is Nothing OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            If Curve Is Nothing OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            Dim round = CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d
+            Select Case name
+                Case "GetEndPoints"
+                    Dim s = DirectCast(args(0), Double()), e = DirectCast(args(1), Double())
+                    s(0) = Curve.StartPoint.X : s(1) = Curve.StartPoint.Y : e(0) = Curve.EndPoint.X : e(1) = Curve.EndPoint.Y
+                    Return Nothing
+                Case "GetParamExtents" : Return New Double() {0, If(round, 2 * Math.PI, 1.0)}
+                Case "GetPointAtParam"
+                    ' A line from 0 (start) to 1 (end); a circle by its angle from its start point.
+                    Dim t = DirectCast(args(0), Double()), xy = DirectCast(args(1), Double())
+                    For k = 0 To t.Length - 1
+                        Dim q = If(round, New Point2d(Curve.CenterPoint.X + CDbl(Curve.GetValue("Radius")) * Math.Cos(t(k)), Curve.CenterPoint.Y + CDbl(Curve.GetValue("Radius")) * Math.Sin(t(k))),
+                                   New Point2d(Curve.StartPoint.X + t(k) * (Curve.EndPoint.X - Curve.StartPoint.X), Curve.StartPoint.Y + t(k) * (Curve.EndPoint.Y - Curve.StartPoint.Y)))
+                        xy(2 * k) = q.X : xy(2 * k + 1) = q.Y
+                    Next
+                    Return xy
+            End Select
+            If name <> "GetParamAtPoint" Then Return MyBase.Invoke(name, args)
             Dim pts = DirectCast(args(0), Double())
             Dim p As New Point2d(pts(0), pts(1)), a = Curve.StartPoint, b = Curve.EndPoint, off As Double
             If CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then

@@ -1075,15 +1075,17 @@ Namespace Inventor
         Public Overridable Function GetParamAtLength(ParamArray args As Object()) As Object
             Return Invoke("GetParamAtLength", args)
         End Function
-        Public Overridable Function GetParamExtents(ParamArray args As Object()) As Object
-            Return Invoke("GetParamExtents", args)
-        End Function
+        Public Overridable Sub GetParamExtents(ByRef MinParam As Double, ByRef MaxParam As Double)
+            Dim r = TryCast(Invoke("GetParamExtents", New Object() {}), Double())
+            If r IsNot Nothing Then MinParam = r(0) : MaxParam = r(1)
+        End Sub
         Public Overridable Function GetPointAtParam(ParamArray args As Object()) As Object
             Return Invoke("GetPointAtParam", args)
         End Function
         Public Overridable Property RangeBox As Object
             Get
-                Return GetValue("RangeBox")
+                If HasValue("RangeBox") OrElse Curve Is Nothing Then Return GetValue("RangeBox")
+                Return Curve.Extent()
             End Get
             Set(value As Object)
                 SetValue("RangeBox", value)

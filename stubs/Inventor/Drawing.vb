@@ -176,7 +176,7 @@ Namespace Inventor
         Public Function AddProjectedView(parentView As DrawingView, position As Point2d, Optional viewStyle As DrawingViewStyleEnum = DrawingViewStyleEnum.kFromBaseDrawingViewStyle,
                                          Optional scale As Object = Nothing) As DrawingView
             Dim v = New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
-                                            .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kProjectedDrawingViewType,
+                                            .Scale = If(scale Is Nothing, parentView.Scale, DrawingView.ScaleOf(scale)), .ViewType = DrawingViewTypeEnum.kProjectedDrawingViewType,
                                             .ScaleFromBase = scale Is Nothing}
             v.LookFrom(parentView)
             Return Place(v)
@@ -186,7 +186,7 @@ Namespace Inventor
                                          Optional label As Object = Nothing, Optional showLabel As Object = Nothing, Optional scale As Object = Nothing,
                                          Optional additionalOptions As Object = Nothing) As DrawingView
             Dim v = New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
-                                            .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kAuxiliaryDrawingViewType}
+                                            .Scale = If(scale Is Nothing, parentView.Scale, DrawingView.ScaleOf(scale)), .ViewType = DrawingViewTypeEnum.kAuxiliaryDrawingViewType}
             v.LookFrom(parentView)
             Return Place(v)
         End Function
@@ -195,7 +195,7 @@ Namespace Inventor
                                        Optional scale As Object = Nothing, Optional showLabel As Object = Nothing, Optional label As Object = Nothing,
                                        Optional sliceOnly As Object = Nothing, Optional additionalOptions As Object = Nothing) As DrawingView
             Dim v = New SectionDrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
-                                                   .Scale = If(scale Is Nothing, parentView.Scale, CDbl(scale)), .ViewType = DrawingViewTypeEnum.kSectionDrawingViewType}
+                                                   .Scale = If(scale Is Nothing, parentView.Scale, DrawingView.ScaleOf(scale)), .ViewType = DrawingViewTypeEnum.kSectionDrawingViewType}
             v.LookFrom(parentView)
             Return Place(v)
         End Function
@@ -221,6 +221,14 @@ Namespace Inventor
         Private _scale As Double = 1.0
         Friend ScaleFromBase As Boolean
 
+        ' A scale given as a number or as the sheet writes it ("2:1", "1:5").
+        Friend Shared Function ScaleOf(scale As Object) As Double
+            Dim text = TryCast(scale, String)
+            If text Is Nothing OrElse Not text.Contains(":") Then Return CDbl(scale)
+            Dim parts = text.Split(":"c)
+            Return Double.Parse(parts(0), Globalization.CultureInfo.InvariantCulture) / Double.Parse(parts(1), Globalization.CultureInfo.InvariantCulture)
+        End Function
+
         ' The scale as the sheet writes it ("2:1", "1:5"); setting it sets the scale.
         Public Property ScaleString As String
             Get
@@ -228,8 +236,7 @@ Namespace Inventor
                           "1:" & (1 / Scale).ToString("0.###", Globalization.CultureInfo.InvariantCulture))
             End Get
             Set(value As String)
-                Dim parts = value.Split(":"c)
-                Scale = Double.Parse(parts(0), Globalization.CultureInfo.InvariantCulture) / Double.Parse(parts(1), Globalization.CultureInfo.InvariantCulture)
+                Scale = ScaleOf(value)
             End Set
         End Property
         Public Property ParentView As DrawingView
@@ -321,7 +328,7 @@ Namespace Inventor
                 If Not replaceExisting Then Return existing
                 targetDocument.TitleBlockDefinitions.RemoveItem(existing)
             End If
-            Dim copy As New TitleBlockDefinition() With {.Name = Name, .Owner = targetDocument}
+            Dim copy As New TitleBlockDefinition() With {.Name = Name, .Owner = targetDocument, .Sketch = Sketch}
             targetDocument.TitleBlockDefinitions.AddItem(copy)
             targetDocument.Dirty = True
             Return copy

@@ -134,7 +134,7 @@ Namespace Inventor
         End Function
 
         ' A straight edge's end points: its vertices, or its line segment's.
-        Private Shared Function Ends(e As Edge) As Object()
+        Friend Shared Function Ends(e As Edge) As Object()
             If e.StartVertex IsNot Nothing AndAlso e.StopVertex IsNot Nothing Then Return {e.StartVertex.Point, e.StopVertex.Point}
             Dim l = TryCast(e.Geometry, LineSegment)
             If l IsNot Nothing AndAlso l.StartPoint IsNot Nothing Then Return {l.StartPoint, l.EndPoint}
@@ -156,6 +156,7 @@ Namespace Inventor
                 If Not _curves.TryGetValue(e, c) Then
                     c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
                     c.SetValue("Type", ObjectTypeEnum.kDrawingCurveObject)
+                    c.Evaluator2D = New Curve2dEvaluator() With {.Curve = c}
                 End If
                 If Project(c, e, kv.Value) Then shown.AddItem(c)
             Next
@@ -214,7 +215,12 @@ Namespace Inventor
             If HasValue(name) Then Return MyBase.Invoke(name, args)
             Select Case name
                 Case "DrawingCurves" : Return Curves(If(args IsNot Nothing AndAlso args.Length > 0, args(0), Nothing))
-                Case "SetAutomatedCenterlineSettings" : SetValue("AutomatedCenterlineSettings", args(0)) : Return Nothing
+                Case "Sketches"
+                    If Not HasValue("Sketches") Then SetValue("Sketches", New DrawingSketches() With {.View = Me})
+                    Return GetValue("Sketches")
+                Case "SetAutomatedCenterlineSettings"
+                    If args.Length > 0 Then SetValue("AutomatedCenterlineSettings", args(0))
+                    Return Nothing
                 Case "GetAutomatedCenterlineSettings" : Return GetValue("AutomatedCenterlineSettings")
                 Case "CreateOriginIndicator"
                     OriginIndicator = New OriginIndicator() With {.Intent = args(0)} : HasOriginIndicator = True : Return Nothing
@@ -232,10 +238,36 @@ Namespace Inventor
     End Class
 
     ' A model edge says what it is.
+    ' An edge's uses are one per face it bounds, on a loop of that face: the outer loop, except a
+    ' circle on a plane that other edges of the plane lie outside of (a hole's rim).
     Partial Public Class Edge
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
-            If name = "Type" AndAlso Not HasValue(name) Then Return ObjectTypeEnum.kEdgeObject
+            If HasValue(name) Then Return MyBase.Invoke(name, args)
+            If name = "Type" Then Return ObjectTypeEnum.kEdgeObject
+            If name = "EdgeUses" Then
+                Dim uses As New StubCollection()
+                For Each f As Face In Faces
+                    Dim u As New EdgeUse()
+                    u.SetValue("Face", f) : u.SetValue("Edge", Me)
+                    u.EdgeLoop = New EdgeLoop() With {.IsOuterEdgeLoop = IsOuterOn(f)}
+                    uses.AddItem(u)
+                Next
+                Return uses
+            End If
             Return MyBase.Invoke(name, args)
+        End Function
+
+        Private Function IsOuterOn(f As Face) As Boolean
+            Dim c = TryCast(Geometry, Circle), others = TryCast(f.GetValue("Edges"), IEnumerable)
+            If c Is Nothing OrElse f.SurfaceType <> SurfaceTypeEnum.kPlaneSurface OrElse others Is Nothing Then Return True
+            Dim ctr = DirectCast(c.Center, Point)
+            For Each e As Edge In others
+                If e Is Me Then Continue For
+                For Each p In DrawingView.Ends(e)
+                    If DirectCast(p, Point).DistanceTo(ctr) > CDbl(c.Radius) + 0.000001 Then Return False
+                Next
+            Next
+            Return True
         End Function
     End Class
 
@@ -265,5 +297,30 @@ Namespace Inventor
 
     Partial Public Class TitleBlockDefinition
         Public Property Sketch As New DrawingSketch()
+    End Class
+
+    ' A view's sketches.
+    Public Class DrawingSketches
+        Inherits StubCollection
+        Friend View As DrawingView
+
+        Public Function Add() As DrawingSketch
+            Return DirectCast(AddItem(New DrawingSketch() With {.Parent = View}), DrawingSketch)
+        End Function
+    End Class
+
+    ' A drawing sketch (a view's, a title block's or a symbol's): points and lines in sheet cm, its
+    ' constraints kept as given, no solver.
+    Partial Public Class DrawingSketch
+        Public Sub New()
+            SetValue("SketchPoints", New SketchPoints(Me))
+            SetValue("SketchLines", New SketchLines(Me))
+            GeometricConstraints = New GeometricConstraints()
+            DimensionConstraints = New DimensionConstraints()
+            SetValue("SketchEntities", New Func(Of Object(), Object)(Function(a) New StubCollection(DirectCast(GetValue("SketchPoints"), IEnumerable).Cast(Of Object)().Concat(DirectCast(GetValue("SketchLines"), IEnumerable).Cast(Of Object)()))))
+            For Each n In {"SheetToSketchSpace", "SketchToSheetSpace"}
+                SetValue(n, New Func(Of Object(), Object)(Function(a) DirectCast(a(0), Point2d).Copy()))
+            Next
+        End Sub
     End Class
 End Namespace

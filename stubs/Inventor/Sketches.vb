@@ -114,9 +114,9 @@ Namespace Inventor
     ' A point given as a sketch point is used as it is; a Point2d gets a new sketch point.
     Public Class SketchPoints
         Inherits StubCollection
-        Private ReadOnly _sketch As PlanarSketch
+        Private ReadOnly _sketch As Sketch
 
-        Friend Sub New(sketch As PlanarSketch)
+        Friend Sub New(sketch As Sketch)
             _sketch = sketch
         End Sub
 
@@ -142,9 +142,9 @@ Namespace Inventor
 
     Public Class SketchLines
         Inherits StubCollection
-        Private ReadOnly _sketch As PlanarSketch
+        Private ReadOnly _sketch As Object
 
-        Friend Sub New(sketch As PlanarSketch)
+        Friend Sub New(sketch As Sketch)
             _sketch = sketch
         End Sub
 
