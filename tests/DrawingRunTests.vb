@@ -23,7 +23,10 @@ Public Class DrawingRunTests
         _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
         _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
         Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        template.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(template))
+        ' The template's title block, 18 x 5.5 cm.
+        Dim tb As New TitleBlockDefinition With {.Name = "TB1"}
+        tb.Sketch.SketchLines().AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(18, 5.5))
+        template.ActiveSheet.AddTitleBlock(tb.CopyTo(template))
         template.SaveAs(Path.Combine(_ws, "Standard.idw"), False)
         template.Close(True)
     End Sub
