@@ -293,6 +293,7 @@ Namespace Inventor
         Private Sub WriteSheets(drawing As DrawingDocument, o As JObject)
             o("TitleBlockDefinitions") = New JArray(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) d.Name))
             o("SketchedSymbolDefinitions") = New JArray(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Select(Function(d) d.Name))
+            o("TitleBlockLines") = New JObject(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) New JProperty(d.Name, New JArray(DirectCast(d.Sketch.SketchLines(), IEnumerable).Cast(Of SketchLine)().Select(Function(l) New JArray(l.StartSketchPoint.Geometry.X, l.StartSketchPoint.Geometry.Y, l.EndSketchPoint.Geometry.X, l.EndSketchPoint.Geometry.Y))))))
             Dim sheets As New JArray
             For Each s As Sheet In drawing.Sheets
                 Dim views = s.DrawingViews.Cast(Of DrawingView)().ToList()
@@ -426,7 +427,13 @@ Namespace Inventor
         Private Sub LoadSheets(drawing As DrawingDocument, o As JObject)
             If o("TitleBlockDefinitions") IsNot Nothing Then
                 For Each n In o("TitleBlockDefinitions")
-                    drawing.TitleBlockDefinitions.AddItem(New TitleBlockDefinition() With {.Name = CStr(n), .Owner = drawing})
+                    Dim tbd = New TitleBlockDefinition() With {.Name = CStr(n), .Owner = drawing}
+                    If o("TitleBlockLines")?(CStr(n)) IsNot Nothing Then
+                        For Each l In o("TitleBlockLines")(CStr(n))
+                            tbd.Sketch.SketchLines().AddByTwoPoints(New Point2d(CDbl(l(0)), CDbl(l(1))), New Point2d(CDbl(l(2)), CDbl(l(3))))
+                        Next
+                    End If
+                    drawing.TitleBlockDefinitions.AddItem(tbd)
                 Next
             End If
             If o("SketchedSymbolDefinitions") IsNot Nothing Then
