@@ -393,18 +393,8 @@ Public Class DrawingJobsTests
         Try
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pl-PL")
             PartWithDrawing("P600")
-            Dim set1 As New List(Of String)
             Dim dims = {New DrawingDimension(), New DrawingDimension()}
             For Each d In dims
-                d.Text = New TextBox()
-                d.Tolerance = New Tolerance()
-                For Each m In {"SetToDeviation", "SetToFits"}
-                    Dim name = m
-                    CType(d.Tolerance, Tolerance).SetValue(name, New Func(Of Object(), Object)(Function(a)
-                                                                                                    set1.Add(name & " " & String.Join(" ", a))
-                                                                                                    Return Nothing
-                                                                                                End Function))
-                Next
                 _app.CommandManager.PickAnswers.Enqueue(d)
             Next
             DimTemplate.ZapiszDoUstawien(New List(Of DimTemplate) From {
@@ -414,11 +404,12 @@ Public Class DrawingJobsTests
             Dim picked = Krok(rule, "SelectDrawingDimensions")
 
             Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(0))
+            Assert.All(dims, Sub(d) Assert.Equal({"2x <DimensionValue/>", "0,01", "-0,005"},
+                                                 {CType(d.Text, TextBox).FormattedText, CStr(d.Tolerance.Upper), CStr(d.Tolerance.Lower)}))
             Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(1))
 
-            Assert.All(dims, Sub(d) Assert.Equal("A;B <DimensionValue/>", CType(d.Text, TextBox).FormattedText))
-            Assert.Equal({"SetToDeviation 0,01 -0,005", "SetToDeviation 0,01 -0,005",
-                          "SetToFits kLimitsFitsStackedTolerance H7 ", "SetToFits kLimitsFitsStackedTolerance H7 "}, set1)
+            Assert.All(dims, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CType(d.Text, TextBox).FormattedText, CStr(d.Tolerance.HoleTolerance)}))
+            Assert.All(dims, Sub(d) Assert.Equal(ToleranceTypeEnum.kLimitsFitsStackedTolerance, d.Tolerance.ToleranceType))
         Finally
             MySettings.Default.DimFullTextList = saved
             Threading.Thread.CurrentThread.CurrentCulture = culture

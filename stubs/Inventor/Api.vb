@@ -1489,6 +1489,7 @@ Namespace Inventor
         Inherits StubObject
         Public Overridable Property Tolerance As Object
             Get
+                If GetValue("Tolerance") Is Nothing Then SetValue("Tolerance", New Tolerance())
                 Return GetValue("Tolerance")
             End Get
             Set(value As Object)
@@ -1508,6 +1509,7 @@ Namespace Inventor
         End Property
         Public Overridable Property Text As Object
             Get
+                If GetValue("Text") Is Nothing Then SetValue("Text", New TextBox())
                 Return GetValue("Text")
             End Get
             Set(value As Object)
@@ -4446,19 +4448,30 @@ Namespace Inventor
         Inherits StubObject
     End Class
 
+    ' A dimension's tolerance keeps the kind and the values it was last set to.
     Partial Public Class Tolerance
         Inherits StubObject
         Public Overridable Function SetToDefault(ParamArray args As Object()) As Object
-            Return Invoke("SetToDefault", args)
+            SetValue("ToleranceType", ToleranceTypeEnum.kDefaultTolerance)
+            Return Nothing
         End Function
         Public Overridable Function SetToDeviation(ParamArray args As Object()) As Object
-            Return Invoke("SetToDeviation", args)
+            SetValue("ToleranceType", ToleranceTypeEnum.kDeviationTolerance)
+            Upper = args(0)
+            Lower = args(1)
+            Return Nothing
         End Function
         Public Overridable Function SetToFits(ParamArray args As Object()) As Object
-            Return Invoke("SetToFits", args)
+            SetValue("ToleranceType", args(0))
+            HoleTolerance = args(1)
+            ShaftTolerance = args(2)
+            Return Nothing
         End Function
         Public Overridable Function SetToSymmetric(ParamArray args As Object()) As Object
-            Return Invoke("SetToSymmetric", args)
+            SetValue("ToleranceType", ToleranceTypeEnum.kSymmetricTolerance)
+            Upper = args(0)
+            Lower = -CDbl(args(0))
+            Return Nothing
         End Function
         Public Overridable Property HoleTolerance As Object
             Get
