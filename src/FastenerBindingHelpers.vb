@@ -1,7 +1,9 @@
 Imports System
 Imports System.Collections.ObjectModel
 Imports System.ComponentModel
+Imports System.Globalization
 Imports System.Runtime.CompilerServices
+Imports Newtonsoft.Json
 
 Public NotInheritable Class FastenerBindingHelpers
 
@@ -135,6 +137,39 @@ Public NotInheritable Class FastenerBindingHelpers
             clean(r.SeatiMateName), clean(r.PrimaryColumnName), clean(r.LengthColumnName), bit(r.UsageNoCounterbore),
             bit(r.UsageImbus), bit(r.UsageStozek), bit(r.UsageFitted), clean(r.ScrewProfile)})))
     End Function
+
+    ''' <summary>
+    ''' Writes My.Settings.FastenerFamilySnapshotsJson for the rows: the table of each bound family
+    ''' (its columns, and each row's cells as invariant text by column) as ROBO HOLE finds the family
+    ''' in Inventor's Content Center, under ROBO HOLE's snapshot key. A family not found keeps the
+    ''' snapshot it had.
+    ''' </summary>
+    Public Shared Sub CaptureFamilySnapshots(app As Inventor.Application, rows As IEnumerable(Of FastenerBindingRow))
+        Dim store = If(JsonConvert.DeserializeObject(Of FastenerFamilySnapshotStore)(If(My.Settings.FastenerFamilySnapshotsJson, "")), New FastenerFamilySnapshotStore())
+        For Each b In rows
+            Dim fam = ThisRule_ROBOHOLE.FindJoinContentFamily(app, b)
+            If fam Is Nothing Then Continue For
+            Dim snap As New FastenerFamilySnapshotDto With {.SnapshotKey = ThisRule_ROBOHOLE.BuildJoinFamilySnapshotKey(b),
+                .LibraryName = b.LibraryName, .LibraryFilePath = b.LibraryFilePath, .FamilyDisplayName = CStr(fam.DisplayName),
+                .FamilyFullPath = b.FamilyFullPath, .FamilyInternalName = CStr(fam.InternalName),
+                .FamilyContentIdentifier = CStr(fam.ContentIdentifier), .CapturedUtc = DateTime.UtcNow.ToString("o")}
+            For i = 1 To CInt(fam.TableColumns.Count)
+                snap.Columns.Add(New FastenerFamilyColumnSnapshotDto With {.ColumnIndex = i, .InternalName = CStr(fam.TableColumns(i).InternalName)})
+            Next
+            For r = 1 To CInt(fam.TableRows.Count)
+                Dim row As New FastenerFamilyRowSnapshotDto With {.RowIndex = r}
+                For Each c In snap.Columns
+                    row.Values(c.InternalName) = Convert.ToString(fam.TableRows(r).GetCellValue(c.InternalName), CultureInfo.InvariantCulture)
+                Next
+                snap.Rows.Add(row)
+            Next
+            snap.CapturedColumnCount = snap.Columns.Count
+            snap.CapturedRowCount = snap.Rows.Count
+            store.Families.RemoveAll(Function(f) String.Equals(f.SnapshotKey, snap.SnapshotKey, StringComparison.OrdinalIgnoreCase))
+            store.Families.Add(snap)
+        Next
+        My.Settings.FastenerFamilySnapshotsJson = JsonConvert.SerializeObject(store)
+    End Sub
 
     Private Shared Function NormalizeToken(s As String) As String
         Dim t = (If(s, "")).Trim().ToLowerInvariant()

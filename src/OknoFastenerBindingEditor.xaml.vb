@@ -47,6 +47,7 @@ Public Class OknoFastenerBindingEditor
         End If
 
         My.Settings.FastenerBindingList = FastenerBindingHelpers.FormatBindingList(_rows)
+        FastenerBindingHelpers.CaptureFamilySnapshots(_invApp, _rows)
         My.Settings.Save()
         Me.DialogResult = True
         Me.Close()

@@ -139,7 +139,7 @@ Partial Public Class ThisRule_ROBOHOLE
     ''' The key takes the first usable identity: content identifier, then internal name, then
     ''' library plus path. The form must match the SnapshotKey values stored in settings.
     ''' </summary>
-    Private Function BuildJoinFamilySnapshotKey(ByVal binding As FastenerBindingRow) As String
+    Friend Shared Function BuildJoinFamilySnapshotKey(ByVal binding As FastenerBindingRow) As String
         If binding Is Nothing Then Return ""
 
         If Not String.IsNullOrWhiteSpace(binding.FamilyContentIdentifier) Then

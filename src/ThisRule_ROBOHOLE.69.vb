@@ -17,9 +17,23 @@ Partial Public Class ThisRule_ROBOHOLE
             Return cached.Family
         End If
 
+        Dim fam As ContentFamily = FindJoinContentFamily(ThisApplication, binding)
+        If fam Is Nothing Then Return Nothing
+        _joinResolvedFamilyRuntimeCache(key) = New RoboJoinResolvedFamilyCacheEntry() With {
+            .Family = fam,
+            .ResolvedFamilyDisplayName = If(CStr(fam.DisplayName), ""),
+            .ResolvedFamilyInternalName = If(CStr(fam.InternalName), "")}
+        Return fam
+    End Function
+
+    ''' <summary>
+    ''' The binding's family in the application's Content Center, uncached; the fastener binding
+    ''' editor takes its snapshot from the same family.
+    ''' </summary>
+    Friend Shared Function FindJoinContentFamily(app As Object, binding As FastenerBindingRow) As ContentFamily
         Dim fam As ContentFamily = Nothing
         Try
-            Dim cc As Object = CallByName(ThisApplication, "ContentCenter", CallType.Get)
+            Dim cc As Object = CallByName(app, "ContentCenter", CallType.Get)
             Dim id As String = If(binding.FamilyContentIdentifier, "").Trim()
             If id <> "" Then
                 Try : fam = TryCast(cc.GetContentObject(id), ContentFamily) : Catch : fam = Nothing : End Try
@@ -47,12 +61,6 @@ Partial Public Class ThisRule_ROBOHOLE
             JoinLog("ResolveJoinContentFamilyForBinding | " & If(binding.DisplayName, "") & " | ex=" & ex.Message)
             fam = Nothing
         End Try
-
-        If fam Is Nothing Then Return Nothing
-        _joinResolvedFamilyRuntimeCache(key) = New RoboJoinResolvedFamilyCacheEntry() With {
-            .Family = fam,
-            .ResolvedFamilyDisplayName = If(CStr(fam.DisplayName), ""),
-            .ResolvedFamilyInternalName = If(CStr(fam.InternalName), "")}
         Return fam
     End Function
 
