@@ -173,8 +173,12 @@ Partial Public Class ThisRule_ROBOHOLE
         Return (_joinToolSessionActive OrElse _projectionInsertJoinCaptureActive) AndAlso Not _suppressJoinCapture
     End Function
 
+    ''' <summary>
+    ''' A join context is current: one opened by BeginJoinExecutionContext, or the side a
+    ''' recapture after an apply sets for itself (its target occurrence).
+    ''' </summary>
     Private Function HasJoinExecutionContext() As Boolean
-        Return _joinExecutionContextStack.Count > 0
+        Return _joinExecutionContextStack.Count > 0 OrElse _joinCurrentTargetOccurrence IsNot Nothing
     End Function
 
     Private Function CaptureJoinRuntimeContextSnapshot() As RoboJoinRuntimeContextSnapshot
