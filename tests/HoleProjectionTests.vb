@@ -63,8 +63,9 @@ Public Class HoleProjectionTests
 
     ' The source plate (holes of the radius) on the target's top face, and the context of the operation on that face (or
     ' on the target's far face) with the source hole walls picked: the dispatcher's steps up to the mode's execution.
-    Private Function PickedOperation(holeRadius As Double, Optional farFace As Boolean = False) As Object
+    Private Function PickedOperation(holeRadius As Double, Optional farFace As Boolean = False, Optional counterbores As Boolean = False) As Object
         _source = Plate("A.ipt", 2, 3, holeRadius)
+        If counterbores Then FittedSeats(_source)
         Dim occs = _asm.ComponentDefinition.Occurrences
         Dim src = occs.Add(_source.FullFileName, Nothing)
         Dim tgt = occs.Add(_target.FullFileName, Nothing)
@@ -77,7 +78,7 @@ Public Class HoleProjectionTests
         Dim faces = CType(_target.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)()
         Dim top = proxy(tgt, If(farFace, faces.First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z < -0.5), HoleRuleTests.TopOf(_target)))
         Dim walls = CType(_source.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().
-            Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) proxy(src, f)).ToList()
+            Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface AndAlso (Not counterbores OrElse f.Geometry.Radius > 0.35)).Select(Function(f) proxy(src, f)).ToList()
 
         SetField("continueLoop", True)
         Dim req = Run("BuildOperationRequestFromToolbar", top)
@@ -117,15 +118,20 @@ Public Class HoleProjectionTests
         End Try
     End Sub
 
-    ' A socket screw family in the stand-in's Content Center (its template part: a shank Ø8 x 20 mm), found as the
-    ' settings' binding names it (category path and internal name) and chosen on the toolbar as the screw.
-    Private Sub ScrewFamily()
-        Dim shank = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False), PartDocument)
-        Dim features = shank.ComponentDefinition.Features.NonParametricBaseFeatures
+    ' A family's template part: a shank Ø8 x 20 mm.
+    Private Function Shank() As PartDocument
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False), PartDocument)
+        Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
         Dim definition = features.CreateDefinition()
         definition.BRepEntities = _app.TransientObjects.CreateObjectCollection({_app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4)})
         features.AddByDefinition(definition)
-        Dim fam As New ContentFamily("ISO 4762", "ISO4762", "", shank, "THREAD", "LENGTH")
+        Return part
+    End Function
+
+    ' A socket screw family in the stand-in's Content Center (its template the shank), found as the
+    ' settings' binding names it (category path and internal name) and chosen on the toolbar as the screw.
+    Private Sub ScrewFamily()
+        Dim fam As New ContentFamily("ISO 4762", "ISO4762", "", Shank(), "THREAD", "LENGTH")
         For Each length In {10, 16, 20, 25, 30, 40, 50}
             fam.AddRow("M8x1.25", length)
         Next
@@ -184,6 +190,54 @@ Public Class HoleProjectionTests
         Dim placed = Screws()
         Assert.Equal(2, placed.Count)
         Assert.All(placed, Sub(p) Assert.Matches("^ISO 4762 M8x1\.25 \d+\.ipt @ B:1$", p))
+    End Sub
+
+    ' The source's existing POD ŚRUBĘ FIT holes: M6 threads under Ø8 x 3 mm counterbores at x = 3 and 7 cm, drilled from
+    ' its face on the target.
+    Private Sub FittedSeats(part As PartDocument)
+        Dim def = part.ComponentDefinition
+        Dim bottom = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z < -0.5)
+        Dim sketch As PlanarSketch = def.Sketches.Add(bottom)
+        Dim pts = _app.TransientObjects.CreateObjectCollection()
+        For Each x In {3.0, 7.0}
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(x, 3, 2))))
+        Next
+        Dim holes = def.Features.HoleFeatures
+        holes.AddCBoreByDistanceExtent(pts, holes.CreateTapInfo(True, "ISO Metric profile", "M6x1", "6H", True), 0.8,
+                                       PartFeatureExtentDirectionEnum.kPositiveExtentDirection, 0.8, 0.3)
+    End Sub
+
+    ' Issue 20 item 2 and the snapshot: a shoulder screw family (ISO 7379, Ø8 fitted 10..40 mm, M6) bound and saved as the
+    ' fastener binding editor's OK saves it (the family's table captured); OTWORY RZUTY, POD ŚRUBĘ FIT, the source's fitted
+    ' counterbores picked on the target's far face: the counterbores go to CBORE MIN (10 mm) and each takes the shoulder screw
+    ' of the saved table's row spanning the target and them (30 mm), from the target.
+    <Fact>
+    Public Sub PodSrubeFitProjectionInsertTakesTheSavedFamilyTable()
+        Dim settings = Global.EVTAVO.My.MySettings.Default
+        Dim was = {settings.FastenerBindingList, settings.FastenerFamilySnapshotsJson}
+        Try
+            Dim fam As New ContentFamily("ISO 7379", "ISO7379", "", Shank(), "D1", "L1", "THREADDESC", "SLG")
+            For Each length In {10, 12, 16, 20, 25, 30, 40}
+                fam.AddRow(8, length, "M6", 10)
+            Next
+            _app.ContentCenter.TreeViewTopNode.Families.AddItem(fam)
+            Dim rows = {New FastenerBindingRow() With {.Kind = "Screw", .DisplayName = "ŚRUBA PASOWANA ISO 7379", .FamilyDisplayName = "ISO 7379",
+                .FamilyFullPath = "ISO 7379", .FamilyInternalName = "ISO7379", .PrimaryColumnName = "D1", .LengthColumnName = "L1",
+                .InsertiMateName = "iInsert", .ScrewProfile = "Shoulder"}}
+            settings.FastenerBindingList = FastenerBindingHelpers.FormatBindingList(rows)
+            FastenerBindingHelpers.CaptureFamilySnapshots(_app, rows)
+
+            Click("RH_Otwor", "RH_OtwInsertFasteners", "RH_WzPodSrubeFit")
+            Dim ctx = PickedOperation(0, True, True)
+            Dim ok = False
+            JobTests.ClosingMessageBoxes(Sub() ok = CBool(Run("ExecuteProjectionInsertMode", ctx)))
+            Assert.True(ok)
+            Assert.Equal(1.0, CDbl(Holes(_source).Single().CBoreDepth.Value), 6)
+            Assert.Equal({"ISO 7379 8 30 M6 10.ipt @ B:1", "ISO 7379 8 30 M6 10.ipt @ B:1"}, Screws())
+        Finally
+            settings.FastenerBindingList = was(0)
+            settings.FastenerFamilySnapshotsJson = was(1)
+        End Try
     End Sub
 
 End Class
