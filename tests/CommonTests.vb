@@ -171,10 +171,7 @@ Public Class CommonTests
         Dim box = _app.TransientGeometry.CreateBox()
         box.Extend(New Point(0, 0, 0))
         box.Extend(New Point(1, 1, 1))
-        Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
-        Dim definition = features.CreateDefinition()
-        definition.BRepEntities = _app.TransientObjects.CreateObjectCollection({_app.TransientBRep.CreateSolidBlock(box)})
-        features.AddByDefinition(definition)
+        Import(part, _app.TransientBRep.CreateSolidBlock(box))
         Return part
     End Function
 

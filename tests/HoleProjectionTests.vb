@@ -36,10 +36,7 @@ Public Class HoleProjectionTests
                 brep.DoBoolean(body, brep.CreateSolidCylinderCone(New Point(x, 3, z0), New Point(x, 3, z1), holeRadius, holeRadius, holeRadius), BooleanTypeEnum.kBooleanTypeDifference)
             Next
         End If
-        Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
-        Dim definition = features.CreateDefinition()
-        definition.BRepEntities = _app.TransientObjects.CreateObjectCollection({body})
-        features.AddByDefinition(definition)
+        Import(part, body)
         part.SaveAs(IO.Path.Combine(_ws, name), False)
         Return part
     End Function
@@ -121,10 +118,7 @@ Public Class HoleProjectionTests
     ' A family's template part: a shank Ø8 x 20 mm.
     Private Function Shank() As PartDocument
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False), PartDocument)
-        Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
-        Dim definition = features.CreateDefinition()
-        definition.BRepEntities = _app.TransientObjects.CreateObjectCollection({_app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4)})
-        features.AddByDefinition(definition)
+        Import(part, _app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4))
         Return part
     End Function
 

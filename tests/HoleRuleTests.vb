@@ -12,10 +12,7 @@ Public Class HoleRuleTests
         Dim box = app.TransientGeometry.CreateBox()
         box.Extend(New Point(0, 0, 0))
         box.Extend(New Point(10, 6, 2))
-        Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
-        Dim definition = features.CreateDefinition()
-        definition.BRepEntities = app.TransientObjects.CreateObjectCollection({app.TransientBRep.CreateSolidBlock(box)})
-        features.AddByDefinition(definition)
+        Import(part, app.TransientBRep.CreateSolidBlock(box))
         top = TopOf(part)
         Return part
     End Function

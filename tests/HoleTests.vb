@@ -31,10 +31,7 @@ Public Class HoleTests
             Next
         Next
         Dim part As New PartDocument()
-        Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
-        Dim definition = features.CreateDefinition()
-        definition.BRepEntities = app.TransientObjects.CreateObjectCollection({plate})
-        features.AddByDefinition(definition)
+        Import(part, plate)
         Return part
     End Function
 

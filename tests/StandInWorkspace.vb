@@ -18,3 +18,13 @@ Public MustInherit Class StandInWorkspace
         Try : Directory.Delete(_ws, True) : Catch : End Try
     End Sub
 End Class
+
+' Test parts' solids: the bodies become the part's imported base feature, as a STEP import leaves them.
+Friend Module StandInParts
+    Friend Sub Import(part As Inventor.PartDocument, ParamArray bodies As Object())
+        Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
+        Dim definition = features.CreateDefinition()
+        definition.BRepEntities = New Inventor.ObjectCollection(bodies)
+        features.AddByDefinition(definition)
+    End Sub
+End Module
