@@ -68,7 +68,8 @@ Public Class DrawingJobsTests
         Assert.Empty(Directory.GetFiles(folder))
 
         Assert.True(RoboLaserAccess.IsPartDrawing(drawing))
-        drawing.SetValue("Layers", New List(Of String) From {"Krawędzie widoczne (TELDENEX)", "Osie (TELDENEX)"})
+        drawing.StylesManager.Layers.AddItem("Krawędzie widoczne (TELDENEX)")
+        drawing.StylesManager.Layers.AddItem("Osie (TELDENEX)")
         helper.ExportDXF_WithIni(drawing, folder, "P200_L")
         Dim dxf = Path.Combine(folder, "P200_L.dxf")
         Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance

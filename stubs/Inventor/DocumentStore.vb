@@ -497,10 +497,9 @@ Namespace Inventor
                     End If
                     lines.Add("%%EOF")
                 Case "dxf"
-                    ' Layer names a test sets under "Layers" on the document, after layer 0.
+                    ' Layer 0, then the drawing's layers (their names, as its styles hold them).
                     Dim layers As New List(Of String) From {"0"}
-                    Dim extra = TryCast(doc.GetValue("Layers"), IEnumerable)
-                    If extra IsNot Nothing Then layers.AddRange(extra.Cast(Of Object)().Select(Function(x) CStr(x)))
+                    If drawing IsNot Nothing Then layers.AddRange(drawing.StylesManager.Layers.Cast(Of Object)().Select(Function(x) CStr(x)))
                     lines.AddRange({"0", "SECTION", "2", "HEADER", "0", "ENDSEC", "0", "SECTION", "2", "TABLES", "0", "TABLE", "2", "LAYER", "70", CStr(layers.Count)})
                     For Each l In layers
                         lines.AddRange({"0", "LAYER", "2", l, "70", "0"})

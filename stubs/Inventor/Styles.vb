@@ -8,6 +8,7 @@ Namespace Inventor
         Public ReadOnly Property Styles As New StubCollection()
         Public ReadOnly Property CentermarkStyles As New StubCollection()
         Public ReadOnly Property HoleTableStyles As New StubCollection()
+        ' Layer names, as the drawing's template brings them; the DXF export lists them.
         Public ReadOnly Property Layers As New StubCollection()
         Public Property ActiveStandardStyle As New DrawingStandardStyle()
     End Class
