@@ -114,16 +114,16 @@ Public Class DrawingRunTests
     Public Sub RoboDrawDrawsAPartFromItsModelAndSavesIt()
         _app.ActiveDocument = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
 
-        Dim sheet = DrawActivePart(New ThisRule_Draw(_app, Nothing, True)).Sheets(1)
+        DrawActivePart(New ThisRule_Draw(_app, Nothing, True))
 
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P1.idw")), DrawingDocument)
         Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, saved.Sheets(1).Size)
         Dim main = saved.Sheets(1).DrawingViews("WIDOK1"), side = saved.Sheets(1).DrawingViews("WIDOK PRAWY")
         Assert.Equal("1:1", main.ScaleString)
         Assert.Equal({10.0, 6.0, 1.0}, {main.Width, main.Height, side.Width})
-        Dim measured = CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) CDbl(d.GetValue("ModelValue")))
+        Dim measured = CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) CDbl(d.GetValue("ModelValue")))
         Assert.Equal({10.0, 6.0, 1.0}, measured)
-        Dim rows = sheet.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+        Dim rows = saved.Sheets(1).HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
@@ -168,7 +168,7 @@ Public Class DrawingRunTests
         Dim main = saved.DrawingViews(1)
         Assert.Equal({20.0, 6.0}, {main.Width / main.Scale, main.Height / main.Scale})
         Assert.True(analiza.TabelaPotrzebna)
-        Dim rows = CType(sheet.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)().Select(Function(r) r(1).Value)
+        Dim rows = CType(saved.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)().Select(Function(r) r(1).Value)
         Assert.Equal({"P6", "P7"}, rows)
     End Sub
 

@@ -104,7 +104,7 @@ Namespace Inventor
             Me.Owner = owner
         End Sub
 
-        Private Function Keep(d As DrawingDimension, textOrigin As Point2d, intentOne As Object, intentTwo As Object, type As Object) As DrawingDimension
+        Friend Function Keep(d As DrawingDimension, textOrigin As Point2d, intentOne As Object, intentTwo As Object, type As Object) As DrawingDimension
             d.SetValue("Position", textOrigin?.Copy())
             d.SetValue("IntentOne", intentOne) : d.SetValue("Intent", intentOne) : d.SetValue("IntentTwo", intentTwo)
             d.SetValue("DimensionType", type)
@@ -221,7 +221,7 @@ Namespace Inventor
             End Get
         End Property
 
-        Private Function Make(parentView As Object, placementPoint As Point2d, holeTableStyle As Object, layer As Object) As HoleTable
+        Friend Function Make(parentView As Object, placementPoint As Point2d, holeTableStyle As Object, layer As Object) As HoleTable
             Dim t As New HoleTable()
             t.ParentView = parentView : t.Position = placementPoint.Copy() : t.SetValue("Style", holeTableStyle) : t.Layer = layer
             t.SetValue("Owner", Me)
@@ -402,7 +402,7 @@ Namespace Inventor
             If name <> "Add" OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
             Dim l As New PartsList()
             Dim p = DirectCast(args(1), Point2d).Copy()
-            l.SetValue("ParentView", args(0)) : l.Position = p : l.SetValue("Owner", Me)
+            l.SetValue("ParentView", args(0)) : l.Position = p : l.SetValue("Owner", Me) : l.SetValue("Level", args(2))
             l.DataTextStyle = New TextStyle()
             Dim columns As New StubCollection()
             For Each c In {Tuple.Create("Part Number", PropertyTypeEnum.kFileProperty), Tuple.Create("QTY", PropertyTypeEnum.kItemQuantityPartsListProperty),

@@ -1,7 +1,8 @@
 ' Stand-in for Autodesk Inventor's API: the stand-in's own file format. A document is kept as one
 ' JSON object (its type, subtype, internal name, iProperties, attributes, iLogic rules, parameters,
 ' work features, model states, a part's material, bodies and features, an assembly's view
-' representations, occurrences or sheets with their referenced files, the workspace it was saved
+' representations, occurrences or sheets with their referenced files and what was made on them
+' (views, origin indicators, dimensions, hole tables, parts lists), the workspace it was saved
 ' in); the translators write plain PDF, DXF and STEP text files.
 Imports System.IO
 Imports Newtonsoft.Json.Linq
@@ -306,10 +307,80 @@ Namespace Inventor
                         {"Name", v.Name}, {"File", If(v.ReferencedDocument?.FullFileName, "")}, {"X", v.Position.X}, {"Y", v.Position.Y},
                         {"Scale", v.Scale}, {"ViewType", CInt(v.ViewType)}, {"Suppressed", v.Suppressed},
                         {"ModelWidth", v.ModelWidth}, {"ModelHeight", v.ModelHeight}, {"Parent", views.IndexOf(v.ParentView)},
-                        {"Section", TypeOf v Is SectionDrawingView}}))}})
+                        {"Section", TypeOf v Is SectionDrawingView}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
+                        {"Origin", If(CBool(v.HasOriginIndicator), New JObject From {{"Intent", IntentToken(v.OriginIndicator.Intent, views)},
+                            {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
+                    {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
+                    {"HoleTables", New JArray(s.HoleTables.Cast(Of HoleTable)().Select(Function(h) New JObject From {
+                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)},
+                        {"Rows", New JArray(h.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) New JObject From {
+                            {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) c.Text))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)},
+                            {"Tag", New JObject From {{"Text", Token(r.HoleTag.Text)}, {"Position", PointToken(r.HoleTag.Position)}, {"ShowLeader", Token(r.HoleTag.ShowLeader)},
+                                {"RangeBox", New JArray(PointToken(r.HoleTag.RangeBox?.MinPoint), PointToken(r.HoleTag.RangeBox?.MaxPoint))}}}}))}}))},
+                    {"PartsLists", New JArray(s.PartsLists.Cast(Of PartsList)().Select(Function(l) New JObject From {
+                        {"View", views.IndexOf(TryCast(l.GetValue("ParentView"), DrawingView))}, {"Position", PointToken(l.Position)}, {"Level", Token(l.GetValue("Level"))},
+                        {"Columns", New JArray(DirectCast(l.PartsListColumns(), StubCollection).Cast(Of PartsListColumn)().Select(Function(c) New JObject From {{"Title", c.Title}, {"Width", Token(c.Width)}}))},
+                        {"Rows", New JArray(DirectCast(l.PartsListRows(), StubCollection).Cast(Of PartsListRow)().Select(Function(r) New JObject From {
+                            {"File", RowFile(r)}, {"Visible", Token(r.Visible)}, {"Ballooned", Token(r.Ballooned)},
+                            {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))}})
             Next
             o("Sheets") = sheets
         End Sub
+
+        Private Function PointToken(p As Object) As JToken
+            Dim q = TryCast(p, Point2d)
+            Return If(q Is Nothing, JValue.CreateNull(), New JArray(q.X, q.Y))
+        End Function
+
+        Private Function PointOf(t As JToken) As Point2d
+            Return If(t Is Nothing OrElse t.Type = JTokenType.Null, Nothing, New Point2d(CDbl(t(0)), CDbl(t(1))))
+        End Function
+
+        Private Function RowFile(r As PartsListRow) As String
+            Return If(TryCast(r.ReferencedFiles(), IEnumerable)?.OfType(Of FileDescriptor)().FirstOrDefault()?.FullFileName, "")
+        End Function
+
+        ' A drawing curve as the view on the sheet that shows it and the model edge it shows.
+        Private Function CurveToken(c As Object, views As List(Of DrawingView)) As JToken
+            Dim curve = TryCast(c, DrawingCurve), view = TryCast(curve?.Parent, DrawingView)
+            If view Is Nothing OrElse Not views.Contains(view) Then Return JValue.CreateNull()
+            Return New JObject From {{"View", views.IndexOf(view)}, {"Edge", view.ModelEdges().FindIndex(Function(kv) kv.Key Is curve.ModelGeometry)}}
+        End Function
+
+        Private Function CurveOf(t As JToken, views As List(Of DrawingView)) As DrawingCurve
+            If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
+            Dim view = views(CInt(t("View"))), edges = view.ModelEdges(), i = CInt(t("Edge"))
+            If i < 0 OrElse i >= edges.Count Then Return Nothing
+            Return view.Curves(edges(i).Key).Cast(Of DrawingCurve)().FirstOrDefault()
+        End Function
+
+        ' An intent: its curve and the point it names on it (a point intent or a sheet point), or its sheet point alone.
+        Private Function IntentToken(i As Object, views As List(Of DrawingView)) As JToken
+            Dim gi = TryCast(i, GeometryIntent)
+            If gi Is Nothing Then Return JValue.CreateNull()
+            Dim where = gi.Intent
+            Return New JObject From {{"Curve", CurveToken(gi.Geometry, views)}, {"Point", PointToken(gi.PointOnSheet)},
+                {"Intent", If(TypeOf where Is Point2d, PointToken(where), If(TypeOf where Is [Enum] OrElse TypeOf where Is Integer, Token(where), JValue.CreateNull()))}}
+        End Function
+
+        Private Function IntentOf(t As JToken, s As Sheet, views As List(Of DrawingView)) As Object
+            If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
+            Dim w = t("Intent"), curve = CurveOf(t("Curve"), views)
+            Dim where As Object = If(w.Type = JTokenType.Array, PointOf(w), If(w.Type = JTokenType.Null, Nothing, CType(CInt(w), PointIntentEnum)))
+            If curve IsNot Nothing Then Return s.CreateGeometryIntent(curve, where)
+            Return New GeometryIntent() With {.Intent = where, .PointOnSheet = PointOf(t("Point"))}
+        End Function
+
+        ' A dimension: its kind, text position and type, and what it stands on; a general one with the value it measured.
+        Private Function DimensionToken(d As StubObject, views As List(Of DrawingView)) As JObject
+            Dim o As New JObject From {{"Kind", d.GetType().Name}, {"Position", PointToken(d.GetValue("Position"))}, {"DimensionType", Token(d.GetValue("DimensionType"))}}
+            If TypeOf d Is OrdinateDimensionSet Then
+                o("Members") = New JArray(If(TryCast(d.GetValue("Members"), IEnumerable), New Object() {}).Cast(Of Object)().Select(Function(i) IntentToken(i, views)))
+            Else
+                o("One") = IntentToken(d.GetValue("IntentOne"), views) : o("Two") = IntentToken(d.GetValue("IntentTwo"), views) : o("ModelValue") = Token(d.GetValue("ModelValue"))
+            End If
+            Return o
+        End Function
 
         ' Fills the document from the file; referenced files are opened invisibly.
         Friend Sub Load(doc As Document, fileName As String)
@@ -472,10 +543,77 @@ Namespace Inventor
                     v.ModelWidth = CDbl(vt("ModelWidth")) : v.ModelHeight = CDbl(vt("ModelHeight"))
                     Dim parent = CInt(vt("Parent"))
                     If parent >= 0 AndAlso parent < placed.Count Then v.ParentView = placed(parent)
+                    If vt("Axes") IsNot Nothing Then
+                        Dim a = Doubles(vt("Axes"))
+                        v.U = a.Take(3).ToArray() : v.V = a.Skip(3).Take(3).ToArray() : v.W = a.Skip(6).Take(3).ToArray() : v._cu = a(9) : v._cv = a(10)
+                    End If
                     placed.Add(v)
                     v.Sheet = s
                     s.DrawingViews.AddItem(v)
                 Next
+                LoadAnnotations(drawing, s, t, placed, CStr(o("Workspace")))
+            Next
+        End Sub
+
+        ' What was made on the sheet, on the views just placed: origin indicators, dimensions, hole tables, parts lists.
+        Private Sub LoadAnnotations(drawing As DrawingDocument, s As Sheet, t As JToken, placed As List(Of DrawingView), workspace As String)
+            For i = 0 To placed.Count - 1
+                Dim ot = t("Views")(i)("Origin")
+                If ot Is Nothing OrElse ot.Type = JTokenType.Null Then Continue For
+                placed(i).CreateOriginIndicator(IntentOf(ot("Intent"), s, placed))
+                placed(i).OriginIndicator.RelativeX = CDbl(ot("X")) : placed(i).OriginIndicator.RelativeY = CDbl(ot("Y"))
+            Next
+            Dim viewOf = Function(x As JToken) If(CInt(x) >= 0, placed(CInt(x)), Nothing)
+            Dim dims = DirectCast(s.DrawingDimensions(), DrawingDimensions)
+            For Each dt In If(t("Dimensions"), New JArray())
+                Dim type As Object = If(dt("DimensionType").Type = JTokenType.Null, Nothing, CType(CInt(dt("DimensionType")), DimensionTypeEnum))
+                If CStr(dt("Kind")) = "OrdinateDimensionSet" Then
+                    dims.OrdinateDimensionSets.Add(New ObjectCollection(dt("Members").Select(Function(m) IntentOf(m, s, placed)).ToList()), PointOf(dt("Position")), CType(type, DimensionTypeEnum))
+                    Continue For
+                End If
+                Dim d As DrawingDimension
+                Select Case CStr(dt("Kind"))
+                    Case "LinearGeneralDimension" : d = New LinearGeneralDimension()
+                    Case "DiameterGeneralDimension" : d = New DiameterGeneralDimension()
+                    Case "AngularGeneralDimension" : d = New AngularGeneralDimension()
+                    Case Else : d = New DrawingDimension()
+                End Select
+                dims.GeneralDimensions.Keep(d, PointOf(dt("Position")), IntentOf(dt("One"), s, placed), IntentOf(dt("Two"), s, placed), type).SetValue("ModelValue", Value(dt("ModelValue")))
+            Next
+            For Each ht In If(t("HoleTables"), New JArray())
+                Dim table = s.HoleTables.Make(viewOf(ht("View")), PointOf(ht("Position")), Nothing, Nothing)
+                For Each rt In ht("Rows")
+                    Dim gt = rt("Tag")
+                    Dim tag As New HoleTag() With {.Text = Value(gt("Text")), .Position = PointOf(gt("Position")), .ShowLeader = Value(gt("ShowLeader")),
+                        .RangeBox = New Box2d() With {.MinPoint = PointOf(gt("RangeBox")(0)), .MaxPoint = PointOf(gt("RangeBox")(1))}}
+                    Dim row As New HoleTableRow() With {.Parent = table, .ReferencedHole = CurveOf(rt("Hole"), placed), .HoleTag = tag, .Height = Value(rt("Height"))}
+                    For Each c In rt("Cells")
+                        row.AddItem(New HoleTableCell() With {.Text = CStr(c)})
+                    Next
+                    table.HoleTableRows.AddItem(row)
+                Next
+            Next
+            ' A parts list is made again from its view's BOM, its rows kept in the saved order with the saved cells.
+            For Each pt In If(t("PartsLists"), New JArray())
+                Dim l = DirectCast(s.PartsLists.Add(viewOf(pt("View")), PointOf(pt("Position")), Value(pt("Level"))), PartsList)
+                Dim columns = DirectCast(l.PartsListColumns(), StubCollection).Cast(Of PartsListColumn)().ToList()
+                For i = 0 To Math.Min(columns.Count, pt("Columns").Count()) - 1
+                    columns(i).Title = CStr(pt("Columns")(i)("Title")) : columns(i).Width = Value(pt("Columns")(i)("Width"))
+                Next
+                Dim made = DirectCast(l.PartsListRows(), StubCollection).Cast(Of PartsListRow)().ToList(), rows As New StubCollection()
+                For Each rt In pt("Rows")
+                    Dim file = ResolveReference(drawing, CStr(rt("File")), workspace)
+                    Dim row = made.FirstOrDefault(Function(r) String.Equals(RowFile(r), file, StringComparison.OrdinalIgnoreCase))
+                    If row Is Nothing Then Continue For
+                    made.Remove(row)
+                    row.Visible = Value(rt("Visible")) : row.Ballooned = Value(rt("Ballooned"))
+                    Dim cells = rt("Cells").ToList()
+                    For i = 0 To Math.Min(cells.Count, row.Count) - 1
+                        DirectCast(row(i + 1), PartsListCell).Value = CStr(cells(i))
+                    Next
+                    rows.AddItem(row)
+                Next
+                l.SetValue("PartsListRows", rows)
             Next
         End Sub
 

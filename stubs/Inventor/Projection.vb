@@ -8,7 +8,7 @@ Namespace Inventor
     Partial Public Class DrawingView
         ' The model's axes on the sheet: U to the right, V up, W towards the viewer.
         Friend U As Double() = {1, 0, 0}, V As Double() = {0, 1, 0}, W As Double() = {0, 0, 1}
-        Private _cu, _cv As Double
+        Friend _cu, _cv As Double
         Private ReadOnly _curves As New Dictionary(Of Object, DrawingCurve)
 
         ' The stand-in computes a view when it is made: it is always up to date.
