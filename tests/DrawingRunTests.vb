@@ -121,8 +121,13 @@ Public Class DrawingRunTests
         Dim main = saved.Sheets(1).DrawingViews("WIDOK1"), side = saved.Sheets(1).DrawingViews("WIDOK PRAWY")
         Assert.Equal("1:1", main.ScaleString)
         Assert.Equal({10.0, 6.0, 1.0}, {main.Width, main.Height, side.Width})
-        Dim measured = CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) CDbl(d.GetValue("ModelValue")))
-        Assert.Equal({10.0, 6.0, 1.0}, measured)
+        Dim dims = CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)()
+        Assert.Equal({10.0, 6.0, 1.0}, dims.Select(Function(d) CDbl(d.GetValue("ModelValue"))))
+        ' Their text moved with the views onto the sheet: within 3 cm of the view they stand on.
+        For Each d In dims
+            Dim v = DirectCast(DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView), p = DirectCast(d.GetValue("Position"), Point2d)
+            Assert.True(Math.Abs(p.X - v.Position.X) < v.Width / 2 + 3 AndAlso Math.Abs(p.Y - v.Position.Y) < v.Height / 2 + 3, $"{p.X} {p.Y} {v.Name}")
+        Next
         Dim rows = saved.Sheets(1).HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub

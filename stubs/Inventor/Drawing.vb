@@ -208,7 +208,17 @@ Namespace Inventor
         Friend ModelHeight As Double = 10.0
 
         Public Property Name As String = ""
-        Public Property Position As Point2d = New Point2d()
+        ' Moving a view on its sheet moves what stands on its curves with it (Follow).
+        Public Property Position As Point2d
+            Get
+                Return _position
+            End Get
+            Set(value As Point2d)
+                Dim was = _position : _position = value
+                If Sheet IsNot Nothing AndAlso was IsNot Nothing AndAlso value IsNot Nothing Then Follow(value.X - was.X, value.Y - was.Y)
+            End Set
+        End Property
+        Private _position As New Point2d()
         ' A view projected from another keeps its parent's scale until it is given its own.
         Public Property Scale As Double
             Get

@@ -202,6 +202,32 @@ Namespace Inventor
             Return True
         End Function
 
+        ' After a move by dx, dy: the curves, the intents on them, the text of the dimensions and ordinate
+        ' sets standing on them, the origin indicator's point and the tags of the view's hole tables.
+        Private Sub Follow(dx As Double, dy As Double)
+            If dx = 0 AndAlso dy = 0 Then Return
+            Dim moved As New HashSet(Of Object)
+            Dim shift = Function(p As Object) If(TypeOf p Is Point2d, New Point2d(DirectCast(p, Point2d).X + dx, DirectCast(p, Point2d).Y + dy), p)
+            Dim mine = Function(i As Object) TypeOf i Is GeometryIntent AndAlso TryCast(DirectCast(i, GeometryIntent).Geometry, DrawingCurve)?.Parent Is Me
+            Dim take = Sub(i As Object) If mine(i) AndAlso moved.Add(i) Then DirectCast(i, GeometryIntent).PointOnSheet = shift(DirectCast(i, GeometryIntent).PointOnSheet)
+            For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
+                Dim intents = If(TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)(), {d.GetValue("IntentOne"), d.GetValue("IntentTwo")}).ToList()
+                If Not intents.Any(mine) Then Continue For
+                d.SetValue("Position", shift(d.GetValue("Position")))
+                intents.ForEach(take)
+            Next
+            If HasOriginIndicator Then take(OriginIndicator.Intent)
+            For Each t As HoleTable In Sheet.HoleTables
+                If t.ParentView IsNot Me Then Continue For
+                For Each r As HoleTableRow In t.HoleTableRows
+                    r.HoleTag.Position = shift(r.HoleTag.Position)
+                    Dim b = TryCast(r.HoleTag.RangeBox, Box2d)
+                    If b IsNot Nothing Then r.HoleTag.RangeBox = New Box2d() With {.MinPoint = shift(b.MinPoint), .MaxPoint = shift(b.MaxPoint)}
+                Next
+            Next
+            Curves()
+        End Sub
+
         ' The same view of the same model on another sheet.
         Friend Function CopyTo(target As Sheet) As DrawingView
             Dim c = If(TypeOf Me Is SectionDrawingView, New SectionDrawingView(), New DrawingView())
