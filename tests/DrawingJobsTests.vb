@@ -11,21 +11,6 @@ Public Class DrawingJobsTests
         MyBase.New("evtavo-drawb-")
     End Sub
 
-    ' A part saved as <ws>\<name>.ipt and its drawing <ws>\<DrawingsName>\<name>.idw with one view of it.
-    Private Function PartWithDrawing(name As String, ParamArray viewNames As String()) As DrawingDocument
-        Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
-        part.PropertySets("Design Tracking Properties")("Part Number").Value = name
-        part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
-        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        For Each viewName In If(viewNames.Length = 0, {"WIDOK1"}, viewNames)
-            drawing.ActiveSheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
-                                                         DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = viewName
-        Next
-        Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
-        drawing.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, name & ".idw"), False)
-        Return drawing
-    End Function
-
     ' An assembly saved as <ws>\<partNumber>.iam and a new, unsaved drawing with one view of it.
     Private Function AssemblyDrawing(partNumber As String) As DrawingDocument
         Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)

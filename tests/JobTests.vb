@@ -47,19 +47,6 @@ Public Class JobTests
         End Try
     End Sub
 
-    ' A part <ws>\<name>.ipt and its drawing, saved as <ws>\<DrawingsName>\<name>.idw, active.
-    Private Function PartDrawing(name As String) As DrawingDocument
-        Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
-        part.PropertySets("Design Tracking Properties")("Part Number").Value = name
-        part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
-        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        drawing.ActiveSheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
-                                                     DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
-        Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
-        drawing.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, name & ".idw"), False)
-        Return drawing
-    End Function
-
     Private Shared Function Saved(file As String, prop As String) As Object
         Return New Inventor.Application().Documents.Open(file, False).PropertySets("Inventor User Defined Properties")(prop).Value
     End Function
@@ -67,7 +54,7 @@ Public Class JobTests
     ' KEEP ORIGIN: each press toggles the drawing's ROBO_KEEP_ORIGIN property and says so in a message box.
     <Fact>
     Public Sub KeepOriginTogglesItsProperty()
-        Dim props = PartDrawing("P720").PropertySets("Inventor User Defined Properties")
+        Dim props = PartWithDrawing("P720").PropertySets("Inventor User Defined Properties")
 
         ClosingMessageBoxes(Sub() Call New ThisRule_ROBOKEEPORIGIN(_app).Start())
         Assert.Equal("True", props("ROBO_KEEP_ORIGIN").Value)
@@ -80,7 +67,7 @@ Public Class JobTests
     ' saved through ROBO SAVE under that model's part number (the closing question answered OK).
     <Fact>
     Public Sub ChangeReferenceRepointsThePickedViewAndSavesUnderTheNewModel()
-        Dim drawing = PartDrawing("P730")
+        Dim drawing = PartWithDrawing("P730")
         Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
         asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z730"
         asm.SaveAs(Path.Combine(_ws, "Z730.iam"), False)
@@ -105,7 +92,7 @@ Public Class JobTests
         Try
             MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;LD_P|LD_A|LD_S;;;LIB"
             _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
-            Dim drawing = PartDrawing("P740")
+            Dim drawing = PartWithDrawing("P740")
 
             Krok(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, SymbolSettings.PobierzUstawieniaSymboli("STAL"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
 
@@ -124,7 +111,7 @@ Public Class JobTests
         Try
             MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
-            Dim drawing = PartDrawing("P750")
+            Dim drawing = PartWithDrawing("P750")
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
             drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_P"), New Point2d(40, 1))
             drawing.Close(True)
@@ -165,7 +152,7 @@ Public Class JobTests
     ' copies, and the drawing is saved.
     <Fact>
     Public Sub HeatManualWritesMachiningAndHardnessAndSaves()
-        Dim drawing = PartDrawing("P710")
+        Dim drawing = PartWithDrawing("P710")
 
         Krok(New ThisRule_ROBOHEATMANUAL(_app), "ZapiszObrobke", drawing, drawing.PropertySets("Inventor User Defined Properties"), "hartowanie", "58-62")
 

@@ -1,4 +1,6 @@
 Imports System.IO
+Imports EVTAVO
+Imports Inventor
 
 ' A test class's own workspace folder, made for each test, set as the stand-in Inventor's workspace
 ' and deleted afterwards.
@@ -13,6 +15,21 @@ Public MustInherit Class StandInWorkspace
         Directory.CreateDirectory(_ws)
         _app.DesignProjectManager.ActiveDesignProject.WorkspacePath = _ws
     End Sub
+
+    ' A part saved as <ws>\<name>.ipt and its drawing <ws>\<DrawingsName>\<name>.idw with one view of it.
+    Protected Function PartWithDrawing(name As String, ParamArray viewNames As String()) As DrawingDocument
+        Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
+        part.PropertySets("Design Tracking Properties")("Part Number").Value = name
+        part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        For Each viewName In If(viewNames.Length = 0, {"WIDOK1"}, viewNames)
+            drawing.ActiveSheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                         DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = viewName
+        Next
+        Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
+        drawing.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, name & ".idw"), False)
+        Return drawing
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try : Directory.Delete(_ws, True) : Catch : End Try
