@@ -74,216 +74,7 @@ Public Class ThisRule_ROBOCOPYIDW
 
         Try
 
-            ' ###############################################################################################
-            ' # ZACZECIE A4,A3,A2
-            ' ###############################################################################################
-
-            Dim oSheetSize         As DrawingSheetSizeEnum = oSheet.Size
-            Dim oSheetOrientation  As PageOrientationTypeEnum = oSheet.Orientation
-            Dim sheetBorder        As Box2d = oSheet.Border.RangeBox
-
-            Dim slownikSourcePunktyOtworow As Dictionary(Of Point2d, String) = Nothing
-
-            ' Znajdź widok na arkuszu 
-            Dim oSourceView As DrawingView = Nothing
-            Dim punktOdniesieniaModlu As Point2d = Nothing
-            Dim tabelaOtworow As HoleTable = Nothing
-            Dim tabelaKonturu As HoleTable = Nothing
-            Dim nazwaSourceView As String = Nothing
-            ' 7.1
-            Dim znalezioneTabele = ZnajdzTabeleOtworowIKonturu(oSheet)
-            tabelaOtworow = znalezioneTabele.Item1
-            tabelaKonturu = znalezioneTabele.Item2
-
-            ' A hole table gives the source view, the reference point and the hole list. A contour
-            ' table alone only gives the view name.
-            If tabelaOtworow IsNot Nothing Then
-                ' Tabela jest na arkuszu oSourceSheet
-                Dim originPt = tabelaOtworow.Position
-                ' The position is copied into a new transient point before the source document is
-                ' closed.
-                punktOdniesieniaModlu = tg.CreatePoint2d(originPt.X, originPt.Y)
-                ' Pobierz punkty i opisy 
-
-                oSourceView = tabelaOtworow.ParentView
-                nazwaSourceView = oSourceView.Name
-                slownikSourcePunktyOtworow = PobierzPunktyZTabeli(tabelaOtworow, tg)
-
-            ElseIf tabelaKonturu IsNot Nothing Then
-                oSourceView = tabelaKonturu.ParentView
-                nazwaSourceView = oSourceView.Name
-
-            End If
-            ' This is read from the source now, because the source is closed further down.
-            Dim szablonUwaga = ustawieniaSymboli.ZnajdzSymbol(oDoc, "UWAGA: 1")
-
-            ' Tworzenie nowego arkuszu z szablonu o pobranej nazwie
-            oTargetDoc = OtworzNowySzablonZeSciezkiZUstawien(ustawieniaSymboli)
-
-            ' ####################################################################################
-            ' # 5 Tworzenie arkuszy
-            ' ####################################################################################
-
-            Dim oNowySheet   As Sheet = oTargetDoc.Sheets(1)
-            ' This updates oSheetSize and oSheetOrientation in place before they are applied to
-            ' the new sheet. True means views get recentered and the UWAGA move is skipped.
-            Dim CzyPrzekrecacSymbole = KorektaOrientacji(oSheetSize, oSheetOrientation)
-            UstawArkusz(oNowySheet, oSheetSize, oSheetOrientation)
-
-            ' Kopiujemy widoki ze źródłowego rysunku
-            oDoc.Activate()
-            ' The copy command acts on the current selection, so the source must be active and all
-            ' its views selected first.
-            Dim wszystkieWidokiNazwy = ZaznaczWszystkieWidoki(oDoc)
-            _invApp.CommandManager.ControlDefinitions("AppCopyCmd").Execute()
-            oDoc.SelectSet.Clear()
-
-
-            ' The paste goes into the active document, so the target is activated and its sheet is
-            ' sized and named before pasting.
-            oTargetDoc.Activate()
-            NazwijArkuszPoRozmiarze(oNowySheet)
-            _invApp.ActiveView.Fit(True)
-
-            _invApp.CommandManager.ControlDefinitions("AppPasteCmd").Execute()
-
-
-            ' ***********************************************************
-            ' * STWORZENIE UAGI NA PODSTAWIE PROPERTISOW "UWAGA6"...
-            ' ***********************************************************
-
-            OdczytIZapisUwag(oDoc, oTargetDoc)
-
-
-
-
-            '      # Zamykamy SOURCE
-            oDoc.Close(True)
-
-            ' Pobierz model z arkusza do obliczeń długości tabeli kontuy, chcemy bez zamykania upewnić się że jest właściwy.
-            Dim oDocModel As Document = PobierzModelZArkusza(oNowySheet)
-
-            ' The type comes from the first view of the target's first sheet, after the paste.
-            Dim TypModelu    As TypSymbolu = OkreslTypModelu(oTargetDoc)
-
-            If CzyPrzekrecacSymbole Then WycentrujWidokiWX(oNowySheet, tg)
-            ' This is Nothing when the source had no hole or contour table, because the view is
-            ' found by the source view name.
-            Dim oTargetView As DrawingView = ZnajdzWidokPoNazwie(oNowySheet, nazwaSourceView)
-
-            Dim oTabeleModelu    As New UtworzWidoki(_invApp, oNowySheet, oDocModel)
-
-            Dim oWidokBazowySheet As Inventor.DrawingView = ZnajdzWidokBazowy(oNowySheet)
-            Dim bazowyWidokName As String = If(oWidokBazowySheet?.Name, "")
-
-            ' ----------------------- Analiza tabeli i rzutów -----------------------
-
-            Dim oAnalizaWidokow As New AnalizaTabeliIRzutow(_invApp, oTabeleModelu, Nothing)
-            oAnalizaWidokow.WykonajAnalize(oNowySheet, ustawieniaSymboli.SymbolInfoLG_ASSY.Wysokosc, oWidokBazowySheet, wszystkieWidokiNazwy, Nothing, False)
-
-            Dim oParametryArkusza As New ParametryArkusza(oNowySheet, tg, ustawieniaSymboli, TypModelu, oAnalizaWidokow.SzerokoscTabeli, oAnalizaWidokow.SzerokoscTabeliKonturu, oAnalizaWidokow.SzerokoscTabeliKonturu, 0, 0)
-
-            Dim UtworzTabeleDlaWidoku As New TworzenieTabel(_invApp, oAnalizaWidokow)
-
-            ' Origin indicators must be placed before the hole tables are filled, because
-            ' UzupelnijTabeleOtworow reads the model origin from them.
-            AktualizujOriginIndicatorNaWidokach(oNowySheet, oAnalizaWidokow)
-
-            Dim targetTabelaKonturu As Inventor.HoleTable = Nothing
-            Dim punktWstawieniaKonturuTarget As Point2d = Nothing
-            ' Stwórz nowe tabele na podstawie oraz wstaw parts listy itd.
-
-            Select Case TypModelu
-                ' Assemblies get a parts list only; no hole or contour tables are built for them.
-                Case TypSymbolu.Assy
-                    ustawieniaSymboli.WstawSymbole(oTargetDoc, _invApp.TransientGeometry, TypModelu)
-                    UtworzTabeleDlaWidoku.TworzenieListyCzesci(oTargetDoc, True, oParametryArkusza.PozycjaPartsList)
-                Case TypSymbolu.Sheet 'nowy case
-                    ustawieniaSymboli.WstawSymbole(oTargetDoc, _invApp.TransientGeometry, TypModelu)
-
-                    If tabelaOtworow IsNot Nothing Then
-                        targetTabelaKonturu = UtworzTabeleDlaWidoku.UtworzTabeleOtworowZUwzglRodzajuPrzesuniecia(oNowySheet, oTargetView, punktOdniesieniaModlu, sheetBorder, oParametryArkusza, ustawieniaSymboli, CzyPrzekrecacSymbole)
-                        UzupelnijTabeleOtworow(targetTabelaKonturu, slownikSourcePunktyOtworow, oTargetView, tg, oNowySheet)
-                    End If
-
-                    If tabelaKonturu IsNot Nothing Then
-                        ' The contour table goes below the new hole table. Example: insertion Y 20
-                        ' and a hole table height of 6 give Y 14. Without a new hole table the
-                        ' height stays 0.
-                        Dim wysokoscTabeli As Double = 0
-                        If targetTabelaKonturu IsNot Nothing Then
-                            Dim rangeBox As Box2d = targetTabelaKonturu.RangeBox
-                            wysokoscTabeli = rangeBox.MaxPoint.Y - rangeBox.MinPoint.Y
-                        End If
-                        Dim nowaPozycjaKontur As Point2d = _invApp.TransientGeometry.CreatePoint2d(
-                                           oParametryArkusza.PunktWstawieniaTabeliKonturu.X,
-                                           oParametryArkusza.PunktWstawieniaTabeliKonturu.Y - wysokoscTabeli)
-
-                        UtworzTabeleDlaWidoku.DodajTabeleKonturuDlaKopiowanegoRysunku(oNowySheet, oTargetView, nowaPozycjaKontur)
-                    End If
-
-
-                Case Else 'part
-                ' Reszta bez zmian
-                    ustawieniaSymboli.WstawSymbole(oTargetDoc, _invApp.TransientGeometry, TypModelu)
-                    If tabelaOtworow IsNot Nothing Then
-                        targetTabelaKonturu = UtworzTabeleDlaWidoku.UtworzTabeleOtworowZUwzglRodzajuPrzesuniecia(oNowySheet, oTargetView, punktOdniesieniaModlu, sheetBorder, oParametryArkusza, ustawieniaSymboli, CzyPrzekrecacSymbole)
-                        UzupelnijTabeleOtworow(targetTabelaKonturu, slownikSourcePunktyOtworow, oTargetView, tg, oNowySheet)
-                    End If
-
-                    If tabelaKonturu IsNot Nothing Then
-
-                        ' Same placement as in the sheet metal case.
-                        Dim wysokoscTabeli As Double = 0
-                        If targetTabelaKonturu IsNot Nothing Then
-                            Dim rangeBox As Box2d = targetTabelaKonturu.RangeBox
-                            wysokoscTabeli = rangeBox.MaxPoint.Y - rangeBox.MinPoint.Y
-                        End If
-                        Dim nowaPozycjaKontur As Point2d = _invApp.TransientGeometry.CreatePoint2d(
-                                           oParametryArkusza.PunktWstawieniaTabeliKonturu.X,
-                                           oParametryArkusza.PunktWstawieniaTabeliKonturu.Y - wysokoscTabeli)
-
-                        UtworzTabeleDlaWidoku.DodajTabeleKonturuDlaKopiowanegoRysunku(oNowySheet, oTargetView, nowaPozycjaKontur)
-                    End If
-            End Select
-
-            ' Failures in scaling or moving symbols are ignored, so the drawing is still saved.
-            Try
-                ustawieniaSymboli.PrzeskalujWszystkieSymboleUniversal(oTargetDoc, TypModelu)
-            Catch
-            End Try
-            Try
-                ustawieniaSymboli.PrzesunSymbolUwagaUniversal(oTargetDoc, tg, "LD", TypModelu)
-            Catch
-            End Try
-
-
-            ' Sheets converted from portrait skip this move.
-            If Not CzyPrzekrecacSymbole Then
-                If Not szablonUwaga Is Nothing Then ' Uwaga na częsci
-                    ' The note moves 5 cm down unless its source position lies within 0 to 10 on
-                    ' both X and Y.
-                    If Not ((szablonUwaga.Item1.X >= 0 AndAlso szablonUwaga.Item1.X <= 10) AndAlso (szablonUwaga.Item1.Y >= 0) AndAlso (szablonUwaga.Item1.Y <= 10)) Then
-                        Try
-                            Dim UwagaNaczesci As Point2d = tg.CreatePoint2d(szablonUwaga.Item1.X, szablonUwaga.Item1.Y - 5)
-                            ustawieniaSymboli.PrzesunISkalujSymbol(oTargetDoc, "UWAGA: 1", UwagaNaczesci, szablonUwaga.Item2)
-                        Catch
-                        End Try
-                    End If
-                End If
-            End If
-
-            ' 7.10
-            AktualizujDaneModelu()
-            UaktualnijStyleRysunkow.Wykonaj(_invApp, oTargetDoc)
-
-            ' The list settings may use commas or semicolons, and both are passed on as
-            ' semicolons.
-            RoboSaveProxy.ExecuteSave(_invApp, _
-                          _invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath, _
-                          RoboFolders.DrawingsName, _
-                          Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), _
-                          Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+            KopiujRysunek(oDoc, oSheet, tg, ustawieniaSymboli, oTargetDoc)
 
 
             If Not _isAutomaticMode Then
@@ -320,6 +111,221 @@ Public Class ThisRule_ROBOCOPYIDW
             _invApp.SilentOperation = False
 
         End Try
+    End Sub
+
+    ' The copy itself, from the source sheet's tables to the saved target (Start runs it between its spinner calls).
+    Private Sub KopiujRysunek(oDoc As DrawingDocument, oSheet As Sheet, tg As TransientGeometry, ustawieniaSymboli As SymbolSettings,
+                              ByRef oTargetDoc As DrawingDocument)
+        ' ###############################################################################################
+        ' # ZACZECIE A4,A3,A2
+        ' ###############################################################################################
+
+        Dim oSheetSize         As DrawingSheetSizeEnum = oSheet.Size
+        Dim oSheetOrientation  As PageOrientationTypeEnum = oSheet.Orientation
+        Dim sheetBorder        As Box2d = oSheet.Border.RangeBox
+
+        Dim slownikSourcePunktyOtworow As Dictionary(Of Point2d, String) = Nothing
+
+        ' Znajdź widok na arkuszu 
+        Dim oSourceView As DrawingView = Nothing
+        Dim punktOdniesieniaModlu As Point2d = Nothing
+        Dim tabelaOtworow As HoleTable = Nothing
+        Dim tabelaKonturu As HoleTable = Nothing
+        Dim nazwaSourceView As String = Nothing
+        ' 7.1
+        Dim znalezioneTabele = ZnajdzTabeleOtworowIKonturu(oSheet)
+        tabelaOtworow = znalezioneTabele.Item1
+        tabelaKonturu = znalezioneTabele.Item2
+
+        ' A hole table gives the source view, the reference point and the hole list. A contour
+        ' table alone only gives the view name.
+        If tabelaOtworow IsNot Nothing Then
+            ' Tabela jest na arkuszu oSourceSheet
+            Dim originPt = tabelaOtworow.Position
+            ' The position is copied into a new transient point before the source document is
+            ' closed.
+            punktOdniesieniaModlu = tg.CreatePoint2d(originPt.X, originPt.Y)
+            ' Pobierz punkty i opisy 
+
+            oSourceView = tabelaOtworow.ParentView
+            nazwaSourceView = oSourceView.Name
+            slownikSourcePunktyOtworow = PobierzPunktyZTabeli(tabelaOtworow, tg)
+
+        ElseIf tabelaKonturu IsNot Nothing Then
+            oSourceView = tabelaKonturu.ParentView
+            nazwaSourceView = oSourceView.Name
+
+        End If
+        ' This is read from the source now, because the source is closed further down.
+        Dim szablonUwaga = ustawieniaSymboli.ZnajdzSymbol(oDoc, "UWAGA: 1")
+
+        ' Tworzenie nowego arkuszu z szablonu o pobranej nazwie
+        oTargetDoc = OtworzNowySzablonZeSciezkiZUstawien(ustawieniaSymboli)
+
+        ' ####################################################################################
+        ' # 5 Tworzenie arkuszy
+        ' ####################################################################################
+
+        Dim oNowySheet   As Sheet = oTargetDoc.Sheets(1)
+        ' This updates oSheetSize and oSheetOrientation in place before they are applied to
+        ' the new sheet. True means views get recentered and the UWAGA move is skipped.
+        Dim CzyPrzekrecacSymbole = KorektaOrientacji(oSheetSize, oSheetOrientation)
+        UstawArkusz(oNowySheet, oSheetSize, oSheetOrientation)
+
+        ' Kopiujemy widoki ze źródłowego rysunku
+        oDoc.Activate()
+        ' The copy command acts on the current selection, so the source must be active and all
+        ' its views selected first.
+        Dim wszystkieWidokiNazwy = ZaznaczWszystkieWidoki(oDoc)
+        _invApp.CommandManager.ControlDefinitions("AppCopyCmd").Execute()
+        oDoc.SelectSet.Clear()
+
+
+        ' The paste goes into the active document, so the target is activated and its sheet is
+        ' sized and named before pasting.
+        oTargetDoc.Activate()
+        NazwijArkuszPoRozmiarze(oNowySheet)
+        _invApp.ActiveView.Fit(True)
+
+        _invApp.CommandManager.ControlDefinitions("AppPasteCmd").Execute()
+
+
+        ' ***********************************************************
+        ' * STWORZENIE UAGI NA PODSTAWIE PROPERTISOW "UWAGA6"...
+        ' ***********************************************************
+
+        OdczytIZapisUwag(oDoc, oTargetDoc)
+
+
+
+
+        '      # Zamykamy SOURCE
+        oDoc.Close(True)
+
+        ' Pobierz model z arkusza do obliczeń długości tabeli kontuy, chcemy bez zamykania upewnić się że jest właściwy.
+        Dim oDocModel As Document = PobierzModelZArkusza(oNowySheet)
+
+        ' The type comes from the first view of the target's first sheet, after the paste.
+        Dim TypModelu    As TypSymbolu = OkreslTypModelu(oTargetDoc)
+
+        If CzyPrzekrecacSymbole Then WycentrujWidokiWX(oNowySheet, tg)
+        ' This is Nothing when the source had no hole or contour table, because the view is
+        ' found by the source view name.
+        Dim oTargetView As DrawingView = ZnajdzWidokPoNazwie(oNowySheet, nazwaSourceView)
+
+        Dim oTabeleModelu    As New UtworzWidoki(_invApp, oNowySheet, oDocModel)
+
+        Dim oWidokBazowySheet As Inventor.DrawingView = ZnajdzWidokBazowy(oNowySheet)
+        Dim bazowyWidokName As String = If(oWidokBazowySheet?.Name, "")
+
+        ' ----------------------- Analiza tabeli i rzutów -----------------------
+
+        Dim oAnalizaWidokow As New AnalizaTabeliIRzutow(_invApp, oTabeleModelu, Nothing)
+        oAnalizaWidokow.WykonajAnalize(oNowySheet, ustawieniaSymboli.SymbolInfoLG_ASSY.Wysokosc, oWidokBazowySheet, wszystkieWidokiNazwy, Nothing, False)
+
+        Dim oParametryArkusza As New ParametryArkusza(oNowySheet, tg, ustawieniaSymboli, TypModelu, oAnalizaWidokow.SzerokoscTabeli, oAnalizaWidokow.SzerokoscTabeliKonturu, oAnalizaWidokow.SzerokoscTabeliKonturu, 0, 0)
+
+        Dim UtworzTabeleDlaWidoku As New TworzenieTabel(_invApp, oAnalizaWidokow)
+
+        ' Origin indicators must be placed before the hole tables are filled, because
+        ' UzupelnijTabeleOtworow reads the model origin from them.
+        AktualizujOriginIndicatorNaWidokach(oNowySheet, oAnalizaWidokow)
+
+        Dim targetTabelaKonturu As Inventor.HoleTable = Nothing
+        Dim punktWstawieniaKonturuTarget As Point2d = Nothing
+        ' Stwórz nowe tabele na podstawie oraz wstaw parts listy itd.
+
+        Select Case TypModelu
+            ' Assemblies get a parts list only; no hole or contour tables are built for them.
+            Case TypSymbolu.Assy
+                ustawieniaSymboli.WstawSymbole(oTargetDoc, _invApp.TransientGeometry, TypModelu)
+                UtworzTabeleDlaWidoku.TworzenieListyCzesci(oTargetDoc, True, oParametryArkusza.PozycjaPartsList)
+            Case TypSymbolu.Sheet 'nowy case
+                ustawieniaSymboli.WstawSymbole(oTargetDoc, _invApp.TransientGeometry, TypModelu)
+
+                If tabelaOtworow IsNot Nothing Then
+                    targetTabelaKonturu = UtworzTabeleDlaWidoku.UtworzTabeleOtworowZUwzglRodzajuPrzesuniecia(oNowySheet, oTargetView, punktOdniesieniaModlu, sheetBorder, oParametryArkusza, ustawieniaSymboli, CzyPrzekrecacSymbole)
+                    UzupelnijTabeleOtworow(targetTabelaKonturu, slownikSourcePunktyOtworow, oTargetView, tg, oNowySheet)
+                End If
+
+                If tabelaKonturu IsNot Nothing Then
+                    ' The contour table goes below the new hole table. Example: insertion Y 20
+                    ' and a hole table height of 6 give Y 14. Without a new hole table the
+                    ' height stays 0.
+                    Dim wysokoscTabeli As Double = 0
+                    If targetTabelaKonturu IsNot Nothing Then
+                        Dim rangeBox As Box2d = targetTabelaKonturu.RangeBox
+                        wysokoscTabeli = rangeBox.MaxPoint.Y - rangeBox.MinPoint.Y
+                    End If
+                    Dim nowaPozycjaKontur As Point2d = _invApp.TransientGeometry.CreatePoint2d(
+                                       oParametryArkusza.PunktWstawieniaTabeliKonturu.X,
+                                       oParametryArkusza.PunktWstawieniaTabeliKonturu.Y - wysokoscTabeli)
+
+                    UtworzTabeleDlaWidoku.DodajTabeleKonturuDlaKopiowanegoRysunku(oNowySheet, oTargetView, nowaPozycjaKontur)
+                End If
+
+
+            Case Else 'part
+            ' Reszta bez zmian
+                ustawieniaSymboli.WstawSymbole(oTargetDoc, _invApp.TransientGeometry, TypModelu)
+                If tabelaOtworow IsNot Nothing Then
+                    targetTabelaKonturu = UtworzTabeleDlaWidoku.UtworzTabeleOtworowZUwzglRodzajuPrzesuniecia(oNowySheet, oTargetView, punktOdniesieniaModlu, sheetBorder, oParametryArkusza, ustawieniaSymboli, CzyPrzekrecacSymbole)
+                    UzupelnijTabeleOtworow(targetTabelaKonturu, slownikSourcePunktyOtworow, oTargetView, tg, oNowySheet)
+                End If
+
+                If tabelaKonturu IsNot Nothing Then
+
+                    ' Same placement as in the sheet metal case.
+                    Dim wysokoscTabeli As Double = 0
+                    If targetTabelaKonturu IsNot Nothing Then
+                        Dim rangeBox As Box2d = targetTabelaKonturu.RangeBox
+                        wysokoscTabeli = rangeBox.MaxPoint.Y - rangeBox.MinPoint.Y
+                    End If
+                    Dim nowaPozycjaKontur As Point2d = _invApp.TransientGeometry.CreatePoint2d(
+                                       oParametryArkusza.PunktWstawieniaTabeliKonturu.X,
+                                       oParametryArkusza.PunktWstawieniaTabeliKonturu.Y - wysokoscTabeli)
+
+                    UtworzTabeleDlaWidoku.DodajTabeleKonturuDlaKopiowanegoRysunku(oNowySheet, oTargetView, nowaPozycjaKontur)
+                End If
+        End Select
+
+        ' Failures in scaling or moving symbols are ignored, so the drawing is still saved.
+        Try
+            ustawieniaSymboli.PrzeskalujWszystkieSymboleUniversal(oTargetDoc, TypModelu)
+        Catch
+        End Try
+        Try
+            ustawieniaSymboli.PrzesunSymbolUwagaUniversal(oTargetDoc, tg, "LD", TypModelu)
+        Catch
+        End Try
+
+
+        ' Sheets converted from portrait skip this move.
+        If Not CzyPrzekrecacSymbole Then
+            If Not szablonUwaga Is Nothing Then ' Uwaga na częsci
+                ' The note moves 5 cm down unless its source position lies within 0 to 10 on
+                ' both X and Y.
+                If Not ((szablonUwaga.Item1.X >= 0 AndAlso szablonUwaga.Item1.X <= 10) AndAlso (szablonUwaga.Item1.Y >= 0) AndAlso (szablonUwaga.Item1.Y <= 10)) Then
+                    Try
+                        Dim UwagaNaczesci As Point2d = tg.CreatePoint2d(szablonUwaga.Item1.X, szablonUwaga.Item1.Y - 5)
+                        ustawieniaSymboli.PrzesunISkalujSymbol(oTargetDoc, "UWAGA: 1", UwagaNaczesci, szablonUwaga.Item2)
+                    Catch
+                    End Try
+                End If
+            End If
+        End If
+
+        ' 7.10
+        AktualizujDaneModelu()
+        UaktualnijStyleRysunkow.Wykonaj(_invApp, oTargetDoc)
+
+        ' The list settings may use commas or semicolons, and both are passed on as
+        ' semicolons.
+        RoboSaveProxy.ExecuteSave(_invApp, _
+                      _invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath, _
+                      RoboFolders.DrawingsName, _
+                      Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), _
+                      Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
     End Sub
 
     ' ###############################################################################################

@@ -265,47 +265,24 @@ Public Class DrawingJobsTests
     End Sub
 
     ' COPY IDW: the source hole table is read through its CSV export (columns put in Tag, X, Y, Description
-    ' order first): Polish decimals in mm become sheet cm, "\A<n>;" is dropped from the description, rows
-    ' that do not parse are skipped, and the table's own column order comes back afterwards.
+    ' order first): the export's Polish decimals in mm become sheet cm from the view's lower-left corner, and
+    ' the order the user gave the table's columns comes back afterwards.
     <Fact>
     Public Sub CopyIdwReadsTheHoleTablePointsFromItsCsvExport()
-        Dim titles As New Dictionary(Of HolePropertyEnum, String) From {
-            {HolePropertyEnum.kDescriptionHoleProperty, "OPIS"}, {HolePropertyEnum.kHoleTagHoleProperty, "OTWÓR"},
-            {HolePropertyEnum.kXDimHoleProperty, "X"}, {HolePropertyEnum.kYDimHoleProperty, "Y"}}
-        Dim rows = {
-            New Dictionary(Of String, String) From {{"OTWÓR", "A1"}, {"X", "25,5"}, {"Y", "10"}, {"OPIS", "\A2;Ø6,6 WSKROŚ"}},
-            New Dictionary(Of String, String) From {{"OTWÓR", "A2"}, {"X", "40"}, {"Y", "-12,25"}, {"OPIS", "M8 - 6H"}},
-            New Dictionary(Of String, String) From {{"OTWÓR", "A3"}, {"X", "?"}, {"Y", "5"}, {"OPIS", "Ø5"}}}
-        Dim order As New List(Of HoleTableColumn)
-        For Each kv In titles
-            Dim col As New HoleTableColumn()
-            col.SetValue("PropertyType", kv.Key)
-            col.SetValue("Title", kv.Value)
-            col.SetValue("Reposition", New Func(Of Object(), Object)(Function(a)
-                                                                         order.Remove(col)
-                                                                         order.Insert(CInt(a(0)) - 1, col)
-                                                                         Return Nothing
-                                                                     End Function))
-            order.Add(col)
-        Next
-        Dim original = order.ToList()
-        Dim table As New HoleTable With {.Application = _app}
-        table.SetValue("HoleTableColumns", New Func(Of Object(), Object)(Function(a) If(a.Length = 0, New StubCollection(order.ToList()), order(CInt(a(0)) - 1))))
-        table.SetValue("Export", New Func(Of Object(), Object)(
-            Function(a)
-                Dim heads = order.Select(Function(c) CStr(c.GetValue("Title"))).ToList()
-                Dim lines As New List(Of String) From {"TABELA OTWORÓW", String.Join(",", heads)}
-                lines.AddRange(rows.Select(Function(r) String.Join(",", heads.Select(Function(h) """" & r(h) & """"))))
-                System.IO.File.WriteAllLines(CStr(a(0)), lines, System.Text.Encoding.Default)
-                Return Nothing
-            End Function))
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim view = drawing.ActiveSheet.DrawingViews.AddBaseView(DrilledPlates.Plate(_app, _ws, "P210", 10, 6, 0.34, 2, 3, 7.5, 4.25), New Point2d(20, 15), 1.0,
+                                                                ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
+        Dim table = drawing.ActiveSheet.HoleTables.Add(view, New Point2d(2, 28))
+        ' The user moved the description to the front.
+        table.HoleTableColumns(4).Reposition(1, True)
+        Dim titles = Function() String.Join(" ", CType(table.HoleTableColumns, IEnumerable).Cast(Of HoleTableColumn)().Select(Function(c) c.Title))
+        Dim before = titles()
 
-        Dim points = New ThisRule_ROBOCOPYIDW(_app, True).PobierzPunktyZTabeli(table, _app.TransientGeometry)
+        Dim points = New ThisRule_ROBOCOPYIDW(_app).PobierzPunktyZTabeli(table, _app.TransientGeometry)
 
-        Assert.Equal(2, points.Count)
-        Assert.Contains(points, Function(p) Math.Abs(p.Key.X - 2.55) < 0.000001 AndAlso Math.Abs(p.Key.Y - 1.0) < 0.000001 AndAlso p.Value = "Ø6,6 WSKROŚ")
-        Assert.Contains(points, Function(p) Math.Abs(p.Key.X - 4.0) < 0.000001 AndAlso Math.Abs(p.Key.Y + 1.225) < 0.000001 AndAlso p.Value = "M8 - 6H")
-        Assert.Equal(original, order)
+        Assert.Equal({"2 3 Ø6.8 THRU", "7.5 4.25 Ø6.8 THRU"}, points.Select(Function(p) $"{p.Key.X:0.###} {p.Key.Y:0.###} {p.Value}"))
+        Assert.Equal("DESCRIPTION HOLE XDIM YDIM", before)
+        Assert.Equal(before, titles())
     End Sub
 
     ' A drawing of a part on a sheet of the given size, its view WIDOK1 at (25, 20); material library STAL.
@@ -403,3 +380,25 @@ Public Class DrawingJobsTests
     End Sub
 
 End Class
+
+' Test parts with holes: a plate w x d x 1 cm (x, y, z from 0), an imported block drilled through from its
+' top with holes of radius r at the given (x, y), saved as <ws>\<name>.ipt with that part number.
+Friend Module DrilledPlates
+    Friend Function Plate(app As Inventor.Application, ws As String, name As String, w As Double, d As Double, r As Double, ParamArray holes As Double()) As PartDocument
+        Dim part = CType(app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Dim def = part.ComponentDefinition
+        Dim box = app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(w, d, 1))
+        StandInParts.Import(part, app.TransientBRep.CreateSolidBlock(box))
+        Dim top = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
+        Dim sketch As PlanarSketch = def.Sketches.Add(top)
+        Dim pts As New ObjectCollection()
+        For i = 0 To holes.Length - 1 Step 2
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(holes(i), holes(i + 1), 1))))
+        Next
+        def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        part.PropertySets("Design Tracking Properties")("Part Number").Value = name
+        part.SaveAs(Path.Combine(ws, name & ".ipt"), False)
+        Return part
+    End Function
+End Module

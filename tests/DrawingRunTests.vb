@@ -218,13 +218,13 @@ Public Class DrawingRunTests
         Assert.Equal({DrawingSheetSizeEnum.kA3DrawingSheetSize, DrawingSheetSizeEnum.kA1DrawingSheetSize}, {small.Size, large.Size})
     End Sub
 
-    ' COPY IDW, ThisRule_ROBOCOPYIDW.Start's steps for a part drawing without tables (Start itself passes
-    ' WPF colours to its spinner): the views of an A2 drawing on an old title block are copied onto a
-    ' new drawing from the current template (title block TB1), on a sheet of the same size, and saved
-    ' over Drawings\P2.idw.
+    ' COPY IDW, ThisRule_ROBOCOPYIDW.Start's copy (KopiujRysunek; Start passes WPF colours to its spinner) of
+    ' an A2 part drawing with a hole table on an old title block: the views are copied onto a new drawing
+    ' from the current template (title block TB1), on a sheet of the same size, the hole table is made
+    ' again on the copied view with the source's holes, and the copy is saved over Drawings\P2.idw.
     <Fact>
     Public Sub CopyIdwRebuildsTheDrawingOnTheCurrentTemplate()
-        Dim part = Plate("P2", 10, 6, 1, 0.34, 2, 3)
+        Dim part = Plate("P2", 10, 6, 1, 0.34, 2, 3, 8, 3)
         Dim source = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim oSheet = source.ActiveSheet
         oSheet.Size = DrawingSheetSizeEnum.kA2DrawingSheetSize
@@ -232,42 +232,20 @@ Public Class DrawingRunTests
         Dim main = oSheet.DrawingViews.AddBaseView(part, New Point2d(20, 25), 2.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
         main.Name = "WIDOK1"
         oSheet.DrawingViews.AddProjectedView(main, New Point2d(35, 25)).Name = "WIDOK PRAWY"
+        oSheet.HoleTables.Add(main, New Point2d(3, 40))
         Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
         source.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "P2.idw"), False)
         source.Activate()
-        Dim rule As New ThisRule_ROBOCOPYIDW(_app, True), tg = _app.TransientGeometry
 
-        Dim symbols = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
-        Run(rule, "ZnajdzTabeleOtworowIKonturu", oSheet)
-        Dim target = CType(Run(rule, "OtworzNowySzablonZeSciezkiZUstawien", symbols), DrawingDocument)
-        Dim sheet = target.Sheets(1), size = oSheet.Size, orientation = oSheet.Orientation
-        Dim turn = CBool(Run(rule, "KorektaOrientacji", size, orientation))
-        Run(rule, "UstawArkusz", sheet, size, orientation)
-        source.Activate()
-        Dim names = Run(rule, "ZaznaczWszystkieWidoki", source)
-        _app.CommandManager.ControlDefinitions("AppCopyCmd").Execute()
-        source.SelectSet.Clear()
-        target.Activate()
-        Run(rule, "NazwijArkuszPoRozmiarze", sheet)
-        _app.CommandManager.ControlDefinitions("AppPasteCmd").Execute()
-        Run(rule, "OdczytIZapisUwag", source, target)
-        source.Close(True)
-        Dim typ = CType(Run(rule, "OkreslTypModelu", target), TypSymbolu)
-        Dim widoki As New UtworzWidoki(_app, sheet, rule.PobierzModelZArkusza(sheet))
-        Dim analiza As New AnalizaTabeliIRzutow(_app, widoki, Nothing)
-        analiza.WykonajAnalize(sheet, symbols.SymbolInfoLG_ASSY.Wysokosc, Run(rule, "ZnajdzWidokBazowy", sheet), names, Nothing, False)
-        Dim parametry As New ParametryArkusza(sheet, tg, symbols, typ, analiza.SzerokoscTabeli, analiza.SzerokoscTabeliKonturu, analiza.SzerokoscTabeliKonturu, 0, 0)
-        Run(rule, "AktualizujOriginIndicatorNaWidokach", sheet, analiza)
-        symbols.WstawSymbole(target, tg, typ)
-        Run(rule, "AktualizujDaneModelu")
-        UaktualnijStyleRysunkow.Wykonaj(_app, target)
-        RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "")
+        Run(New ThisRule_ROBOCOPYIDW(_app), "KopiujRysunek", source, source.ActiveSheet, _app.TransientGeometry,
+            SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name), Nothing)
 
-        Assert.False(turn)
-        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P2.idw")), DrawingDocument)
-        Assert.Equal("A2 POZIOMO", saved.Sheets(1).Name)
-        Assert.Equal("TB1", saved.Sheets(1).TitleBlock.Name)
-        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, saved.Sheets(1).DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name))
-        Assert.Equal({20.0, 2.0}, saved.Sheets(1).DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Width))
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P2.idw")), DrawingDocument).Sheets(1)
+        Assert.Equal("A2 POZIOMO", saved.Name)
+        Assert.Equal("TB1", saved.TitleBlock.Name)
+        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, saved.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name))
+        Assert.Equal({20.0, 2.0}, saved.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Width))
+        Dim rows = saved.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 End Class

@@ -214,6 +214,7 @@ Namespace Inventor
     ' centermark.
     Public Class HoleTables
         Inherits StubCollection
+        Friend Sheet As Sheet
 
         Default Public Shadows ReadOnly Property Item(index As Object) As HoleTable
             Get
@@ -224,12 +225,13 @@ Namespace Inventor
         Friend Function Make(parentView As Object, placementPoint As Point2d, holeTableStyle As Object, layer As Object) As HoleTable
             Dim t As New HoleTable()
             t.ParentView = parentView : t.Position = placementPoint.Copy() : t.SetValue("Style", holeTableStyle) : t.Layer = layer
-            t.SetValue("Owner", Me)
+            t.SetValue("Owner", Me) : t.Application = Sheet?.Owner?.App
             t.HoleTableRows = New HoleTableRows() With {.Table = t}
             Dim columns As New StubCollection()
-            For Each c In {HolePropertyEnum.kHoleTagHoleProperty, HolePropertyEnum.kXDimHoleProperty, HolePropertyEnum.kYDimHoleProperty, HolePropertyEnum.kDescriptionHoleProperty}
-                Dim col As New HoleTableColumn()
-                col.SetValue("PropertyType", c)
+            For Each c In {Tuple.Create(HolePropertyEnum.kHoleTagHoleProperty, "HOLE"), Tuple.Create(HolePropertyEnum.kXDimHoleProperty, "XDIM"),
+                           Tuple.Create(HolePropertyEnum.kYDimHoleProperty, "YDIM"), Tuple.Create(HolePropertyEnum.kDescriptionHoleProperty, "DESCRIPTION")}
+                Dim col As New HoleTableColumn() With {.Table = t, .Title = c.Item2}
+                col.SetValue("PropertyType", c.Item1)
                 columns.AddItem(col)
             Next
             t.SetValue("HoleTableColumns", columns)
@@ -286,14 +288,19 @@ Namespace Inventor
             If centre Is Nothing Then Throw New ArgumentException("Not a hole.")
             Dim scale = If(view?.Scale, 1.0), zero = Origin(view)
             Dim desc = Description(HoleTable.HoleOf(curve), CDbl(If(curve?.GetValue("Radius"), 0.0)) * 2 / scale)
-            Dim same = Items.Cast(Of HoleTableRow)().FirstOrDefault(Function(r) CStr(r(4).Text) = desc)
-            Dim letter = If(same Is Nothing, ChrW(AscW("A"c) + Items.Cast(Of HoleTableRow)().Select(Function(r) CStr(r(4).Text)).Distinct().Count()).ToString(), CStr(same.HoleTag.Text).Substring(0, 1))
-            Dim tag As New HoleTag() With {.Text = letter & (Items.Cast(Of HoleTableRow)().Count(Function(r) CStr(r(4).Text) = desc) + 1), .Position = centre.Copy(), .ShowLeader = False}
+            Dim descOf = Function(r As HoleTableRow) Table.Cell(r, HolePropertyEnum.kDescriptionHoleProperty)
+            Dim same = Items.Cast(Of HoleTableRow)().FirstOrDefault(Function(r) descOf(r) = desc)
+            Dim letter = If(same Is Nothing, ChrW(AscW("A"c) + Items.Cast(Of HoleTableRow)().Select(descOf).Distinct().Count()).ToString(), CStr(same.HoleTag.Text).Substring(0, 1))
+            Dim tag As New HoleTag() With {.Text = letter & (Items.Cast(Of HoleTableRow)().Count(Function(r) descOf(r) = desc) + 1), .Position = centre.Copy(), .ShowLeader = False}
             tag.RangeBox = New Box2d() With {.MinPoint = New Point2d(centre.X, centre.Y), .MaxPoint = New Point2d(centre.X + 0.7, centre.Y + 0.35)}
             Dim row As New HoleTableRow() With {.Parent = Table, .ReferencedHole = hole, .HoleTag = tag, .Height = 0.5}
             Dim mm = Function(v As Double) (v * 10).ToString("0.00", Globalization.CultureInfo.InvariantCulture)
-            For Each cell In {CStr(tag.Text), mm((centre.X - zero.X) / scale), mm((centre.Y - zero.Y) / scale), desc}
-                row.AddItem(New HoleTableCell() With {.Text = cell})
+            Dim cells As New Dictionary(Of HolePropertyEnum, String) From {{HolePropertyEnum.kHoleTagHoleProperty, CStr(tag.Text)},
+                {HolePropertyEnum.kXDimHoleProperty, mm((centre.X - zero.X) / scale)}, {HolePropertyEnum.kYDimHoleProperty, mm((centre.Y - zero.Y) / scale)},
+                {HolePropertyEnum.kDescriptionHoleProperty, desc}}
+            ' A cell per column, in the columns' order.
+            For Each col As HoleTableColumn In Table.Columns()
+                row.AddItem(New HoleTableCell() With {.Text = cells(CType(col.PropertyType, HolePropertyEnum))})
             Next
             AddItem(row)
             Return row
@@ -321,6 +328,34 @@ Namespace Inventor
         Public Property Text As String = ""
     End Class
 
+    ' A column: what it shows, under its title; Reposition moves it (and its cells) before or after
+    ' the column at the index given.
+    Partial Public Class HoleTableColumn
+        Friend Table As HoleTable
+        Public Property Title As String = ""
+
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name <> "Reposition" OrElse Table Is Nothing OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            Dim was = Table.Columns(), order = was.ToList(), anchor = was(CInt(args(0)) - 1)
+            order.Remove(Me)
+            order.Insert(If(anchor Is Me, was.IndexOf(Me), order.IndexOf(anchor) + If(args.Length < 2 OrElse CBool(args(1)), 0, 1)), Me)
+            Table.SetValue("HoleTableColumns", New StubCollection(order))
+            For Each r As HoleTableRow In Table.HoleTableRows
+                r.Arrange(order.Select(Function(c) was.IndexOf(c)).ToList())
+            Next
+            Return Nothing
+        End Function
+    End Class
+
+    Partial Public Class HoleTableRow
+        ' The cells taken again in the order of their old places given.
+        Friend Sub Arrange(places As List(Of Integer))
+            Dim cells = Items.ToList()
+            Items.Clear()
+            Items.AddRange(places.Select(Function(i) cells(i)))
+        End Sub
+    End Class
+
     Partial Public Class HoleTable
         ' The hole feature behind a drawing curve, through its edge's faces.
         Friend Shared Function HoleOf(curve As DrawingCurve) As HoleFeature
@@ -332,6 +367,16 @@ Namespace Inventor
             Return Nothing
         End Function
 
+        Friend Function Columns() As List(Of HoleTableColumn)
+            Return DirectCast(HoleTableColumns(), StubCollection).Cast(Of HoleTableColumn)().ToList()
+        End Function
+
+        ' A row's text in the column showing that property.
+        Friend Function Cell(row As HoleTableRow, prop As HolePropertyEnum) As String
+            Dim i = Columns().FindIndex(Function(c) CType(c.PropertyType, HolePropertyEnum) = prop)
+            Return If(i < 0 OrElse i >= row.Count, "", CStr(row(i + 1).Text))
+        End Function
+
         ' From the top-left corner: a title row and a header row, then a row per hole; 2.5 cm per column.
         Friend Function Extent() As Box2d
             Dim p = DirectCast(Position, Point2d), rows = HoleTableRows.Cast(Of HoleTableRow)().Sum(Function(r) CDbl(r.Height))
@@ -341,8 +386,25 @@ Namespace Inventor
 
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If name = "Delete" AndAlso Not HasValue(name) Then TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me) : Return Nothing
+            If name = "Export" AndAlso Not HasValue(name) Then Export(CStr(args(0)), If(args.Length > 2, TryCast(args(2), NameValueMap), Nothing)) : Return Nothing
             Return MyBase.Invoke(name, args)
         End Function
+
+        ' A CSV file: the title (when IncludeTitle is on), the columns' titles, then a row per hole in
+        ' the columns' order, each field quoted; X and Y with the decimal comma of the users' Polish export.
+        Private Sub Export(fileName As String, options As NameValueMap)
+            Dim columns = Me.Columns(), lines As New List(Of String)
+            Dim quote = Function(t As String) """" & If(t, "").Replace("""", """""") & """"
+            If options IsNot Nothing AndAlso CBool(If(options.Value("IncludeTitle"), False)) Then lines.Add(quote(CStr(Title)))
+            lines.Add(String.Join(",", columns.Select(Function(c) quote(c.Title))))
+            For Each r As HoleTableRow In HoleTableRows
+                lines.Add(String.Join(",", columns.Select(Function(c, i)
+                                                              Dim text = CStr(r(i + 1).Text), p = CType(c.PropertyType, HolePropertyEnum)
+                                                              Return quote(If(p = HolePropertyEnum.kXDimHoleProperty OrElse p = HolePropertyEnum.kYDimHoleProperty, text.Replace(".", ","), text))
+                                                          End Function)))
+            Next
+            IO.File.WriteAllLines(fileName, lines, Text.Encoding.Default)
+        End Sub
     End Class
 
     ' A parts list's height grows with its visible rows (0.5 cm each, under a title and a header row),

@@ -312,7 +312,8 @@ Namespace Inventor
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
                     {"HoleTables", New JArray(s.HoleTables.Cast(Of HoleTable)().Select(Function(h) New JObject From {
-                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)},
+                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)}, {"Title", Token(h.Title)},
+                        {"Columns", New JArray(h.Columns().Select(Function(c) New JObject From {{"Property", Token(c.PropertyType)}, {"Title", c.Title}}))},
                         {"Rows", New JArray(h.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) New JObject From {
                             {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) c.Text))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)},
                             {"Tag", New JObject From {{"Text", Token(r.HoleTag.Text)}, {"Position", PointToken(r.HoleTag.Position)}, {"ShowLeader", Token(r.HoleTag.ShowLeader)},
@@ -366,7 +367,7 @@ Namespace Inventor
         Private Function IntentOf(t As JToken, s As Sheet, views As List(Of DrawingView)) As Object
             If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
             Dim w = t("Intent"), curve = CurveOf(t("Curve"), views)
-            Dim where As Object = If(w.Type = JTokenType.Array, PointOf(w), If(w.Type = JTokenType.Null, Nothing, CType(CInt(w), PointIntentEnum)))
+            Dim where As Object = If(w.Type = JTokenType.Array, PointOf(w), If(w.Type = JTokenType.Null, Nothing, CObj(CType(CInt(w), PointIntentEnum))))
             If curve IsNot Nothing Then Return s.CreateGeometryIntent(curve, where)
             Return New GeometryIntent() With {.Intent = where, .PointOnSheet = PointOf(t("Point"))}
         End Function
@@ -513,6 +514,10 @@ Namespace Inventor
                 Next
             End If
             If o("Sheets") Is Nothing Then Return
+            ' The file's sheets take the place of the new drawing's first one.
+            For Each x In drawing.Sheets.Cast(Of Sheet)().ToList()
+                drawing.Sheets.RemoveItem(x)
+            Next
             For Each t In o("Sheets")
                 Dim s As New Sheet(drawing) With {.Name = CStr(t("Name"))}
                 s.Orientation = CType(CInt(t("Orientation")), PageOrientationTypeEnum)
@@ -582,6 +587,14 @@ Namespace Inventor
             Next
             For Each ht In If(t("HoleTables"), New JArray())
                 Dim table = s.HoleTables.Make(viewOf(ht("View")), PointOf(ht("Position")), Nothing, Nothing)
+                table.Title = Value(ht("Title"))
+                If ht("Columns") IsNot Nothing Then
+                    Dim made = table.Columns(), saved = ht("Columns").ToList()
+                    table.SetValue("HoleTableColumns", New StubCollection(saved.Select(Function(c) made.First(Function(m) CInt(m.PropertyType) = CInt(c("Property")))).ToList()))
+                    For i = 0 To saved.Count - 1
+                        table.Columns()(i).Title = CStr(saved(i)("Title"))
+                    Next
+                End If
                 For Each rt In ht("Rows")
                     Dim gt = rt("Tag")
                     Dim tag As New HoleTag() With {.Text = Value(gt("Text")), .Position = PointOf(gt("Position")), .ShowLeader = Value(gt("ShowLeader")),

@@ -327,6 +327,8 @@ Namespace Inventor
             Sheets = New Sheets(Me)
             TitleBlockDefinitions = New TitleBlockDefinitions()
             SketchedSymbolDefinitions = New SketchedSymbolDefinitions() With {.Owner = Me}
+            ' A new drawing has its first sheet.
+            Sheets.Add()
         End Sub
 
         Public Overrides ReadOnly Property DocumentType As DocumentTypeEnum

@@ -45,7 +45,7 @@ Namespace Inventor
                 SetValue(n, New StubCollection())
             Next
             SetValue("DrawingDimensions", New DrawingDimensions())
-            SetValue("HoleTables", New HoleTables())
+            SetValue("HoleTables", New HoleTables() With {.Sheet = Me})
             SetValue("PartsLists", New PartsLists())
         End Sub
 
