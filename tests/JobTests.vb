@@ -63,23 +63,41 @@ Public Class JobTests
         Assert.Equal("False", props("ROBO_KEEP_ORIGIN").Value)
     End Sub
 
-    ' CHANGE REFERENCE: the picked view is repointed at the model chosen in the file dialog, and the drawing is
-    ' saved through ROBO SAVE under that model's part number (the closing question answered OK).
+    ' CHANGE REFERENCE: the picked view of A100's drawing is repointed at B200, chosen in the file dialog, and
+    ' the drawing is saved through ROBO SAVE under B200's part number (the closing question answered OK),
+    ' showing B200: its view's size, the width dimension and a hole table row per B200 hole.
     <Fact>
     Public Sub ChangeReferenceRepointsThePickedViewAndSavesUnderTheNewModel()
-        Dim drawing = PartWithDrawing("P730")
-        Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
-        asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z730"
-        asm.SaveAs(Path.Combine(_ws, "Z730.iam"), False)
+        Dim a100 = DrilledPlates.Plate(_app, _ws, "A100", 10, 6, 0.34, 2, 3)
+        Dim b200 = DrilledPlates.Plate(_app, _ws, "B200", 20, 8, 0.5, 5, 4, 15, 4)
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        For Each p In {a100, b200}
+            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, New Matrix())
+        Next
+        asm.SaveAs(Path.Combine(_ws, "Z100.iam"), False)
+        Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim sheet = drawing.ActiveSheet
+        Dim view = sheet.DrawingViews.AddBaseView(a100, New Point2d(20, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
+        Dim bottom = CType(view.DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().First(Function(c) Math.Abs(c.StartPoint.Y - view.Top + view.Height) < 0.000001 AndAlso Math.Abs(c.EndPoint.Y - c.StartPoint.Y) < 0.000001)
+        sheet.DrawingDimensions.GeneralDimensions.AddLinear(New Point2d(20, 10), sheet.CreateGeometryIntent(bottom), , DimensionTypeEnum.kHorizontalDimensionType)
+        sheet.HoleTables.Add(view, New Point2d(2, 28))
+        Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
+        drawing.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "A100.idw"), False)
         _app.ActiveDocument = drawing
-        _app.CommandManager.PickAnswers.Enqueue(drawing.ActiveSheet.DrawingViews(1))
-        _app.SetValue("FileDialog", New FileDialog With {.FileName = asm.FullFileName})
+        _app.CommandManager.PickAnswers.Enqueue(view)
+        _app.SetValue("FileDialog", New FileDialog With {.FileName = b200.FullFileName})
 
         ClosingMessageBoxes(Sub() Call New ThisRule_ROBOCHANGEREFERENCE(_app).Main())
 
-        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "Z730.idw"), False), DrawingDocument)
-        Assert.Equal(asm.FullFileName, saved.Sheets(1).DrawingViews(1).ReferencedDocumentDescriptor.FullDocumentName)
-        Assert.Equal("Z730", saved.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B200.idw"), False), DrawingDocument)
+        Dim shown = saved.Sheets(1).DrawingViews(1)
+        Assert.Equal(b200.FullFileName, shown.ReferencedDocumentDescriptor.FullDocumentName)
+        Assert.Equal("B200", saved.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+        Assert.Equal({20.0, 8.0}, {shown.Width, shown.Height})
+        Assert.Equal({20.0}, CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) CDbl(d.GetValue("ModelValue"))))
+        Dim rows = saved.Sheets(1).HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+        Assert.Equal({"A1 50.00 40.00 Ø10 THRU", "A2 150.00 40.00 Ø10 THRU"}, rows)
         Assert.False(_app.SilentOperation)
     End Sub
 

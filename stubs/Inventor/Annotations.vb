@@ -108,7 +108,7 @@ Namespace Inventor
             d.SetValue("Position", textOrigin?.Copy())
             d.SetValue("IntentOne", intentOne) : d.SetValue("Intent", intentOne) : d.SetValue("IntentTwo", intentTwo)
             d.SetValue("DimensionType", type)
-            d.SetValue("ModelValue", Measure(intentOne, intentTwo, type))
+            d.SetValue("ModelValue", If(TypeOf d Is DiameterGeneralDimension, Diameter(intentOne), Measure(intentOne, intentTwo, type)))
             d.Owners = {Me, Owner}
             AddItem(d) : Owner.AddItem(d)
             Return d
@@ -137,6 +137,13 @@ Namespace Inventor
             Return a.DistanceTo(b) / scale
         End Function
 
+        ' A diameter's circle across, in model cm.
+        Private Shared Function Diameter(intent As Object) As Double
+            Dim c = TryCast(TryCast(intent, GeometryIntent)?.Geometry, DrawingCurve)
+            If c Is Nothing Then Return 0
+            Return 2 * CDbl(If(c.GetValue("Radius"), 0.0)) / If(TryCast(c.Parent, DrawingView)?.Scale, 1.0)
+        End Function
+
         Public Function AddLinear(textOrigin As Point2d, intentOne As Object, Optional intentTwo As Object = Nothing, Optional dimensionType As Object = Nothing,
                                   Optional arrowheadsInside As Object = Nothing, Optional dimensionStyle As Object = Nothing, Optional layer As Object = Nothing) As LinearGeneralDimension
             Return DirectCast(Keep(New LinearGeneralDimension(), textOrigin, intentOne, intentTwo, dimensionType), LinearGeneralDimension)
@@ -144,10 +151,7 @@ Namespace Inventor
 
         Public Function AddDiameter(textOrigin As Point2d, intent As Object, Optional arrowheadsInside As Object = Nothing, Optional singleDimensionLine As Object = Nothing,
                                     Optional dimensionStyle As Object = Nothing, Optional layer As Object = Nothing) As DiameterGeneralDimension
-            Dim d = Keep(New DiameterGeneralDimension(), textOrigin, intent, Nothing, Nothing)
-            Dim c = TryCast(TryCast(intent, GeometryIntent)?.Geometry, DrawingCurve)
-            If c IsNot Nothing Then d.SetValue("ModelValue", 2 * CDbl(If(c.GetValue("Radius"), 0.0)) / If(TryCast(c.Parent, DrawingView)?.Scale, 1.0))
-            Return DirectCast(d, DiameterGeneralDimension)
+            Return DirectCast(Keep(New DiameterGeneralDimension(), textOrigin, intent, Nothing, Nothing), DiameterGeneralDimension)
         End Function
 
         Public Function AddRadius(textOrigin As Point2d, intent As Object, Optional arrowheadsInside As Object = Nothing, Optional dimensionStyle As Object = Nothing,
@@ -242,7 +246,11 @@ Namespace Inventor
         Public Function Add(parentView As Object, placementPoint As Point2d, Optional holeTableStyle As Object = Nothing, Optional layer As Object = Nothing) As HoleTable
             Dim t = Make(parentView, placementPoint, holeTableStyle, layer)
             Dim view = TryCast(parentView, DrawingView)
-            If view Is Nothing Then Return t
+            If view IsNot Nothing Then ListHoles(t, view)
+            Return t
+        End Function
+
+        Friend Shared Sub ListHoles(t As HoleTable, view As DrawingView)
             Dim seen As New List(Of Point2d)
             For Each c As DrawingCurve In view.Curves()
                 If CType(c.ProjectedCurveType, Curve2dTypeEnum) <> Curve2dTypeEnum.kCircleCurve2d OrElse HoleTable.HoleOf(c) Is Nothing Then Continue For
@@ -251,8 +259,7 @@ Namespace Inventor
                 seen.Add(c.CenterPoint)
                 t.HoleTableRows.Add(c)
             Next
-            Return t
-        End Function
+        End Sub
 
         Public Function AddSelected(selection As Object, placementPoint As Point2d, Optional holeTableStyle As Object = Nothing, Optional layer As Object = Nothing) As HoleTable
             Dim view As Object = Nothing, holes As New List(Of Object)

@@ -317,7 +317,9 @@ Namespace Inventor
         Friend Overrides Sub RepointReference(oldPath As String, newDocument As Document)
             For Each v In Sheets.Cast(Of Sheet)().SelectMany(Function(s) s.DrawingViews.Cast(Of DrawingView)())
                 If v.ReferencedDocument IsNot Nothing AndAlso String.Equals(v.ReferencedDocument.FullFileName, oldPath, StringComparison.OrdinalIgnoreCase) Then
+                    Dim was = v.ModelEdges()
                     v.ReferencedDocument = newDocument
+                    v.Reproject(was)
                 End If
             Next
             Dirty = True

@@ -228,6 +228,59 @@ Namespace Inventor
             Curves()
         End Sub
 
+        ' After its model is replaced: the new model seen the same way and sized by it. What stood on an
+        ' edge of the old model (dimensions, ordinate sets, the origin indicator, hole rows picked) stands
+        ' on the new model's edge of the same place in its list, or is deleted with it; a table of all
+        ' the view's holes lists the new model's.
+        Friend Sub Reproject(was As List(Of KeyValuePair(Of Edge, Matrix)))
+            LookAlong(U, V)
+            Dim now = ModelEdges()
+            Dim moved = Function(c As DrawingCurve) As DrawingCurve
+                            Dim i = was.FindIndex(Function(kv) kv.Key Is c.ModelGeometry)
+                            Return If(i < 0 OrElse i >= now.Count, Nothing, Curves(now(i).Key).Cast(Of DrawingCurve)().FirstOrDefault())
+                        End Function
+            Dim again = Function(i As Object) As Object
+                            Dim gi = TryCast(i, GeometryIntent), c = TryCast(gi?.Geometry, DrawingCurve)
+                            If c Is Nothing OrElse c.Parent IsNot Me Then Return i
+                            Dim n = moved(c)
+                            Try
+                                Return If(n Is Nothing, Nothing, Sheet.CreateGeometryIntent(n, gi.Intent))
+                            Catch ex As ArgumentException
+                                Return Nothing
+                            End Try
+                        End Function
+            If Sheet Is Nothing Then Return
+            Dim dims = DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
+            For Each d As StubObject In dims.Cast(Of StubObject)().ToList()
+                Dim members = TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().ToList()
+                If members IsNot Nothing Then
+                    Dim m = members.Select(again).ToList()
+                    If m.Contains(Nothing) Then dims.OrdinateDimensionSets.RemoveItem(d) : dims.RemoveItem(d) Else d.SetValue("Members", New ObjectCollection(m))
+                    Continue For
+                End If
+                Dim one = d.GetValue("IntentOne"), two = d.GetValue("IntentTwo"), a = again(one), b = again(two)
+                If a Is one AndAlso b Is two Then Continue For
+                Dim g = DirectCast(d, DrawingDimension)
+                For Each o In g.Owners
+                    o.RemoveItem(g)
+                Next
+                If a IsNot Nothing AndAlso (two Is Nothing OrElse b IsNot Nothing) Then dims.GeneralDimensions.Keep(g, TryCast(g.GetValue("Position"), Point2d), a, b, g.GetValue("DimensionType"))
+            Next
+            If HasOriginIndicator Then OriginIndicator.Intent = If(again(OriginIndicator.Intent), OriginIndicator.Intent)
+            For Each t As HoleTable In Sheet.HoleTables
+                If t.ParentView IsNot Me Then Continue For
+                Dim rows = t.HoleTableRows.Cast(Of HoleTableRow)().ToList()
+                For Each r In rows
+                    t.HoleTableRows.RemoveItem(r)
+                Next
+                If Not t.HasValue("Selection") Then HoleTables.ListHoles(t, Me) : Continue For
+                For Each r In rows
+                    Dim h = If(TypeOf r.ReferencedHole Is DrawingCurve, moved(DirectCast(r.ReferencedHole, DrawingCurve)), r.ReferencedHole)
+                    If h IsNot Nothing Then t.HoleTableRows.Add(h)
+                Next
+            Next
+        End Sub
+
         ' The same view of the same model on another sheet.
         Friend Function CopyTo(target As Sheet) As DrawingView
             Dim c = If(TypeOf Me Is SectionDrawingView, New SectionDrawingView(), New DrawingView())
