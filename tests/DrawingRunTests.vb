@@ -173,8 +173,13 @@ Public Class DrawingRunTests
         Dim main = saved.DrawingViews(1)
         Assert.Equal({20.0, 6.0}, {main.Width / main.Scale, main.Height / main.Scale})
         Assert.True(analiza.TabelaPotrzebna)
-        Dim rows = CType(saved.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)().Select(Function(r) r(1).Value)
-        Assert.Equal({"P6", "P7"}, rows)
+        Dim rows = CType(saved.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)()
+        Assert.Equal({"P6", "P7"}, rows.Select(Function(r) r(1).Value))
+        ' A balloon per part beside the view, showing its item, its row ballooned.
+        Dim balloons = CType(saved.Balloons, IEnumerable).Cast(Of Balloon)().ToList()
+        Assert.Equal({"1", "2"}, balloons.Select(Function(b) CStr(CType(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().Single().Value)).OrderBy(Function(v) v))
+        Assert.All(balloons, Sub(b) Assert.False(main.Left < b.Position.X AndAlso b.Position.X < main.Left + main.Width AndAlso main.Top - main.Height < b.Position.Y AndAlso b.Position.Y < main.Top))
+        Assert.All(rows, Sub(r) Assert.True(r.Ballooned))
     End Sub
 
     ' MASS DRAW, ThisRule_MassDraw.ExecuteOperation's steps in auto mode (it passes WPF colours to its

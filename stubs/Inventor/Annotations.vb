@@ -65,6 +65,8 @@ Namespace Inventor
                     s(0) = Curve.StartPoint.X : s(1) = Curve.StartPoint.Y : e(0) = Curve.EndPoint.X : e(1) = Curve.EndPoint.Y
                     Return Nothing
                 Case "GetParamExtents" : Return New Double() {0, If(round, 2 * Math.PI, 1.0)}
+                Case "GetLengthAtParam" : Return (CDbl(args(1)) - CDbl(args(0))) * Whole()
+                Case "GetParamAtLength" : Return CDbl(args(0)) + CDbl(args(1)) / Whole()
                 Case "GetPointAtParam"
                     ' A line from 0 (start) to 1 (end); a circle by its angle from its start point.
                     Dim t = DirectCast(args(0), Double()), xy = DirectCast(args(1), Double())
@@ -86,6 +88,93 @@ Namespace Inventor
             End If
             If off > 0.000001 Then Throw New ArgumentException("The point is not on the curve.")
             Return Nothing
+        End Function
+
+        ' Length per unit of parameter: a line's length, a circle's radius.
+        Private Function Whole() As Double
+            If CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then Return CDbl(Curve.GetValue("Radius"))
+            Return Curve.StartPoint.DistanceTo(Curve.EndPoint)
+        End Function
+    End Class
+
+    ' A drawing curve segment's geometry: its line or circle, with the curve's evaluator.
+    Partial Public Class LineSegment2d
+        Public Property Evaluator As Curve2dEvaluator
+    End Class
+
+    Partial Public Class Circle2d
+        Public Property Evaluator As Curve2dEvaluator
+    End Class
+
+    ' Balloons of a sheet: each stands at the first point given, its leader attached at the last (an
+    ' intent on a view's curve); it shows the item number of the part under that curve in the view's
+    ' structured BOM, in the drawing's default balloon style, and the parts lists' rows of that part
+    ' are ballooned while it stands.
+    Public Class Balloons
+        Inherits StubCollection
+        Friend Sheet As Sheet
+
+        Public Function Add(leaderPoints As Object, Optional vertexNode As Object = Nothing, Optional balloonStyle As Object = Nothing, Optional layer As Object = Nothing) As Balloon
+            Dim points = DirectCast(leaderPoints, IEnumerable).Cast(Of Object)().ToList()
+            Dim attach = TryCast(points.Last(), GeometryIntent), curve = TryCast(attach?.Geometry, DrawingCurve), view = TryCast(curve?.Parent, DrawingView)
+            If view Is Nothing OrElse TypeOf points(0) IsNot Point2d Then Throw New ArgumentException("A balloon needs its position and a view's curve.")
+            Dim part = DrawingView.PartOf(view.ReferencedDocument, curve.ModelGeometry)
+            Dim def = TryCast(TryCast(view.ReferencedDocument, AssemblyDocument)?.ComponentDefinition, ComponentDefinition)
+            Dim item = If(def Is Nothing OrElse part Is Nothing, Nothing, New BOMView(def, BOMViewTypeEnum.kStructuredBOMViewType).BOMRows.Cast(Of BOMRow)().
+                FirstOrDefault(Function(r) DirectCast(r.ComponentDefinitions(1), ComponentDefinition).Document Is part))
+            Dim rows = Sheet.PartsLists.Cast(Of PartsList)().SelectMany(Function(l) DirectCast(l.PartsListRows(), StubCollection).Cast(Of PartsListRow)()).
+                Where(Function(r) part IsNot Nothing AndAlso TryCast(r.ReferencedFiles(), IEnumerable).OfType(Of FileDescriptor)().Any(Function(f) String.Equals(f.FullFileName, part.FullFileName, StringComparison.OrdinalIgnoreCase))).ToList()
+            rows.ForEach(Sub(r) r.Ballooned = True)
+            Dim b = Keep(DirectCast(points(0), Point2d), attach, If(item?.ItemNumber, ""))
+            b.SetValue("Rows", rows)
+            If Sheet.Owner IsNot Nothing Then Sheet.Owner.Dirty = True
+            Return b
+        End Function
+
+        Friend Function Keep(position As Point2d, attach As Object, value As String) As Balloon
+            Dim b As New Balloon() With {.Position = position.Copy(), .Style = Sheet.Owner?.StylesManager.ActiveStandardStyle.ActiveObjectDefaults.BalloonStyle,
+                                         .BalloonValueSets = New StubCollection({New BalloonValueSet() With {.Value = value}})}
+            b.SetValue("Attach", attach) : b.SetValue("Owner", Me)
+            AddItem(b)
+            Return b
+        End Function
+    End Class
+
+    Partial Public Class Balloon
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name <> "Delete" OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me)
+            For Each r As PartsListRow In If(TryCast(GetValue("Rows"), IEnumerable), New Object() {})
+                r.Ballooned = False
+            Next
+            Return Nothing
+        End Function
+    End Class
+
+    ' A sheet's notes. A fitted note's text is as high as its style's font and as wide as its
+    ' characters, each as wide as the text is high.
+    Partial Public Class DrawingNotes
+        Public Sub New()
+            SetValue("GeneralNotes", New GeneralNotes())
+        End Sub
+    End Class
+
+    Public Class GeneralNotes
+        Inherits StubCollection
+
+        Public Function AddFitted(position As Point2d, formattedText As String, Optional textStyle As Object = Nothing) As GeneralNote
+            Dim size = CDbl(If(TryCast(textStyle, TextStyle)?.FontSize, 0.35))
+            Dim n As New GeneralNote() With {.FittedTextHeight = size, .FittedTextWidth = size * If(formattedText, "").Length}
+            n.SetValue("Position", position.Copy()) : n.SetValue("Text", formattedText) : n.SetValue("Owner", Me)
+            AddItem(n)
+            Return n
+        End Function
+    End Class
+
+    Partial Public Class GeneralNote
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name = "Delete" AndAlso Not HasValue(name) Then TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me) : Return Nothing
+            Return MyBase.Invoke(name, args)
         End Function
     End Class
 

@@ -1069,12 +1069,14 @@ Namespace Inventor
         Public Overridable Function GetEndPoints(ParamArray args As Object()) As Object
             Return Invoke("GetEndPoints", args)
         End Function
-        Public Overridable Function GetLengthAtParam(ParamArray args As Object()) As Object
-            Return Invoke("GetLengthAtParam", args)
-        End Function
-        Public Overridable Function GetParamAtLength(ParamArray args As Object()) As Object
-            Return Invoke("GetParamAtLength", args)
-        End Function
+        Public Overridable Sub GetLengthAtParam(FromParam As Double, ToParam As Double, ByRef Length As Double)
+            Dim r = Invoke("GetLengthAtParam", New Object() {FromParam, ToParam})
+            If r IsNot Nothing Then Length = CDbl(r)
+        End Sub
+        Public Overridable Sub GetParamAtLength(FromParam As Double, Length As Double, ByRef Param As Double)
+            Dim r = Invoke("GetParamAtLength", New Object() {FromParam, Length})
+            If r IsNot Nothing Then Param = CDbl(r)
+        End Sub
         Public Overridable Sub GetParamExtents(ByRef MinParam As Double, ByRef MaxParam As Double)
             Dim r = TryCast(Invoke("GetParamExtents", New Object() {}), Double())
             If r IsNot Nothing Then MinParam = r(0) : MaxParam = r(1)

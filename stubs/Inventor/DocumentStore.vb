@@ -323,7 +323,10 @@ Namespace Inventor
                         {"Columns", New JArray(DirectCast(l.PartsListColumns(), StubCollection).Cast(Of PartsListColumn)().Select(Function(c) New JObject From {{"Title", c.Title}, {"Width", Token(c.Width)}}))},
                         {"Rows", New JArray(DirectCast(l.PartsListRows(), StubCollection).Cast(Of PartsListRow)().Select(Function(r) New JObject From {
                             {"File", RowFile(r)}, {"Visible", Token(r.Visible)}, {"Ballooned", Token(r.Ballooned)},
-                            {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))}})
+                            {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))},
+                    {"Balloons", New JArray(DirectCast(s.Balloons, Balloons).Cast(Of Balloon)().Select(Function(b) New JObject From {
+                        {"Position", PointToken(b.Position)}, {"Attach", IntentToken(b.GetValue("Attach"), views)},
+                        {"Value", CStr(DirectCast(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().First().Value)}}))}})
             Next
             o("Sheets") = sheets
         End Sub
@@ -627,6 +630,9 @@ Namespace Inventor
                     rows.AddItem(row)
                 Next
                 l.SetValue("PartsListRows", rows)
+            Next
+            For Each bt In If(t("Balloons"), New JArray())
+                DirectCast(s.Balloons, Balloons).Keep(PointOf(bt("Position")), IntentOf(bt("Attach"), s, placed), CStr(bt("Value")))
             Next
         End Sub
 

@@ -393,6 +393,13 @@ Namespace Inventor
 
         Public ReadOnly Property FullFileName As String
 
+        ' The document the file holds, opened as a reference where it is not open.
+        Public ReadOnly Property DocumentDescriptor As DocumentDescriptor
+            Get
+                Return New DocumentDescriptor(FullFileName, If(IO.File.Exists(FullFileName), _owner.App?.Documents.Reference(FullFileName), Nothing), _owner)
+            End Get
+        End Property
+
         Public ReadOnly Property ReferenceMissing As Boolean
             Get
                 Return Not IO.File.Exists(FullFileName)

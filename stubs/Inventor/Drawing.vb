@@ -41,9 +41,11 @@ Namespace Inventor
             SketchedSymbols = New SketchedSymbols(Me)
             ' Collections without behaviour of their own start empty; a test fills them.
             SetValue("Centerlines", New Centerlines())
-            For Each n In {"Balloons", "Centermarks", "Sketches"}
+            For Each n In {"Centermarks", "Sketches"}
                 SetValue(n, New StubCollection())
             Next
+            SetValue("Balloons", New Balloons() With {.Sheet = Me})
+            SetValue("DrawingNotes", New DrawingNotes())
             SetValue("DrawingDimensions", New DrawingDimensions())
             SetValue("HoleTables", New HoleTables() With {.Sheet = Me})
             SetValue("PartsLists", New PartsLists())

@@ -412,7 +412,8 @@ Namespace Inventor
         ' Occurrences at every depth whose document is the given definition's (or the given file's).
         Public ReadOnly Property AllReferencedOccurrences(target As Object) As ComponentOccurrencesEnumerator
             Get
-                Dim file = If(TypeOf target Is ComponentDefinition, DirectCast(target, ComponentDefinition).Document.FullFileName, CStr(CallByName(target, "FullFileName", CallType.Get)))
+                Dim file = If(TypeOf target Is ComponentDefinition, DirectCast(target, ComponentDefinition).Document.FullFileName,
+                              CStr(CallByName(target, If(TypeOf target Is DocumentDescriptor, "FullDocumentName", "FullFileName"), CallType.Get)))
                 Dim found As New List(Of Object)
                 Dim walk As Action(Of ComponentOccurrences) = Nothing
                 walk = Sub(occs)

@@ -146,12 +146,36 @@ Namespace Inventor
             Return New Point2d(Position.X + (Dot(p, U) - _cu) * Scale, Position.Y + (Dot(p, V) - _cv) * Scale)
         End Function
 
-        ' The curves of the model's edges (or of the one edge asked for) as the view shows them now.
+        ' The part document among the model's whose bodies hold the edge.
+        Friend Shared Function PartOf(doc As Object, e As Object) As Document
+            Dim part = TryCast(doc, PartDocument)
+            If part IsNot Nothing Then
+                Dim found As New List(Of KeyValuePair(Of Edge, Matrix))
+                CollectEdges(part, Nothing, found)
+                Return If(found.Any(Function(kv) kv.Key Is e), part, Nothing)
+            End If
+            Dim asm = TryCast(doc, AssemblyDocument)
+            If asm Is Nothing Then Return Nothing
+            For Each o As ComponentOccurrence In asm.ComponentDefinition.Occurrences
+                Dim p = If(o.Suppressed, Nothing, PartOf(o.ReferencedDocument, e))
+                If p IsNot Nothing Then Return p
+            Next
+            Return Nothing
+        End Function
+
+        ' The curves of the model's edges (or of the one edge, or the one occurrence's edges, asked
+        ' for) as the view shows them now.
         Friend Function Curves(Optional only As Object = Nothing) As DrawingCurvesEnumerator
             Dim shown As New DrawingCurvesEnumerator()
+            Dim occurrence = TryCast(only, ComponentOccurrence), its As New List(Of KeyValuePair(Of Edge, Matrix))
+            If occurrence IsNot Nothing Then CollectEdges(occurrence.ReferencedDocument, Nothing, its)
             For Each kv In ModelEdges()
                 Dim e = kv.Key
-                If only IsNot Nothing AndAlso only IsNot e AndAlso Not Object.Equals(TryCast(only, EdgeProxy)?.NativeObject, e) Then Continue For
+                If occurrence IsNot Nothing Then
+                    If Not its.Any(Function(x) x.Key Is e) Then Continue For
+                ElseIf only IsNot Nothing AndAlso only IsNot e AndAlso Not Object.Equals(TryCast(only, EdgeProxy)?.NativeObject, e) Then
+                    Continue For
+                End If
                 Dim c As DrawingCurve = Nothing
                 If Not _curves.TryGetValue(e, c) Then
                     c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
@@ -197,7 +221,11 @@ Namespace Inventor
 
         Private Shared Function Finish(c As DrawingCurve, a As Point2d, b As Point2d) As Boolean
             c.StartPoint = a : c.EndPoint = b
-            Dim s As New DrawingCurveSegment() With {.Parent = c, .StartPoint = a, .EndPoint = b, .Visible = True}
+            Dim ev = DirectCast(c.Evaluator2D, Curve2dEvaluator)
+            ev.RangeBox = c.Extent()
+            Dim s As New DrawingCurveSegment() With {.Parent = c, .StartPoint = a, .EndPoint = b, .Visible = True,
+                .Geometry = If(CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d, CObj(New Circle2d() With {.Evaluator = ev}),
+                               New LineSegment2d() With {.StartPoint = a, .EndPoint = b, .Evaluator = ev})}
             c.Segments = New DrawingCurveSegments() : c.Segments.AddItem(s)
             Return True
         End Function

@@ -33,9 +33,10 @@ Namespace Inventor
         Public Property BalloonStyle As New BalloonStyle()
     End Class
 
-    ' The diameter is what the drawing's standard sets; the stand-in keeps what is set.
+    ' A balloon 10 mm across around its text, 3.5 mm high; the stand-in keeps what is set.
     Public Class BalloonStyle
         Inherits Style
-        Public Property BalloonDiameter As Double
+        Public Property BalloonDiameter As Double = 1.0
+        Public Property TextStyle As New TextStyle() With {.FontSize = 0.35}
     End Class
 End Namespace
