@@ -298,17 +298,15 @@ Public Class DrawingJobsTests
     End Function
 
     ' SHEET UP: A3 becomes A2 (name and FORMAT property follow); views keep their place against the frame
-    ' centre and hole tables against the frame's top-left corner; at A0 nothing changes.
+    ' centre and hole tables against the frame's top-left corner; at A0 nothing changes and a box says so.
     <Fact>
     Public Sub SheetUpEnlargesTheSheetAndKeepsTheContentInPlace()
         Dim saved = MySettings.Default.TemplateBindingList
         Try
             Dim drawing = PartDrawingOnSheet(DrawingSheetSizeEnum.kA3DrawingSheetSize)
-            Dim table As New HoleTable With {.Position = New Point2d(5, 25)}
-            drawing.ActiveSheet.HoleTables.AddItem(table)
-            Dim rule As New ThisRule_SheetUp(_app, Nothing)
+            Dim table = drawing.ActiveSheet.HoleTables.Add(drawing.ActiveSheet.DrawingViews("WIDOK1"), New Point2d(5, 25))
 
-            Assert.True(rule.ZwiekszArkuszAutomatycznie(drawing))
+            Call New ThisRule_SheetUp(_app, Nothing).Main()
 
             Dim sheet = drawing.ActiveSheet
             Assert.Equal(DrawingSheetSizeEnum.kA2DrawingSheetSize, sheet.Size)
@@ -321,7 +319,7 @@ Public Class DrawingJobsTests
             Assert.Equal(41 - 3.7, CDbl(table.Position.Y), 6)
 
             sheet.Size = DrawingSheetSizeEnum.kA0DrawingSheetSize
-            Assert.False(rule.ZwiekszArkuszAutomatycznie(drawing))
+            JobTests.ClosingMessageBoxes(Sub() Call New ThisRule_SheetUp(_app, Nothing).Main())
             Assert.Equal(DrawingSheetSizeEnum.kA0DrawingSheetSize, sheet.Size)
         Finally
             MySettings.Default.TemplateBindingList = saved
