@@ -1,7 +1,7 @@
 ' Stand-in for Autodesk Inventor's API: what is made on a sheet's curves, plainly: geometry intents
 ' (the curve's own points), dimensions that measure between them in model units, ordinate sets, hole
-' tables (a row per hole the view shows) and parts lists (a row per BOM item) placed where asked. Each
-' is kept by its sheet until deleted.
+' tables (a row per hole the view shows, exported as CSV), parts lists (a row per BOM item) and balloons
+' (a part's item) placed where asked, and fitted notes. Each is kept by its sheet until deleted.
 Namespace Inventor
 
     Partial Public Class Sheet
