@@ -13,14 +13,21 @@ Public Class RoboInsertTests
     Private ReadOnly _plate As ComponentOccurrence
     Private ReadOnly _screw As ComponentOccurrence
     Private ReadOnly _rule As ThisRule_ROBOINSERT
-    Private ReadOnly _folders As New StubCollection()
-    Private ReadOnly _pane As New BrowserPane()
 
     Public Sub New()
         Directory.CreateDirectory(_ws)
+        ' The plate: 100 x 60 x 10 mm with three through holes of 8.4 mm; the screw: a cylinder of 8 x 20 mm.
         Dim plate = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
+        Dim brep = _app.TransientBRep, box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 6, 1))
+        Dim body = brep.CreateSolidBlock(box)
+        For Each x In {2.0, 5.0, 8.0}
+            brep.DoBoolean(body, brep.CreateSolidCylinderCone(New Point(x, 3, 0), New Point(x, 3, 1), 0.42, 0.42, 0.42), BooleanTypeEnum.kBooleanTypeDifference)
+        Next
+        Import(plate, body)
         plate.SaveAs(Path.Combine(_ws, "PLYTA.ipt"), False)
         Dim screw = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
+        Import(screw, brep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4))
         screw.SaveAs(Path.Combine(_ws, "SRUBA M8.ipt"), False)
         _asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         _app.ActiveDocument = _asm
@@ -29,21 +36,6 @@ Public Class RoboInsertTests
         Dim at As Matrix = _app.TransientGeometry.CreateMatrix()
         at.SetTranslation(_app.TransientGeometry.CreateVector(3, 4, 5))
         _screw = occs.Add(screw.FullFileName, at)
-
-        ' The model pane: its top node's folders, a new folder added there, each occurrence's own node.
-        Dim top As New BrowserNode()
-        top.SetValue("BrowserFolders", _folders)
-        _pane.TopNode = top
-        _pane.SetValue("AddBrowserFolder", New Func(Of Object(), Object)(
-            Function(a) _folders.AddItem(New BrowserFolder() With {.Name = a(0), .BrowserNodes = New StubCollection()})))
-        Dim nodes As New Dictionary(Of Object, BrowserNode)
-        _pane.SetValue("GetBrowserNodeFromObject", New Func(Of Object(), Object)(
-            Function(a)
-                If Not nodes.ContainsKey(a(0)) Then nodes(a(0)) = New BrowserNode()
-                Return nodes(a(0))
-            End Function))
-        _asm.BrowserPanes = New BrowserPanes() With {.ActivePane = _pane}
-
         _rule = New ThisRule_ROBOINSERT(_app)
     End Sub
 
@@ -60,44 +52,43 @@ Public Class RoboInsertTests
         End Try
     End Function
 
-    Private Function HoleEdge() As EdgeProxy
-        Return New EdgeProxy() With {.ContainingOccurrence = _plate, .NativeObject = New Edge()}
+    ' A circle of the occurrence's hole or shaft at x, picked in the assembly.
+    Private Shared Function CircleAt(occ As ComponentOccurrence, x As Double) As EdgeProxy
+        Dim body = CType(CType(occ.Definition, PartComponentDefinition).SurfaceBodies(1), SurfaceBody)
+        Dim edge = CType(body.Edges, IEnumerable).Cast(Of Edge)().Last(Function(e) TypeOf e.Geometry Is Circle AndAlso Math.Abs(CType(e.Geometry, Circle).Center.X - x) < 0.000001)
+        Dim proxy As Object = Nothing
+        occ.CreateGeometryProxy(edge, proxy)
+        Return CType(proxy, EdgeProxy)
     End Function
 
-    ' A folder's nodes get what Add puts in them.
-    Private Shared Function Holding(folder As BrowserFolder) As List(Of Object)
-        Dim held As New List(Of Object)
-        folder.SetValue("Add", New Func(Of Object(), Object)(Function(a)
-                                                                  held.Add(a(0))
-                                                                  Return Nothing
-                                                              End Function))
-        Return held
+    Private Function Folders(asm As AssemblyDocument) As IEnumerable(Of BrowserFolder)
+        Return CType(asm.BrowserPanes, BrowserPanes).ActivePane.TopNode.BrowserFolders.Cast(Of BrowserFolder)()
     End Function
 
     ' Three holes picked (one twice, ESC ends), then the screw's edge as pattern: Start's steps put the pattern
-    ' into the first hole and (WstawKopie) a copy of the screw, placed where the pattern stands, into each
-    ' further hole, all with the window's axes and offset, and every fastener into the NORMALIA folder.
+    ' into the first hole, zoom onto it, and put (WstawKopie) a copy of the screw, placed where the pattern
+    ' stands, into each further hole, all with the window's axes and offset, and every fastener into the
+    ' model pane's NORMALIA folder, which the saved assembly keeps.
     <Fact>
     Public Sub InsertFillsEveryPickedHole()
         Dim def = _asm.ComponentDefinition
-        Dim holes = {HoleEdge(), HoleEdge(), HoleEdge()}
-        Dim screwEdge As New Edge()
-        Dim patternPick As Object = Nothing
-        _screw.CreateGeometryProxy(screwEdge, patternPick)
-        For Each answer In {holes(0), holes(1), holes(0), holes(2), Nothing, patternPick}
+        Dim holes = {CircleAt(_plate, 2), CircleAt(_plate, 5), CircleAt(_plate, 8)}
+        For Each answer In {holes(0), holes(1), holes(0), holes(2), Nothing, CircleAt(_screw, 0)}
             _app.CommandManager.PickAnswers.Enqueue(answer)
         Next
         Dim pane = CType(Run("GetModelBrowserPane", _asm), BrowserPane)
         Dim folder = CType(Run("GetOrCreateFolder", pane, "NORMALIA"), BrowserFolder)
-        Dim held = Holding(folder)
         Dim picked = CType(Run("PickCircularEdgesMulti", _asm), List(Of EdgeProxy))
         Dim pattern = CType(Run("PickCircularEdgeSingle", "wzorzec"), EdgeProxy)
         Dim patternOcc As ComponentOccurrence = pattern.ContainingOccurrence
         Dim nativeEdge As Edge = pattern.NativeObject
+        Run("AddInsert", def, picked(0), Run("CreateEdgeProxyForOccurrence", patternOcc, nativeEdge), True, 0.0)
+        Run("AddOccurrenceToFolder", pane, folder, patternOcc)
+        Run("ZoomToOccurrence", patternOcc, 2.5)
         ' The window answers: axes aligned, 4 mm.
         Dim offCm = CDbl(Run("MmToInternalLength", _asm, 4.0))
+        def.Constraints(1).Delete()
         Run("AddInsert", def, picked(0), Run("CreateEdgeProxyForOccurrence", patternOcc, nativeEdge), False, offCm)
-        Run("AddOccurrenceToFolder", pane, folder, patternOcc)
 
         Run("WstawKopie", def, picked, patternOcc, nativeEdge, False, offCm, pane, folder)
 
@@ -111,43 +102,29 @@ Public Class RoboInsertTests
             Dim other = CType(inserts(j).GetValue("EntityTwo"), EdgeProxy)
             Assert.Same(holes(j), inserts(j).GetValue("EntityOne"))
             Assert.Same(fasteners(j), other.ContainingOccurrence)
-            Assert.Same(screwEdge, other.NativeObject)
+            Assert.Same(nativeEdge, other.NativeObject)
             Assert.False(CBool(inserts(j).GetValue("AxesOpposed")))
             Assert.Equal(0.4, CDbl(inserts(j).GetValue("Distance")), 9)
             Assert.Equal(5.0, fasteners(j).Transformation.Cell(3, 4), 9)
         Next
-        Assert.Equal({"NORMALIA"}, _folders.Cast(Of BrowserFolder)().Select(Function(f) CStr(f.Name)))
-        Assert.Equal(3, held.Distinct().Count())
+        Dim cam = _app.ActiveView.Camera
+        Assert.Equal({3.0, 4.0, 6.0}, {cam.Target.X, cam.Target.Y, cam.Target.Z})
+        _asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)
+        Dim reopened = CType(New Inventor.Application().Documents.Open(_asm.FullFileName), AssemblyDocument)
+        Dim kept = Folders(reopened).Single()
+        Assert.Equal("NORMALIA", kept.Name)
+        Assert.Equal(fasteners.Select(Function(o) o.Name), kept.BrowserNodes.Cast(Of BrowserNode)().Select(Function(n) CType(n.NativeObject, ComponentOccurrence).Name))
     End Sub
 
-    ' Without an active pane the model pane is the first with a top node that takes a probe folder (deleted
-    ' at once); NORMALIA is found whatever its case and not made twice, and a pane without a top node gives
-    ' no folder, so the fasteners are inserted ungrouped.
+    ' A folder the user made is found whatever its case and not made twice.
     <Fact>
-    Public Sub ModelPaneAndFolderAreFoundBeforeAnyIsMade()
-        Dim bare As New BrowserPane()
-        Dim probeDeleted = False
-        _pane.SetValue("AddBrowserFolder", New Func(Of Object(), Object)(
-            Function(a)
-                Dim f As New BrowserFolder() With {.Name = a(0)}
-                f.SetValue("Delete", New Func(Of Object(), Object)(Function(d)
-                                                                        probeDeleted = True
-                                                                        Return Nothing
-                                                                    End Function))
-                Return f
-            End Function))
-        Dim panes As New BrowserPanes()
-        panes.AddItem(bare)
-        panes.AddItem(_pane)
-        _asm.BrowserPanes = panes
+    Public Sub ExistingFolderIsFoundNotMadeAgain()
+        Dim pane = CType(_asm.BrowserPanes, BrowserPanes).ActivePane
+        Dim existing = pane.AddBrowserFolder("Normalia")
 
-        Assert.Same(_pane, Run("GetModelBrowserPane", _asm))
-        Assert.True(probeDeleted)
-
-        Dim existing = CType(_folders.AddItem(New BrowserFolder() With {.Name = "Normalia"}), BrowserFolder)
-        Assert.Same(existing, Run("GetOrCreateFolder", _pane, "NORMALIA"))
-        Assert.Equal(1, _folders.Count)
-        Assert.Null(Run("GetOrCreateFolder", bare, "NORMALIA"))
+        Assert.Same(pane, Run("GetModelBrowserPane", _asm))
+        Assert.Same(existing, Run("GetOrCreateFolder", pane, "NORMALIA"))
+        Assert.Single(Folders(_asm))
     End Sub
 
     ' A pattern pick that is no edge proxy counts as none; an edge that cannot be proxied into an occurrence
@@ -162,33 +139,30 @@ Public Class RoboInsertTests
         Assert.Equal(1.0, CDbl(Run("MmToInternalLength", Nothing, 10.0)), 9)
         Assert.Equal(0.25, CDbl(Run("MmToInternalLength", _asm, 2.5)), 9)
     End Sub
-    ' The view is centred on the pattern with its direction and distance kept, and sized to the margin times
-    ' the box's largest side, widened by the view's aspect (a flat box still gets a 1-unit view).
+
+    ' The view is centred on the occurrence's box with its direction and distance kept, and sized to the margin
+    ' times the box's largest side, widened by the view's aspect (an occurrence without bodies gets a 1-unit view).
     <Fact>
     Public Sub ZoomCentresOnThePatternAndSizesByItsLargestSide()
-        Dim tg = _app.TransientGeometry
-        Dim cam As New Camera() With {.Target = tg.CreatePoint(0, 0, 0), .Eye = tg.CreatePoint(0, 0, 10)}
-        Dim extents As New List(Of Double())
-        cam.SetValue("SetExtents", New Func(Of Object(), Object)(Function(a)
-                                                                     extents.Add({CDbl(a(0)), CDbl(a(1))})
-                                                                     Return Nothing
-                                                                 End Function))
-        Dim view As New View() With {.Width = 300, .Height = 200}
-        view.SetValue("Camera", cam)
-        _app.ActiveView = view
-        Dim box = tg.CreateBox()
-        box.MinPoint = tg.CreatePoint(0, 0, 0)
-        box.MaxPoint = tg.CreatePoint(2, 4, 6)
-        _screw.RangeBox = box
+        Dim cam = _app.ActiveView.Camera
+        cam.Eye = New Point(0, 0, 10)
+        Dim aspect = CDbl(_app.ActiveView.Width) / CDbl(_app.ActiveView.Height)
+        Dim w, h As Double
 
         Run("ZoomToOccurrence", _screw, 2.5)
 
-        Assert.Equal({1.0, 2.0, 3.0}, {cam.Target.X, cam.Target.Y, cam.Target.Z})
-        Assert.Equal({1.0, 2.0, 13.0}, {cam.Eye.X, cam.Eye.Y, cam.Eye.Z})
-        Assert.Equal({22.5, 15.0}, extents(0))
+        Assert.Equal({3.0, 4.0, 6.0}, {cam.Target.X, cam.Target.Y, cam.Target.Z})
+        Assert.Equal({3.0, 4.0, 16.0}, {cam.Eye.X, cam.Eye.Y, cam.Eye.Z})
+        Dim box = _screw.RangeBox
+        Dim side = Math.Max(box.MaxPoint.X - box.MinPoint.X, Math.Max(box.MaxPoint.Y - box.MinPoint.Y, box.MaxPoint.Z - box.MinPoint.Z))
+        cam.GetExtents(w, h)
+        Assert.Equal({2.5 * side * aspect, 2.5 * side}, {w, h})
 
-        box.MaxPoint = tg.CreatePoint(0, 0, 0)
-        Run("ZoomToOccurrence", _screw, 2.5)
-        Assert.Equal({3.75, 2.5}, extents(1))
+        Dim empty = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
+        empty.SaveAs(Path.Combine(_ws, "PUSTA.ipt"), False)
+        _asm.Activate()
+        Run("ZoomToOccurrence", _asm.ComponentDefinition.Occurrences.Add(empty.FullFileName, Nothing), 2.5)
+        cam.GetExtents(w, h)
+        Assert.Equal({2.5 * aspect, 2.5}, {w, h})
     End Sub
 End Class

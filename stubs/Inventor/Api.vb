@@ -29,7 +29,7 @@ Namespace Inventor
             Get
                 If ActiveDocument Is Nothing Then Return DirectCast(GetValue("ActiveView"), View)
                 If ActiveDocument.Window Is Nothing Then
-                    ActiveDocument.Window = New View()
+                    ActiveDocument.Window = New View() With {.Width = 1280, .Height = 720}
                     ActiveDocument.Window.SetValue("Camera", New Camera())
                 End If
                 Return ActiveDocument.Window
@@ -217,14 +217,6 @@ Namespace Inventor
 
     Partial Public Class AssemblyDocument
         Inherits Document
-        Public Overridable Property BrowserPanes As Object
-            Get
-                Return GetValue("BrowserPanes")
-            End Get
-            Set(value As Object)
-                SetValue("BrowserPanes", value)
-            End Set
-        End Property
         Public Overridable Property ModelingSettings As Object
             Get
                 Return GetValue("ModelingSettings")
@@ -559,59 +551,14 @@ Namespace Inventor
 
     Partial Public Class BrowserFolder
         Inherits StubObject
-        Public Overridable Function Add(ParamArray args As Object()) As Object
-            Return Invoke("Add", args)
-        End Function
-        Public Overridable Function AddBrowserNode(ParamArray args As Object()) As Object
-            Return Invoke("AddBrowserNode", args)
-        End Function
-        Public Overridable Property BrowserNodes As Object
-            Get
-                Return GetValue("BrowserNodes")
-            End Get
-            Set(value As Object)
-                SetValue("BrowserNodes", value)
-            End Set
-        End Property
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
-        Public Overridable Property Name As Object
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(value As Object)
-                SetValue("Name", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class BrowserNode
         Inherits StubObject
-        Public Overridable Function BrowserFolders(ParamArray args As Object()) As Object
-            Return Invoke("BrowserFolders", args)
-        End Function
-        Public Overridable Function MoveToFolder(ParamArray args As Object()) As Object
-            Return Invoke("MoveToFolder", args)
-        End Function
     End Class
 
     Partial Public Class BrowserPane
         Inherits StubObject
-        Public Overridable Function AddBrowserFolder(ParamArray args As Object()) As Object
-            Return Invoke("AddBrowserFolder", args)
-        End Function
-        Public Overridable Function GetBrowserNodeFromObject(ParamArray args As Object()) As Object
-            Return Invoke("GetBrowserNodeFromObject", args)
-        End Function
-        Public Overridable Property TopNode As Object
-            Get
-                Return GetValue("TopNode")
-            End Get
-            Set(value As Object)
-                SetValue("TopNode", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class ButtonDefinition
@@ -621,6 +568,10 @@ Namespace Inventor
 
     Partial Public Class Camera
         Inherits StubObject
+        ' A new camera looks at the origin from +Z, Y up.
+        Public Sub New()
+            Target = New Point(0, 0, 0) : Eye = New Point(0, 0, 1) : UpVector = New UnitVector(0, 1, 0)
+        End Sub
         ' The picture is a small text file naming what it shows.
         Public Overridable Sub SaveAsBitmap(fileName As String, width As Integer, height As Integer, Optional topColor As Object = Nothing, Optional bottomColor As Object = Nothing)
             IO.File.WriteAllText(fileName, "bitmap " & width & " x " & height & " eye " & If(Eye Is Nothing, "", Eye.X & "," & Eye.Y & "," & Eye.Z))
@@ -639,12 +590,14 @@ Namespace Inventor
         Public Overridable Function Fit(ParamArray args As Object()) As Object
             Return Invoke("Fit", args)
         End Function
-        Public Overridable Function GetExtents(ParamArray args As Object()) As Object
-            Return Invoke("GetExtents", args)
-        End Function
-        Public Overridable Function SetExtents(ParamArray args As Object()) As Object
-            Return Invoke("SetExtents", args)
-        End Function
+        ' The width and height of the model space the view shows.
+        Public Overridable Sub GetExtents(ByRef width As Double, ByRef height As Double)
+            Dim e = If(TryCast(GetValue("Extents"), Double()), {1.0, 1.0})
+            width = e(0) : height = e(1)
+        End Sub
+        Public Overridable Sub SetExtents(width As Double, height As Double)
+            SetValue("Extents", {width, height})
+        End Sub
         Public Overridable Property Target As Point
             Get
                 Return GetValue("Target")
@@ -924,12 +877,6 @@ Namespace Inventor
 
     Partial Public Class ComponentOccurrence
         Inherits StubObject
-        Public Overridable Function ExitEdit(ParamArray args As Object()) As Object
-            Return Invoke("ExitEdit", args)
-        End Function
-        Public Overridable Function Edit(ParamArray args As Object()) As Object
-            Return Invoke("Edit", args)
-        End Function
         Public Overridable Property Adaptive As Object
             Get
                 Return GetValue("Adaptive")
@@ -952,14 +899,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("ParentOccurrence", value)
-            End Set
-        End Property
-        Public Overridable Property RangeBox As Object
-            Get
-                Return GetValue("RangeBox")
-            End Get
-            Set(value As Object)
-                SetValue("RangeBox", value)
             End Set
         End Property
     End Class

@@ -138,6 +138,9 @@ Namespace Inventor
                                                                                                        {"AttributeSets", WriteAttributes(c.AttributeSets)}}
                                                                                                End Function))
             o("Constraints") = New JArray(asm.Constraints.Cast(Of AssemblyConstraint)().Select(Function(c) New JObject From {{"Name", c.Name}, {"Suppressed", c.Suppressed}}))
+            Dim pane = DirectCast(DirectCast(asm.Document, AssemblyDocument).BrowserPanes, BrowserPanes).ActivePane
+            o("BrowserFolders") = New JArray(pane.TopNode.BrowserFolders.Cast(Of BrowserFolder)().Select(Function(f) New JObject From {{"Name", f.Name},
+                {"Occurrences", New JArray(f.BrowserNodes.Cast(Of BrowserNode)().Select(Function(n) DirectCast(n.NativeObject, ComponentOccurrence).Name))}}))
         End Sub
 
         ' A part's bodies are kept as the pieces they are made of, each face of a piece with the
@@ -472,7 +475,7 @@ Namespace Inventor
             If o("Representations") IsNot Nothing Then
                 Dim reps = asm.RepresentationsManager
                 For Each n In o("Representations").Select(Function(x) CStr(x)).Where(Function(x) Not reps.DesignViewRepresentations.Cast(Of DesignViewRepresentation)().Any(Function(r) r.Name = x))
-                    reps.Add(n)
+                    reps.DesignViewRepresentations.Add(n)
                 Next
                 reps.DesignViewRepresentations(CStr(o("ActiveRepresentation"))).Activate()
             End If
@@ -492,6 +495,13 @@ Namespace Inventor
                 For Each t In o("Constraints")
                     asm.Constraints.Add(New AssemblyConstraint() With {.Name = CStr(t("Name")), .Suppressed = CBool(t("Suppressed"))})
                 Next
+            End If
+            If o("BrowserFolders") IsNot Nothing Then
+                Dim pane = DirectCast(DirectCast(doc, AssemblyDocument).BrowserPanes, BrowserPanes).ActivePane, dirty = doc.Dirty
+                For Each t In o("BrowserFolders")
+                    pane.AddBrowserFolder(CStr(t("Name")), t("Occurrences").Select(Function(x) pane.GetBrowserNodeFromObject(asm.Occurrences.ItemByName(CStr(x)))).ToList())
+                Next
+                doc.Dirty = dirty
             End If
         End Sub
 

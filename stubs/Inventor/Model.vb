@@ -508,6 +508,38 @@ Namespace Inventor
             If _parent IsNot Nothing Then _parent.Remove(Me)
         End Sub
 
+        ' Editing in place: the component's document is the application's edit document until
+        ' ExitEdit gives it back to the assembly the occurrence is in.
+        Public Sub Edit()
+            If ReferencedDocument?.App IsNot Nothing Then ReferencedDocument.App.ActiveEditDocument = ReferencedDocument
+        End Sub
+
+        Public Sub ExitEdit(Optional exitTo As ExitTypeEnum = ExitTypeEnum.kExitToParent)
+            If ReferencedDocument?.App IsNot Nothing Then ReferencedDocument.App.ActiveEditDocument = _parent?.Owner.Document
+        End Sub
+
+        ' The range of its bodies (a subassembly's: of its occurrences), placed by its transformation.
+        Public ReadOnly Property RangeBox As Box
+            Get
+                Dim box As New Box() With {.IsEmpty = True}
+                Dim asm = TryCast(ReferencedDocument, AssemblyDocument), part = TryCast(Definition, PartComponentDefinition)
+                Dim ranges = If(asm IsNot Nothing, asm.ComponentDefinition.Occurrences.Cast(Of ComponentOccurrence)().Select(Function(o) o.RangeBox),
+                                If(part Is Nothing, Enumerable.Empty(Of Box)(), DirectCast(part.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().Select(Function(b) DirectCast(b.RangeBox, Box))))
+                For Each r In ranges.Where(Function(x) Not x.IsEmpty)
+                    For Each x In {r.MinPoint.X, r.MaxPoint.X}
+                        For Each y In {r.MinPoint.Y, r.MaxPoint.Y}
+                            For Each z In {r.MinPoint.Z, r.MaxPoint.Z}
+                                Dim c As New Point(x, y, z)
+                                c.TransformBy(Transformation)
+                                box.Extend(c)
+                            Next
+                        Next
+                    Next
+                Next
+                Return box
+            End Get
+        End Property
+
         Friend Function SeenFrom(parentOccurrence As ComponentOccurrence) As ComponentOccurrence
             Dim m = Transformation.Copy()
             m.TransformBy(parentOccurrence.Transformation)
@@ -717,4 +749,89 @@ Namespace Inventor
             Return (value / CmPer(unitsSpecifier)).ToString("0.###", CultureInfo.InvariantCulture) & " mm"
         End Function
     End Class
+
+    ' An assembly's browser: the model pane (the active one), its top node with the folders made
+    ' under it, and a node per occurrence; a node is in one folder at most. The folders and the
+    ' occurrences in them are kept in the assembly's file (see DocumentStore).
+    Partial Public Class AssemblyDocument
+        Public Overrides Property BrowserPanes As Object
+            Get
+                If Not HasValue("BrowserPanes") Then
+                    Dim panes As New BrowserPanes()
+                    panes.ActivePane = DirectCast(panes.AddItem(New BrowserPane() With {.Assembly = Me}), BrowserPane)
+                    SetValue("BrowserPanes", panes)
+                End If
+                Return GetValue("BrowserPanes")
+            End Get
+            Set(value As Object)
+                SetValue("BrowserPanes", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class BrowserPane
+        Friend Assembly As AssemblyDocument
+        Private ReadOnly _nodes As New Dictionary(Of ComponentOccurrence, BrowserNode)
+
+        Public Property Name As String = "Model"
+        Public ReadOnly Property TopNode As New BrowserNode()
+
+        ' A new folder under the top node with the given nodes in it.
+        Public Function AddBrowserFolder(name As String, Optional nodes As Object = Nothing) As BrowserFolder
+            Dim folder = DirectCast(TopNode.BrowserFolders.AddItem(New BrowserFolder() With {.Name = name, .Pane = Me}), BrowserFolder)
+            For Each n In If(TryCast(nodes, IEnumerable), New Object() {})
+                folder.Add(n)
+            Next
+            Assembly.Dirty = True
+            Return folder
+        End Function
+
+        ' An occurrence's node; anything else has none here.
+        Public Function GetBrowserNodeFromObject(obj As Object) As BrowserNode
+            Dim occ = TryCast(obj, ComponentOccurrence)
+            If occ Is Nothing OrElse Not Assembly.ComponentDefinition.Occurrences.Cast(Of Object)().Contains(occ) Then Throw New ArgumentException("No browser node for this object")
+            If Not _nodes.ContainsKey(occ) Then _nodes(occ) = New BrowserNode() With {.NativeObject = occ}
+            Return _nodes(occ)
+        End Function
+    End Class
+
+    Partial Public Class BrowserNode
+        Public Property NativeObject As Object
+        Public ReadOnly Property BrowserFolders As New StubCollection()
+
+        Public Sub MoveToFolder(folder As BrowserFolder)
+            folder.Add(Me)
+        End Sub
+    End Class
+
+    Partial Public Class BrowserFolder
+        Friend Pane As BrowserPane
+        Public Property Name As String = ""
+        Public ReadOnly Property BrowserNodes As New StubCollection()
+
+        ' The node leaves the folder it was in.
+        Public Sub Add(node As BrowserNode, Optional targetNode As Object = Nothing, Optional before As Boolean = True)
+            For Each f As BrowserFolder In Pane.TopNode.BrowserFolders
+                f.BrowserNodes.RemoveItem(node)
+            Next
+            BrowserNodes.AddItem(node)
+            Pane.Assembly.Dirty = True
+        End Sub
+
+        Public Sub AddBrowserNode(node As BrowserNode)
+            Add(node)
+        End Sub
+
+        ' The folder goes, and with deleteContents the occurrences in it; otherwise they stay under the top node.
+        Public Sub Delete(Optional deleteContents As Boolean = False)
+            If deleteContents Then
+                For Each n As BrowserNode In BrowserNodes
+                    DirectCast(n.NativeObject, ComponentOccurrence).Delete()
+                Next
+            End If
+            Pane.TopNode.BrowserFolders.RemoveItem(Me)
+            Pane.Assembly.Dirty = True
+        End Sub
+    End Class
+
 End Namespace

@@ -9,15 +9,19 @@ Namespace Inventor
 
     Partial Public Class RepresentationsManager
         Public Sub New()
-            DesignViewRepresentations = New DesignViewRepresentations()
-            ActiveDesignViewRepresentation = Add("Domyślny")
+            DesignViewRepresentations = New DesignViewRepresentations() With {.Manager = Me}
+            ActiveDesignViewRepresentation = DesignViewRepresentations.Add("Domyślny")
         End Sub
 
         Public ReadOnly Property DesignViewRepresentations As DesignViewRepresentations
         Public Property ActiveDesignViewRepresentation As DesignViewRepresentation
+    End Class
 
-        Friend Function Add(name As String) As DesignViewRepresentation
-            Return DirectCast(DesignViewRepresentations.AddItem(New DesignViewRepresentation() With {.Name = name, .Manager = Me}), DesignViewRepresentation)
+    Partial Public Class DesignViewRepresentations
+        Friend Manager As RepresentationsManager
+
+        Public Function Add(name As String) As DesignViewRepresentation
+            Return DirectCast(AddItem(New DesignViewRepresentation() With {.Name = name, .Manager = Manager}), DesignViewRepresentation)
         End Function
     End Class
 
@@ -43,7 +47,7 @@ Namespace Inventor
 
         Public Property ActiveModelState As ModelState
 
-        Friend Function Add(name As String) As ModelState
+        Public Function Add(name As String) As ModelState
             Return DirectCast(AddItem(New ModelState() With {.Name = name, .Owner = Me}), ModelState)
         End Function
     End Class
