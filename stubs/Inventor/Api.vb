@@ -3882,33 +3882,6 @@ Namespace Inventor
 
     Partial Public Class SheetMetalComponentDefinition
         Inherits PartComponentDefinition
-        Public Overridable Property Bends As Object
-            Get
-                Return GetValue("Bends")
-            End Get
-            Set(value As Object)
-                SetValue("Bends", value)
-            End Set
-        End Property
-        Public Overridable Property FlatPattern As Object
-            Get
-                Return GetValue("FlatPattern")
-            End Get
-            Set(value As Object)
-                SetValue("FlatPattern", value)
-            End Set
-        End Property
-        Public Overridable Property HasFlatPattern As Object
-            Get
-                Return GetValue("HasFlatPattern")
-            End Get
-            Set(value As Object)
-                SetValue("HasFlatPattern", value)
-            End Set
-        End Property
-        Public Overridable Function Unfold(ParamArray args As Object()) As Object
-            Return Invoke("Unfold", args)
-        End Function
     End Class
 
     Partial Public Class Sketch

@@ -120,6 +120,9 @@ Namespace Inventor
             Dim part = TryCast(def, PartComponentDefinition)
             If part IsNot Nothing Then o("Material") = New JObject From {{"Name", Token(part.Material.Name)}, {"DisplayName", Token(part.Material.DisplayName)}}
             If part IsNot Nothing Then WriteBodies(part, o)
+            Dim flat = TryCast(def, SheetMetalComponentDefinition)?.FlatPattern
+            If flat IsNot Nothing Then o("FlatPattern") = New JObject From {{"Up", If(flat.Up Is Nothing, Nothing, New JArray(flat.Up))},
+                {"WorkPoints", New JArray(flat.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))}}
             o("Parameters") = New JArray(def.Parameters.Cast(Of Parameter)().Select(Function(p) New JObject From {
                 {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
             o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
@@ -458,6 +461,12 @@ Namespace Inventor
                 part.Material = New MaterialAsset() With {.Name = Value(o("Material")("Name")), .DisplayName = Value(o("Material")("DisplayName"))}
             End If
             If part IsNot Nothing Then LoadBodies(part, o)
+            If o("FlatPattern") IsNot Nothing AndAlso TypeOf def Is SheetMetalComponentDefinition Then
+                Dim sheet = DirectCast(def, SheetMetalComponentDefinition)
+                sheet._flatPattern = New FlatPattern(sheet)
+                If o("FlatPattern")("Up").HasValues Then sheet._flatPattern.Up = o("FlatPattern")("Up").Select(Function(x) CDbl(x)).ToArray()
+                LoadFeatures(sheet._flatPattern.WorkPoints, o("FlatPattern")("WorkPoints"), Function(n) New WorkPoint() With {.Name = n})
+            End If
             If o("Parameters") IsNot Nothing Then
                 For Each t In o("Parameters")
                     Dim name = CStr(t("Name"))

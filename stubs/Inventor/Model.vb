@@ -68,6 +68,8 @@ Namespace Inventor
         Public ReadOnly Property iMateDefinitions As New StubCollection()
     End Class
 
+    ' The stand-in bends nothing: a sheet metal part has no bends, and its flat pattern (made by Unfold,
+    ' kept in the file) is the part's body as it lies.
     Partial Public Class SheetMetalComponentDefinition
         Public Sub New()
             MyBase.New(Nothing)
@@ -75,6 +77,79 @@ Namespace Inventor
 
         Friend Sub New(owner As Document)
             MyBase.New(owner)
+        End Sub
+
+        Public ReadOnly Property Bends As New StubCollection()
+        Public ReadOnly Property FlatPattern As FlatPattern
+            Get
+                Return _flatPattern
+            End Get
+        End Property
+        Friend _flatPattern As FlatPattern
+
+        Public ReadOnly Property HasFlatPattern As Boolean
+            Get
+                Return _flatPattern IsNot Nothing
+            End Get
+        End Property
+
+        ' Makes the flat pattern when there is none, and edits it.
+        Public Sub Unfold()
+            If _flatPattern Is Nothing Then
+                _flatPattern = New FlatPattern(Me)
+                Document.Dirty = True
+            End If
+            _flatPattern.Edit()
+        End Sub
+    End Class
+
+    Public Class FlatPattern
+        Inherits ComponentDefinition
+        Private ReadOnly _part As SheetMetalComponentDefinition
+        ' The side the top face looks to: at first that of the largest flat face.
+        Friend Up As Double()
+
+        Friend Sub New(part As SheetMetalComponentDefinition)
+            MyBase.New(part.Document)
+            _part = part
+        End Sub
+
+        Public Overrides Function SurfaceBodies(ParamArray args As Object()) As Object
+            Return _part.SurfaceBodies(args)
+        End Function
+
+        ' The largest flat face on the up side.
+        Public ReadOnly Property TopFace As Face
+            Get
+                Dim body = DirectCast(SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().FirstOrDefault()
+                If body Is Nothing Then Return Nothing
+                Dim flat = DirectCast(body.Faces, IEnumerable).OfType(Of Face)().Where(Function(f) TypeOf f.Geometry Is Plane).OrderByDescending(AddressOf Spread).ToList()
+                If flat.Count = 0 Then Return Nothing
+                If Up Is Nothing Then Up = Xyz(DirectCast(flat(0).Geometry, Plane).Normal)
+                Return flat.FirstOrDefault(Function(f) Dot(Xyz(DirectCast(f.Geometry, Plane).Normal), Up) > 0.999)
+            End Get
+        End Property
+
+        ' A face's size: the product of its range box's two largest sides.
+        Private Shared Function Spread(f As Face) As Double
+            Dim r = DirectCast(f.Evaluator, SurfaceEvaluator).RangeBox
+            Dim sides = {r.MaxPoint.X - r.MinPoint.X, r.MaxPoint.Y - r.MinPoint.Y, r.MaxPoint.Z - r.MinPoint.Z}.OrderByDescending(Function(d) d).ToArray()
+            Return sides(0) * sides(1)
+        End Function
+
+        ' The other side's face becomes the top.
+        Public Sub FlipBaseFace()
+            If TopFace Is Nothing Then Return
+            Up = {-Up(0), -Up(1), -Up(2)}
+            Document.Dirty = True
+        End Sub
+
+        Public Sub Edit()
+            If Document.App IsNot Nothing Then Document.App.ActiveEditObject = Me
+        End Sub
+
+        Public Sub ExitEdit()
+            If Document.App IsNot Nothing Then Document.App.ActiveEditObject = Document
         End Sub
     End Class
 
