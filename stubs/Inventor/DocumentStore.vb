@@ -143,7 +143,8 @@ Namespace Inventor
             o("Constraints") = New JArray(asm.Constraints.Cast(Of AssemblyConstraint)().Select(Function(c) New JObject From {{"Name", c.Name}, {"Suppressed", c.Suppressed}}))
             Dim pane = DirectCast(DirectCast(asm.Document, AssemblyDocument).BrowserPanes, BrowserPanes).ActivePane
             o("BrowserFolders") = New JArray(pane.TopNode.BrowserFolders.Cast(Of BrowserFolder)().Select(Function(f) New JObject From {{"Name", f.Name},
-                {"Occurrences", New JArray(f.BrowserNodes.Cast(Of BrowserNode)().Select(Function(n) DirectCast(n.NativeObject, ComponentOccurrence).Name))}}))
+                {"Occurrences", New JArray(f.BrowserNodes.Cast(Of BrowserNode)().Select(Function(n) DirectCast(n.NativeObject, ComponentOccurrence)).
+                    Where(Function(c) asm.Occurrences.Cast(Of Object)().Contains(c)).Select(Function(c) c.Name))}}))
         End Sub
 
         ' A part's bodies are kept as the pieces they are made of, each face of a piece with the
