@@ -1,4 +1,4 @@
-''' <summary>
+﻿''' <summary>
 ''' Przechwytuje zapis rysunku w Inventorze (Ctrl+S) i zamiast niego uruchamia ROBO SAVE.
 ''' Włączany ustawieniem EnableSaveInterceptor, tylko z licencją EVTAVO (jak przycisk ROBO SAVE); przez
 ''' blokadę RoboSaveProxy nie działa w trakcie MASS DRAW ani wewnątrz zapisu, który sam ROBO SAVE wykonuje,
@@ -40,13 +40,19 @@ Public Class RoboSaveInterceptor
 
     Private Sub PrzechwycZapis(DocumentObject As Inventor._Document, BeforeOrAfter As Inventor.EventTimingEnum,
                                ByRef HandlingCode As Inventor.HandlingCodeEnum)
+        ' Zapis samego dodatku (znacznik ROBOAPI z RoboApiSaveHelper) idzie zwykłą drogą Inventora, a znacznik
+        ' schodzi razem z nim, więc następny Ctrl+S użytkownika znów uruchamia ROBO SAVE.
+        Dim zestawy = CType(DocumentObject, Inventor.Document).AttributeSets
+        If zestawy.NameIsUsed(RoboApiSaveHelper.ApiFlagName) Then
+            zestawy.Item(RoboApiSaveHelper.ApiFlagName).Delete()
+            Exit Sub
+        End If
         If Not My.Settings.EnableSaveInterceptor Then Exit Sub
 
         ' Tylko przed zapisem aktywnego rysunku: ROBO SAVE pracuje na aktywnym dokumencie.
         If BeforeOrAfter <> Inventor.EventTimingEnum.kBefore Then Exit Sub
         If TypeOf DocumentObject IsNot Inventor.DrawingDocument Then Exit Sub
         If DocumentObject IsNot _inventor.ActiveDocument Then Exit Sub
-        If CType(DocumentObject, Inventor.Document).AttributeSets.NameIsUsed(RoboApiSaveHelper.ApiFlagName) Then Exit Sub
 
         ' MASS DRAW zapisuje rysunki sam; zablokowany albo już trwający zapis (także zapis
         ' wykonywany przez sam ROBO SAVE) przechodzi zwykłą drogą Inventora.

@@ -202,7 +202,7 @@ Public Class SaveInterceptorTests
     End Sub
 
     ' The add-in's own save (marked ROBOAPI by RoboApiSaveHelper), a save while ROBO SAVE is saving, and
-    ' MASS DRAW's saves go to Inventor untouched.
+    ' MASS DRAW's saves go to Inventor untouched; the marker goes with its save, so the next Ctrl+S runs ROBO SAVE.
     <Fact>
     Public Sub OwnNestedAndMassDrawSavesGoToInventor()
         Dim dwg = Drawing()
@@ -221,5 +221,8 @@ Public Class SaveInterceptorTests
         RoboApiSaveHelper.Save(dwg)
         Assert.Equal(HandlingCodeEnum.kEventNotHandled, BeneathTheLicence(dwg))
         Assert.False(Directory.Exists(Path.Combine(_ws, RoboFolders.DrawingsName)))
+        Assert.False(dwg.AttributeSets.NameIsUsed(RoboApiSaveHelper.ApiFlagName))
+        Assert.Equal(HandlingCodeEnum.kEventCanceled, BeneathTheLicence(dwg))
+        Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "A-200.idw")))
     End Sub
 End Class
