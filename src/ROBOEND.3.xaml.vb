@@ -109,6 +109,8 @@ Partial Public Class ROBOEND
             lblProgress.Text = "5/9 STP"
             Await GenerateSTPCurrent(activeDoc, buildStartTime, token)
             lblProgress.Text = "6/9 STP OTWARTE"
+            ' OPEN i CLOSE pracują na aktywnym dokumencie, a PDF i DXF zostawiły aktywnym ostatni otwarty rysunek.
+            activeDoc.Activate()
             Call New ThisRule_OPEN_CLOSE(_inventor, ThisRule_OPEN_CLOSE.StateMode.Open, False).Start()
             Await GenerateSTPCurrentOTWARTE(activeDoc, buildStartTime, token)
             Call New ThisRule_OPEN_CLOSE(_inventor, ThisRule_OPEN_CLOSE.StateMode.Close, False).Start()
