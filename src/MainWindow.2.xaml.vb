@@ -168,6 +168,18 @@ Partial Public Class ROBOCLEANER
                         End Sub,
                         "Błąd podczas usuwania pliku projektu (.ipj)."
                     )
+                    ' Kopia bez zmiany nazw nie zakłada projektu: wraca projekt aktywny przed otwarciem okna, a
+                    ' piaskownica i jej projekt znikają tym samym krokiem co przy zmianie nazw.
+                    LogStep("TRY: Przywrócenie projektu i usunięcie piaskownicy", "Btn_KOPIUJ_log.txt")
+                    WykonajBezpiecznie(
+                        Sub()
+                            For Each p As DesignProject In _inventor.DesignProjectManager.DesignProjects
+                                If SamePathForConflictReplace(p.FullFileName, _sourceProjectIpjPath) Then p.Activate(True)
+                            Next
+                            CleanUpProjectFolders(newFolderPath, Sub(percent) Spinner_UpdateProgress(percent), Sub(status) Spinner_UpdateStatus(status))
+                        End Sub,
+                        "Błąd podczas usuwania piaskownicy."
+                    )
                     Spinner_UpdateProgress(100)
                 Catch ex As Exception
                     Dim ex4 As Exception = ex

@@ -1070,7 +1070,8 @@ Partial Public Class ROBOCLEANER
 
     ''' <summary>
     ''' Przenosi foldery TEMP i OldVersions nowego projektu do folderu USUN, a piaskownicę w TEMP
-    ''' usuwa razem z jej projektem z listy projektów (aktywny jest już nowy projekt).
+    ''' usuwa razem z jej projektem z listy projektów (aktywny jest już nowy projekt albo, po kopii bez zmiany
+    ''' nazw, projekt sprzed otwarcia okna).
     ''' </summary>
     Private Sub CleanUpProjectFolders(projectFolder As String, reportProgress As Action(Of Integer), reportStatus As Action(Of String))
         Dim usun = Path.Combine(projectFolder, "USUN")
