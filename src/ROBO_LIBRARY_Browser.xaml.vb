@@ -461,10 +461,18 @@ Partial Public Class ROBO_LIBRARY_Browser
                     pending.Add(add)
                 Next
             Else
-                ' Its drawing, as the assembly's tree finds them: "<name>.idw" in the workspace, the
-                ' one in the drawings folder first.
-                Dim drawing = System.IO.Directory.GetFiles(invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath, System.IO.Path.GetFileNameWithoutExtension(filePath) & ".idw", System.IO.SearchOption.AllDirectories).
-                    OrderBy(Function(d) Not d.Contains(System.IO.Path.DirectorySeparatorChar & RoboFolders.DrawingsName & System.IO.Path.DirectorySeparatorChar)).FirstOrDefault()
+                ' Its drawing, as the assembly's tree finds them: "<name>.idw" in the workspace (the part's
+                ' folder when there is none or the part lies outside it), not in OldVersions, the one in
+                ' the drawings folder first.
+                Dim sep = System.IO.Path.DirectorySeparatorChar
+                Dim root As String = invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath
+                If String.IsNullOrWhiteSpace(root) OrElse Not System.IO.Path.GetFullPath(filePath).StartsWith(System.IO.Path.GetFullPath(root).TrimEnd(sep) & sep, StringComparison.OrdinalIgnoreCase) Then
+                    root = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(filePath))
+                End If
+                Dim drawingsFolder = System.IO.Path.GetFullPath(System.IO.Path.Combine(root, RoboFolders.DrawingsName)).TrimEnd(sep) & sep
+                Dim drawing = System.IO.Directory.GetFiles(root, System.IO.Path.GetFileNameWithoutExtension(filePath) & ".idw", System.IO.SearchOption.AllDirectories).
+                    Where(Function(d) d.IndexOf(sep & "OldVersions" & sep, StringComparison.OrdinalIgnoreCase) < 0).
+                    OrderBy(Function(d) Not System.IO.Path.GetFullPath(d).StartsWith(drawingsFolder, StringComparison.OrdinalIgnoreCase)).FirstOrDefault()
                 Dim add As New PendingLibraryAdd With {
                     .Node = New AssemblyTreeNode With {.FilePath = filePath, .HasDrawing = drawing IsNot Nothing, .DrawingPath = drawing},
                     .Children = New List(Of String)(),
