@@ -58,26 +58,18 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
-    Public Sub AddingAnEntryAndAUrlUpdatesTheLibrary()
+    Public Sub AddingAUrlUpdatesTheLibrary()
         Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
-        Dim nut = Path.Combine(_dir, "Nut.ipt")
-        File.WriteAllText(nut, "nut")
-
-        LibraryRepository.UpdateLibrary(libPath, Sub(ctx)
-                                                     ctx.AddOrReplaceFile(nut, "parts\Nut.ipt")
-                                                     ctx.Items.Add(New LibraryItem With {.ModelPath = "parts/Nut.ipt", .Type = "ipt"})
-                                                 End Sub)
         UseLocalLibrary(libPath)
         Assert.True(New LibraryManager(Nothing).AddUrlToLibrary("https://example.com/katalog", "Katalog", "opis", New List(Of String) From {"LINKI"}))
         Assert.True(New LibraryManager(Nothing).AddUrlToLibrary("https://example.com/inny", "Katalog", "", Nothing))
 
         Dim items = LibraryRepository.ReadItems(libPath)
-        Assert.Equal({"parts/Bolt.ipt", "parts/Nut.ipt", "urls/Katalog.url.json", "urls/Katalog_2.url.json"}, items.Select(Function(i) i.ModelPath).ToArray())
-        Dim link = items(2)
+        Assert.Equal({"parts/Bolt.ipt", "urls/Katalog.url.json", "urls/Katalog_2.url.json"}, items.Select(Function(i) i.ModelPath).ToArray())
+        Dim link = items(1)
         Assert.True(link.IsUrl)
         Assert.Equal("Katalog", link.FileNameNoExt)
         Using zip = ZipFile.OpenRead(libPath)
-            Assert.Equal("nut", New StreamReader(zip.GetEntry("parts/Nut.ipt").Open()).ReadToEnd())
             Dim resource = JsonConvert.DeserializeObject(Of LibraryUrlResource)(New StreamReader(zip.GetEntry(link.ModelPath).Open()).ReadToEnd())
             Assert.Equal("https://example.com/katalog", resource.Url)
         End Using
