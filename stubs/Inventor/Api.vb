@@ -1790,6 +1790,7 @@ Namespace Inventor
         End Function
         Public Overridable Property Evaluator As Object
             Get
+                If GetValue("Evaluator") Is Nothing AndAlso Geometry IsNot Nothing Then SetValue("Evaluator", New CurveEvaluator(Me))
                 Return GetValue("Evaluator")
             End Get
             Set(value As Object)
@@ -2082,6 +2083,7 @@ Namespace Inventor
             End Set
         End Property
         Public Overridable Function Vertices(ParamArray args As Object()) As Object
+            If Not HasValue("Vertices") Then Return VerticesOf(TryCast(GetValue("Edges"), IEnumerable))
             Return Invoke("Vertices", args)
         End Function
     End Class
@@ -4244,7 +4246,7 @@ Namespace Inventor
         Inherits StubObject
         Public Overridable Property Vertices As Object
             Get
-                Return GetValue("Vertices")
+                Return If(GetValue("Vertices"), VerticesOf(Edges))
             End Get
             Set(value As Object)
                 SetValue("Vertices", value)

@@ -82,7 +82,6 @@ Namespace Inventor
             f.TransientKey = _key
             f.InternalName = "F" & _key.ToString()
             f.SetValue("Edges", New Edges())
-            f.SetValue("Vertices", New StubCollection())
             f.Evaluator = New SurfaceEvaluator(f)
             Return f
         End Function
@@ -106,10 +105,30 @@ Namespace Inventor
             e.SetValue("GeometryType", type)
             e.TransientKey = _key
             e.SetValue("Faces", New Faces(faces))
+            ' A line's vertices are its ends; a circle has one, where it starts and stops.
+            Dim body = DirectCast(faces(0).SurfaceBody, SurfaceBody)
+            Dim line = TryCast(geometry, LineSegment), circle = TryCast(geometry, Circle)
+            If line IsNot Nothing Then
+                e.StartVertex = body.VertexAt(Xyz(line.StartPoint)) : e.StopVertex = body.VertexAt(Xyz(line.EndPoint))
+            ElseIf circle IsNot Nothing Then
+                e.StartVertex = body.VertexAt(Add3(Xyz(circle.Center), Scale(Perpendicular(Xyz(circle.Normal)), CDbl(circle.Radius))))
+                e.StopVertex = e.StartVertex
+            End If
             For Each f In faces
                 DirectCast(f.GetValue("Edges"), Edges).AddItem(e)
             Next
             Return e
+        End Function
+
+        ' The vertices of the edges given, each once.
+        Friend Function VerticesOf(edges As IEnumerable) As StubCollection
+            Dim found As New List(Of Object)
+            For Each e As Edge In If(edges, New Edge() {})
+                For Each v In {e.StartVertex, e.StopVertex}
+                    If v IsNot Nothing AndAlso Not found.Contains(v) Then found.Add(v)
+                Next
+            Next
+            Return New StubCollection(found)
         End Function
 
         Friend Function NewLine(a As Double(), b As Double()) As LineSegment
@@ -149,6 +168,14 @@ Namespace Inventor
                 Return DirectCast(GetValue("Faces"), StubCollection)
             End Get
         End Property
+
+        ' Edges that meet at a point share its vertex.
+        Private ReadOnly _vertices As New List(Of Vertex)
+        Friend Function VertexAt(p As Double()) As Vertex
+            Dim v = _vertices.FirstOrDefault(Function(x) Norm(Sub3(Xyz(x.Point), p)) < 0.000001)
+            If v Is Nothing Then v = New Vertex() With {.Point = ToPoint(p)} : _vertices.Add(v)
+            Return v
+        End Function
 
         Friend ReadOnly Property EdgeList As StubCollection
             Get
@@ -371,6 +398,7 @@ Namespace Inventor
 
         Private Sub Rebuild(result As List(Of BodyPiece))
             Pieces.Clear()
+            _vertices.Clear()
             For Each item In FaceList.Cast(Of Object)().Concat(EdgeList.Cast(Of Object)()).ToList()
                 FaceList.RemoveItem(item) : EdgeList.RemoveItem(item)
             Next
@@ -658,6 +686,34 @@ Namespace Inventor
                 Return box
             End Get
         End Property
+    End Class
+
+    ' An edge's curve: a line from 0 to its length, a circle from 0 to 2 pi; points as x, y, z in a row.
+    Partial Public Class CurveEvaluator
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(edge As Edge)
+            SetValue("GetParamExtents", New Func(Of Object(), Object)(
+                Function(a) New Double() {0, If(TypeOf edge.Geometry Is Circle, 2 * Math.PI, Length(edge.Geometry))}))
+            SetValue("GetPointAtParam", New Func(Of Object(), Object)(
+                Function(a) DirectCast(a(0), Double()).SelectMany(Function(t) PointAt(edge.Geometry, t)).ToArray()))
+        End Sub
+
+        Private Shared Function Length(g As Object) As Double
+            Dim l = DirectCast(g, LineSegment)
+            Return Norm(Sub3(Xyz(l.EndPoint), Xyz(l.StartPoint)))
+        End Function
+
+        Private Shared Function PointAt(g As Object, t As Double) As Double()
+            Dim c = TryCast(g, Circle)
+            If c Is Nothing Then
+                Dim l = DirectCast(g, LineSegment)
+                Return Add3(Xyz(l.StartPoint), Scale(Unit(Sub3(Xyz(l.EndPoint), Xyz(l.StartPoint))), t))
+            End If
+            Dim n = Xyz(c.Normal), u = Perpendicular(n), r = CDbl(c.Radius)
+            Return Add3(Xyz(c.Center), Add3(Scale(u, r * Math.Cos(t)), Scale(Cross(n, u), r * Math.Sin(t))))
+        End Function
     End Class
 
     Partial Public Class Edges

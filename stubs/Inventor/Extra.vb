@@ -1,5 +1,5 @@
-' Stand-in for Autodesk Inventor's API: the geometry proxies an occurrence makes of its part's edges
-' and faces (ROBO INSERT re-proxies the pattern's edge into each copy, ROBO HOLE and the inspector
+' Stand-in for Autodesk Inventor's API: the geometry proxies an occurrence makes of its part's edges,
+' their vertices and faces (ROBO INSERT re-proxies the pattern's edge into each copy, ROBO HOLE and the inspector
 ' its faces) and coplanar planes, written from the add-in's calls.
 Namespace Inventor
 
@@ -8,7 +8,7 @@ Namespace Inventor
 
         ' The proxy comes back through result: an edge or face of the part gets its proxy in this
         ' occurrence, its geometry placed by the occurrence's transformation (one proxy per entity,
-        ' so a face's edges and an edge's faces are proxies too); anything else leaves result as it was.
+        ' so a face's edges and an edge's faces and vertices are proxies too); anything else leaves result as it was.
         Public Overridable Sub CreateGeometryProxy(geometry As Object, ByRef result As Object)
             If (TypeOf geometry Is Edge AndAlso Not TypeOf geometry Is EdgeProxy) OrElse (TypeOf geometry Is Face AndAlso Not TypeOf geometry Is FaceProxy) Then
                 result = ProxyOf(geometry)
@@ -25,7 +25,14 @@ Namespace Inventor
                 proxy.SetValue("GeometryType", e.GeometryType)
                 proxy.TransientKey = e.TransientKey
                 proxy.SetValue("Faces", New Faces(If(e.Faces, New Faces()).Cast(Of Object)().Select(Function(f) ProxyOf(f)).ToList()))
+                If e.StartVertex IsNot Nothing Then proxy.StartVertex = ProxyOf(e.StartVertex)
+                If e.StopVertex IsNot Nothing Then proxy.StopVertex = ProxyOf(e.StopVertex)
                 Return proxy
+            End If
+            If TypeOf native Is Vertex Then
+                Dim vp As New VertexProxy() With {.Point = Placed(DirectCast(native, Vertex).Point)}
+                _proxies(native) = vp
+                Return vp
             End If
             If TypeOf native Is SurfaceBody Then
                 ' The body seen in the assembly: its pieces placed by the transformation.
