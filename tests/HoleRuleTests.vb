@@ -105,7 +105,7 @@ Public Class HoleRuleTests
         Dim holes = HoleRuleTests.Holes(part)
         Assert.Equal(2, holes.Count)
         Assert.Equal("M8x1.25", CStr(holes(0).TapInfo.ThreadDesignation))
-        Assert.Equal(2, DirectCast(holes(0).Faces, IEnumerable).Cast(Of Face)().Count())
+        Assert.Equal(2, DirectCast(holes(0).Faces, IEnumerable).Cast(Of Face)().Count(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface))
         ' The dowel hole: Ø6 (0.6 cm), 15 mm deep.
         Assert.Equal(0.6, CDbl(holes(1).HoleDiameter.Value), 6)
         Assert.Equal(1.5, CDbl(holes(1).Extent.Distance.Value), 6)

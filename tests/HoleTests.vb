@@ -30,7 +30,7 @@ Public Class HoleTests
                 brep.DoBoolean(plate, brep.CreateSolidCylinderCone(c(i), c(i + 1), c(i + 2), c(i + 2), c(i + 2)), kind)
             Next
         Next
-        Dim part As New PartDocument()
+        Dim part = CType(app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         Import(part, plate)
         Return part
     End Function
@@ -41,11 +41,16 @@ Public Class HoleTests
         Return faces.Cast(Of Face)().Where(Function(f) TypeOf f.Geometry Is Cylinder AndAlso Math.Abs(f.Geometry.Radius - radius) < 0.000001).ToList()
     End Function
 
-    Private Shared Function NewEngine() As RoboNativeEngine
-        Dim engine As New RoboNativeEngine(New Inventor.Application())
-        Dim t = GetType(RoboNativeEngine)
-        t.GetField("_opt", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(engine, New RoboNativeOptions())
-        t.GetField("_tol", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(engine, 0.0001)
+    ' The options ROBO NATIVE's button gives (fits on, as the settings window turns them on).
+    Private Shared Function ButtonOptions() As RoboNativeOptions
+        Return New RoboNativeOptions() With {.RecognizeThreads = True, .ApplyFitTolerances = True, .MatchToleranceMm = 0.01,
+            .GeometryToleranceMm = 0.001, .DiameterReductionMm = 1.0, .MaxThreadDiameterChangeMm = 0.02, .MaxShapeErrorMm3 = 0.01}
+    End Function
+
+    ' An engine past its run's first step on the part, as the button's run leaves it.
+    Private Shared Function PreparedEngine(app As Inventor.Application, part As PartDocument) As RoboNativeEngine
+        Dim engine As New RoboNativeEngine(app)
+        Method("Prepare").Invoke(engine, {part, ButtonOptions(), False})
         Return engine
     End Function
 
@@ -60,57 +65,43 @@ Public Class HoleTests
         Return o.GetType().GetField(name).GetValue(o)
     End Function
 
-    ' ROBO NATIVE: a cylindrical hole through the plate is recognised with its diameter, length and
-    ' entry on the top face; the runner leaves a part whose last run converted everything.
+    ' ROBO NATIVE as its button runs it, through the engine's steps beside the spinner (threads
+    ' recognised, fits on as the settings window turns them on): the imported plate's M8 tap drill,
+    ' Ø9 clearance, blind Ø5.5 and Ø8 dowel holes become threaded, plain, blind and H7 hole
+    ' features, its shaft is no hole; the part is marked, so the next click leaves it alone.
     <Fact>
-    Public Sub NativeEngineRecognisesCylindricalHoleAndSkipsConverted()
-        Dim engine = NewEngine()
-        Dim reason As String = Nothing
+    Public Sub RoboNativeTurnsTheImportedHolesIntoHoleFeatures()
         Dim app As New Inventor.Application()
-        Dim part = ImportedPlate(app, {New Point(0, 0, 1), New Point(0, 0, 0), 0.3})
-        Dim hole = ReadHole(engine, Walls(part, 0.3).Single(), reason)
+        ImportedPlate(app, {New Point(-3.5, 0, 1), New Point(-3.5, 0, 0), 0.34, New Point(-1.5, 0, 1), New Point(-1.5, 0, 0), 0.45,
+                            New Point(1, 0, 1), New Point(1, 0, 0.5), 0.275, New Point(3.5, 0, 1), New Point(3.5, 0, 0), 0.4},
+                      {New Point(-3, 2, 1), New Point(-3, 2, 2), 0.25})
+        Dim part = TryCast(app.ActiveDocument, PartDocument)
+        Dim engine = PreparedEngine(app, part)
+        Dim result As New RoboNativeResult()
+        Method("Convert").Invoke(engine, {part, result, False, False})
 
-        Assert.True(hole IsNot Nothing, reason)
-        Assert.Equal(0.6, CDbl(Field(hole, "Diameter")), 6)
-        Assert.Equal(1.0, CDbl(Field(hole, "Length")), 6)
-        Assert.False(CBool(Field(hole, "IsBlind")))
-        Assert.Equal("Drilled", Field(hole, "Kind").ToString())
-        Assert.Equal(1.0, DirectCast(Field(hole, "A"), Point).Z, 6)
-
-        part.AttributeSets.Add("TELDENEX_ROBONATIVE").Add("Status", ValueTypeEnum.kStringType, "SUCCESS")
-        app.ActiveDocument = part
-        Dim result = New RoboNativeRunner(app) With {.SkipPreviouslyConverted = True}.RunActive(New RoboNativeOptions())
-        Assert.Equal("NO_CHANGE", result.Status)
-        Assert.Equal(0, result.Converted)
-    End Sub
-
-    ' ROBO NATIVE reading rules: a hole closed by a flat bottom is blind and runs from the open
-    ' top into the part; a cylinder with material inside it (a shaft) is no hole.
-    <Fact>
-    Public Sub NativeEngineReadsBlindHoleAndRejectsShaft()
-        Dim engine = NewEngine()
-        Dim reason As String = Nothing
-        Dim part = ImportedPlate(New Inventor.Application(), {New Point(0, 0, 1), New Point(0, 0, 0.4), 0.25},
-                                 {New Point(3, 0, 1), New Point(3, 0, 2), 0.25})
-        Dim found = Walls(part, 0.25)
-        Dim blind = ReadHole(engine, found(0), reason)
-        Assert.True(blind IsNot Nothing, reason)
-        Assert.True(CBool(Field(blind, "IsBlind")))
-        Assert.Equal(1.0, DirectCast(Field(blind, "A"), Point).Z, 6)
-        Assert.Equal(0.4, DirectCast(Field(blind, "B"), Point).Z, 6)
-        Assert.Equal(-1.0, DirectCast(Field(blind, "Direction"), UnitVector).Z, 6)
-
-        Assert.Null(ReadHole(engine, found(1), reason))
-        Assert.Equal("EXTERNAL_CYLINDER", reason)
+        Assert.True(result.Status = "SUCCESS", result.Summary() & " " & String.Join(" | ", result.Errors))
+        Assert.Equal({4, 4, 4, 0}, {result.Detected, result.Groups, result.Converted, result.SkippedFaces})
+        Dim made = DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable).Cast(Of HoleFeature)().
+            OrderBy(Function(h) CDbl(h.HoleDiameter.Value)).ToList()
+        Assert.Equal({0.55, 0.68, 0.8, 0.9}, made.Select(Function(h) Math.Round(CDbl(h.HoleDiameter.Value), 6)))
+        Assert.Equal({False, True, False, False}, made.Select(Function(h) CBool(h.Tapped)))
+        Assert.Equal("M8x1.25", made(1).TapInfo.ThreadDesignation)
+        Assert.Equal(PartFeatureExtentEnum.kDistanceExtent, made(0).ExtentType)
+        Assert.Equal(0.5, CDbl(made(0).Extent.Distance.Value), 6)
+        Assert.Equal("H7", made(2).HoleDiameter.Tolerance.HoleTolerance)
+        Assert.Null(made(3).HoleDiameter.Tolerance.HoleTolerance)
+        Assert.Equal("NO_CHANGE", New RoboNativeRunner(app) With {.SkipPreviouslyConverted = True}.RunActive(ButtonOptions()).Status)
     End Sub
 
     ' ROBO NATIVE reading a counterbore: the bore's reading enters at the counterbore's mouth and
     ' carries its diameter and depth; the counterbore's own wall is no hole of its own.
     <Fact>
     Public Sub NativeEngineReadsCounterboreAndSkipsItsWall()
-        Dim engine = NewEngine()
+        Dim app As New Inventor.Application()
         Dim reason As String = Nothing
-        Dim part = ImportedPlate(New Inventor.Application(), {New Point(0, 0, 1), New Point(0, 0, 0.6), 0.5, New Point(0, 0, 0.6), New Point(0, 0, 0), 0.25})
+        Dim part = ImportedPlate(app, {New Point(0, 0, 1), New Point(0, 0, 0.6), 0.5, New Point(0, 0, 0.6), New Point(0, 0, 0), 0.25})
+        Dim engine = PreparedEngine(app, part)
         Dim hole = ReadHole(engine, Walls(part, 0.25).Single(), reason)
         Assert.True(hole IsNot Nothing, reason)
         Assert.Equal("Counterbore", Field(hole, "Kind").ToString())
@@ -122,31 +113,6 @@ Public Class HoleTests
 
         Assert.Null(ReadHole(engine, Walls(part, 0.5).Single(), reason))
         Assert.Equal("RECESS_WALL", reason)
-    End Sub
-
-    ' ROBO NATIVE's grouping and rebuild, the steps its run takes: the imported plate's holes
-    ' (Ø6.8 twice, Ø9) are read, grouped by size and rebuilt as two hole features whose faces
-    ' replace the imported ones.
-    <Fact>
-    Public Sub NativeEngineRebuildsImportedHolesAsHoleFeatures()
-        Dim engine = NewEngine()
-        Dim t = GetType(RoboNativeEngine)
-        Dim part = ImportedPlate(New Inventor.Application(), {New Point(-3, 0, 1), New Point(-3, 0, 0), 0.34,
-            New Point(0, 0, 1), New Point(0, 0, 0), 0.34, New Point(3, 0, 1), New Point(3, 0, 0), 0.45})
-        Dim holes = DirectCast(Activator.CreateInstance(GetType(List(Of )).MakeGenericType(t.GetNestedType("Hole", BindingFlags.NonPublic))), IList)
-        For Each wall In Walls(part, 0.34).Concat(Walls(part, 0.45))
-            holes.Add(ReadHole(engine, wall, Nothing))
-        Next
-        Dim groups = DirectCast(Method("GroupHoles").Invoke(engine, {holes}), IList)
-        For Each g In groups
-            Method("ExecuteGroup").Invoke(engine, {part, g})
-        Next
-
-        Assert.Equal(2, groups.Count)
-        Dim made = DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable).Cast(Of HoleFeature)().ToList()
-        Assert.Equal({0.68, 0.9}, made.Select(Function(h) Math.Round(CDbl(h.HoleDiameter.Value), 6)).OrderBy(Function(d) d))
-        Assert.Equal(2, DirectCast(made.First(Function(h) h.HoleDiameter.Value < 0.7).Faces, IEnumerable).Cast(Of Face)().Count())
-        Assert.All(Walls(part, 0.34).Concat(Walls(part, 0.45)), Sub(f) Assert.IsType(Of HoleFeature)(f.CreatedByFeature))
     End Sub
 
     Private Shared Function Method(name As String) As MethodInfo

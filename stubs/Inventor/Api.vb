@@ -1187,14 +1187,6 @@ Namespace Inventor
 
     Partial Public Class DeleteFaceFeature
         Inherits PartFeature
-        Public Overridable Property AttributeSets As Object
-            Get
-                Return GetValue("AttributeSets")
-            End Get
-            Set(value As Object)
-                SetValue("AttributeSets", value)
-            End Set
-        End Property
         Public Overridable Property HealthStatus As Object
             Get
                 Return GetValue("HealthStatus")
@@ -2311,14 +2303,6 @@ Namespace Inventor
 
     Partial Public Class HoleFeature
         Inherits PartFeature
-        Public Overridable Property AttributeSets As Object
-            Get
-                Return GetValue("AttributeSets")
-            End Get
-            Set(value As Object)
-                SetValue("AttributeSets", value)
-            End Set
-        End Property
         Public Overridable Property CBoreDepth As Parameter
             Get
                 Return GetValue("CBoreDepth")
@@ -3280,9 +3264,12 @@ Namespace Inventor
 
     Partial Public Class Parameter
         Inherits StubObject
-        Public Overridable Function Tolerance(ParamArray args As Object()) As Object
-            Return Invoke("Tolerance", args)
-        End Function
+        Public Overridable ReadOnly Property Tolerance As Tolerance
+            Get
+                If GetValue("Tolerance") Is Nothing Then SetValue("Tolerance", New Tolerance())
+                Return DirectCast(GetValue("Tolerance"), Tolerance)
+            End Get
+        End Property
     End Class
 
     Partial Public Class PartComponentDefinition
@@ -3383,6 +3370,15 @@ Namespace Inventor
 
     Partial Public Class PartFeature
         Inherits StubObject
+        Public Overridable Property AttributeSets As Object
+            Get
+                If GetValue("AttributeSets") Is Nothing Then SetValue("AttributeSets", New AttributeSets())
+                Return GetValue("AttributeSets")
+            End Get
+            Set(value As Object)
+                SetValue("AttributeSets", value)
+            End Set
+        End Property
         Public Overridable Property Adaptive As Object
             Get
                 Return GetValue("Adaptive")
@@ -4772,14 +4768,6 @@ Namespace Inventor
 
     Partial Public Class ExtrudeFeature
         Inherits PartFeature
-        Public Overridable Property AttributeSets As Object
-            Get
-                Return GetValue("AttributeSets")
-            End Get
-            Set(value As Object)
-                SetValue("AttributeSets", value)
-            End Set
-        End Property
     End Class
 
     Public Enum PartFeatureOperationEnum

@@ -262,9 +262,9 @@ Namespace Inventor
             Next
         End Sub
 
-        ' The hole's wall (and bottom) from a point along an axis: a depth, or through the body
-        ' (depth < 0). Nothing when the body is not there.
-        Friend Function Cut(at As Point, axis As Double(), radius As Double, depth As Double) As Face
+        ' The hole's wall (and a blind hole's bottom) from a point along an axis: a depth, or through
+        ' the body (depth < 0). Nothing when the body is not there.
+        Friend Function Cut(at As Point, axis As Double(), radius As Double, depth As Double) As List(Of Face)
             Dim base = Xyz(at)
             If depth < 0 Then
                 Dim box = PiecesBox
@@ -280,7 +280,7 @@ Namespace Inventor
             If depth <= 0 Then Return Nothing
             Dim piece As New BodyPiece() With {.Subtract = True, .Base = base, .Axis = Unit(axis), .Radius = radius, .Height = depth}
             AddCylinder(piece)
-            Return piece.Faces(0)
+            Return piece.Faces
         End Function
 
         ' The same pieces, made again: new faces and edges of the same geometry.

@@ -156,7 +156,8 @@ Namespace Inventor
                 {"Block", x.IsBlock}, {"Subtract", x.Subtract}, {"Min", Token(x.Min)}, {"Max", Token(x.Max)}, {"Base", Token(x.Base)}, {"Axis", Token(x.Axis)},
                 {"Radius", x.Radius}, {"Height", x.Height}, {"Faces", New JArray(x.Faces.Select(madeBy))}}))}}))
             o("BaseFeatures") = New JArray(bases.Cast(Of NonParametricBaseFeature)().Select(Function(f) New JObject From {{"Name", Token(f.Name)},
-                {"Associative", CBool(f.IsAssociative)}, {"Bodies", New JArray(DirectCast(f.SurfaceBodies(), IEnumerable).Cast(Of Object)().Select(Function(b) bodies.IndexOf(b)))}}))
+                {"Associative", CBool(f.IsAssociative)}, {"Bodies", New JArray(DirectCast(f.SurfaceBodies(), IEnumerable).Cast(Of Object)().Select(Function(b) bodies.IndexOf(b)))},
+                {"AttributeSets", WriteAttributes(DirectCast(f.AttributeSets, AttributeSets))}}))
             o("HoleFeatures") = New JArray(holes.Select(Function(h)
                                                             Dim tap = TryCast(h.TapInfo, HoleTapInfo), clearance = TryCast(h.GetValue("ClearanceInfo"), HoleClearanceInfo)
                                                             Dim pts = If(TryCast(h.GetValue("PlacementDefinition"), IEnumerable), New Object() {}).OfType(Of SketchPoint)().ToList()
@@ -190,13 +191,18 @@ Namespace Inventor
 
         Private Function ParameterToken(p As Parameter) As JToken
             If p Is Nothing Then Return JValue.CreateNull()
-            Return New JObject From {{"Units", p.Units}, {"Value", Token(p.Value)}, {"Expression", p.Expression}}
+            Return New JObject From {{"Units", p.Units}, {"Value", Token(p.Value)}, {"Expression", p.Expression}, {"Tolerance", StubValues(p.Tolerance, ToleranceNames, Nothing)}}
         End Function
+
+        Private ReadOnly ToleranceNames As String() = {"ToleranceType", "Upper", "Lower", "HoleTolerance", "ShaftTolerance"}
 
         Private Function ParameterOf(t As JToken) As Parameter
             If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
             Dim p As New Parameter() With {.Units = CStr(t("Units"))}
             p.Restore(Value(t("Value")), CStr(t("Expression")))
+            For Each n In ToleranceNames
+                If t("Tolerance")?(n) IsNot Nothing Then p.Tolerance.SetValue(n, Value(t("Tolerance")(n)))
+            Next
             Return p
         End Function
 
@@ -234,6 +240,7 @@ Namespace Inventor
             For Each ft In If(o("BaseFeatures"), New JArray())
                 Dim f = features.NonParametricBaseFeatures.Add(ft("Bodies").Select(Function(i) bodies(CInt(i))), faces("Base:" & features.NonParametricBaseFeatures.Count), CBool(ft("Associative")))
                 f.Name = Value(ft("Name"))
+                LoadAttributes(DirectCast(f.AttributeSets, AttributeSets), TryCast(ft("AttributeSets"), JObject))
             Next
             For Each ht In If(o("HoleFeatures"), New JArray())
                 Dim h As New HoleFeature(features.HoleFeatures, part)

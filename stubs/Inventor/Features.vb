@@ -89,6 +89,19 @@ Namespace Inventor
             Return tap
         End Function
 
+        ' A tapped hole is cut at its tap drill (cm): the usual drill of an ISO coarse thread, or
+        ' the nominal size less the pitch.
+        Friend Shared Function TapDrill(designation As String) As Double
+            Dim nominal = 0.0, pitch = 0.0, drill = 0.0
+            ReadMetric(designation, nominal, pitch)
+            If Not CoarseTapDrills.TryGetValue(designation.Trim(), drill) Then drill = nominal - pitch
+            Return drill / 10.0
+        End Function
+
+        Private Shared ReadOnly CoarseTapDrills As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
+            {"M3x0.5", 2.5}, {"M4x0.7", 3.3}, {"M5x0.8", 4.2}, {"M6x1", 5.0}, {"M8x1.25", 6.8}, {"M10x1.5", 8.5},
+            {"M12x1.75", 10.2}, {"M16x2", 14.0}, {"M20x2.5", 17.5}, {"M24x3", 21.0}}
+
         ' ISO 273 medium clearance, DIN 974 counterbore (cm), by the screw's size.
         Public Function CreateClearanceInfo(standard As String, fastenerType As String, size As String) As HoleClearanceInfo
             Dim row As Double() = Nothing
@@ -134,7 +147,7 @@ Namespace Inventor
             If TypeOf diameter Is HoleTapInfo Then
                 Dim tap = DirectCast(diameter, HoleTapInfo)
                 hole.TapInfo = tap
-                holeDiameter = CDbl(tap.GetValue("MinorDiameterMin"))
+                holeDiameter = TapDrill(tap.ThreadDesignation)
             ElseIf TypeOf diameter Is HoleClearanceInfo Then
                 Dim info = DirectCast(diameter, HoleClearanceInfo)
                 hole.SetValue("ClearanceInfo", info)
@@ -346,14 +359,15 @@ Namespace Inventor
                 Dim at = sketch.SketchToModelSpace(CallByName(sp, "Geometry", CallType.Get))
                 Dim n = sketch.Frame(3)
                 Dim axis = If(CInt(GetValue("Direction")) = PartFeatureExtentDirectionEnum.kNegativeExtentDirection, n, {-n(0), -n(1), -n(2)})
-                Dim face = body.Cut(DirectCast(at, Point), axis, radius, depth)
-                If face Is Nothing Then Continue For
-                face.CreatedByFeature = Me
-                _faces.AddItem(face)
+                Own(body.Cut(DirectCast(at, Point), axis, radius, depth))
                 ' A counterbore is its own cylinder from the same point, as deep as the hole's CBoreDepth.
-                If HoleType <> HoleTypeEnum.kCounterBoreHole Then Continue For
-                face = body.Cut(DirectCast(at, Point), axis, CDbl(CBoreDiameter.Value) / 2, CDbl(CBoreDepth.Value))
-                If face Is Nothing Then Continue For
+                If HoleType = HoleTypeEnum.kCounterBoreHole Then Own(body.Cut(DirectCast(at, Point), axis, CDbl(CBoreDiameter.Value) / 2, CDbl(CBoreDepth.Value)))
+            Next
+        End Sub
+
+        ' Every face the hole cut is made by it.
+        Private Sub Own(cut As List(Of Face))
+            For Each face In If(cut, New List(Of Face))
                 face.CreatedByFeature = Me
                 _faces.AddItem(face)
             Next
