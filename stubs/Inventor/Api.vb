@@ -1187,14 +1187,6 @@ Namespace Inventor
 
     Partial Public Class DeleteFaceFeature
         Inherits PartFeature
-        Public Overridable Property AttributeSets As Object
-            Get
-                Return GetValue("AttributeSets")
-            End Get
-            Set(value As Object)
-                SetValue("AttributeSets", value)
-            End Set
-        End Property
         Public Overridable Property HealthStatus As Object
             Get
                 Return GetValue("HealthStatus")
@@ -1790,6 +1782,7 @@ Namespace Inventor
         End Function
         Public Overridable Property Evaluator As Object
             Get
+                If GetValue("Evaluator") Is Nothing AndAlso Geometry IsNot Nothing Then SetValue("Evaluator", New CurveEvaluator(Me))
                 Return GetValue("Evaluator")
             End Get
             Set(value As Object)
@@ -2082,6 +2075,7 @@ Namespace Inventor
             End Set
         End Property
         Public Overridable Function Vertices(ParamArray args As Object()) As Object
+            If Not HasValue("Vertices") Then Return VerticesOf(TryCast(GetValue("Edges"), IEnumerable))
             Return Invoke("Vertices", args)
         End Function
     End Class
@@ -2309,14 +2303,6 @@ Namespace Inventor
 
     Partial Public Class HoleFeature
         Inherits PartFeature
-        Public Overridable Property AttributeSets As Object
-            Get
-                Return GetValue("AttributeSets")
-            End Get
-            Set(value As Object)
-                SetValue("AttributeSets", value)
-            End Set
-        End Property
         Public Overridable Property CBoreDepth As Parameter
             Get
                 Return GetValue("CBoreDepth")
@@ -3278,9 +3264,12 @@ Namespace Inventor
 
     Partial Public Class Parameter
         Inherits StubObject
-        Public Overridable Function Tolerance(ParamArray args As Object()) As Object
-            Return Invoke("Tolerance", args)
-        End Function
+        Public Overridable ReadOnly Property Tolerance As Tolerance
+            Get
+                If GetValue("Tolerance") Is Nothing Then SetValue("Tolerance", New Tolerance())
+                Return DirectCast(GetValue("Tolerance"), Tolerance)
+            End Get
+        End Property
     End Class
 
     Partial Public Class PartComponentDefinition
@@ -3381,6 +3370,15 @@ Namespace Inventor
 
     Partial Public Class PartFeature
         Inherits StubObject
+        Public Overridable Property AttributeSets As Object
+            Get
+                If GetValue("AttributeSets") Is Nothing Then SetValue("AttributeSets", New AttributeSets())
+                Return GetValue("AttributeSets")
+            End Get
+            Set(value As Object)
+                SetValue("AttributeSets", value)
+            End Set
+        End Property
         Public Overridable Property Adaptive As Object
             Get
                 Return GetValue("Adaptive")
@@ -4244,7 +4242,7 @@ Namespace Inventor
         Inherits StubObject
         Public Overridable Property Vertices As Object
             Get
-                Return GetValue("Vertices")
+                Return If(GetValue("Vertices"), VerticesOf(Edges))
             End Get
             Set(value As Object)
                 SetValue("Vertices", value)
@@ -4770,14 +4768,6 @@ Namespace Inventor
 
     Partial Public Class ExtrudeFeature
         Inherits PartFeature
-        Public Overridable Property AttributeSets As Object
-            Get
-                Return GetValue("AttributeSets")
-            End Get
-            Set(value As Object)
-                SetValue("AttributeSets", value)
-            End Set
-        End Property
     End Class
 
     Public Enum PartFeatureOperationEnum
