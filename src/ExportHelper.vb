@@ -64,6 +64,11 @@ Public Class ExportHelper
             End If
         End If
 
+        EksportujDxfZIni(doc, outputFolder, fileName, iniFileName)
+    End Sub
+
+    ' The export itself, behind ExportDXF_WithIni's checks.
+    Private Sub EksportujDxfZIni(doc As DrawingDocument, outputFolder As String, fileName As String, iniFileName As String)
         Dim asm = System.Reflection.Assembly.GetExecutingAssembly()
         ' The embedded resource is found by suffix, and the first name ending with iniFileName is
         ' used.
@@ -117,6 +122,11 @@ Public Class ExportHelper
             Throw New InvalidOperationException("Eksport LASER dopuszcza wyłącznie rysunki części IPT.")
         End If
 
+        EksportujLaser(doc, outputFolder, fileName)
+    End Sub
+
+    ' The laser export itself, behind ExportDXF_Laser's checks.
+    Private Sub EksportujLaser(doc As DrawingDocument, outputFolder As String, fileName As String)
         ' Matched anywhere in the name, case-insensitively, so "ISO" and "Widok iso 2" both match.
         ' Matching views are suppressed for the export.
         Const unwantedViewMarker As String = "ISO"
@@ -159,9 +169,8 @@ Public Class ExportHelper
             Catch
             End Try
 
-            ' This repeats the laser access and part-drawing checks, because the ini name is the
-            ' laser one.
-            ExportDXF_WithIni(doc, outputFolder, fileName, "TELDENEX_L.ini")
+            ' The laser access and part-drawing checks were made by ExportDXF_Laser.
+            EksportujDxfZIni(doc, outputFolder, fileName, "TELDENEX_L.ini")
             ' This must match the path ExportDXF_WithIni builds from outputFolder and fileName.
             Dim laserDxfPath As String = IO.Path.Combine(outputFolder, fileName & ".dxf")
             CleanLaserDxfLayers(laserDxfPath, GetLaserLayersToKeep())

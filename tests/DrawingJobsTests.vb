@@ -39,30 +39,47 @@ Public Class DrawingJobsTests
         Assert.Contains("PRODUCT('A-400'", System.IO.File.ReadAllText(Path.Combine(modyfikacja, "A-400.stp")))
     End Sub
 
-    ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused (Start's CanExport and the
-    ' export's own check) before anything is written. Beneath that check, the DXF of a part drawing keeps only
-    ' the laser layers of the template binding (here none, so "Krawędzie widoczne").
+    ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused before anything is written.
+    ' Behind that check, the DXF of a part drawing (a block, its front view dimensioned, an ISO view) keeps
+    ' only the template binding's laser layers: the front view's 8 edges (those not seen end-on) stay, its dimension, the ISO view and
+    ' the other layers go; the ISO view is shown again afterwards.
     <Fact>
     Public Sub LaserDxfIsRefusedWithoutItsLicenceAndKeepsOnlyTheLaserLayers()
-        Dim drawing = PartWithDrawing("P200")
-        Dim helper As New ExportHelper(_app)
-        Dim folder = Path.Combine(_ws, RoboFolders.DxfName, "LASER")
-        Directory.CreateDirectory(folder)
-        Assert.False(RoboLaserAccess.CanExport())
-        Assert.Contains("ROBO EXTRAS DRAW", Assert.Throws(Of InvalidOperationException)(Sub() helper.ExportDXF_Laser(drawing, folder, "P200_L")).Message)
-        Assert.Empty(Directory.GetFiles(folder))
+        Dim saved = MySettings.Default.TemplateBindingList
+        Try
+            MySettings.Default.TemplateBindingList = "_;;Standard.idw;;;;;LIB;;;;;;;Krawędzie widoczne (ISO)"
+            Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+            Dim box = _app.TransientGeometry.CreateBox()
+            box.Extend(New Point(0, 0, 0))
+            box.Extend(New Point(4, 2, 1))
+            Import(part, _app.TransientBRep.CreateSolidBlock(box))
+            part.SaveAs(Path.Combine(_ws, "P200.ipt"), False)
+            Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+            Dim sheet = drawing.ActiveSheet
+            Dim front = sheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+            sheet.DrawingViews.AddBaseView(part, New Point2d(30, 15), 1.0, ViewOrientationTypeEnum.kIsoTopRightViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = "WIDOK ISO"
+            Dim edge = front.DrawingCurves().Cast(Of DrawingCurve)().First()
+            sheet.DrawingDimensions.GeneralDimensions.AddLinear(New Point2d(15, 20), sheet.CreateGeometryIntent(edge, PointIntentEnum.kStartPointIntent), sheet.CreateGeometryIntent(edge, PointIntentEnum.kEndPointIntent))
+            Dim helper As New ExportHelper(_app)
+            Dim folder = Path.Combine(_ws, RoboFolders.DxfName, "LASER")
+            Directory.CreateDirectory(folder)
+            Assert.Contains("ROBO EXTRAS DRAW", Assert.Throws(Of InvalidOperationException)(Sub() helper.ExportDXF_Laser(drawing, folder, "P200_L")).Message)
+            Assert.Empty(Directory.GetFiles(folder))
 
-        Assert.True(RoboLaserAccess.IsPartDrawing(drawing))
-        drawing.StylesManager.Layers.AddItem("Krawędzie widoczne (TELDENEX)")
-        drawing.StylesManager.Layers.AddItem("Osie (TELDENEX)")
-        helper.ExportDXF_WithIni(drawing, folder, "P200_L")
-        Dim dxf = Path.Combine(folder, "P200_L.dxf")
-        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-        Dim layers = GetType(ExportHelper).GetMethod("GetLaserLayersToKeep", flags).Invoke(helper, Nothing)
-        GetType(ExportHelper).GetMethod("CleanLaserDxfLayers", flags).Invoke(helper, {dxf, layers})
-        Dim lines = System.IO.File.ReadAllLines(dxf, System.Text.Encoding.Default)
-        Assert.Contains("Krawędzie widoczne", lines)
-        Assert.DoesNotContain(lines, Function(l) l.Contains("Osie") OrElse l.Contains("TELDENEX"))
+            Krok(helper, "EksportujLaser", drawing, folder, "P200_L")
+
+            Dim lines = System.IO.File.ReadAllLines(Path.Combine(folder, "P200_L.dxf"), System.Text.Encoding.Default)
+            Dim entities = Enumerable.Range(0, lines.Length \ 2).Where(Function(i) lines(2 * i) = "0").Select(Function(i) lines(2 * i + 1)).ToList()
+            Assert.Equal(8, entities.Where(Function(e) e = "LINE").Count())
+            Assert.DoesNotContain("TEXT", entities)
+            Assert.Equal(2, entities.Where(Function(e) e = "LAYER").Count())
+            Assert.Contains(front.Name, lines)
+            Assert.DoesNotContain("WIDOK ISO", lines)
+            Assert.DoesNotContain(lines, Function(l) l.Contains("Wymiary") OrElse l.Contains("Osie"))
+            Assert.False(sheet.DrawingViews("WIDOK ISO").Suppressed)
+        Finally
+            MySettings.Default.TemplateBindingList = saved
+        End Try
     End Sub
 
     ' CENTERLINE: the document's automated-centreline settings get the fixed rule set (holes, cylinders,

@@ -292,6 +292,10 @@ Namespace Inventor
         End Sub
 
         Private Sub WriteSheets(drawing As DrawingDocument, o As JObject)
+            ' The styles in their order: kind, name and state; the object defaults with the layers they name.
+            o("Styles") = New JArray(drawing.StylesManager.Styles.Cast(Of Style)().Select(Function(y) New JObject From {
+                {"Kind", y.GetType().Name}, {"Name", y.Name}, {"UpToDate", y.UpToDate},
+                {"VisibleEdgeLayer", Token(TryCast(y, ObjectDefaultsStyle)?.VisibleEdgeLayer?.Name)}, {"DimensionLayer", Token(TryCast(y, ObjectDefaultsStyle)?.DimensionLayer?.Name)}}))
             o("TitleBlockDefinitions") = New JArray(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) d.Name))
             o("SketchedSymbolDefinitions") = New JArray(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Select(Function(d) d.Name))
             o("TitleBlockLines") = New JObject(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) New JProperty(d.Name, New JArray(DirectCast(d.Sketch.SketchLines(), IEnumerable).Cast(Of SketchLine)().Select(Function(l) New JArray(l.StartSketchPoint.Geometry.X, l.StartSketchPoint.Geometry.Y, l.EndSketchPoint.Geometry.X, l.EndSketchPoint.Geometry.Y))))))
@@ -495,7 +499,32 @@ Namespace Inventor
             End If
         End Sub
 
+        Private Sub LoadStyles(drawing As DrawingDocument, o As JObject)
+            If o("Styles") Is Nothing Then Return
+            Dim m As New StylesManager(False)
+            Dim layer = Function(n As JToken) m.Layers.Cast(Of Layer)().FirstOrDefault(Function(l) l.Name = CStr(n))
+            For Each t In o("Styles")
+                Dim y As Style
+                Select Case CStr(t("Kind"))
+                    Case "Layer" : y = New Layer()
+                    Case "CentermarkStyle" : y = New CentermarkStyle()
+                    Case "HoleTableStyle" : y = New HoleTableStyle()
+                    Case "BalloonStyle" : y = New BalloonStyle()
+                    Case "ObjectDefaultsStyle"
+                        y = New ObjectDefaultsStyle() With {.VisibleEdgeLayer = layer(t("VisibleEdgeLayer")), .DimensionLayer = layer(t("DimensionLayer")),
+                            .BalloonStyle = If(m.Styles.OfType(Of BalloonStyle)().FirstOrDefault(), New BalloonStyle())}
+                    Case "DrawingStandardStyle"
+                        y = New DrawingStandardStyle() With {.ActiveObjectDefaults = If(m.Styles.OfType(Of ObjectDefaultsStyle)().FirstOrDefault(), New ObjectDefaultsStyle())}
+                    Case Else : y = New Style()
+                End Select
+                y.Name = CStr(t("Name")) : y.UpToDate = CBool(t("UpToDate"))
+                m.Add(y)
+            Next
+            drawing.StylesManager = m
+        End Sub
+
         Private Sub LoadSheets(drawing As DrawingDocument, o As JObject)
+            LoadStyles(drawing, o)
             If o("TitleBlockDefinitions") IsNot Nothing Then
                 For Each n In o("TitleBlockDefinitions")
                     Dim tbd = New TitleBlockDefinition() With {.Name = CStr(n), .Owner = drawing}
@@ -617,7 +646,11 @@ Namespace Inventor
             Next
         End Sub
 
-        ' PDF and DXF list the drawing's sheets and views; STEP names the model. Each is plain text.
+        Private Function Num(x As Double) As String
+            Return x.ToString("0.######", Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        ' PDF lists the drawing's sheets and views; DXF its layers and the shown views' curves and dimensions; STEP names the model. Each is plain text.
         Friend Sub Translate(doc As Document, format As String, fileName As String, options As NameValueMap)
             Dim lines As New List(Of String)
             Dim drawing = TryCast(doc, DrawingDocument)
@@ -637,7 +670,7 @@ Namespace Inventor
                 Case "dxf"
                     ' Layer 0, then the drawing's layers (their names, as its styles hold them).
                     Dim layers As New List(Of String) From {"0"}
-                    If drawing IsNot Nothing Then layers.AddRange(drawing.StylesManager.Layers.Cast(Of Object)().Select(Function(x) CStr(x)))
+                    If drawing IsNot Nothing Then layers.AddRange(drawing.StylesManager.Layers.Cast(Of Layer)().Select(Function(x) x.Name))
                     lines.AddRange({"0", "SECTION", "2", "HEADER", "0", "ENDSEC", "0", "SECTION", "2", "TABLES", "0", "TABLE", "2", "LAYER", "70", CStr(layers.Count)})
                     For Each l In layers
                         lines.AddRange({"0", "LAYER", "2", l, "70", "0"})
@@ -647,10 +680,27 @@ Namespace Inventor
                     Dim ini = If(CStr(options?.Value("Export_Acad_IniFile")), "")
                     Dim allSheets = ini <> "" AndAlso File.Exists(ini) AndAlso
                         File.ReadAllLines(ini).Any(Function(l) l.Replace(" ", "").Equals("ALLSHEETS=Yes", StringComparison.OrdinalIgnoreCase))
+                    ' Each shown view's curves on the visible-edge layer, each dimension's text on the dimension layer.
                     If drawing IsNot Nothing Then
+                        Dim defaults = drawing.StylesManager.ActiveStandardStyle.ActiveObjectDefaults
+                        Dim onLayer = Function(l As Layer) If(l?.Name, "0")
                         For Each s As Sheet In If(allSheets, drawing.Sheets.Cast(Of Sheet)(), {drawing.ActiveSheet})
                             For Each v As DrawingView In s.DrawingViews
-                                If Not v.Suppressed Then lines.AddRange({"999", v.Name})
+                                If v.Suppressed Then Continue For
+                                lines.AddRange({"999", v.Name})
+                                For Each c As DrawingCurve In v.Curves()
+                                    If CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
+                                        lines.AddRange({"0", "CIRCLE", "8", onLayer(defaults.VisibleEdgeLayer), "10", Num(c.CenterPoint.X), "20", Num(c.CenterPoint.Y), "40", Num(CDbl(c.GetValue("Radius")))})
+                                    Else
+                                        lines.AddRange({"0", "LINE", "8", onLayer(defaults.VisibleEdgeLayer), "10", Num(c.StartPoint.X), "20", Num(c.StartPoint.Y), "11", Num(c.EndPoint.X), "21", Num(c.EndPoint.Y)})
+                                    End If
+                                Next
+                            Next
+                            For Each d As StubObject In DirectCast(s.DrawingDimensions(), DrawingDimensions)
+                                Dim at = TryCast(d.GetValue("Position"), Point2d)
+                                Dim view = TryCast(TryCast(TryCast(If(d.GetValue("IntentOne"), TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().FirstOrDefault()), GeometryIntent)?.Geometry, DrawingCurve)?.Parent, DrawingView)
+                                If at Is Nothing OrElse (view IsNot Nothing AndAlso view.Suppressed) Then Continue For
+                                lines.AddRange({"0", "TEXT", "8", onLayer(defaults.DimensionLayer), "10", Num(at.X), "20", Num(at.Y), "1", Num(CDbl(If(d.GetValue("ModelValue"), 0.0)))})
                             Next
                         Next
                     End If

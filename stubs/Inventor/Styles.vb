@@ -1,16 +1,46 @@
-' Stand-in for Autodesk Inventor's API: a drawing's styles, written from the add-in's calls. The
-' stand-in's drawing holds no styles of its own until a caller adds them; each style is up to date
-' with the style library unless marked otherwise.
+' Stand-in for Autodesk Inventor's API: a drawing's styles, written from the add-in's calls. A new
+' drawing has the standard's styles and layers (a template's, when made from one), kept in its file;
+' the view curves lie on the visible-edge layer and dimensions on the dimension layer that the
+' object defaults name. Each style is up to date with the style library unless marked otherwise.
 Namespace Inventor
 
     Public Class StylesManager
         Inherits StubObject
+        ' Every style of the drawing; the centre mark and hole table styles and the layers are also in their own lists.
         Public ReadOnly Property Styles As New StubCollection()
         Public ReadOnly Property CentermarkStyles As New StubCollection()
         Public ReadOnly Property HoleTableStyles As New StubCollection()
-        ' Layer names, as the drawing's template brings them; the DXF export lists them.
         Public ReadOnly Property Layers As New StubCollection()
-        Public Property ActiveStandardStyle As New DrawingStandardStyle()
+        Public Property ActiveStandardStyle As DrawingStandardStyle
+
+        ' The standard (ISO) a drawing made without a template has.
+        Public Sub New()
+            Me.New(True)
+        End Sub
+
+        ' Without the standard, the styles come from a file.
+        Friend Sub New(standard As Boolean)
+            If Not standard Then Return
+            For Each n In {"Krawędzie widoczne (ISO)", "Krawędzie ukryte (ISO)", "Osie (ISO)", "Wymiary (ISO)", "Obramowanie (ISO)"}
+                Add(New Layer() With {.Name = n})
+            Next
+            Add(New CentermarkStyle() With {.Name = "Znacznik środka (ISO)"})
+            Add(New HoleTableStyle() With {.Name = "Tabela otworów (ISO)"})
+            Dim defaults As New ObjectDefaultsStyle() With {.Name = "Domyślne obiekty (ISO)", .VisibleEdgeLayer = Layers(1), .DimensionLayer = Layers(4)}
+            defaults.BalloonStyle.Name = "Pozycja (ISO)"
+            Add(defaults.BalloonStyle)
+            Add(defaults)
+            Add(New DrawingStandardStyle() With {.Name = "Norma domyślna (ISO)", .ActiveObjectDefaults = defaults})
+        End Sub
+
+        ' A style into Styles and its own list; the first standard is the active one.
+        Friend Sub Add(style As Style)
+            Styles.AddItem(style)
+            If TypeOf style Is Layer Then Layers.AddItem(style)
+            If TypeOf style Is CentermarkStyle Then CentermarkStyles.AddItem(style)
+            If TypeOf style Is HoleTableStyle Then HoleTableStyles.AddItem(style)
+            If TypeOf style Is DrawingStandardStyle AndAlso ActiveStandardStyle Is Nothing Then ActiveStandardStyle = DirectCast(style, DrawingStandardStyle)
+        End Sub
     End Class
 
     Public Class Style
@@ -31,6 +61,20 @@ Namespace Inventor
     Public Class ObjectDefaultsStyle
         Inherits Style
         Public Property BalloonStyle As New BalloonStyle()
+        Public Property VisibleEdgeLayer As Layer
+        Public Property DimensionLayer As Layer
+    End Class
+
+    Public Class Layer
+        Inherits Style
+    End Class
+
+    Public Class CentermarkStyle
+        Inherits Style
+    End Class
+
+    Public Class HoleTableStyle
+        Inherits Style
     End Class
 
     ' The diameter is what the drawing's standard sets; the stand-in keeps what is set.
