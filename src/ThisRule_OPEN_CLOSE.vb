@@ -56,54 +56,7 @@ Public Class ThisRule_OPEN_CLOSE
             Dim modeText = ModeLabel(_mode)
             StartSpinner("Ustawianie trybu: " & modeText & "…")
 
-            ' === 1. Przetwarzanie głównego złożenia ===
-            UpdateConstraints(asmDoc)
-
-            ' === 2. Przetwarzanie WSZYSTKICH części z każdego podzłożenia ===
-            For Each refDoc As Inventor.Document In asmDoc.AllReferencedDocuments
-
-                UpdateSpinner("Aktualizuję: " & refDoc.DisplayName & "…")
-
-                ' AllReferencedDocuments covers every nesting level, so constraints in
-                ' subassemblies at any depth are updated here, not only the top-level ones.
-                If TypeOf refDoc Is PartDocument Then
-                    Dim partDoc = CType(refDoc, PartDocument)
-                    ' Only purchased parts get the parameter. Other parts are left unchanged.
-                    If partDoc.ComponentDefinition.BOMStructure = BOMStructureEnum.kPurchasedBOMStructure Then
-                        ' SilentOperation suppresses dialogs while parameters are written. The
-                        ' previous value comes back in Finally even if a write throws.
-                        Dim wasSilent = _invApp.SilentOperation
-                        Try
-                            _invApp.SilentOperation = True
-                            Dim uParams As UserParameters = partDoc.ComponentDefinition.Parameters.UserParameters
-                            For Each uParam In uParams
-                                ' "TEST" is matched case-sensitively and set to False in every
-                                ' mode. The opening parameters are matched ignoring case.
-                                If uParam.Name = "TEST" Then
-                                    uParam.Value = False
-                                ElseIf String.Equals(CStr(uParam.Name), "OTWARCIE", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(CStr(uParam.Name), "LORBETOR_OTWARCIE", StringComparison.OrdinalIgnoreCase) Then
-                                    Select Case _mode
-                                        Case StateMode.Open
-                                            uParam.Value = "Otwarty"
-                                        Case StateMode.Close
-                                            uParam.Value = "Zamknięty"
-                                        Case StateMode.Neutral
-                                            uParam.Value = ""
-                                    End Select
-                                End If
-                            Next
-                        Finally
-                            _invApp.SilentOperation = wasSilent
-                        End Try
-                    End If
-                ElseIf TypeOf refDoc Is AssemblyDocument Then
-                    UpdateConstraints(CType(refDoc, AssemblyDocument))
-                End If
-            Next
-
-            ' True accepts errors and continues, so a constraint conflict does not stop the
-            ' rebuild.
-            asmDoc.Update2(True)
+            UstawTryb(asmDoc)
             StopSpinner(Color.FromRgb(0, 180, 0), "Gotowe: " & modeText & ".")
 
         Catch ex As Exception
@@ -112,6 +65,59 @@ Public Class ThisRule_OPEN_CLOSE
             StartSpinner("Błąd krytyczny…")
             StopSpinner(Color.FromRgb(200, 0, 0), "Błąd: " & ex.Message)
         End Try
+    End Sub
+
+    ' Step 1 and 2 of Start, between its spinner calls: the constraints of the assembly and of every
+    ' subassembly, and the purchased parts' parameters; then the rebuild.
+    Private Sub UstawTryb(ByVal asmDoc As AssemblyDocument)
+        ' === 1. Przetwarzanie głównego złożenia ===
+        UpdateConstraints(asmDoc)
+
+        ' === 2. Przetwarzanie WSZYSTKICH części z każdego podzłożenia ===
+        For Each refDoc As Inventor.Document In asmDoc.AllReferencedDocuments
+
+            UpdateSpinner("Aktualizuję: " & refDoc.DisplayName & "…")
+
+            ' AllReferencedDocuments covers every nesting level, so constraints in
+            ' subassemblies at any depth are updated here, not only the top-level ones.
+            If TypeOf refDoc Is PartDocument Then
+                Dim partDoc = CType(refDoc, PartDocument)
+                ' Only purchased parts get the parameter. Other parts are left unchanged.
+                If partDoc.ComponentDefinition.BOMStructure = BOMStructureEnum.kPurchasedBOMStructure Then
+                    ' SilentOperation suppresses dialogs while parameters are written. The
+                    ' previous value comes back in Finally even if a write throws.
+                    Dim wasSilent = _invApp.SilentOperation
+                    Try
+                        _invApp.SilentOperation = True
+                        Dim uParams As UserParameters = partDoc.ComponentDefinition.Parameters.UserParameters
+                        For Each uParam In uParams
+                            ' "TEST" is matched case-sensitively and set to False in every
+                            ' mode. The opening parameters are matched ignoring case.
+                            If uParam.Name = "TEST" Then
+                                uParam.Value = False
+                            ElseIf String.Equals(CStr(uParam.Name), "OTWARCIE", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(CStr(uParam.Name), "LORBETOR_OTWARCIE", StringComparison.OrdinalIgnoreCase) Then
+                                Select Case _mode
+                                    Case StateMode.Open
+                                        uParam.Value = "Otwarty"
+                                    Case StateMode.Close
+                                        uParam.Value = "Zamknięty"
+                                    Case StateMode.Neutral
+                                        uParam.Value = ""
+                                End Select
+                            End If
+                        Next
+                    Finally
+                        _invApp.SilentOperation = wasSilent
+                    End Try
+                End If
+            ElseIf TypeOf refDoc Is AssemblyDocument Then
+                UpdateConstraints(CType(refDoc, AssemblyDocument))
+            End If
+        Next
+
+        ' True accepts errors and continues, so a constraint conflict does not stop the
+        ' rebuild.
+        asmDoc.Update2(True)
     End Sub
 
     ' -----------------------------------------------------------------------

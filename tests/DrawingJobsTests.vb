@@ -127,29 +127,59 @@ Public Class DrawingJobsTests
         Assert.All(def.WorkPlanes.Cast(Of WorkPlane)(), Sub(p) Assert.False(p.Visible))
     End Sub
 
-    ' OPEN / CLOSE / NEUTRAL: constraints named OTW or ZAM are switched by the mode (Start itself passes
-    ' WPF colours to the spinner, so the constraint step beneath it is called directly).
-    <Theory>
-    <InlineData(ThisRule_OPEN_CLOSE.StateMode.Open, False, True, True)>
-    <InlineData(ThisRule_OPEN_CLOSE.StateMode.Close, True, False, True)>
-    <InlineData(ThisRule_OPEN_CLOSE.StateMode.Neutral, True, True, True)>
-    Public Sub OpenCloseSwitchesTheOtwAndZamConstraints(mode As ThisRule_OPEN_CLOSE.StateMode, otwSuppressed As Boolean, zamSuppressed As Boolean, bothSuppressed As Boolean)
+    ' A pin of 1 cm diameter saved as <ws>\<name>.ipt with the given BOM structure and text parameter OTWARCIE.
+    Private Function SavedPin(name As String, bom As BOMStructureEnum) As PartDocument
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Import(part, _app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.5, 0.5, 0.5))
+        part.ComponentDefinition.BOMStructure = bom
+        part.ComponentDefinition.Parameters.UserParameters.AddByValue("OTWARCIE", "", "Text")
+        part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
+        Return part
+    End Function
+
+    ' An insert constraint between the first circular edges of two placed parts, named as the user renamed it.
+    Private Function Insert(def As AssemblyComponentDefinition, one As ComponentOccurrence, two As ComponentOccurrence, name As String) As AssemblyConstraint
+        Dim edges = {one, two}.Select(Function(o)
+                                          Dim proxy As Object = Nothing
+                                          o.CreateGeometryProxy(CType(o.Definition, PartComponentDefinition).SurfaceBodies(1).Edges(1), proxy)
+                                          Return proxy
+                                      End Function).ToArray()
+        Dim c = def.Constraints.AddInsertConstraint(edges(0), edges(1), True, 0)
+        c.Name = name
+        Return c
+    End Function
+
+    ' OPEN / CLOSE / NEUTRAL pressed in turn on ZESPOL (Start's step beneath its spinner): constraints named
+    ' OTW or ZAM, in the assembly and in its subassembly, are switched by the mode (both names: suppressed in
+    ' each); the purchased hinge's OTWARCIE gets the mode's text and its TEST is turned off, while the made
+    ' pin's OTWARCIE stays.
+    <Fact>
+    Public Sub OpenCloseSwitchesConstraintsAndThePurchasedPartsOpening()
+        Dim hinge = SavedPin("ZAWIAS", BOMStructureEnum.kPurchasedBOMStructure), pin = SavedPin("SWORZEN", BOMStructureEnum.kNormalBOMStructure)
+        hinge.ComponentDefinition.Parameters.UserParameters.AddByValue("TEST", True, "Boolean")
+        hinge.Save()
+        Dim subAsm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        Dim subDef = subAsm.ComponentDefinition
+        Dim otw = Insert(subDef, subDef.Occurrences.Add(hinge.FullFileName, New Matrix()), subDef.Occurrences.Add(pin.FullFileName, New Matrix()), "Wstawienie_otw:1")
+        subAsm.SaveAs(Path.Combine(_ws, "PODZESPOL.iam"), False)
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        Dim otw As New AssemblyConstraint With {.Name = "Wstawienie_otw:1"}
-        Dim zam As New AssemblyConstraint With {.Name = "ZAM_Kat"}
-        Dim both As New AssemblyConstraint With {.Name = "OTW_ZAM"}
-        Dim other As New AssemblyConstraint With {.Name = "Mate:1", .Suppressed = False}
-        For Each c In {otw, zam, both, other}
-            asm.ComponentDefinition.Constraints.AddItem(c)
+        Dim def = asm.ComponentDefinition
+        def.Occurrences.Add(subAsm.FullFileName, New Matrix())
+        Dim h = def.Occurrences.Add(hinge.FullFileName, New Matrix()), p = def.Occurrences.Add(pin.FullFileName, New Matrix())
+        Dim zam = Insert(def, h, p, "ZAM_Kat"), both = Insert(def, h, p, "OTW_ZAM"), other = Insert(def, h, p, "Wstawienie:4")
+        asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)
+        Dim opening = Function() {hinge, pin}.Select(Function(d) CStr(d.ComponentDefinition.Parameters.UserParameters("OTWARCIE").Value)).ToArray()
+
+        For Each press In {(ThisRule_OPEN_CLOSE.StateMode.Open, "Otwarty", False, True),
+                          (ThisRule_OPEN_CLOSE.StateMode.Close, "Zamknięty", True, False),
+                          (ThisRule_OPEN_CLOSE.StateMode.Neutral, "", True, True)}
+            Krok(New ThisRule_OPEN_CLOSE(_app, press.Item1, False), "UstawTryb", asm)
+
+            Assert.Equal({press.Item2, ""}, opening())
+            Assert.Equal({press.Item3, press.Item4, True, False}, {otw, zam, both, other}.Select(Function(c) c.Suppressed))
         Next
-        Dim rule As New ThisRule_OPEN_CLOSE(_app, mode, False)
-
-        GetType(ThisRule_OPEN_CLOSE).GetMethod("UpdateConstraints", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(rule, {asm})
-
-        Assert.Equal(otwSuppressed, otw.Suppressed)
-        Assert.Equal(zamSuppressed, zam.Suppressed)
-        Assert.Equal(bothSuppressed, both.Suppressed)
-        Assert.False(other.Suppressed)
+        Assert.False(CBool(hinge.ComponentDefinition.Parameters.UserParameters("TEST").Value))
+        Assert.False(_app.SilentOperation)
     End Sub
 
     ' SAVE COPY WITH DRAWING: the component is copied as <name>_Kopia1 (renumbered), swapped into its
