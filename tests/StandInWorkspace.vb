@@ -2,8 +2,8 @@ Imports System.IO
 Imports EVTAVO
 Imports Inventor
 
-' A test class's own workspace folder, made for each test, set as the stand-in Inventor's workspace
-' and deleted afterwards.
+' A test class's own workspace folder, made for each test with its project file, which is added and
+' activated in the stand-in Inventor as a user's project is; deleted afterwards.
 Public MustInherit Class StandInWorkspace
     Implements IDisposable
 
@@ -13,7 +13,16 @@ Public MustInherit Class StandInWorkspace
     Protected Sub New(folderPrefix As String)
         _ws = Path.Combine(Path.GetTempPath(), folderPrefix & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(_ws)
-        _app.DesignProjectManager.ActiveDesignProject.WorkspacePath = _ws
+        ActivateProject(_app, _ws)
+    End Sub
+
+    ' The project <folder>\<folder name>.ipj, its workspace the folder itself (".\"), as ROBO START's
+    ' template and the cleaner's copy leave it, added to Inventor's projects and activated.
+    Friend Shared Sub ActivateProject(app As Inventor.Application, folder As String)
+        Dim ipj = Path.Combine(folder, Path.GetFileName(folder) & ".ipj")
+        System.IO.File.WriteAllText(ipj, "<?xml version=""1.0"" encoding=""utf-8""?>" & vbLf &
+                                    "<InventorProject><Workspace><Path>.\</Path></Workspace></InventorProject>" & vbLf)
+        app.DesignProjectManager.DesignProjects.AddExisting(ipj).Activate()
     End Sub
 
     ' A part saved as <ws>\<name>.ipt and its drawing <ws>\<DrawingsName>\<name>.idw with one view of it.

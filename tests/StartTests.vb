@@ -40,8 +40,9 @@ Public Class StartTests
     <Fact>
     Public Sub WorkspaceLockIsOwnAndStaleLocksAreNoConflict()
         Dim app As New Inventor.Application()
-        Dim ws = "C:\Projekty\Start-" & Guid.NewGuid().ToString("N")
-        app.DesignProjectManager.ActiveDesignProject.WorkspacePath = ws
+        Dim ws = Path.Combine(Path.GetTempPath(), "Start-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(ws)
+        StandInWorkspace.ActivateProject(app, ws)
         Dim lockDir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "TELDENEX", "WorkspaceLocks")
         Dim key = System.Text.RegularExpressions.Regex.Replace(ws.ToLowerInvariant(), "[^a-z0-9]", "_")
         Dim ownLock = Path.Combine(lockDir, System.Diagnostics.Process.GetCurrentProcess().Id & "_" & key & ".lock")
@@ -59,6 +60,7 @@ Public Class StartTests
         Finally
             WorkspaceUsageManager.Unregister()
             If File.Exists(staleLock) Then File.Delete(staleLock)
+            Directory.Delete(ws, True)
         End Try
     End Sub
 
