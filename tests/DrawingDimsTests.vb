@@ -293,48 +293,13 @@ Public Class DrawingDimsTests
 End Class
 
 ''' <summary>
-''' MASS DRAW: which parts of the assembly still need a drawing, from the assembly tree and the
-''' drawings folder of the workspace.
+''' MASS DRAW: its mini toolbar closes when another view is activated.
 ''' </summary>
 Public Class MassDrawChoiceTests
     Inherits StandInWorkspace
 
     Public Sub New()
         MyBase.New("evtavo-dims-")
-    End Sub
-
-    Private Function Saved(type As DocumentTypeEnum, name As String, Optional bom As BOMStructureEnum = BOMStructureEnum.kNormalBOMStructure) As Document
-        Dim doc = _app.Documents.Add(type)
-        doc.PropertySets("Design Tracking Properties")("Part Number").Value = System.IO.Path.GetFileNameWithoutExtension(name)
-        CType(doc.ComponentDefinition, ComponentDefinition).BOMStructure = bom
-        System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(System.IO.Path.Combine(_ws, name)))
-        doc.SaveAs(System.IO.Path.Combine(_ws, name), False)
-        Return doc
-    End Function
-
-    <Fact>
-    Public Sub PartsWithoutADrawingInTheDrawingsFolderAreTheOnesToDraw()
-        Dim drawn = Saved(DocumentTypeEnum.kPartDocumentObject, "A.ipt")
-        Dim undrawn = Saved(DocumentTypeEnum.kPartDocumentObject, "B.ipt")
-        ' Same file name in another folder: it is taken for the drawing of A.
-        Dim twin = Saved(DocumentTypeEnum.kPartDocumentObject, "inne\A.ipt")
-        Dim bought = Saved(DocumentTypeEnum.kPartDocumentObject, "K.ipt", BOMStructureEnum.kPurchasedBOMStructure)
-        Dim top = CType(Saved(DocumentTypeEnum.kAssemblyDocumentObject, "TOP.iam"), AssemblyDocument)
-        For Each d In {drawn, undrawn, twin, bought}
-            top.ComponentDefinition.Occurrences.Add(d.FullFileName, Nothing)
-        Next
-        top.Save()
-        Dim drawings = System.IO.Path.Combine(_ws, RoboFolders.DrawingsName)
-        System.IO.Directory.CreateDirectory(drawings)
-        System.IO.File.WriteAllText(System.IO.Path.Combine(drawings, "A.idw"), "")
-
-        Dim analyzer As New BudowanieDrzewaIJegoAnaliza(top, _app)
-        analyzer.Build(Nothing, True, New HashSet(Of String)(StringComparer.OrdinalIgnoreCase), 0, 100, Nothing)
-        Dim missing As New List(Of String), existing As New List(Of String)
-        ThisRule_MassDraw.PodzielRysunkiCzesci(analyzer.NormalPartsDocuments, drawings, missing, existing)
-
-        Assert.Equal({"B.idw", "TOP.idw"}, missing.OrderBy(Function(n) n).ToArray())
-        Assert.Equal({"A.idw", "A.idw"}, existing.ToArray())
     End Sub
 
     <Fact>

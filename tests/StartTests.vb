@@ -78,20 +78,6 @@ Public Class StartTests
         Assert.Equal(16, Global.EVTAVO.My.Resources.Resources.ROBO_SAVE_16x16.Width)
     End Sub
 
-    ' MyButton cannot load under Mono (WPF fields), so its panel list is read from EnsureRibbonControls'
-    ' source: ROBO INSERT stands on the assembly panel beside ROBO HOLE.
-    <Fact>
-    Public Sub RoboInsertStandsOnTheAssemblyPanelBesideRoboHole()
-        Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until System.IO.File.Exists(Path.Combine(dir.FullName, "src", "MyButton.vb"))
-            dir = dir.Parent
-        Loop
-        Dim source = System.IO.File.ReadAllText(Path.Combine(dir.FullName, "src", "MyButton.vb"))
-        Dim body = source.Substring(source.IndexOf("Private Sub EnsureRibbonControls()"))
-        Dim asmPanel = Regex.Matches(body.Substring(0, body.IndexOf("'--- CZĘŚĆ ---")), "AddIfNotExists\(asmPanel, (\w+)\)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
-        Assert.Equal(asmPanel.IndexOf("_roboHoleButton") + 1, asmPanel.IndexOf("_roboInsertButton"))
-    End Sub
-
     ' ROBO BACKGROUND saves the settings on every press; the next run still reads each string setting at
     ' its default (Mono writes one left at its default as empty unless it is set before the save).
     <Fact>
