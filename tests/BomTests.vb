@@ -1,44 +1,60 @@
 Imports System.Reflection
 Imports EVTAVO
+Imports Inventor
 
-' ROBO BOM's Excel step on a BOM.xls made as input, through the Excel stand-in.
+' ROBO BOM: its Main needs WPF (the spinner's colours), so its steps run as Main calls them.
 Public Class BomTests
+    Inherits StandInWorkspace
 
-    Private Shared Function Row(ParamArray cells As String()) As String
-        Return String.Join(vbTab, cells)
+    Public Sub New()
+        MyBase.New("evtavo-bom-")
+    End Sub
+
+    ' Main's steps on the active assembly: the rebuild, then the BOM with its status into <workspace>\BOM.xls.
+    Friend Shared Function RoboBom(app As Inventor.Application) As (Boolean, String)
+        Dim rule As New ThisRule_BOM(app, Nothing)
+        Dim asm = CType(app.ActiveDocument, AssemblyDocument)
+        GetType(ThisRule_BOM).GetMethod("RebuildAssemblyBeforeBom", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(rule, {asm})
+        Return rule.CreateBOMWithStatus(asm, app.DesignProjectManager.ActiveDesignProject.WorkspacePath, "BOM.xls")
     End Function
 
+    Private Function Saved(type As DocumentTypeEnum, name As String, Optional bom As BOMStructureEnum = BOMStructureEnum.kNormalBOMStructure) As Document
+        Dim doc = _app.Documents.Add(type)
+        doc.PropertySets("Design Tracking Properties")("Part Number").Value = Path.GetFileNameWithoutExtension(name)
+        CType(doc.ComponentDefinition, ComponentDefinition).BOMStructure = bom
+        doc.SaveAs(Path.Combine(_ws, name), False)
+        Return doc
+    End Function
+
+    Private Shared Sub Place(asm As AssemblyDocument, doc As Document, count As Integer)
+        For i = 1 To count
+            asm.ComponentDefinition.Occurrences.Add(doc.FullFileName, New Matrix())
+        Next
+    End Sub
+
+    ' The parts-only list of ZESPOL: each part once with its count over the whole assembly (SUB placed twice),
+    ' the purchased part too, the reference part and the subassembly itself left out; units "Szt.".
     <Fact>
-    Public Sub ExcelStepDropsZeroRowsSetsSztAndTurnsLengthsIntoCounts()
-        Dim dir = Path.Combine(Path.GetTempPath(), "bom-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Dim bom = Path.Combine(dir, "BOM.xls")
-        ' As Inventor exports the parts-only view with the EVTAVO.BOM.xml columns.
-        File.WriteAllLines(bom, {
-            Row("Pozycja", "Numer części", "Opis", "Materiał", "Numer magazynowy", "Ilość jednostkowa", "ILOŚĆ"),
-            Row("1", "P-100", "Płyta", "S235", "", "szt", "2"),
-            Row("2", "P-200", "Profil", "S235", "", "6000 mm", "12000 mm"),
-            Row("3", "P-300", "Wyłączona", "S235", "", "1", "0"),
-            Row("4", "P-400", "Tulejka", "S235", "", "1", "4")})
-        Try
-            Dim rule As New ThisRule_BOM(New Inventor.Application(), Nothing)
-            GetType(ThisRule_BOM).GetMethod("PoprawBomExcel", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(rule, {bom})
+    Public Sub BomXlsListsEachPartWithItsCountInTheAssembly()
+        Dim plate = Saved(DocumentTypeEnum.kPartDocumentObject, "P-100.ipt"), bolt = Saved(DocumentTypeEnum.kPartDocumentObject, "P-200.ipt")
+        Dim bought = Saved(DocumentTypeEnum.kPartDocumentObject, "K-1.ipt", BOMStructureEnum.kPurchasedBOMStructure)
+        Dim reference = Saved(DocumentTypeEnum.kPartDocumentObject, "R-1.ipt", BOMStructureEnum.kReferenceBOMStructure)
+        Dim subAsm = CType(Saved(DocumentTypeEnum.kAssemblyDocumentObject, "SUB.iam"), AssemblyDocument)
+        Place(subAsm, plate, 1) : Place(subAsm, bolt, 3)
+        subAsm.Save()
+        Dim asm = CType(Saved(DocumentTypeEnum.kAssemblyDocumentObject, "ZESPOL.iam"), AssemblyDocument)
+        Place(asm, plate, 2) : Place(asm, subAsm, 2) : Place(asm, bought, 1) : Place(asm, reference, 1)
+        asm.Save()
 
-            Dim xl As New Microsoft.Office.Interop.Excel.Application()
-            Dim wb = xl.Workbooks.Open(bom)
-            Dim ws = CType(wb.Sheets("Arkusz1"), Microsoft.Office.Interop.Excel.Worksheet)
-            Dim v = CType(ws.UsedRange.Value2, Object(,))
-            wb.Close(False)
-            xl.Quit()
+        Assert.Equal((True, "BOM wygenerowany pomyślnie!"), RoboBom(_app))
 
-            Assert.Equal(4, v.GetLength(0))
-            Assert.Equal({"P-100", "P-200", "P-400"}, {v(2, 2), v(3, 2), v(4, 2)})
-            Assert.Equal({"Szt.", "Szt.", "Szt."}, {v(2, 6), v(3, 6), v(4, 6)})
-            Assert.Equal({2.0, 2.0, 4.0}, {v(2, 7), v(3, 7), v(4, 7)})
-            ' The length and quantity from before the conversion stay beside the header.
-            Assert.Equal({"6000 mm", "12000 mm"}, {v(3, 8), v(3, 9)})
-        Finally
-            Directory.Delete(dir, True)
-        End Try
+        Dim xl As New Microsoft.Office.Interop.Excel.Application()
+        Dim wb = xl.Workbooks.Open(Path.Combine(_ws, "BOM.xls"))
+        Dim v = CType(CType(wb.Sheets("Arkusz1"), Microsoft.Office.Interop.Excel.Worksheet).UsedRange.Value2, Object(,))
+        wb.Close(False)
+        xl.Quit()
+        Assert.Equal({"Numer części", "Ilość jednostkowa", "ILOŚĆ"}, {v(1, 2), v(1, 6), v(1, 7)})
+        Dim rows = Enumerable.Range(2, v.GetLength(0) - 1).Select(Function(r) $"{v(r, 2)} {v(r, 6)} {v(r, 7)}")
+        Assert.Equal({"K-1 Szt. 1", "P-100 Szt. 4", "P-200 Szt. 6"}, rows.OrderBy(Function(r) r))
     End Sub
 End Class
