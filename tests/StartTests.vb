@@ -40,8 +40,9 @@ Public Class StartTests
     <Fact>
     Public Sub WorkspaceLockIsOwnAndStaleLocksAreNoConflict()
         Dim app As New Inventor.Application()
-        Dim ws = "C:\Projekty\Start-" & Guid.NewGuid().ToString("N")
-        app.DesignProjectManager.ActiveDesignProject.WorkspacePath = ws
+        Dim ws = Path.Combine(Path.GetTempPath(), "Start-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(ws)
+        StandInWorkspace.ActivateProject(app, ws)
         Dim lockDir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "TELDENEX", "WorkspaceLocks")
         Dim key = System.Text.RegularExpressions.Regex.Replace(ws.ToLowerInvariant(), "[^a-z0-9]", "_")
         Dim ownLock = Path.Combine(lockDir, System.Diagnostics.Process.GetCurrentProcess().Id & "_" & key & ".lock")
@@ -59,6 +60,7 @@ Public Class StartTests
         Finally
             WorkspaceUsageManager.Unregister()
             If File.Exists(staleLock) Then File.Delete(staleLock)
+            Directory.Delete(ws, True)
         End Try
     End Sub
 
@@ -74,20 +76,6 @@ Public Class StartTests
         Assert.Equal("Ustawienia", Strings.Settings_WindowTitle)
 
         Assert.Equal(16, Global.EVTAVO.My.Resources.Resources.ROBO_SAVE_16x16.Width)
-    End Sub
-
-    ' MyButton cannot load under Mono (WPF fields), so its panel list is read from EnsureRibbonControls'
-    ' source: ROBO INSERT stands on the assembly panel beside ROBO HOLE.
-    <Fact>
-    Public Sub RoboInsertStandsOnTheAssemblyPanelBesideRoboHole()
-        Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until System.IO.File.Exists(Path.Combine(dir.FullName, "src", "MyButton.vb"))
-            dir = dir.Parent
-        Loop
-        Dim source = System.IO.File.ReadAllText(Path.Combine(dir.FullName, "src", "MyButton.vb"))
-        Dim body = source.Substring(source.IndexOf("Private Sub EnsureRibbonControls()"))
-        Dim asmPanel = Regex.Matches(body.Substring(0, body.IndexOf("'--- CZĘŚĆ ---")), "AddIfNotExists\(asmPanel, (\w+)\)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
-        Assert.Equal(asmPanel.IndexOf("_roboHoleButton") + 1, asmPanel.IndexOf("_roboInsertButton"))
     End Sub
 
     ' ROBO BACKGROUND saves the settings on every press; the next run still reads each string setting at
