@@ -153,7 +153,7 @@ Public Class ThisRule_Draw
                     If wynikAktualizacja.BrakBom Then
                         If Not IsAutoStart Then
                             MsgBox("BRAK PLIKU BOM. WYGENERUJ PLIK !!", MsgBoxStyle.Critical, "BRAK BOM")
-                            If Not IsAutoStart Then spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Brak danych BOM.")
+                            If Not IsAutoStart Then ZatrzymajSpinnerBlad("Brak danych BOM.")
                             Return New List(Of String)()
                         Else
                             Return New List(Of String) From {
@@ -162,7 +162,7 @@ Public Class ThisRule_Draw
                     ElseIf wynikAktualizacja.BrakWBom Then
                         If Not IsAutoStart Then
                             MsgBox("BRAK POZYCJI W PLIKU BOM. WYGENERUJ POPRAWNY PLIK !!", MsgBoxStyle.Critical, "BRAK POZYCJI W BOM")
-                            If Not IsAutoStart Then spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Brak danych BOM.")
+                            If Not IsAutoStart Then ZatrzymajSpinnerBlad("Brak danych BOM.")
                             Return New List(Of String)()
                         Else
                             Return New List(Of String) From {
@@ -346,9 +346,9 @@ Public Class ThisRule_Draw
                     If IsAutoStart Then
                         Return New List(Of String) From {"Nie można zapisać pliku rysunku: " & oPartDoc.DisplayName}
                     Else
-                        spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Nie można zapisać pliku – przerwano generowanie.")
+                        ZatrzymajSpinnerBlad("Nie można zapisać pliku – przerwano generowanie.")
                         oPartDoc.Close(False)
-                        If Not IsAutoStart Then spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Brak danych BOM.")
+                        If Not IsAutoStart Then ZatrzymajSpinnerBlad("Brak danych BOM.")
                         Return New List(Of String)()
                     End If
                 End If
@@ -357,13 +357,13 @@ Public Class ThisRule_Draw
                 rodzajSymbolu = TypSymbolu.part
 
                 ' Standardowa procedura zapisu - sprawdź tylko BOM
-                Dim wynikAktualizacja As RoboSaver.WynikAktualizacji = RoboSaveProxy.CheckBomOnly(_inventor, _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName, System.Text.RegularExpressions.Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), System.Text.RegularExpressions.Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+                Dim wynikAktualizacja As RoboSaver.WynikAktualizacji = CzescSprawdzBom()
 
                 If wynikAktualizacja.IsValid Then
                     If wynikAktualizacja.BrakBom Then
                         If Not IsAutoStart Then
                             MsgBox("BRAK PLIKU BOM. WYGENERUJ PLIK !!", MsgBoxStyle.Critical, "BRAK BOM")
-                            If Not IsAutoStart Then spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Brak danych BOM.")
+                            If Not IsAutoStart Then ZatrzymajSpinnerBlad("Brak danych BOM.")
                             Return New List(Of String)()
                         Else
                             Return New List(Of String) From {
@@ -372,7 +372,7 @@ Public Class ThisRule_Draw
                     ElseIf wynikAktualizacja.BrakWBom Then
                         If Not IsAutoStart Then
                             MsgBox("BRAK POZYCJI W PLIKU BOM. WYGENERUJ POPRAWNY PLIK !!", MsgBoxStyle.Critical, "BRAK POZYCJI W BOM")
-                            If Not IsAutoStart Then spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Brak danych BOM.")
+                            If Not IsAutoStart Then ZatrzymajSpinnerBlad("Brak danych BOM.")
                             Return New List(Of String)()
                         Else
                             Return New List(Of String) From {
@@ -391,239 +391,98 @@ Public Class ThisRule_Draw
                     spinnerManager.UpdateStatus("Analiza geometrii...")
                     spinnerManager.UpdateProgressIndeterminate(1, 14)
                     If RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Analiza geometrii...", 1, 14)
-                    Dim definicjaCzesci As ComponentDefinition = oPartDoc.ComponentDefinition
-                    ' All manual-mode analysis runs on the largest solid body only.
-                    Dim bodyNaArkusz As SurfaceBody = RoboBodyHelper.GetLargestSolidBody(definicjaCzesci)
+                    Dim bodyNaArkusz As SurfaceBody = Nothing
+                    CzescBrylaNaArkusz(oPartDoc, bodyNaArkusz)
 
                     ' Analiza osi i wałków
                     spinnerManager.UpdateStatus("Wykrywanie osi i wałków...")
                     spinnerManager.UpdateProgressIndeterminate(2, 14)
                     If RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Wykrywanie osi i wałków...", 2, 14)
-                    Dim oCylFinder As New ShaftDetector(_inventor)
-                    oCylFinder.AnalyzeBody(bodyNaArkusz, 0.001, 1.0, 0.25, Double.PositiveInfinity)
+                    CzescWykryjWalki(bodyNaArkusz)
 
                     ' Detekcja grawerów (napisy, logo)
                     spinnerManager.UpdateStatus("Wykrywanie grawerów...")
                     spinnerManager.UpdateProgressIndeterminate(3, 14)
                     If RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Wykrywanie grawerów...", 3, 14)
-                    detektorGrawerow = New GrawerDetector(_inventor)
-                    detektorGrawerow.ScanBodyForTextFaces(bodyNaArkusz)
+                    CzescWykryjGrawery(bodyNaArkusz, detektorGrawerow)
                 End If
 
-                ' Tryb automatyczny bez wstępnie wykrytych wycięć: detekcja na modelu.
-                If IsAutoStart AndAlso Not cutoutsDetected Then
-                    If detektorGrawerow Is Nothing Then
-                        Try
-                            Dim cfg As ComponentDefinition = oPartDoc.ComponentDefinition
-                            Dim fallbackSolidBody As SurfaceBody = RoboBodyHelper.GetLargestSolidBody(cfg)
-                            If fallbackSolidBody IsNot Nothing Then
-                                detektorGrawerow = New GrawerDetector(_inventor)
-                                detektorGrawerow.ScanBodyForTextFaces(fallbackSolidBody)
-                            End If
-                        Catch ex As Exception
-                            RoboLog.LogLineToFileIf(RoboLog.ENABLE_CUTOUT_DETECTOR_LOG, "ROBO_CUTOUT_DETECTOR_log.txt", "GRAWER PREPARE FAIL | source=ThisRule_Draw | err=" & ex.Message, DRAW_TIMING_FOLDER)
-                        End Try
-                    End If
-
-                    cutoutFeatures = WykryjCutoutyRaz(TryCast(oPartDoc, PartDocument), detektorGrawerow)
-                    cutoutsDetected = True
-                End If
-
-                Dim processor As New KonturProcessor(CType(oPartDoc, PartDocument), _inventor, IsAutoStart)
+                Dim processor As KonturProcessor = Nothing
+                CzescPrzygotujKontur(oPartDoc, detektorGrawerow, cutoutFeatures, cutoutsDetected, processor)
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Wybór i analiza konturu...") : spinnerManager.UpdateProgressIndeterminate(4, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Wybór i analiza konturu...", 4, 14)
                 If Not IsAutoStart Then spinnerManager.PauseSpinner()
 
-                Dim wynik As KonturResult = processor.PrzetworzKontury()
-
-                ' Manual RoboDraw: zamrożenie ekranu zaraz po zakończeniu interaktywnego wyboru konturu.
-                If Not IsAutoStart Then
-                    ' In manual mode the screen is frozen right after contour selection, because
-                    ' the user no longer needs to see the model.
-                    RoboInventorScreenFreeze.Freeze(_inventor, "Manual RoboDraw after contour selection")
-                    screenFrozen = True
-                End If
+                Dim wynik As KonturResult = Nothing
+                CzescWybierzKontur(processor, wynik, screenFrozen)
 
                 ' Tryb ręczny: detekcja wycięć po wyborze konturu, jeśli nie zostały przekazane.
                 If Not IsAutoStart AndAlso Not cutoutsDetected Then
                     spinnerManager.ResumeSpinner("Wykrywanie wycięć...")
                     spinnerManager.UpdateProgressIndeterminate(4, 14)
                     If RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Wykrywanie wycięć...", 4, 14)
-                    If detektorGrawerow Is Nothing Then
-                        Try
-                            Dim cfgManual As ComponentDefinition = oPartDoc.ComponentDefinition
-                            Dim fallbackSolidBodyManual As SurfaceBody = RoboBodyHelper.GetLargestSolidBody(cfgManual)
-                            If fallbackSolidBodyManual IsNot Nothing Then
-                                detektorGrawerow = New GrawerDetector(_inventor)
-                                detektorGrawerow.ScanBodyForTextFaces(fallbackSolidBodyManual)
-                            End If
-                        Catch ex As Exception
-                            RoboLog.LogLineToFileIf(RoboLog.ENABLE_CUTOUT_DETECTOR_LOG, "ROBO_CUTOUT_DETECTOR_log.txt", "GRAWER PREPARE FAIL | source=ThisRule_Draw_manual_after_contour | err=" & ex.Message, DRAW_TIMING_FOLDER)
-                        End Try
-                    End If
-                    cutoutFeatures = WykryjCutoutyRaz(TryCast(oPartDoc, PartDocument), detektorGrawerow)
-                    cutoutsDetected = True
+                    CzescWykryjCutoutyPoKonturze(oPartDoc, detektorGrawerow, cutoutFeatures, cutoutsDetected)
                 End If
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Tworzenie dokumentu rysunku...") : spinnerManager.UpdateProgressIndeterminate(5, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Tworzenie dokumentu rysunku...", 5, 14)
 
-                ' Krok 2: Tworzenie dokumentu rysunku z szablonu
-                If screenFrozen Then
-                    RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw before opening 2D template")
-                    screenFrozen = False
-                End If
-                oDrawingDoc = _inventor.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _inventor.FileOptions.TemplatesPath & ustawieniaSymboli.Szablon, True)
-                oDrawingDoc.Activate()
-                oSheet = oDrawingDoc.Sheets(1)
-                RoboInventorScreenFreeze.Freeze(_inventor, "RoboDraw 2D generation")
-                screenFrozen = True
-
-                ' Krok 3: Tworzenie widoków
-                Dim widoki As New UtworzWidoki(_inventor, oSheet, oPartDoc)
-
-                ' Przekazanie wykrytych wycięć
-                widoki.DetectedCutouts = cutoutFeatures
+                Dim widoki As UtworzWidoki = Nothing
+                CzescOtworzRysunek(ustawieniaSymboli, oPartDoc, cutoutFeatures, screenFrozen, oDrawingDoc, oSheet, widoki)
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Tworzenie widoków bazowych...") : spinnerManager.UpdateProgressIndeterminate(6, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Tworzenie widoków bazowych...", 6, 14)
-                widoki.TworzWidoki(IsAutoStart)
+                CzescTworzWidoki(widoki)
 
                 ' Krok 4: Analiza tabel i rzutów
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Analiza tabel i przekrojów...") : spinnerManager.UpdateProgressIndeterminate(7, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Analiza tabel i przekrojów...", 7, 14)
-                Dim analizatorTabel As New AnalizaTabeliIRzutow(_inventor, widoki, cutoutFeatures)
-
-                analizatorTabel.WykonajAnalize(oSheet, ustawieniaSymboli.SymbolInfoLG.Wysokosc, Nothing, Nothing, wynik, True)
+                Dim analizatorTabel As AnalizaTabeliIRzutow = Nothing
+                CzescAnalizujTabele(widoki, cutoutFeatures, oSheet, ustawieniaSymboli, wynik, analizatorTabel)
                 ' Krok 5: Tworzenie przekrojów
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Tworzenie przekrojów...") : spinnerManager.UpdateProgressIndeterminate(8, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Tworzenie przekrojów...", 8, 14)
 
-                ' Dla części bez faktycznych gięć przygotowujemy rzuty pomocnicze przed kasowaniem widoków.
-                Try
-                    Dim partDocPomocnicze As PartDocument = TryCast(oPartDoc, PartDocument)
-                    If partDocPomocnicze IsNot Nothing AndAlso Not RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(partDocPomocnicze) Then
-                        widoki.PrzygotujRzutyPomocniczePrzedKasowaniem(oDrawingDoc, partDocPomocnicze, tg, 7.0, 1)
-                    End If
-                Catch
-                End Try
-
-                ' KASOWANIE WIDOKÓW i przydział komórek
-                widoki.AnalizujIKasujWidoki(analizatorTabel)
-                widoki.PrzydzielKomorkiRzutomPomocniczym()
+                CzescKasujWidoki(oDrawingDoc, oPartDoc, tg, widoki, analizatorTabel)
 
                 ' Krok 6: Dopasowanie arkusza
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Dopasowanie arkusza i skali...") : spinnerManager.UpdateProgressIndeterminate(9, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Dopasowanie arkusza i skali...", 9, 14)
-                Dim menadzerRozmiaru As New MenadzerRozmiaruArkusza(tg, analizatorTabel, widoki, ustawieniaSymboli, _inventor, TypSiatki.Siatka4x4, rodzajSymbolu, 0.0)
-                menadzerRozmiaru.Dopasuj(oSheet, rodzajSymbolu)
-                ' The ISO view is placed from the positions computed by Dopasuj, so it has to come
-                ' after that call.
-                widoki.DodajWidokISO("WIDOK1", tg, menadzerRozmiaru.Parametry.PozycjaWidokuISO, menadzerRozmiaru.Parametry.PozycjaWidokuISO2, "", menadzerRozmiaru.Parametry.TargetWidthISO, menadzerRozmiaru.Parametry.TargetHeightISO, -1.0)
-                widoki.WidokGlowny.ScaleString = menadzerRozmiaru.Skala
-                ' Auxiliary views take the main view's scale, and the section line sizes are
-                ' updated after the scales are set.
-                widoki.ZastosujSkaleRzutowPomocniczych(menadzerRozmiaru.Skala)
-                widoki.AktualizujWymiaryLiniiPrzekrojowAB(0.9)
-                widoki.AktualizujWymiaryLiniiPolprzekrojuC(0.9)
+                Dim menadzerRozmiaru As MenadzerRozmiaruArkusza = Nothing
+                CzescDopasujArkusz(tg, analizatorTabel, widoki, ustawieniaSymboli, rodzajSymbolu, oSheet, menadzerRozmiaru)
 
                 ' Krok 7: Wymiarowanie
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Wymiarowanie części...") : spinnerManager.UpdateProgressIndeterminate(10, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Wymiarowanie części...", 10, 14)
-                WymiarowanieWidokow.Inicjalizuj(_inventor)
-                ' Synchronizacja etykiet przekrojów
-                widoki.SynchronizujEtykietyPrzekrojow(1.7)
-                ' WynikWalek.Item1 selects shaft dimensioning. The Finally block removes the
-                ' analysis-only hole tables even if dimensioning throws.
-                If analizatorTabel.WynikWalek.Item1 Then
-                    Try
-                        WymiarowanieWidokow.WymiarujWalek(oSheet, oDrawingDoc, widoki, analizatorTabel, menadzerRozmiaru, tg)
-
-                    Finally
-                        ' Tabele utworzone tylko do analizy usuwamy po przetworzeniu wałka
-                        analizatorTabel.UsunTabeleOtworowTylkoDoAnalizy()
-                    End Try
-                Else
-                    ' Zwykła część bez wałków
-                    WymiarowanieWidokow.WymiarujZwyklaCzesc(oSheet, oDrawingDoc, menadzerRozmiaru, widoki, tg, True, analizatorTabel)
-                End If
+                CzescWymiaruj(oSheet, oDrawingDoc, widoki, analizatorTabel, menadzerRozmiaru, tg)
 
                 ' Krok 8: Rozmieszczenie widoków
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Rozmieszczanie widoków...") : spinnerManager.UpdateProgressIndeterminate(11, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Rozmieszczanie widoków...", 11, 14)
-                ' Views are moved to the grid cell centres and the drawing is updated before the
-                ' tables are anchored to the main view.
-                widoki.PrzesunWidokiNaPozycje("4x4", menadzerRozmiaru.SrodkiKomorek, menadzerRozmiaru.WidokiIstnieniaPubliczne, oSheet, widoki.ListaWidokow)
+                CzescRozmiescWidoki(widoki, menadzerRozmiaru, oSheet)
                 ' Krok 9: Aktualizacja rysunku po przesunięciu widoków
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Aktualizacja rysunku...") : spinnerManager.UpdateProgressIndeterminate(12, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Aktualizacja rysunku...", 12, 14)
-                oDrawingDoc.Update2(True)
-
-                ' Krok 10: Tabele
-                Dim tabele As New TworzenieTabel(_inventor, analizatorTabel)
+                Dim tabele As TworzenieTabel = Nothing
                 Dim tabelaOtworow As HoleTable = Nothing
                 Dim holeTableKonturWew As HoleTable = Nothing
+                CzescAktualizujRysunek(oDrawingDoc, analizatorTabel, tabele)
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Tworzenie tabel...") : spinnerManager.UpdateProgressIndeterminate(13, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Tworzenie tabel...", 13, 14)
 
-                If analizatorTabel.TabelaPotrzebna Then
-                    Try
-                        tabelaOtworow = tabele.UtworzTabeleOtworow(oSheet, widoki.WidokGlowny, analizatorTabel.WynikWalek.Item1, analizatorTabel.WynikWalek.Item2, analizatorTabel.WynikWalek.Item3, ustawieniaSymboli.SymbolInfoLG.Wysokosc, widoki)
-                    Catch : End Try
-                End If
-                If tabelaOtworow IsNot Nothing Then
-                    menadzerRozmiaru.Parametry.AktualizujPunktWstawieniaKonturu(tabele.ObliczPunktWstawieniaKonturu(tabelaOtworow, menadzerRozmiaru.Parametry.LeftTopCorner, ustawieniaSymboli.SymbolInfoLG.Wysokosc, tg))
-
-                End If
-                If analizatorTabel.TabelaKonturuPotrzebna Then
-                    Try
-                        tabele.DodajWskaznikiOrazTabeleKonturu(oSheet, widoki.WidokGlowny, menadzerRozmiaru.Parametry.PunktWstawieniaTabeliKonturu, widoki)
-                    Catch : End Try
-                End If
-                If analizatorTabel.TabelaKonturuWewPotrzebna Then
-                    holeTableKonturWew = tabele.UtworzTabeleKonturuWew(oSheet, widoki.WidokGlowny, menadzerRozmiaru.Parametry.PunktWstawieniaTabeliKonturu, ustawieniaSymboli.SymbolInfoLG.Wysokosc, widoki)
-                End If
+                CzescTabele(analizatorTabel, tabele, oSheet, widoki, menadzerRozmiaru, ustawieniaSymboli, tg, tabelaOtworow, holeTableKonturWew)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Symbole i zapis rysunku...") : spinnerManager.UpdateProgressIndeterminate(14, 14)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Symbole i zapis rysunku...", 14, 14)
 
-                ' Krok 11: Symbole
-                ustawieniaSymboli.WstawSymbole(oDrawingDoc, tg, rodzajSymbolu)
-                ' Przeskaluj wszystkie wstawione symbole na poprawny rozmiar
-                Try
-                    ustawieniaSymboli.PrzeskalujWszystkieSymboleUniversal(oDrawingDoc, rodzajSymbolu)
-                Catch
-                End Try
-
-                ' Przesunięcie symbolu uwagi (LD)
-                Try
-                    ustawieniaSymboli.PrzesunSymbolUwagaUniversal(oDrawingDoc, tg, "LD", rodzajSymbolu)
-                Catch
-                End Try
-
-                ' Krok 12: Zatwierdzenie i zapis rysunku - standardowa procedura zapisu
-                _inventor.ActiveView.Fit(True)
-                If screenFrozen Then
-                    RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw final drawing ready")
-                    screenFrozen = False
-                End If
-
-                ' Kontrola (tylko odczyt i log): brakujące rzuty pomocnicze ścian z otworami.
-                Try
-                    Dim pPart As PartDocument = TryCast(oPartDoc, PartDocument)
-                    If pPart IsNot Nothing AndAlso Not RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(pPart) Then
-                        Dim liczbaBrakujacychRzutow As Integer = RoboAuxiliaryViewAuditHelper.LogujBrakujaceRzutyScianZOtworami(_inventor, oDrawingDoc, pPart, 7.0, 1, False, cutoutFeatures)
-                    End If
-                Catch
-                End Try
-
-                Dim wynikZapisu As RoboSaver.WynikAktualizacji = RoboSaveProxy.ExecuteSave(_inventor, _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName, System.Text.RegularExpressions.Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), System.Text.RegularExpressions.Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+                Dim wynikZapisu As RoboSaver.WynikAktualizacji = Nothing
+                CzescSymboleIZapis(ustawieniaSymboli, oDrawingDoc, tg, rodzajSymbolu, screenFrozen, oPartDoc, cutoutFeatures, wynikZapisu)
                 If Not wynikZapisu.IsValid OrElse wynikZapisu.BladZapisu Then
                     If IsAutoStart Then
                         Return New List(Of String) From {"Nie można zapisać pliku rysunku: " & oPartDoc.DisplayName}
                     Else
-                        spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Nie można zapisać pliku – przerwano generowanie.")
+                        ZatrzymajSpinnerBlad("Nie można zapisać pliku – przerwano generowanie.")
                         oPartDoc.Close(False)
-                        If Not IsAutoStart Then spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Brak danych BOM.")
+                        If Not IsAutoStart Then ZatrzymajSpinnerBlad("Brak danych BOM.")
                         Return New List(Of String)()
                     End If
                 End If
@@ -712,9 +571,9 @@ Public Class ThisRule_Draw
                     If IsAutoStart Then
                         Return New List(Of String) From {"Nie można zapisać pliku rysunku: " & oPartDoc.DisplayName}
                     Else
-                        spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Nie można zapisać pliku – przerwano generowanie.")
+                        ZatrzymajSpinnerBlad("Nie można zapisać pliku – przerwano generowanie.")
                         oPartDoc.Close(False)
-                        If Not IsAutoStart Then spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Brak danych BOM.")
+                        If Not IsAutoStart Then ZatrzymajSpinnerBlad("Brak danych BOM.")
                         Return New List(Of String)()
                     End If
                 End If
@@ -734,7 +593,7 @@ Public Class ThisRule_Draw
                         Debug.Print("Błąd przy zamykaniu oPartDoc: " & ex.Message)
                     End Try
                 End If
-                spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(0, 180, 0), "Rysunek wygenerowano pomyślnie")
+                ZatrzymajSpinnerSukces("Rysunek wygenerowano pomyślnie")
                 EndDrawTimingLog(True, "Rysunek wygenerowano pomyślnie")
             End If
 
@@ -742,7 +601,7 @@ Public Class ThisRule_Draw
 
         Catch ex As Exception
             If Not IsAutoStart Then
-                spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Błąd generowania: " + ex.Message)
+                ZatrzymajSpinnerBlad("Błąd generowania: " + ex.Message)
                 EndDrawTimingLog(False, ex.Message)
             End If
             Return New List(Of String) From {
@@ -764,6 +623,234 @@ Public Class ThisRule_Draw
         End Try
     End Function
 
+
+    ' Koniec pracy spinnera: czerwony przy błędzie, zielony po sukcesie (kolory WPF tylko tutaj).
+    Private Sub ZatrzymajSpinnerBlad(message As String)
+        spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), message)
+    End Sub
+
+    Private Sub ZatrzymajSpinnerSukces(message As String)
+        spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(0, 180, 0), message)
+    End Sub
+
+    ' Kroki części (standardowej lub blachy bez gięć), które Main wykonuje między wywołaniami spinnera.
+
+    Private Function CzescSprawdzBom() As RoboSaver.WynikAktualizacji
+        Return RoboSaveProxy.CheckBomOnly(_inventor, _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName, System.Text.RegularExpressions.Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), System.Text.RegularExpressions.Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+    End Function
+
+    Private Sub CzescBrylaNaArkusz(oPartDoc As Document, ByRef bodyNaArkusz As SurfaceBody)
+        Dim definicjaCzesci As ComponentDefinition = oPartDoc.ComponentDefinition
+        ' All manual-mode analysis runs on the largest solid body only.
+        bodyNaArkusz = RoboBodyHelper.GetLargestSolidBody(definicjaCzesci)
+    End Sub
+
+    Private Sub CzescWykryjWalki(bodyNaArkusz As SurfaceBody)
+        Dim oCylFinder As New ShaftDetector(_inventor)
+        oCylFinder.AnalyzeBody(bodyNaArkusz, 0.001, 1.0, 0.25, Double.PositiveInfinity)
+    End Sub
+
+    Private Sub CzescWykryjGrawery(bodyNaArkusz As SurfaceBody, ByRef detektorGrawerow As GrawerDetector)
+        detektorGrawerow = New GrawerDetector(_inventor)
+        detektorGrawerow.ScanBodyForTextFaces(bodyNaArkusz)
+    End Sub
+
+    Private Sub CzescPrzygotujKontur(oPartDoc As Document, ByRef detektorGrawerow As GrawerDetector, ByRef cutoutFeatures As List(Of RoboCutoutDetector.RoboCutoutFeature3D), ByRef cutoutsDetected As Boolean, ByRef processor As KonturProcessor)
+        ' Tryb automatyczny bez wstępnie wykrytych wycięć: detekcja na modelu.
+        If IsAutoStart AndAlso Not cutoutsDetected Then
+            If detektorGrawerow Is Nothing Then
+                Try
+                    Dim cfg As ComponentDefinition = oPartDoc.ComponentDefinition
+                    Dim fallbackSolidBody As SurfaceBody = RoboBodyHelper.GetLargestSolidBody(cfg)
+                    If fallbackSolidBody IsNot Nothing Then
+                        detektorGrawerow = New GrawerDetector(_inventor)
+                        detektorGrawerow.ScanBodyForTextFaces(fallbackSolidBody)
+                    End If
+                Catch ex As Exception
+                    RoboLog.LogLineToFileIf(RoboLog.ENABLE_CUTOUT_DETECTOR_LOG, "ROBO_CUTOUT_DETECTOR_log.txt", "GRAWER PREPARE FAIL | source=ThisRule_Draw | err=" & ex.Message, DRAW_TIMING_FOLDER)
+                End Try
+            End If
+
+            cutoutFeatures = WykryjCutoutyRaz(TryCast(oPartDoc, PartDocument), detektorGrawerow)
+            cutoutsDetected = True
+        End If
+
+        processor = New KonturProcessor(CType(oPartDoc, PartDocument), _inventor, IsAutoStart)
+    End Sub
+
+    Private Sub CzescWybierzKontur(processor As KonturProcessor, ByRef wynik As KonturResult, ByRef screenFrozen As Boolean)
+        wynik = processor.PrzetworzKontury()
+
+        ' Manual RoboDraw: zamrożenie ekranu zaraz po zakończeniu interaktywnego wyboru konturu.
+        If Not IsAutoStart Then
+            ' In manual mode the screen is frozen right after contour selection, because
+            ' the user no longer needs to see the model.
+            RoboInventorScreenFreeze.Freeze(_inventor, "Manual RoboDraw after contour selection")
+            screenFrozen = True
+        End If
+    End Sub
+
+    Private Sub CzescWykryjCutoutyPoKonturze(oPartDoc As Document, ByRef detektorGrawerow As GrawerDetector, ByRef cutoutFeatures As List(Of RoboCutoutDetector.RoboCutoutFeature3D), ByRef cutoutsDetected As Boolean)
+        If detektorGrawerow Is Nothing Then
+            Try
+                Dim cfgManual As ComponentDefinition = oPartDoc.ComponentDefinition
+                Dim fallbackSolidBodyManual As SurfaceBody = RoboBodyHelper.GetLargestSolidBody(cfgManual)
+                If fallbackSolidBodyManual IsNot Nothing Then
+                    detektorGrawerow = New GrawerDetector(_inventor)
+                    detektorGrawerow.ScanBodyForTextFaces(fallbackSolidBodyManual)
+                End If
+            Catch ex As Exception
+                RoboLog.LogLineToFileIf(RoboLog.ENABLE_CUTOUT_DETECTOR_LOG, "ROBO_CUTOUT_DETECTOR_log.txt", "GRAWER PREPARE FAIL | source=ThisRule_Draw_manual_after_contour | err=" & ex.Message, DRAW_TIMING_FOLDER)
+            End Try
+        End If
+        cutoutFeatures = WykryjCutoutyRaz(TryCast(oPartDoc, PartDocument), detektorGrawerow)
+        cutoutsDetected = True
+    End Sub
+
+    Private Sub CzescOtworzRysunek(ustawieniaSymboli As SymbolSettings, oPartDoc As Document, cutoutFeatures As List(Of RoboCutoutDetector.RoboCutoutFeature3D), ByRef screenFrozen As Boolean, ByRef oDrawingDoc As DrawingDocument, ByRef oSheet As Sheet, ByRef widoki As UtworzWidoki)
+        ' Krok 2: Tworzenie dokumentu rysunku z szablonu
+        If screenFrozen Then
+            RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw before opening 2D template")
+            screenFrozen = False
+        End If
+        oDrawingDoc = _inventor.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _inventor.FileOptions.TemplatesPath & ustawieniaSymboli.Szablon, True)
+        oDrawingDoc.Activate()
+        oSheet = oDrawingDoc.Sheets(1)
+        RoboInventorScreenFreeze.Freeze(_inventor, "RoboDraw 2D generation")
+        screenFrozen = True
+
+        ' Krok 3: Tworzenie widoków
+        widoki = New UtworzWidoki(_inventor, oSheet, oPartDoc)
+
+        ' Przekazanie wykrytych wycięć
+        widoki.DetectedCutouts = cutoutFeatures
+    End Sub
+
+    Private Sub CzescTworzWidoki(widoki As UtworzWidoki)
+        widoki.TworzWidoki(IsAutoStart)
+    End Sub
+
+    Private Sub CzescAnalizujTabele(widoki As UtworzWidoki, cutoutFeatures As List(Of RoboCutoutDetector.RoboCutoutFeature3D), oSheet As Sheet, ustawieniaSymboli As SymbolSettings, wynik As KonturResult, ByRef analizatorTabel As AnalizaTabeliIRzutow)
+        analizatorTabel = New AnalizaTabeliIRzutow(_inventor, widoki, cutoutFeatures)
+
+        analizatorTabel.WykonajAnalize(oSheet, ustawieniaSymboli.SymbolInfoLG.Wysokosc, Nothing, Nothing, wynik, True)
+    End Sub
+
+    Private Sub CzescKasujWidoki(oDrawingDoc As DrawingDocument, oPartDoc As Document, tg As TransientGeometry, widoki As UtworzWidoki, analizatorTabel As AnalizaTabeliIRzutow)
+        ' Dla części bez faktycznych gięć przygotowujemy rzuty pomocnicze przed kasowaniem widoków.
+        Try
+            Dim partDocPomocnicze As PartDocument = TryCast(oPartDoc, PartDocument)
+            If partDocPomocnicze IsNot Nothing AndAlso Not RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(partDocPomocnicze) Then
+                widoki.PrzygotujRzutyPomocniczePrzedKasowaniem(oDrawingDoc, partDocPomocnicze, tg, 7.0, 1)
+            End If
+        Catch
+        End Try
+
+        ' KASOWANIE WIDOKÓW i przydział komórek
+        widoki.AnalizujIKasujWidoki(analizatorTabel)
+        widoki.PrzydzielKomorkiRzutomPomocniczym()
+    End Sub
+
+    Private Sub CzescDopasujArkusz(tg As TransientGeometry, analizatorTabel As AnalizaTabeliIRzutow, widoki As UtworzWidoki, ustawieniaSymboli As SymbolSettings, rodzajSymbolu As TypSymbolu, oSheet As Sheet, ByRef menadzerRozmiaru As MenadzerRozmiaruArkusza)
+        menadzerRozmiaru = New MenadzerRozmiaruArkusza(tg, analizatorTabel, widoki, ustawieniaSymboli, _inventor, TypSiatki.Siatka4x4, rodzajSymbolu, 0.0)
+        menadzerRozmiaru.Dopasuj(oSheet, rodzajSymbolu)
+        ' The ISO view is placed from the positions computed by Dopasuj, so it has to come
+        ' after that call.
+        widoki.DodajWidokISO("WIDOK1", tg, menadzerRozmiaru.Parametry.PozycjaWidokuISO, menadzerRozmiaru.Parametry.PozycjaWidokuISO2, "", menadzerRozmiaru.Parametry.TargetWidthISO, menadzerRozmiaru.Parametry.TargetHeightISO, -1.0)
+        widoki.WidokGlowny.ScaleString = menadzerRozmiaru.Skala
+        ' Auxiliary views take the main view's scale, and the section line sizes are
+        ' updated after the scales are set.
+        widoki.ZastosujSkaleRzutowPomocniczych(menadzerRozmiaru.Skala)
+        widoki.AktualizujWymiaryLiniiPrzekrojowAB(0.9)
+        widoki.AktualizujWymiaryLiniiPolprzekrojuC(0.9)
+    End Sub
+
+    Private Sub CzescWymiaruj(oSheet As Sheet, oDrawingDoc As DrawingDocument, widoki As UtworzWidoki, analizatorTabel As AnalizaTabeliIRzutow, menadzerRozmiaru As MenadzerRozmiaruArkusza, tg As TransientGeometry)
+        WymiarowanieWidokow.Inicjalizuj(_inventor)
+        ' Synchronizacja etykiet przekrojów
+        widoki.SynchronizujEtykietyPrzekrojow(1.7)
+        ' WynikWalek.Item1 selects shaft dimensioning. The Finally block removes the
+        ' analysis-only hole tables even if dimensioning throws.
+        If analizatorTabel.WynikWalek.Item1 Then
+            Try
+                WymiarowanieWidokow.WymiarujWalek(oSheet, oDrawingDoc, widoki, analizatorTabel, menadzerRozmiaru, tg)
+
+            Finally
+                ' Tabele utworzone tylko do analizy usuwamy po przetworzeniu wałka
+                analizatorTabel.UsunTabeleOtworowTylkoDoAnalizy()
+            End Try
+        Else
+            ' Zwykła część bez wałków
+            WymiarowanieWidokow.WymiarujZwyklaCzesc(oSheet, oDrawingDoc, menadzerRozmiaru, widoki, tg, True, analizatorTabel)
+        End If
+    End Sub
+
+    Private Sub CzescRozmiescWidoki(widoki As UtworzWidoki, menadzerRozmiaru As MenadzerRozmiaruArkusza, oSheet As Sheet)
+        ' Views are moved to the grid cell centres and the drawing is updated before the
+        ' tables are anchored to the main view.
+        widoki.PrzesunWidokiNaPozycje("4x4", menadzerRozmiaru.SrodkiKomorek, menadzerRozmiaru.WidokiIstnieniaPubliczne, oSheet, widoki.ListaWidokow)
+    End Sub
+
+    Private Sub CzescAktualizujRysunek(oDrawingDoc As DrawingDocument, analizatorTabel As AnalizaTabeliIRzutow, ByRef tabele As TworzenieTabel)
+        oDrawingDoc.Update2(True)
+
+        ' Krok 10: Tabele
+        tabele = New TworzenieTabel(_inventor, analizatorTabel)
+    End Sub
+
+    Private Sub CzescTabele(analizatorTabel As AnalizaTabeliIRzutow, tabele As TworzenieTabel, oSheet As Sheet, widoki As UtworzWidoki, menadzerRozmiaru As MenadzerRozmiaruArkusza, ustawieniaSymboli As SymbolSettings, tg As TransientGeometry, ByRef tabelaOtworow As HoleTable, ByRef holeTableKonturWew As HoleTable)
+        If analizatorTabel.TabelaPotrzebna Then
+            Try
+                tabelaOtworow = tabele.UtworzTabeleOtworow(oSheet, widoki.WidokGlowny, analizatorTabel.WynikWalek.Item1, analizatorTabel.WynikWalek.Item2, analizatorTabel.WynikWalek.Item3, ustawieniaSymboli.SymbolInfoLG.Wysokosc, widoki)
+            Catch : End Try
+        End If
+        If tabelaOtworow IsNot Nothing Then
+            menadzerRozmiaru.Parametry.AktualizujPunktWstawieniaKonturu(tabele.ObliczPunktWstawieniaKonturu(tabelaOtworow, menadzerRozmiaru.Parametry.LeftTopCorner, ustawieniaSymboli.SymbolInfoLG.Wysokosc, tg))
+
+        End If
+        If analizatorTabel.TabelaKonturuPotrzebna Then
+            Try
+                tabele.DodajWskaznikiOrazTabeleKonturu(oSheet, widoki.WidokGlowny, menadzerRozmiaru.Parametry.PunktWstawieniaTabeliKonturu, widoki)
+            Catch : End Try
+        End If
+        If analizatorTabel.TabelaKonturuWewPotrzebna Then
+            holeTableKonturWew = tabele.UtworzTabeleKonturuWew(oSheet, widoki.WidokGlowny, menadzerRozmiaru.Parametry.PunktWstawieniaTabeliKonturu, ustawieniaSymboli.SymbolInfoLG.Wysokosc, widoki)
+        End If
+    End Sub
+
+    Private Sub CzescSymboleIZapis(ustawieniaSymboli As SymbolSettings, oDrawingDoc As DrawingDocument, tg As TransientGeometry, rodzajSymbolu As TypSymbolu, ByRef screenFrozen As Boolean, oPartDoc As Document, cutoutFeatures As List(Of RoboCutoutDetector.RoboCutoutFeature3D), ByRef wynikZapisu As RoboSaver.WynikAktualizacji)
+        ' Krok 11: Symbole
+        ustawieniaSymboli.WstawSymbole(oDrawingDoc, tg, rodzajSymbolu)
+        ' Przeskaluj wszystkie wstawione symbole na poprawny rozmiar
+        Try
+            ustawieniaSymboli.PrzeskalujWszystkieSymboleUniversal(oDrawingDoc, rodzajSymbolu)
+        Catch
+        End Try
+
+        ' Przesunięcie symbolu uwagi (LD)
+        Try
+            ustawieniaSymboli.PrzesunSymbolUwagaUniversal(oDrawingDoc, tg, "LD", rodzajSymbolu)
+        Catch
+        End Try
+
+        ' Krok 12: Zatwierdzenie i zapis rysunku - standardowa procedura zapisu
+        _inventor.ActiveView.Fit(True)
+        If screenFrozen Then
+            RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw final drawing ready")
+            screenFrozen = False
+        End If
+
+        ' Kontrola (tylko odczyt i log): brakujące rzuty pomocnicze ścian z otworami.
+        Try
+            Dim pPart As PartDocument = TryCast(oPartDoc, PartDocument)
+            If pPart IsNot Nothing AndAlso Not RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(pPart) Then
+                Dim liczbaBrakujacychRzutow As Integer = RoboAuxiliaryViewAuditHelper.LogujBrakujaceRzutyScianZOtworami(_inventor, oDrawingDoc, pPart, 7.0, 1, False, cutoutFeatures)
+            End If
+        Catch
+        End Try
+
+        wynikZapisu = RoboSaveProxy.ExecuteSave(_inventor, _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName, System.Text.RegularExpressions.Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), System.Text.RegularExpressions.Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+    End Sub
 
     ''' <summary>
     ''' If a drawing is active, it opens the model of the drawing's first view, closes the drawing

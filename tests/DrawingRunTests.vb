@@ -107,15 +107,44 @@ Public Class DrawingRunTests
         Return drawing
     End Function
 
-    ' ROBO DRAW of a part: the 100 x 60 x 10 mm plate with two holes gets its views, sized by the model,
-    ' a hole table with a row per hole, the sheet and scale that fit them, dimensions, and is saved as
-    ' Drawings\P1.idw.
+    ' Runs the rule's private steps in order: each takes the state's values by its parameters' names
+    ' and leaves there what it sets (ByRef) and what it returns (under its own name).
+    Private Shared Sub Steps(target As Object, state As Dictionary(Of String, Object), ParamArray names As String())
+        For Each name In names
+            Dim m = target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim ps = m.GetParameters()
+            Dim args = ps.Select(Function(p) If(state.ContainsKey(p.Name), state(p.Name), Nothing)).ToArray()
+            state(name) = m.Invoke(target, args)
+            For i = 0 To ps.Length - 1
+                If ps(i).ParameterType.IsByRef Then state(ps(i).Name) = args(i)
+            Next
+        Next
+    End Sub
+
+    ' ROBO DRAW of a part as its button starts it (manual mode), Main's steps between its spinner
+    ' calls: the user picks the 100 x 60 x 10 mm plate's top face as its contour and ends with Esc; the
+    ' drawing gets its views, sized by the model, dimensions, a hole table with a row per hole, the
+    ' sheet and scale that fit them, and is saved as Drawings\P1.idw.
     <Fact>
-    Public Sub RoboDrawDrawsAPartFromItsModelAndSavesIt()
-        _app.ActiveDocument = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
+    Public Sub RoboDrawDrawsAPartFromThePickedContourAndSavesIt()
+        Dim part = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
+        _app.ActiveDocument = part
+        Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
+        _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
+        Dim rule As New ThisRule_Draw(_app, Nothing)
+        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.part}, {"screenFrozen", False},
+            {"cutoutFeatures", New List(Of RoboCutoutDetector.RoboCutoutFeature3D)}, {"cutoutsDetected", False},
+            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
 
-        DrawActivePart(New ThisRule_Draw(_app, Nothing, True))
+        Steps(rule, state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery",
+              "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
+              "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz", "CzescWymiaruj", "CzescRozmiescWidoki", "CzescAktualizujRysunek",
+              "CzescTabele", "CzescSymboleIZapis")
 
+        Assert.False(CType(state("CzescSprawdzBom"), RoboSaver.WynikAktualizacji).BrakBom)
+        Assert.Empty(_app.CommandManager.PickAnswers)
+        Assert.NotNull(state("wynik"))
+        Assert.False(CType(state("wynikZapisu"), RoboSaver.WynikAktualizacji).BladZapisu)
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P1.idw")), DrawingDocument)
         Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, saved.Sheets(1).Size)
         Dim main = saved.Sheets(1).DrawingViews("WIDOK1"), side = saved.Sheets(1).DrawingViews("WIDOK PRAWY")
