@@ -146,12 +146,36 @@ Namespace Inventor
             Return New Point2d(Position.X + (Dot(p, U) - _cu) * Scale, Position.Y + (Dot(p, V) - _cv) * Scale)
         End Function
 
-        ' The curves of the model's edges (or of the one edge asked for) as the view shows them now.
+        ' The part document among the model's whose bodies hold the edge.
+        Friend Shared Function PartOf(doc As Object, e As Object) As Document
+            Dim part = TryCast(doc, PartDocument)
+            If part IsNot Nothing Then
+                Dim found As New List(Of KeyValuePair(Of Edge, Matrix))
+                CollectEdges(part, Nothing, found)
+                Return If(found.Any(Function(kv) kv.Key Is e), part, Nothing)
+            End If
+            Dim asm = TryCast(doc, AssemblyDocument)
+            If asm Is Nothing Then Return Nothing
+            For Each o As ComponentOccurrence In asm.ComponentDefinition.Occurrences
+                Dim p = If(o.Suppressed, Nothing, PartOf(o.ReferencedDocument, e))
+                If p IsNot Nothing Then Return p
+            Next
+            Return Nothing
+        End Function
+
+        ' The curves of the model's edges (or of the one edge, or the one occurrence's edges, asked
+        ' for) as the view shows them now.
         Friend Function Curves(Optional only As Object = Nothing) As DrawingCurvesEnumerator
             Dim shown As New DrawingCurvesEnumerator()
+            Dim occurrence = TryCast(only, ComponentOccurrence), its As New List(Of KeyValuePair(Of Edge, Matrix))
+            If occurrence IsNot Nothing Then CollectEdges(occurrence.ReferencedDocument, Nothing, its)
             For Each kv In ModelEdges()
                 Dim e = kv.Key
-                If only IsNot Nothing AndAlso only IsNot e AndAlso Not Object.Equals(TryCast(only, EdgeProxy)?.NativeObject, e) Then Continue For
+                If occurrence IsNot Nothing Then
+                    If Not its.Any(Function(x) x.Key Is e) Then Continue For
+                ElseIf only IsNot Nothing AndAlso only IsNot e AndAlso Not Object.Equals(TryCast(only, EdgeProxy)?.NativeObject, e) Then
+                    Continue For
+                End If
                 Dim c As DrawingCurve = Nothing
                 If Not _curves.TryGetValue(e, c) Then
                     c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
@@ -197,7 +221,11 @@ Namespace Inventor
 
         Private Shared Function Finish(c As DrawingCurve, a As Point2d, b As Point2d) As Boolean
             c.StartPoint = a : c.EndPoint = b
-            Dim s As New DrawingCurveSegment() With {.Parent = c, .StartPoint = a, .EndPoint = b, .Visible = True}
+            Dim ev = DirectCast(c.Evaluator2D, Curve2dEvaluator)
+            ev.RangeBox = c.Extent()
+            Dim s As New DrawingCurveSegment() With {.Parent = c, .StartPoint = a, .EndPoint = b, .Visible = True,
+                .Geometry = If(CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d, CObj(New Circle2d() With {.Evaluator = ev}),
+                               New LineSegment2d() With {.StartPoint = a, .EndPoint = b, .Evaluator = ev})}
             c.Segments = New DrawingCurveSegments() : c.Segments.AddItem(s)
             Return True
         End Function
@@ -226,6 +254,59 @@ Namespace Inventor
                 Next
             Next
             Curves()
+        End Sub
+
+        ' After its model is replaced: the new model seen the same way and sized by it. What stood on an
+        ' edge of the old model (dimensions, ordinate sets, the origin indicator, hole rows picked) stands
+        ' on the new model's edge of the same place in its list, or is deleted with it; a table of all
+        ' the view's holes lists the new model's.
+        Friend Sub Reproject(was As List(Of KeyValuePair(Of Edge, Matrix)))
+            LookAlong(U, V)
+            Dim now = ModelEdges()
+            Dim moved = Function(c As DrawingCurve) As DrawingCurve
+                            Dim i = was.FindIndex(Function(kv) kv.Key Is c.ModelGeometry)
+                            Return If(i < 0 OrElse i >= now.Count, Nothing, Curves(now(i).Key).Cast(Of DrawingCurve)().FirstOrDefault())
+                        End Function
+            Dim again = Function(i As Object) As Object
+                            Dim gi = TryCast(i, GeometryIntent), c = TryCast(gi?.Geometry, DrawingCurve)
+                            If c Is Nothing OrElse c.Parent IsNot Me Then Return i
+                            Dim n = moved(c)
+                            Try
+                                Return If(n Is Nothing, Nothing, Sheet.CreateGeometryIntent(n, gi.Intent))
+                            Catch ex As ArgumentException
+                                Return Nothing
+                            End Try
+                        End Function
+            If Sheet Is Nothing Then Return
+            Dim dims = DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
+            For Each d As StubObject In dims.Cast(Of StubObject)().ToList()
+                Dim members = TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().ToList()
+                If members IsNot Nothing Then
+                    Dim m = members.Select(again).ToList()
+                    If m.Contains(Nothing) Then dims.OrdinateDimensionSets.RemoveItem(d) : dims.RemoveItem(d) Else d.SetValue("Members", New ObjectCollection(m))
+                    Continue For
+                End If
+                Dim one = d.GetValue("IntentOne"), two = d.GetValue("IntentTwo"), a = again(one), b = again(two)
+                If a Is one AndAlso b Is two Then Continue For
+                Dim g = DirectCast(d, DrawingDimension)
+                For Each o In g.Owners
+                    o.RemoveItem(g)
+                Next
+                If a IsNot Nothing AndAlso (two Is Nothing OrElse b IsNot Nothing) Then dims.GeneralDimensions.Keep(g, TryCast(g.GetValue("Position"), Point2d), a, b, g.GetValue("DimensionType"))
+            Next
+            If HasOriginIndicator Then OriginIndicator.Intent = If(again(OriginIndicator.Intent), OriginIndicator.Intent)
+            For Each t As HoleTable In Sheet.HoleTables
+                If t.ParentView IsNot Me Then Continue For
+                Dim rows = t.HoleTableRows.Cast(Of HoleTableRow)().ToList()
+                For Each r In rows
+                    t.HoleTableRows.RemoveItem(r)
+                Next
+                If Not t.HasValue("Selection") Then HoleTables.ListHoles(t, Me) : Continue For
+                For Each r In rows
+                    Dim h = If(TypeOf r.ReferencedHole Is DrawingCurve, moved(DirectCast(r.ReferencedHole, DrawingCurve)), r.ReferencedHole)
+                    If h IsNot Nothing Then t.HoleTableRows.Add(h)
+                Next
+            Next
         End Sub
 
         ' The same view of the same model on another sheet.
