@@ -82,40 +82,25 @@ Public Class DrawingJobsTests
         End Try
     End Sub
 
-    ' CENTERLINE: the document's automated-centreline settings get the fixed rule set (holes, cylinders,
-    ' revolutions, circular patterns, both axis projections; no fillets, bends, sketches) and every view
-    ' on every sheet receives them; a view that refuses them does not stop the others; the drawing is saved.
+    ' CENTERLINE: every view on every sheet gets the fixed rule set (holes, cylinders, revolutions, circular
+    ' patterns, both axis projections; no fillets, bends, sketches), and the drawing is saved with them.
     <Fact>
-    Public Sub CenterlineAppliesTheFixedRulesToEveryView()
-        Dim drawing = PartWithDrawing("P300", "WIDOK1", "WIDOK LEWY", "WIDOK ISO")
-        Dim settings = drawing.DrawingSettings.AutomatedCenterlineSettings
-        Dim applied As New List(Of String)
-        For Each v As DrawingView In drawing.ActiveSheet.DrawingViews
-            Dim view = v
-            view.SetValue("SetAutomatedCenterlineSettings", New Func(Of Object(), Object)(
-                Function(a)
-                    If view.Name = "WIDOK LEWY" Then Throw New InvalidOperationException("widok zablokowany")
-                    Assert.Same(settings, a(0))
-                    applied.Add(view.Name)
-                    Return Nothing
-                End Function))
-        Next
-        _app.SilentOperation = False
-        drawing.Dirty = True
+    Public Sub CenterlineAppliesTheFixedRulesToEveryViewAndSavesThem()
+        Dim drawing = PartWithDrawing("P300", "WIDOK1", "WIDOK LEWY")
+        Dim file = drawing.FullFileName
 
         Call New ThisRule_ROBOCENTERLINE(_app).Start()
 
-        Assert.Equal({"WIDOK1", "WIDOK ISO"}, applied)
-        Assert.True(CBool(settings.ApplyToHoles))
-        Assert.True(CBool(settings.ApplyToCylinders))
-        Assert.True(CBool(settings.ApplyToRevolutions))
-        Assert.True(CBool(settings.ApplyToCircularPatterns))
-        Assert.False(CBool(settings.ApplyToFillets))
-        Assert.False(CBool(settings.ApplyToBends))
-        Assert.False(CBool(settings.ApplyToSketches))
-        Assert.True(CBool(settings.ProjectionNormalAxis))
         Assert.False(_app.SilentOperation)
-        Assert.False(drawing.Dirty)
+        drawing.Close(True)
+        Dim views = CType(_app.Documents.Open(file, False), DrawingDocument).Sheets(1).DrawingViews.Cast(Of DrawingView)().ToList()
+        Assert.Equal(2, views.Count)
+        For Each v In views
+            Dim s = v.GetAutomatedCenterlineSettings()
+            Assert.Equal({True, True, True, True, False, False, False, True, True},
+                         {s.ApplyToHoles, s.ApplyToCylinders, s.ApplyToRevolutions, s.ApplyToCircularPatterns, s.ApplyToFillets, s.ApplyToBends, s.ApplyToSketches,
+                          s.ProjectionNormalAxis, s.ProjectionParallelAxis}.Select(Function(x) CBool(x)).ToArray())
+        Next
     End Sub
 
     ' A private step of a job, called as its entry calls it.

@@ -1,9 +1,9 @@
 ' Stand-in for Autodesk Inventor's API: the stand-in's own file format. A document is kept as one
 ' JSON object (its type, subtype, internal name, iProperties, attributes, iLogic rules, parameters,
 ' work features, model states, a part's material, bodies and features, an assembly's view
-' representations, occurrences or sheets with their referenced files and what was made on them
-' (views, origin indicators, dimensions, hole tables, parts lists), the workspace it was saved
-' in); the translators write plain PDF, DXF and STEP text files.
+' representations, occurrences or a drawing's styles, centreline settings and sheets with their
+' referenced files and what was made on them (views, origin indicators, dimensions, hole tables,
+' parts lists), the workspace it was saved in); the translators write plain PDF, DXF and STEP text files.
 Imports System.IO
 Imports Newtonsoft.Json.Linq
 
@@ -311,7 +311,7 @@ Namespace Inventor
                         {"Name", v.Name}, {"File", If(v.ReferencedDocument?.FullFileName, "")}, {"X", v.Position.X}, {"Y", v.Position.Y},
                         {"Scale", v.Scale}, {"ViewType", CInt(v.ViewType)}, {"Suppressed", v.Suppressed},
                         {"ModelWidth", v.ModelWidth}, {"ModelHeight", v.ModelHeight}, {"Parent", views.IndexOf(v.ParentView)},
-                        {"Section", TypeOf v Is SectionDrawingView}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
+                        {"Section", TypeOf v Is SectionDrawingView}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
                         {"Origin", If(CBool(v.HasOriginIndicator), New JObject From {{"Intent", IntentToken(v.OriginIndicator.Intent, views)},
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
@@ -329,7 +329,24 @@ Namespace Inventor
                             {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))}})
             Next
             o("Sheets") = sheets
+            o("Centerlines") = CenterlineToken(drawing.DrawingSettings.AutomatedCenterlineSettings)
         End Sub
+
+        ' Automated centreline settings: their values by name.
+        Private Function CenterlineToken(x As Object) As JToken
+            Dim settings = TryCast(x, AutomatedCenterlineSettings)
+            If settings Is Nothing Then Return JValue.CreateNull()
+            Return StubValues(settings, AutomatedCenterlineSettings.Names, Nothing)
+        End Function
+
+        Private Function CenterlineOf(t As JToken) As AutomatedCenterlineSettings
+            If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
+            Dim settings As New AutomatedCenterlineSettings()
+            For Each n In AutomatedCenterlineSettings.Names
+                settings.SetValue(n, Value(t(n)))
+            Next
+            Return settings
+        End Function
 
         Private Function PointToken(p As Object) As JToken
             Dim q = TryCast(p, Point2d)
@@ -525,6 +542,7 @@ Namespace Inventor
 
         Private Sub LoadSheets(drawing As DrawingDocument, o As JObject)
             LoadStyles(drawing, o)
+            drawing.DrawingSettings.AutomatedCenterlineSettings = If(CenterlineOf(o("Centerlines")), drawing.DrawingSettings.AutomatedCenterlineSettings)
             If o("TitleBlockDefinitions") IsNot Nothing Then
                 For Each n In o("TitleBlockDefinitions")
                     Dim tbd = New TitleBlockDefinition() With {.Name = CStr(n), .Owner = drawing}
@@ -576,6 +594,8 @@ Namespace Inventor
                         Dim a = Doubles(vt("Axes"))
                         v.U = a.Take(3).ToArray() : v.V = a.Skip(3).Take(3).ToArray() : v.W = a.Skip(6).Take(3).ToArray() : v._cu = a(9) : v._cv = a(10)
                     End If
+                    Dim centerlines = CenterlineOf(vt("Centerlines"))
+                    If centerlines IsNot Nothing Then v.SetAutomatedCenterlineSettings(centerlines)
                     placed.Add(v)
                     v.Sheet = s
                     s.DrawingViews.AddItem(v)

@@ -237,6 +237,11 @@ Namespace Inventor
             Return target.DrawingViews.Place(c)
         End Function
 
+        ' The centreline settings last set on the view.
+        Public Function GetAutomatedCenterlineSettings() As AutomatedCenterlineSettings
+            Return DirectCast(GetValue("AutomatedCenterlineSettings"), AutomatedCenterlineSettings)
+        End Function
+
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If HasValue(name) Then Return MyBase.Invoke(name, args)
             Select Case name
@@ -245,13 +250,26 @@ Namespace Inventor
                     If Not HasValue("Sketches") Then SetValue("Sketches", New DrawingSketches() With {.View = Me})
                     Return GetValue("Sketches")
                 Case "SetAutomatedCenterlineSettings"
-                    If args.Length > 0 Then SetValue("AutomatedCenterlineSettings", args(0))
+                    ' The view keeps the settings' values as they are now.
+                    If args.Length > 0 Then SetValue("AutomatedCenterlineSettings", DirectCast(args(0), AutomatedCenterlineSettings).Copy())
                     Return Nothing
-                Case "GetAutomatedCenterlineSettings" : Return GetValue("AutomatedCenterlineSettings")
                 Case "CreateOriginIndicator"
                     OriginIndicator = New OriginIndicator() With {.Intent = args(0)} : HasOriginIndicator = True : Return Nothing
             End Select
             Return MyBase.Invoke(name, args)
+        End Function
+    End Class
+
+    Partial Public Class AutomatedCenterlineSettings
+        Friend Shared ReadOnly Names As String() = {"ApplyToBends", "ApplyToCircularPatterns", "ApplyToCylinders", "ApplyToFillets", "ApplyToHoles", "ApplyToPunches",
+            "ApplyToRectangularPatterns", "ApplyToRevolutions", "ApplyToSketches", "ApplyToWorkFeatures", "ProjectionNormalAxis", "ProjectionParallelAxis"}
+
+        Friend Function Copy() As AutomatedCenterlineSettings
+            Dim c As New AutomatedCenterlineSettings()
+            For Each n In Names
+                c.SetValue(n, GetValue(n))
+            Next
+            Return c
         End Function
     End Class
 
