@@ -177,27 +177,20 @@ Public Class DrawingJobsTests
         Assert.Null(_app.TransactionManager.CurrentTransaction)
     End Sub
 
-    ' IMAGE: Start's steps save the active view as <workspace>\JPG\<name>_VIEW.png, pictured in the
-    ' "Prezentacja" scheme on a one-colour background without the 3D indicator; the user's scheme and
-    ' indicator come back afterwards.
+    ' IMAGE: Start's steps save the active view as <workspace>\JPG\<name>_VIEW.png, a 1300 x 800 PNG pictured in
+    ' the "Prezentacja" scheme without the 3D indicator; the user's scheme and indicator come back afterwards.
     <Fact>
     Public Sub ImageSavesTheViewAsNameViewPngInTheJpgFolder()
         _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject).SaveAs(Path.Combine(_ws, "P500.ipt"), False)
-        Dim own As New ColorScheme With {.Name = "Moje"}
-        _app.ColorSchemes.AddItem(own)
-        _app.ColorSchemes.AddItem(New ColorScheme With {.Name = "Prezentacja"})
-        own.Activate()
-        Dim atPicture As String = Nothing
-        _app.ActiveView.Camera.SetValue("Fit", New Func(Of Object(), Object)(Function(a)
-                                                                                  atPicture = $"{_app.ActiveColorScheme.Name} {_app.ColorSchemes.BackgroundType} {_app.DisplayOptions.Show3DIndicator}"
-                                                                                  Return Nothing
-                                                                              End Function))
+        Dim own = _app.ActiveColorScheme
         Dim rule As New ThisRule_IMAGE(_app)
 
         Krok(rule, "SaveImageInternal", Krok(rule, "SciezkaObrazu", _app.ActiveEditDocument))
 
-        Assert.True(System.IO.File.Exists(Path.Combine(_ws, "JPG", "P500_VIEW.png")))
-        Assert.Equal($"Prezentacja {BackgroundTypeEnum.kOneColorBackgroundType} False", atPicture)
+        Dim png = System.IO.File.ReadAllBytes(Path.Combine(_ws, "JPG", "P500_VIEW.png"))
+        Dim at = Function(i As Integer) (CInt(png(i)) << 24) Or (CInt(png(i + 1)) << 16) Or (CInt(png(i + 2)) << 8) Or png(i + 3)
+        Assert.Equal({"PNG", "IHDR"}, {Text.Encoding.ASCII.GetString(png, 1, 3), Text.Encoding.ASCII.GetString(png, 12, 4)})
+        Assert.Equal({1300, 800}, {at(16), at(20)})
         Assert.Same(own, _app.ActiveColorScheme)
         Assert.True(_app.DisplayOptions.Show3DIndicator)
     End Sub

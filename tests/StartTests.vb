@@ -97,8 +97,6 @@ Public Class StartTests
         Dim s = MySettings.Default
         Dim saved = (s.BgToggle_IsWhiteMode, s.BgToggle_PreviousSchemeName, s.BgToggle_PreviousBackgroundTypeValue)
         Dim app As New Inventor.Application()
-        app.ColorSchemes.AddItem(New ColorScheme() With {.Name = "Millennium"})
-        CType(app.ColorSchemes(1), ColorScheme).Activate()
         Try
             Call New ThisRule_BACKGROUND(app).Start()
             s.Reload()

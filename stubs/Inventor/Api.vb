@@ -8,8 +8,10 @@ Namespace Inventor
 
     Partial Public Class Application
         Inherits StubObject
+        ' Inventor's schemes are there from the start, one of them active.
         Public Overridable Property ActiveColorScheme As Object
             Get
+                If Not HasValue("ColorSchemes") Then SetValue("ColorSchemes", New ColorSchemes(Me))
                 Return GetValue("ActiveColorScheme")
             End Get
             Set(value As Object)
@@ -621,9 +623,21 @@ Namespace Inventor
 
     Partial Public Class Camera
         Inherits StubObject
-        ' The picture is a small text file naming what it shows.
+        ' No renderer: a plain white picture of the asked size, in the format the file's extension names.
         Public Overridable Sub SaveAsBitmap(fileName As String, width As Integer, height As Integer, Optional topColor As Object = Nothing, Optional bottomColor As Object = Nothing)
-            IO.File.WriteAllText(fileName, "bitmap " & width & " x " & height & " eye " & If(Eye Is Nothing, "", Eye.X & "," & Eye.Y & "," & Eye.Z))
+            Dim format As Global.System.Drawing.Imaging.ImageFormat
+            Select Case IO.Path.GetExtension(fileName).ToLowerInvariant()
+                Case ".jpg", ".jpeg" : format = Global.System.Drawing.Imaging.ImageFormat.Jpeg
+                Case ".bmp" : format = Global.System.Drawing.Imaging.ImageFormat.Bmp
+                Case ".gif" : format = Global.System.Drawing.Imaging.ImageFormat.Gif
+                Case Else : format = Global.System.Drawing.Imaging.ImageFormat.Png
+            End Select
+            Using picture As New Global.System.Drawing.Bitmap(width, height)
+                Using g = Global.System.Drawing.Graphics.FromImage(picture)
+                    g.Clear(Global.System.Drawing.Color.White)
+                End Using
+                picture.Save(fileName, format)
+            End Using
         End Sub
         Public Overridable Function Apply(ParamArray args As Object()) As Object
             Return Invoke("Apply", args)
@@ -855,11 +869,19 @@ Namespace Inventor
     End Class
 
     ' The application's colour schemes; activating one makes it the application's active scheme.
+    ' Inventor's are those of its language: the stand-in's is Polish, German when the user interface is.
+    ' The sky scheme is active, on a gradient background.
     Partial Public Class ColorSchemes
         Inherits StubCollection
         Friend ReadOnly App As Application
         Public Sub New(app As Application)
             Me.App = app
+            Dim names = If(Globalization.CultureInfo.CurrentUICulture.TwoLetterISOLanguageName = "de", {"Himmel", "Präsentation"}, {"Niebo", "Prezentacja"})
+            For Each n In names
+                AddItem(New ColorScheme() With {.Name = n})
+            Next
+            DirectCast(Item(1), ColorScheme).Activate()
+            BackgroundType = BackgroundTypeEnum.kGradientBackgroundType
         End Sub
         Public Overrides Function AddItem(value As Object) As Object
             Dim scheme = TryCast(value, ColorScheme)
