@@ -56,7 +56,7 @@ Public Class CommonTests
     <Fact>
     Public Sub PartDrawingIsNotSavedWithoutBomFile()
         Dim part = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-200.ipt")
-        CType(part.ComponentDefinition, PartComponentDefinition).Material = New MaterialAsset() With {.Name = "C45"}
+        CType(part, PartDocument).ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("C45")
         _app.ActiveDocument = part
         Dim check = RoboSaveManager.CheckBomOnly(_app, Config())
         Assert.True(check.IsValid)
@@ -78,7 +78,7 @@ Public Class CommonTests
     <Fact>
     Public Sub PartDrawingTakesSztukiFromBomFileAndIsSaved()
         Dim part = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-300.ipt")
-        CType(part.ComponentDefinition, PartComponentDefinition).Material = New MaterialAsset() With {.Name = "S235"}
+        CType(part, PartDocument).ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("S235")
         File.WriteAllText(Path.Combine(_ws, "BOM.xls"), "Pozycja" & vbTab & "Numer części" & vbTab & "ILOŚĆ" & vbLf &
                           "1" & vbTab & "P-299" & vbTab & "5" & vbLf & "2" & vbTab & "P-300" & vbTab & "3" & vbLf)
         _app.ActiveDocument = part
@@ -150,8 +150,7 @@ Public Class CommonTests
         Dim saved = settings.TemplateBindingList
         Try
             settings.TemplateBindingList = "_;;Standard.idw;;;;;TELDENEX_LIBRARY" & vbCrLf &
-                                           "C:\Mat\Stal.adsklib;TB;Stal.idw;;;;;STAL_LIB;;;;;POZ;False;0|2"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+                                           "C:\Mat\InventorMaterialLibrary.adsklib;TB;Stal.idw;;;;;STAL_LIB;;;;;POZ;False;0|2"
             Dim row = TemplateBindingResolver.ResolveForInventor(_app)
             Assert.Equal("Stal.idw", row.Col3)
             Assert.Equal("STAL_LIB", row.Col8)

@@ -216,8 +216,7 @@ Public Class DrawingJobsTests
     Public Sub TitleBlockFixPurgesUnusedDefinitionsAndSavesAMatchingDrawing()
         Dim saved = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             Dim drawing = AssemblyDrawing("Z200")
             Dim tb = (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             Call (New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(drawing)
@@ -242,8 +241,7 @@ Public Class DrawingJobsTests
     Public Sub TitleBlockFixSwapsTheDefaultTabelkaForTheExpectedTitleBlock()
         Dim saved = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             Dim drawing = AssemblyDrawing("Z210")
             Call (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TABELKA"}).CopyTo(drawing))
@@ -303,10 +301,9 @@ Public Class DrawingJobsTests
         Assert.Equal(original, order)
     End Sub
 
-    ' A drawing of a part on a sheet of the given size, its view WIDOK1 at (25, 20); material library STAL.
+    ' A drawing of a part on a sheet of the given size, its view WIDOK1 at (25, 20).
     Private Function PartDrawingOnSheet(size As DrawingSheetSizeEnum) As DrawingDocument
-        _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
-        MySettings.Default.TemplateBindingList = "STAL;;Standard.idw;;;;;LIB"
+        MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;;Standard.idw;;;;;LIB"
         Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         drawing.ActiveSheet.Size = size

@@ -19,8 +19,7 @@ Public Class DrawingRunTests
         ' The jobs hold MyButton: load them before the first CreateObject can no longer (see RunsLast).
         Dim loaded = {GetType(ThisRule_Draw).TypeHandle, GetType(ThisRule_MassDraw).TypeHandle, GetType(ThisRule_BOM).TypeHandle, GetType(ThisRule_SheetUp).TypeHandle}
         _saved = MySettings.Default.TemplateBindingList
-        MySettings.Default.TemplateBindingList = "STAL;TB1;Standard.idw;PD;LD x40x20;LG x40x10;PG;LIB"
-        _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+        MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Standard.idw;PD;LD x40x20;LG x40x10;PG;LIB"
         _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
         Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         ' The template's title block, 18 x 5.5 cm.
@@ -53,7 +52,7 @@ Public Class DrawingRunTests
             pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(holes(i), holes(i + 1), t))))
         Next
         def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
-        def.Material = New MaterialAsset() With {.Name = "S235"}
+        part.ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("S235")
         part.PropertySets("Design Tracking Properties")("Part Number").Value = name
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
         Dim bom = Path.Combine(_ws, "BOM.xls")

@@ -90,11 +90,10 @@ Public Class JobTests
     Public Sub FormWritesTheNotesAndPlacesTheCornerSymbol()
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;LD_P|LD_A|LD_S;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;LD_P|LD_A|LD_S;;;LIB"
             Dim drawing = PartWithDrawing("P740")
 
-            Krok(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, SymbolSettings.PobierzUstawieniaSymboli("STAL"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
+            Krok(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, SymbolSettings.PobierzUstawieniaSymboli("InventorMaterialLibrary"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
 
             Assert.Equal({"6.Stępić krawędzie", " ", " ", "LD"}, {"UWAGA6", "UWAGA7", "UWAGA8", "UWAGA_ROG"}.Select(Function(p) Saved(drawing.FullFileName, p)))
             Assert.Contains(drawing.ActiveSheet.SketchedSymbols.Cast(Of SketchedSymbol)(), Function(s) s.Name = "LD_P")
@@ -109,8 +108,7 @@ Public Class JobTests
     Public Sub QuantityWritesEachPartsCountIntoItsDrawing()
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             Dim drawing = PartWithDrawing("P750")
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
             drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_P"), New Point2d(40, 1))

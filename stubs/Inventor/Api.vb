@@ -3316,12 +3316,14 @@ Namespace Inventor
         Public Overridable Function IsContentMember(ParamArray args As Object()) As Object
             Return Invoke("IsContentMember", args)
         End Function
+        ' The part's material; its Material iProperty names it.
         Public Overridable Property Material As Object
             Get
                 Return GetValue("Material")
             End Get
             Set(value As Object)
                 SetValue("Material", value)
+                Document?.PropertySets("Design Tracking Properties")("Material").SetQuietly(If(TryCast(value, MaterialAsset)?.DisplayName, ""))
             End Set
         End Property
         Public Overridable Property ReferenceComponents As Object

@@ -317,7 +317,7 @@ Namespace Inventor
         Public Property Name As String = ""
         Public Property FullFileName As String = ""
         Public Property WorkspacePath As String = ""
-        Public Property ActiveMaterialLibrary As AssetLibrary = New AssetLibrary()
+        Public Property ActiveMaterialLibrary As AssetLibrary = AssetLibrary.MaterialLibrary()
 
         ' Inventor switches projects only while no document is open.
         Public Sub Activate(Optional setAsDefault As Boolean = True)
@@ -332,6 +332,17 @@ Namespace Inventor
             If Manager.ActiveDesignProject Is Me Then Throw New InvalidOperationException("The active project " & Name & " cannot be removed.")
             Manager.DesignProjects.RemoveItem(Me)
         End Sub
+    End Class
+
+    ' Inventor's material library and its materials; a new part has the first.
+    Partial Public Class AssetLibrary
+        Friend Shared ReadOnly Materials As String() = {"Ogólny", "Stal", "Stal nierdzewna", "Aluminium 6061", "S235", "S355", "C45"}
+
+        Friend Shared Function MaterialLibrary() As AssetLibrary
+            Dim l As New AssetLibrary() With {.Name = "InventorMaterialLibrary", .DisplayName = "Inventor Material Library"}
+            l.SetValue("MaterialAssets", New StubCollection(Materials.Select(Function(n) New MaterialAsset() With {.Name = n, .DisplayName = n})))
+            Return l
+        End Function
     End Class
 
     Public Class DesignProjects

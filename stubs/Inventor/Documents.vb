@@ -247,7 +247,7 @@ Namespace Inventor
     Partial Public Class PartDocument
         Public Sub New()
             Definition = New PartComponentDefinition(Me)
-            ComponentDefinition.Material = New MaterialAsset() With {.Name = "", .DisplayName = ""}
+            ComponentDefinition.Material = New MaterialAsset() With {.Name = AssetLibrary.Materials(0), .DisplayName = AssetLibrary.Materials(0)}
             SubType = PartSubType
         End Sub
 
