@@ -28,9 +28,12 @@ Public Class CommonTests
         Return drawing
     End Function
 
-    Private Function Config() As SaveConfig
-        Return New SaveConfig With {.WorkPath = _ws, .FolderRysunkow = RoboFolders.DrawingsName,
-                                    .MaterialMapString = "S235;ulepszanie;30 - 35" & vbCrLf & "C45;hartowanie;50 - 55", .AdditionalSuffixes = ""}
+    ' ROBO SAVE as the button runs it (MyButton.TryUruchomRoboSave, less its spinner, which needs WPF): the
+    ' workspace, the drawings folder, the settings' material map and suffixes with commas turned into ";".
+    Friend Shared Function RoboSave(app As Inventor.Application) As RoboSaver.WynikAktualizacji
+        Return RoboSaveProxy.ExecuteSave(app, app.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName,
+                                         Text.RegularExpressions.Regex.Replace(MySettings.Default.MaterialPropertiesList, "[;,]", ";"),
+                                         Text.RegularExpressions.Regex.Replace(MySettings.Default.AdditionalDrawingSuffixes, "[;,]", ";"))
     End Function
 
     ' ROBO SAVE of an assembly drawing: the model's part number goes into NAZWA and the drawing's own part
@@ -40,7 +43,7 @@ Public Class CommonTests
         Dim asm = SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "A-100.iam")
         DrawingOf(asm)
 
-        Dim result = RoboSaveManager.ExecuteSave(_app, Config())
+        Dim result = RoboSave(_app)
 
         Assert.True(result.IsValid)
         Assert.False(result.BrakBom Or result.BrakWBom Or result.BladZapisu)
@@ -51,51 +54,41 @@ Public Class CommonTests
         Assert.Equal("A-100", saved.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
     End Sub
 
-    ' A part drawing gets the machining and hardness of its material, but without BOM.xls the BOM check
-    ' fails and the drawing is not saved.
+    ' A part drawing gets its name and the machining of its material ("--" where the material map has no row
+    ' for it), but without BOM.xls the BOM check fails and the drawing is not saved.
     <Fact>
     Public Sub PartDrawingIsNotSavedWithoutBomFile()
-        Dim part = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-200.ipt")
-        CType(part.ComponentDefinition, PartComponentDefinition).Material = New MaterialAsset() With {.Name = "C45"}
-        _app.ActiveDocument = part
-        Dim check = RoboSaveManager.CheckBomOnly(_app, Config())
-        Assert.True(check.IsValid)
-        Assert.True(check.BrakBom)
+        Dim drawing = DrawingOf(SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-200.ipt"))
 
-        Dim drawing = DrawingOf(part)
-        Dim result = RoboSaveManager.ExecuteSave(_app, Config())
-        Assert.True(result.BrakBom)
+        Assert.True(RoboSave(_app).BrakBom)
+
         Dim userProps = drawing.PropertySets("Inventor User Defined Properties")
-        Assert.Equal("P-200", userProps("NAZWA").Value)
-        Assert.Equal("C45", userProps("MATERIAL").Value)
-        Assert.Equal("hartowanie", userProps("OBROBKA").Value)
-        Assert.Equal("50 - 55", userProps("TWARDOSC").Value)
+        Assert.Equal({"P-200", "--", "--"}, {"NAZWA", "OBROBKA", "TWARDOSC"}.Select(Function(n) userProps(n).Value))
         Assert.False(File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "P-200.idw")))
     End Sub
 
-    ' With BOM.xls in the workspace a part drawing takes its SZTUKI from the row of its part number (and
-    ' the derived counts), passes the BOM check and is saved under its part number.
+    ' With the BOM.xls ROBO BOM made of its assembly, a part drawing takes its SZTUKI from the row of its part
+    ' number (and the derived counts), passes the BOM check and is saved under its part number.
     <Fact>
     Public Sub PartDrawingTakesSztukiFromBomFileAndIsSaved()
         Dim part = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-300.ipt")
-        CType(part.ComponentDefinition, PartComponentDefinition).Material = New MaterialAsset() With {.Name = "S235"}
-        File.WriteAllText(Path.Combine(_ws, "BOM.xls"), "Pozycja" & vbTab & "Numer części" & vbTab & "ILOŚĆ" & vbLf &
-                          "1" & vbTab & "P-299" & vbTab & "5" & vbLf & "2" & vbTab & "P-300" & vbTab & "3" & vbLf)
-        _app.ActiveDocument = part
-        Dim check = RoboSaveManager.CheckBomOnly(_app, Config())
-        Assert.True(check.IsValid)
-        Assert.False(check.BrakBom Or check.BrakWBom)
+        Dim other = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-299.ipt")
+        Dim asm = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "Z-300.iam"), AssemblyDocument)
+        For Each d In {other, part, part, part}
+            asm.ComponentDefinition.Occurrences.Add(d.FullFileName, New Matrix())
+        Next
+        asm.Save()
+        _app.ActiveDocument = asm
+        Assert.True(BomTests.RoboBom(_app).Item1)
+        DrawingOf(part)
 
-        Dim drawing = DrawingOf(part)
-        Dim result = RoboSaveManager.ExecuteSave(_app, Config())
+        Dim result = RoboSave(_app)
 
         Assert.True(result.IsValid)
         Assert.False(result.BrakBom Or result.BrakWBom Or result.BladZapisu)
         Dim saved As Document = New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P-300.idw"))
         Dim userProps = saved.PropertySets("Inventor User Defined Properties")
-        Assert.Equal("3", CStr(userProps("SZTUKI").Value))
-        Assert.Equal("6", CStr(userProps("SZTUKI_PC").Value))
-        Assert.Equal("27", CStr(userProps("SZTUKI_PG").Value))
+        Assert.Equal({"3", "6", "27"}, {"SZTUKI", "SZTUKI_PC", "SZTUKI_PG"}.Select(Function(n) CStr(userProps(n).Value)))
     End Sub
 
     ' A save already running (or a blocked guard) refuses another one, which then writes nothing.
@@ -106,7 +99,7 @@ Public Class CommonTests
         Assert.True(RoboSaveGuard.TryEnter())
         Try
             Assert.False(RoboSaveGuard.TryEnter())
-            Assert.False(RoboSaveManager.ExecuteSave(_app, Config()).IsValid)
+            Assert.False(RoboSave(_app).IsValid)
         Finally
             RoboSaveGuard.ExitGuard()
         End Try

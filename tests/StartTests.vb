@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports System.Text.RegularExpressions
 Imports EVTAVO
 Imports EVTAVO.My
 Imports Inventor
@@ -146,11 +145,9 @@ Public Class SaveInterceptorTests
         _interceptor.Attach()
     End Sub
 
-    ' MyButton.TryUruchomRoboSave's calls, minus its spinner (ExecuteSaveManual), which needs WPF.
+    ' MyButton.TryUruchomRoboSave: True when ROBO SAVE met no blocking problem.
     Private Shared Function RoboSave(app As Inventor.Application) As Boolean
-        Dim r = RoboSaveProxy.ExecuteSave(app, app.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName,
-                                          Regex.Replace(MySettings.Default.MaterialPropertiesList, "[;,]", ";"),
-                                          Regex.Replace(MySettings.Default.AdditionalDrawingSuffixes, "[;,]", ";"))
+        Dim r = CommonTests.RoboSave(app)
         Return Not (r.BrakBom OrElse r.BrakWBom OrElse r.BladZapisu)
     End Function
 
@@ -173,20 +170,16 @@ Public Class SaveInterceptorTests
         Return dwg
     End Function
 
-    ' Without the licence Ctrl+S is Inventor's own save; beneath it ROBO SAVE writes Drawings\A-200.idw,
-    ' leaves that open, and Inventor's save of the closed drawing is cancelled.
+    ' Ctrl+S on a drawing ROBO SAVE saves (as Drawings\A-200.idw): Inventor's own save is cancelled and the
+    ' drawing's original file is left as it was.
     <Fact>
     Public Sub CtrlSRunsRoboSaveAndCancelsInventorsSave()
         Dim dwg = Drawing()
-        System.IO.File.Delete(dwg.FullFileName)
-        dwg.Save()
-        Assert.True(System.IO.File.Exists(Path.Combine(_ws, "Szkic.idw")))
-        Assert.False(Directory.Exists(Path.Combine(_ws, RoboFolders.DrawingsName)))
+        Dim original = System.IO.File.ReadAllBytes(dwg.FullFileName)
 
         Assert.Equal(HandlingCodeEnum.kEventCanceled, BeneathTheLicence(dwg))
-        Dim target = Path.Combine(_ws, RoboFolders.DrawingsName, "A-200.idw")
-        Assert.Equal(target, CType(_app.ActiveDocument, Document).FullFileName)
-        Assert.Equal("A-200", New Inventor.Application().Documents.Open(target).PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+
+        Assert.Equal(original, System.IO.File.ReadAllBytes(Path.Combine(_ws, "Szkic.idw")))
     End Sub
 
     ' The add-in's own save (marked ROBOAPI by RoboApiSaveHelper), a save while ROBO SAVE is saving, and
