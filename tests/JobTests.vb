@@ -136,16 +136,19 @@ Public Class JobTests
         End Try
     End Sub
 
-    ' ROBO STEP: the active model is exported as <ws>\<StpName>\<name>.stp.
+    ' ROBO STEP: the active model is exported as <ws>\<StpName>\<name>.stp, and the header's FILE_NAME entry
+    ' (the file's path and time, both lines of it) is taken out; the rest of the header stays.
     <Fact>
-    Public Sub StepExportsTheModelIntoTheStpFolder()
+    Public Sub StepExportsTheModelIntoTheStpFolderWithoutItsFileName()
         Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
         part.PropertySets("Design Tracking Properties")("Part Number").Value = "P700"
         part.SaveAs(Path.Combine(_ws, "P700.ipt"), False)
 
         Krok(New ThisRule_STP(_app), "EksportujStep", _app.ActiveDocument)
 
-        Assert.Contains(System.IO.File.ReadAllLines(Path.Combine(_ws, RoboFolders.StpName, "P700.stp")), Function(l) l.Contains("PRODUCT('P700'"))
+        Dim lines = System.IO.File.ReadAllLines(Path.Combine(_ws, RoboFolders.StpName, "P700.stp"))
+        Assert.DoesNotContain(lines, Function(l) l.Contains("FILE_NAME("))
+        Assert.StartsWith("FILE_SCHEMA(", lines(Array.FindIndex(lines, Function(l) l.StartsWith("FILE_DESCRIPTION(")) + 1))
     End Sub
 
     ' HEAT MANUAL: the window's machining and hardness go into OBROBKA/TWARDOSC and their *_Z_REKI
