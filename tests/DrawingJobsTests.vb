@@ -408,9 +408,19 @@ Public Class DrawingJobsTests
         Dim saved = MySettings.Default.DimFullTextList, culture = Threading.Thread.CurrentThread.CurrentCulture
         Try
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pl-PL")
-            PartWithDrawing("P600")
-            Dim dims = {New DrawingDimension(), New DrawingDimension()}
-            For Each d In dims
+            ' A 4 x 2 x 1 cm plate, its drawing's view dimensioned along two of its edges; those two are picked, ESC ends.
+            Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+            Dim box = _app.TransientGeometry.CreateBox()
+            box.Extend(New Point(0, 0, 0))
+            box.Extend(New Point(4, 2, 1))
+            Import(part, _app.TransientBRep.CreateSolidBlock(box))
+            part.SaveAs(Path.Combine(_ws, "P600.ipt"), False)
+            Dim sheet = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument).ActiveSheet
+            Dim view = sheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                      DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+            Dim dims = view.DrawingCurves.Cast(Of DrawingCurve)().Take(2).Select(
+                Function(c) CType(sheet.DrawingDimensions.GeneralDimensions.AddLinear(New Point2d(15, 20), sheet.CreateGeometryIntent(c)), DrawingDimension)).ToArray()
+            For Each d In {dims(0), dims(1), Nothing}
                 _app.CommandManager.PickAnswers.Enqueue(d)
             Next
             DimTemplate.ZapiszDoUstawien(New List(Of DimTemplate) From {
