@@ -100,8 +100,10 @@ Public Class StartTests
         End Try
     End Sub
 
-    ' MASS DRAW's error window: its copy button copies each entry's whole text after the first ":" (the
-    ' missing file with its path). The window and the box that follows are closed by a timer.
+    ' MASS DRAW's error window, with the entries MASS DRAW writes for a part file missing from disk and for a
+    ' part ROBO DRAW finds no BOM row for: its copy button copies each entry's whole text after the first ":"
+    ' (the missing file with its path, the part's file name). The window and the box that follows are closed
+    ' by a timer.
     <Fact>
     Public Sub MassDrawErrorCopyTakesTheWholeTextAfterTheFirstColon()
         Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
@@ -121,11 +123,11 @@ Public Class StartTests
         timer.Start()
         Try
             Call New ThisRule_MassDraw(New Inventor.Application(), Nothing).ShowErrorDialog(
-                New List(Of String) From {"Brak pliku: C:\Projekt\P-1.ipt", "bez dwukropka"}, "0 s")
+                New List(Of String) From {"Brak pliku: C:\Projekt\P-1.ipt", "Brak pozycji w BOM w: P-2.ipt"}, "0 s")
         Finally
             timer.Dispose()
         End Try
-        Assert.Equal("C:\Projekt\P-1.ipt" & vbCrLf & "bez dwukropka", copied)
+        Assert.Equal("C:\Projekt\P-1.ipt" & vbCrLf & "P-2.ipt", copied)
     End Sub
 End Class
 
