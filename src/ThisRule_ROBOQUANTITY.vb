@@ -51,12 +51,7 @@ Public Class ThisRule_ROBOQUANTITY
                 spinnerManager.UpdateStatus("Generowanie BOM…")
                 spinnerManager.UpdateProgressIndeterminate(2, 6)
 
-                Dim bomProcedure As New ThisRule_BOM(_invApp, Nothing)
-                ' BOM.xls is written to the workspace root.
-                Dim outDir As String = _invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath
-                Dim outName As String = "BOM.xls"
-
-                bomOK = bomProcedure.CreateBOM(oAsmDoc, outDir, outName, False)
+                bomOK = GenerujBom(oAsmDoc)
                 If Not bomOK Then
                     spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Nie udało się wygenerować BOM.")
                     Exit Sub
@@ -73,28 +68,13 @@ Public Class ThisRule_ROBOQUANTITY
             spinnerManager.UpdateStatus("Analiza struktury złożenia…")
             spinnerManager.UpdateProgressIndeterminate(If(My.Settings.EnableQuantityBOM, 3, 2), If(My.Settings.EnableQuantityBOM, 6, 5))
 
-            ' Drawing paths are compared case-insensitively, as Windows file paths are.
-            Dim processedDrawings As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-
-            Dim analyzer As New BudowanieDrzewaIJegoAnaliza(oAsmDoc, _invApp)
-            analyzer.Build(Nothing, True, processedDrawings, 0, 100, Nothing)
+            Dim analyzer As BudowanieDrzewaIJegoAnaliza = AnalizujZlozenie(oAsmDoc)
 
             ' 5. Sprawdzenie czy wszystkie indywidualne rysunki części istnieją
             spinnerManager.UpdateStatus("Sprawdzanie rysunków…")
             spinnerManager.UpdateProgressIndeterminate(If(My.Settings.EnableQuantityBOM, 4, 3), If(My.Settings.EnableQuantityBOM, 6, 5))
 
-            Dim drawingsDir As String = System.IO.Path.Combine(_invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName)
-            Dim brakujace As New List(Of String)
-
-            For Each partPath In analyzer.NormalPartsDocuments
-                ' A drawing counts as present only as "<part name>.idw" directly in the drawings
-                ' folder. Drawings stored elsewhere are reported as missing.
-                Dim drawingName As String = System.IO.Path.GetFileNameWithoutExtension(partPath) & ".idw"
-                Dim expectedPath As String = System.IO.Path.Combine(drawingsDir, drawingName)
-                If Not System.IO.File.Exists(expectedPath) Then
-                    brakujace.Add(drawingName)
-                End If
-            Next
+            Dim brakujace As List(Of String) = BrakujaceRysunki(analyzer)
 
             If brakujace.Count > 0 Then
                 Dim msg As String = "Brakuje rysunków dla następujących części:" & vbCrLf &
@@ -159,6 +139,43 @@ Public Class ThisRule_ROBOQUANTITY
         End Try
 
     End Sub
+
+    ' Step 2 of Start: BOM.xls of the assembly, written to the workspace root.
+    Private Function GenerujBom(oAsmDoc As AssemblyDocument) As Boolean
+        Dim bomProcedure As New ThisRule_BOM(_invApp, Nothing)
+        ' BOM.xls is written to the workspace root.
+        Dim outDir As String = _invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath
+        Dim outName As String = "BOM.xls"
+
+        Return bomProcedure.CreateBOM(oAsmDoc, outDir, outName, False)
+    End Function
+
+    ' Step 3 of Start: the assembly tree with its parts and the drawings found for them.
+    Private Function AnalizujZlozenie(oAsmDoc As AssemblyDocument) As BudowanieDrzewaIJegoAnaliza
+        ' Drawing paths are compared case-insensitively, as Windows file paths are.
+        Dim processedDrawings As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
+        Dim analyzer As New BudowanieDrzewaIJegoAnaliza(oAsmDoc, _invApp)
+        analyzer.Build(Nothing, True, processedDrawings, 0, 100, Nothing)
+        Return analyzer
+    End Function
+
+    ' Step 4 of Start: the drawings missing from the drawings folder.
+    Private Function BrakujaceRysunki(analyzer As BudowanieDrzewaIJegoAnaliza) As List(Of String)
+        Dim drawingsDir As String = System.IO.Path.Combine(_invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName)
+        Dim brakujace As New List(Of String)
+
+        For Each partPath In analyzer.NormalPartsDocuments
+            ' A drawing counts as present only as "<part name>.idw" directly in the drawings
+            ' folder. Drawings stored elsewhere are reported as missing.
+            Dim drawingName As String = System.IO.Path.GetFileNameWithoutExtension(partPath) & ".idw"
+            Dim expectedPath As String = System.IO.Path.Combine(drawingsDir, drawingName)
+            If Not System.IO.File.Exists(expectedPath) Then
+                brakujace.Add(drawingName)
+            End If
+        Next
+        Return brakujace
+    End Function
 
     Private Sub AktualizujRysunki(analyzer As BudowanieDrzewaIJegoAnaliza, status As Action(Of String))
         ' Drawings to update come from DrawingCache, keyed by part file name without

@@ -103,8 +103,9 @@ Public Class JobTests
         End Try
     End Sub
 
-    ' ROBO QUANTITY: after the rebuild the BOM is written, the assembly's parts and their drawings found, and
-    ' each drawing gets its part's quantity from BOM.xls through TITLE BLOCK FIX's save.
+    ' ROBO QUANTITY, Start's steps (its spinner and questions need WPF): after the rebuild the BOM is written,
+    ' the assembly's parts and their drawings found, and each drawing gets its part's quantity from BOM.xls
+    ' through TITLE BLOCK FIX's save.
     <Fact>
     Public Sub QuantityWritesEachPartsCountIntoItsDrawing()
         Dim bindings = MySettings.Default.TemplateBindingList
@@ -124,9 +125,10 @@ Public Class JobTests
             Dim statuses As New List(Of String)
 
             Assert.True(Krok(rule, "RebuildAssemblyBeforeBom", asm).Item1)
-            Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
-            Dim analyzer As New BudowanieDrzewaIJegoAnaliza(asm, _app)
-            analyzer.Build(Nothing, True, New HashSet(Of String)(StringComparer.OrdinalIgnoreCase), 0, 100, Nothing)
+            Assert.True(CBool(Krok(rule, "GenerujBom", asm)))
+            Dim analyzer = Krok(rule, "AnalizujZlozenie", asm)
+            ' Only the assembly has no drawing; the user goes on without it.
+            Assert.Equal({"Z750.idw"}, Krok(rule, "BrakujaceRysunki", analyzer))
             ClosingMessageBoxes(Sub() Krok(rule, "AktualizujRysunki", analyzer, New Action(Of String)(AddressOf statuses.Add)))
 
             Assert.Equal({"Aktualizuję rysunek: P750.idw…"}, statuses)
