@@ -120,8 +120,9 @@ Public Class JobTests
         End Try
     End Sub
 
-    ' ROBO QUANTITY: after the rebuild the BOM is written, the assembly's parts and their drawings found, and
-    ' each drawing gets its part's quantity from BOM.xls through TITLE BLOCK FIX's save.
+    ' ROBO QUANTITY, Start's steps (its spinner and questions need WPF): after the rebuild the BOM is written,
+    ' the assembly's parts and their drawings found, and each drawing gets its part's quantity from BOM.xls
+    ' through TITLE BLOCK FIX's save.
     <Fact>
     Public Sub QuantityWritesEachPartsCountIntoItsDrawing()
         Dim bindings = MySettings.Default.TemplateBindingList
@@ -140,9 +141,10 @@ Public Class JobTests
             Dim statuses As New List(Of String)
 
             Assert.True(Krok(rule, "RebuildAssemblyBeforeBom", asm).Item1)
-            Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
-            Dim analyzer As New BudowanieDrzewaIJegoAnaliza(asm, _app)
-            analyzer.Build(Nothing, True, New HashSet(Of String)(StringComparer.OrdinalIgnoreCase), 0, 100, Nothing)
+            Assert.True(CBool(Krok(rule, "GenerujBom", asm)))
+            Dim analyzer = Krok(rule, "AnalizujZlozenie", asm)
+            ' Only the assembly has no drawing; the user goes on without it.
+            Assert.Equal({"Z750.idw"}, Krok(rule, "BrakujaceRysunki", analyzer))
             ClosingMessageBoxes(Sub() Krok(rule, "AktualizujRysunki", analyzer, New Action(Of String)(AddressOf statuses.Add)))
 
             Assert.Equal({"Aktualizuję rysunek: P750.idw…"}, statuses)
@@ -152,16 +154,19 @@ Public Class JobTests
         End Try
     End Sub
 
-    ' ROBO STEP: the active model is exported as <ws>\<StpName>\<name>.stp.
+    ' ROBO STEP: the active model is exported as <ws>\<StpName>\<name>.stp, and the header's FILE_NAME entry
+    ' (the file's path and time, both lines of it) is taken out; the rest of the header stays.
     <Fact>
-    Public Sub StepExportsTheModelIntoTheStpFolder()
+    Public Sub StepExportsTheModelIntoTheStpFolderWithoutItsFileName()
         Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
         part.PropertySets("Design Tracking Properties")("Part Number").Value = "P700"
         part.SaveAs(Path.Combine(_ws, "P700.ipt"), False)
 
         Krok(New ThisRule_STP(_app), "EksportujStep", _app.ActiveDocument)
 
-        Assert.Contains(System.IO.File.ReadAllLines(Path.Combine(_ws, RoboFolders.StpName, "P700.stp")), Function(l) l.Contains("PRODUCT('P700'"))
+        Dim lines = System.IO.File.ReadAllLines(Path.Combine(_ws, RoboFolders.StpName, "P700.stp"))
+        Assert.DoesNotContain(lines, Function(l) l.Contains("FILE_NAME("))
+        Assert.StartsWith("FILE_SCHEMA(", lines(Array.FindIndex(lines, Function(l) l.StartsWith("FILE_DESCRIPTION(")) + 1))
     End Sub
 
     ' HEAT MANUAL: the window's machining and hardness go into OBROBKA/TWARDOSC and their *_Z_REKI
