@@ -108,11 +108,10 @@ Public Class JobTests
     Public Sub FormWritesTheNotesAndPlacesTheCornerSymbol()
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;LD_P|LD_A|LD_S;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;LD_P|LD_A|LD_S;;;LIB"
             Dim drawing = PartWithDrawing("P740")
 
-            Krok(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, SymbolSettings.PobierzUstawieniaSymboli("STAL"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
+            Krok(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, SymbolSettings.PobierzUstawieniaSymboli("InventorMaterialLibrary"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
 
             Assert.Equal({"6.Stępić krawędzie", " ", " ", "LD"}, {"UWAGA6", "UWAGA7", "UWAGA8", "UWAGA_ROG"}.Select(Function(p) Saved(drawing.FullFileName, p)))
             Assert.Contains(drawing.ActiveSheet.SketchedSymbols.Cast(Of SketchedSymbol)(), Function(s) s.Name = "LD_P")
@@ -121,14 +120,14 @@ Public Class JobTests
         End Try
     End Sub
 
-    ' ROBO QUANTITY: after the rebuild the BOM is written, the assembly's parts and their drawings found, and
-    ' each drawing gets its part's quantity from BOM.xls through TITLE BLOCK FIX's save.
+    ' ROBO QUANTITY, Start's steps (its spinner and questions need WPF): after the rebuild the BOM is written,
+    ' the assembly's parts and their drawings found, and each drawing gets its part's quantity from BOM.xls
+    ' through TITLE BLOCK FIX's save.
     <Fact>
     Public Sub QuantityWritesEachPartsCountIntoItsDrawing()
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             Dim drawing = PartWithDrawing("P750")
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
             drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_P"), New Point2d(40, 1))
@@ -142,9 +141,10 @@ Public Class JobTests
             Dim statuses As New List(Of String)
 
             Assert.True(Krok(rule, "RebuildAssemblyBeforeBom", asm).Item1)
-            Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
-            Dim analyzer As New BudowanieDrzewaIJegoAnaliza(asm, _app)
-            analyzer.Build(Nothing, True, New HashSet(Of String)(StringComparer.OrdinalIgnoreCase), 0, 100, Nothing)
+            Assert.True(CBool(Krok(rule, "GenerujBom", asm)))
+            Dim analyzer = Krok(rule, "AnalizujZlozenie", asm)
+            ' Only the assembly has no drawing; the user goes on without it.
+            Assert.Equal({"Z750.idw"}, Krok(rule, "BrakujaceRysunki", analyzer))
             ClosingMessageBoxes(Sub() Krok(rule, "AktualizujRysunki", analyzer, New Action(Of String)(AddressOf statuses.Add)))
 
             Assert.Equal({"Aktualizuję rysunek: P750.idw…"}, statuses)
@@ -154,16 +154,19 @@ Public Class JobTests
         End Try
     End Sub
 
-    ' ROBO STEP: the active model is exported as <ws>\<StpName>\<name>.stp.
+    ' ROBO STEP: the active model is exported as <ws>\<StpName>\<name>.stp, and the header's FILE_NAME entry
+    ' (the file's path and time, both lines of it) is taken out; the rest of the header stays.
     <Fact>
-    Public Sub StepExportsTheModelIntoTheStpFolder()
+    Public Sub StepExportsTheModelIntoTheStpFolderWithoutItsFileName()
         Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
         part.PropertySets("Design Tracking Properties")("Part Number").Value = "P700"
         part.SaveAs(Path.Combine(_ws, "P700.ipt"), False)
 
         Krok(New ThisRule_STP(_app), "EksportujStep", _app.ActiveDocument)
 
-        Assert.Contains(System.IO.File.ReadAllLines(Path.Combine(_ws, RoboFolders.StpName, "P700.stp")), Function(l) l.Contains("PRODUCT('P700'"))
+        Dim lines = System.IO.File.ReadAllLines(Path.Combine(_ws, RoboFolders.StpName, "P700.stp"))
+        Assert.DoesNotContain(lines, Function(l) l.Contains("FILE_NAME("))
+        Assert.StartsWith("FILE_SCHEMA(", lines(Array.FindIndex(lines, Function(l) l.StartsWith("FILE_DESCRIPTION(")) + 1))
     End Sub
 
     ' HEAT MANUAL: the window's machining and hardness go into OBROBKA/TWARDOSC and their *_Z_REKI
