@@ -210,26 +210,50 @@ Public Class DrawingJobsTests
         Assert.Equal("Z100", reopened.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
     End Sub
 
-    ' TITLE BLOCK FIX: a drawing whose title block and PD symbol are the ones the active material library's
-    ' settings name is only cleaned (unused title blocks and symbols purged) and saved through ROBO SAVE.
+    ' TITLE BLOCK FIX: a drawing with the expected title block but no PD symbol gets the assembly's PD symbol
+    ' from the symbol library the settings name, with its sketch, at the border's PD corner; unused title
+    ' blocks and symbols are purged and the drawing is saved through ROBO SAVE.
     <Fact>
-    Public Sub TitleBlockFixPurgesUnusedDefinitionsAndSavesAMatchingDrawing()
+    Public Sub TitleBlockFixTakesThePdSymbolFromTheLibraryAndPurgesUnusedDefinitions()
         Dim saved = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "PD_P", "PD_A", "NIEUZYWANY")
             Dim drawing = AssemblyDrawing("Z200")
             Dim tb = (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             Call (New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(drawing)
             drawing.ActiveSheet.AddTitleBlock(tb)
-            Dim pd = drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_A")
-            drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "NIEUZYWANY")
-            drawing.ActiveSheet.SketchedSymbols.Add(pd, New Point2d(40, 1))
+            drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "NIEUZYWANY")
 
             Call New ThisRule_ROBOTITLEBLOCK(_app).Start()
 
             Assert.Equal({"TB1"}, drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) d.Name))
             Assert.Equal({"PD_A"}, drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Select(Function(d) d.Name))
-            Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "Z200.idw")))
+            Dim reopened = New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "Z200.idw"), False)
+            Dim pd = CType(reopened, DrawingDocument).Sheets(1).SketchedSymbols(1)
+            Assert.Equal("PD_A", pd.Definition.Name)
+            Assert.Equal(4, CType(pd.Definition.Sketch, DrawingSketch).SketchLines.Count)
+            Assert.Equal({drawing.ActiveSheet.Width - 1, 1.0}, {pd.Position.X, pd.Position.Y})
+        Finally
+            MySettings.Default.TemplateBindingList = saved
+        End Try
+    End Sub
+
+    ' A library without the expected PD symbol: the import fails with a warning box, no symbol is placed, and
+    ' the drawing is still saved.
+    <Fact>
+    Public Sub TitleBlockFixWarnsWhenTheLibraryLacksThePdSymbol()
+        Dim saved = MySettings.Default.TemplateBindingList
+        Try
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "PD_P")
+            Dim drawing = AssemblyDrawing("Z220")
+            drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
+
+            JobTests.ClosingMessageBoxes(Sub() Call New ThisRule_ROBOTITLEBLOCK(_app).Start())
+
+            Assert.Equal(0, drawing.ActiveSheet.SketchedSymbols.Count)
+            Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "Z220.idw")))
         Finally
             MySettings.Default.TemplateBindingList = saved
         End Try
@@ -242,10 +266,11 @@ Public Class DrawingJobsTests
         Dim saved = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "PD_A")
             Dim drawing = AssemblyDrawing("Z210")
             Call (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TABELKA"}).CopyTo(drawing))
-            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_A"), New Point2d(40, 1))
+            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "PD_A"), New Point2d(40, 1))
 
             Call New ThisRule_ROBOTITLEBLOCK(_app).Start()
 
@@ -395,3 +420,17 @@ Public Class DrawingJobsTests
     End Sub
 
 End Class
+
+' A symbol library as a user makes one: a drawing holding the symbols (each a 4 x 2 cm frame), saved as
+' <folder>\<name>.idw, the folder set as the application's symbol library folder.
+Friend Module StandInSymbols
+    Friend Sub SymbolLibrary(app As Inventor.Application, folder As String, name As String, ParamArray symbols As String())
+        app.FileOptions.SymbolLibraryPath = folder
+        Dim library = CType(app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        For Each symbol In symbols
+            CType(library.SketchedSymbolDefinitions.Add(symbol).Sketch, DrawingSketch).SketchLines.AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(4, 2))
+        Next
+        library.SaveAs(Path.Combine(folder, name & ".idw"), False)
+        library.Close(True)
+    End Sub
+End Module

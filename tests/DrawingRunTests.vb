@@ -21,6 +21,7 @@ Public Class DrawingRunTests
         _saved = MySettings.Default.TemplateBindingList
         MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Standard.idw;PD;LD x40x20;LG x40x10;PG;LIB"
         _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
+        SymbolLibrary(_app, _ws, "LIB", "PD", "LD", "LG", "PG")
         Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         ' The template's title block, 18 x 5.5 cm.
         Dim tb As New TitleBlockDefinition With {.Name = "TB1"}

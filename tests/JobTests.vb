@@ -91,6 +91,7 @@ Public Class JobTests
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;LD_P|LD_A|LD_S;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "LD_P")
             Dim drawing = PartWithDrawing("P740")
 
             Krok(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, SymbolSettings.PobierzUstawieniaSymboli("InventorMaterialLibrary"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
@@ -109,9 +110,10 @@ Public Class JobTests
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "PD_P")
             Dim drawing = PartWithDrawing("P750")
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
-            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_P"), New Point2d(40, 1))
+            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "PD_P"), New Point2d(40, 1))
             drawing.Close(True)
             Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
             For i = 1 To 2

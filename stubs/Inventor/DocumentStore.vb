@@ -299,6 +299,7 @@ Namespace Inventor
             o("TitleBlockDefinitions") = New JArray(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) d.Name))
             o("SketchedSymbolDefinitions") = New JArray(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Select(Function(d) d.Name))
             o("TitleBlockLines") = New JObject(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) New JProperty(d.Name, New JArray(DirectCast(d.Sketch.SketchLines(), IEnumerable).Cast(Of SketchLine)().Select(Function(l) New JArray(l.StartSketchPoint.Geometry.X, l.StartSketchPoint.Geometry.Y, l.EndSketchPoint.Geometry.X, l.EndSketchPoint.Geometry.Y))))))
+            o("SketchedSymbolLines") = New JObject(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Where(Function(d) TypeOf d.Sketch Is DrawingSketch).Select(Function(d) New JProperty(d.Name, SketchLinesToken(d.Sketch))))
             Dim sheets As New JArray
             For Each s As Sheet In drawing.Sheets
                 Dim views = s.DrawingViews.Cast(Of DrawingView)().ToList()
@@ -516,6 +517,10 @@ Namespace Inventor
             End If
         End Sub
 
+        Private Function SketchLinesToken(sketch As DrawingSketch) As JArray
+            Return New JArray(DirectCast(sketch.SketchLines(), IEnumerable).Cast(Of SketchLine)().Select(Function(l) New JArray(l.StartSketchPoint.Geometry.X, l.StartSketchPoint.Geometry.Y, l.EndSketchPoint.Geometry.X, l.EndSketchPoint.Geometry.Y)))
+        End Function
+
         Private Sub LoadStyles(drawing As DrawingDocument, o As JObject)
             If o("Styles") Is Nothing Then Return
             Dim m As New StylesManager(False)
@@ -556,7 +561,14 @@ Namespace Inventor
             End If
             If o("SketchedSymbolDefinitions") IsNot Nothing Then
                 For Each n In o("SketchedSymbolDefinitions")
-                    drawing.SketchedSymbolDefinitions.AddItem(New SketchedSymbolDefinition() With {.Name = CStr(n), .Owner = drawing})
+                    Dim d As New SketchedSymbolDefinition() With {.Name = CStr(n), .Owner = drawing}
+                    If o("SketchedSymbolLines")?(CStr(n)) IsNot Nothing Then
+                        d.Sketch = New DrawingSketch()
+                        For Each l In o("SketchedSymbolLines")(CStr(n))
+                            d.Sketch.SketchLines().AddByTwoPoints(New Point2d(CDbl(l(0)), CDbl(l(1))), New Point2d(CDbl(l(2)), CDbl(l(3))))
+                        Next
+                    End If
+                    drawing.SketchedSymbolDefinitions.AddItem(d)
                 Next
             End If
             If o("Sheets") Is Nothing Then Return

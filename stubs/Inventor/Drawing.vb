@@ -361,12 +361,28 @@ Namespace Inventor
             End Get
         End Property
 
-        ' The symbol of that name taken from a symbol library into the drawing.
+        ' A new symbol of that name with an empty sketch, as a symbol library drawing is made.
+        Public Function Add(name As String) As SketchedSymbolDefinition
+            Dim d As New SketchedSymbolDefinition() With {.Name = name, .Owner = Owner, .Sketch = New DrawingSketch()}
+            AddItem(d)
+            If Owner IsNot Nothing Then Owner.Dirty = True
+            Return d
+        End Function
+
+        ' The symbol of that name taken, with its sketch, from a symbol library drawing (the file given, or
+        ' <library>.idw in the symbol library folder); a library or symbol that is not there fails.
         Public Function AddFromLibrary(library As Object, symbolName As String, Optional replaceExisting As Boolean = False) As SketchedSymbolDefinition
             Dim existing = Me.Cast(Of SketchedSymbolDefinition)().FirstOrDefault(Function(x) x.Name = symbolName)
             If existing IsNot Nothing AndAlso Not replaceExisting Then Return existing
+            Dim name = If(CStr(library), "")
+            Dim file = If(IO.File.Exists(name), name, IO.Path.Combine(If(Owner?.App?.FileOptions.SymbolLibraryPath, ""), name & ".idw"))
+            If Not IO.File.Exists(file) Then Throw New ArgumentException("No symbol library " & name & ".")
+            Dim source = DirectCast(Document.Create(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+            DocumentStore.Load(source, file)
+            Dim found = source.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().FirstOrDefault(Function(x) x.Name = symbolName)
+            If found Is Nothing Then Throw New ArgumentException("The symbol library " & name & " has no symbol " & symbolName & ".")
             If existing IsNot Nothing Then RemoveItem(existing)
-            Dim d As New SketchedSymbolDefinition() With {.Name = symbolName, .Owner = Owner}
+            Dim d As New SketchedSymbolDefinition() With {.Name = symbolName, .Owner = Owner, .Sketch = found.Sketch}
             AddItem(d)
             If Owner IsNot Nothing Then Owner.Dirty = True
             Return d
@@ -377,7 +393,7 @@ Namespace Inventor
         Friend Owner As DrawingDocument
         Public Property Name As String = ""
 
-        ' The symbol's sketch, as a caller or a test sets it.
+        ' The symbol's sketch: its lines.
         Public Property Sketch As Object
             Get
                 Return GetValue("Sketch")

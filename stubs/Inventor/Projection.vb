@@ -359,6 +359,7 @@ Namespace Inventor
         Public Sub New()
             SetValue("SketchPoints", New SketchPoints(Me))
             SetValue("SketchLines", New SketchLines(Me))
+            SetValue("TextBoxes", New StubCollection())
             GeometricConstraints = New GeometricConstraints()
             DimensionConstraints = New DimensionConstraints()
             SetValue("SketchEntities", New Func(Of Object(), Object)(Function(a) New StubCollection(DirectCast(GetValue("SketchPoints"), IEnumerable).Cast(Of Object)().Concat(DirectCast(GetValue("SketchLines"), IEnumerable).Cast(Of Object)()))))
