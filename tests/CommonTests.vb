@@ -226,9 +226,9 @@ Public Class CommonTests
         Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName)
         Directory.CreateDirectory(drawings)
         Directory.CreateDirectory(Path.Combine(_ws, "stare"))
-        File.WriteAllText(Path.Combine(drawings, "N1.idw"), "")
-        File.WriteAllText(Path.Combine(_ws, "stare", "N2.idw"), "")
-        File.WriteAllText(Path.Combine(drawings, "R1.idw"), "")
+        For Each drawn In {(normal, drawings), (inner, Path.Combine(_ws, "stare")), (reference, drawings)}
+            DrawingOf(drawn.Item1).SaveAs(Path.Combine(drawn.Item2, Path.GetFileNameWithoutExtension(drawn.Item1.FullFileName) & ".idw"), False)
+        Next
 
         Dim analyzer As New BudowanieDrzewaIJegoAnaliza(top, _app)
         Dim outside As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
