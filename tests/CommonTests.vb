@@ -54,16 +54,23 @@ Public Class CommonTests
         Assert.Equal("A-100", saved.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
     End Sub
 
-    ' A part drawing gets its name and the machining of its material ("--" where the material map has no row
-    ' for it), but without BOM.xls the BOM check fails and the drawing is not saved.
+    ' A part drawing gets its name, its material and that material's machining and hardness from the settings'
+    ' material map, but without BOM.xls the BOM check fails and the drawing is not saved.
     <Fact>
     Public Sub PartDrawingIsNotSavedWithoutBomFile()
-        Dim drawing = DrawingOf(SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-200.ipt"))
-
-        Assert.True(RoboSave(_app).BrakBom)
+        Dim part = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-200.ipt")
+        CType(part, PartDocument).ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("C45")
+        Dim drawing = DrawingOf(part)
+        Dim map = MySettings.Default.MaterialPropertiesList
+        Try
+            MySettings.Default.MaterialPropertiesList = "S235,ulepszanie,30 - 35" & vbCrLf & "C45,hartowanie,50 - 55"
+            Assert.True(RoboSave(_app).BrakBom)
+        Finally
+            MySettings.Default.MaterialPropertiesList = map
+        End Try
 
         Dim userProps = drawing.PropertySets("Inventor User Defined Properties")
-        Assert.Equal({"P-200", "--", "--"}, {"NAZWA", "OBROBKA", "TWARDOSC"}.Select(Function(n) userProps(n).Value))
+        Assert.Equal({"P-200", "C45", "hartowanie", "50 - 55"}, {"NAZWA", "MATERIAL", "OBROBKA", "TWARDOSC"}.Select(Function(n) userProps(n).Value))
         Assert.False(File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "P-200.idw")))
     End Sub
 
@@ -143,8 +150,7 @@ Public Class CommonTests
         Dim saved = settings.TemplateBindingList
         Try
             settings.TemplateBindingList = "_;;Standard.idw;;;;;TELDENEX_LIBRARY" & vbCrLf &
-                                           "C:\Mat\Stal.adsklib;TB;Stal.idw;;;;;STAL_LIB;;;;;POZ;False;0|2"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+                                           "C:\Mat\InventorMaterialLibrary.adsklib;TB;Stal.idw;;;;;STAL_LIB;;;;;POZ;False;0|2"
             Dim row = TemplateBindingResolver.ResolveForInventor(_app)
             Assert.Equal("Stal.idw", row.Col3)
             Assert.Equal("STAL_LIB", row.Col8)

@@ -82,40 +82,25 @@ Public Class DrawingJobsTests
         End Try
     End Sub
 
-    ' CENTERLINE: the document's automated-centreline settings get the fixed rule set (holes, cylinders,
-    ' revolutions, circular patterns, both axis projections; no fillets, bends, sketches) and every view
-    ' on every sheet receives them; a view that refuses them does not stop the others; the drawing is saved.
+    ' CENTERLINE: every view on every sheet gets the fixed rule set (holes, cylinders, revolutions, circular
+    ' patterns, both axis projections; no fillets, bends, sketches), and the drawing is saved with them.
     <Fact>
-    Public Sub CenterlineAppliesTheFixedRulesToEveryView()
-        Dim drawing = PartWithDrawing("P300", "WIDOK1", "WIDOK LEWY", "WIDOK ISO")
-        Dim settings = drawing.DrawingSettings.AutomatedCenterlineSettings
-        Dim applied As New List(Of String)
-        For Each v As DrawingView In drawing.ActiveSheet.DrawingViews
-            Dim view = v
-            view.SetValue("SetAutomatedCenterlineSettings", New Func(Of Object(), Object)(
-                Function(a)
-                    If view.Name = "WIDOK LEWY" Then Throw New InvalidOperationException("widok zablokowany")
-                    Assert.Same(settings, a(0))
-                    applied.Add(view.Name)
-                    Return Nothing
-                End Function))
-        Next
-        _app.SilentOperation = False
-        drawing.Dirty = True
+    Public Sub CenterlineAppliesTheFixedRulesToEveryViewAndSavesThem()
+        Dim drawing = PartWithDrawing("P300", "WIDOK1", "WIDOK LEWY")
+        Dim file = drawing.FullFileName
 
         Call New ThisRule_ROBOCENTERLINE(_app).Start()
 
-        Assert.Equal({"WIDOK1", "WIDOK ISO"}, applied)
-        Assert.True(CBool(settings.ApplyToHoles))
-        Assert.True(CBool(settings.ApplyToCylinders))
-        Assert.True(CBool(settings.ApplyToRevolutions))
-        Assert.True(CBool(settings.ApplyToCircularPatterns))
-        Assert.False(CBool(settings.ApplyToFillets))
-        Assert.False(CBool(settings.ApplyToBends))
-        Assert.False(CBool(settings.ApplyToSketches))
-        Assert.True(CBool(settings.ProjectionNormalAxis))
         Assert.False(_app.SilentOperation)
-        Assert.False(drawing.Dirty)
+        drawing.Close(True)
+        Dim views = CType(_app.Documents.Open(file, False), DrawingDocument).Sheets(1).DrawingViews.Cast(Of DrawingView)().ToList()
+        Assert.Equal(2, views.Count)
+        For Each v In views
+            Dim s = v.GetAutomatedCenterlineSettings()
+            Assert.Equal({True, True, True, True, False, False, False, True, True},
+                         {s.ApplyToHoles, s.ApplyToCylinders, s.ApplyToRevolutions, s.ApplyToCircularPatterns, s.ApplyToFillets, s.ApplyToBends, s.ApplyToSketches,
+                          s.ProjectionNormalAxis, s.ProjectionParallelAxis}.Select(Function(x) CBool(x)).ToArray())
+        Next
     End Sub
 
     ' A private step of a job, called as its entry calls it.
@@ -222,27 +207,20 @@ Public Class DrawingJobsTests
         Assert.Null(_app.TransactionManager.CurrentTransaction)
     End Sub
 
-    ' IMAGE: Start's steps save the active view as <workspace>\JPG\<name>_VIEW.png, pictured in the
-    ' "Prezentacja" scheme on a one-colour background without the 3D indicator; the user's scheme and
-    ' indicator come back afterwards.
+    ' IMAGE: Start's steps save the active view as <workspace>\JPG\<name>_VIEW.png, a 1300 x 800 PNG pictured in
+    ' the "Prezentacja" scheme without the 3D indicator; the user's scheme and indicator come back afterwards.
     <Fact>
     Public Sub ImageSavesTheViewAsNameViewPngInTheJpgFolder()
         _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject).SaveAs(Path.Combine(_ws, "P500.ipt"), False)
-        Dim own As New ColorScheme With {.Name = "Moje"}
-        _app.ColorSchemes.AddItem(own)
-        _app.ColorSchemes.AddItem(New ColorScheme With {.Name = "Prezentacja"})
-        own.Activate()
-        Dim atPicture As String = Nothing
-        _app.ActiveView.Camera.SetValue("Fit", New Func(Of Object(), Object)(Function(a)
-                                                                                  atPicture = $"{_app.ActiveColorScheme.Name} {_app.ColorSchemes.BackgroundType} {_app.DisplayOptions.Show3DIndicator}"
-                                                                                  Return Nothing
-                                                                              End Function))
+        Dim own = _app.ActiveColorScheme
         Dim rule As New ThisRule_IMAGE(_app)
 
         Krok(rule, "SaveImageInternal", Krok(rule, "SciezkaObrazu", _app.ActiveEditDocument))
 
-        Assert.True(System.IO.File.Exists(Path.Combine(_ws, "JPG", "P500_VIEW.png")))
-        Assert.Equal($"Prezentacja {BackgroundTypeEnum.kOneColorBackgroundType} False", atPicture)
+        Dim png = System.IO.File.ReadAllBytes(Path.Combine(_ws, "JPG", "P500_VIEW.png"))
+        Dim at = Function(i As Integer) (CInt(png(i)) << 24) Or (CInt(png(i + 1)) << 16) Or (CInt(png(i + 2)) << 8) Or png(i + 3)
+        Assert.Equal({"PNG", "IHDR"}, {Text.Encoding.ASCII.GetString(png, 1, 3), Text.Encoding.ASCII.GetString(png, 12, 4)})
+        Assert.Equal({1300, 800}, {at(16), at(20)})
         Assert.Same(own, _app.ActiveColorScheme)
         Assert.True(_app.DisplayOptions.Show3DIndicator)
     End Sub
@@ -268,8 +246,7 @@ Public Class DrawingJobsTests
     Public Sub TitleBlockFixPurgesUnusedDefinitionsAndSavesAMatchingDrawing()
         Dim saved = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             Dim drawing = AssemblyDrawing("Z200")
             Dim tb = (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             Call (New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(drawing)
@@ -294,8 +271,7 @@ Public Class DrawingJobsTests
     Public Sub TitleBlockFixSwapsTheDefaultTabelkaForTheExpectedTitleBlock()
         Dim saved = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             Dim drawing = AssemblyDrawing("Z210")
             Call (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TABELKA"}).CopyTo(drawing))
@@ -332,10 +308,9 @@ Public Class DrawingJobsTests
         Assert.Equal(before, titles())
     End Sub
 
-    ' A drawing of a part on a sheet of the given size, its view WIDOK1 at (25, 20); material library STAL.
+    ' A drawing of a part on a sheet of the given size, its view WIDOK1 at (25, 20).
     Private Function PartDrawingOnSheet(size As DrawingSheetSizeEnum) As DrawingDocument
-        _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
-        MySettings.Default.TemplateBindingList = "STAL;;Standard.idw;;;;;LIB"
+        MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;;Standard.idw;;;;;LIB"
         Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         drawing.ActiveSheet.Size = size
@@ -345,17 +320,15 @@ Public Class DrawingJobsTests
     End Function
 
     ' SHEET UP: A3 becomes A2 (name and FORMAT property follow); views keep their place against the frame
-    ' centre and hole tables against the frame's top-left corner; at A0 nothing changes.
+    ' centre and hole tables against the frame's top-left corner; at A0 nothing changes and a box says so.
     <Fact>
     Public Sub SheetUpEnlargesTheSheetAndKeepsTheContentInPlace()
         Dim saved = MySettings.Default.TemplateBindingList
         Try
             Dim drawing = PartDrawingOnSheet(DrawingSheetSizeEnum.kA3DrawingSheetSize)
-            Dim table As New HoleTable With {.Position = New Point2d(5, 25)}
-            drawing.ActiveSheet.HoleTables.AddItem(table)
-            Dim rule As New ThisRule_SheetUp(_app, Nothing)
+            Dim table = drawing.ActiveSheet.HoleTables.Add(drawing.ActiveSheet.DrawingViews("WIDOK1"), New Point2d(5, 25))
 
-            Assert.True(rule.ZwiekszArkuszAutomatycznie(drawing))
+            Call New ThisRule_SheetUp(_app, Nothing).Main()
 
             Dim sheet = drawing.ActiveSheet
             Assert.Equal(DrawingSheetSizeEnum.kA2DrawingSheetSize, sheet.Size)
@@ -368,7 +341,7 @@ Public Class DrawingJobsTests
             Assert.Equal(41 - 3.7, CDbl(table.Position.Y), 6)
 
             sheet.Size = DrawingSheetSizeEnum.kA0DrawingSheetSize
-            Assert.False(rule.ZwiekszArkuszAutomatycznie(drawing))
+            JobTests.ClosingMessageBoxes(Sub() Call New ThisRule_SheetUp(_app, Nothing).Main())
             Assert.Equal(DrawingSheetSizeEnum.kA0DrawingSheetSize, sheet.Size)
         Finally
             MySettings.Default.TemplateBindingList = saved

@@ -19,8 +19,7 @@ Public Class DrawingRunTests
         ' The jobs hold MyButton: load them before the first CreateObject can no longer (see RunsLast).
         Dim loaded = {GetType(ThisRule_Draw).TypeHandle, GetType(ThisRule_MassDraw).TypeHandle, GetType(ThisRule_BOM).TypeHandle, GetType(ThisRule_SheetUp).TypeHandle}
         _saved = MySettings.Default.TemplateBindingList
-        MySettings.Default.TemplateBindingList = "STAL;TB1;Standard.idw;PD;LD x40x20;LG x40x10;PG;LIB"
-        _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+        MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Standard.idw;PD;LD x40x20;LG x40x10;PG;LIB"
         _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
         Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         ' The template's title block, 18 x 5.5 cm.
@@ -53,7 +52,7 @@ Public Class DrawingRunTests
             pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(holes(i), holes(i + 1), t))))
         Next
         def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
-        def.Material = New MaterialAsset() With {.Name = "S235"}
+        part.ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("S235")
         part.PropertySets("Design Tracking Properties")("Part Number").Value = name
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
         Dim bom = Path.Combine(_ws, "BOM.xls")
@@ -107,15 +106,44 @@ Public Class DrawingRunTests
         Return drawing
     End Function
 
-    ' ROBO DRAW of a part: the 100 x 60 x 10 mm plate with two holes gets its views, sized by the model,
-    ' a hole table with a row per hole, the sheet and scale that fit them, dimensions, and is saved as
-    ' Drawings\P1.idw.
+    ' Runs the rule's private steps in order: each takes the state's values by its parameters' names
+    ' and leaves there what it sets (ByRef) and what it returns (under its own name).
+    Private Shared Sub Steps(target As Object, state As Dictionary(Of String, Object), ParamArray names As String())
+        For Each name In names
+            Dim m = target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim ps = m.GetParameters()
+            Dim args = ps.Select(Function(p) If(state.ContainsKey(p.Name), state(p.Name), Nothing)).ToArray()
+            state(name) = m.Invoke(target, args)
+            For i = 0 To ps.Length - 1
+                If ps(i).ParameterType.IsByRef Then state(ps(i).Name) = args(i)
+            Next
+        Next
+    End Sub
+
+    ' ROBO DRAW of a part as its button starts it (manual mode), Main's steps between its spinner
+    ' calls: the user picks the 100 x 60 x 10 mm plate's top face as its contour and ends with Esc; the
+    ' drawing gets its views, sized by the model, dimensions, a hole table with a row per hole, the
+    ' sheet and scale that fit them, and is saved as Drawings\P1.idw.
     <Fact>
-    Public Sub RoboDrawDrawsAPartFromItsModelAndSavesIt()
-        _app.ActiveDocument = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
+    Public Sub RoboDrawDrawsAPartFromThePickedContourAndSavesIt()
+        Dim part = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
+        _app.ActiveDocument = part
+        Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
+        _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
+        Dim rule As New ThisRule_Draw(_app, Nothing)
+        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.part}, {"screenFrozen", False},
+            {"cutoutFeatures", New List(Of RoboCutoutDetector.RoboCutoutFeature3D)}, {"cutoutsDetected", False},
+            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
 
-        DrawActivePart(New ThisRule_Draw(_app, Nothing, True))
+        Steps(rule, state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery",
+              "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
+              "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz", "CzescWymiaruj", "CzescRozmiescWidoki", "CzescAktualizujRysunek",
+              "CzescTabele", "CzescSymboleIZapis")
 
+        Assert.False(CType(state("CzescSprawdzBom"), RoboSaver.WynikAktualizacji).BrakBom)
+        Assert.Empty(_app.CommandManager.PickAnswers)
+        Assert.NotNull(state("wynik"))
+        Assert.False(CType(state("wynikZapisu"), RoboSaver.WynikAktualizacji).BladZapisu)
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P1.idw")), DrawingDocument)
         Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, saved.Sheets(1).Size)
         Dim main = saved.Sheets(1).DrawingViews("WIDOK1"), side = saved.Sheets(1).DrawingViews("WIDOK PRAWY")
@@ -173,8 +201,13 @@ Public Class DrawingRunTests
         Dim main = saved.DrawingViews(1)
         Assert.Equal({20.0, 6.0}, {main.Width / main.Scale, main.Height / main.Scale})
         Assert.True(analiza.TabelaPotrzebna)
-        Dim rows = CType(saved.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)().Select(Function(r) r(1).Value)
-        Assert.Equal({"P6", "P7"}, rows)
+        Dim rows = CType(saved.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)()
+        Assert.Equal({"P6", "P7"}, rows.Select(Function(r) r(1).Value))
+        ' A balloon per part beside the view, showing its item, its row ballooned.
+        Dim balloons = CType(saved.Balloons, IEnumerable).Cast(Of Balloon)().ToList()
+        Assert.Equal({"1", "2"}, balloons.Select(Function(b) CStr(CType(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().Single().Value)).OrderBy(Function(v) v))
+        Assert.All(balloons, Sub(b) Assert.False(main.Left < b.Position.X AndAlso b.Position.X < main.Left + main.Width AndAlso main.Top - main.Height < b.Position.Y AndAlso b.Position.Y < main.Top))
+        Assert.All(rows, Sub(r) Assert.True(r.Ballooned))
     End Sub
 
     ' MASS DRAW, ThisRule_MassDraw.ExecuteOperation's steps in auto mode (it passes WPF colours to its

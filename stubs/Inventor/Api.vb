@@ -8,8 +8,10 @@ Namespace Inventor
 
     Partial Public Class Application
         Inherits StubObject
+        ' Inventor's schemes are there from the start, one of them active.
         Public Overridable Property ActiveColorScheme As Object
             Get
+                If Not HasValue("ColorSchemes") Then SetValue("ColorSchemes", New ColorSchemes(Me))
                 Return GetValue("ActiveColorScheme")
             End Get
             Set(value As Object)
@@ -572,9 +574,21 @@ Namespace Inventor
         Public Sub New()
             Target = New Point(0, 0, 0) : Eye = New Point(0, 0, 1) : UpVector = New UnitVector(0, 1, 0)
         End Sub
-        ' The picture is a small text file naming what it shows.
+        ' No renderer: a plain white picture of the asked size, in the format the file's extension names.
         Public Overridable Sub SaveAsBitmap(fileName As String, width As Integer, height As Integer, Optional topColor As Object = Nothing, Optional bottomColor As Object = Nothing)
-            IO.File.WriteAllText(fileName, "bitmap " & width & " x " & height & " eye " & If(Eye Is Nothing, "", Eye.X & "," & Eye.Y & "," & Eye.Z))
+            Dim format As Global.System.Drawing.Imaging.ImageFormat
+            Select Case IO.Path.GetExtension(fileName).ToLowerInvariant()
+                Case ".jpg", ".jpeg" : format = Global.System.Drawing.Imaging.ImageFormat.Jpeg
+                Case ".bmp" : format = Global.System.Drawing.Imaging.ImageFormat.Bmp
+                Case ".gif" : format = Global.System.Drawing.Imaging.ImageFormat.Gif
+                Case Else : format = Global.System.Drawing.Imaging.ImageFormat.Png
+            End Select
+            Using picture As New Global.System.Drawing.Bitmap(width, height)
+                Using g = Global.System.Drawing.Graphics.FromImage(picture)
+                    g.Clear(Global.System.Drawing.Color.White)
+                End Using
+                picture.Save(fileName, format)
+            End Using
         End Sub
         Public Overridable Function Apply(ParamArray args As Object()) As Object
             Return Invoke("Apply", args)
@@ -808,11 +822,19 @@ Namespace Inventor
     End Class
 
     ' The application's colour schemes; activating one makes it the application's active scheme.
+    ' Inventor's are those of its language: the stand-in's is Polish, German when the user interface is.
+    ' The sky scheme is active, on a gradient background.
     Partial Public Class ColorSchemes
         Inherits StubCollection
         Friend ReadOnly App As Application
         Public Sub New(app As Application)
             Me.App = app
+            Dim names = If(Globalization.CultureInfo.CurrentUICulture.TwoLetterISOLanguageName = "de", {"Himmel", "Präsentation"}, {"Niebo", "Prezentacja"})
+            For Each n In names
+                AddItem(New ColorScheme() With {.Name = n})
+            Next
+            DirectCast(Item(1), ColorScheme).Activate()
+            BackgroundType = BackgroundTypeEnum.kGradientBackgroundType
         End Sub
         Public Overrides Function AddItem(value As Object) As Object
             Dim scheme = TryCast(value, ColorScheme)
@@ -1008,12 +1030,14 @@ Namespace Inventor
         Public Overridable Function GetEndPoints(ParamArray args As Object()) As Object
             Return Invoke("GetEndPoints", args)
         End Function
-        Public Overridable Function GetLengthAtParam(ParamArray args As Object()) As Object
-            Return Invoke("GetLengthAtParam", args)
-        End Function
-        Public Overridable Function GetParamAtLength(ParamArray args As Object()) As Object
-            Return Invoke("GetParamAtLength", args)
-        End Function
+        Public Overridable Sub GetLengthAtParam(FromParam As Double, ToParam As Double, ByRef Length As Double)
+            Dim r = Invoke("GetLengthAtParam", New Object() {FromParam, ToParam})
+            If r IsNot Nothing Then Length = CDbl(r)
+        End Sub
+        Public Overridable Sub GetParamAtLength(FromParam As Double, Length As Double, ByRef Param As Double)
+            Dim r = Invoke("GetParamAtLength", New Object() {FromParam, Length})
+            If r IsNot Nothing Then Param = CDbl(r)
+        End Sub
         Public Overridable Sub GetParamExtents(ByRef MinParam As Double, ByRef MaxParam As Double)
             Dim r = TryCast(Invoke("GetParamExtents", New Object() {}), Double())
             If r IsNot Nothing Then MinParam = r(0) : MaxParam = r(1)
@@ -3222,12 +3246,14 @@ Namespace Inventor
         Public Overridable Function IsContentMember(ParamArray args As Object()) As Object
             Return Invoke("IsContentMember", args)
         End Function
+        ' The part's material; its Material iProperty names it.
         Public Overridable Property Material As Object
             Get
                 Return GetValue("Material")
             End Get
             Set(value As Object)
                 SetValue("Material", value)
+                Document?.PropertySets("Design Tracking Properties")("Material").SetQuietly(If(TryCast(value, MaterialAsset)?.DisplayName, ""))
             End Set
         End Property
         Public Overridable Property ReferenceComponents As Object
@@ -3880,33 +3906,6 @@ Namespace Inventor
 
     Partial Public Class SheetMetalComponentDefinition
         Inherits PartComponentDefinition
-        Public Overridable Property Bends As Object
-            Get
-                Return GetValue("Bends")
-            End Get
-            Set(value As Object)
-                SetValue("Bends", value)
-            End Set
-        End Property
-        Public Overridable Property FlatPattern As Object
-            Get
-                Return GetValue("FlatPattern")
-            End Get
-            Set(value As Object)
-                SetValue("FlatPattern", value)
-            End Set
-        End Property
-        Public Overridable Property HasFlatPattern As Object
-            Get
-                Return GetValue("HasFlatPattern")
-            End Get
-            Set(value As Object)
-                SetValue("HasFlatPattern", value)
-            End Set
-        End Property
-        Public Overridable Function Unfold(ParamArray args As Object()) As Object
-            Return Invoke("Unfold", args)
-        End Function
     End Class
 
     Partial Public Class Sketch

@@ -1,9 +1,9 @@
 ' Stand-in for Autodesk Inventor's API: the stand-in's own file format. A document is kept as one
 ' JSON object (its type, subtype, internal name, iProperties, attributes, iLogic rules, parameters,
 ' work features, model states, a part's material, bodies and features, an assembly's view
-' representations, occurrences or sheets with their referenced files and what was made on them
-' (views, origin indicators, dimensions, hole tables, parts lists), the workspace it was saved
-' in); the translators write plain PDF, DXF and STEP text files.
+' representations, occurrences or a drawing's styles, centreline settings and sheets with their
+' referenced files and what was made on them (views, origin indicators, dimensions, hole tables,
+' parts lists), the workspace it was saved in); the translators write plain PDF, DXF and STEP text files.
 Imports System.IO
 Imports Newtonsoft.Json.Linq
 
@@ -120,6 +120,9 @@ Namespace Inventor
             Dim part = TryCast(def, PartComponentDefinition)
             If part IsNot Nothing Then o("Material") = New JObject From {{"Name", Token(part.Material.Name)}, {"DisplayName", Token(part.Material.DisplayName)}}
             If part IsNot Nothing Then WriteBodies(part, o)
+            Dim flat = TryCast(def, SheetMetalComponentDefinition)?.FlatPattern
+            If flat IsNot Nothing Then o("FlatPattern") = New JObject From {{"Up", If(flat.Up Is Nothing, Nothing, New JArray(flat.Up))},
+                {"WorkPoints", New JArray(flat.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))}}
             o("Parameters") = New JArray(def.Parameters.Cast(Of Parameter)().Select(Function(p) New JObject From {
                 {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
             o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
@@ -140,7 +143,8 @@ Namespace Inventor
             o("Constraints") = New JArray(asm.Constraints.Cast(Of AssemblyConstraint)().Select(Function(c) New JObject From {{"Name", c.Name}, {"Suppressed", c.Suppressed}}))
             Dim pane = DirectCast(DirectCast(asm.Document, AssemblyDocument).BrowserPanes, BrowserPanes).ActivePane
             o("BrowserFolders") = New JArray(pane.TopNode.BrowserFolders.Cast(Of BrowserFolder)().Select(Function(f) New JObject From {{"Name", f.Name},
-                {"Occurrences", New JArray(f.BrowserNodes.Cast(Of BrowserNode)().Select(Function(n) DirectCast(n.NativeObject, ComponentOccurrence).Name))}}))
+                {"Occurrences", New JArray(f.BrowserNodes.Cast(Of BrowserNode)().Select(Function(n) DirectCast(n.NativeObject, ComponentOccurrence)).
+                    Where(Function(c) asm.Occurrences.Cast(Of Object)().Contains(c)).Select(Function(c) c.Name))}}))
         End Sub
 
         ' A part's bodies are kept as the pieces they are made of, each face of a piece with the
@@ -321,7 +325,7 @@ Namespace Inventor
                         {"Name", v.Name}, {"File", If(v.ReferencedDocument?.FullFileName, "")}, {"X", v.Position.X}, {"Y", v.Position.Y},
                         {"Scale", v.Scale}, {"ViewType", CInt(v.ViewType)}, {"Suppressed", v.Suppressed},
                         {"ModelWidth", v.ModelWidth}, {"ModelHeight", v.ModelHeight}, {"Parent", views.IndexOf(v.ParentView)},
-                        {"Section", TypeOf v Is SectionDrawingView}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
+                        {"Section", TypeOf v Is SectionDrawingView}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
                         {"Origin", If(CBool(v.HasOriginIndicator), New JObject From {{"Intent", IntentToken(v.OriginIndicator.Intent, views)},
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
@@ -337,10 +341,30 @@ Namespace Inventor
                         {"Columns", New JArray(DirectCast(l.PartsListColumns(), StubCollection).Cast(Of PartsListColumn)().Select(Function(c) New JObject From {{"Title", c.Title}, {"Width", Token(c.Width)}}))},
                         {"Rows", New JArray(DirectCast(l.PartsListRows(), StubCollection).Cast(Of PartsListRow)().Select(Function(r) New JObject From {
                             {"File", RowFile(r)}, {"Visible", Token(r.Visible)}, {"Ballooned", Token(r.Ballooned)},
-                            {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))}})
+                            {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))},
+                    {"Balloons", New JArray(DirectCast(s.Balloons, Balloons).Cast(Of Balloon)().Select(Function(b) New JObject From {
+                        {"Position", PointToken(b.Position)}, {"Attach", IntentToken(b.GetValue("Attach"), views)},
+                        {"Value", CStr(DirectCast(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().First().Value)}}))}})
             Next
             o("Sheets") = sheets
+            o("Centerlines") = CenterlineToken(drawing.DrawingSettings.AutomatedCenterlineSettings)
         End Sub
+
+        ' Automated centreline settings: their values by name.
+        Private Function CenterlineToken(x As Object) As JToken
+            Dim settings = TryCast(x, AutomatedCenterlineSettings)
+            If settings Is Nothing Then Return JValue.CreateNull()
+            Return StubValues(settings, AutomatedCenterlineSettings.Names, Nothing)
+        End Function
+
+        Private Function CenterlineOf(t As JToken) As AutomatedCenterlineSettings
+            If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
+            Dim settings As New AutomatedCenterlineSettings()
+            For Each n In AutomatedCenterlineSettings.Names
+                settings.SetValue(n, Value(t(n)))
+            Next
+            Return settings
+        End Function
 
         Private Function PointToken(p As Object) As JToken
             Dim q = TryCast(p, Point2d)
@@ -470,6 +494,12 @@ Namespace Inventor
                 part.Material = New MaterialAsset() With {.Name = Value(o("Material")("Name")), .DisplayName = Value(o("Material")("DisplayName"))}
             End If
             If part IsNot Nothing Then LoadBodies(part, o)
+            If o("FlatPattern") IsNot Nothing AndAlso TypeOf def Is SheetMetalComponentDefinition Then
+                Dim sheet = DirectCast(def, SheetMetalComponentDefinition)
+                sheet._flatPattern = New FlatPattern(sheet)
+                If o("FlatPattern")("Up").HasValues Then sheet._flatPattern.Up = o("FlatPattern")("Up").Select(Function(x) CDbl(x)).ToArray()
+                LoadFeatures(sheet._flatPattern.WorkPoints, o("FlatPattern")("WorkPoints"), Function(n) New WorkPoint() With {.Name = n})
+            End If
             If o("Parameters") IsNot Nothing Then
                 For Each t In o("Parameters")
                     Dim name = CStr(t("Name"))
@@ -543,6 +573,7 @@ Namespace Inventor
 
         Private Sub LoadSheets(drawing As DrawingDocument, o As JObject)
             LoadStyles(drawing, o)
+            drawing.DrawingSettings.AutomatedCenterlineSettings = If(CenterlineOf(o("Centerlines")), drawing.DrawingSettings.AutomatedCenterlineSettings)
             If o("TitleBlockDefinitions") IsNot Nothing Then
                 For Each n In o("TitleBlockDefinitions")
                     Dim tbd = New TitleBlockDefinition() With {.Name = CStr(n), .Owner = drawing}
@@ -598,6 +629,8 @@ Namespace Inventor
                         Dim a = Doubles(vt("Axes"))
                         v.U = a.Take(3).ToArray() : v.V = a.Skip(3).Take(3).ToArray() : v.W = a.Skip(6).Take(3).ToArray() : v._cu = a(9) : v._cv = a(10)
                     End If
+                    Dim centerlines = CenterlineOf(vt("Centerlines"))
+                    If centerlines IsNot Nothing Then v.SetAutomatedCenterlineSettings(centerlines)
                     placed.Add(v)
                     v.Sheet = s
                     s.DrawingViews.AddItem(v)
@@ -673,6 +706,9 @@ Namespace Inventor
                     rows.AddItem(row)
                 Next
                 l.SetValue("PartsListRows", rows)
+            Next
+            For Each bt In If(t("Balloons"), New JArray())
+                DirectCast(s.Balloons, Balloons).Keep(PointOf(bt("Position")), IntentOf(bt("Attach"), s, placed), CStr(bt("Value")))
             Next
         End Sub
 

@@ -247,7 +247,7 @@ Namespace Inventor
     Partial Public Class PartDocument
         Public Sub New()
             Definition = New PartComponentDefinition(Me)
-            ComponentDefinition.Material = New MaterialAsset() With {.Name = "", .DisplayName = ""}
+            ComponentDefinition.Material = New MaterialAsset() With {.Name = AssetLibrary.Materials(0), .DisplayName = AssetLibrary.Materials(0)}
             SubType = PartSubType
         End Sub
 
@@ -317,7 +317,9 @@ Namespace Inventor
         Friend Overrides Sub RepointReference(oldPath As String, newDocument As Document)
             For Each v In Sheets.Cast(Of Sheet)().SelectMany(Function(s) s.DrawingViews.Cast(Of DrawingView)())
                 If v.ReferencedDocument IsNot Nothing AndAlso String.Equals(v.ReferencedDocument.FullFileName, oldPath, StringComparison.OrdinalIgnoreCase) Then
+                    Dim was = v.ModelEdges()
                     v.ReferencedDocument = newDocument
+                    v.Reproject(was)
                 End If
             Next
             Dirty = True
@@ -390,6 +392,13 @@ Namespace Inventor
         End Sub
 
         Public ReadOnly Property FullFileName As String
+
+        ' The document the file holds, opened as a reference where it is not open.
+        Public ReadOnly Property DocumentDescriptor As DocumentDescriptor
+            Get
+                Return New DocumentDescriptor(FullFileName, If(IO.File.Exists(FullFileName), _owner.App?.Documents.Reference(FullFileName), Nothing), _owner)
+            End Get
+        End Property
 
         Public ReadOnly Property ReferenceMissing As Boolean
             Get
