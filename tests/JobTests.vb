@@ -120,30 +120,45 @@ Public Class JobTests
         End Try
     End Sub
 
-    ' ROBO QUANTITY, Start's steps (its spinner and questions need WPF): after the rebuild the BOM is written,
-    ' the assembly's parts and their drawings found, and each drawing gets its part's quantity from BOM.xls
-    ' through TITLE BLOCK FIX's save.
+    ' ROBO QUANTITY, Start's steps (its spinner and questions need WPF), on assembly Z750 with two of plate P750,
+    ' whose drawing ROBO DRAW made (as MASS DRAW runs it) on the template the bindings name: after the rebuild
+    ' the BOM is written, the parts and their drawings found (the assembly's own is missing; the user goes on
+    ' without it), and the drawing gets its part's quantity from BOM.xls through TITLE BLOCK FIX's save.
     <Fact>
     Public Sub QuantityWritesEachPartsCountIntoItsDrawing()
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            Dim drawing = PartWithDrawing("P750")
-            drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
-            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_P"), New Point2d(40, 1))
-            drawing.Close(True)
+            _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
+            Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+            Dim tb = template.TitleBlockDefinitions.Add("TB1")
+            tb.Sketch.SketchLines().AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(18, 5.5))
+            template.ActiveSheet.AddTitleBlock(tb)
+            template.SaveAs(Path.Combine(_ws, "Szablon.idw"), False)
+            template.Close(True)
+            Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+            Dim box = _app.TransientGeometry.CreateBox()
+            box.Extend(New Point(0, 0, 0))
+            box.Extend(New Point(4, 2, 0.5))
+            Import(part, _app.TransientBRep.CreateSolidBlock(box))
+            part.PropertySets("Design Tracking Properties")("Part Number").Value = "P750"
+            part.SaveAs(Path.Combine(_ws, "P750.ipt"), False)
             Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
             For i = 1 To 2
-                asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P750.ipt"), New Matrix())
+                asm.ComponentDefinition.Occurrences.Add(part.FullFileName, New Matrix())
             Next
             asm.SaveAs(Path.Combine(_ws, "Z750.iam"), False)
+            Assert.True(BomTests.RoboBom(_app).Item1)
+            _app.ActiveDocument = part
+            Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
+            CType(_app.ActiveDocument, Document).Close(True)
+            _app.ActiveDocument = asm
             Dim rule As New ThisRule_ROBOQUANTITY(_app)
             Dim statuses As New List(Of String)
 
             Assert.True(Krok(rule, "RebuildAssemblyBeforeBom", asm).Item1)
             Assert.True(CBool(Krok(rule, "GenerujBom", asm)))
             Dim analyzer = Krok(rule, "AnalizujZlozenie", asm)
-            ' Only the assembly has no drawing; the user goes on without it.
             Assert.Equal({"Z750.idw"}, Krok(rule, "BrakujaceRysunki", analyzer))
             ClosingMessageBoxes(Sub() Krok(rule, "AktualizujRysunki", analyzer, New Action(Of String)(AddressOf statuses.Add)))
 

@@ -327,7 +327,7 @@ Namespace Inventor
 
         Public Sub New()
             Sheets = New Sheets(Me)
-            TitleBlockDefinitions = New TitleBlockDefinitions()
+            TitleBlockDefinitions = New TitleBlockDefinitions() With {.Owner = Me}
             SketchedSymbolDefinitions = New SketchedSymbolDefinitions() With {.Owner = Me}
             ' A new drawing has its first sheet.
             Sheets.Add()

@@ -322,11 +322,21 @@ Namespace Inventor
     ' Title block and sketched symbol definitions of a drawing, by name.
     Public Class TitleBlockDefinitions
         Inherits StubCollection
+        Friend Owner As DrawingDocument
+
         Default Public Shadows ReadOnly Property Item(index As Object) As TitleBlockDefinition
             Get
                 Return DirectCast(MyBase.Item(index), TitleBlockDefinition)
             End Get
         End Property
+
+        ' A new definition of that name with an empty sketch, drawn in afterwards.
+        Public Function Add(name As String) As TitleBlockDefinition
+            Dim d As New TitleBlockDefinition() With {.Name = name, .Owner = Owner}
+            AddItem(d)
+            If Owner IsNot Nothing Then Owner.Dirty = True
+            Return d
+        End Function
     End Class
 
     Partial Public Class TitleBlockDefinition
