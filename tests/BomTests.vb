@@ -26,9 +26,9 @@ Public Class BomTests
         Return doc
     End Function
 
-    Private Shared Sub Place(asm As AssemblyDocument, doc As Document, count As Integer)
+    Private Sub Place(asm As AssemblyDocument, doc As Document, count As Integer)
         For i = 1 To count
-            asm.ComponentDefinition.Occurrences.Add(doc.FullFileName, New Matrix())
+            asm.ComponentDefinition.Occurrences.Add(doc.FullFileName, _app.TransientGeometry.CreateMatrix())
         Next
     End Sub
 

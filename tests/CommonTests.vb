@@ -82,7 +82,7 @@ Public Class CommonTests
         Dim other = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-299.ipt")
         Dim asm = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "Z-300.iam"), AssemblyDocument)
         For Each d In {other, part, part, part}
-            asm.ComponentDefinition.Occurrences.Add(d.FullFileName, New Matrix())
+            asm.ComponentDefinition.Occurrences.Add(d.FullFileName, _app.TransientGeometry.CreateMatrix())
         Next
         asm.Save()
         _app.ActiveDocument = asm

@@ -117,7 +117,7 @@ Public Class DrawingJobsTests
         Dim def = part.ComponentDefinition
         def.WorkAxes(1).Visible = True
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        asm.ComponentDefinition.Occurrences.Add(part.FullFileName, New Matrix())
+        asm.ComponentDefinition.Occurrences.Add(part.FullFileName, _app.TransientGeometry.CreateMatrix())
 
         Krok(New ThisRule_PLANE_ON_OFF(_app, True), "ToggleActiveAndReferences", _app.ActiveEditDocument)
 
@@ -160,14 +160,14 @@ Public Class DrawingJobsTests
         Dim hinge = SavedPin("ZAWIAS", BOMStructureEnum.kPurchasedBOMStructure), pin = SavedPin("SWORZEN", BOMStructureEnum.kNormalBOMStructure)
         hinge.ComponentDefinition.Parameters.UserParameters.AddByValue("TEST", True, "Boolean")
         hinge.Save()
+        Dim place = Function(d As AssemblyComponentDefinition, doc As Document) d.Occurrences.Add(doc.FullFileName, _app.TransientGeometry.CreateMatrix())
         Dim subAsm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        Dim subDef = subAsm.ComponentDefinition
-        Dim otw = Insert(subDef, subDef.Occurrences.Add(hinge.FullFileName, New Matrix()), subDef.Occurrences.Add(pin.FullFileName, New Matrix()), "Wstawienie_otw:1")
+        Dim otw = Insert(subAsm.ComponentDefinition, place(subAsm.ComponentDefinition, hinge), place(subAsm.ComponentDefinition, pin), "Wstawienie_otw:1")
         subAsm.SaveAs(Path.Combine(_ws, "PODZESPOL.iam"), False)
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         Dim def = asm.ComponentDefinition
-        def.Occurrences.Add(subAsm.FullFileName, New Matrix())
-        Dim h = def.Occurrences.Add(hinge.FullFileName, New Matrix()), p = def.Occurrences.Add(pin.FullFileName, New Matrix())
+        place(def, subAsm)
+        Dim h = place(def, hinge), p = place(def, pin)
         Dim zam = Insert(def, h, p, "ZAM_Kat"), both = Insert(def, h, p, "OTW_ZAM"), other = Insert(def, h, p, "Wstawienie:4")
         asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)
         Dim opening = Function() {hinge, pin}.Select(Function(d) CStr(d.ComponentDefinition.Parameters.UserParameters("OTWARCIE").Value)).ToArray()
@@ -191,7 +191,7 @@ Public Class DrawingJobsTests
         Dim drawing = PartWithDrawing("P400")
         drawing.Close(True)
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        Dim occ = asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P400.ipt"), New Matrix())
+        Dim occ = asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P400.ipt"), _app.TransientGeometry.CreateMatrix())
         asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)
 
         Dim copyPath = New ThisRule_SaveCopyWithDrawing(_app).Start_Automatic(occ)

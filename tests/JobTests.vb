@@ -145,7 +145,7 @@ Public Class JobTests
             part.SaveAs(Path.Combine(_ws, "P750.ipt"), False)
             Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
             For i = 1 To 2
-                asm.ComponentDefinition.Occurrences.Add(part.FullFileName, New Matrix())
+                asm.ComponentDefinition.Occurrences.Add(part.FullFileName, _app.TransientGeometry.CreateMatrix())
             Next
             asm.SaveAs(Path.Combine(_ws, "Z750.iam"), False)
             Assert.True(BomTests.RoboBom(_app).Item1)
