@@ -54,16 +54,23 @@ Public Class CommonTests
         Assert.Equal("A-100", saved.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
     End Sub
 
-    ' A part drawing gets its name and the machining of its material ("--" where the material map has no row
-    ' for it), but without BOM.xls the BOM check fails and the drawing is not saved.
+    ' A part drawing gets its name, its material and that material's machining and hardness from the settings'
+    ' material map, but without BOM.xls the BOM check fails and the drawing is not saved.
     <Fact>
     Public Sub PartDrawingIsNotSavedWithoutBomFile()
-        Dim drawing = DrawingOf(SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-200.ipt"))
-
-        Assert.True(RoboSave(_app).BrakBom)
+        Dim part = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-200.ipt")
+        CType(part, PartDocument).ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("C45")
+        Dim drawing = DrawingOf(part)
+        Dim map = MySettings.Default.MaterialPropertiesList
+        Try
+            MySettings.Default.MaterialPropertiesList = "S235,ulepszanie,30 - 35" & vbCrLf & "C45,hartowanie,50 - 55"
+            Assert.True(RoboSave(_app).BrakBom)
+        Finally
+            MySettings.Default.MaterialPropertiesList = map
+        End Try
 
         Dim userProps = drawing.PropertySets("Inventor User Defined Properties")
-        Assert.Equal({"P-200", "--", "--"}, {"NAZWA", "OBROBKA", "TWARDOSC"}.Select(Function(n) userProps(n).Value))
+        Assert.Equal({"P-200", "C45", "hartowanie", "50 - 55"}, {"NAZWA", "MATERIAL", "OBROBKA", "TWARDOSC"}.Select(Function(n) userProps(n).Value))
         Assert.False(File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "P-200.idw")))
     End Sub
 
@@ -75,7 +82,7 @@ Public Class CommonTests
         Dim other = SavedDocument(DocumentTypeEnum.kPartDocumentObject, "P-299.ipt")
         Dim asm = CType(SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "Z-300.iam"), AssemblyDocument)
         For Each d In {other, part, part, part}
-            asm.ComponentDefinition.Occurrences.Add(d.FullFileName, New Matrix())
+            asm.ComponentDefinition.Occurrences.Add(d.FullFileName, _app.TransientGeometry.CreateMatrix())
         Next
         asm.Save()
         _app.ActiveDocument = asm
@@ -225,9 +232,9 @@ Public Class CommonTests
         Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName)
         Directory.CreateDirectory(drawings)
         Directory.CreateDirectory(Path.Combine(_ws, "stare"))
-        File.WriteAllText(Path.Combine(drawings, "N1.idw"), "")
-        File.WriteAllText(Path.Combine(_ws, "stare", "N2.idw"), "")
-        File.WriteAllText(Path.Combine(drawings, "R1.idw"), "")
+        For Each drawn In {(normal, drawings), (inner, Path.Combine(_ws, "stare")), (reference, drawings)}
+            DrawingOf(drawn.Item1).SaveAs(Path.Combine(drawn.Item2, Path.GetFileNameWithoutExtension(drawn.Item1.FullFileName) & ".idw"), False)
+        Next
 
         Dim analyzer As New BudowanieDrzewaIJegoAnaliza(top, _app)
         Dim outside As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
