@@ -169,31 +169,329 @@ Public Class ThisRule_MassDraw
 
     Private spinnerManager As New SpinnerManagerWithoutWPFWindow()
 
+    ' Kroki MASS DRAW, które ExecuteOperation wykonuje między wywołaniami spinnera.
+
+    Private Sub MassPoczatek(ByRef rulesDiag As MassDrawDiagLogger, ByRef trybAutomatyczny As Boolean, ByRef bomSpinnerStarted As Boolean, ByRef stepCounter As Integer, ByRef asmDoc As AssemblyDocument)
+        LocalizationManager.ApplyLanguageFromSettings()
+        operationTimer.Restart()
+        rulesDiag = New MassDrawDiagLogger(_inventor, RoboLog.ENABLE_ROBODRAW_TIMING_LOG)
+        rulesDiag.Mark("RUN_START", 0, 0, "ExecuteOperation start")
+
+        ' Zaktualizuj tryb na podstawie stanu miniToolbar (jeśli istnieje)
+        If miniToolBar IsNot Nothing AndAlso Not wasSetFromSilent Then
+            Me.trybAutomatyczny = miniToolBar.GetAllHolesValue()
+        End If
+        trybAutomatyczny = Me.trybAutomatyczny
+        bomSpinnerStarted = False
+        ' The number of progress steps is 6 when the quantity BOM is generated and 5
+        ' otherwise. The step indexes passed below shift by one to match.
+        stepCounter = If(CBool(My.Settings.EnableQuantityBOM), 6, 5)
+
+        ' ExecuteOperation's asmDoc local, set here, hides the asmDoc field for the rest of the run.
+        ' The final Activate, Update, Save and the close filter all use this local.
+        asmDoc = CType(_inventor.ActiveDocument, AssemblyDocument)
+        rulesDiag.Mark("ASM_DOC_SELECTED", 0, 0, "asm=" & asmDoc.DisplayName)
+    End Sub
+
+    Private Function MassUtworzBom(asmDoc As AssemblyDocument) As Boolean
+        Dim BOM As New ThisRule_BOM(_inventor, Nothing)
+        Dim projectPath = _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath
+        Dim bomFileName = "BOM.xls"
+        ' BOM.xls is written into the workspace folder of the active project. A
+        ' failure ends the run before any drawing is made.
+        Return BOM.CreateBOM(asmDoc, projectPath, bomFileName, False)
+    End Function
+
+    Private Sub MassPoBom(rulesDiag As MassDrawDiagLogger)
+        rulesDiag.Mark("BOM_STAGE_END", 0, 0, "")
+
+        ' tryb cichy dla reszty rysowania
+        _inventor.SilentOperation = True
+        rulesDiag.Mark("SILENT_OPERATION_ON", 0, 0, "")
+    End Sub
+
+    Private Sub MassFolderRysunkow(ByRef drawingsPath As String)
+        Dim drawingsFolderName As String = RoboFolders.DrawingsName
+        drawingsPath = System.IO.Path.Combine(_inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, drawingsFolderName)
+        If Not System.IO.Directory.Exists(drawingsPath) Then
+            System.IO.Directory.CreateDirectory(drawingsPath)
+        End If
+    End Sub
+
+    Private Sub MassAnaliza(rulesDiag As MassDrawDiagLogger, asmDoc As AssemblyDocument, ByRef analyzer As BudowanieDrzewaIJegoAnaliza)
+        rulesDiag.Mark("ANALYZER_NEW_START", 0, 0, "")
+        analyzer = New BudowanieDrzewaIJegoAnaliza(asmDoc, _inventor)
+        rulesDiag.Mark("ANALYZER_BUILD_START", 0, 0, "")
+        analyzer.Build(Nothing, True, OutOfFolderDrawings, 0, 100, Nothing)
+        rulesDiag.Mark("ANALYZER_BUILD_END", 0, 0,
+                       "normalParts=" & analyzer.NormalPartsDocuments.Count.ToString() &
+                       " | outOfFolder=" & If(OutOfFolderDrawings Is Nothing, 0, OutOfFolderDrawings.Count).ToString())
+
+        ' Drawings found outside the drawings folder are resolved before the
+        ' missing-drawing scan, so moved files count as existing.
+        If OutOfFolderDrawings IsNot Nothing AndAlso OutOfFolderDrawings.Count > 0 Then
+            HandleDrawingsOutsideFolderAndRebuildTree(analyzer, OutOfFolderDrawings)
+        End If
+    End Sub
+
+    Private Sub MassPodzielRysunki(analyzer As BudowanieDrzewaIJegoAnaliza, drawingsPath As String, ByRef missingIdw As List(Of String), ByRef existingOfferIdw As List(Of String))
+        missingIdw = New List(Of String)
+        existingOfferIdw = New List(Of String)
+        PodzielRysunkiCzesci(analyzer.NormalPartsDocuments, drawingsPath, missingIdw, existingOfferIdw)
+    End Sub
+
+    Private Sub MassListaDoRysowania(analyzer As BudowanieDrzewaIJegoAnaliza, existingOfferIdw As List(Of String), rulesDiag As MassDrawDiagLogger, ByRef normalDocsToGenerate As List(Of String), ByRef totalDocsToGenerate As Integer, ByRef generatedDocsSoFar As Integer)
+
+        ' Only parts with no drawing yet in the drawings folder are generated. Existing
+        ' drawings are never regenerated or overwritten.
+        normalDocsToGenerate = analyzer.NormalPartsDocuments.Where(
+    Function(path)
+        Dim drawingName = System.IO.Path.GetFileNameWithoutExtension(path) & ".idw"
+        Return Not existingOfferIdw.Contains(drawingName)
+    End Function).ToList()
+        totalDocsToGenerate = normalDocsToGenerate.Count
+        generatedDocsSoFar = 0
+        rulesDiag.Mark("DOCS_TO_GENERATE_READY", 0, totalDocsToGenerate, "count=" & totalDocsToGenerate.ToString())
+    End Sub
+
+    Private Sub MassDokumentStart(normalDocPath As String, rulesDiag As MassDrawDiagLogger, totalDocsToGenerate As Integer, ByRef generatedDocsSoFar As Integer, ByRef shortPath As String, ByRef percent As Integer)
+        shortPath = System.IO.Path.GetFileName(normalDocPath)
+        generatedDocsSoFar += 1
+        rulesDiag.DocStart(generatedDocsSoFar, totalDocsToGenerate, normalDocPath)
+
+        percent = 0
+        If totalDocsToGenerate > 0 Then
+            ' Progress at the start of a document counts only the finished ones. For
+            ' the 3rd of 8 documents, the start shows (2/8)*100 = 25 and the end shows
+            ' CInt(37.5) = 38.
+            percent = CInt(((generatedDocsSoFar - 1) / totalDocsToGenerate) * 100)
+        End If
+        rulesDiag.Mark("SPINNER_DOC_START_BEFORE", generatedDocsSoFar, totalDocsToGenerate)
+    End Sub
+
+    Private Sub MassRysujDokument(normalDocPath As String, shortPath As String, asmDoc As AssemblyDocument, rulesDiag As MassDrawDiagLogger, generatedDocsSoFar As Integer, totalDocsToGenerate As Integer)
+        Dim partDoc As Document = Nothing
+        Dim drawDoc As Document = Nothing
+        Dim rysunek As ThisRule_Draw = Nothing
+        Dim gabarytTransactionOpen As Boolean = False
+        Dim massDrawCutouts As List(Of RoboCutoutDetector.RoboCutoutFeature3D) = Nothing
+
+        Try
+            rulesDiag.Mark("OPEN_MODEL_START", generatedDocsSoFar, totalDocsToGenerate, normalDocPath)
+            partDoc = _inventor.Documents.Open(normalDocPath, True)
+            rulesDiag.Mark("OPEN_MODEL_END", generatedDocsSoFar, totalDocsToGenerate,
+                           "opened=" & If(partDoc Is Nothing, "Nothing", partDoc.DisplayName))
+
+            Try
+                rulesDiag.Mark("MODEL_ACTIVATE_START", generatedDocsSoFar, totalDocsToGenerate)
+                partDoc.Activate() ' 📌 Zmusza okno Inventora do przejścia na ten dokument
+            Catch
+                ' Ignorujemy błędy aktywacji
+            End Try
+            rulesDiag.Mark("MODEL_ACTIVATE_END", generatedDocsSoFar, totalDocsToGenerate)
+
+            ' Rysunki są generowane z widoku 3D ustawionego na Home.
+            ' Projekt/dokument jest Home-fitowany przed każdym rysunkiem, żeby MassDraw
+            ' nie bazował na ostatnim widoku 3D modelu.
+            rulesDiag.Mark("HOME_FIT_START", generatedDocsSoFar, totalDocsToGenerate)
+            UstawModelNaHomeViewIFit(partDoc)
+            rulesDiag.Mark("HOME_FIT_END", generatedDocsSoFar, totalDocsToGenerate)
+
+            rulesDiag.Mark("SCREEN_FREEZE_START", generatedDocsSoFar, totalDocsToGenerate)
+            RoboInventorScreenFreeze.Freeze(_inventor, "MassDraw 3D orientation | doc=" & shortPath)
+            ' This flag tracks whether the screen is frozen. It is cleared right
+            ' after the planned Thaw, so the Finally below force-thaws only when
+            ' an exception hit between Freeze and Thaw.
+            gabarytTransactionOpen = True
+            rulesDiag.Mark("SCREEN_FREEZE_END", generatedDocsSoFar, totalDocsToGenerate)
+
+            rulesDiag.Mark("ORIENTATION_BRANCH_START", generatedDocsSoFar, totalDocsToGenerate)
+            ' Parts of any subtype not listed below, and documents that are
+            ' neither parts nor assemblies, get no orientation step and keep the
+            ' Home view set just above.
+            If TypeOf partDoc Is PartDocument Then
+                Dim pdoc As PartDocument = CType(partDoc, PartDocument)
+                Select Case pdoc.SubType
+                    Case "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}" ' sheet metal
+                        ' Sheet metal without real bends is drawn like a solid
+                        ' part, through cutout and engraving detection, instead of
+                        ' through its flat pattern.
+                        If RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(pdoc) Then
+                            SetViewForSheetMetal(pdoc)
+                        Else
+                            Dim grawerDetector = PrzygotujGrawerDetector(pdoc)
+                            massDrawCutouts = WykryjCutoutyDlaOrientacji(pdoc, grawerDetector)
+                            SetViewForPart(pdoc, True, massDrawCutouts, grawerDetector)
+                        End If
+                    Case "{4D29B490-49B2-11D0-93C3-7E0706000000}" ' shaft
+                        Dim grawerDetector = PrzygotujGrawerDetector(pdoc)
+                        massDrawCutouts = WykryjCutoutyDlaOrientacji(pdoc, grawerDetector)
+                        SetViewForPart(pdoc, True, massDrawCutouts, grawerDetector)
+                End Select
+            ElseIf TypeOf partDoc Is AssemblyDocument Then
+                CType(partDoc, AssemblyDocument).Activate()
+                _inventor.CommandManager.ControlDefinitions("AppViewCubeHomeCmd").Execute()
+            End If
+            rulesDiag.Mark("ORIENTATION_BRANCH_END", generatedDocsSoFar, totalDocsToGenerate)
+
+            ' Mała, bezpieczna przerwa zamiast Thaw/Freeze bez poświaty z ostatniego 3D.
+            rulesDiag.Mark("SCREEN_THAW_BEFORE_DRAW_START", generatedDocsSoFar, totalDocsToGenerate)
+            ' The screen is thawed before the 2D template is created so the
+            ' drawing step runs with normal screen updates. The flag is reset so
+            ' the Finally does not thaw a second time.
+            If gabarytTransactionOpen Then
+                RoboInventorScreenFreeze.Thaw(_inventor, "MassDraw before 2D template | doc=" & shortPath)
+                gabarytTransactionOpen = False
+                rulesDiag.Mark("SCREEN_THAW_BEFORE_DRAW_END", generatedDocsSoFar, totalDocsToGenerate)
+            End If
+
+            rulesDiag.Mark("FINAL_3D_PREVIEW_START", generatedDocsSoFar, totalDocsToGenerate)
+            ' This shows the final 3D orientation briefly before the drawing is
+            ' made. ThisRule_Draw works from the state of the active view left at
+            ' this point.
+            PokazFinalneUstawienie3DPrzedRysunkiem(partDoc, shortPath)
+            rulesDiag.Mark("FINAL_3D_PREVIEW_END", generatedDocsSoFar, totalDocsToGenerate)
+
+            ' Generacja rysunku prosto po ustawieniu widoku
+            rulesDiag.Mark("DRAW_RULE_CREATE_START", generatedDocsSoFar, totalDocsToGenerate)
+            rysunek = New ThisRule_Draw(_inventor, myButton, Me.trybAutomatyczny, massDrawCutouts)
+            rulesDiag.Mark("DRAW_RULE_CREATE_END", generatedDocsSoFar, totalDocsToGenerate)
+            rulesDiag.Mark("DRAW_MAIN_START", generatedDocsSoFar, totalDocsToGenerate)
+            Dim drawErrors As List(Of String) = rysunek.Main()
+            rulesDiag.Mark("DRAW_MAIN_END", generatedDocsSoFar, totalDocsToGenerate,
+                           "drawErrors=" & If(drawErrors Is Nothing, 0, drawErrors.Count).ToString())
+            If drawErrors IsNot Nothing AndAlso drawErrors.Count > 0 Then
+                errorList.AddRange(drawErrors)
+            End If
+
+            rulesDiag.Mark("ACTIVE_DRAWING_GET_START", generatedDocsSoFar, totalDocsToGenerate)
+            ' The drawing is taken from whatever document is active after
+            ' rysunek.Main returns. It is saved only when that document is a
+            ' DrawingDocument, so a part left active here is neither saved nor
+            ' closed as a drawing.
+            drawDoc = _inventor.ActiveDocument
+            rulesDiag.Mark("ACTIVE_DRAWING_GET_END", generatedDocsSoFar, totalDocsToGenerate,
+                           "active=" & If(drawDoc Is Nothing, "Nothing", drawDoc.DisplayName))
+
+            ' Jeżeli rysunek jest aktywny, zapisujemy go bez robienia zbędnych Close/window toggle
+            If TypeOf drawDoc Is DrawingDocument Then
+                rulesDiag.Mark("SAVE_DRAWING_START", generatedDocsSoFar, totalDocsToGenerate, drawDoc.DisplayName)
+                RoboSaveProxy.SaveOnly(drawDoc)
+                rulesDiag.Mark("SAVE_DRAWING_END", generatedDocsSoFar, totalDocsToGenerate, drawDoc.DisplayName)
+            End If
+        Catch ex As Exception
+            rulesDiag.Mark("DOC_EXCEPTION", generatedDocsSoFar, totalDocsToGenerate, ex.GetType().Name & " | " & ex.Message)
+            errorList.Add($"Błąd podczas generowania {shortPath}: {ex.Message}")
+        Finally
+            rulesDiag.Mark("FINALLY_START", generatedDocsSoFar, totalDocsToGenerate,
+                           "screenFrozen=" & gabarytTransactionOpen.ToString())
+            If gabarytTransactionOpen Then
+                rulesDiag.Mark("FORCE_THAW_START", generatedDocsSoFar, totalDocsToGenerate)
+                RoboInventorScreenFreeze.ForceThaw(_inventor, "MassDraw finally | doc=" & shortPath)
+                gabarytTransactionOpen = False
+                rulesDiag.Mark("FORCE_THAW_END", generatedDocsSoFar, totalDocsToGenerate)
+            End If
+            ' The drawing is closed before the model. Close(False) skips a second
+            ' save because SaveOnly already stored it, and ReleaseReference drops
+            ' this code's hold on the COM document.
+            If drawDoc IsNot Nothing AndAlso TypeOf drawDoc Is DrawingDocument Then
+                Try
+                    rulesDiag.Mark("CLOSE_DRAWING_START", generatedDocsSoFar, totalDocsToGenerate, drawDoc.FullFileName)
+                Catch
+                    rulesDiag.Mark("CLOSE_DRAWING_START", generatedDocsSoFar, totalDocsToGenerate, "")
+                End Try
+
+                Try
+                    ' Rysunek jest już zapisany - zamykamy go bez ponownego zapisu.
+                    drawDoc.Close(False)
+                Catch ex As Exception
+                    rulesDiag.Mark("CLOSE_DRAWING_ERROR", generatedDocsSoFar, totalDocsToGenerate, ex.Message)
+                End Try
+
+                Try
+                    drawDoc.ReleaseReference()
+                Catch
+                End Try
+                rulesDiag.Mark("CLOSE_DRAWING_END", generatedDocsSoFar, totalDocsToGenerate)
+            End If
+            drawDoc = Nothing
+
+            ' The model is never closed when it is the main assembly itself. File
+            ' names are compared case-insensitively, as Windows paths are.
+            If partDoc IsNot Nothing AndAlso Not String.Equals(partDoc.FullFileName, asmDoc.FullFileName, StringComparison.OrdinalIgnoreCase) Then
+                Try
+                    rulesDiag.Mark("CLOSE_MODEL_START", generatedDocsSoFar, totalDocsToGenerate, partDoc.FullFileName)
+                Catch
+                    rulesDiag.Mark("CLOSE_MODEL_START", generatedDocsSoFar, totalDocsToGenerate, "")
+                End Try
+                Try
+                    partDoc.Close(False)
+                Catch ex As Exception
+                    rulesDiag.Mark("CLOSE_MODEL_ERROR", generatedDocsSoFar, totalDocsToGenerate, ex.Message)
+                End Try
+                Try
+                    partDoc.ReleaseReference()
+                Catch
+                End Try
+                rulesDiag.Mark("CLOSE_MODEL_END", generatedDocsSoFar, totalDocsToGenerate)
+            End If
+            partDoc = Nothing
+
+            rysunek = Nothing
+            massDrawCutouts = Nothing
+            rulesDiag.Mark("POST_DOC_CLEANUP_START", generatedDocsSoFar, totalDocsToGenerate)
+            ' Cleanup runs in the Finally, so it also runs after a failed
+            ' document. Each document therefore starts with unreferenced files
+            ' closed and memory collected.
+            MassDrawCleanupAfterDocumentBoundary()
+            rulesDiag.Mark("POST_DOC_CLEANUP_END", generatedDocsSoFar, totalDocsToGenerate)
+        End Try
+    End Sub
+
+    Private Sub MassKoniecPetli(rulesDiag As MassDrawDiagLogger, totalDocsToGenerate As Integer, ByRef elapsedMessage As String)
+        _inventor.SilentOperation = False
+        rulesDiag.Mark("SILENT_OPERATION_OFF", 0, totalDocsToGenerate)
+
+        operationTimer.Stop()
+        rulesDiag.Mark("RUN_END", 0, totalDocsToGenerate, "elapsedMs=" & operationTimer.ElapsedMilliseconds.ToString())
+        rulesDiag.Flush()
+
+        Dim elapsed As TimeSpan = operationTimer.Elapsed
+        elapsedMessage = String.Format(Strings.ProcessingTime, elapsed.Hours, elapsed.Minutes, elapsed.Seconds)
+    End Sub
+
+    Private Sub MassZakoncz(asmDoc As AssemblyDocument, elapsedMessage As String)
+        ' In silent mode the summary dialog is not shown. The result is visible only
+        ' through the spinner, and only in automatic mode.
+        If Not isSilentMode Then
+            ShowErrorDialog(errorList, elapsedMessage)
+        End If
+        ' The main assembly is activated, updated and saved after all drawings are done.
+        ' Then every other visible document is closed.
+        asmDoc.Activate()
+        asmDoc.Update()
+        asmDoc.Save()
+
+
+        For Each doc In _inventor.Documents.VisibleDocuments
+            If Not String.Equals(CStr(doc.FullFileName), asmDoc.FullFileName, StringComparison.OrdinalIgnoreCase) Then
+                doc.Close()
+            End If
+        Next
+    End Sub
+
     Private Sub ExecuteOperation(ByVal sender As Object, ByVal e As EventArgs)
         ' The Using block keeps the machine awake for the whole run, including early Exit Sub
         ' paths. The outer Finally always ends the save-proxy scope opened on the next line.
         Using guard As New MassDrawPowerAwakeGuard()
         RoboSaveProxy.BeginMassDrawScope()
             Try
-                LocalizationManager.ApplyLanguageFromSettings()
-                operationTimer.Restart()
-                Dim rulesDiag As New MassDrawDiagLogger(_inventor, RoboLog.ENABLE_ROBODRAW_TIMING_LOG)
-                rulesDiag.Mark("RUN_START", 0, 0, "ExecuteOperation start")
-
-                ' Zaktualizuj tryb na podstawie stanu miniToolbar (jeśli istnieje)
-                If miniToolBar IsNot Nothing AndAlso Not wasSetFromSilent Then
-                    Me.trybAutomatyczny = miniToolBar.GetAllHolesValue()
-                End If
-                Dim trybAutomatyczny = Me.trybAutomatyczny
+                Dim rulesDiag As MassDrawDiagLogger = Nothing
+                Dim trybAutomatyczny As Boolean = False
                 Dim bomSpinnerStarted As Boolean = False
-                ' The number of progress steps is 6 when the quantity BOM is generated and 5
-                ' otherwise. The step indexes passed below shift by one to match.
-                Dim stepCounter As Integer = If(CBool(My.Settings.EnableQuantityBOM), 6, 5)
-
-                ' This local hides the asmDoc field for the rest of the method. The final
-                ' Activate, Update, Save and the close filter below all use this local.
-                Dim asmDoc As AssemblyDocument = CType(_inventor.ActiveDocument, AssemblyDocument)
-                rulesDiag.Mark("ASM_DOC_SELECTED", 0, 0, "asm=" & asmDoc.DisplayName)
+                Dim stepCounter As Integer = 0
+                Dim asmDoc As AssemblyDocument = Nothing
+                MassPoczatek(rulesDiag, trybAutomatyczny, bomSpinnerStarted, stepCounter, asmDoc)
 
                 ' KROK NARZUCONY Z ZEWNĄTRZ: BOM
                 If CBool(My.Settings.EnableQuantityBOM) Then
@@ -223,12 +521,7 @@ Public Class ThisRule_MassDraw
                         spinnerManager.UpdateProgressIndeterminate(2, stepCounter)
                     End If
 
-                    Dim BOM As New ThisRule_BOM(_inventor, Nothing)
-                    Dim projectPath = _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath
-                    Dim bomFileName = "BOM.xls"
-                    ' BOM.xls is written into the workspace folder of the active project. A
-                    ' failure ends the run before any drawing is made.
-                    If Not BOM.CreateBOM(asmDoc, projectPath, bomFileName, False) Then
+                    If Not MassUtworzBom(asmDoc) Then
                         If trybAutomatyczny Then
                             spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Nie udało się wygenerować BOM.")
                         Else
@@ -267,11 +560,7 @@ Public Class ThisRule_MassDraw
                     End If
                 End If
 
-                rulesDiag.Mark("BOM_STAGE_END", 0, 0, "")
-
-                ' tryb cichy dla reszty rysowania
-                _inventor.SilentOperation = True
-                rulesDiag.Mark("SILENT_OPERATION_ON", 0, 0, "")
+                MassPoBom(rulesDiag)
 
                 ' KROK NARZUCONY Z ZEWNĄTRZ: FOLDER DLA IDW
                 If trybAutomatyczny Then
@@ -279,11 +568,8 @@ Public Class ThisRule_MassDraw
                     spinnerManager.UpdateProgressIndeterminate(If(CBool(My.Settings.EnableQuantityBOM), 3, 2), stepCounter)
                 End If
 
-                Dim drawingsFolderName As String = RoboFolders.DrawingsName
-                Dim drawingsPath As String = System.IO.Path.Combine(_inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, drawingsFolderName)
-                If Not System.IO.Directory.Exists(drawingsPath) Then
-                    System.IO.Directory.CreateDirectory(drawingsPath)
-                End If
+                Dim drawingsPath As String = Nothing
+                MassFolderRysunkow(drawingsPath)
 
                 ' KROK NARZUCONY Z ZEWNĄTRZ: ANALIZA
                 If trybAutomatyczny Then
@@ -291,28 +577,17 @@ Public Class ThisRule_MassDraw
                     spinnerManager.UpdateProgressIndeterminate(If(CBool(My.Settings.EnableQuantityBOM), 4, 3), stepCounter)
                 End If
 
-                rulesDiag.Mark("ANALYZER_NEW_START", 0, 0, "")
-                Dim analyzer As New BudowanieDrzewaIJegoAnaliza(asmDoc, _inventor)
-                rulesDiag.Mark("ANALYZER_BUILD_START", 0, 0, "")
-                analyzer.Build(Nothing, True, OutOfFolderDrawings, 0, 100, Nothing)
-                rulesDiag.Mark("ANALYZER_BUILD_END", 0, 0,
-                               "normalParts=" & analyzer.NormalPartsDocuments.Count.ToString() &
-                               " | outOfFolder=" & If(OutOfFolderDrawings Is Nothing, 0, OutOfFolderDrawings.Count).ToString())
-
-                ' Drawings found outside the drawings folder are resolved before the
-                ' missing-drawing scan, so moved files count as existing.
-                If OutOfFolderDrawings IsNot Nothing AndAlso OutOfFolderDrawings.Count > 0 Then
-                    HandleDrawingsOutsideFolderAndRebuildTree(analyzer, OutOfFolderDrawings)
-                End If
+                Dim analyzer As BudowanieDrzewaIJegoAnaliza = Nothing
+                MassAnaliza(rulesDiag, asmDoc, analyzer)
 
                 If trybAutomatyczny Then
                     spinnerManager.UpdateStatus("Wyszukiwanie brakujących rysunków...")
                     spinnerManager.UpdateProgressIndeterminate(If(CBool(My.Settings.EnableQuantityBOM), 5, 4), stepCounter)
                 End If
 
-                Dim missingIdw As New List(Of String)
-                Dim existingOfferIdw As New List(Of String)
-                PodzielRysunkiCzesci(analyzer.NormalPartsDocuments, drawingsPath, missingIdw, existingOfferIdw)
+                Dim missingIdw As List(Of String) = Nothing
+                Dim existingOfferIdw As List(Of String) = Nothing
+                MassPodzielRysunki(analyzer, drawingsPath, missingIdw, existingOfferIdw)
 
                 ' The spinner may not have started during the BOM stage, so it is started here to
                 ' make sure it runs before the progress updates.
@@ -326,17 +601,10 @@ Public Class ThisRule_MassDraw
                     spinnerManager.UpdateStatus("Przygotowanie listy do generowania...")
                     spinnerManager.UpdateProgressIndeterminate(If(CBool(My.Settings.EnableQuantityBOM), 6, 5), stepCounter)
                 End If
-
-                ' Only parts with no drawing yet in the drawings folder are generated. Existing
-                ' drawings are never regenerated or overwritten.
-                Dim normalDocsToGenerate = analyzer.NormalPartsDocuments.Where(
-    Function(path)
-        Dim drawingName = System.IO.Path.GetFileNameWithoutExtension(path) & ".idw"
-        Return Not existingOfferIdw.Contains(drawingName)
-    End Function).ToList()
-                Dim totalDocsToGenerate = normalDocsToGenerate.Count
-                Dim generatedDocsSoFar = 0
-                rulesDiag.Mark("DOCS_TO_GENERATE_READY", 0, totalDocsToGenerate, "count=" & totalDocsToGenerate.ToString())
+                Dim normalDocsToGenerate As List(Of String) = Nothing
+                Dim totalDocsToGenerate As Integer = 0
+                Dim generatedDocsSoFar As Integer = 0
+                MassListaDoRysowania(analyzer, existingOfferIdw, rulesDiag, normalDocsToGenerate, totalDocsToGenerate, generatedDocsSoFar)
 
                 ' Inicjalizuj spinner
                 If trybAutomatyczny Then
@@ -350,18 +618,9 @@ Public Class ThisRule_MassDraw
                 End If
 
                 For Each normalDocPath In normalDocsToGenerate
-                    Dim shortPath As String = System.IO.Path.GetFileName(normalDocPath)
-                    generatedDocsSoFar += 1
-                    rulesDiag.DocStart(generatedDocsSoFar, totalDocsToGenerate, normalDocPath)
-
+                    Dim shortPath As String = Nothing
                     Dim percent As Integer = 0
-                    If totalDocsToGenerate > 0 Then
-                        ' Progress at the start of a document counts only the finished ones. For
-                        ' the 3rd of 8 documents, the start shows (2/8)*100 = 25 and the end shows
-                        ' CInt(37.5) = 38.
-                        percent = CInt(((generatedDocsSoFar - 1) / totalDocsToGenerate) * 100)
-                    End If
-                    rulesDiag.Mark("SPINNER_DOC_START_BEFORE", generatedDocsSoFar, totalDocsToGenerate)
+                    MassDokumentStart(normalDocPath, rulesDiag, totalDocsToGenerate, generatedDocsSoFar, shortPath, percent)
                     If trybAutomatyczny Then
                         spinnerManager.Update($"Generowanie rysunku: {shortPath}", percent, generatedDocsSoFar, totalDocsToGenerate)
                     End If
@@ -376,206 +635,22 @@ Public Class ThisRule_MassDraw
                         If existingOfferIdw.Contains(drawingShortName) Then
                             Continue For
                         End If
-                        Dim partDoc As Document = Nothing
-                        Dim drawDoc As Document = Nothing
-                        Dim rysunek As ThisRule_Draw = Nothing
-                        Dim gabarytTransactionOpen As Boolean = False
-                        Dim massDrawCutouts As List(Of RoboCutoutDetector.RoboCutoutFeature3D) = Nothing
-
-                        Try
-                            rulesDiag.Mark("OPEN_MODEL_START", generatedDocsSoFar, totalDocsToGenerate, normalDocPath)
-                            partDoc = _inventor.Documents.Open(normalDocPath, True)
-                            rulesDiag.Mark("OPEN_MODEL_END", generatedDocsSoFar, totalDocsToGenerate,
-                                           "opened=" & If(partDoc Is Nothing, "Nothing", partDoc.DisplayName))
-
-                            Try
-                                rulesDiag.Mark("MODEL_ACTIVATE_START", generatedDocsSoFar, totalDocsToGenerate)
-                                partDoc.Activate() ' 📌 Zmusza okno Inventora do przejścia na ten dokument
-                            Catch
-                                ' Ignorujemy błędy aktywacji
-                            End Try
-                            rulesDiag.Mark("MODEL_ACTIVATE_END", generatedDocsSoFar, totalDocsToGenerate)
-
-                            ' Rysunki są generowane z widoku 3D ustawionego na Home.
-                            ' Projekt/dokument jest Home-fitowany przed każdym rysunkiem, żeby MassDraw
-                            ' nie bazował na ostatnim widoku 3D modelu.
-                            rulesDiag.Mark("HOME_FIT_START", generatedDocsSoFar, totalDocsToGenerate)
-                            UstawModelNaHomeViewIFit(partDoc)
-                            rulesDiag.Mark("HOME_FIT_END", generatedDocsSoFar, totalDocsToGenerate)
-
-                            rulesDiag.Mark("SCREEN_FREEZE_START", generatedDocsSoFar, totalDocsToGenerate)
-                            RoboInventorScreenFreeze.Freeze(_inventor, "MassDraw 3D orientation | doc=" & shortPath)
-                            ' This flag tracks whether the screen is frozen. It is cleared right
-                            ' after the planned Thaw, so the Finally below force-thaws only when
-                            ' an exception hit between Freeze and Thaw.
-                            gabarytTransactionOpen = True
-                            rulesDiag.Mark("SCREEN_FREEZE_END", generatedDocsSoFar, totalDocsToGenerate)
-
-                            rulesDiag.Mark("ORIENTATION_BRANCH_START", generatedDocsSoFar, totalDocsToGenerate)
-                            ' Parts of any subtype not listed below, and documents that are
-                            ' neither parts nor assemblies, get no orientation step and keep the
-                            ' Home view set just above.
-                            If TypeOf partDoc Is PartDocument Then
-                                Dim pdoc As PartDocument = CType(partDoc, PartDocument)
-                                Select Case pdoc.SubType
-                                    Case "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}" ' sheet metal
-                                        ' Sheet metal without real bends is drawn like a solid
-                                        ' part, through cutout and engraving detection, instead of
-                                        ' through its flat pattern.
-                                        If RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(pdoc) Then
-                                            SetViewForSheetMetal(pdoc)
-                                        Else
-                                            Dim grawerDetector = PrzygotujGrawerDetector(pdoc)
-                                            massDrawCutouts = WykryjCutoutyDlaOrientacji(pdoc, grawerDetector)
-                                            SetViewForPart(pdoc, True, massDrawCutouts, grawerDetector)
-                                        End If
-                                    Case "{4D29B490-49B2-11D0-93C3-7E0706000000}" ' shaft
-                                        Dim grawerDetector = PrzygotujGrawerDetector(pdoc)
-                                        massDrawCutouts = WykryjCutoutyDlaOrientacji(pdoc, grawerDetector)
-                                        SetViewForPart(pdoc, True, massDrawCutouts, grawerDetector)
-                                End Select
-                            ElseIf TypeOf partDoc Is AssemblyDocument Then
-                                CType(partDoc, AssemblyDocument).Activate()
-                                _inventor.CommandManager.ControlDefinitions("AppViewCubeHomeCmd").Execute()
-                            End If
-                            rulesDiag.Mark("ORIENTATION_BRANCH_END", generatedDocsSoFar, totalDocsToGenerate)
-
-                            ' Mała, bezpieczna przerwa zamiast Thaw/Freeze bez poświaty z ostatniego 3D.
-                            rulesDiag.Mark("SCREEN_THAW_BEFORE_DRAW_START", generatedDocsSoFar, totalDocsToGenerate)
-                            ' The screen is thawed before the 2D template is created so the
-                            ' drawing step runs with normal screen updates. The flag is reset so
-                            ' the Finally does not thaw a second time.
-                            If gabarytTransactionOpen Then
-                                RoboInventorScreenFreeze.Thaw(_inventor, "MassDraw before 2D template | doc=" & shortPath)
-                                gabarytTransactionOpen = False
-                                rulesDiag.Mark("SCREEN_THAW_BEFORE_DRAW_END", generatedDocsSoFar, totalDocsToGenerate)
-                            End If
-
-                            rulesDiag.Mark("FINAL_3D_PREVIEW_START", generatedDocsSoFar, totalDocsToGenerate)
-                            ' This shows the final 3D orientation briefly before the drawing is
-                            ' made. ThisRule_Draw works from the state of the active view left at
-                            ' this point.
-                            PokazFinalneUstawienie3DPrzedRysunkiem(partDoc, shortPath)
-                            rulesDiag.Mark("FINAL_3D_PREVIEW_END", generatedDocsSoFar, totalDocsToGenerate)
-
-                            ' Generacja rysunku prosto po ustawieniu widoku
-                            rulesDiag.Mark("DRAW_RULE_CREATE_START", generatedDocsSoFar, totalDocsToGenerate)
-                            rysunek = New ThisRule_Draw(_inventor, myButton, Me.trybAutomatyczny, massDrawCutouts)
-                            rulesDiag.Mark("DRAW_RULE_CREATE_END", generatedDocsSoFar, totalDocsToGenerate)
-                            rulesDiag.Mark("DRAW_MAIN_START", generatedDocsSoFar, totalDocsToGenerate)
-                            Dim drawErrors As List(Of String) = rysunek.Main()
-                            rulesDiag.Mark("DRAW_MAIN_END", generatedDocsSoFar, totalDocsToGenerate,
-                                           "drawErrors=" & If(drawErrors Is Nothing, 0, drawErrors.Count).ToString())
-                            If drawErrors IsNot Nothing AndAlso drawErrors.Count > 0 Then
-                                errorList.AddRange(drawErrors)
-                            End If
-
-                            rulesDiag.Mark("ACTIVE_DRAWING_GET_START", generatedDocsSoFar, totalDocsToGenerate)
-                            ' The drawing is taken from whatever document is active after
-                            ' rysunek.Main returns. It is saved only when that document is a
-                            ' DrawingDocument, so a part left active here is neither saved nor
-                            ' closed as a drawing.
-                            drawDoc = _inventor.ActiveDocument
-                            rulesDiag.Mark("ACTIVE_DRAWING_GET_END", generatedDocsSoFar, totalDocsToGenerate,
-                                           "active=" & If(drawDoc Is Nothing, "Nothing", drawDoc.DisplayName))
-
-                            ' Jeżeli rysunek jest aktywny, zapisujemy go bez robienia zbędnych Close/window toggle
-                            If TypeOf drawDoc Is DrawingDocument Then
-                                rulesDiag.Mark("SAVE_DRAWING_START", generatedDocsSoFar, totalDocsToGenerate, drawDoc.DisplayName)
-                                RoboSaveProxy.SaveOnly(drawDoc)
-                                rulesDiag.Mark("SAVE_DRAWING_END", generatedDocsSoFar, totalDocsToGenerate, drawDoc.DisplayName)
-                            End If
-                        Catch ex As Exception
-                            rulesDiag.Mark("DOC_EXCEPTION", generatedDocsSoFar, totalDocsToGenerate, ex.GetType().Name & " | " & ex.Message)
-                            errorList.Add($"Błąd podczas generowania {shortPath}: {ex.Message}")
-                        Finally
-                            rulesDiag.Mark("FINALLY_START", generatedDocsSoFar, totalDocsToGenerate,
-                                           "screenFrozen=" & gabarytTransactionOpen.ToString())
-                            If gabarytTransactionOpen Then
-                                rulesDiag.Mark("FORCE_THAW_START", generatedDocsSoFar, totalDocsToGenerate)
-                                RoboInventorScreenFreeze.ForceThaw(_inventor, "MassDraw finally | doc=" & shortPath)
-                                gabarytTransactionOpen = False
-                                rulesDiag.Mark("FORCE_THAW_END", generatedDocsSoFar, totalDocsToGenerate)
-                            End If
-                            ' The drawing is closed before the model. Close(False) skips a second
-                            ' save because SaveOnly already stored it, and ReleaseReference drops
-                            ' this code's hold on the COM document.
-                            If drawDoc IsNot Nothing AndAlso TypeOf drawDoc Is DrawingDocument Then
-                                Try
-                                    rulesDiag.Mark("CLOSE_DRAWING_START", generatedDocsSoFar, totalDocsToGenerate, drawDoc.FullFileName)
-                                Catch
-                                    rulesDiag.Mark("CLOSE_DRAWING_START", generatedDocsSoFar, totalDocsToGenerate, "")
-                                End Try
-
-                                Try
-                                    ' Rysunek jest już zapisany - zamykamy go bez ponownego zapisu.
-                                    drawDoc.Close(False)
-                                Catch ex As Exception
-                                    rulesDiag.Mark("CLOSE_DRAWING_ERROR", generatedDocsSoFar, totalDocsToGenerate, ex.Message)
-                                End Try
-
-                                Try
-                                    drawDoc.ReleaseReference()
-                                Catch
-                                End Try
-                                rulesDiag.Mark("CLOSE_DRAWING_END", generatedDocsSoFar, totalDocsToGenerate)
-                            End If
-                            drawDoc = Nothing
-
-                            ' The model is never closed when it is the main assembly itself. File
-                            ' names are compared case-insensitively, as Windows paths are.
-                            If partDoc IsNot Nothing AndAlso Not String.Equals(partDoc.FullFileName, asmDoc.FullFileName, StringComparison.OrdinalIgnoreCase) Then
-                                Try
-                                    rulesDiag.Mark("CLOSE_MODEL_START", generatedDocsSoFar, totalDocsToGenerate, partDoc.FullFileName)
-                                Catch
-                                    rulesDiag.Mark("CLOSE_MODEL_START", generatedDocsSoFar, totalDocsToGenerate, "")
-                                End Try
-                                Try
-                                    partDoc.Close(False)
-                                Catch ex As Exception
-                                    rulesDiag.Mark("CLOSE_MODEL_ERROR", generatedDocsSoFar, totalDocsToGenerate, ex.Message)
-                                End Try
-                                Try
-                                    partDoc.ReleaseReference()
-                                Catch
-                                End Try
-                                rulesDiag.Mark("CLOSE_MODEL_END", generatedDocsSoFar, totalDocsToGenerate)
-                            End If
-                            partDoc = Nothing
-
-                            rysunek = Nothing
-                            massDrawCutouts = Nothing
-                            rulesDiag.Mark("POST_DOC_CLEANUP_START", generatedDocsSoFar, totalDocsToGenerate)
-                            ' Cleanup runs in the Finally, so it also runs after a failed
-                            ' document. Each document therefore starts with unreferenced files
-                            ' closed and memory collected.
-                            MassDrawCleanupAfterDocumentBoundary()
-                            rulesDiag.Mark("POST_DOC_CLEANUP_END", generatedDocsSoFar, totalDocsToGenerate)
-
-
-                            Dim percentDone As Integer = 100
-                            If totalDocsToGenerate > 0 Then
-                                percentDone = CInt((generatedDocsSoFar / totalDocsToGenerate) * 100)
-                            End If
-                            rulesDiag.Mark("SPINNER_DOC_END_BEFORE", generatedDocsSoFar, totalDocsToGenerate)
-                            If trybAutomatyczny Then
-                                spinnerManager.Update($"Zakończono rysunek: {shortPath}", percentDone, generatedDocsSoFar, totalDocsToGenerate)
-                            End If
-                        End Try
+                        MassRysujDokument(normalDocPath, shortPath, asmDoc, rulesDiag, generatedDocsSoFar, totalDocsToGenerate)
+                        Dim percentDone As Integer = 100
+                        If totalDocsToGenerate > 0 Then
+                            percentDone = CInt((generatedDocsSoFar / totalDocsToGenerate) * 100)
+                        End If
+                        rulesDiag.Mark("SPINNER_DOC_END_BEFORE", generatedDocsSoFar, totalDocsToGenerate)
+                        If trybAutomatyczny Then
+                            spinnerManager.Update($"Zakończono rysunek: {shortPath}", percentDone, generatedDocsSoFar, totalDocsToGenerate)
+                        End If
                         rulesDiag.Mark("SPINNER_DOC_END_AFTER", generatedDocsSoFar, totalDocsToGenerate)
                         rulesDiag.DocEnd(generatedDocsSoFar, totalDocsToGenerate, "errorsTotal=" & errorList.Count.ToString())
                     End If
                 Next
 
-                _inventor.SilentOperation = False
-                rulesDiag.Mark("SILENT_OPERATION_OFF", 0, totalDocsToGenerate)
-
-                operationTimer.Stop()
-                rulesDiag.Mark("RUN_END", 0, totalDocsToGenerate, "elapsedMs=" & operationTimer.ElapsedMilliseconds.ToString())
-                rulesDiag.Flush()
-
-                Dim elapsed As TimeSpan = operationTimer.Elapsed
-                Dim elapsedMessage = String.Format(Strings.ProcessingTime, elapsed.Hours, elapsed.Minutes, elapsed.Seconds)
+                Dim elapsedMessage As String = Nothing
+                MassKoniecPetli(rulesDiag, totalDocsToGenerate, elapsedMessage)
 
                 If trybAutomatyczny Then
                     If errorList Is Nothing OrElse errorList.Count = 0 Then
@@ -587,23 +662,7 @@ Public Class ThisRule_MassDraw
                     End If
                 End If
 
-                ' In silent mode the summary dialog is not shown. The result is visible only
-                ' through the spinner, and only in automatic mode.
-                If Not isSilentMode Then
-                    ShowErrorDialog(errorList, elapsedMessage)
-                End If
-                ' The main assembly is activated, updated and saved after all drawings are done.
-                ' Then every other visible document is closed.
-                asmDoc.Activate()
-                asmDoc.Update()
-                asmDoc.Save()
-
-
-                For Each doc In _inventor.Documents.VisibleDocuments
-                    If Not String.Equals(CStr(doc.FullFileName), asmDoc.FullFileName, StringComparison.OrdinalIgnoreCase) Then
-                        doc.Close()
-                    End If
-                Next
+                MassZakoncz(asmDoc, elapsedMessage)
 
                 ' Ustaw przycisk jako nieaktywny
                 If myButton IsNot Nothing Then

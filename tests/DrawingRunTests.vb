@@ -66,47 +66,6 @@ Public Class DrawingRunTests
         Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
     End Function
 
-    ' ThisRule_Draw.Main's steps for the active part in auto mode (Main itself passes WPF colours to its
-    ' spinner), with the cutouts given as MASS DRAW gives them, or detected.
-    Private Function DrawActivePart(rule As ThisRule_Draw, Optional cutouts As List(Of RoboCutoutDetector.RoboCutoutFeature3D) = Nothing) As DrawingDocument
-        Dim drawing As DrawingDocument = Nothing, model As Document = Nothing
-        Dim args = {drawing, model}
-        Run(rule, "PobierzIPodmienModelZRysunku", args)
-        Dim part = CType(args(1), PartDocument)
-        Dim symbols = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
-        Dim bomCheck = RoboSaveProxy.CheckBomOnly(_app, _ws, RoboFolders.DrawingsName, "", "")
-        Assert.False(bomCheck.BrakBom Or bomCheck.BrakWBom)
-        If cutouts Is Nothing Then cutouts = CType(Run(rule, "WykryjCutoutyRaz", part, Nothing, True), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
-        Dim wynik = New KonturProcessor(part, _app, True).PrzetworzKontury()
-        drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _app.FileOptions.TemplatesPath & symbols.Szablon, True), DrawingDocument)
-        drawing.Activate()
-        Dim sheet = drawing.Sheets(1), tg = _app.TransientGeometry
-        Dim widoki As New UtworzWidoki(_app, sheet, part) With {.DetectedCutouts = cutouts}
-        widoki.TworzWidoki(True)
-        Dim analiza As New AnalizaTabeliIRzutow(_app, widoki, cutouts)
-        analiza.WykonajAnalize(sheet, symbols.SymbolInfoLG.Wysokosc, Nothing, Nothing, wynik, True)
-        widoki.PrzygotujRzutyPomocniczePrzedKasowaniem(drawing, part, tg, 7.0, 1)
-        widoki.AnalizujIKasujWidoki(analiza)
-        widoki.PrzydzielKomorkiRzutomPomocniczym()
-        Dim menadzer As New MenadzerRozmiaruArkusza(tg, analiza, widoki, symbols, _app, TypSiatki.Siatka4x4, TypSymbolu.part, 0.0)
-        menadzer.Dopasuj(sheet, TypSymbolu.part)
-        widoki.DodajWidokISO("WIDOK1", tg, menadzer.Parametry.PozycjaWidokuISO, menadzer.Parametry.PozycjaWidokuISO2, "", menadzer.Parametry.TargetWidthISO, menadzer.Parametry.TargetHeightISO, -1.0)
-        widoki.WidokGlowny.ScaleString = menadzer.Skala
-        widoki.ZastosujSkaleRzutowPomocniczych(menadzer.Skala)
-        widoki.AktualizujWymiaryLiniiPrzekrojowAB(0.9)
-        widoki.AktualizujWymiaryLiniiPolprzekrojuC(0.9)
-        WymiarowanieWidokow.Inicjalizuj(_app)
-        widoki.SynchronizujEtykietyPrzekrojow(1.7)
-        WymiarowanieWidokow.WymiarujZwyklaCzesc(sheet, drawing, menadzer, widoki, tg, True, analiza)
-        widoki.PrzesunWidokiNaPozycje("4x4", menadzer.SrodkiKomorek, menadzer.WidokiIstnieniaPubliczne, sheet, widoki.ListaWidokow)
-        drawing.Update2(True)
-        Dim tabele As New TworzenieTabel(_app, analiza)
-        If analiza.TabelaPotrzebna Then tabele.UtworzTabeleOtworow(sheet, widoki.WidokGlowny, False, Nothing, Nothing, symbols.SymbolInfoLG.Wysokosc, widoki)
-        symbols.WstawSymbole(drawing, tg, TypSymbolu.part)
-        Assert.False(RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "").BladZapisu)
-        Return drawing
-    End Function
-
     ' Runs the rule's private steps in order: each takes the state's values by its parameters' names
     ' and leaves there what it sets (ByRef) and what it returns (under its own name).
     Private Shared Sub Steps(target As Object, state As Dictionary(Of String, Object), ParamArray names As String())
@@ -206,9 +165,11 @@ Public Class DrawingRunTests
         Assert.Equal({"P6", "P7"}, rows)
     End Sub
 
-    ' MASS DRAW, ThisRule_MassDraw.ExecuteOperation's steps in auto mode (it passes WPF colours to its
-    ' spinner): BOM.xls is made from the assembly, P4 (and the assembly) already have drawings, so only P3 and P5 are
-    ' drawn (ThisRule_Draw's steps), each on the sheet and scale its own size asks for, and saved.
+    ' MASS DRAW as its toolbar runs it in automatic mode, ExecuteOperation's steps between its spinner
+    ' calls: P4 already has its drawing, made by ROBO DRAW, and the assembly its own; BOM.xls is made from the assembly, P3 and P5
+    ' are drawn (ROBO DRAW's Main in automatic mode, each part turned to its view first), each on the
+    ' sheet and scale its own size asks for, and saved; P4's drawing is left as it was; the summary box
+    ' is closed, the assembly saved.
     <Fact>
     Public Sub MassDrawDrawsTheAssemblysPartsThatHaveNoDrawing()
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
@@ -216,35 +177,50 @@ Public Class DrawingRunTests
             asm.ComponentDefinition.Occurrences.Add(p.FullFileName, New Matrix())
         Next
         asm.SaveAs(Path.Combine(_ws, "Z1.iam"), False)
-        Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName)
-        Directory.CreateDirectory(drawings)
-        For Each drawn In {"P4.idw", "Z1.idw"}
-            System.IO.File.WriteAllText(Path.Combine(drawings, drawn), "")
-        Next
-        _app.ActiveDocument = asm
+        _app.Documents.Open(Path.Combine(_ws, "P4.ipt"), True).Activate()
+        Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
+        Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName), p4 = System.IO.File.ReadAllBytes(Path.Combine(drawings, "P4.idw"))
+        ' The assembly's own drawing, made by hand.
+        Dim z1 = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        z1.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(20, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        z1.SaveAs(Path.Combine(drawings, "Z1.idw"), False)
+        z1.Close(True)
+        asm.Activate()
         Dim mass As New ThisRule_MassDraw(_app, Nothing)
+        mass.Main()
+        Dim toolbar = DirectCast(GetType(ThisRule_MassDraw).GetField("miniToolBar", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), MiniToolbarWrapper)
+        toolbar._toolBar.Controls.Cast(Of StubObject)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) CStr(c.GetValue("InternalName")) = "TrybAutomatyczny").Click()
 
-        Assert.True(CType(Run(mass, "RebuildAssemblyBeforeBom", asm), ValueTuple(Of Boolean, String)).Item1)
-        Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
-        Dim analyzer As New BudowanieDrzewaIJegoAnaliza(asm, _app)
-        analyzer.Build(Nothing, True, ThisRule_MassDraw.OutOfFolderDrawings, 0, 100, Nothing)
-        Dim missing As New List(Of String), existing As New List(Of String)
-        ThisRule_MassDraw.PodzielRysunkiCzesci(analyzer.NormalPartsDocuments, drawings, missing, existing)
-        For Each partPath In analyzer.NormalPartsDocuments.Where(Function(f) Not existing.Contains(Path.GetFileNameWithoutExtension(f) & ".idw"))
-            Dim part = _app.Documents.Open(partPath, True)
-            part.Activate()
-            Dim drawing = DrawActivePart(New ThisRule_Draw(_app, Nothing, True))
-            RoboSaveProxy.SaveOnly(drawing)
-            drawing.Close(False)
+        Dim state As New Dictionary(Of String, Object)
+        Steps(mass, state, "MassPoczatek")
+        Dim rebuilt = CType(Run(mass, "RebuildAssemblyBeforeBom", state("asmDoc")), ValueTuple(Of Boolean, String))
+        Steps(mass, state, "MassUtworzBom", "MassPoBom", "MassFolderRysunkow", "MassAnaliza", "MassPodzielRysunki", "MassListaDoRysowania")
+        For Each partPath In CType(state("normalDocsToGenerate"), List(Of String))
+            state("normalDocPath") = partPath
+            Steps(mass, state, "MassDokumentStart", "MassRysujDokument")
         Next
+        Steps(mass, state, "MassKoniecPetli")
+        ' The error list is empty, so the summary is a message box (the list would stand in a window of its own).
+        Assert.Empty(CType(GetType(ThisRule_MassDraw).GetField("errorList", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), List(Of String)))
+        JobTests.ClosingMessageBoxes(Sub() Steps(mass, state, "MassZakoncz"))
 
-        Assert.Equal({"P3.idw", "P5.idw"}, missing)
-        Assert.Equal("", System.IO.File.ReadAllText(Path.Combine(drawings, "P4.idw")))
+        Assert.True(CBool(state("trybAutomatyczny")))
+        Assert.True(rebuilt.Item1, rebuilt.Item2)
+        Assert.True(CBool(state("MassUtworzBom")))
+        Assert.Equal({"P3.idw", "P5.idw"}, CType(state("missingIdw"), List(Of String)))
+        Assert.Equal(p4, System.IO.File.ReadAllBytes(Path.Combine(drawings, "P4.idw")))
+        Dim xl As New Microsoft.Office.Interop.Excel.Application()
+        Dim wb = xl.Workbooks.Open(Path.Combine(_ws, "BOM.xls"))
+        Dim bom = CType(CType(wb.Sheets(1), Microsoft.Office.Interop.Excel.Worksheet).UsedRange.Value2, Object(,))
+        wb.Close(False)
+        Dim numbers = Enumerable.Range(2, bom.GetLength(0) - 1).Select(Function(r) CStr(bom(r, 2))).ToList()
+        Assert.Equal({"P3", "P4", "P5"}, numbers.OrderBy(Function(n) n))
         Dim small = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P3.idw")), DrawingDocument).Sheets(1)
         Dim large = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P5.idw")), DrawingDocument).Sheets(1)
         Assert.Equal({"1:1", "1:1"}, {small.DrawingViews("WIDOK1").ScaleString, large.DrawingViews("WIDOK1").ScaleString})
         Assert.Equal({60.0, 30.0}, {large.DrawingViews("WIDOK1").Width, large.DrawingViews("WIDOK1").Height})
         Assert.Equal({DrawingSheetSizeEnum.kA3DrawingSheetSize, DrawingSheetSizeEnum.kA1DrawingSheetSize}, {small.Size, large.Size})
+        Assert.Equal({asm.FullFileName}, _app.Documents.VisibleDocuments.Cast(Of Document)().Select(Function(d) d.FullFileName))
     End Sub
 
     ' COPY IDW, ThisRule_ROBOCOPYIDW.Start's steps for a part drawing without tables (Start itself passes
