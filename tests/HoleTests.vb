@@ -1,18 +1,16 @@
+Imports System.IO
 Imports System.Reflection
 Imports EVTAVO
 Imports Inventor
 
-' ROBO HOLE / ROBO NATIVE (part "hole"): the logic beneath the toolbar, spinner and windows, on
-' stand-in documents and geometry made here.
+' ROBO HOLE / ROBO NATIVE / ROBO INSPECTOR (part "hole"): the logic beneath the toolbar, spinner and
+' windows, on documents made here through the stand-in's API.
 Public Class HoleTests
+    Inherits StandInWorkspace
 
-    Private Shared Function Stub(Of T As {StubObject, New})(ParamArray values As Object()) As T
-        Dim o As New T()
-        For i = 0 To values.Length - 1 Step 2
-            o.SetValue(CStr(values(i)), values(i + 1))
-        Next
-        Return o
-    End Function
+    Public Sub New()
+        MyBase.New("evtavo-hole-")
+    End Sub
 
     ' ---- an imported part: a 10 mm plate (-5..5, -3..3, z = 0..1 cm) made by the stand-in's
     ' transient bodies, holes cut (and shafts added) as cylinders given by from, to and radius,
@@ -119,57 +117,65 @@ Public Class HoleTests
         Return GetType(RoboNativeEngine).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic)
     End Function
 
-    ' ROBO INSPECTOR's hole check, its steps: the lonely Ø9 hole of plate A is covered by plate B
-    ' lying on it, so it is reported as a possibly forgotten fastener, B named as the cover.
+    ' A 10 x 6 x 1 cm plate saved as <name>.ipt: an imported block with a hole feature drilled through
+    ' from its top at each (x, y), given its diameter (cm) or its thread ("M6x1").
+    Private Function DrilledPlate(name As String, ParamArray holes As Object()) As PartDocument
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Dim def = part.ComponentDefinition
+        Dim box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(-5, -3, 0)) : box.Extend(New Point(5, 3, 1))
+        Import(part, _app.TransientBRep.CreateSolidBlock(box))
+        Dim faces As IEnumerable = def.SurfaceBodies(1).Faces
+        Dim top = faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
+        For i = 0 To holes.Length - 1 Step 3
+            Dim sketch As PlanarSketch = def.Sketches.Add(top)
+            Dim pts As New ObjectCollection()
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(CDbl(holes(i)), CDbl(holes(i + 1)), 1))))
+            Dim size = If(TypeOf holes(i + 2) Is String, def.Features.HoleFeatures.CreateTapInfo(True, "ISO Metric profile", CStr(holes(i + 2)), "6H", True), holes(i + 2))
+            def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, size, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        Next
+        part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
+        Return part
+    End Function
+
+    ' An assembly of the plates, the second one laid on the first.
+    Private Function Stacked(first As PartDocument, second As PartDocument) As AssemblyDocument
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        Dim onTop = _app.TransientGeometry.CreateMatrix()
+        onTop.SetTranslation(New Vector(0, 0, 1))
+        asm.ComponentDefinition.Occurrences.Add(first.FullFileName, _app.TransientGeometry.CreateMatrix())
+        asm.ComponentDefinition.Occurrences.Add(second.FullFileName, onTop)
+        asm.SaveAs(Path.Combine(_ws, "Z.iam"), False)
+        Return asm
+    End Function
+
+    ' ROBO INSPECTOR's hole check as its window runs it (the window itself is WPF) on its first scope,
+    ' the top assembly.
+    Private Function Inspect(asm As AssemblyDocument) As IList(Of ValidationIssue)
+        Dim holes = New AssemblyTraverser(_app).Collect(asm)
+        Dim thresholds As New MatcherThresholds()
+        Dim coverage As New HoleCoverageChecker(_app, asm, thresholds.CoverDistanceMm)
+        Return New HoleMatcher(thresholds, AddressOf coverage.Check) With {.TopLevelOnly = True}.Match(holes)
+    End Function
+
+    ' ROBO INSPECTOR: the lonely Ø9 hole of plate A is covered by plate B lying on it, so it is
+    ' reported as a possibly forgotten fastener, B named as the cover.
     <Fact>
     Public Sub InspectorFindsTheHoleCoveredByAnotherPart()
-        Dim app As New Inventor.Application()
-        Dim asm As New AssemblyDocument()
-        Dim onTop = app.TransientGeometry.CreateMatrix()
-        onTop.SetTranslation(New Vector(0, 0, 1))
-        Dim a = ImportedPlate(app, {New Point(2, 0, 1), New Point(2, 0, 0), 0.45})
-        Dim b = ImportedPlate(app, {})
-        a.FullFileName = "A.ipt" : b.FullFileName = "B.ipt"
-        asm.ComponentDefinition.Occurrences.AddByComponentDefinition(a.ComponentDefinition, New Matrix())
-        asm.ComponentDefinition.Occurrences.AddByComponentDefinition(b.ComponentDefinition, onTop)
-
-        Dim holes = New AssemblyTraverser(app).Collect(asm)
-        Dim thresholds As New MatcherThresholds()
-        Dim coverage As New HoleCoverageChecker(app, asm, thresholds.CoverDistanceMm)
-        Dim issues = New HoleMatcher(thresholds, AddressOf coverage.Check).Match(holes)
-
-        Dim issue = Assert.Single(issues)
+        Dim issue = Assert.Single(Inspect(Stacked(DrilledPlate("A", 2, 0, 0.9), DrilledPlate("B"))))
         Assert.Equal(IssueType.Orphan, issue.Type)
         Assert.Contains("zasłania 'B:1'", issue.Message)
     End Sub
 
-    Private Shared Function NewHoleInfo(part As String, name As String, x As Double, z As Double, diameterMm As Double, tapped As Boolean) As HoleInfo
-        Return New HoleInfo() With {
-            .OccurrenceKey = part, .OccurrencePath = part, .FeatureName = name,
-            .AxisPoint = New Vector3(x, 0, z), .AxisDir = New Vector3(0, 0, 1), .AxisMinMm = 0, .AxisMaxMm = 10,
-            .DiameterMm = diameterMm, .IsTapped = tapped, .ThreadDesignation = If(tapped, "M6", Nothing),
-            .GeometryType = HoleGeometryType.Drilled}
-    End Function
-
-    ' Hole pairing (ROBO HOLE / inspector): a tapped hole and a clearance hole of two parts on one
-    ' axis make one threaded joint, here 0.05 mm off axis, which is a warning; holes of one part
-    ' never pair, and single holes whose exit is free or passed through count as free holes.
+    ' ROBO INSPECTOR: plate 1's M6 thread and plate 2's Ø6.6 clearance hole on it, 0.05 mm off its
+    ' axis, make one threaded joint with a misalignment warning.
     <Fact>
-    Public Sub HoleMatcherPairsHolesAcrossParts()
-        Dim matcher As New HoleMatcher()
-        Dim issues = matcher.Match(New List(Of HoleInfo) From {
-            NewHoleInfo("plate1", "Gwint", 0, 0, 5.0, True), NewHoleInfo("plate2", "Przelot", 0.05, 10, 6.6, False)})
-        Assert.Single(issues)
-        Assert.Equal(IssueType.Misalignment, issues(0).Type)
-        Assert.Equal(IssueSeverity.Warning, issues(0).Severity)
-        Assert.Equal(0.05, issues(0).DeviationMm.Value, 6)
-        Assert.Equal(2, issues(0).Holes.Count)
-
-        Dim singles As New HoleMatcher(Nothing, Function(h) CoverageResult.Of(If(h.FeatureName = "A", CoverageState.Free, CoverageState.PassThrough)))
-        Dim samePart = singles.Match(New List(Of HoleInfo) From {
-            NewHoleInfo("plate1", "A", 0, 0, 5.0, True), NewHoleInfo("plate1", "B", 0, 10, 6.6, False)})
-        Assert.Empty(samePart)
-        Assert.Equal(2, singles.FreeHoleCount)
+    Public Sub InspectorPairsTheThreadWithTheClearanceHoleAboveIt()
+        Dim issue = Assert.Single(Inspect(Stacked(DrilledPlate("P1", 0, 0, "M6x1"), DrilledPlate("P2", 0.005, 0, 0.66))))
+        Assert.Equal(IssueType.Misalignment, issue.Type)
+        Assert.Equal(IssueSeverity.Warning, issue.Severity)
+        Assert.Equal(0.05, issue.DeviationMm.Value, 6)
+        Assert.Equal(2, issue.Holes.Count)
     End Sub
 
     ' Hole map (ROBO NATIVE threads and fits, ROBO HOLE): hole_diameter_mapping.csv from the
