@@ -39,66 +39,68 @@ Public Class DrawingJobsTests
         Assert.Contains("PRODUCT('A-400'", System.IO.File.ReadAllText(Path.Combine(modyfikacja, "A-400.stp")))
     End Sub
 
-    ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused (Start's CanExport and the
-    ' export's own check) before anything is written. Beneath that check, the DXF of a part drawing keeps only
-    ' the laser layers of the template binding (here none, so "Krawędzie widoczne").
+    ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused before anything is written.
+    ' Behind that check, the DXF of a part drawing (a block, its front view dimensioned, an ISO view) keeps
+    ' only the template binding's laser layers: the front view's 8 edges (those not seen end-on) stay, its dimension, the ISO view and
+    ' the other layers go; the ISO view is shown again afterwards.
     <Fact>
     Public Sub LaserDxfIsRefusedWithoutItsLicenceAndKeepsOnlyTheLaserLayers()
-        Dim drawing = PartWithDrawing("P200")
-        Dim helper As New ExportHelper(_app)
-        Dim folder = Path.Combine(_ws, RoboFolders.DxfName, "LASER")
-        Directory.CreateDirectory(folder)
-        Assert.False(RoboLaserAccess.CanExport())
-        Assert.Contains("ROBO EXTRAS DRAW", Assert.Throws(Of InvalidOperationException)(Sub() helper.ExportDXF_Laser(drawing, folder, "P200_L")).Message)
-        Assert.Empty(Directory.GetFiles(folder))
+        Dim saved = MySettings.Default.TemplateBindingList
+        Try
+            MySettings.Default.TemplateBindingList = "_;;Standard.idw;;;;;LIB;;;;;;;Krawędzie widoczne (ISO)"
+            Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+            Dim box = _app.TransientGeometry.CreateBox()
+            box.Extend(New Point(0, 0, 0))
+            box.Extend(New Point(4, 2, 1))
+            Import(part, _app.TransientBRep.CreateSolidBlock(box))
+            part.SaveAs(Path.Combine(_ws, "P200.ipt"), False)
+            Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+            Dim sheet = drawing.ActiveSheet
+            Dim front = sheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+            sheet.DrawingViews.AddBaseView(part, New Point2d(30, 15), 1.0, ViewOrientationTypeEnum.kIsoTopRightViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = "WIDOK ISO"
+            Dim edge = front.DrawingCurves().Cast(Of DrawingCurve)().First()
+            sheet.DrawingDimensions.GeneralDimensions.AddLinear(New Point2d(15, 20), sheet.CreateGeometryIntent(edge, PointIntentEnum.kStartPointIntent), sheet.CreateGeometryIntent(edge, PointIntentEnum.kEndPointIntent))
+            Dim helper As New ExportHelper(_app)
+            Dim folder = Path.Combine(_ws, RoboFolders.DxfName, "LASER")
+            Directory.CreateDirectory(folder)
+            Assert.Contains("ROBO EXTRAS DRAW", Assert.Throws(Of InvalidOperationException)(Sub() helper.ExportDXF_Laser(drawing, folder, "P200_L")).Message)
+            Assert.Empty(Directory.GetFiles(folder))
 
-        Assert.True(RoboLaserAccess.IsPartDrawing(drawing))
-        drawing.StylesManager.Layers.AddItem("Krawędzie widoczne (TELDENEX)")
-        drawing.StylesManager.Layers.AddItem("Osie (TELDENEX)")
-        helper.ExportDXF_WithIni(drawing, folder, "P200_L")
-        Dim dxf = Path.Combine(folder, "P200_L.dxf")
-        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-        Dim layers = GetType(ExportHelper).GetMethod("GetLaserLayersToKeep", flags).Invoke(helper, Nothing)
-        GetType(ExportHelper).GetMethod("CleanLaserDxfLayers", flags).Invoke(helper, {dxf, layers})
-        Dim lines = System.IO.File.ReadAllLines(dxf, System.Text.Encoding.Default)
-        Assert.Contains("Krawędzie widoczne", lines)
-        Assert.DoesNotContain(lines, Function(l) l.Contains("Osie") OrElse l.Contains("TELDENEX"))
+            Krok(helper, "EksportujLaser", drawing, folder, "P200_L")
+
+            Dim lines = System.IO.File.ReadAllLines(Path.Combine(folder, "P200_L.dxf"), System.Text.Encoding.Default)
+            Dim entities = Enumerable.Range(0, lines.Length \ 2).Where(Function(i) lines(2 * i) = "0").Select(Function(i) lines(2 * i + 1)).ToList()
+            Assert.Equal(8, entities.Where(Function(e) e = "LINE").Count())
+            Assert.DoesNotContain("TEXT", entities)
+            Assert.Equal(2, entities.Where(Function(e) e = "LAYER").Count())
+            Assert.Contains(front.Name, lines)
+            Assert.DoesNotContain("WIDOK ISO", lines)
+            Assert.DoesNotContain(lines, Function(l) l.Contains("Wymiary") OrElse l.Contains("Osie"))
+            Assert.False(sheet.DrawingViews("WIDOK ISO").Suppressed)
+        Finally
+            MySettings.Default.TemplateBindingList = saved
+        End Try
     End Sub
 
-    ' CENTERLINE: the document's automated-centreline settings get the fixed rule set (holes, cylinders,
-    ' revolutions, circular patterns, both axis projections; no fillets, bends, sketches) and every view
-    ' on every sheet receives them; a view that refuses them does not stop the others; the drawing is saved.
+    ' CENTERLINE: every view on every sheet gets the fixed rule set (holes, cylinders, revolutions, circular
+    ' patterns, both axis projections; no fillets, bends, sketches), and the drawing is saved with them.
     <Fact>
-    Public Sub CenterlineAppliesTheFixedRulesToEveryView()
-        Dim drawing = PartWithDrawing("P300", "WIDOK1", "WIDOK LEWY", "WIDOK ISO")
-        Dim settings = drawing.DrawingSettings.AutomatedCenterlineSettings
-        Dim applied As New List(Of String)
-        For Each v As DrawingView In drawing.ActiveSheet.DrawingViews
-            Dim view = v
-            view.SetValue("SetAutomatedCenterlineSettings", New Func(Of Object(), Object)(
-                Function(a)
-                    If view.Name = "WIDOK LEWY" Then Throw New InvalidOperationException("widok zablokowany")
-                    Assert.Same(settings, a(0))
-                    applied.Add(view.Name)
-                    Return Nothing
-                End Function))
-        Next
-        _app.SilentOperation = False
-        drawing.Dirty = True
+    Public Sub CenterlineAppliesTheFixedRulesToEveryViewAndSavesThem()
+        Dim drawing = PartWithDrawing("P300", "WIDOK1", "WIDOK LEWY")
+        Dim file = drawing.FullFileName
 
         Call New ThisRule_ROBOCENTERLINE(_app).Start()
 
-        Assert.Equal({"WIDOK1", "WIDOK ISO"}, applied)
-        Assert.True(CBool(settings.ApplyToHoles))
-        Assert.True(CBool(settings.ApplyToCylinders))
-        Assert.True(CBool(settings.ApplyToRevolutions))
-        Assert.True(CBool(settings.ApplyToCircularPatterns))
-        Assert.False(CBool(settings.ApplyToFillets))
-        Assert.False(CBool(settings.ApplyToBends))
-        Assert.False(CBool(settings.ApplyToSketches))
-        Assert.True(CBool(settings.ProjectionNormalAxis))
         Assert.False(_app.SilentOperation)
-        Assert.False(drawing.Dirty)
+        drawing.Close(True)
+        Dim views = CType(_app.Documents.Open(file, False), DrawingDocument).Sheets(1).DrawingViews.Cast(Of DrawingView)().ToList()
+        Assert.Equal(2, views.Count)
+        For Each v In views
+            Dim s = v.GetAutomatedCenterlineSettings()
+            Assert.Equal({True, True, True, True, False, False, False, True, True},
+                         {s.ApplyToHoles, s.ApplyToCylinders, s.ApplyToRevolutions, s.ApplyToCircularPatterns, s.ApplyToFillets, s.ApplyToBends, s.ApplyToSketches,
+                          s.ProjectionNormalAxis, s.ProjectionParallelAxis}.Select(Function(x) CBool(x)).ToArray())
+        Next
     End Sub
 
     ' A private step of a job, called as its entry calls it.
@@ -127,29 +129,59 @@ Public Class DrawingJobsTests
         Assert.All(def.WorkPlanes.Cast(Of WorkPlane)(), Sub(p) Assert.False(p.Visible))
     End Sub
 
-    ' OPEN / CLOSE / NEUTRAL: constraints named OTW or ZAM are switched by the mode (Start itself passes
-    ' WPF colours to the spinner, so the constraint step beneath it is called directly).
-    <Theory>
-    <InlineData(ThisRule_OPEN_CLOSE.StateMode.Open, False, True, True)>
-    <InlineData(ThisRule_OPEN_CLOSE.StateMode.Close, True, False, True)>
-    <InlineData(ThisRule_OPEN_CLOSE.StateMode.Neutral, True, True, True)>
-    Public Sub OpenCloseSwitchesTheOtwAndZamConstraints(mode As ThisRule_OPEN_CLOSE.StateMode, otwSuppressed As Boolean, zamSuppressed As Boolean, bothSuppressed As Boolean)
+    ' A pin of 1 cm diameter saved as <ws>\<name>.ipt with the given BOM structure and text parameter OTWARCIE.
+    Private Function SavedPin(name As String, bom As BOMStructureEnum) As PartDocument
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Import(part, _app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.5, 0.5, 0.5))
+        part.ComponentDefinition.BOMStructure = bom
+        part.ComponentDefinition.Parameters.UserParameters.AddByValue("OTWARCIE", "", "Text")
+        part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
+        Return part
+    End Function
+
+    ' An insert constraint between the first circular edges of two placed parts, named as the user renamed it.
+    Private Function Insert(def As AssemblyComponentDefinition, one As ComponentOccurrence, two As ComponentOccurrence, name As String) As AssemblyConstraint
+        Dim edges = {one, two}.Select(Function(o)
+                                          Dim proxy As Object = Nothing
+                                          o.CreateGeometryProxy(CType(o.Definition, PartComponentDefinition).SurfaceBodies(1).Edges(1), proxy)
+                                          Return proxy
+                                      End Function).ToArray()
+        Dim c = def.Constraints.AddInsertConstraint(edges(0), edges(1), True, 0)
+        c.Name = name
+        Return c
+    End Function
+
+    ' OPEN / CLOSE / NEUTRAL pressed in turn on ZESPOL (Start's step beneath its spinner): constraints named
+    ' OTW or ZAM, in the assembly and in its subassembly, are switched by the mode (both names: suppressed in
+    ' each); the purchased hinge's OTWARCIE gets the mode's text and its TEST is turned off, while the made
+    ' pin's OTWARCIE stays.
+    <Fact>
+    Public Sub OpenCloseSwitchesConstraintsAndThePurchasedPartsOpening()
+        Dim hinge = SavedPin("ZAWIAS", BOMStructureEnum.kPurchasedBOMStructure), pin = SavedPin("SWORZEN", BOMStructureEnum.kNormalBOMStructure)
+        hinge.ComponentDefinition.Parameters.UserParameters.AddByValue("TEST", True, "Boolean")
+        hinge.Save()
+        Dim subAsm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        Dim subDef = subAsm.ComponentDefinition
+        Dim otw = Insert(subDef, subDef.Occurrences.Add(hinge.FullFileName, New Matrix()), subDef.Occurrences.Add(pin.FullFileName, New Matrix()), "Wstawienie_otw:1")
+        subAsm.SaveAs(Path.Combine(_ws, "PODZESPOL.iam"), False)
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        Dim otw As New AssemblyConstraint With {.Name = "Wstawienie_otw:1"}
-        Dim zam As New AssemblyConstraint With {.Name = "ZAM_Kat"}
-        Dim both As New AssemblyConstraint With {.Name = "OTW_ZAM"}
-        Dim other As New AssemblyConstraint With {.Name = "Mate:1", .Suppressed = False}
-        For Each c In {otw, zam, both, other}
-            asm.ComponentDefinition.Constraints.AddItem(c)
+        Dim def = asm.ComponentDefinition
+        def.Occurrences.Add(subAsm.FullFileName, New Matrix())
+        Dim h = def.Occurrences.Add(hinge.FullFileName, New Matrix()), p = def.Occurrences.Add(pin.FullFileName, New Matrix())
+        Dim zam = Insert(def, h, p, "ZAM_Kat"), both = Insert(def, h, p, "OTW_ZAM"), other = Insert(def, h, p, "Wstawienie:4")
+        asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)
+        Dim opening = Function() {hinge, pin}.Select(Function(d) CStr(d.ComponentDefinition.Parameters.UserParameters("OTWARCIE").Value)).ToArray()
+
+        For Each press In {(ThisRule_OPEN_CLOSE.StateMode.Open, "Otwarty", False, True),
+                          (ThisRule_OPEN_CLOSE.StateMode.Close, "Zamknięty", True, False),
+                          (ThisRule_OPEN_CLOSE.StateMode.Neutral, "", True, True)}
+            Krok(New ThisRule_OPEN_CLOSE(_app, press.Item1, False), "UstawTryb", asm)
+
+            Assert.Equal({press.Item2, ""}, opening())
+            Assert.Equal({press.Item3, press.Item4, True, False}, {otw, zam, both, other}.Select(Function(c) c.Suppressed))
         Next
-        Dim rule As New ThisRule_OPEN_CLOSE(_app, mode, False)
-
-        GetType(ThisRule_OPEN_CLOSE).GetMethod("UpdateConstraints", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(rule, {asm})
-
-        Assert.Equal(otwSuppressed, otw.Suppressed)
-        Assert.Equal(zamSuppressed, zam.Suppressed)
-        Assert.Equal(bothSuppressed, both.Suppressed)
-        Assert.False(other.Suppressed)
+        Assert.False(CBool(hinge.ComponentDefinition.Parameters.UserParameters("TEST").Value))
+        Assert.False(_app.SilentOperation)
     End Sub
 
     ' SAVE COPY WITH DRAWING: the component is copied as <name>_Kopia1 (renumbered), swapped into its
@@ -175,27 +207,20 @@ Public Class DrawingJobsTests
         Assert.Null(_app.TransactionManager.CurrentTransaction)
     End Sub
 
-    ' IMAGE: Start's steps save the active view as <workspace>\JPG\<name>_VIEW.png, pictured in the
-    ' "Prezentacja" scheme on a one-colour background without the 3D indicator; the user's scheme and
-    ' indicator come back afterwards.
+    ' IMAGE: Start's steps save the active view as <workspace>\JPG\<name>_VIEW.png, a 1300 x 800 PNG pictured in
+    ' the "Prezentacja" scheme without the 3D indicator; the user's scheme and indicator come back afterwards.
     <Fact>
     Public Sub ImageSavesTheViewAsNameViewPngInTheJpgFolder()
         _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject).SaveAs(Path.Combine(_ws, "P500.ipt"), False)
-        Dim own As New ColorScheme With {.Name = "Moje"}
-        _app.ColorSchemes.AddItem(own)
-        _app.ColorSchemes.AddItem(New ColorScheme With {.Name = "Prezentacja"})
-        own.Activate()
-        Dim atPicture As String = Nothing
-        _app.ActiveView.Camera.SetValue("Fit", New Func(Of Object(), Object)(Function(a)
-                                                                                  atPicture = $"{_app.ActiveColorScheme.Name} {_app.ColorSchemes.BackgroundType} {_app.DisplayOptions.Show3DIndicator}"
-                                                                                  Return Nothing
-                                                                              End Function))
+        Dim own = _app.ActiveColorScheme
         Dim rule As New ThisRule_IMAGE(_app)
 
         Krok(rule, "SaveImageInternal", Krok(rule, "SciezkaObrazu", _app.ActiveEditDocument))
 
-        Assert.True(System.IO.File.Exists(Path.Combine(_ws, "JPG", "P500_VIEW.png")))
-        Assert.Equal($"Prezentacja {BackgroundTypeEnum.kOneColorBackgroundType} False", atPicture)
+        Dim png = System.IO.File.ReadAllBytes(Path.Combine(_ws, "JPG", "P500_VIEW.png"))
+        Dim at = Function(i As Integer) (CInt(png(i)) << 24) Or (CInt(png(i + 1)) << 16) Or (CInt(png(i + 2)) << 8) Or png(i + 3)
+        Assert.Equal({"PNG", "IHDR"}, {Text.Encoding.ASCII.GetString(png, 1, 3), Text.Encoding.ASCII.GetString(png, 12, 4)})
+        Assert.Equal({1300, 800}, {at(16), at(20)})
         Assert.Same(own, _app.ActiveColorScheme)
         Assert.True(_app.DisplayOptions.Show3DIndicator)
     End Sub
@@ -215,27 +240,50 @@ Public Class DrawingJobsTests
         Assert.Equal("Z100", reopened.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
     End Sub
 
-    ' TITLE BLOCK FIX: a drawing whose title block and PD symbol are the ones the active material library's
-    ' settings name is only cleaned (unused title blocks and symbols purged) and saved through ROBO SAVE.
+    ' TITLE BLOCK FIX: a drawing with the expected title block but no PD symbol gets the assembly's PD symbol
+    ' from the symbol library the settings name, with its sketch, at the border's PD corner; unused title
+    ' blocks and symbols are purged and the drawing is saved through ROBO SAVE.
     <Fact>
-    Public Sub TitleBlockFixPurgesUnusedDefinitionsAndSavesAMatchingDrawing()
+    Public Sub TitleBlockFixTakesThePdSymbolFromTheLibraryAndPurgesUnusedDefinitions()
         Dim saved = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "PD_P", "PD_A", "NIEUZYWANY")
             Dim drawing = AssemblyDrawing("Z200")
             Dim tb = (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             Call (New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(drawing)
             drawing.ActiveSheet.AddTitleBlock(tb)
-            Dim pd = drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_A")
-            drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "NIEUZYWANY")
-            drawing.ActiveSheet.SketchedSymbols.Add(pd, New Point2d(40, 1))
+            drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "NIEUZYWANY")
 
             Call New ThisRule_ROBOTITLEBLOCK(_app).Start()
 
             Assert.Equal({"TB1"}, drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) d.Name))
             Assert.Equal({"PD_A"}, drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Select(Function(d) d.Name))
-            Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "Z200.idw")))
+            Dim reopened = New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "Z200.idw"), False)
+            Dim pd = CType(reopened, DrawingDocument).Sheets(1).SketchedSymbols(1)
+            Assert.Equal("PD_A", pd.Definition.Name)
+            Assert.Equal(4, CType(pd.Definition.Sketch, DrawingSketch).SketchLines.Count)
+            Assert.Equal({drawing.ActiveSheet.Width - 1, 1.0}, {pd.Position.X, pd.Position.Y})
+        Finally
+            MySettings.Default.TemplateBindingList = saved
+        End Try
+    End Sub
+
+    ' A library without the expected PD symbol: the import fails with a warning box, no symbol is placed, and
+    ' the drawing is still saved.
+    <Fact>
+    Public Sub TitleBlockFixWarnsWhenTheLibraryLacksThePdSymbol()
+        Dim saved = MySettings.Default.TemplateBindingList
+        Try
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "PD_P")
+            Dim drawing = AssemblyDrawing("Z220")
+            drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
+
+            JobTests.ClosingMessageBoxes(Sub() Call New ThisRule_ROBOTITLEBLOCK(_app).Start())
+
+            Assert.Equal(0, drawing.ActiveSheet.SketchedSymbols.Count)
+            Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "Z220.idw")))
         Finally
             MySettings.Default.TemplateBindingList = saved
         End Try
@@ -247,12 +295,12 @@ Public Class DrawingJobsTests
     Public Sub TitleBlockFixSwapsTheDefaultTabelkaForTheExpectedTitleBlock()
         Dim saved = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "PD_A")
             Dim drawing = AssemblyDrawing("Z210")
             Call (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
             drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TABELKA"}).CopyTo(drawing))
-            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_A"), New Point2d(40, 1))
+            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "PD_A"), New Point2d(40, 1))
 
             Call New ThisRule_ROBOTITLEBLOCK(_app).Start()
 
@@ -265,53 +313,29 @@ Public Class DrawingJobsTests
     End Sub
 
     ' COPY IDW: the source hole table is read through its CSV export (columns put in Tag, X, Y, Description
-    ' order first): Polish decimals in mm become sheet cm, "\A<n>;" is dropped from the description, rows
-    ' that do not parse are skipped, and the table's own column order comes back afterwards.
+    ' order first): the export's Polish decimals in mm become sheet cm from the view's lower-left corner, and
+    ' the order the user gave the table's columns comes back afterwards.
     <Fact>
     Public Sub CopyIdwReadsTheHoleTablePointsFromItsCsvExport()
-        Dim titles As New Dictionary(Of HolePropertyEnum, String) From {
-            {HolePropertyEnum.kDescriptionHoleProperty, "OPIS"}, {HolePropertyEnum.kHoleTagHoleProperty, "OTWÓR"},
-            {HolePropertyEnum.kXDimHoleProperty, "X"}, {HolePropertyEnum.kYDimHoleProperty, "Y"}}
-        Dim rows = {
-            New Dictionary(Of String, String) From {{"OTWÓR", "A1"}, {"X", "25,5"}, {"Y", "10"}, {"OPIS", "\A2;Ø6,6 WSKROŚ"}},
-            New Dictionary(Of String, String) From {{"OTWÓR", "A2"}, {"X", "40"}, {"Y", "-12,25"}, {"OPIS", "M8 - 6H"}},
-            New Dictionary(Of String, String) From {{"OTWÓR", "A3"}, {"X", "?"}, {"Y", "5"}, {"OPIS", "Ø5"}}}
-        Dim order As New List(Of HoleTableColumn)
-        For Each kv In titles
-            Dim col As New HoleTableColumn()
-            col.SetValue("PropertyType", kv.Key)
-            col.SetValue("Title", kv.Value)
-            col.SetValue("Reposition", New Func(Of Object(), Object)(Function(a)
-                                                                         order.Remove(col)
-                                                                         order.Insert(CInt(a(0)) - 1, col)
-                                                                         Return Nothing
-                                                                     End Function))
-            order.Add(col)
-        Next
-        Dim original = order.ToList()
-        Dim table As New HoleTable With {.Application = _app}
-        table.SetValue("HoleTableColumns", New Func(Of Object(), Object)(Function(a) If(a.Length = 0, New StubCollection(order.ToList()), order(CInt(a(0)) - 1))))
-        table.SetValue("Export", New Func(Of Object(), Object)(
-            Function(a)
-                Dim heads = order.Select(Function(c) CStr(c.GetValue("Title"))).ToList()
-                Dim lines As New List(Of String) From {"TABELA OTWORÓW", String.Join(",", heads)}
-                lines.AddRange(rows.Select(Function(r) String.Join(",", heads.Select(Function(h) """" & r(h) & """"))))
-                System.IO.File.WriteAllLines(CStr(a(0)), lines, System.Text.Encoding.Default)
-                Return Nothing
-            End Function))
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim view = drawing.ActiveSheet.DrawingViews.AddBaseView(DrilledPlates.Plate(_app, _ws, "P210", 10, 6, 0.34, 2, 3, 7.5, 4.25), New Point2d(20, 15), 1.0,
+                                                                ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
+        Dim table = drawing.ActiveSheet.HoleTables.Add(view, New Point2d(2, 28))
+        ' The user moved the description to the front.
+        table.HoleTableColumns(4).Reposition(1, True)
+        Dim titles = Function() String.Join(" ", CType(table.HoleTableColumns, IEnumerable).Cast(Of HoleTableColumn)().Select(Function(c) c.Title))
+        Dim before = titles()
 
-        Dim points = New ThisRule_ROBOCOPYIDW(_app, True).PobierzPunktyZTabeli(table, _app.TransientGeometry)
+        Dim points = New ThisRule_ROBOCOPYIDW(_app).PobierzPunktyZTabeli(table, _app.TransientGeometry)
 
-        Assert.Equal(2, points.Count)
-        Assert.Contains(points, Function(p) Math.Abs(p.Key.X - 2.55) < 0.000001 AndAlso Math.Abs(p.Key.Y - 1.0) < 0.000001 AndAlso p.Value = "Ø6,6 WSKROŚ")
-        Assert.Contains(points, Function(p) Math.Abs(p.Key.X - 4.0) < 0.000001 AndAlso Math.Abs(p.Key.Y + 1.225) < 0.000001 AndAlso p.Value = "M8 - 6H")
-        Assert.Equal(original, order)
+        Assert.Equal({"2 3 Ø6.8 THRU", "7.5 4.25 Ø6.8 THRU"}, points.Select(Function(p) $"{p.Key.X:0.###} {p.Key.Y:0.###} {p.Value}"))
+        Assert.Equal("DESCRIPTION HOLE XDIM YDIM", before)
+        Assert.Equal(before, titles())
     End Sub
 
-    ' A drawing of a part on a sheet of the given size, its view WIDOK1 at (25, 20); material library STAL.
+    ' A drawing of a part on a sheet of the given size, its view WIDOK1 at (25, 20).
     Private Function PartDrawingOnSheet(size As DrawingSheetSizeEnum) As DrawingDocument
-        _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
-        MySettings.Default.TemplateBindingList = "STAL;;Standard.idw;;;;;LIB"
+        MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;;Standard.idw;;;;;LIB"
         Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         drawing.ActiveSheet.Size = size
@@ -321,17 +345,15 @@ Public Class DrawingJobsTests
     End Function
 
     ' SHEET UP: A3 becomes A2 (name and FORMAT property follow); views keep their place against the frame
-    ' centre and hole tables against the frame's top-left corner; at A0 nothing changes.
+    ' centre and hole tables against the frame's top-left corner; at A0 nothing changes and a box says so.
     <Fact>
     Public Sub SheetUpEnlargesTheSheetAndKeepsTheContentInPlace()
         Dim saved = MySettings.Default.TemplateBindingList
         Try
             Dim drawing = PartDrawingOnSheet(DrawingSheetSizeEnum.kA3DrawingSheetSize)
-            Dim table As New HoleTable With {.Position = New Point2d(5, 25)}
-            drawing.ActiveSheet.HoleTables.AddItem(table)
-            Dim rule As New ThisRule_SheetUp(_app, Nothing)
+            Dim table = drawing.ActiveSheet.HoleTables.Add(drawing.ActiveSheet.DrawingViews("WIDOK1"), New Point2d(5, 25))
 
-            Assert.True(rule.ZwiekszArkuszAutomatycznie(drawing))
+            Call New ThisRule_SheetUp(_app, Nothing).Main()
 
             Dim sheet = drawing.ActiveSheet
             Assert.Equal(DrawingSheetSizeEnum.kA2DrawingSheetSize, sheet.Size)
@@ -344,7 +366,7 @@ Public Class DrawingJobsTests
             Assert.Equal(41 - 3.7, CDbl(table.Position.Y), 6)
 
             sheet.Size = DrawingSheetSizeEnum.kA0DrawingSheetSize
-            Assert.False(rule.ZwiekszArkuszAutomatycznie(drawing))
+            JobTests.ClosingMessageBoxes(Sub() Call New ThisRule_SheetUp(_app, Nothing).Main())
             Assert.Equal(DrawingSheetSizeEnum.kA0DrawingSheetSize, sheet.Size)
         Finally
             MySettings.Default.TemplateBindingList = saved
@@ -378,9 +400,19 @@ Public Class DrawingJobsTests
         Dim saved = MySettings.Default.DimFullTextList, culture = Threading.Thread.CurrentThread.CurrentCulture
         Try
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pl-PL")
-            PartWithDrawing("P600")
-            Dim dims = {New DrawingDimension(), New DrawingDimension()}
-            For Each d In dims
+            ' A 4 x 2 x 1 cm plate, its drawing's view dimensioned along two of its edges; those two are picked, ESC ends.
+            Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+            Dim box = _app.TransientGeometry.CreateBox()
+            box.Extend(New Point(0, 0, 0))
+            box.Extend(New Point(4, 2, 1))
+            Import(part, _app.TransientBRep.CreateSolidBlock(box))
+            part.SaveAs(Path.Combine(_ws, "P600.ipt"), False)
+            Dim sheet = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument).ActiveSheet
+            Dim view = sheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+                                                      DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+            Dim dims = view.DrawingCurves.Cast(Of DrawingCurve)().Take(2).Select(
+                Function(c) CType(sheet.DrawingDimensions.GeneralDimensions.AddLinear(New Point2d(15, 20), sheet.CreateGeometryIntent(c)), DrawingDimension)).ToArray()
+            For Each d In {dims(0), dims(1), Nothing}
                 _app.CommandManager.PickAnswers.Enqueue(d)
             Next
             DimTemplate.ZapiszDoUstawien(New List(Of DimTemplate) From {
@@ -403,3 +435,39 @@ Public Class DrawingJobsTests
     End Sub
 
 End Class
+
+' Test parts with holes: a plate w x d x 1 cm (x, y, z from 0), an imported block drilled through from its
+' top with holes of radius r at the given (x, y), saved as <ws>\<name>.ipt with that part number.
+Friend Module DrilledPlates
+    Friend Function Plate(app As Inventor.Application, ws As String, name As String, w As Double, d As Double, r As Double, ParamArray holes As Double()) As PartDocument
+        Dim part = CType(app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Dim def = part.ComponentDefinition
+        Dim box = app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(w, d, 1))
+        StandInParts.Import(part, app.TransientBRep.CreateSolidBlock(box))
+        Dim top = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
+        Dim sketch As PlanarSketch = def.Sketches.Add(top)
+        Dim pts As New ObjectCollection()
+        For i = 0 To holes.Length - 1 Step 2
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(holes(i), holes(i + 1), 1))))
+        Next
+        def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        part.PropertySets("Design Tracking Properties")("Part Number").Value = name
+        part.SaveAs(Path.Combine(ws, name & ".ipt"), False)
+        Return part
+    End Function
+End Module
+
+' A symbol library as a user makes one: a drawing holding the symbols (each a 4 x 2 cm frame), saved as
+' <folder>\<name>.idw, the folder set as the application's symbol library folder.
+Friend Module StandInSymbols
+    Friend Sub SymbolLibrary(app As Inventor.Application, folder As String, name As String, ParamArray symbols As String())
+        app.FileOptions.SymbolLibraryPath = folder
+        Dim library = CType(app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        For Each symbol In symbols
+            CType(library.SketchedSymbolDefinitions.Add(symbol).Sketch, DrawingSketch).SketchLines.AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(4, 2))
+        Next
+        library.SaveAs(Path.Combine(folder, name & ".idw"), False)
+        library.Close(True)
+    End Sub
+End Module

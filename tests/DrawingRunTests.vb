@@ -19,9 +19,9 @@ Public Class DrawingRunTests
         ' The jobs hold MyButton: load them before the first CreateObject can no longer (see RunsLast).
         Dim loaded = {GetType(ThisRule_Draw).TypeHandle, GetType(ThisRule_MassDraw).TypeHandle, GetType(ThisRule_BOM).TypeHandle, GetType(ThisRule_SheetUp).TypeHandle}
         _saved = MySettings.Default.TemplateBindingList
-        MySettings.Default.TemplateBindingList = "STAL;TB1;Standard.idw;PD;LD x40x20;LG x40x10;PG;LIB"
-        _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary = New AssetLibrary With {.Name = "STAL"}
+        MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Standard.idw;PD;LD x40x20;LG x40x10;PG;LIB"
         _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
+        SymbolLibrary(_app, _ws, "LIB", "PD", "LD", "LG", "PG")
         Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         ' The template's title block, 18 x 5.5 cm.
         Dim tb As New TitleBlockDefinition With {.Name = "TB1"}
@@ -53,7 +53,7 @@ Public Class DrawingRunTests
             pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(holes(i), holes(i + 1), t))))
         Next
         def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
-        def.Material = New MaterialAsset() With {.Name = "S235"}
+        part.ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("S235")
         part.PropertySets("Design Tracking Properties")("Part Number").Value = name
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
         Dim bom = Path.Combine(_ws, "BOM.xls")
@@ -161,8 +161,13 @@ Public Class DrawingRunTests
         Dim main = saved.DrawingViews(1)
         Assert.Equal({20.0, 6.0}, {main.Width / main.Scale, main.Height / main.Scale})
         Assert.True(analiza.TabelaPotrzebna)
-        Dim rows = CType(saved.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)().Select(Function(r) r(1).Value)
-        Assert.Equal({"P6", "P7"}, rows)
+        Dim rows = CType(saved.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)()
+        Assert.Equal({"P6", "P7"}, rows.Select(Function(r) r(1).Value))
+        ' A balloon per part beside the view, showing its item, its row ballooned.
+        Dim balloons = CType(saved.Balloons, IEnumerable).Cast(Of Balloon)().ToList()
+        Assert.Equal({"1", "2"}, balloons.Select(Function(b) CStr(CType(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().Single().Value)).OrderBy(Function(v) v))
+        Assert.All(balloons, Sub(b) Assert.False(main.Left < b.Position.X AndAlso b.Position.X < main.Left + main.Width AndAlso main.Top - main.Height < b.Position.Y AndAlso b.Position.Y < main.Top))
+        Assert.All(rows, Sub(r) Assert.True(r.Ballooned))
     End Sub
 
     ' MASS DRAW as its toolbar runs it in automatic mode, ExecuteOperation's steps between its spinner
@@ -223,13 +228,13 @@ Public Class DrawingRunTests
         Assert.Equal({asm.FullFileName}, _app.Documents.VisibleDocuments.Cast(Of Document)().Select(Function(d) d.FullFileName))
     End Sub
 
-    ' COPY IDW, ThisRule_ROBOCOPYIDW.Start's steps for a part drawing without tables (Start itself passes
-    ' WPF colours to its spinner): the views of an A2 drawing on an old title block are copied onto a
-    ' new drawing from the current template (title block TB1), on a sheet of the same size, and saved
-    ' over Drawings\P2.idw.
+    ' COPY IDW, ThisRule_ROBOCOPYIDW.Start's copy (KopiujRysunek; Start passes WPF colours to its spinner) of
+    ' an A2 part drawing with a hole table on an old title block: the views are copied onto a new drawing
+    ' from the current template (title block TB1), on a sheet of the same size, the hole table is made
+    ' again on the copied view with the source's holes, and the copy is saved over Drawings\P2.idw.
     <Fact>
     Public Sub CopyIdwRebuildsTheDrawingOnTheCurrentTemplate()
-        Dim part = Plate("P2", 10, 6, 1, 0.34, 2, 3)
+        Dim part = Plate("P2", 10, 6, 1, 0.34, 2, 3, 8, 3)
         Dim source = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim oSheet = source.ActiveSheet
         oSheet.Size = DrawingSheetSizeEnum.kA2DrawingSheetSize
@@ -237,42 +242,20 @@ Public Class DrawingRunTests
         Dim main = oSheet.DrawingViews.AddBaseView(part, New Point2d(20, 25), 2.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
         main.Name = "WIDOK1"
         oSheet.DrawingViews.AddProjectedView(main, New Point2d(35, 25)).Name = "WIDOK PRAWY"
+        oSheet.HoleTables.Add(main, New Point2d(3, 40))
         Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
         source.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "P2.idw"), False)
         source.Activate()
-        Dim rule As New ThisRule_ROBOCOPYIDW(_app, True), tg = _app.TransientGeometry
 
-        Dim symbols = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
-        Run(rule, "ZnajdzTabeleOtworowIKonturu", oSheet)
-        Dim target = CType(Run(rule, "OtworzNowySzablonZeSciezkiZUstawien", symbols), DrawingDocument)
-        Dim sheet = target.Sheets(1), size = oSheet.Size, orientation = oSheet.Orientation
-        Dim turn = CBool(Run(rule, "KorektaOrientacji", size, orientation))
-        Run(rule, "UstawArkusz", sheet, size, orientation)
-        source.Activate()
-        Dim names = Run(rule, "ZaznaczWszystkieWidoki", source)
-        _app.CommandManager.ControlDefinitions("AppCopyCmd").Execute()
-        source.SelectSet.Clear()
-        target.Activate()
-        Run(rule, "NazwijArkuszPoRozmiarze", sheet)
-        _app.CommandManager.ControlDefinitions("AppPasteCmd").Execute()
-        Run(rule, "OdczytIZapisUwag", source, target)
-        source.Close(True)
-        Dim typ = CType(Run(rule, "OkreslTypModelu", target), TypSymbolu)
-        Dim widoki As New UtworzWidoki(_app, sheet, rule.PobierzModelZArkusza(sheet))
-        Dim analiza As New AnalizaTabeliIRzutow(_app, widoki, Nothing)
-        analiza.WykonajAnalize(sheet, symbols.SymbolInfoLG_ASSY.Wysokosc, Run(rule, "ZnajdzWidokBazowy", sheet), names, Nothing, False)
-        Dim parametry As New ParametryArkusza(sheet, tg, symbols, typ, analiza.SzerokoscTabeli, analiza.SzerokoscTabeliKonturu, analiza.SzerokoscTabeliKonturu, 0, 0)
-        Run(rule, "AktualizujOriginIndicatorNaWidokach", sheet, analiza)
-        symbols.WstawSymbole(target, tg, typ)
-        Run(rule, "AktualizujDaneModelu")
-        UaktualnijStyleRysunkow.Wykonaj(_app, target)
-        RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "")
+        Run(New ThisRule_ROBOCOPYIDW(_app), "KopiujRysunek", source, source.ActiveSheet, _app.TransientGeometry,
+            SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name), Nothing)
 
-        Assert.False(turn)
-        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P2.idw")), DrawingDocument)
-        Assert.Equal("A2 POZIOMO", saved.Sheets(1).Name)
-        Assert.Equal("TB1", saved.Sheets(1).TitleBlock.Name)
-        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, saved.Sheets(1).DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name))
-        Assert.Equal({20.0, 2.0}, saved.Sheets(1).DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Width))
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P2.idw")), DrawingDocument).Sheets(1)
+        Assert.Equal("A2 POZIOMO", saved.Name)
+        Assert.Equal("TB1", saved.TitleBlock.Name)
+        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, saved.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name))
+        Assert.Equal({20.0, 2.0}, saved.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Width))
+        Dim rows = saved.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 End Class

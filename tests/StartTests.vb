@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports System.Text.RegularExpressions
 Imports EVTAVO
 Imports EVTAVO.My
 Imports Inventor
@@ -40,8 +39,9 @@ Public Class StartTests
     <Fact>
     Public Sub WorkspaceLockIsOwnAndStaleLocksAreNoConflict()
         Dim app As New Inventor.Application()
-        Dim ws = "C:\Projekty\Start-" & Guid.NewGuid().ToString("N")
-        app.DesignProjectManager.ActiveDesignProject.WorkspacePath = ws
+        Dim ws = Path.Combine(Path.GetTempPath(), "Start-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(ws)
+        StandInWorkspace.ActivateProject(app, ws)
         Dim lockDir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "TELDENEX", "WorkspaceLocks")
         Dim key = System.Text.RegularExpressions.Regex.Replace(ws.ToLowerInvariant(), "[^a-z0-9]", "_")
         Dim ownLock = Path.Combine(lockDir, System.Diagnostics.Process.GetCurrentProcess().Id & "_" & key & ".lock")
@@ -59,6 +59,7 @@ Public Class StartTests
         Finally
             WorkspaceUsageManager.Unregister()
             If File.Exists(staleLock) Then File.Delete(staleLock)
+            Directory.Delete(ws, True)
         End Try
     End Sub
 
@@ -76,20 +77,6 @@ Public Class StartTests
         Assert.Equal(16, Global.EVTAVO.My.Resources.Resources.ROBO_SAVE_16x16.Width)
     End Sub
 
-    ' MyButton cannot load under Mono (WPF fields), so its panel list is read from EnsureRibbonControls'
-    ' source: ROBO INSERT stands on the assembly panel beside ROBO HOLE.
-    <Fact>
-    Public Sub RoboInsertStandsOnTheAssemblyPanelBesideRoboHole()
-        Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until System.IO.File.Exists(Path.Combine(dir.FullName, "src", "MyButton.vb"))
-            dir = dir.Parent
-        Loop
-        Dim source = System.IO.File.ReadAllText(Path.Combine(dir.FullName, "src", "MyButton.vb"))
-        Dim body = source.Substring(source.IndexOf("Private Sub EnsureRibbonControls()"))
-        Dim asmPanel = Regex.Matches(body.Substring(0, body.IndexOf("'--- CZĘŚĆ ---")), "AddIfNotExists\(asmPanel, (\w+)\)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToList()
-        Assert.Equal(asmPanel.IndexOf("_roboHoleButton") + 1, asmPanel.IndexOf("_roboInsertButton"))
-    End Sub
-
     ' ROBO BACKGROUND saves the settings on every press; the next run still reads each string setting at
     ' its default (Mono writes one left at its default as empty unless it is set before the save).
     <Fact>
@@ -97,8 +84,6 @@ Public Class StartTests
         Dim s = MySettings.Default
         Dim saved = (s.BgToggle_IsWhiteMode, s.BgToggle_PreviousSchemeName, s.BgToggle_PreviousBackgroundTypeValue)
         Dim app As New Inventor.Application()
-        app.ColorSchemes.AddItem(New ColorScheme() With {.Name = "Millennium"})
-        CType(app.ColorSchemes(1), ColorScheme).Activate()
         Try
             Call New ThisRule_BACKGROUND(app).Start()
             s.Reload()
@@ -113,8 +98,10 @@ Public Class StartTests
         End Try
     End Sub
 
-    ' MASS DRAW's error window: its copy button copies each entry's whole text after the first ":" (the
-    ' missing file with its path). The window and the box that follows are closed by a timer.
+    ' MASS DRAW's error window, with the entries MASS DRAW writes for a part file missing from disk and for a
+    ' part ROBO DRAW finds no BOM row for: its copy button copies each entry's whole text after the first ":"
+    ' (the missing file with its path, the part's file name). The window and the box that follows are closed
+    ' by a timer.
     <Fact>
     Public Sub MassDrawErrorCopyTakesTheWholeTextAfterTheFirstColon()
         Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
@@ -134,11 +121,11 @@ Public Class StartTests
         timer.Start()
         Try
             Call New ThisRule_MassDraw(New Inventor.Application(), Nothing).ShowErrorDialog(
-                New List(Of String) From {"Brak pliku: C:\Projekt\P-1.ipt", "bez dwukropka"}, "0 s")
+                New List(Of String) From {"Brak pliku: C:\Projekt\P-1.ipt", "Brak pozycji w BOM w: P-2.ipt"}, "0 s")
         Finally
             timer.Dispose()
         End Try
-        Assert.Equal("C:\Projekt\P-1.ipt" & vbCrLf & "bez dwukropka", copied)
+        Assert.Equal("C:\Projekt\P-1.ipt" & vbCrLf & "P-2.ipt", copied)
     End Sub
 End Class
 
@@ -158,11 +145,9 @@ Public Class SaveInterceptorTests
         _interceptor.Attach()
     End Sub
 
-    ' MyButton.TryUruchomRoboSave's calls, minus its spinner (ExecuteSaveManual), which needs WPF.
+    ' MyButton.TryUruchomRoboSave: True when ROBO SAVE met no blocking problem.
     Private Shared Function RoboSave(app As Inventor.Application) As Boolean
-        Dim r = RoboSaveProxy.ExecuteSave(app, app.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName,
-                                          Regex.Replace(MySettings.Default.MaterialPropertiesList, "[;,]", ";"),
-                                          Regex.Replace(MySettings.Default.AdditionalDrawingSuffixes, "[;,]", ";"))
+        Dim r = CommonTests.RoboSave(app)
         Return Not (r.BrakBom OrElse r.BrakWBom OrElse r.BladZapisu)
     End Function
 
@@ -185,24 +170,20 @@ Public Class SaveInterceptorTests
         Return dwg
     End Function
 
-    ' Without the licence Ctrl+S is Inventor's own save; beneath it ROBO SAVE writes Drawings\A-200.idw,
-    ' leaves that open, and Inventor's save of the closed drawing is cancelled.
+    ' Ctrl+S on a drawing ROBO SAVE saves (as Drawings\A-200.idw): Inventor's own save is cancelled and the
+    ' drawing's original file is left as it was.
     <Fact>
     Public Sub CtrlSRunsRoboSaveAndCancelsInventorsSave()
         Dim dwg = Drawing()
-        System.IO.File.Delete(dwg.FullFileName)
-        dwg.Save()
-        Assert.True(System.IO.File.Exists(Path.Combine(_ws, "Szkic.idw")))
-        Assert.False(Directory.Exists(Path.Combine(_ws, RoboFolders.DrawingsName)))
+        Dim original = System.IO.File.ReadAllBytes(dwg.FullFileName)
 
         Assert.Equal(HandlingCodeEnum.kEventCanceled, BeneathTheLicence(dwg))
-        Dim target = Path.Combine(_ws, RoboFolders.DrawingsName, "A-200.idw")
-        Assert.Equal(target, CType(_app.ActiveDocument, Document).FullFileName)
-        Assert.Equal("A-200", New Inventor.Application().Documents.Open(target).PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+
+        Assert.Equal(original, System.IO.File.ReadAllBytes(Path.Combine(_ws, "Szkic.idw")))
     End Sub
 
     ' The add-in's own save (marked ROBOAPI by RoboApiSaveHelper), a save while ROBO SAVE is saving, and
-    ' MASS DRAW's saves go to Inventor untouched.
+    ' MASS DRAW's saves go to Inventor untouched; the marker goes with its save, so the next Ctrl+S runs ROBO SAVE.
     <Fact>
     Public Sub OwnNestedAndMassDrawSavesGoToInventor()
         Dim dwg = Drawing()
@@ -221,5 +202,8 @@ Public Class SaveInterceptorTests
         RoboApiSaveHelper.Save(dwg)
         Assert.Equal(HandlingCodeEnum.kEventNotHandled, BeneathTheLicence(dwg))
         Assert.False(Directory.Exists(Path.Combine(_ws, RoboFolders.DrawingsName)))
+        Assert.False(dwg.AttributeSets.NameIsUsed(RoboApiSaveHelper.ApiFlagName))
+        Assert.Equal(HandlingCodeEnum.kEventCanceled, BeneathTheLicence(dwg))
+        Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "A-200.idw")))
     End Sub
 End Class

@@ -1,7 +1,7 @@
 ' Stand-in for Autodesk Inventor's API: what is made on a sheet's curves, plainly: geometry intents
 ' (the curve's own points), dimensions that measure between them in model units, ordinate sets, hole
-' tables (a row per hole the view shows) and parts lists (a row per BOM item) placed where asked. Each
-' is kept by its sheet until deleted.
+' tables (a row per hole the view shows, exported as CSV), parts lists (a row per BOM item) and balloons
+' (a part's item) placed where asked, and fitted notes. Each is kept by its sheet until deleted.
 Namespace Inventor
 
     Partial Public Class Sheet
@@ -65,6 +65,8 @@ Namespace Inventor
                     s(0) = Curve.StartPoint.X : s(1) = Curve.StartPoint.Y : e(0) = Curve.EndPoint.X : e(1) = Curve.EndPoint.Y
                     Return Nothing
                 Case "GetParamExtents" : Return New Double() {0, If(round, 2 * Math.PI, 1.0)}
+                Case "GetLengthAtParam" : Return (CDbl(args(1)) - CDbl(args(0))) * Whole()
+                Case "GetParamAtLength" : Return CDbl(args(0)) + CDbl(args(1)) / Whole()
                 Case "GetPointAtParam"
                     ' A line from 0 (start) to 1 (end); a circle by its angle from its start point.
                     Dim t = DirectCast(args(0), Double()), xy = DirectCast(args(1), Double())
@@ -87,6 +89,93 @@ Namespace Inventor
             If off > 0.000001 Then Throw New ArgumentException("The point is not on the curve.")
             Return Nothing
         End Function
+
+        ' Length per unit of parameter: a line's length, a circle's radius.
+        Private Function Whole() As Double
+            If CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then Return CDbl(Curve.GetValue("Radius"))
+            Return Curve.StartPoint.DistanceTo(Curve.EndPoint)
+        End Function
+    End Class
+
+    ' A drawing curve segment's geometry: its line or circle, with the curve's evaluator.
+    Partial Public Class LineSegment2d
+        Public Property Evaluator As Curve2dEvaluator
+    End Class
+
+    Partial Public Class Circle2d
+        Public Property Evaluator As Curve2dEvaluator
+    End Class
+
+    ' Balloons of a sheet: each stands at the first point given, its leader attached at the last (an
+    ' intent on a view's curve); it shows the item number of the part under that curve in the view's
+    ' structured BOM, in the drawing's default balloon style, and the parts lists' rows of that part
+    ' are ballooned while it stands.
+    Public Class Balloons
+        Inherits StubCollection
+        Friend Sheet As Sheet
+
+        Public Function Add(leaderPoints As Object, Optional vertexNode As Object = Nothing, Optional balloonStyle As Object = Nothing, Optional layer As Object = Nothing) As Balloon
+            Dim points = DirectCast(leaderPoints, IEnumerable).Cast(Of Object)().ToList()
+            Dim attach = TryCast(points.Last(), GeometryIntent), curve = TryCast(attach?.Geometry, DrawingCurve), view = TryCast(curve?.Parent, DrawingView)
+            If view Is Nothing OrElse TypeOf points(0) IsNot Point2d Then Throw New ArgumentException("A balloon needs its position and a view's curve.")
+            Dim part = DrawingView.PartOf(view.ReferencedDocument, curve.ModelGeometry)
+            Dim def = TryCast(TryCast(view.ReferencedDocument, AssemblyDocument)?.ComponentDefinition, ComponentDefinition)
+            Dim item = If(def Is Nothing OrElse part Is Nothing, Nothing, New BOMView(def, BOMViewTypeEnum.kStructuredBOMViewType).BOMRows.Cast(Of BOMRow)().
+                FirstOrDefault(Function(r) DirectCast(r.ComponentDefinitions(1), ComponentDefinition).Document Is part))
+            Dim rows = Sheet.PartsLists.Cast(Of PartsList)().SelectMany(Function(l) DirectCast(l.PartsListRows(), StubCollection).Cast(Of PartsListRow)()).
+                Where(Function(r) part IsNot Nothing AndAlso TryCast(r.ReferencedFiles(), IEnumerable).OfType(Of FileDescriptor)().Any(Function(f) String.Equals(f.FullFileName, part.FullFileName, StringComparison.OrdinalIgnoreCase))).ToList()
+            rows.ForEach(Sub(r) r.Ballooned = True)
+            Dim b = Keep(DirectCast(points(0), Point2d), attach, If(item?.ItemNumber, ""))
+            b.SetValue("Rows", rows)
+            If Sheet.Owner IsNot Nothing Then Sheet.Owner.Dirty = True
+            Return b
+        End Function
+
+        Friend Function Keep(position As Point2d, attach As Object, value As String) As Balloon
+            Dim b As New Balloon() With {.Position = position.Copy(), .Style = Sheet.Owner?.StylesManager.ActiveStandardStyle.ActiveObjectDefaults.BalloonStyle,
+                                         .BalloonValueSets = New StubCollection({New BalloonValueSet() With {.Value = value}})}
+            b.SetValue("Attach", attach) : b.SetValue("Owner", Me)
+            AddItem(b)
+            Return b
+        End Function
+    End Class
+
+    Partial Public Class Balloon
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name <> "Delete" OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me)
+            For Each r As PartsListRow In If(TryCast(GetValue("Rows"), IEnumerable), New Object() {})
+                r.Ballooned = False
+            Next
+            Return Nothing
+        End Function
+    End Class
+
+    ' A sheet's notes. A fitted note's text is as high as its style's font and as wide as its
+    ' characters, each as wide as the text is high.
+    Partial Public Class DrawingNotes
+        Public Sub New()
+            SetValue("GeneralNotes", New GeneralNotes())
+        End Sub
+    End Class
+
+    Public Class GeneralNotes
+        Inherits StubCollection
+
+        Public Function AddFitted(position As Point2d, formattedText As String, Optional textStyle As Object = Nothing) As GeneralNote
+            Dim size = CDbl(If(TryCast(textStyle, TextStyle)?.FontSize, 0.35))
+            Dim n As New GeneralNote() With {.FittedTextHeight = size, .FittedTextWidth = size * If(formattedText, "").Length}
+            n.SetValue("Position", position.Copy()) : n.SetValue("Text", formattedText) : n.SetValue("Owner", Me)
+            AddItem(n)
+            Return n
+        End Function
+    End Class
+
+    Partial Public Class GeneralNote
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name = "Delete" AndAlso Not HasValue(name) Then TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me) : Return Nothing
+            Return MyBase.Invoke(name, args)
+        End Function
     End Class
 
     ' All dimensions of a sheet; the general ones are also in GeneralDimensions.
@@ -108,7 +197,7 @@ Namespace Inventor
             d.SetValue("Position", textOrigin?.Copy())
             d.SetValue("IntentOne", intentOne) : d.SetValue("Intent", intentOne) : d.SetValue("IntentTwo", intentTwo)
             d.SetValue("DimensionType", type)
-            d.SetValue("ModelValue", Measure(intentOne, intentTwo, type))
+            d.SetValue("ModelValue", If(TypeOf d Is DiameterGeneralDimension, Diameter(intentOne), Measure(intentOne, intentTwo, type)))
             d.Owners = {Me, Owner}
             AddItem(d) : Owner.AddItem(d)
             Return d
@@ -137,6 +226,13 @@ Namespace Inventor
             Return a.DistanceTo(b) / scale
         End Function
 
+        ' A diameter's circle across, in model cm.
+        Private Shared Function Diameter(intent As Object) As Double
+            Dim c = TryCast(TryCast(intent, GeometryIntent)?.Geometry, DrawingCurve)
+            If c Is Nothing Then Return 0
+            Return 2 * CDbl(If(c.GetValue("Radius"), 0.0)) / If(TryCast(c.Parent, DrawingView)?.Scale, 1.0)
+        End Function
+
         Public Function AddLinear(textOrigin As Point2d, intentOne As Object, Optional intentTwo As Object = Nothing, Optional dimensionType As Object = Nothing,
                                   Optional arrowheadsInside As Object = Nothing, Optional dimensionStyle As Object = Nothing, Optional layer As Object = Nothing) As LinearGeneralDimension
             Return DirectCast(Keep(New LinearGeneralDimension(), textOrigin, intentOne, intentTwo, dimensionType), LinearGeneralDimension)
@@ -144,10 +240,7 @@ Namespace Inventor
 
         Public Function AddDiameter(textOrigin As Point2d, intent As Object, Optional arrowheadsInside As Object = Nothing, Optional singleDimensionLine As Object = Nothing,
                                     Optional dimensionStyle As Object = Nothing, Optional layer As Object = Nothing) As DiameterGeneralDimension
-            Dim d = Keep(New DiameterGeneralDimension(), textOrigin, intent, Nothing, Nothing)
-            Dim c = TryCast(TryCast(intent, GeometryIntent)?.Geometry, DrawingCurve)
-            If c IsNot Nothing Then d.SetValue("ModelValue", 2 * CDbl(If(c.GetValue("Radius"), 0.0)) / If(TryCast(c.Parent, DrawingView)?.Scale, 1.0))
-            Return DirectCast(d, DiameterGeneralDimension)
+            Return DirectCast(Keep(New DiameterGeneralDimension(), textOrigin, intent, Nothing, Nothing), DiameterGeneralDimension)
         End Function
 
         Public Function AddRadius(textOrigin As Point2d, intent As Object, Optional arrowheadsInside As Object = Nothing, Optional dimensionStyle As Object = Nothing,
@@ -214,6 +307,7 @@ Namespace Inventor
     ' centermark.
     Public Class HoleTables
         Inherits StubCollection
+        Friend Sheet As Sheet
 
         Default Public Shadows ReadOnly Property Item(index As Object) As HoleTable
             Get
@@ -224,12 +318,13 @@ Namespace Inventor
         Friend Function Make(parentView As Object, placementPoint As Point2d, holeTableStyle As Object, layer As Object) As HoleTable
             Dim t As New HoleTable()
             t.ParentView = parentView : t.Position = placementPoint.Copy() : t.SetValue("Style", holeTableStyle) : t.Layer = layer
-            t.SetValue("Owner", Me)
+            t.SetValue("Owner", Me) : t.Application = Sheet?.Owner?.App
             t.HoleTableRows = New HoleTableRows() With {.Table = t}
             Dim columns As New StubCollection()
-            For Each c In {HolePropertyEnum.kHoleTagHoleProperty, HolePropertyEnum.kXDimHoleProperty, HolePropertyEnum.kYDimHoleProperty, HolePropertyEnum.kDescriptionHoleProperty}
-                Dim col As New HoleTableColumn()
-                col.SetValue("PropertyType", c)
+            For Each c In {Tuple.Create(HolePropertyEnum.kHoleTagHoleProperty, "HOLE"), Tuple.Create(HolePropertyEnum.kXDimHoleProperty, "XDIM"),
+                           Tuple.Create(HolePropertyEnum.kYDimHoleProperty, "YDIM"), Tuple.Create(HolePropertyEnum.kDescriptionHoleProperty, "DESCRIPTION")}
+                Dim col As New HoleTableColumn() With {.Table = t, .Title = c.Item2}
+                col.SetValue("PropertyType", c.Item1)
                 columns.AddItem(col)
             Next
             t.SetValue("HoleTableColumns", columns)
@@ -240,7 +335,11 @@ Namespace Inventor
         Public Function Add(parentView As Object, placementPoint As Point2d, Optional holeTableStyle As Object = Nothing, Optional layer As Object = Nothing) As HoleTable
             Dim t = Make(parentView, placementPoint, holeTableStyle, layer)
             Dim view = TryCast(parentView, DrawingView)
-            If view Is Nothing Then Return t
+            If view IsNot Nothing Then ListHoles(t, view)
+            Return t
+        End Function
+
+        Friend Shared Sub ListHoles(t As HoleTable, view As DrawingView)
             Dim seen As New List(Of Point2d)
             For Each c As DrawingCurve In view.Curves()
                 If CType(c.ProjectedCurveType, Curve2dTypeEnum) <> Curve2dTypeEnum.kCircleCurve2d OrElse HoleTable.HoleOf(c) Is Nothing Then Continue For
@@ -249,8 +348,7 @@ Namespace Inventor
                 seen.Add(c.CenterPoint)
                 t.HoleTableRows.Add(c)
             Next
-            Return t
-        End Function
+        End Sub
 
         Public Function AddSelected(selection As Object, placementPoint As Point2d, Optional holeTableStyle As Object = Nothing, Optional layer As Object = Nothing) As HoleTable
             Dim view As Object = Nothing, holes As New List(Of Object)
@@ -286,14 +384,19 @@ Namespace Inventor
             If centre Is Nothing Then Throw New ArgumentException("Not a hole.")
             Dim scale = If(view?.Scale, 1.0), zero = Origin(view)
             Dim desc = Description(HoleTable.HoleOf(curve), CDbl(If(curve?.GetValue("Radius"), 0.0)) * 2 / scale)
-            Dim same = Items.Cast(Of HoleTableRow)().FirstOrDefault(Function(r) CStr(r(4).Text) = desc)
-            Dim letter = If(same Is Nothing, ChrW(AscW("A"c) + Items.Cast(Of HoleTableRow)().Select(Function(r) CStr(r(4).Text)).Distinct().Count()).ToString(), CStr(same.HoleTag.Text).Substring(0, 1))
-            Dim tag As New HoleTag() With {.Text = letter & (Items.Cast(Of HoleTableRow)().Count(Function(r) CStr(r(4).Text) = desc) + 1), .Position = centre.Copy(), .ShowLeader = False}
+            Dim descOf = Function(r As HoleTableRow) Table.Cell(r, HolePropertyEnum.kDescriptionHoleProperty)
+            Dim same = Items.Cast(Of HoleTableRow)().FirstOrDefault(Function(r) descOf(r) = desc)
+            Dim letter = If(same Is Nothing, ChrW(AscW("A"c) + Items.Cast(Of HoleTableRow)().Select(descOf).Distinct().Count()).ToString(), CStr(same.HoleTag.Text).Substring(0, 1))
+            Dim tag As New HoleTag() With {.Text = letter & (Items.Cast(Of HoleTableRow)().Count(Function(r) descOf(r) = desc) + 1), .Position = centre.Copy(), .ShowLeader = False}
             tag.RangeBox = New Box2d() With {.MinPoint = New Point2d(centre.X, centre.Y), .MaxPoint = New Point2d(centre.X + 0.7, centre.Y + 0.35)}
             Dim row As New HoleTableRow() With {.Parent = Table, .ReferencedHole = hole, .HoleTag = tag, .Height = 0.5}
             Dim mm = Function(v As Double) (v * 10).ToString("0.00", Globalization.CultureInfo.InvariantCulture)
-            For Each cell In {CStr(tag.Text), mm((centre.X - zero.X) / scale), mm((centre.Y - zero.Y) / scale), desc}
-                row.AddItem(New HoleTableCell() With {.Text = cell})
+            Dim cells As New Dictionary(Of HolePropertyEnum, String) From {{HolePropertyEnum.kHoleTagHoleProperty, CStr(tag.Text)},
+                {HolePropertyEnum.kXDimHoleProperty, mm((centre.X - zero.X) / scale)}, {HolePropertyEnum.kYDimHoleProperty, mm((centre.Y - zero.Y) / scale)},
+                {HolePropertyEnum.kDescriptionHoleProperty, desc}}
+            ' A cell per column, in the columns' order.
+            For Each col As HoleTableColumn In Table.Columns()
+                row.AddItem(New HoleTableCell() With {.Text = cells(CType(col.PropertyType, HolePropertyEnum))})
             Next
             AddItem(row)
             Return row
@@ -321,6 +424,34 @@ Namespace Inventor
         Public Property Text As String = ""
     End Class
 
+    ' A column: what it shows, under its title; Reposition moves it (and its cells) before or after
+    ' the column at the index given.
+    Partial Public Class HoleTableColumn
+        Friend Table As HoleTable
+        Public Property Title As String = ""
+
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name <> "Reposition" OrElse Table Is Nothing OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            Dim was = Table.Columns(), order = was.ToList(), anchor = was(CInt(args(0)) - 1)
+            order.Remove(Me)
+            order.Insert(If(anchor Is Me, was.IndexOf(Me), order.IndexOf(anchor) + If(args.Length < 2 OrElse CBool(args(1)), 0, 1)), Me)
+            Table.SetValue("HoleTableColumns", New StubCollection(order))
+            For Each r As HoleTableRow In Table.HoleTableRows
+                r.Arrange(order.Select(Function(c) was.IndexOf(c)).ToList())
+            Next
+            Return Nothing
+        End Function
+    End Class
+
+    Partial Public Class HoleTableRow
+        ' The cells taken again in the order of their old places given.
+        Friend Sub Arrange(places As List(Of Integer))
+            Dim cells = Items.ToList()
+            Items.Clear()
+            Items.AddRange(places.Select(Function(i) cells(i)))
+        End Sub
+    End Class
+
     Partial Public Class HoleTable
         ' The hole feature behind a drawing curve, through its edge's faces.
         Friend Shared Function HoleOf(curve As DrawingCurve) As HoleFeature
@@ -332,6 +463,16 @@ Namespace Inventor
             Return Nothing
         End Function
 
+        Friend Function Columns() As List(Of HoleTableColumn)
+            Return DirectCast(HoleTableColumns(), StubCollection).Cast(Of HoleTableColumn)().ToList()
+        End Function
+
+        ' A row's text in the column showing that property.
+        Friend Function Cell(row As HoleTableRow, prop As HolePropertyEnum) As String
+            Dim i = Columns().FindIndex(Function(c) CType(c.PropertyType, HolePropertyEnum) = prop)
+            Return If(i < 0 OrElse i >= row.Count, "", CStr(row(i + 1).Text))
+        End Function
+
         ' From the top-left corner: a title row and a header row, then a row per hole; 2.5 cm per column.
         Friend Function Extent() As Box2d
             Dim p = DirectCast(Position, Point2d), rows = HoleTableRows.Cast(Of HoleTableRow)().Sum(Function(r) CDbl(r.Height))
@@ -341,8 +482,25 @@ Namespace Inventor
 
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If name = "Delete" AndAlso Not HasValue(name) Then TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me) : Return Nothing
+            If name = "Export" AndAlso Not HasValue(name) Then Export(CStr(args(0)), If(args.Length > 2, TryCast(args(2), NameValueMap), Nothing)) : Return Nothing
             Return MyBase.Invoke(name, args)
         End Function
+
+        ' A CSV file: the title (when IncludeTitle is on), the columns' titles, then a row per hole in
+        ' the columns' order, each field quoted; X and Y with the decimal comma of the users' Polish export.
+        Private Sub Export(fileName As String, options As NameValueMap)
+            Dim columns = Me.Columns(), lines As New List(Of String)
+            Dim quote = Function(t As String) """" & If(t, "").Replace("""", """""") & """"
+            If options IsNot Nothing AndAlso CBool(If(options.Value("IncludeTitle"), False)) Then lines.Add(quote(CStr(Title)))
+            lines.Add(String.Join(",", columns.Select(Function(c) quote(c.Title))))
+            For Each r As HoleTableRow In HoleTableRows
+                lines.Add(String.Join(",", columns.Select(Function(c, i)
+                                                              Dim text = CStr(r(i + 1).Text), p = CType(c.PropertyType, HolePropertyEnum)
+                                                              Return quote(If(p = HolePropertyEnum.kXDimHoleProperty OrElse p = HolePropertyEnum.kYDimHoleProperty, text.Replace(".", ","), text))
+                                                          End Function)))
+            Next
+            IO.File.WriteAllLines(fileName, lines, Text.Encoding.Default)
+        End Sub
     End Class
 
     ' A parts list's height grows with its visible rows (0.5 cm each, under a title and a header row),

@@ -8,8 +8,10 @@ Namespace Inventor
 
     Partial Public Class Application
         Inherits StubObject
+        ' Inventor's schemes are there from the start, one of them active.
         Public Overridable Property ActiveColorScheme As Object
             Get
+                If Not HasValue("ColorSchemes") Then SetValue("ColorSchemes", New ColorSchemes(Me))
                 Return GetValue("ActiveColorScheme")
             End Get
             Set(value As Object)
@@ -29,7 +31,7 @@ Namespace Inventor
             Get
                 If ActiveDocument Is Nothing Then Return DirectCast(GetValue("ActiveView"), View)
                 If ActiveDocument.Window Is Nothing Then
-                    ActiveDocument.Window = New View()
+                    ActiveDocument.Window = New View() With {.Width = 1280, .Height = 720}
                     ActiveDocument.Window.SetValue("Camera", New Camera())
                 End If
                 Return ActiveDocument.Window
@@ -217,14 +219,6 @@ Namespace Inventor
 
     Partial Public Class AssemblyDocument
         Inherits Document
-        Public Overridable Property BrowserPanes As Object
-            Get
-                Return GetValue("BrowserPanes")
-            End Get
-            Set(value As Object)
-                SetValue("BrowserPanes", value)
-            End Set
-        End Property
         Public Overridable Property ModelingSettings As Object
             Get
                 Return GetValue("ModelingSettings")
@@ -559,59 +553,14 @@ Namespace Inventor
 
     Partial Public Class BrowserFolder
         Inherits StubObject
-        Public Overridable Function Add(ParamArray args As Object()) As Object
-            Return Invoke("Add", args)
-        End Function
-        Public Overridable Function AddBrowserNode(ParamArray args As Object()) As Object
-            Return Invoke("AddBrowserNode", args)
-        End Function
-        Public Overridable Property BrowserNodes As Object
-            Get
-                Return GetValue("BrowserNodes")
-            End Get
-            Set(value As Object)
-                SetValue("BrowserNodes", value)
-            End Set
-        End Property
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
-        Public Overridable Property Name As Object
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(value As Object)
-                SetValue("Name", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class BrowserNode
         Inherits StubObject
-        Public Overridable Function BrowserFolders(ParamArray args As Object()) As Object
-            Return Invoke("BrowserFolders", args)
-        End Function
-        Public Overridable Function MoveToFolder(ParamArray args As Object()) As Object
-            Return Invoke("MoveToFolder", args)
-        End Function
     End Class
 
     Partial Public Class BrowserPane
         Inherits StubObject
-        Public Overridable Function AddBrowserFolder(ParamArray args As Object()) As Object
-            Return Invoke("AddBrowserFolder", args)
-        End Function
-        Public Overridable Function GetBrowserNodeFromObject(ParamArray args As Object()) As Object
-            Return Invoke("GetBrowserNodeFromObject", args)
-        End Function
-        Public Overridable Property TopNode As Object
-            Get
-                Return GetValue("TopNode")
-            End Get
-            Set(value As Object)
-                SetValue("TopNode", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class ButtonDefinition
@@ -621,9 +570,25 @@ Namespace Inventor
 
     Partial Public Class Camera
         Inherits StubObject
-        ' The picture is a small text file naming what it shows.
+        ' A new camera looks at the origin from +Z, Y up.
+        Public Sub New()
+            Target = New Point(0, 0, 0) : Eye = New Point(0, 0, 1) : UpVector = New UnitVector(0, 1, 0)
+        End Sub
+        ' No renderer: a plain white picture of the asked size, in the format the file's extension names.
         Public Overridable Sub SaveAsBitmap(fileName As String, width As Integer, height As Integer, Optional topColor As Object = Nothing, Optional bottomColor As Object = Nothing)
-            IO.File.WriteAllText(fileName, "bitmap " & width & " x " & height & " eye " & If(Eye Is Nothing, "", Eye.X & "," & Eye.Y & "," & Eye.Z))
+            Dim format As Global.System.Drawing.Imaging.ImageFormat
+            Select Case IO.Path.GetExtension(fileName).ToLowerInvariant()
+                Case ".jpg", ".jpeg" : format = Global.System.Drawing.Imaging.ImageFormat.Jpeg
+                Case ".bmp" : format = Global.System.Drawing.Imaging.ImageFormat.Bmp
+                Case ".gif" : format = Global.System.Drawing.Imaging.ImageFormat.Gif
+                Case Else : format = Global.System.Drawing.Imaging.ImageFormat.Png
+            End Select
+            Using picture As New Global.System.Drawing.Bitmap(width, height)
+                Using g = Global.System.Drawing.Graphics.FromImage(picture)
+                    g.Clear(Global.System.Drawing.Color.White)
+                End Using
+                picture.Save(fileName, format)
+            End Using
         End Sub
         Public Overridable Function Apply(ParamArray args As Object()) As Object
             Return Invoke("Apply", args)
@@ -639,12 +604,14 @@ Namespace Inventor
         Public Overridable Function Fit(ParamArray args As Object()) As Object
             Return Invoke("Fit", args)
         End Function
-        Public Overridable Function GetExtents(ParamArray args As Object()) As Object
-            Return Invoke("GetExtents", args)
-        End Function
-        Public Overridable Function SetExtents(ParamArray args As Object()) As Object
-            Return Invoke("SetExtents", args)
-        End Function
+        ' The width and height of the model space the view shows.
+        Public Overridable Sub GetExtents(ByRef width As Double, ByRef height As Double)
+            Dim e = If(TryCast(GetValue("Extents"), Double()), {1.0, 1.0})
+            width = e(0) : height = e(1)
+        End Sub
+        Public Overridable Sub SetExtents(width As Double, height As Double)
+            SetValue("Extents", {width, height})
+        End Sub
         Public Overridable Property Target As Point
             Get
                 Return GetValue("Target")
@@ -855,11 +822,19 @@ Namespace Inventor
     End Class
 
     ' The application's colour schemes; activating one makes it the application's active scheme.
+    ' Inventor's are those of its language: the stand-in's is Polish, German when the user interface is.
+    ' The sky scheme is active, on a gradient background.
     Partial Public Class ColorSchemes
         Inherits StubCollection
         Friend ReadOnly App As Application
         Public Sub New(app As Application)
             Me.App = app
+            Dim names = If(Globalization.CultureInfo.CurrentUICulture.TwoLetterISOLanguageName = "de", {"Himmel", "Präsentation"}, {"Niebo", "Prezentacja"})
+            For Each n In names
+                AddItem(New ColorScheme() With {.Name = n})
+            Next
+            DirectCast(Item(1), ColorScheme).Activate()
+            BackgroundType = BackgroundTypeEnum.kGradientBackgroundType
         End Sub
         Public Overrides Function AddItem(value As Object) As Object
             Dim scheme = TryCast(value, ColorScheme)
@@ -924,12 +899,6 @@ Namespace Inventor
 
     Partial Public Class ComponentOccurrence
         Inherits StubObject
-        Public Overridable Function ExitEdit(ParamArray args As Object()) As Object
-            Return Invoke("ExitEdit", args)
-        End Function
-        Public Overridable Function Edit(ParamArray args As Object()) As Object
-            Return Invoke("Edit", args)
-        End Function
         Public Overridable Property Adaptive As Object
             Get
                 Return GetValue("Adaptive")
@@ -952,14 +921,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("ParentOccurrence", value)
-            End Set
-        End Property
-        Public Overridable Property RangeBox As Object
-            Get
-                Return GetValue("RangeBox")
-            End Get
-            Set(value As Object)
-                SetValue("RangeBox", value)
             End Set
         End Property
     End Class
@@ -1069,12 +1030,14 @@ Namespace Inventor
         Public Overridable Function GetEndPoints(ParamArray args As Object()) As Object
             Return Invoke("GetEndPoints", args)
         End Function
-        Public Overridable Function GetLengthAtParam(ParamArray args As Object()) As Object
-            Return Invoke("GetLengthAtParam", args)
-        End Function
-        Public Overridable Function GetParamAtLength(ParamArray args As Object()) As Object
-            Return Invoke("GetParamAtLength", args)
-        End Function
+        Public Overridable Sub GetLengthAtParam(FromParam As Double, ToParam As Double, ByRef Length As Double)
+            Dim r = Invoke("GetLengthAtParam", New Object() {FromParam, ToParam})
+            If r IsNot Nothing Then Length = CDbl(r)
+        End Sub
+        Public Overridable Sub GetParamAtLength(FromParam As Double, Length As Double, ByRef Param As Double)
+            Dim r = Invoke("GetParamAtLength", New Object() {FromParam, Length})
+            If r IsNot Nothing Then Param = CDbl(r)
+        End Sub
         Public Overridable Sub GetParamExtents(ByRef MinParam As Double, ByRef MaxParam As Double)
             Dim r = TryCast(Invoke("GetParamExtents", New Object() {}), Double())
             If r IsNot Nothing Then MinParam = r(0) : MaxParam = r(1)
@@ -3283,12 +3246,14 @@ Namespace Inventor
         Public Overridable Function IsContentMember(ParamArray args As Object()) As Object
             Return Invoke("IsContentMember", args)
         End Function
+        ' The part's material; its Material iProperty names it.
         Public Overridable Property Material As Object
             Get
                 Return GetValue("Material")
             End Get
             Set(value As Object)
                 SetValue("Material", value)
+                Document?.PropertySets("Design Tracking Properties")("Material").SetQuietly(If(TryCast(value, MaterialAsset)?.DisplayName, ""))
             End Set
         End Property
         Public Overridable Property ReferenceComponents As Object
@@ -3941,33 +3906,6 @@ Namespace Inventor
 
     Partial Public Class SheetMetalComponentDefinition
         Inherits PartComponentDefinition
-        Public Overridable Property Bends As Object
-            Get
-                Return GetValue("Bends")
-            End Get
-            Set(value As Object)
-                SetValue("Bends", value)
-            End Set
-        End Property
-        Public Overridable Property FlatPattern As Object
-            Get
-                Return GetValue("FlatPattern")
-            End Get
-            Set(value As Object)
-                SetValue("FlatPattern", value)
-            End Set
-        End Property
-        Public Overridable Property HasFlatPattern As Object
-            Get
-                Return GetValue("HasFlatPattern")
-            End Get
-            Set(value As Object)
-                SetValue("HasFlatPattern", value)
-            End Set
-        End Property
-        Public Overridable Function Unfold(ParamArray args As Object()) As Object
-            Return Invoke("Unfold", args)
-        End Function
     End Class
 
     Partial Public Class Sketch
