@@ -39,7 +39,10 @@ Public Class DrawingRunTests
     ' A plate w x d x t cm (x, y, z from 0), an imported block with through holes of radius r drilled
     ' from its top at the given (x, y), saved as <ws>\<name>.ipt with that part number and listed in BOM.xls.
     Private Function Plate(name As String, w As Double, d As Double, t As Double, r As Double, ParamArray holes As Double()) As PartDocument
-        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Return Plate(CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument), name, w, d, t, r, holes)
+    End Function
+
+    Private Function Plate(part As PartDocument, name As String, w As Double, d As Double, t As Double, r As Double, holes As Double()) As PartDocument
         Dim def = part.ComponentDefinition
         Dim box = _app.TransientGeometry.CreateBox()
         box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(w, d, t))
@@ -256,6 +259,28 @@ Public Class DrawingRunTests
         Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, saved.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name))
         Assert.Equal({20.0, 2.0}, saved.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Width))
         Dim rows = saved.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
+    End Sub
+
+    ' ROBO DRAW of a sheet-metal plate, Main as MASS DRAW runs it (automatic mode): a 100 x 60 x 2 mm plate
+    ' with two holes has no bends, so it is drawn as a part: its views, a hole table, the sheet and scale that
+    ' fit (A3, 1:1), saved as Drawings\B1.idw.
+    <Fact>
+    Public Sub RoboDrawDrawsASheetMetalPlate()
+        ' A part made from the sheet-metal template.
+        Dim sheetMetal = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        sheetMetal.SubType = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
+        Dim part = Plate(sheetMetal, "B1", 10, 6, 0.2, 0.34, {2, 3, 8, 3})
+        _app.ActiveDocument = part
+
+        Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
+
+        Assert.False(RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(part))
+        Dim result = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B1.idw")), DrawingDocument).Sheets(1)
+        Dim main = result.DrawingViews("WIDOK1")
+        Assert.Equal({"1:1", "10", "6"}, {main.ScaleString, (main.Width / main.Scale).ToString(), (main.Height / main.Scale).ToString()})
+        Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, result.Size)
+        Dim rows = result.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 End Class
