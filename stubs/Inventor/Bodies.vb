@@ -12,6 +12,8 @@ Namespace Inventor
         Public Radius, Height As Double
         Public ReadOnly Faces As New List(Of Face)
         Public ReadOnly Edges As New List(Of Edge)
+        ' A block's six sides in AddBlock's order; a side taken away with nothing behind it is Nothing.
+        Public Sides As List(Of Face)
 
         Public Function Copy() As BodyPiece
             Return New BodyPiece() With {.IsBlock = IsBlock, .Subtract = Subtract, .Min = Min, .Max = Max, .Base = Base, .Axis = Axis, .Radius = Radius, .Height = Height}
@@ -113,6 +115,8 @@ Namespace Inventor
             ElseIf circle IsNot Nothing Then
                 e.StartVertex = body.VertexAt(Add3(Xyz(circle.Center), Scale(Perpendicular(Xyz(circle.Normal)), CDbl(circle.Radius))))
                 e.StopVertex = e.StartVertex
+            ElseIf TypeOf geometry Is Arc3d Then
+                e.StartVertex = body.VertexAt(Xyz(geometry.StartPoint)) : e.StopVertex = body.VertexAt(Xyz(geometry.EndPoint))
             End If
             For Each f In faces
                 DirectCast(f.GetValue("Edges"), Edges).AddItem(e)
@@ -190,23 +194,35 @@ Namespace Inventor
             Return b
         End Function
 
+        ' A block taken away faces into its gap; its side with no material behind it is no face, and its
+        ' edges are made once the other pieces' faces are there (BlockEdges).
         Friend Sub AddBlock(piece As BodyPiece)
-            Pieces.Add(piece)
+            If Not Pieces.Contains(piece) Then Pieces.Add(piece)
             Dim lo = piece.Min, hi = piece.Max
             Dim sides As New List(Of Face)
             For axis = 0 To 2
                 For Each top In {False, True}
                     Dim n = {0.0, 0.0, 0.0}
-                    n(axis) = If(top, 1.0, -1.0)
+                    n(axis) = If(top Xor piece.Subtract, 1.0, -1.0)
                     Dim root = If(top, hi, lo)
                     Dim centre = Scale(Add3(lo, hi), 0.5)
                     centre(axis) = root(axis)
+                    If piece.Subtract AndAlso Where(Sub3(centre, Scale(n, 0.000001)), 0.000000001) < 0 Then sides.Add(Nothing) : Continue For
                     Dim f = NewFace(Me, NewPlane(root, n), SurfaceTypeEnum.kPlaneSurface, centre)
                     sides.Add(f)
                 Next
             Next
-            piece.Faces.AddRange(sides)
-            ' Each edge runs along one axis, between the two sides it borders.
+            piece.Faces.AddRange(sides.Where(Function(f) f IsNot Nothing))
+            piece.Sides = sides
+            If piece.Subtract Then Collect(piece) : Return
+            BlockEdges(piece)
+            Collect(piece)
+        End Sub
+
+        ' Each edge runs along one axis, between the two sides it borders; where a side was taken
+        ' away, between the other and the body's face through the edge, if there is one.
+        Private Sub BlockEdges(piece As BodyPiece)
+            Dim lo = piece.Min, hi = piece.Max, sides = piece.Sides
             For axis = 0 To 2
                 Dim a1 = (axis + 1) Mod 3, a2 = (axis + 2) Mod 3
                 For Each s1 In {False, True}
@@ -215,16 +231,102 @@ Namespace Inventor
                         start(axis) = lo(axis) : start(a1) = If(s1, hi(a1), lo(a1)) : start(a2) = If(s2, hi(a2), lo(a2))
                         Dim finish = CType(start.Clone(), Double())
                         finish(axis) = hi(axis)
-                        piece.Edges.Add(NewEdge(NewLine(start, finish), CurveTypeEnum.kLineSegmentCurve, sides(a1 * 2 + If(s1, 1, 0)), sides(a2 * 2 + If(s2, 1, 0))))
+                        Dim mid = Scale(Add3(start, finish), 0.5)
+                        Dim faces = {sides(a1 * 2 + If(s1, 1, 0)), sides(a2 * 2 + If(s2, 1, 0))}.Select(Function(f) If(f, FaceThrough(mid, piece))).Where(Function(f) f IsNot Nothing).Distinct().ToArray()
+                        If faces.Length < 2 Then Continue For
+                        Dim e = NewEdge(NewLine(start, finish), CurveTypeEnum.kLineSegmentCurve, faces)
+                        piece.Edges.Add(e)
+                        If piece.Subtract Then EdgeList.AddItem(e)
                     Next
                 Next
             Next
-            Collect(piece)
+        End Sub
+
+        ' A face of another piece whose surface holds the point, within that piece.
+        Private Function FaceThrough(p As Double(), piece As BodyPiece) As Face
+            For Each other In Pieces.Where(Function(x) x IsNot piece)
+                For Each f In other.Faces
+                    Dim pl = TryCast(f.Geometry, Plane)
+                    Dim onSurface = If(pl IsNot Nothing, Math.Abs(Dot(Sub3(p, Xyz(pl.RootPoint)), Xyz(pl.Normal))) < 0.000001,
+                                       Not other.IsBlock AndAlso Math.Abs(Norm(Sub3(Sub3(p, other.Base), Scale(other.Axis, Dot(Sub3(p, other.Base), other.Axis)))) - other.Radius) < 0.000001)
+                    If onSurface AndAlso other.Where(p, 0.000001) = 0 Then Return f
+                Next
+            Next
+            Return Nothing
+        End Function
+
+        ' Each line and circle keeps the stretches with the body's material just behind it (against
+        ' its faces' normals): cut by another piece, it leaves the lines and arcs between the cuts.
+        Private Sub TrimEdges()
+            For Each e In EdgeList.Cast(Of Edge)().ToList()
+                Dim circle = TryCast(e.Geometry, Circle), line = TryCast(e.Geometry, LineSegment)
+                If circle Is Nothing AndAlso line Is Nothing Then Continue For
+                Dim faces = e.Faces.Cast(Of Face)().ToArray()
+                Dim span = If(circle Is Nothing, 1.0, 2 * Math.PI)
+                Dim c, n, u, v, a, d As Double()
+                If circle IsNot Nothing Then
+                    c = Xyz(circle.Center) : n = Unit(Xyz(circle.Normal)) : u = Perpendicular(n) : v = Cross(n, u)
+                Else
+                    a = Xyz(line.StartPoint) : d = Sub3(Xyz(line.EndPoint), a)
+                End If
+                Dim at = Function(t As Double) If(circle Is Nothing, Add3(a, Scale(d, t)),
+                                                  Add3(c, Add3(Scale(u, CDbl(circle.Radius) * Math.Cos(t)), Scale(v, CDbl(circle.Radius) * Math.Sin(t)))))
+                Dim kept = Function(t As Double) As Boolean
+                               Dim p = at(t), q = p
+                               For Each f In faces
+                                   Dim nf As Double() = Nothing
+                                   DirectCast(f.Evaluator, SurfaceEvaluator).GetNormalAtPoint(p, nf)
+                                   q = Sub3(q, Scale(nf, 0.000000001))
+                               Next
+                               Return Where(q, 0.000000000001) >= 0
+                           End Function
+                Const steps = 72
+                Dim ts = Enumerable.Range(0, steps + 1).Select(Function(i) span * i / steps).ToList()
+                Dim ok = ts.Select(kept).ToList()
+                If ok.All(Function(k) k) Then Continue For
+                ' Where a kept sample is next to one cut away, the end of the stretch, by halving.
+                Dim edgeOf = Function(tIn As Double, tOut As Double) As Double
+                                 For k = 1 To 50
+                                     Dim m = (tIn + tOut) / 2
+                                     If kept(m) Then tIn = m Else tOut = m
+                                 Next
+                                 Return tIn
+                             End Function
+                ' Stretches as (start, end) parameters; on a circle one may run on past 2 pi.
+                Dim runs As New List(Of Double())
+                Dim first = If(circle Is Nothing, 0, ok.IndexOf(False))
+                Dim i0 = -1
+                For k = 0 To steps
+                    Dim i = If(circle Is Nothing, k, (first + k) Mod steps)
+                    Dim t = span * (first + k) / steps
+                    If ok(i) AndAlso i0 < 0 Then i0 = k : runs.Add({If(k = 0, t, edgeOf(t, t - span / steps)), t})
+                    If ok(i) Then runs.Last()(1) = t
+                    If Not ok(i) AndAlso i0 >= 0 Then runs.Last()(1) = edgeOf(runs.Last()(1), t) : i0 = -1
+                Next
+                Dim owner = Pieces.FirstOrDefault(Function(x) x.Edges.Contains(e))
+                EdgeList.RemoveItem(e)
+                owner?.Edges.Remove(e)
+                For Each f In faces
+                    DirectCast(f.GetValue("Edges"), Edges).RemoveItem(e)
+                Next
+                For Each r In runs.Where(Function(x) x(1) - x(0) > 0.000001)
+                    Dim cut As Edge
+                    If circle Is Nothing Then
+                        cut = NewEdge(NewLine(at(r(0)), at(r(1))), CurveTypeEnum.kLineSegmentCurve, faces)
+                    Else
+                        Dim arc As New Arc3d() With {.Center = ToPoint(c), .Radius = circle.Radius, .StartPoint = ToPoint(at(r(0))), .EndPoint = ToPoint(at(r(1)))}
+                        arc.Normal = New UnitVector(n(0), n(1), n(2))
+                        cut = NewEdge(arc, CurveTypeEnum.kCircularArcCurve, faces)
+                    End If
+                    owner?.Edges.Add(cut)
+                    EdgeList.AddItem(cut)
+                Next
+            Next
         End Sub
 
         ' A cylinder's wall (facing its axis when taken away), with a circle edge at each end.
         Friend Sub AddCylinder(piece As BodyPiece)
-            Pieces.Add(piece)
+            If Not Pieces.Contains(piece) Then Pieces.Add(piece)
             Dim across = Perpendicular(piece.Axis)
             Dim wall = NewFace(Me, NewCylinder(piece.Base, piece.Axis, piece.Radius), SurfaceTypeEnum.kCylinderSurface,
                                Add3(Add3(piece.Base, Scale(across, piece.Radius)), Scale(piece.Axis, piece.Height / 2)))
@@ -280,15 +382,14 @@ Namespace Inventor
             If depth <= 0 Then Return Nothing
             Dim piece As New BodyPiece() With {.Subtract = True, .Base = base, .Axis = Unit(axis), .Radius = radius, .Height = depth}
             AddCylinder(piece)
+            TrimEdges()
             Return piece.Faces
         End Function
 
         ' The same pieces, made again: new faces and edges of the same geometry.
         Friend Function CopyBody() As SurfaceBody
             Dim copy As New SurfaceBody() With {.Name = Name}
-            For Each piece In Pieces
-                If piece.IsBlock Then copy.AddBlock(piece.Copy()) Else copy.AddCylinder(piece.Copy())
-            Next
+            copy.Rebuild(Pieces.Select(Function(x) x.Copy()).ToList())
             Return copy
         End Function
 
@@ -326,7 +427,7 @@ Namespace Inventor
                             Dim same = result.FirstOrDefault(Function(x) Not x.Subtract AndAlso SamePiece(x, t))
                             If same IsNot Nothing Then result.Remove(same) : Continue For
                             Dim c = Clip(t.Copy(), added) : c.Subtract = True
-                            If c.Height > 0 Then result.Add(c)
+                            If c.Height > 0 OrElse (c.IsBlock AndAlso Enumerable.Range(0, 3).All(Function(i) c.Max(i) > c.Min(i))) Then result.Add(c)
                         Next
                     End If
                 Case Else
@@ -348,9 +449,15 @@ Namespace Inventor
             Return (Norm(Sub3(a1, b1)) <= tol AndAlso Norm(Sub3(a2, b2)) <= tol) OrElse (Norm(Sub3(a1, b2)) <= tol AndAlso Norm(Sub3(a2, b1)) <= tol)
         End Function
 
-        ' A cylinder cut to the span of its axis inside the blocks given.
+        ' A cylinder cut to the span of its axis inside the blocks given, a block to their box.
         Private Shared Function Clip(c As BodyPiece, blocks As List(Of BodyPiece)) As BodyPiece
-            If c.IsBlock OrElse Not blocks.Any(Function(b) b.IsBlock) Then Return c
+            If Not blocks.Any(Function(b) b.IsBlock) Then Return c
+            If c.IsBlock Then
+                Dim bs = blocks.Where(Function(x) x.IsBlock).ToList()
+                c.Min = Enumerable.Range(0, 3).Select(Function(i) Math.Max(c.Min(i), bs.Min(Function(b) b.Min(i)))).ToArray()
+                c.Max = Enumerable.Range(0, 3).Select(Function(i) Math.Min(c.Max(i), bs.Max(Function(b) b.Max(i)))).ToArray()
+                Return c
+            End If
             Dim lo = Double.MaxValue, hi = Double.MinValue
             For Each b In blocks.Where(Function(x) x.IsBlock)
                 Dim t0 = 0.0, t1 = c.Height
@@ -402,12 +509,17 @@ Namespace Inventor
             For Each item In FaceList.Cast(Of Object)().Concat(EdgeList.Cast(Of Object)()).ToList()
                 FaceList.RemoveItem(item) : EdgeList.RemoveItem(item)
             Next
+            Pieces.AddRange(result)
             For Each piece In result.Where(Function(x) x.IsBlock)
                 AddBlock(piece)
             Next
             For Each piece In result.Where(Function(x) Not x.IsBlock)
                 AddCylinder(piece)
             Next
+            For Each piece In result.Where(Function(x) x.IsBlock AndAlso x.Subtract)
+                BlockEdges(piece)
+            Next
+            TrimEdges()
         End Sub
 
         ' Takes away what the piece of this face made.
@@ -688,14 +800,15 @@ Namespace Inventor
         End Property
     End Class
 
-    ' An edge's curve: a line from 0 to its length, a circle from 0 to 2 pi; points as x, y, z in a row.
+    ' An edge's curve: a line from 0 to its length, a circle from 0 to 2 pi, an arc from 0 to its sweep
+    ' (about its normal); points as x, y, z in a row.
     Partial Public Class CurveEvaluator
         Public Sub New()
         End Sub
 
         Friend Sub New(edge As Edge)
             SetValue("GetParamExtents", New Func(Of Object(), Object)(
-                Function(a) New Double() {0, If(TypeOf edge.Geometry Is Circle, 2 * Math.PI, Length(edge.Geometry))}))
+                Function(a) New Double() {0, If(TypeOf edge.Geometry Is Circle, 2 * Math.PI, If(TypeOf edge.Geometry Is Arc3d, Sweep(edge.Geometry), Length(edge.Geometry)))}))
             SetValue("GetPointAtParam", New Func(Of Object(), Object)(
                 Function(a) DirectCast(a(0), Double()).SelectMany(Function(t) PointAt(edge.Geometry, t)).ToArray()))
         End Sub
@@ -705,7 +818,23 @@ Namespace Inventor
             Return Norm(Sub3(Xyz(l.EndPoint), Xyz(l.StartPoint)))
         End Function
 
+        ' An arc's frame: its centre, the unit vectors to its start and a quarter turn on, its radius.
+        Private Shared Function ArcFrame(g As Arc3d) As Double()()
+            Dim c = Xyz(g.Center), u = Unit(Sub3(Xyz(g.StartPoint), c))
+            Return {c, u, Cross(Unit(Xyz(g.Normal)), u)}
+        End Function
+
+        Private Shared Function Sweep(g As Arc3d) As Double
+            Dim f = ArcFrame(g), e = Sub3(Xyz(g.EndPoint), f(0))
+            Dim s = Math.Atan2(Dot(e, f(2)), Dot(e, f(1)))
+            Return If(s <= 0, s + 2 * Math.PI, s)
+        End Function
+
         Private Shared Function PointAt(g As Object, t As Double) As Double()
+            If TypeOf g Is Arc3d Then
+                Dim f = ArcFrame(g)
+                Return Add3(f(0), Add3(Scale(f(1), g.Radius * Math.Cos(t)), Scale(f(2), g.Radius * Math.Sin(t))))
+            End If
             Dim c = TryCast(g, Circle)
             If c Is Nothing Then
                 Dim l = DirectCast(g, LineSegment)
