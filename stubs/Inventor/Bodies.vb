@@ -207,7 +207,7 @@ Namespace Inventor
                     Dim root = If(top, hi, lo)
                     Dim centre = Scale(Add3(lo, hi), 0.5)
                     centre(axis) = root(axis)
-                    If piece.Subtract AndAlso Where(Sub3(centre, Scale(n, 0.000001)), 0.000000001) < 0 Then sides.Add(Nothing) : Continue For
+                    If piece.Subtract AndAlso Not Behind(lo, hi, axis, root(axis), n) Then sides.Add(Nothing) : Continue For
                     Dim f = NewFace(Me, NewPlane(root, n), SurfaceTypeEnum.kPlaneSurface, centre)
                     sides.Add(f)
                 Next
@@ -218,6 +218,19 @@ Namespace Inventor
             BlockEdges(piece)
             Collect(piece)
         End Sub
+
+        ' Material just behind the block's side at any of 5 x 5 points across it.
+        Private Function Behind(lo As Double(), hi As Double(), axis As Integer, at As Double, n As Double()) As Boolean
+            Dim a1 = (axis + 1) Mod 3, a2 = (axis + 2) Mod 3
+            For i = 0 To 4
+                For j = 0 To 4
+                    Dim p = {0.0, 0.0, 0.0}
+                    p(axis) = at : p(a1) = lo(a1) + (hi(a1) - lo(a1)) * (i + 0.5) / 5 : p(a2) = lo(a2) + (hi(a2) - lo(a2)) * (j + 0.5) / 5
+                    If Where(Sub3(p, Scale(n, 0.000001)), 0.000000001) >= 0 Then Return True
+                Next
+            Next
+            Return False
+        End Function
 
         ' Each edge runs along one axis, between the two sides it borders; where a side was taken
         ' away, between the other and the body's face through the edge, if there is one.
@@ -256,9 +269,11 @@ Namespace Inventor
         End Function
 
         ' Each line and circle keeps the stretches with the body's material just behind it (against
-        ' its faces' normals): cut by another piece, it leaves the lines and arcs between the cuts.
+        ' its plane faces' normals) and, at a cylinder's end, its wall next to it in no other piece taken
+        ' away: cut by another piece, it leaves the lines and arcs between the cuts.
         Private Sub TrimEdges()
             For Each e In EdgeList.Cast(Of Edge)().ToList()
+                Dim owner = Pieces.FirstOrDefault(Function(x) x.Edges.Contains(e))
                 Dim circle = TryCast(e.Geometry, Circle), line = TryCast(e.Geometry, LineSegment)
                 If circle Is Nothing AndAlso line Is Nothing Then Continue For
                 Dim faces = e.Faces.Cast(Of Face)().ToArray()
@@ -273,12 +288,16 @@ Namespace Inventor
                                                   Add3(c, Add3(Scale(u, CDbl(circle.Radius) * Math.Cos(t)), Scale(v, CDbl(circle.Radius) * Math.Sin(t)))))
                 Dim kept = Function(t As Double) As Boolean
                                Dim p = at(t), q = p
-                               For Each f In faces
+                               For Each f In faces.Where(Function(x) TypeOf x.Geometry Is Plane)
                                    Dim nf As Double() = Nothing
                                    DirectCast(f.Evaluator, SurfaceEvaluator).GetNormalAtPoint(p, nf)
                                    q = Sub3(q, Scale(nf, 0.000000001))
                                Next
-                               Return Where(q, 0.000000000001) >= 0
+                               If Where(q, 0.00000000000001) < 0 Then Return False
+                               If circle Is Nothing OrElse owner Is Nothing OrElse owner.IsBlock Then Return True
+                               Dim inward = If(Dot(Sub3(p, owner.Base), owner.Axis) < owner.Height / 2, owner.Axis, Scale(owner.Axis, -1))
+                               Dim wall = Add3(p, Scale(inward, 0.000001))
+                               Return Not Pieces.Any(Function(x) x IsNot owner AndAlso x.Subtract AndAlso x.Where(wall, 0.00000000000001) = 1)
                            End Function
                 Const steps = 72
                 Dim ts = Enumerable.Range(0, steps + 1).Select(Function(i) span * i / steps).ToList()
@@ -303,7 +322,6 @@ Namespace Inventor
                     If ok(i) Then runs.Last()(1) = t
                     If Not ok(i) AndAlso i0 >= 0 Then runs.Last()(1) = edgeOf(runs.Last()(1), t) : i0 = -1
                 Next
-                Dim owner = Pieces.FirstOrDefault(Function(x) x.Edges.Contains(e))
                 EdgeList.RemoveItem(e)
                 owner?.Edges.Remove(e)
                 For Each f In faces
@@ -334,7 +352,7 @@ Namespace Inventor
             piece.Faces.Add(wall)
             For Each t In {0.0, piece.Height}
                 Dim center = Add3(piece.Base, Scale(piece.Axis, t))
-                Dim onPlane = FaceList.Cast(Of Face)().FirstOrDefault(Function(f) f.SurfaceType = SurfaceTypeEnum.kPlaneSurface AndAlso ContainsOnPlane(f, center))
+                Dim onPlane = FaceList.Cast(Of Face)().FirstOrDefault(Function(f) f.SurfaceType = SurfaceTypeEnum.kPlaneSurface AndAlso ContainsOnPlane(f, center, piece.Axis))
                 If onPlane Is Nothing AndAlso piece.Subtract AndAlso t > 0 Then
                     ' A blind hole's flat bottom.
                     onPlane = NewFace(Me, NewPlane(center, Scale(piece.Axis, -1)), SurfaceTypeEnum.kPlaneSurface, center)
@@ -343,12 +361,26 @@ Namespace Inventor
                 Dim ends = If(onPlane Is Nothing, {wall}, {wall, onPlane})
                 piece.Edges.Add(NewEdge(NewCircle(center, piece.Axis, piece.Radius), CurveTypeEnum.kCircleCurve, ends))
             Next
+            ' A plane face along the axis that crosses the wall meets it in two lines (a notch's sides).
+            For Each other In Pieces.Where(Function(x) x.IsBlock)
+                For Each f In other.Faces
+                    Dim n = Xyz(DirectCast(f.Geometry, Plane).Normal)
+                    Dim d = Dot(Sub3(Xyz(DirectCast(f.Geometry, Plane).RootPoint), piece.Base), n)
+                    If Math.Abs(Dot(n, piece.Axis)) > 0.000001 OrElse Math.Abs(d) >= piece.Radius - 0.000001 Then Continue For
+                    Dim along = Cross(n, piece.Axis), h = Math.Sqrt(piece.Radius ^ 2 - d * d)
+                    For Each sgn In {-1, 1}
+                        Dim a = Add3(Add3(piece.Base, Scale(n, d)), Scale(along, sgn * h)), b = Add3(a, Scale(piece.Axis, piece.Height))
+                        If other.Where(Scale(Add3(a, b), 0.5), 0.000001) = 0 Then piece.Edges.Add(NewEdge(NewLine(a, b), CurveTypeEnum.kLineSegmentCurve, wall, f))
+                    Next
+                Next
+            Next
             Collect(piece)
         End Sub
 
-        Private Function ContainsOnPlane(f As Face, p As Double()) As Boolean
+        ' A plane square to the axis through the point.
+        Private Function ContainsOnPlane(f As Face, p As Double(), axis As Double()) As Boolean
             Dim pl = DirectCast(f.Geometry, Plane)
-            If Math.Abs(Dot(Sub3(p, Xyz(pl.RootPoint)), Xyz(pl.Normal))) > 0.00001 Then Return False
+            If Math.Abs(Dot(Sub3(p, Xyz(pl.RootPoint)), Xyz(pl.Normal))) > 0.00001 OrElse Math.Abs(Dot(Xyz(pl.Normal), axis)) < 0.999 Then Return False
             ' A blind hole's bottom is only as wide as its hole.
             Dim hole = Pieces.FirstOrDefault(Function(x) Not x.IsBlock AndAlso x.Subtract AndAlso x.Faces.Contains(f))
             If hole IsNot Nothing AndAlso hole.Where(p, 0.00001) < 0 Then Return False
@@ -621,7 +653,7 @@ Namespace Inventor
         End Function
 
         ' A point of the face's surface on the body's boundary, within the piece that made it.
-        Private Function OnFace(f As Face, p As Double(), tol As Double) As Boolean
+        Friend Function OnFace(f As Face, p As Double(), tol As Double) As Boolean
             Dim piece = Pieces.FirstOrDefault(Function(x) x.Faces.Contains(f))
             If piece IsNot Nothing AndAlso Not piece.IsBlock Then
                 Dim t = Dot(Sub3(p, piece.Base), piece.Axis)

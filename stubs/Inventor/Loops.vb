@@ -1,7 +1,8 @@
 ' Stand-in for Autodesk Inventor's API: a face's edge loops, found from its edges where no caller set
-' them. Edges that meet end to end make one loop; a closed edge (a circle) is a loop alone. On a plane
-' the widest loop is the outer one and the others are its holes; on any other surface every loop is
-' outer.
+' them. Edges that meet end to end make one loop, in the order they follow one another; a closed edge
+' (a circle) is a loop alone. On a plane the widest loop is the outer one and the others are its holes;
+' a loop outside the widest one's box (a face cut in two) is outer too; on any other surface every loop
+' is outer. A plane face's closest point to a point.
 Namespace Inventor
     Partial Public Class EdgeLoops
         Friend Shared Function OfFace(face As Face) As EdgeLoops
@@ -20,11 +21,29 @@ Namespace Inventor
             Dim loops As New EdgeLoops()
             For i = 0 To groups.Count - 1
                 Dim l As New EdgeLoop()
-                l.SetValue("Edges", New Edges(groups(i)))
-                l.IsOuterEdgeLoop = outer < 0 OrElse i = outer
+                l.SetValue("Edges", New Edges(Chain(groups(i))))
+                l.IsOuterEdgeLoop = outer < 0 OrElse i = outer OrElse Not Inside(groups(i), groups(outer))
                 loops.AddItem(l)
             Next
             Return loops
+        End Function
+
+        ' The end points of the one loop within the other's box.
+        Private Shared Function Inside(inner As List(Of Edge), outer As List(Of Edge)) As Boolean
+            Dim o = outer.SelectMany(AddressOf Ends).ToList()
+            If o.Count = 0 Then Return True
+            Return inner.SelectMany(AddressOf Ends).All(Function(p) p.X >= o.Min(Function(q) q.X) - 0.000001 AndAlso p.X <= o.Max(Function(q) q.X) + 0.000001 AndAlso
+                                                            p.Y >= o.Min(Function(q) q.Y) - 0.000001 AndAlso p.Y <= o.Max(Function(q) q.Y) + 0.000001 AndAlso
+                                                            p.Z >= o.Min(Function(q) q.Z) - 0.000001 AndAlso p.Z <= o.Max(Function(q) q.Z) + 0.000001)
+        End Function
+
+        Private Shared Function Chain(group As List(Of Edge)) As List(Of Edge)
+            Dim path As New List(Of Edge) From {group(0)}, rest = group.Skip(1).ToList()
+            While rest.Count > 0
+                Dim nxt = If(rest.FirstOrDefault(Function(x) Meet(path.Last(), x)), rest(0))
+                path.Add(nxt) : rest.Remove(nxt)
+            End While
+            Return path
         End Function
 
         Private Shared Function Ends(e As Edge) As List(Of Point)
@@ -45,6 +64,29 @@ Namespace Inventor
                                                          (pts.Max(Function(p) p.Z) - pts.Min(Function(p) p.Z)) ^ 2))
             Dim circles = loopEdges.Select(Function(e) TryCast(e.Geometry, Circle)).Where(Function(c) c IsNot Nothing)
             Return Math.Max(span, If(circles.Any(), circles.Max(Function(c) 2 * CDbl(c.Radius)), 0.0))
+        End Function
+    End Class
+
+    Partial Public Class Face
+        ' On a body's plane face: the point seen square onto the plane where the face is there, else the
+        ' nearest point of its edges (each taken at 64 points along it).
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            Dim pl = TryCast(Geometry, Plane), body = TryCast(SurfaceBody, SurfaceBody)
+            If name <> "GetClosestPointTo" OrElse HasValue(name) OrElse pl Is Nothing OrElse body Is Nothing Then Return MyBase.Invoke(name, args)
+            Dim p = Xyz(args(0)), n = Xyz(pl.Normal)
+            Dim onPlane = Sub3(p, Scale(n, Dot(Sub3(p, Xyz(pl.RootPoint)), n)))
+            If body.OnFace(Me, onPlane, 0.000001) Then Return ToPoint(onPlane)
+            Dim best As Double() = Nothing
+            For Each e As Edge In DirectCast(GetValue("Edges"), IEnumerable)
+                Dim ev = DirectCast(e.Evaluator, CurveEvaluator), t0, t1 As Double
+                ev.GetParamExtents(t0, t1)
+                For k = 0 To 64
+                    Dim q As Double() = Nothing
+                    ev.GetPointAtParam({t0 + (t1 - t0) * k / 64}, q)
+                    If best Is Nothing OrElse Norm(Sub3(q, p)) < Norm(Sub3(best, p)) Then best = q
+                Next
+            Next
+            Return If(best Is Nothing, Nothing, ToPoint(best))
         End Function
     End Class
 End Namespace
