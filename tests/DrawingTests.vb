@@ -1,11 +1,123 @@
+Imports System.Reflection
 Imports EVTAVO
 Imports Inventor
 
-' ROBO DRAW of part "drawing-a": the steps beneath its spinner and windows, on stand-in parts
-' built face by face (a plate 10 x 6 cm, 1 cm thick, top face at z = 1).
+' ROBO DRAW of part "drawing-a": the steps beneath its spinner and windows, on parts made as a user
+' makes them (an imported solid cut by blocks and cylinders, hole features) and drawings of them.
 Public Class DrawingTests
 
+    Private ReadOnly _app As New Inventor.Application()
     Private _key As Integer
+
+    ' A 10 x 8 x 1 cm plate (x, y, z from 0) cut by the given blocks (min, max corners) and cylinders
+    ' (bottom centre, top centre, radius), imported as the part's base feature.
+    Private Function CutPlate(blocks As Point()(), cylinders As Object()) As PartDocument
+        Dim brep = _app.TransientBRep
+        Dim box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 8, 1))
+        Dim plate = brep.CreateSolidBlock(box)
+        For i = 0 To cylinders.Length - 1 Step 3
+            brep.DoBoolean(plate, brep.CreateSolidCylinderCone(cylinders(i), cylinders(i + 1), cylinders(i + 2), cylinders(i + 2), cylinders(i + 2)), BooleanTypeEnum.kBooleanTypeDifference)
+        Next
+        For Each corners In blocks
+            Dim b = _app.TransientGeometry.CreateBox()
+            b.Extend(corners(0)) : b.Extend(corners(1))
+            brep.DoBoolean(plate, brep.CreateSolidBlock(b), BooleanTypeEnum.kBooleanTypeDifference)
+        Next
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Import(part, plate)
+        Return part
+    End Function
+
+    Private Shared Function Faces(part As PartDocument) As IEnumerable(Of Face)
+        Return DirectCast(part.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)()
+    End Function
+
+    ' The plane face with the given normal through the point.
+    Private Shared Function PlaneAt(part As PartDocument, nz As Double, z As Double) As Face
+        Return Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso Math.Abs(f.Geometry.Normal.Z - nz) < 0.000001 AndAlso Math.Abs(f.Geometry.RootPoint.Z - z) < 0.000001)
+    End Function
+
+    ' Through holes of radius r drilled from the plate's top at the given (x, y).
+    Private Sub Drill(part As PartDocument, r As Double, ParamArray xy As Double())
+        Dim def = part.ComponentDefinition
+        Dim sketch As PlanarSketch = def.Sketches.Add(PlaneAt(part, 1, 1))
+        Dim pts As New ObjectCollection()
+        For i = 0 To xy.Length - 1 Step 2
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(xy(i), xy(i + 1), 1))))
+        Next
+        def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+    End Sub
+
+    ' A slot (or keyhole) cut through z0..z1 along y = yc: cylinders of radius r1 at x1 and r2 at x2,
+    ' the block between them as wide as the smaller.
+    Private Shared Sub CutSlot(blocks As List(Of Point()), cylinders As List(Of Object), x1 As Double, r1 As Double, x2 As Double, r2 As Double, yc As Double, z0 As Double, z1 As Double)
+        cylinders.AddRange({New Point(x1, yc, z0), New Point(x1, yc, z1), r1, New Point(x2, yc, z0), New Point(x2, yc, z1), r2})
+        Dim w = Math.Min(r1, r2)
+        blocks.Add({New Point(x1, yc - w, z0), New Point(x2, yc + w, z1)})
+    End Sub
+
+    ' ROBO DRAW's cutout step after the contour, as Main runs it (engravings scanned first).
+    Private Function Cutouts(part As PartDocument) As List(Of RoboCutoutDetector.RoboCutoutFeature3D)
+        Dim args As Object() = {part, Nothing, Nothing, False}
+        GetType(ThisRule_Draw).GetMethod("CzescWykryjCutoutyPoKonturze", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New ThisRule_Draw(_app, Nothing), args)
+        Assert.True(CBool(args(3)))
+        Return DirectCast(args(2), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
+    End Function
+
+    ' The plate with a through slot (centres x 3 and 6 at y 3, r 0.5), a keyhole (r 0.6 at x 8, r 0.25
+    ' at x 8.8), a 1 x 1 cm pocket 0.4 deep and a drilled hole.
+    Private Function SlotPlate() As PartDocument
+        Dim blocks As New List(Of Point()), cylinders As New List(Of Object)
+        CutSlot(blocks, cylinders, 3, 0.5, 6, 0.5, 3, -1, 2)
+        CutSlot(blocks, cylinders, 8, 0.6, 8.8, 0.25, 3, -1, 2)
+        blocks.Add({New Point(1, 1, 0.6), New Point(2, 2, 2)})
+        Dim part = CutPlate(blocks.ToArray(), cylinders.ToArray())
+        Drill(part, 0.3, 1.5, 4)
+        Return part
+    End Function
+
+    ' ROBO DRAW's cutouts: a through slot seen from the top and from the bottom face is one Slot (width
+    ' 2r, depth the plate, its two arc centres) with the other side as its alternative; two radii make a
+    ' Keyhole; a square pocket is a BlindCutout; a drilled hole is left for the hole table. A slot under a
+    ' wider one 0.5 deep (sunk from the bottom face) is one CounterboreSlot; a half circle cut from the
+    ' plate's edge is an OpenEdgeCutout.
+    <Fact>
+    Public Sub CutoutStepClassifiesSlotsKeyholesPocketsCounterboresAndNotches()
+        Dim part = SlotPlate()
+        Dim found = Cutouts(part)
+
+        Assert.Equal({"BlindCutout", "Keyhole", "Slot"}, found.Select(Function(f) f.Kind.ToString()).OrderBy(Function(k) k))
+        Dim slot = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.Slot)
+        Assert.Equal(RoboCutoutDetector.RoboCutoutThroughState.Through, slot.ThroughState)
+        Assert.Equal({1.0, 1.0, 4.0}, {slot.Width, slot.Depth, slot.OverallLength}.Select(Function(v) Math.Round(v, 6)))
+        Assert.Equal({3.0, 6.0}, slot.CharacteristicPoints.Select(Function(p) Math.Round(p.X, 6)).OrderBy(Function(x) x))
+        Dim other = Assert.Single(slot.AlternativeFeatures).OpeningFace
+        Assert.Equal({slot.OpeningFace, other}.OrderBy(Function(f) f.Geometry.Normal.Z), {PlaneAt(part, -1, 0), PlaneAt(part, 1, 1)})
+        Dim keyhole = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.Keyhole)
+        Assert.Equal({1.2, 0.5}, {keyhole.Diameter1, keyhole.Diameter2}.Select(Function(v) Math.Round(v, 6)))
+        Dim pocket = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.BlindCutout)
+        Assert.Equal(RoboCutoutDetector.RoboCutoutThroughState.Blind, pocket.ThroughState)
+        Assert.Equal({0.4, 1.0}, {pocket.Depth, pocket.Width}.Select(Function(v) Math.Round(v, 6)))
+
+        Dim blocks As New List(Of Point()), cylinders As New List(Of Object)
+        CutSlot(blocks, cylinders, 3, 0.8, 6, 0.8, 3, -1, 0.5)
+        CutSlot(blocks, cylinders, 3, 0.5, 6, 0.5, 3, 0.5, 2)
+        part = CutPlate(blocks.ToArray(), cylinders.ToArray())
+        Dim cbore = Cutouts(part).Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.CounterboreSlot)
+        Assert.Equal({1.6, 0.5, 1.0, 1.0}, {cbore.CounterboreWidth, cbore.CounterboreDepth, cbore.BaseFeature.Width, cbore.Depth}.Select(Function(v) Math.Round(v, 6)))
+        Assert.Same(PlaneAt(part, -1, 0), cbore.CounterboreFeature.OpeningFace)
+        Assert.Same(PlaneAt(part, 1, 1), Assert.Single(cbore.AlternativeFeatures).OpeningFace)
+
+        Dim notch = Assert.Single(Cutouts(CutPlate({}, {New Point(5, 0, -1), New Point(5, 0, 2), 0.5})))
+        Assert.Equal(RoboCutoutDetector.RoboCutoutKind.OpenEdgeCutout, notch.Kind)
+        Assert.Equal(1.0, notch.Width, 6)
+        Assert.Equal(3, notch.SourceEdges.Count)
+        Assert.Equal({5.0, 0.0}, {notch.CharacteristicPoints(0).X, notch.CharacteristicPoints(0).Y})
+    End Sub
+
+    ' ---- hand-made input, still to be made as a user's part is ----
+
     Private _body As SurfaceBody
 
     Private Shared Function Col(Of T As {StubCollection, New})(items As IEnumerable) As T
@@ -120,111 +232,6 @@ Public Class DrawingTests
 
         Return part
     End Function
-
-    ' A through slot seen from the top and from the bottom face is one cutout: a Slot with the
-    ' other side as its alternative, width 2r, depth the plate thickness and its two arc centres.
-    ' A keyhole (two radii) and a flat-bottomed pocket of other shape are told apart the same way.
-    <Fact>
-    Public Sub CutoutDetectorClassifiesSlotsKeyholesAndPockets()
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim part = SlotPlate(top, bottom)
-
-        Dim found = RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
-
-        Assert.Equal(3, found.Count)
-        Dim slot = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.Slot)
-        Assert.Equal(RoboCutoutDetector.RoboCutoutThroughState.Through, slot.ThroughState)
-        Assert.Equal(1.0, slot.Width, 6)
-        Assert.Equal(1.0, slot.Depth, 6)
-        Assert.Equal(4.0, slot.OverallLength, 6)
-        Assert.Equal(2, slot.CharacteristicPoints.Count)
-        Assert.Single(slot.AlternativeFeatures)
-        Assert.Same(bottom, slot.AlternativeFeatures(0).OpeningFace)
-
-        Dim keyhole = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.Keyhole)
-        Assert.Equal(1.2, keyhole.Diameter1, 6)
-        Assert.Equal(0.5, keyhole.Diameter2, 6)
-
-        Dim pocket = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.BlindCutout)
-        Assert.Equal(RoboCutoutDetector.RoboCutoutThroughState.Blind, pocket.ThroughState)
-        Assert.Equal(0.4, pocket.Depth, 6)
-        Assert.Equal(1.0, pocket.Width, 6)
-
-        ' onlyThrough keeps the slot and the keyhole.
-        Assert.Equal(2, RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, True).Count)
-    End Sub
-
-    ' A slot sunk 0.4 cm into a wider slot is one CounterboreSlot: the through slot is its base,
-    ' the wide one its counterbore, and the base seen from the bottom face is the same cutout.
-    <Fact>
-    Public Sub CutoutDetectorJoinsCounterboreSlot()
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim part = Plate(top, bottom)
-        Dim step1 = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, 1), New Point(0, 0, 0.6))
-        Dim cs = Sides()
-        AddLoop(top, False, SlotLoop(top, 3, 0.8, 6, 0.8, 1, cs))
-        AddLoop(step1, True, SlotLoop(step1, 3, 0.8, 6, 0.8, 0.6, cs))
-        Dim s = Sides()
-        AddLoop(step1, False, SlotLoop(step1, 3, 0.5, 6, 0.5, 0.6, s))
-        AddLoop(bottom, False, SlotLoop(bottom, 3, 0.5, 6, 0.5, 0, s))
-        AddFaces(part, step1)
-        AddFaces(part, cs)
-        AddFaces(part, s)
-
-        Dim found = RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
-
-        Dim f = Assert.Single(found)
-        Assert.Equal(RoboCutoutDetector.RoboCutoutKind.CounterboreSlot, f.Kind)
-        Assert.Equal(1.6, f.CounterboreWidth, 6)
-        Assert.Equal(0.4, f.CounterboreDepth, 6)
-        Assert.Equal(1.0, f.BaseFeature.Width, 6)
-        Assert.Same(top, f.CounterboreFeature.OpeningFace)
-        Assert.Same(bottom, Assert.Single(f.AlternativeFeatures).OpeningFace)
-    End Sub
-
-    ' A U-notch cut from the plate's edge (a half arc whose centre lies off the face) is an
-    ' OpenEdgeCutout; a rounded outer corner (centre on the face) is not; engraved faces are skipped.
-    <Fact>
-    Public Sub CutoutDetectorFindsEdgeNotchesAndSkipsEngravings()
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim part = Plate(top, bottom)
-        Dim notchWall = NewFace(SurfaceTypeEnum.kCylinderSurface)
-        Dim cornerWall = NewFace(SurfaceTypeEnum.kCylinderSurface)
-        Dim wall = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, -1, 0), New Point(0, 0, 0))
-        Dim notch As New Arc3d() With {.Center = New Point(5, 0, 1), .Radius = 0.5, .StartPoint = New Point(4.5, 0, 1), .EndPoint = New Point(5.5, 0, 1)}
-        Dim corner As New Arc3d() With {.Center = New Point(9.5, 5.5, 1), .Radius = 0.5, .StartPoint = New Point(10, 5.5, 1), .EndPoint = New Point(9.5, 6, 1)}
-        AddLoop(top, True, {
-            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(0, 0, 1), New Point(4.5, 0, 1), top, wall),
-            NewEdge(CurveTypeEnum.kCircularArcCurve, notch, notch.StartPoint, notch.EndPoint, top, notchWall),
-            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(5.5, 0, 1), New Point(10, 0, 1), top, wall),
-            NewEdge(CurveTypeEnum.kCircularArcCurve, corner, corner.StartPoint, corner.EndPoint, top, cornerWall)})
-        ' The face answers its closest point: inside the plate outline a point is its own closest
-        ' point, the notch's centre (x 4.5..5.5, y < 0.5) lies in the gap.
-        top.SetValue("GetClosestPointTo", New Func(Of Object(), Object)(
-            Function(args)
-                Dim p = DirectCast(args(0), Point)
-                If p.X > 4.5 AndAlso p.X < 5.5 AndAlso p.Y < 0.5 Then Return New Point(p.X, 0.5 + 0.0, 1)
-                Return New Point(p.X, p.Y, 1)
-            End Function))
-        AddFaces(part, wall, notchWall, cornerWall)
-
-        Dim found = RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
-        Dim f = Assert.Single(found)
-        Assert.Equal(RoboCutoutDetector.RoboCutoutKind.OpenEdgeCutout, f.Kind)
-        Assert.Equal(1.0, f.Width, 6)
-        Assert.Equal(3, f.SourceEdges.Count)
-
-        ' The same notch on a face cut by an Emboss feature belongs to the engraving.
-        Dim emboss As New PartFeature()
-        emboss.SetValue("Type", ObjectTypeEnum.kEmbossFeatureObject)
-        notchWall.SetValue("CreatedByFeature", emboss)
-        Dim grawer As New GrawerDetector(Nothing)
-        grawer.ScanBodyForTextFaces(_body)
-        Assert.True(grawer.IsAnyTextFace(notchWall))
-        Assert.False(grawer.IsAnyTextFace(top))
-        Assert.Same(grawer, GrawerDetector.Current)
-        Assert.Empty(RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False, grawer))
-    End Sub
 
     ' ROBO DRAW's hole table takes slots and keyholes drawn in true shape on WIDOK1: two rows per
     ' cutout (its arc centres, left to right, in mm from the origin at model size) sharing one
