@@ -327,6 +327,7 @@ Namespace Inventor
             If HasValue(name) Then Return MyBase.Invoke(name, args)
             Select Case name
                 Case "DrawingCurves" : Return Curves(If(args IsNot Nothing AndAlso args.Length > 0, args(0), Nothing))
+                Case "ModelToSheetSpace" : Return ToSheet(Xyz(args(0)))
                 Case "Sketches"
                     If Not HasValue("Sketches") Then SetValue("Sketches", New DrawingSketches() With {.View = Me})
                     Return GetValue("Sketches")
