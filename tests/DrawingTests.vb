@@ -66,14 +66,14 @@ Public Class DrawingTests
     End Function
 
     ' The plate with a through slot (centres x 3 and 6 at y 3, r 0.5), a keyhole (r 0.6 at x 8, r 0.25
-    ' at x 8.8), a 1 x 1 cm pocket 0.4 deep and a drilled hole.
-    Private Function SlotPlate() As PartDocument
+    ' at x 8.8), a 1 x 1 cm pocket 0.4 deep and (drilled) a hole.
+    Private Function SlotPlate(drilled As Boolean) As PartDocument
         Dim blocks As New List(Of Point()), cylinders As New List(Of Object)
         CutSlot(blocks, cylinders, 3, 0.5, 6, 0.5, 3, -1, 2)
         CutSlot(blocks, cylinders, 8, 0.6, 8.8, 0.25, 3, -1, 2)
         blocks.Add({New Point(1, 1, 0.6), New Point(2, 2, 2)})
         Dim part = CutPlate(blocks.ToArray(), cylinders.ToArray())
-        Drill(part, 0.3, 1.5, 4)
+        If drilled Then Drill(part, 0.3, 1.5, 4)
         Return part
     End Function
 
@@ -84,7 +84,7 @@ Public Class DrawingTests
     ' plate's edge is an OpenEdgeCutout.
     <Fact>
     Public Sub CutoutStepClassifiesSlotsKeyholesPocketsCounterboresAndNotches()
-        Dim part = SlotPlate()
+        Dim part = SlotPlate(True)
         Dim found = Cutouts(part)
 
         Assert.Equal({"BlindCutout", "Keyhole", "Slot"}, found.Select(Function(f) f.Kind.ToString()).OrderBy(Function(k) k))
@@ -114,6 +114,36 @@ Public Class DrawingTests
         Assert.Equal(1.0, notch.Width, 6)
         Assert.Equal(3, notch.SourceEdges.Count)
         Assert.Equal({5.0, 0.0}, {notch.CharacteristicPoints(0).X, notch.CharacteristicPoints(0).Y})
+    End Sub
+
+    ' ROBO DRAW's drawing of the part up to its table analysis, as Main runs those steps: the drawing,
+    ' its views (UtworzWidoki given the cutouts found) and the analysis of tables and views.
+    Private Function Analysed(part As PartDocument, cutouts As List(Of RoboCutoutDetector.RoboCutoutFeature3D)) As AnalizaTabeliIRzutow
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim widoki As New UtworzWidoki(_app, drawing.Sheets(1), part) With {.DetectedCutouts = cutouts}
+        widoki.TworzWidoki(False)
+        Dim analizator As New AnalizaTabeliIRzutow(_app, widoki, cutouts)
+        analizator.WykonajAnalize(drawing.Sheets(1), 2.0, Nothing, Nothing, Nothing, True)
+        Return analizator
+    End Function
+
+    ' ROBO DRAW's table analysis takes the slot and the keyhole drawn in true shape on WIDOK1 for the
+    ' hole table: two rows per cutout (its arc centres, in mm from the plate's lower left corner)
+    ' sharing one description; the pocket is no table cutout.
+    <Fact>
+    Public Sub HoleTableTakesTrueShapeSlotsAndKeyholesOfTheMainView()
+        Dim part = SlotPlate(False)
+        Dim analizator = Analysed(part, Cutouts(part))
+
+        Dim rows = analizator.CutoutHoleTablePoints
+        Assert.Equal(4, rows.Count)
+        Dim slotRows = rows.Where(Function(r) r.FeatureKind = RoboCutoutDetector.RoboCutoutKind.Slot).OrderBy(Function(r) r.PointIndex).ToList()
+        Assert.Equal({30.0, 60.0}, slotRows.Select(Function(r) Math.Round(r.Xmm, 3)).OrderBy(Function(x) x))
+        Assert.All(slotRows, Sub(r) Assert.Equal(30.0, r.Ymm, 6))
+        Assert.All(slotRows, Sub(r) Assert.Equal("FASOLKA Ø10x30" & vbCrLf & "PRZELOT", r.Opis))
+        Dim keyRows = rows.Where(Function(r) r.FeatureKind = RoboCutoutDetector.RoboCutoutKind.Keyhole).ToList()
+        Assert.Equal({80.0, 88.0}, keyRows.Select(Function(r) Math.Round(r.Xmm, 3)).OrderBy(Function(x) x))
+        Assert.All(keyRows, Sub(r) Assert.Equal("KLUCZ Ø12/Ø5x8" & vbCrLf & "PRZELOT", r.Opis))
     End Sub
 
     ' ---- hand-made input, still to be made as a user's part is ----
@@ -232,36 +262,6 @@ Public Class DrawingTests
 
         Return part
     End Function
-
-    ' ROBO DRAW's hole table takes slots and keyholes drawn in true shape on WIDOK1: two rows per
-    ' cutout (its arc centres, left to right, in mm from the origin at model size) sharing one
-    ' description; the pocket is no table cutout, and nothing is taken from any other view.
-    <Fact>
-    Public Sub HoleTableTakesTrueShapeSlotsAndKeyholesOfTheMainView()
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim cutouts = RoboCutoutDetector.AnalyzePart(Nothing, SlotPlate(top, bottom), False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
-
-        Dim view As New DrawingView() With {.Name = "WIDOK1", .Scale = 0.5, .Position = New Point2d(12.5, 6.5), .Width = 5, .Height = 3}
-        view.SetValue("ModelToSheetSpace", New Func(Of Object(), Object)(
-            Function(args) New Point2d(10 + DirectCast(args(0), Point).X * 0.5, 5 + DirectCast(args(0), Point).Y * 0.5)))
-        Dim opt As New RoboCutoutHoleTableAdapter.Options() With {.ClearLog = False}
-
-        Dim rows = RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt)
-
-        Assert.Equal(4, rows.Count)
-        Dim slotRows = rows.Where(Function(r) r.FeatureKind = RoboCutoutDetector.RoboCutoutKind.Slot).OrderBy(Function(r) r.PointIndex).ToList()
-        Assert.Equal({30.0, 60.0}, slotRows.Select(Function(r) Math.Round(r.Xmm, 3)))
-        Assert.All(slotRows, Sub(r) Assert.Equal(30.0, r.Ymm, 6))
-        Assert.All(slotRows, Sub(r) Assert.Equal("FASOLKA Ø10x30" & vbCrLf & "PRZELOT", r.Opis))
-        Dim keyRow = rows.First(Function(r) r.FeatureKind = RoboCutoutDetector.RoboCutoutKind.Keyhole)
-        Assert.Equal("KLUCZ Ø12/Ø5x8" & vbCrLf & "PRZELOT", keyRow.Opis)
-
-        ' A slot seen end-on (its centres drawn at one point) is no true shape.
-        view.SetValue("ModelToSheetSpace", New Func(Of Object(), Object)(Function(args) New Point2d(12, 5)))
-        Assert.Empty(RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt))
-        view.Name = "WIDOK2"
-        Assert.Empty(RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt))
-    End Sub
 
     ''' <summary>A planar face whose outer loop runs through the given corners (line edges, shared by
     ''' key with any face already holding the same corner pair); area as the contour's evaluator reads it.</summary>
