@@ -38,13 +38,13 @@ Public Class DrawingTests
         Return Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso Math.Abs(f.Geometry.Normal.Z - nz) < 0.000001 AndAlso Math.Abs(f.Geometry.RootPoint.Z - z) < 0.000001)
     End Function
 
-    ' Through holes of radius r drilled from the plate's top at the given (x, y).
-    Private Sub Drill(part As PartDocument, r As Double, ParamArray xy As Double())
+    ' Through holes of radius r drilled into the face at the given points.
+    Private Sub Drill(part As PartDocument, face As Face, r As Double, ParamArray at As Point())
         Dim def = part.ComponentDefinition
-        Dim sketch As PlanarSketch = def.Sketches.Add(PlaneAt(part, 1, 1))
+        Dim sketch As PlanarSketch = def.Sketches.Add(face)
         Dim pts As New ObjectCollection()
-        For i = 0 To xy.Length - 1 Step 2
-            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(xy(i), xy(i + 1), 1))))
+        For Each p In at
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(p)))
         Next
         def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
     End Sub
@@ -73,7 +73,7 @@ Public Class DrawingTests
         CutSlot(blocks, cylinders, 8, 0.6, 8.8, 0.25, 3, -1, 2)
         blocks.Add({New Point(1, 1, 0.6), New Point(2, 2, 2)})
         Dim part = CutPlate(blocks.ToArray(), cylinders.ToArray())
-        If drilled Then Drill(part, 0.3, 1.5, 4)
+        If drilled Then Drill(part, PlaneAt(part, 1, 1), 0.3, New Point(1.5, 4, 1))
         Return part
     End Function
 
@@ -145,6 +145,31 @@ Public Class DrawingTests
         Assert.Equal({80.0, 88.0}, keyRows.Select(Function(r) Math.Round(r.Xmm, 3)).OrderBy(Function(x) x))
         Assert.All(keyRows, Sub(r) Assert.Equal("KLUCZ Ø12/Ø5x8" & vbCrLf & "PRZELOT", r.Opis))
     End Sub
+
+    ' ROBO DRAW's view deletion, as Main runs it after the table analysis: the projected views that
+    ' show no hole go, but one side view always stays (the right one when none shows anything) so the
+    ' part's thickness is drawn; of two opposite views that show the same holes (a hole drilled through
+    ' from the left face, one from the back) one stays.
+    <Fact>
+    Public Sub ViewsWithoutHolesAreDeletedButOneSideViewStays()
+        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, ViewsKept(CutPlate({}, {})))
+
+        Dim part = CutPlate({}, {})
+        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5), 0.2, New Point(0, 4, 0.5))
+        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Y > 0.5), 0.2, New Point(5, 8, 0.5))
+        Assert.Equal({"WIDOK1", "WIDOK PRAWY", "WIDOK DÓŁ"}, ViewsKept(part))
+    End Sub
+
+    Private Function ViewsKept(part As PartDocument) As String()
+        Dim analizator = Analysed(part, Cutouts(part))
+        Dim widoki = analizator.MenadzerWidokow
+        Dim sheet = widoki.WidokGlowny.Parent
+        GetType(ThisRule_Draw).GetMethod("CzescKasujWidoki", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New ThisRule_Draw(_app, Nothing),
+            {sheet.Parent, part, _app.TransientGeometry, widoki, analizator})
+        Dim names = DirectCast(sheet.DrawingViews, IEnumerable).Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray()
+        Assert.Equal(names, widoki.ListaWidokow)
+        Return names
+    End Function
 
     ' ---- hand-made input, still to be made as a user's part is ----
 
@@ -358,57 +383,6 @@ Public Class DrawingTests
         v.SetValue("Camera", New Camera() With {.Eye = eye, .Target = New Point(0, 0, 0)})
         Return v
     End Function
-
-    ''' <summary>A drilled hole's circle as a view shows it: its edge's face was made by a hole feature.</summary>
-    Private Shared Function HoleCircle(x As Double, y As Double) As DrawingCurve
-        Dim hole As New HoleFeature()
-        hole.SetValue("Name", "Otwór1")
-        hole.SetValue("Type", ObjectTypeEnum.kHoleFeatureObject)
-        Dim face As New Face()
-        face.SetValue("CreatedByFeature", hole)
-        Dim edge As New Edge()
-        edge.SetValue("Type", ObjectTypeEnum.kEdgeObject)
-        edge.SetValue("Faces", Col(Of Faces)({face}))
-        Dim curve As New DrawingCurve()
-        curve.SetValue("Type", ObjectTypeEnum.kDrawingCurveObject)
-        curve.SetValue("ProjectedCurveType", Curve2dTypeEnum.kCircleCurve2d)
-        curve.SetValue("ModelGeometry", edge)
-        curve.CenterPoint = New Point2d(x, y)
-        Return curve
-    End Function
-
-    ''' <summary>Standard views of a part on a sheet; the named ones show the given curves.</summary>
-    Private Shared Function ViewsOnSheet(curves As Dictionary(Of String, DrawingCurve)) As Tuple(Of Sheet, UtworzWidoki)
-        Dim drawing As New DrawingDocument()
-        Dim sheet = drawing.Sheets.Add()
-        sheet.SetValue("CreateGeometryIntent", New Func(Of Object(), Object)(
-            Function(args) New GeometryIntent() With {.Geometry = args(0), .PointOnSheet = DirectCast(args(0), DrawingCurve).CenterPoint}))
-        Dim part As New PartDocument()
-        Dim widoki As New UtworzWidoki(New Inventor.Application(), sheet, part)
-        For Each name In {"WIDOK1", "WIDOK PRAWY", "WIDOK LEWY", "WIDOK GÓRA", "WIDOK DÓŁ"}
-            Dim v = sheet.DrawingViews.AddBaseView(part, New Point2d(0, 0), 1, ViewOrientationTypeEnum.kCurrentViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
-            v.Name = name
-            Dim c As New DrawingCurvesEnumerator()
-            If curves.ContainsKey(name) Then c.AddItem(curves(name))
-            v.SetValue("DrawingCurves", New Func(Of Object(), Object)(Function(a) c))
-            widoki.ListaWidokow.Add(name)
-        Next
-        Return Tuple.Create(sheet, widoki)
-    End Function
-
-    ' ROBO DRAW keeps the projected views that show holes and drops the rest, but always keeps one
-    ' side view (the right one when none shows anything) so the part's depth is drawn.
-    <Fact>
-    Public Sub ViewsWithoutHolesAreDeletedButOneSideViewStays()
-        Dim plain = ViewsOnSheet(New Dictionary(Of String, DrawingCurve))
-        plain.Item2.AnalizujIKasujWidoki(New AnalizaTabeliIRzutow(Nothing, plain.Item2))
-        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, plain.Item1.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray())
-        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, plain.Item2.ListaWidokow)
-
-        Dim drilled = ViewsOnSheet(New Dictionary(Of String, DrawingCurve) From {{"WIDOK LEWY", HoleCircle(3, 2)}, {"WIDOK GÓRA", HoleCircle(5, 1)}})
-        drilled.Item2.AnalizujIKasujWidoki(New AnalizaTabeliIRzutow(Nothing, drilled.Item2))
-        Assert.Equal({"WIDOK1", "WIDOK LEWY", "WIDOK GÓRA"}, drilled.Item1.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray())
-    End Sub
 
     ' ROBO DRAW's auxiliary-view audit: a face with holes that no view looks at square-on needs an
     ' auxiliary view, made from a view that sees the face edge-on; a view about to be deleted that
