@@ -26,9 +26,11 @@ Namespace Inventor
             Return {-a(0), -a(1), -a(2)}
         End Function
 
-        ' Looks at the model with u to the right and v up; the view's size becomes the model's range so seen.
+        ' Looks at the model with u to the right and v up (its camera's eye towards the viewer); the
+        ' view's size becomes the model's range so seen.
         Friend Sub LookAlong(uAxis As Double(), vAxis As Double())
             U = uAxis : V = vAxis : W = Cross(uAxis, vAxis)
+            Camera = New Camera() With {.Eye = New Point(W(0), W(1), W(2)), .Target = New Point(0, 0, 0), .UpVector = New UnitVector(V(0), V(1), V(2))}
             Dim box = Range()
             If box Is Nothing Then Return
             ModelWidth = box(1) - box(0) : ModelHeight = box(3) - box(2)
