@@ -171,9 +171,41 @@ Public Class DrawingTests
         Return names
     End Function
 
+    ' ROBO DRAW's auxiliary-view audit on a drawing of a plate drilled through from its top (two holes)
+    ' and its right face (one hole): a face with holes that no view looks at square-on needs an
+    ' auxiliary view, made from a view that sees the face edge-on (the main view first); a view about
+    ' to be deleted that alone shows a face with holes is kept.
+    <Fact>
+    Public Sub AuxViewAuditPlansUncoveredHoleFacesAndKeepsTheirOnlyView()
+        Dim part = CutPlate({}, {})
+        Drill(part, PlaneAt(part, 1, 1), 0.2, New Point(2, 2, 1), New Point(2, 6, 1))
+        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X > 0.5), 0.2, New Point(10, 4, 0.5))
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim views = drawing.Sheets(1).DrawingViews
+        Dim main = views.AddBaseView(part, New Point2d(15, 15), 1, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        main.Name = "WIDOK1"
+        views.AddProjectedView(main, New Point2d(15, 5)).Name = "WIDOK2"
+
+        Dim plans = RoboAuxiliaryViewAuditHelper.PobierzPlanRzutowPomocniczych(_app, drawing, part, Nothing, "WIDOK1", 7.0, 12.0, 1, True, Nothing)
+        Assert.Equal(2, plans.Count)
+        Dim plateTop = plans.Single(Function(p) Math.Abs(p.RequiredNormal.Z) > 0.5)
+        Assert.True(plateTop.IsAlreadyCovered)
+        Assert.Equal({"WIDOK1"}, plateTop.CoveringViewNames)
+        Dim side = plans.Single(Function(p) Math.Abs(p.RequiredNormal.X) > 0.5)
+        Assert.False(side.IsAlreadyCovered)
+        Assert.Equal("WIDOK1", side.ParentViewName)
+        Assert.True(side.ParentViewCanCreateAux)
+        Assert.Equal(8.0, side.SourceEdge.StartVertex.Point.DistanceTo(side.SourceEdge.StopVertex.Point), 6)
+        Assert.Equal(1, RoboAuxiliaryViewAuditHelper.LogujBrakujaceRzutyScianZOtworami(_app, drawing, part, 7.0, 1, False, Nothing))
+
+        views.AddProjectedView(main, New Point2d(30, 15)).Name = "WIDOK3"
+        Dim doUsuniecia As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"WIDOK2", "WIDOK3"}
+        Assert.Equal(1, RoboAuxiliaryViewAuditHelper.ChronWidokiWymaganePrzezAudyt(_app, drawing, part, doUsuniecia, 7.0, 1, "WIDOK1", 12.0, Nothing))
+        Assert.Equal({"WIDOK2"}, doUsuniecia)
+    End Sub
+
     ' ---- hand-made input, still to be made as a user's part is ----
 
-    Private _body As SurfaceBody
 
     Private Shared Function Col(Of T As {StubCollection, New})(items As IEnumerable) As T
         Dim c As New T()
@@ -215,78 +247,6 @@ Public Class DrawingTests
         l.SetValue("Edges", New StubCollection(edges))
         DirectCast(face.GetValue("EdgeLoops"), StubCollection).AddItem(l)
     End Sub
-
-    ''' <summary>Slot (or keyhole) loop of two half arcs joined by two lines, at height z.</summary>
-    Private Function SlotLoop(face As Face, x1 As Double, r1 As Double, x2 As Double, r2 As Double, z As Double, sides As Face()) As List(Of Edge)
-        Dim y = 3.0
-        Dim arc1 As New Arc3d() With {.Center = New Point(x1, y, z), .Radius = r1, .StartPoint = New Point(x1, y + r1, z), .EndPoint = New Point(x1, y - r1, z)}
-        Dim arc2 As New Arc3d() With {.Center = New Point(x2, y, z), .Radius = r2, .StartPoint = New Point(x2, y - r2, z), .EndPoint = New Point(x2, y + r2, z)}
-        Return New List(Of Edge) From {
-            NewEdge(CurveTypeEnum.kCircularArcCurve, arc1, arc1.StartPoint, arc1.EndPoint, face, sides(0)),
-            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(x1, y - r1, z), New Point(x2, y - r2, z), face, sides(1)),
-            NewEdge(CurveTypeEnum.kCircularArcCurve, arc2, arc2.StartPoint, arc2.EndPoint, face, sides(2)),
-            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(x2, y + r2, z), New Point(x1, y + r1, z), face, sides(3))}
-    End Function
-
-    Private Function Sides() As Face()
-        Return {NewFace(SurfaceTypeEnum.kCylinderSurface), NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 1, 0), New Point(0, 2.5, 0)),
-                NewFace(SurfaceTypeEnum.kCylinderSurface), NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, -1, 0), New Point(0, 3.5, 0))}
-    End Function
-
-    Private Function Plate(ByRef top As Face, ByRef bottom As Face) As PartDocument
-        top = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, 1), New Point(0, 0, 1))
-        bottom = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, -1), New Point(0, 0, 0))
-        Dim body As New SurfaceBody()
-        _body = body
-        body.SetValue("IsSolid", True)
-        body.SetValue("Volume", 60.0)
-        body.SetValue("Faces", Col(Of Faces)({top, bottom}))
-        Dim part As New PartDocument()
-        part.ComponentDefinition.SetValue("SurfaceBodies", Col(Of SurfaceBodies)({body}))
-        part.SetValue("DisplayName", "plyta.ipt")
-        Return part
-    End Function
-
-    Private Sub AddFaces(part As PartDocument, ParamArray faces As Face())
-        For Each f In faces
-            DirectCast(_body.Faces, StubCollection).AddItem(f)
-        Next
-    End Sub
-
-    ''' <summary>The plate with a through slot (centres x 3 and 6, r 0.5), a keyhole (r 0.6 at x 8, r 0.25 at
-    ''' x 8.8), a square pocket 0.4 deep and a round hole.</summary>
-    Private Function SlotPlate(ByRef topOut As Face, ByRef bottomOut As Face) As PartDocument
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim part = Plate(top, bottom)
-        topOut = top : bottomOut = bottom
-
-        Dim s = Sides()
-        AddLoop(top, False, SlotLoop(top, 3, 0.5, 6, 0.5, 1, s))
-        AddLoop(bottom, False, SlotLoop(bottom, 3, 0.5, 6, 0.5, 0, s))
-        AddFaces(part, s)
-
-        Dim k = Sides()
-        AddLoop(top, False, SlotLoop(top, 8, 0.6, 8.8, 0.25, 1, k))
-        AddLoop(bottom, False, SlotLoop(bottom, 8, 0.6, 8.8, 0.25, 0, k))
-        AddFaces(part, k)
-
-        ' A square pocket 1 x 1 cm, 0.4 cm deep: its four walls meet a bottom face by its outer loop.
-        Dim floor = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, 1), New Point(0, 0, 0.6))
-        Dim walls = Enumerable.Range(0, 4).Select(Function(i) NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(1, 0, 0), New Point(1, 1, 0))).ToArray()
-        Dim corners = {New Point(1, 1, 1), New Point(2, 1, 1), New Point(2, 2, 1), New Point(1, 2, 1)}
-        Dim topEdges = Enumerable.Range(0, 4).Select(Function(i) NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, corners(i), corners((i + 1) Mod 4), top, walls(i))).ToList()
-        Dim floorEdges = Enumerable.Range(0, 4).Select(Function(i) NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, corners(i), corners((i + 1) Mod 4), floor, walls(i))).ToList()
-        AddLoop(top, False, topEdges)
-        AddLoop(floor, True, floorEdges)
-        AddFaces(part, floor)
-        AddFaces(part, walls)
-
-        ' A plain round hole is left for the hole table.
-        Dim bore = NewFace(SurfaceTypeEnum.kCylinderSurface)
-        AddLoop(top, False, {NewEdge(CurveTypeEnum.kCircleCurve, Nothing, Nothing, Nothing, top, bore)})
-
-        Return part
-    End Function
 
     ''' <summary>A planar face whose outer loop runs through the given corners (line edges, shared by
     ''' key with any face already holding the same corner pair); area as the contour's evaluator reads it.</summary>
@@ -376,50 +336,6 @@ Public Class DrawingTests
         Assert.True(curved.HasCurvedOuterLoop)
         Assert.True(curved.OuterLoop.Count > 8)
         Assert.False(curved.IsRectangleLikeOuterLoop)
-    End Sub
-
-    Private Shared Function ViewLooking(name As String, eye As Point) As DrawingView
-        Dim v As New DrawingView() With {.Name = name}
-        v.SetValue("Camera", New Camera() With {.Eye = eye, .Target = New Point(0, 0, 0)})
-        Return v
-    End Function
-
-    ' ROBO DRAW's auxiliary-view audit: a face with holes that no view looks at square-on needs an
-    ' auxiliary view, made from a view that sees the face edge-on; a view about to be deleted that
-    ' alone shows a face with holes is kept.
-    <Fact>
-    Public Sub AuxViewAuditPlansUncoveredHoleFacesAndKeepsTheirOnlyView()
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim part = Plate(top, bottom)
-        For i As Integer = 1 To 2
-            AddLoop(top, False, {NewEdge(CurveTypeEnum.kCircleCurve, Nothing, Nothing, Nothing, top, NewFace(SurfaceTypeEnum.kCylinderSurface))})
-        Next
-        Dim slope = PolygonFace(New UnitVector(0, -1, 1), 20, New Dictionary(Of String, Edge), New Point(0, 0, 1), New Point(10, 0, 1), New Point(10, -1, 0), New Point(0, -1, 0))
-        AddLoop(slope, False, {NewEdge(CurveTypeEnum.kCircleCurve, Nothing, Nothing, Nothing, slope, NewFace(SurfaceTypeEnum.kCylinderSurface))})
-        AddFaces(part, slope)
-
-        Dim drawing As New DrawingDocument()
-        Dim sheet = drawing.Sheets.Add()
-        sheet.DrawingViews.AddItem(ViewLooking("WIDOK1", New Point(0, 0, 10)))
-        sheet.DrawingViews.AddItem(ViewLooking("WIDOK2", New Point(0, -10, 0)))
-        sheet.DrawingViews.AddItem(ViewLooking("WIDOK3", New Point(10, 0, 0)))
-
-        Dim plans = RoboAuxiliaryViewAuditHelper.PobierzPlanRzutowPomocniczych(Nothing, drawing, part, Nothing, "WIDOK1", 7.0, 12.0, 1, True, Nothing)
-        Assert.Equal(2, plans.Count)
-        Dim plateTop = plans.Single(Function(p) p.SourceFace Is top)
-        Assert.True(plateTop.IsAlreadyCovered)
-        Assert.Equal({"WIDOK1"}, plateTop.CoveringViewNames)
-        Dim slopePlan = plans.Single(Function(p) p.SourceFace Is slope)
-        Assert.False(slopePlan.IsAlreadyCovered)
-        Assert.Equal("WIDOK3", slopePlan.ParentViewName)
-        Assert.True(slopePlan.ParentViewCanCreateAux)
-        Assert.Equal(10.0, slopePlan.SourceEdge.StartVertex.Point.DistanceTo(slopePlan.SourceEdge.StopVertex.Point), 6)
-
-        Assert.Equal(1, RoboAuxiliaryViewAuditHelper.LogujBrakujaceRzutyScianZOtworami(Nothing, drawing, part, 7.0, 1, False, Nothing))
-
-        Dim doUsuniecia As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"WIDOK1", "WIDOK3"}
-        Assert.Equal(1, RoboAuxiliaryViewAuditHelper.ChronWidokiWymaganePrzezAudyt(Nothing, drawing, part, doUsuniecia, 7.0, 1, "WIDOK1", 12.0, Nothing))
-        Assert.Equal({"WIDOK3"}, doUsuniecia)
     End Sub
 
 End Class
