@@ -4242,6 +4242,7 @@ Namespace Inventor
         Inherits StubObject
         Public Overridable Property Area As Double
             Get
+                If Not HasValue("Area") AndAlso _face IsNot Nothing Then Return EdgeLoops.AreaOf(_face)
                 Return GetValue("Area")
             End Get
             Set(value As Double)

@@ -28,6 +28,40 @@ Namespace Inventor
             Return loops
         End Function
 
+        ' A plane face's area: its outer loops' less its holes', each loop taken as the polygon of its
+        ' edges' points (a curve at 32 points) in order; 0 on any other surface.
+        Friend Shared Function AreaOf(face As Face) As Double
+            Dim pl = TryCast(face.Geometry, Plane)
+            If pl Is Nothing Then Return 0
+            Dim n = Unit(Xyz(pl.Normal)), u = Perpendicular(n), v = Cross(n, u), total = 0.0
+            For Each l As EdgeLoop In face.EdgeLoops
+                Dim pts As New List(Of Double()), count = 0
+                For Each e As Edge In DirectCast(l.GetValue("Edges"), IEnumerable)
+                    Dim ev = DirectCast(e.Evaluator, CurveEvaluator), t0, t1 As Double
+                    ev.GetParamExtents(t0, t1)
+                    Dim steps = If(e.GeometryType = CurveTypeEnum.kLineSegmentCurve, 1, 32)
+                    Dim run = Enumerable.Range(0, steps + 1).Select(Function(k)
+                                                                        Dim q As Double() = Nothing
+                                                                        ev.GetPointAtParam({t0 + (t1 - t0) * k / steps}, q)
+                                                                        Return q
+                                                                    End Function).ToList()
+                    Dim gap = Function(p As Double()) Math.Min(Norm(Sub3(run.First(), p)), Norm(Sub3(run.Last(), p)))
+                    ' The first edge turned to meet the second; each next one turned to go on from the last.
+                    If pts.Count > 0 AndAlso pts.Count = count AndAlso gap(pts.First()) < gap(pts.Last()) Then pts.Reverse()
+                    If pts.Count > 0 AndAlso Norm(Sub3(run.Last(), pts.Last())) < Norm(Sub3(run.First(), pts.Last())) Then run.Reverse()
+                    If pts.Count = 0 Then count = run.Count
+                    pts.AddRange(run)
+                Next
+                Dim a = 0.0
+                For i = 0 To pts.Count - 1
+                    Dim p = pts(i), q = pts((i + 1) Mod pts.Count)
+                    a += Dot(p, u) * Dot(q, v) - Dot(q, u) * Dot(p, v)
+                Next
+                total += If(CBool(l.IsOuterEdgeLoop), 1, -1) * Math.Abs(a) / 2
+            Next
+            Return total
+        End Function
+
         ' The end points of the one loop within the other's box.
         Private Shared Function Inside(inner As List(Of Edge), outer As List(Of Edge)) As Boolean
             Dim o = outer.SelectMany(AddressOf Ends).ToList()
