@@ -7,7 +7,6 @@ Imports Inventor
 Public Class DrawingTests
 
     Private ReadOnly _app As New Inventor.Application()
-    Private _key As Integer
 
     ' A 10 x 8 x 1 cm plate (x, y, z from 0) cut by the given blocks (min, max corners) and cylinders
     ' (bottom centre, top centre, radius), imported as the part's base feature.
@@ -204,74 +203,43 @@ Public Class DrawingTests
         Assert.Equal({"WIDOK2"}, doUsuniecia)
     End Sub
 
-    ' ---- hand-made input, still to be made as a user's part is ----
+    ' ROBO DRAW's contour (KonturProcessor's extractor, as it runs on the chosen faces): the outline of
+    ' the faces seen along the largest one. The plate's top is a rectangle with 4 points (which the
+    ' automatic run rejects); with its corner cut away it is an L, not rectangle-like; its front face
+    ' chosen beside the top adds nothing and leaves out the edge they share; a wide notch's arc (r 3
+    ' from the front edge's middle) in the outline marks it curved and not rectangle-like.
+    <Fact>
+    Public Sub ContourOutlineOfFacesIsClassifiedAgainstItsRectangle()
+        Dim extractor As New ProjectedOuterContourFromFaces(_app, 0.0001, True)
+        Dim outline = Function(doc As PartDocument, faces As Face()) extractor.Extract(New ObjectCollection(faces), doc.ComponentDefinition, False)
 
+        Dim part = CutPlate({}, {})
+        Dim plain = outline(part, {PlaneAt(part, 1, 1)})
+        Assert.Equal(4, plain.OuterLoop.Count)
+        Assert.True(plain.RectangleAnalysisValid)
+        Assert.True(plain.IsRectangleLikeOuterLoop)
+        Assert.Equal(1.0, plain.RectangleFillRatio, 6)
+        Assert.Equal(4, plain.RectangleSupportCount)
+        Assert.False(plain.HasCurvedOuterLoop)
 
-    Private Shared Function Col(Of T As {StubCollection, New})(items As IEnumerable) As T
-        Dim c As New T()
-        For Each i In items
-            c.AddItem(i)
-        Next
-        Return c
-    End Function
+        Dim front = Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Y < -0.5)
+        Dim both = outline(part, {front, PlaneAt(part, 1, 1)})
+        Assert.Single(both.AllLoops)
+        Assert.Equal({0.0, 0.0, 10.0, 10.0}, both.OuterLoop.Select(Function(p) Math.Round(p.X, 6)).OrderBy(Function(x) x))
+        Assert.True(both.IsRectangleLikeOuterLoop)
 
-    Private Function NewFace(surface As SurfaceTypeEnum, Optional normal As UnitVector = Nothing, Optional root As Point = Nothing) As Face
-        _key += 1
-        Dim f As New Face()
-        f.SetValue("SurfaceType", surface)
-        f.SetValue("TransientKey", _key)
-        If normal IsNot Nothing Then f.SetValue("Geometry", New Plane() With {.Normal = normal, .RootPoint = root})
-        f.SetValue("EdgeLoops", New EdgeLoops())
-        f.SetValue("Edges", New StubCollection())
-        Return f
-    End Function
+        part = CutPlate({({New Point(6, 4, -1), New Point(11, 9, 2)})}, {})
+        Dim ell = outline(part, {PlaneAt(part, 1, 1)})
+        Assert.Equal(6, ell.OuterLoop.Count)
+        Assert.False(ell.IsRectangleLikeOuterLoop)
+        Assert.Equal(0.8, ell.RectangleFillRatio, 6)
 
-    Private Function NewEdge(type As CurveTypeEnum, geometry As Object, a As Point, b As Point, ParamArray faces As Face()) As Edge
-        _key += 1
-        Dim e As New Edge()
-        e.SetValue("GeometryType", type)
-        e.SetValue("Geometry", geometry)
-        e.SetValue("TransientKey", _key)
-        e.SetValue("StartVertex", New Vertex() With {.Point = a})
-        e.SetValue("StopVertex", New Vertex() With {.Point = b})
-        e.SetValue("Faces", Col(Of Faces)(faces))
-        For Each f In faces
-            DirectCast(f.GetValue("Edges"), StubCollection).AddItem(e)
-        Next
-        Return e
-    End Function
-
-    Private Shared Sub AddLoop(face As Face, outer As Boolean, edges As IEnumerable(Of Edge))
-        Dim l As New EdgeLoop()
-        l.SetValue("IsOuterEdgeLoop", outer)
-        l.SetValue("Edges", New StubCollection(edges))
-        DirectCast(face.GetValue("EdgeLoops"), StubCollection).AddItem(l)
+        part = CutPlate({}, {New Point(5, 0, -1), New Point(5, 0, 2), 3.0})
+        Dim curved = outline(part, {PlaneAt(part, 1, 1)})
+        Assert.True(curved.HasCurvedOuterLoop)
+        Assert.True(curved.OuterLoop.Count > 8)
+        Assert.False(curved.IsRectangleLikeOuterLoop)
     End Sub
-
-    ''' <summary>A planar face whose outer loop runs through the given corners (line edges, shared by
-    ''' key with any face already holding the same corner pair); area as the contour's evaluator reads it.</summary>
-    Private Function PolygonFace(normal As UnitVector, area As Double, known As Dictionary(Of String, Edge), ParamArray corners As Point()) As Face
-        Dim f = NewFace(SurfaceTypeEnum.kPlaneSurface, normal, corners(0))
-        f.SetValue("Evaluator", New SurfaceEvaluator() With {.Area = area})
-        Dim edges As New List(Of Edge)
-        For i As Integer = 0 To corners.Length - 1
-            Dim a = corners(i), b = corners((i + 1) Mod corners.Length)
-            Dim k1 = a.X & "," & a.Y & "," & a.Z & "|" & b.X & "," & b.Y & "," & b.Z
-            Dim k2 = b.X & "," & b.Y & "," & b.Z & "|" & a.X & "," & a.Y & "," & a.Z
-            Dim e As Edge = Nothing
-            If Not known.TryGetValue(k1, e) AndAlso Not known.TryGetValue(k2, e) Then
-                e = NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, a, b, f)
-                known(k1) = e
-            End If
-            edges.Add(e)
-        Next
-        AddLoop(f, True, edges)
-        Return f
-    End Function
-
-    Private Shared Function Pts(ParamArray xy As Double()) As Point()
-        Return Enumerable.Range(0, xy.Length \ 2).Select(Function(i) New Point(xy(2 * i), xy(2 * i + 1), 1)).ToArray()
-    End Function
 
     ' The hole table gives up on cutout rows past 130 points; centres within 0.05 mm of one
     ' already counted are one row.
@@ -288,54 +256,6 @@ Public Class DrawingTests
         pts.Add(New RoboCutoutHoleTableAdapter.RoboCutoutHoleTablePoint With {.SheetPoint = New Point2d(0, 1), .Xmm = 0.0, .Ymm = 15.0})
         Assert.True(RoboCutoutHoleTableAdapter.ExceedsCutoutTablePointLimit(Nothing, Nothing, Nothing, Nothing, False, pts, counted))
         Assert.Equal(131, counted)
-    End Sub
-
-    ' ROBO DRAW's contour: the outline of the chosen faces seen along the largest one. A plain
-    ' rectangle (its split edge filtered away) is rectangle-like with 4 points, which the automatic
-    ' run rejects; an L-shaped plate is not; a chamfer face beside the top face adds to the outline
-    ' without its shared edge; an arc in the outline marks it curved.
-    <Fact>
-    Public Sub ContourOutlineOfFacesIsClassifiedAgainstItsRectangle()
-        Dim up As New UnitVector(0, 0, 1)
-        Dim extractor As New ProjectedOuterContourFromFaces(New Inventor.Application(), 0.0001, True)
-
-        Dim plain = extractor.Extract(New ObjectCollection({PolygonFace(up, 60, New Dictionary(Of String, Edge), Pts(0, 0, 5, 0, 10, 0, 10, 6, 0, 6))}), Nothing, False)
-        Assert.Equal(4, plain.OuterLoop.Count)
-        Assert.True(plain.RectangleAnalysisValid)
-        Assert.True(plain.IsRectangleLikeOuterLoop)
-        Assert.Equal(1.0, plain.RectangleFillRatio, 6)
-        Assert.Equal(4, plain.RectangleSupportCount)
-        Assert.False(plain.HasCurvedOuterLoop)
-
-        Dim ell = extractor.Extract(New ObjectCollection({PolygonFace(up, 48, New Dictionary(Of String, Edge), Pts(0, 0, 10, 0, 10, 3, 6, 3, 6, 6, 0, 6))}), Nothing, False)
-        Assert.Equal(6, ell.OuterLoop.Count)
-        Assert.False(ell.IsRectangleLikeOuterLoop)
-        Assert.Equal(0.8, ell.RectangleFillRatio, 6)
-
-        Dim known As New Dictionary(Of String, Edge)
-        Dim topFace = PolygonFace(up, 48, known, Pts(0, 0, 8, 0, 8, 6, 0, 6))
-        Dim chamfer = PolygonFace(New UnitVector(1, 0, 1), 17, known, New Point(8, 0, 1), New Point(10, 0, 0), New Point(10, 6, 0), New Point(8, 6, 1))
-        Dim both = extractor.Extract(New ObjectCollection({chamfer, topFace}), Nothing, False)
-        Assert.Single(both.AllLoops)
-        Assert.Equal({0.0, 0.0, 10.0, 10.0}, both.OuterLoop.Select(Function(p) Math.Round(p.X, 6)).OrderBy(Function(x) x))
-        Assert.True(both.IsRectangleLikeOuterLoop)
-
-        ' The rectangle's right side bulges out as a half ellipse (x = 10 + 5 sin t).
-        Dim curvedFace = PolygonFace(up, 74, New Dictionary(Of String, Edge), Pts(0, 0, 10, 0, 10, 6, 0, 6))
-        Dim arcEdge = DirectCast(DirectCast(curvedFace.EdgeLoops, StubCollection)(1).Edges, StubCollection)(2)
-        Dim ev As New CurveEvaluator()
-        ev.SetValue("GetParamExtents", New Double() {0, Math.PI})
-        ev.SetValue("GetPointAtParam", New Func(Of Object(), Object)(
-            Function(args)
-                Dim t = DirectCast(args(0), Double())(0)
-                Return New Double() {10 + 5 * Math.Sin(t), 3 - 3 * Math.Cos(t), 1}
-            End Function))
-        arcEdge.SetValue("GeometryType", CurveTypeEnum.kCircularArcCurve)
-        arcEdge.SetValue("Evaluator", ev)
-        Dim curved = extractor.Extract(New ObjectCollection({curvedFace}), Nothing, False)
-        Assert.True(curved.HasCurvedOuterLoop)
-        Assert.True(curved.OuterLoop.Count > 8)
-        Assert.False(curved.IsRectangleLikeOuterLoop)
     End Sub
 
 End Class
