@@ -36,6 +36,19 @@ Namespace Inventor
             Return 1
         End Function
 
+        ' Its box meets the box lo..hi (its own box taken once it is in a body).
+        Private _lo, _hi As Double()
+        Public Function Reaches(lo As Double(), hi As Double()) As Boolean
+            If _lo Is Nothing Then
+                _lo = If(IsBlock, Min, Enumerable.Range(0, 3).Select(Function(i) Math.Min(Base(i), Base(i) + Axis(i) * Height) - Radius).ToArray())
+                _hi = If(IsBlock, Max, Enumerable.Range(0, 3).Select(Function(i) Math.Max(Base(i), Base(i) + Axis(i) * Height) + Radius).ToArray())
+            End If
+            For i = 0 To 2
+                If _lo(i) > hi(i) + 0.000001 OrElse _hi(i) < lo(i) - 0.000001 Then Return False
+            Next
+            Return True
+        End Function
+
         ' Within the cylinder's cross-section along its length: a hole's mouth, not the face it opens in.
         Public Function Covers(p As Double(), tol As Double) As Boolean
             If IsBlock Then Return False
@@ -173,11 +186,12 @@ Namespace Inventor
             End Get
         End Property
 
-        ' Edges that meet at a point share its vertex.
-        Private ReadOnly _vertices As New List(Of Vertex)
+        ' Edges that meet at a point (to 5 decimals) share its vertex.
+        Private ReadOnly _vertices As New Dictionary(Of String, Vertex)
         Friend Function VertexAt(p As Double()) As Vertex
-            Dim v = _vertices.FirstOrDefault(Function(x) Norm(Sub3(Xyz(x.Point), p)) < 0.000001)
-            If v Is Nothing Then v = New Vertex() With {.Point = ToPoint(p)} : _vertices.Add(v)
+            Dim key = String.Join(";", p.Select(Function(c) (Math.Round(c, 5) + 0.0).ToString("0.00000", Globalization.CultureInfo.InvariantCulture)))
+            Dim v As Vertex = Nothing
+            If Not _vertices.TryGetValue(key, v) Then v = New Vertex() With {.Point = ToPoint(p)} : _vertices.Add(key, v)
             Return v
         End Function
 
@@ -219,14 +233,22 @@ Namespace Inventor
             Collect(piece)
         End Sub
 
+        ' The pieces whose boxes meet the box lo..hi.
+        Private Function Near(lo As Double(), hi As Double()) As List(Of BodyPiece)
+            Return Pieces.Where(Function(x) x.Reaches(lo, hi)).ToList()
+        End Function
+
         ' Material just behind the block's side at any of 5 x 5 points across it.
         Private Function Behind(lo As Double(), hi As Double(), axis As Integer, at As Double, n As Double()) As Boolean
             Dim a1 = (axis + 1) Mod 3, a2 = (axis + 2) Mod 3
+            Dim flo = CType(lo.Clone(), Double()), fhi = CType(hi.Clone(), Double())
+            flo(axis) = at - 0.00001 : fhi(axis) = at + 0.00001
+            Dim around = Near(flo, fhi)
             For i = 0 To 4
                 For j = 0 To 4
                     Dim p = {0.0, 0.0, 0.0}
                     p(axis) = at : p(a1) = lo(a1) + (hi(a1) - lo(a1)) * (i + 0.5) / 5 : p(a2) = lo(a2) + (hi(a2) - lo(a2)) * (j + 0.5) / 5
-                    If Where(Sub3(p, Scale(n, 0.000001)), 0.000000001) >= 0 Then Return True
+                    If Where(Sub3(p, Scale(n, 0.000001)), 0.000000001, around) >= 0 Then Return True
                 Next
             Next
             Return False
@@ -257,7 +279,7 @@ Namespace Inventor
 
         ' A face of another piece whose surface holds the point, within that piece.
         Private Function FaceThrough(p As Double(), piece As BodyPiece) As Face
-            For Each other In Pieces.Where(Function(x) x IsNot piece)
+            For Each other In Near(p, p).Where(Function(x) x IsNot piece)
                 For Each f In other.Faces
                     Dim pl = TryCast(f.Geometry, Plane)
                     Dim onSurface = If(pl IsNot Nothing, Math.Abs(Dot(Sub3(p, Xyz(pl.RootPoint)), Xyz(pl.Normal))) < 0.000001,
@@ -272,10 +294,23 @@ Namespace Inventor
         ' its plane faces' normals) and, at a cylinder's end, its wall next to it in no other piece taken
         ' away: cut by another piece, it leaves the lines and arcs between the cuts.
         Private Sub TrimEdges()
+            Dim owners As New Dictionary(Of Edge, BodyPiece)
+            For Each x In Pieces
+                For Each e In x.Edges
+                    owners(e) = x
+                Next
+            Next
             For Each e In EdgeList.Cast(Of Edge)().ToList()
-                Dim owner = Pieces.FirstOrDefault(Function(x) x.Edges.Contains(e))
+                Dim owner As BodyPiece = Nothing
+                owners.TryGetValue(e, owner)
                 Dim circle = TryCast(e.Geometry, Circle), line = TryCast(e.Geometry, LineSegment)
                 If circle Is Nothing AndAlso line Is Nothing Then Continue For
+                ' Only the pieces about the edge can cut it.
+                Dim ends = If(circle Is Nothing, {Xyz(line.StartPoint), Xyz(line.EndPoint)},
+                              {Sub3(Xyz(circle.Center), {circle.Radius, circle.Radius, circle.Radius}), Add3(Xyz(circle.Center), {circle.Radius, circle.Radius, circle.Radius})})
+                Dim around = Near(Enumerable.Range(0, 3).Select(Function(i) Math.Min(ends(0)(i), ends(1)(i))).ToArray(),
+                                  Enumerable.Range(0, 3).Select(Function(i) Math.Max(ends(0)(i), ends(1)(i))).ToArray())
+                If (owner Is Nothing OrElse Not owner.Subtract) AndAlso Not around.Any(Function(x) x.Subtract) Then Continue For
                 Dim faces = e.Faces.Cast(Of Face)().ToArray()
                 Dim span = If(circle Is Nothing, 1.0, 2 * Math.PI)
                 Dim c, n, u, v, a, d As Double()
@@ -293,11 +328,11 @@ Namespace Inventor
                                    DirectCast(f.Evaluator, SurfaceEvaluator).GetNormalAtPoint(p, nf)
                                    q = Sub3(q, Scale(nf, 0.000000001))
                                Next
-                               If Where(q, 0.00000000000001) < 0 Then Return False
+                               If Where(q, 0.00000000000001, around) < 0 Then Return False
                                If circle Is Nothing OrElse owner Is Nothing OrElse owner.IsBlock Then Return True
                                Dim inward = If(Dot(Sub3(p, owner.Base), owner.Axis) < owner.Height / 2, owner.Axis, Scale(owner.Axis, -1))
                                Dim wall = Add3(p, Scale(inward, 0.000001))
-                               Return Not Pieces.Any(Function(x) x IsNot owner AndAlso x.Subtract AndAlso x.Where(wall, 0.00000000000001) = 1)
+                               Return Not around.Any(Function(x) x IsNot owner AndAlso x.Subtract AndAlso x.Where(wall, 0.00000000000001) = 1)
                            End Function
                 Const steps = 72
                 Dim ts = Enumerable.Range(0, steps + 1).Select(Function(i) span * i / steps).ToList()
@@ -350,9 +385,12 @@ Namespace Inventor
                                Add3(Add3(piece.Base, Scale(across, piece.Radius)), Scale(piece.Axis, piece.Height / 2)))
             DirectCast(wall.Evaluator, SurfaceEvaluator).Inward = piece.Subtract
             piece.Faces.Add(wall)
+            Dim around = Near({0, 1, 2}.Select(Function(i) Math.Min(piece.Base(i), piece.Base(i) + piece.Axis(i) * piece.Height) - piece.Radius).ToArray(),
+                              {0, 1, 2}.Select(Function(i) Math.Max(piece.Base(i), piece.Base(i) + piece.Axis(i) * piece.Height) + piece.Radius).ToArray())
+            Dim nearFaces As New HashSet(Of Face)(around.SelectMany(Function(x) x.Faces))
             For Each t In {0.0, piece.Height}
                 Dim center = Add3(piece.Base, Scale(piece.Axis, t))
-                Dim onPlane = FaceList.Cast(Of Face)().FirstOrDefault(Function(f) f.SurfaceType = SurfaceTypeEnum.kPlaneSurface AndAlso ContainsOnPlane(f, center, piece.Axis))
+                Dim onPlane = FaceList.Cast(Of Face)().FirstOrDefault(Function(f) nearFaces.Contains(f) AndAlso f.SurfaceType = SurfaceTypeEnum.kPlaneSurface AndAlso ContainsOnPlane(f, center, piece.Axis))
                 If onPlane Is Nothing AndAlso piece.Subtract AndAlso t > 0 Then
                     ' A blind hole's flat bottom.
                     onPlane = NewFace(Me, NewPlane(center, Scale(piece.Axis, -1)), SurfaceTypeEnum.kPlaneSurface, center)
@@ -362,7 +400,7 @@ Namespace Inventor
                 piece.Edges.Add(NewEdge(NewCircle(center, piece.Axis, piece.Radius), CurveTypeEnum.kCircleCurve, ends))
             Next
             ' A plane face along the axis that crosses the wall meets it in two lines (a notch's sides).
-            For Each other In Pieces.Where(Function(x) x.IsBlock)
+            For Each other In around.Where(Function(x) x.IsBlock)
                 For Each f In other.Faces
                     Dim n = Xyz(DirectCast(f.Geometry, Plane).Normal)
                     Dim d = Dot(Sub3(Xyz(DirectCast(f.Geometry, Plane).RootPoint), piece.Base), n)
@@ -538,9 +576,7 @@ Namespace Inventor
         Private Sub Rebuild(result As List(Of BodyPiece))
             Pieces.Clear()
             _vertices.Clear()
-            For Each item In FaceList.Cast(Of Object)().Concat(EdgeList.Cast(Of Object)()).ToList()
-                FaceList.RemoveItem(item) : EdgeList.RemoveItem(item)
-            Next
+            DirectCast(FaceList, Faces).Clear() : DirectCast(EdgeList, Edges).Clear()
             Pieces.AddRange(result)
             For Each piece In result.Where(Function(x) x.IsBlock)
                 AddBlock(piece)
@@ -571,12 +607,12 @@ Namespace Inventor
         End Sub
 
         ' In the body: in an added piece and in no piece taken away.
-        Friend Function Where(p As Double(), Optional tol As Double = 0.00001) As Integer
+        Friend Function Where(p As Double(), Optional tol As Double = 0.00001, Optional among As List(Of BodyPiece) = Nothing) As Integer
             Dim best = -1
-            For Each piece In Pieces.Where(Function(x) Not x.Subtract)
+            For Each piece In If(among, Pieces).Where(Function(x) Not x.Subtract)
                 best = Math.Max(best, piece.Where(p, tol))
             Next
-            For Each piece In Pieces.Where(Function(x) x.Subtract)
+            For Each piece In If(among, Pieces).Where(Function(x) x.Subtract)
                 Dim w = piece.Where(p, tol)
                 If w = 1 Then Return -1
                 If w = 0 AndAlso best = 1 Then best = 0
@@ -881,6 +917,10 @@ Namespace Inventor
         Inherits StubCollection
 
         Public Sub New()
+        End Sub
+
+        Friend Sub Clear()
+            Items.Clear()
         End Sub
 
         Public Sub New(values As IEnumerable)

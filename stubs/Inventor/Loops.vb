@@ -5,7 +5,20 @@
 ' is outer. A plane face's closest point to a point.
 Namespace Inventor
     Partial Public Class EdgeLoops
+        ' The loops last found for a face, by its edges' keys (they change when its edges do).
+        Private Shared ReadOnly _found As New Runtime.CompilerServices.ConditionalWeakTable(Of Face, Tuple(Of String, EdgeLoops))
+
         Friend Shared Function OfFace(face As Face) As EdgeLoops
+            Dim keys = String.Join(",", If(TryCast(face.GetValue("Edges"), IEnumerable), New Edge() {}).Cast(Of Edge)().Select(Function(e) e.TransientKey))
+            Dim last As Tuple(Of String, EdgeLoops) = Nothing
+            If _found.TryGetValue(face, last) AndAlso last.Item1 = keys Then Return last.Item2
+            _found.Remove(face)
+            Dim loops = Found(face)
+            _found.Add(face, Tuple.Create(keys, loops))
+            Return loops
+        End Function
+
+        Private Shared Function Found(face As Face) As EdgeLoops
             Dim groups As New List(Of List(Of Edge))
             For Each e As Edge In If(TryCast(face.GetValue("Edges"), IEnumerable), New Edge() {})
                 Dim joined = groups.Where(Function(g) g.Any(Function(x) Meet(x, e))).ToList()
