@@ -8,20 +8,31 @@ Public Class DrawingTests
 
     Private ReadOnly _app As New Inventor.Application()
 
-    ' A 10 x 8 x 1 cm plate (x, y, z from 0) cut by the given blocks (min, max corners) and cylinders
-    ' (bottom centre, top centre, radius), imported as the part's base feature.
-    Private Function CutPlate(blocks As Point()(), cylinders As Object()) As PartDocument
+    ' A 10 x 8 x 1 cm plate (or w x d; x, y, z from 0) cut by the given cylinders (bottom centre, top
+    ' centre, radius) and blocks (min, max corners) one by one, or (joined) all at once as one tool,
+    ' imported as the part's base feature.
+    Private Function CutPlate(blocks As Point()(), cylinders As Object(), Optional w As Double = 10, Optional d As Double = 8, Optional joined As Boolean = False) As PartDocument
         Dim brep = _app.TransientBRep
         Dim box = _app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 8, 1))
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(w, d, 1))
         Dim plate = brep.CreateSolidBlock(box)
+        Dim tools As New List(Of SurfaceBody)
         For i = 0 To cylinders.Length - 1 Step 3
-            brep.DoBoolean(plate, brep.CreateSolidCylinderCone(cylinders(i), cylinders(i + 1), cylinders(i + 2), cylinders(i + 2), cylinders(i + 2)), BooleanTypeEnum.kBooleanTypeDifference)
+            tools.Add(brep.CreateSolidCylinderCone(cylinders(i), cylinders(i + 1), cylinders(i + 2), cylinders(i + 2), cylinders(i + 2)))
         Next
         For Each corners In blocks
             Dim b = _app.TransientGeometry.CreateBox()
             b.Extend(corners(0)) : b.Extend(corners(1))
-            brep.DoBoolean(plate, brep.CreateSolidBlock(b), BooleanTypeEnum.kBooleanTypeDifference)
+            tools.Add(brep.CreateSolidBlock(b))
+        Next
+        If joined AndAlso tools.Count > 0 Then
+            For Each t In tools.Skip(1)
+                brep.DoBoolean(tools(0), t, BooleanTypeEnum.kBooleanTypeUnion)
+            Next
+            tools.RemoveRange(1, tools.Count - 1)
+        End If
+        For Each t In tools
+            brep.DoBoolean(plate, t, BooleanTypeEnum.kBooleanTypeDifference)
         Next
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         Import(part, plate)
@@ -241,21 +252,19 @@ Public Class DrawingTests
         Assert.False(curved.IsRectangleLikeOuterLoop)
     End Sub
 
-    ' The hole table gives up on cutout rows past 130 points; centres within 0.05 mm of one
-    ' already counted are one row.
+    ' ROBO DRAW's table analysis gives up the hole table when its cutout centres pass 130 points: 66
+    ' slots (132 centres, cut at once by one tool) on a plate with no drilled hole leave no table
+    ' and no cutout rows.
     <Fact>
-    Public Sub HoleTablePointLimitCountsDistinctCutoutCentres()
-        Dim pts = Enumerable.Range(0, 130).Select(Function(i) New RoboCutoutHoleTableAdapter.RoboCutoutHoleTablePoint With {
-            .SheetPoint = New Point2d(i, 0), .Xmm = i * 10.0, .Ymm = 5.0}).ToList()
-        pts.Add(New RoboCutoutHoleTableAdapter.RoboCutoutHoleTablePoint With {.SheetPoint = New Point2d(0, 0), .Xmm = 0.03, .Ymm = 5.02})
-        Dim counted As Integer = -1
-
-        Assert.False(RoboCutoutHoleTableAdapter.ExceedsCutoutTablePointLimit(Nothing, Nothing, Nothing, Nothing, False, pts, counted))
-        Assert.Equal(130, counted)
-
-        pts.Add(New RoboCutoutHoleTableAdapter.RoboCutoutHoleTablePoint With {.SheetPoint = New Point2d(0, 1), .Xmm = 0.0, .Ymm = 15.0})
-        Assert.True(RoboCutoutHoleTableAdapter.ExceedsCutoutTablePointLimit(Nothing, Nothing, Nothing, Nothing, False, pts, counted))
-        Assert.Equal(131, counted)
+    Public Sub HoleTableIsGivenUpPastItsCutoutPointLimit()
+        Dim blocks As New List(Of Point()), cylinders As New List(Of Object)
+        For i = 0 To 65
+            CutSlot(blocks, cylinders, 1 + 2.5 * (i Mod 11), 0.2, 1.6 + 2.5 * (i Mod 11), 0.2, 1.5 + 3 * (i \ 11), -1, 2)
+        Next
+        Dim part = CutPlate(blocks.ToArray(), cylinders.ToArray(), 28, 18, True)
+        Dim analizator = Analysed(part, Cutouts(part))
+        Assert.True(analizator.TabelaOtworowPominietaPrzezLimit)
+        Assert.Empty(analizator.CutoutHoleTablePoints)
     End Sub
 
 End Class
