@@ -43,7 +43,7 @@ Public Class DrawingTests
         Return DirectCast(part.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)()
     End Function
 
-    ' The plane face with the given normal through the point.
+    ' The plane face whose normal's z is nz, at height z.
     Private Shared Function PlaneAt(part As PartDocument, nz As Double, z As Double) As Face
         Return Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso Math.Abs(f.Geometry.Normal.Z - nz) < 0.000001 AndAlso Math.Abs(f.Geometry.RootPoint.Z - z) < 0.000001)
     End Function
@@ -222,7 +222,7 @@ Public Class DrawingTests
     <Fact>
     Public Sub ContourOutlineOfFacesIsClassifiedAgainstItsRectangle()
         Dim extractor As New ProjectedOuterContourFromFaces(_app, 0.0001, True)
-        Dim outline = Function(doc As PartDocument, faces As Face()) extractor.Extract(New ObjectCollection(faces), doc.ComponentDefinition, False)
+        Dim outline = Function(doc As PartDocument, faces As Face()) extractor.Extract(_app.TransientObjects.CreateObjectCollection(faces), doc.ComponentDefinition, False)
 
         Dim part = CutPlate({}, {})
         Dim plain = outline(part, {PlaneAt(part, 1, 1)})
