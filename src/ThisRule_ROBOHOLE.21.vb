@@ -431,7 +431,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Return values.Max()
     End Function
     ''' <summary>
-    ''' Both lists must already exist; Clear on Nothing throws.
+    ''' Both lists live as long as the rule; each join starts with them empty.
     ''' </summary>
     Private Sub ClearJoinPrzelotRuntimeResolutionState()
         Me._joinPrzelotResolvedMainPairs.Clear()

@@ -60,8 +60,8 @@ Partial Public Class ThisRule_ROBOHOLE
     Private Sub ClearJoinPrzelotFitRuntimeResolutionState()
         _joinPrzelotFitLastRequirements = Nothing
         _joinPrzelotFitResolvedPairs = Nothing
-        _joinPrzelotResolvedMainPairs = Nothing
-        _joinPrzelotResolvedDowelPairs = Nothing
+        _joinPrzelotResolvedMainPairs.Clear()
+        _joinPrzelotResolvedDowelPairs.Clear()
     End Sub
 
 #End Region

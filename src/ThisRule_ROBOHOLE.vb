@@ -91,8 +91,8 @@ Partial Public Class ThisRule_ROBOHOLE
     '#################### [PRZELOT_SIDEB_PREEXEC] START ############################
     Private Const PRZELOT_MAIN_SCREW_PROTRUSION_MM As Double = 3.0
 
-    Private _joinPrzelotResolvedMainPairs As List(Of RoboJoinPrzelotResolvedMainPair)
-    Private _joinPrzelotResolvedDowelPairs As List(Of RoboJoinPrzelotResolvedDowelPair)
+    Private ReadOnly _joinPrzelotResolvedMainPairs As New List(Of RoboJoinPrzelotResolvedMainPair)
+    Private ReadOnly _joinPrzelotResolvedDowelPairs As New List(Of RoboJoinPrzelotResolvedDowelPair)
     '#################### [PRZELOT_SIDEB_PREEXEC] END ##############################
     '################################################################################
 

@@ -8,12 +8,11 @@ Imports Inventor
 ' projection inserts (GWINT, POD ŚRUBĘ) take their screws from a family the test puts in the stand-in's
 ' Content Center, bound in the settings as the settings window writes it.
 Public Class HoleProjectionTests
-    Inherits StandInWorkspace
+    Inherits RoboHoleSession
 
     Private ReadOnly _rule As ThisRule_ROBOHOLE
     Private ReadOnly _target As PartDocument
     Private _source As PartDocument
-    Private ReadOnly _asm As AssemblyDocument
 
     Public Sub New()
         MyBase.New("evtavo-projection-")
@@ -22,24 +21,6 @@ Public Class HoleProjectionTests
         _asm.SaveAs(IO.Path.Combine(_ws, "TOP.iam"), False)
         _rule = New ThisRule_ROBOHOLE(_app, Nothing)
     End Sub
-
-    ' A plate 100 x 60 mm from z0 to z1 (cm), imported as a base body, with through holes of the radius at x = 3 and 7 cm.
-    Private Function Plate(name As String, z0 As Double, z1 As Double, Optional holeRadius As Double = 0) As PartDocument
-        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Dim brep = _app.TransientBRep
-        Dim box = _app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, z0))
-        box.Extend(New Point(10, 6, z1))
-        Dim body = brep.CreateSolidBlock(box)
-        If holeRadius > 0 Then
-            For Each x In {3.0, 7.0}
-                brep.DoBoolean(body, brep.CreateSolidCylinderCone(New Point(x, 3, z0), New Point(x, 3, z1), holeRadius, holeRadius, holeRadius), BooleanTypeEnum.kBooleanTypeDifference)
-            Next
-        End If
-        Import(part, body)
-        part.SaveAs(IO.Path.Combine(_ws, name), False)
-        Return part
-    End Function
 
     Private Function Run(name As String, ParamArray args As Object()) As Object
         Return GetType(ThisRule_ROBOHOLE).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(_rule, args)
@@ -73,7 +54,7 @@ Public Class HoleProjectionTests
                         Return CType(p, FaceProxy)
                     End Function
         Dim faces = CType(_target.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)()
-        Dim top = proxy(tgt, If(farFace, faces.First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z < -0.5), HoleRuleTests.TopOf(_target)))
+        Dim top = proxy(tgt, If(farFace, faces.First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z < -0.5), FaceZ(_target, 1)))
         Dim walls = CType(_source.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().
             Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface AndAlso (Not counterbores OrElse f.Geometry.Radius > 0.35)).Select(Function(f) proxy(src, f)).ToList()
 

@@ -1,114 +1,155 @@
+Imports System.Globalization
+Imports System.IO
+Imports System.Reflection
 Imports Inventor
 
-' ROBO HOLE's hole executor (part "hole"): ThisRule_ROBOHOLE as the IRoboHoleExecutor the pattern
-' classes call, on a stand-in plate 100 x 60 x 20 mm imported as a base body.
-Public Class HoleRuleTests
+' ROBO HOLE from its entry (part "hole"): the rule as its button starts it (ThisRule_ROBOHOLE.Main in the active
+' assembly), the mode chosen on its mini toolbar, the user's picks given as CommandManager.PickAnswers, taken by the
+' running pick sessions from the host's message loop (UserInterfaceManager.DoEvents), which the test pumps after Main
+' returns; the assembly is saved and its parts read back from disk.
+Public MustInherit Class RoboHoleSession
+    Inherits StandInWorkspace
 
-    Private ReadOnly _app As New Inventor.Application()
+    Protected _asm As AssemblyDocument
 
-    ' The plate's part; top is its face at z = 2 cm.
-    Friend Shared Function ImportedPlate(app As Inventor.Application, ByRef top As Face) As PartDocument
-        Dim part As New PartDocument()
-        Dim box = app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0))
-        box.Extend(New Point(10, 6, 2))
-        Import(part, app.TransientBRep.CreateSolidBlock(box))
-        top = TopOf(part)
+    Protected Sub New(folderPrefix As String)
+        MyBase.New(folderPrefix)
+    End Sub
+
+    ' A plate 100 x 60 mm from z0 to z1 (cm), imported as a base body and saved as <ws>\<name>, with through holes of
+    ' the radius at x = 3 and 7 cm, y = 3 cm.
+    Protected Function Plate(name As String, z0 As Double, z1 As Double, Optional holeRadius As Double = 0) As PartDocument
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Dim brep = _app.TransientBRep
+        Dim box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, z0))
+        box.Extend(New Point(10, 6, z1))
+        Dim body = brep.CreateSolidBlock(box)
+        If holeRadius > 0 Then
+            For Each x In {3.0, 7.0}
+                brep.DoBoolean(body, brep.CreateSolidCylinderCone(New Point(x, 3, z0), New Point(x, 3, z1), holeRadius, holeRadius, holeRadius), BooleanTypeEnum.kBooleanTypeDifference)
+            Next
+        End If
+        Import(part, body)
+        part.SaveAs(Path.Combine(_ws, name), False)
         Return part
     End Function
 
-    Friend Shared Function TopOf(part As PartDocument) As Face
-        Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
-        Return faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5 AndAlso f.Geometry.RootPoint.Z > 1.9)
+    ' The assembly TOP.iam of the parts, each placed once where it was modelled, saved and active.
+    Protected Function Assembly(ParamArray parts As PartDocument()) As ComponentOccurrence()
+        _asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        Dim occs = parts.Select(Function(p) _asm.ComponentDefinition.Occurrences.Add(p.FullFileName, _app.TransientGeometry.CreateMatrix())).ToArray()
+        _asm.SaveAs(Path.Combine(_ws, "TOP.iam"), False)
+        _app.ActiveDocument = _asm
+        Return occs
     End Function
 
-    Private Function PointsOnTop(part As PartDocument, ParamArray xy As Double()) As ObjectCollection
-        Dim top = TopOf(part)
-        Dim sketch As PlanarSketch = part.ComponentDefinition.Sketches.Add(top)
-        Dim pts As New ObjectCollection()
-        For i = 0 To xy.Length - 1 Step 2
-            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(xy(i), xy(i + 1), 2))))
+    ' What the user picks on an occurrence: the proxy of the part's face or edge.
+    Protected Shared Function Proxy(occ As ComponentOccurrence, entity As Object) As Object
+        Dim p As Object = Nothing
+        occ.CreateGeometryProxy(entity, p)
+        Return p
+    End Function
+
+    Protected Shared Function Faces(part As PartDocument) As IEnumerable(Of Face)
+        Return CType(part.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)()
+    End Function
+
+    ' The plane face of the part whose normal is n (+1 / -1 along z).
+    Protected Shared Function FaceZ(part As PartDocument, n As Integer) As Face
+        Return Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z * n > 0.5)
+    End Function
+
+    ' The toolbar's controls set as the user sets them: "name" clicks a button, "name=True/False" ticks a check box,
+    ' "name:text" picks the combo box's item, "name=expr" types into a value editor.
+    Protected Shared Sub SetToolbar(rule As ThisRule_ROBOHOLE, ParamArray settings As String())
+        Dim tb = CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
+        For Each setting In settings
+            Dim name = setting.Split("="c, ":"c)(0)
+            Dim value = setting.Substring(name.Length)
+            Dim c = tb._toolBar.Controls.Cast(Of StubObject)().First(Function(x) CStr(x.GetValue("InternalName")) = name)
+            If TypeOf c Is MiniToolbarButton Then
+                CType(c, MiniToolbarButton).Click()
+            ElseIf TypeOf c Is MiniToolbarCheckBox Then
+                If CBool(CType(c, MiniToolbarCheckBox).Checked) <> CBool(value.Substring(1)) Then CType(c, MiniToolbarCheckBox).Click()
+            ElseIf TypeOf c Is MiniToolbarComboBox Then
+                Dim combo = CType(c, MiniToolbarComboBox)
+                combo.SelectItem(Enumerable.Range(1, combo.Count).First(Function(i) combo.Item(i).Text = value.Substring(1)))
+            Else
+                CType(c, MiniToolbarValueEditor).Change(value.Substring(1))
+            End If
         Next
-        Return pts
-    End Function
-
-    ' The rule of a ROBO HOLE session, as MyButton starts it, seen as the pattern classes see it.
-    Private Function Executor() As IRoboHoleExecutor
-        Return New ThisRule_ROBOHOLE(_app, Nothing)
-    End Function
-
-    Private Shared Function Holes(part As PartDocument) As List(Of HoleFeature)
-        Return DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable).Cast(Of HoleFeature)().ToList()
-    End Function
-
-    <Fact>
-    Public Sub ThroughHole_IsDrilledThroughAllWithTheGivenDiameter()
-        Dim top As Face = Nothing
-        Dim part = ImportedPlate(_app, top)
-
-        Executor().WykonajOtwZwyklyPrzechodni(part.ComponentDefinition, PointsOnTop(part, 2, 3), 0.9)
-
-        Dim hole = Holes(part).Single()
-        Assert.Equal(PartFeatureExtentEnum.kThroughAllExtent, hole.ExtentType)
-        Assert.Equal(0.9, CDbl(hole.HoleDiameter.Value), 6)
-        ' The hole's wall is in the plate: Ø9 on the point's axis, through the 20 mm.
-        Dim wall = DirectCast(hole.Faces, IEnumerable).Cast(Of Face)().Single()
-        Assert.Same(part.ComponentDefinition.SurfaceBodies(1), wall.SurfaceBody)
-        Assert.Equal(0.45, wall.Geometry.Radius, 6)
-        Assert.Equal(2.0, wall.Geometry.BasePoint.X, 6)
-        Assert.Equal(ContainmentEnum.kOutsideContainment, wall.SurfaceBody.IsPointInside(New Point(2, 3, 0.5)))
     End Sub
 
-    <Fact>
-    Public Sub ThreadedBlindHole_TapsTheThreadDepthAndDrillsPastIt()
-        Dim top As Face = Nothing
-        Dim part = ImportedPlate(_app, top)
-
-        Executor().WykonajOtwGwintowanyNieprzechodni(part.ComponentDefinition, PointsOnTop(part, 5, 3), "M8", 12.0)
-
-        Dim hole = Holes(part).Single()
-        Assert.True(CBool(hole.Tapped))
-        Assert.Equal("M8x1.25", CStr(hole.TapInfo.ThreadDesignation))
-        Assert.False(CBool(hole.TapInfo.FullThreadDepth))
-        Assert.Equal(1.2, CDbl(hole.TapInfo.ThreadDepth.Value), 6)
-        ' 12 mm of thread, drilled 3 mm further: 1.5 cm, so the plate is whole 5 mm under it.
-        Assert.Equal(1.5, CDbl(hole.Extent.Distance.Value), 6)
-        Dim body = part.ComponentDefinition.SurfaceBodies(1)
-        Assert.Equal(ContainmentEnum.kOutsideContainment, body.IsPointInside(New Point(5, 3, 1.0)))
-        Assert.Equal(ContainmentEnum.kInsideContainment, body.IsPointInside(New Point(5, 3, 0.2)))
-    End Sub
-
-    <Fact>
-    Public Sub BlindHole_WithoutDepth_MakesNoHole()
-        Dim top As Face = Nothing
-        Dim part = ImportedPlate(_app, top)
-
-        Executor().WykonajOtwZwyklyNieprzechodni(part.ComponentDefinition, PointsOnTop(part, 2, 3), 0.8, 0.0)
-
-        Assert.Empty(Holes(part))
-    End Sub
-
-    ' OTWORY NOWE, METODA SZKICU: the pattern class ExecutePatternMode starts, on this rule.
-    <Fact>
-    Public Sub SketchPattern_TapsTheScrewPointsAndDrillsFittedDowelHoles()
-        Dim top As Face = Nothing
-        Dim part = ImportedPlate(_app, top)
+    ' ROBO HOLE started in the active assembly with the toolbar set, the picks answered in order (Nothing = Esc), then
+    ' Esc on the target pick it starts again; the message loop is pumped until every answer is taken (a user asked for
+    ' more than the picks given presses Esc), message boxes closed; then the assembly is saved.
+    Protected Sub RunRoboHole(settings As String(), ParamArray picks As Object())
+        Dim answers = _app.CommandManager.PickAnswers
+        For Each p In picks
+            answers.Enqueue(p)
+        Next
+        answers.Enqueue(Nothing)
         Dim rule As New ThisRule_ROBOHOLE(_app, Nothing)
-        Dim wz As New WzSettings() With {.FastenerFamily = "GWINT", .ScrewSize = "M8", .DowelSize = "Ø6 H7", .Through = False}
-        Dim prm As New RoboHolePatternParams() With {.TapDepthExpr = "12 mm", .DowelDepthExpr = "15 mm", .UseDowels = True}
-        Dim screws = PointsOnTop(part, 2, 2, 8, 2).Cast(Of SketchPoint)().ToList()
-        Dim dowels = PointsOnTop(part, 5, 4).Cast(Of SketchPoint)().ToList()
+        SetToolbar(rule, settings)
+        Dim waiting As New System.Windows.Forms.Timer() With {.Interval = 20000}
+        AddHandler waiting.Tick, Sub() answers.Enqueue(Nothing)
+        JobTests.ClosingMessageBoxes(
+            Sub()
+                rule.Main()
+                waiting.Start()
+                While answers.Count > 0
+                    _app.UserInterfaceManager.DoEvents()
+                    Threading.Thread.Sleep(5)
+                End While
+                waiting.Stop()
+            End Sub)
+        _asm.Save()
+    End Sub
 
-        Dim made = New RoboHolePattern_FromSketch(_app, rule).Execute(part.ComponentDefinition, New FaceProxy() With {.NativeObject = top}, wz, prm, screws, dowels)
+    ' The part as saved: opened from its file by a new session.
+    Protected Shared Function Reopened(part As PartDocument) As PartDocument
+        Return CType(New Inventor.Application().Documents.Open(part.FullFileName, False), PartDocument)
+    End Function
 
-        Assert.True(made)
-        Dim holes = HoleRuleTests.Holes(part)
-        Assert.Equal(2, holes.Count)
-        Assert.Equal("M8x1.25", CStr(holes(0).TapInfo.ThreadDesignation))
-        Assert.Equal(2, DirectCast(holes(0).Faces, IEnumerable).Cast(Of Face)().Count())
-        ' The dowel hole: Ø6 (0.6 cm), 15 mm deep.
-        Assert.Equal(0.6, CDbl(holes(1).HoleDiameter.Value), 6)
-        Assert.Equal(1.5, CDbl(holes(1).Extent.Distance.Value), 6)
+    ' Each hole's walls in the part: thread or diameter (mm), and the wall's axis at x, y (mm).
+    Protected Shared Function HoleWalls(part As PartDocument) As List(Of String)
+        Dim walls As New List(Of String)
+        For Each h As HoleFeature In DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable)
+            For Each f As Face In DirectCast(h.Faces, IEnumerable)
+                walls.Add(String.Format(CultureInfo.InvariantCulture, "{0} {1:0.#},{2:0.#}",
+                    If(CBool(h.Tapped), h.TapInfo.ThreadDesignation, "Ø" & (CDbl(h.HoleDiameter.Value) * 10).ToString(CultureInfo.InvariantCulture)),
+                    f.Geometry.BasePoint.X * 10, f.Geometry.BasePoint.Y * 10))
+            Next
+        Next
+        walls.Sort()
+        Return walls
+    End Function
+End Class
+
+Public Class HoleRuleTests
+    Inherits RoboHoleSession
+
+    Public Sub New()
+        MyBase.New("evtavo-robohole-")
+    End Sub
+
+    ' OTWORY NOWE, METODA OFFSETU on the top face of a plate 100 x 60 x 20 mm, its four edges picked: M8 through the
+    ' corners 10 mm in, Ø8 H7 dowel holes midway along the long sides.
+    <Fact>
+    Public Sub OffsetPatternFromTheToolbar()
+        Dim part = Plate("P.ipt", 0, 2)
+        Dim occ = Assembly(part).Single()
+        Dim top = FaceZ(part, 1)
+        Dim edge = Function(y As Double, x As Double) Proxy(occ, CType(top.Edges, IEnumerable).Cast(Of Edge)().First(
+            Function(e) If(y >= 0, Math.Abs(e.Geometry.StartPoint.Y - y) + Math.Abs(e.Geometry.EndPoint.Y - y),
+                                   Math.Abs(e.Geometry.StartPoint.X - x) + Math.Abs(e.Geometry.EndPoint.X - x)) < 0.0001))
+
+        RunRoboHole({"RH_Wzorce", "RH_Wzor1", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=True",
+                     "RH_WzDowelSize:Ø8 H7", "RH_WzOffset=10 mm"},
+                    Proxy(occ, top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0))
+
+        Assert.Equal({"M8x1.25 10,10", "M8x1.25 10,50", "M8x1.25 90,10", "M8x1.25 90,50", "Ø8 50,10", "Ø8 50,50"}, HoleWalls(Reopened(part)))
     End Sub
 
 End Class

@@ -11,7 +11,7 @@ Namespace Inventor
             TransientGeometry = New TransientGeometry()
             TransientObjects = New TransientObjects()
             CommandManager = New CommandManager(Me)
-            UserInterfaceManager = New UserInterfaceManager()
+            UserInterfaceManager = New UserInterfaceManager(Me)
             DesignProjectManager = New DesignProjectManager() With {.App = Me}
             ApplicationEvents = New ApplicationEvents()
             ApplicationAddIns = New ApplicationAddIns(Me)

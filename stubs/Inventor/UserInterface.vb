@@ -1,6 +1,7 @@
 ' Stand-in for Autodesk Inventor's API: commands, buttons, the ribbon and interaction sessions,
-' written from the add-in's calls. There is no screen: a host presses a button with Execute, answers
-' a Pick through CommandManager.PickAnswers and ends a session with InteractionEvents.Stop.
+' written from the add-in's calls. There is no screen: a host presses a button with Execute and gives
+' what the user picks through CommandManager.PickAnswers, for a Pick and for a running interaction
+' session alike; the host's message loop (UserInterfaceManager.DoEvents) hands them to the session.
 Namespace Inventor
 
     Public Delegate Sub ButtonDefinitionSink_OnExecuteEventHandler(Context As NameValueMap)
@@ -47,8 +48,11 @@ Namespace Inventor
         End Function
 
         Public Function CreateInteractionEvents() As InteractionEvents
-            Return New InteractionEvents()
+            Return New InteractionEvents() With {.Manager = Me}
         End Function
+
+        ' The session started last and still running: the one the user's picks go to.
+        Friend RunningInteraction As InteractionEvents
 
         ' The file name waits for the next command that takes one.
         Public Sub PostPrivateEvent(eventType As PrivateEventTypeEnum, data As Object)
@@ -186,7 +190,10 @@ Namespace Inventor
     Public Class UserInterfaceManager
         Inherits StubObject
 
-        Public Sub New()
+        Private ReadOnly _app As Application
+
+        Public Sub New(app As Application)
+            _app = app
             Ribbons = New Ribbons()
             For Each name In {"ZeroDoc", "Part", "Assembly", "Drawing"}
                 Ribbons.AddItem(New Ribbon() With {.InternalName = name})
@@ -195,9 +202,20 @@ Namespace Inventor
 
         Public ReadOnly Property Ribbons As Ribbons
 
-        ' WinForms windows shown by the add-in get their messages handled.
+        ' WinForms windows and timers of the add-in get their messages handled; then the running
+        ' interaction session gets the user's next answer, if one is waiting: Nothing is Esc (the
+        ' session stops), anything else is picked.
         Public Sub DoEvents()
             System.Windows.Forms.Application.DoEvents()
+            Dim commands = _app.CommandManager
+            Dim session = commands.RunningInteraction
+            If session Is Nothing OrElse Not session.Running OrElse commands.PickAnswers.Count = 0 Then Return
+            Dim answer = commands.PickAnswers.Dequeue()
+            If answer Is Nothing Then
+                session.Stop()
+            Else
+                session.SelectEvents.RaiseSelect(New ObjectsEnumerator({answer}), Nothing, Nothing)
+            End If
         End Sub
     End Class
 
@@ -301,7 +319,8 @@ Namespace Inventor
         Public Property ShowText As Boolean
     End Class
 
-    ' A selection session: Start runs it, Stop ends it and raises OnTerminate.
+    ' A selection session: Start runs it (the application's running session from then on), Stop ends
+    ' it and raises OnTerminate.
     Partial Public Class InteractionEvents
         Public Sub New()
             SelectEvents = New SelectEvents()
@@ -313,14 +332,17 @@ Namespace Inventor
         Public Property InteractionDisabled As Boolean
         Public Property StatusBarText As String = ""
         Public Property Running As Boolean
+        Friend Manager As CommandManager
 
         Public Sub Start()
             Running = True
+            If Manager IsNot Nothing Then Manager.RunningInteraction = Me
         End Sub
 
         Public Sub [Stop]()
             If Not Running Then Return
             Running = False
+            If Manager IsNot Nothing AndAlso Manager.RunningInteraction Is Me Then Manager.RunningInteraction = Nothing
             RaiseTerminate()
         End Sub
     End Class
