@@ -139,6 +139,16 @@ Public NotInheritable Class FastenerBindingHelpers
     End Function
 
     ''' <summary>
+    ''' The binding editor's OK: the rows become My.Settings.FastenerBindingList, their families'
+    ''' tables are captured and the settings saved.
+    ''' </summary>
+    Public Shared Sub SaveBindingList(app As Inventor.Application, rows As IEnumerable(Of FastenerBindingRow))
+        My.Settings.FastenerBindingList = FastenerBindingHelpers.FormatBindingList(rows)
+        FastenerBindingHelpers.CaptureFamilySnapshots(app, rows)
+        My.Settings.Save()
+    End Sub
+
+    ''' <summary>
     ''' Writes My.Settings.FastenerFamilySnapshotsJson for the rows: the table of each bound family
     ''' (its columns, and each row's cells as invariant text by column) as ROBO HOLE finds the family
     ''' in Inventor's Content Center, under ROBO HOLE's snapshot key. A family not found keeps the

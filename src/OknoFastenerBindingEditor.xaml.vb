@@ -46,9 +46,7 @@ Public Class OknoFastenerBindingEditor
             Return
         End If
 
-        My.Settings.FastenerBindingList = FastenerBindingHelpers.FormatBindingList(_rows)
-        FastenerBindingHelpers.CaptureFamilySnapshots(_invApp, _rows)
-        My.Settings.Save()
+        FastenerBindingHelpers.SaveBindingList(_invApp, _rows)
         Me.DialogResult = True
         Me.Close()
     End Sub

@@ -117,8 +117,8 @@ Namespace Inventor
         End Function
 
         ' A number is in cm; text is an expression ("12 mm").
-        Friend Shared Function LengthParameter(value As Object) As Parameter
-            Dim p As New Parameter() With {.Units = "mm"}
+        Friend Shared Function LengthParameter(value As Object, Optional owner As Document = Nothing) As Parameter
+            Dim p As New Parameter(owner) With {.Units = "mm"}
             If TypeOf value Is String Then p.Expression = CStr(value) Else p.Value = CDbl(value)
             Return p
         End Function
@@ -126,6 +126,7 @@ Namespace Inventor
         Private Function Make(kind As HoleTypeEnum, placement As Object, diameter As Object, depth As Object, direction As PartFeatureExtentDirectionEnum,
                               recessDiameter As Object, recessDepthOrAngle As Object) As HoleFeature
             Dim hole As New HoleFeature(Me, _def)
+            Dim owner = CType(_def.Document, Document) ' a change of its sizes changes the part
             hole.Name = "Hole" & (Count + 1).ToString()
             hole.HoleType = kind
             hole.SetValue("PlacementDefinition", placement)
@@ -150,13 +151,13 @@ Namespace Inventor
             End If
             If holeDiameter <= 0 Then Throw New ArgumentException("The hole diameter must be positive.")
             hole.Tapped = hole.TapInfo IsNot Nothing
-            hole.HoleDiameter = LengthParameter(holeDiameter)
+            hole.HoleDiameter = LengthParameter(holeDiameter, owner)
             Select Case kind
                 Case HoleTypeEnum.kCounterBoreHole
-                    hole.CBoreDiameter = LengthParameter(If(recessDiameter, 2 * holeDiameter))
-                    hole.CBoreDepth = LengthParameter(If(recessDepthOrAngle, holeDiameter))
+                    hole.CBoreDiameter = LengthParameter(If(recessDiameter, 2 * holeDiameter), owner)
+                    hole.CBoreDepth = LengthParameter(If(recessDepthOrAngle, holeDiameter), owner)
                 Case HoleTypeEnum.kCounterSinkHole
-                    hole.CSinkDiameter = LengthParameter(If(recessDiameter, 2 * holeDiameter))
+                    hole.CSinkDiameter = LengthParameter(If(recessDiameter, 2 * holeDiameter), owner)
                     hole.CSinkAngle = New Parameter() With {.Units = "deg", .Value = CDbl(If(recessDepthOrAngle, Math.PI / 2))}
             End Select
             If depth Is Nothing Then
