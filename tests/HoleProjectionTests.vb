@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Inventor
 
 ' ROBO HOLE, OTWORY RZUTY with WSTAW NORMALIA (part "hole"), from the entry: a source plate A (z 20..30 mm) lying on
@@ -15,59 +14,11 @@ Public Class HoleProjectionTests
         _target = Plate("B.ipt", 0, 2)
     End Sub
 
-    ' A family's template part: a shank Ø8 x 20 mm.
-    Private Function Shank() As PartDocument
-        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False), PartDocument)
-        Import(part, _app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4))
-        Return part
-    End Function
-
-    ' The family in the stand-in's Content Center (under the category, if one is given), and its binding as a row of
-    ' the binding editor's grid (a new row is a screw; the grid has no family internal name), saved by the editor's OK.
-    Private Sub BoundFamily(category As String, family As ContentFamily, bindingName As String, primaryColumn As String,
-                            lengthColumn As String, profile As String)
-        Dim node = _app.ContentCenter.TreeViewTopNode
-        If category <> "" Then
-            node = New ContentTreeViewNode(category)
-            _app.ContentCenter.TreeViewTopNode.ChildNodes.AddItem(node)
-        End If
-        node.Families.AddItem(family)
-        Dim row As New FastenerBindingRow With {.Kind = "Screw"}
-        row.DisplayName = bindingName
-        row.FamilyDisplayName = CStr(family.DisplayName)
-        row.FamilyFullPath = If(category = "", "", category & "\") & CStr(family.DisplayName)
-        row.PrimaryColumnName = primaryColumn
-        row.LengthColumnName = lengthColumn
-        row.InsertiMateName = "iInsert"
-        row.ScrewProfile = profile
-        FastenerBindingHelpers.SaveBindingList(_app, {row})
-    End Sub
-
-    ' The screws placed: the catalogue row's member file of each, read from the saved assembly, and the part whose hole
-    ' edge each is inserted on (the stand-in's file keeps only the constraints' names).
-    Private Function Screws() As List(Of String)
-        Dim asm = CType(New Inventor.Application().Documents.Open(_asm.FullFileName, False), AssemblyDocument)
-        Dim occs = DirectCast(asm.ComponentDefinition.Occurrences, IEnumerable).Cast(Of ComponentOccurrence)()
-        Dim members = occs.Where(Function(o) CStr(o.Definition.Document.FullFileName).Contains("Content Center Files")).ToList()
-        Dim constraints = DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().ToList()
-        Assert.Equal(members.Count, constraints.Count)
-        Return members.Select(Function(o, i) Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " &
-                                             CStr(constraints(i).GetValue("EntityOne").ContainingOccurrence.Name)).ToList()
-    End Function
-
-    Private Shared Function Holes(part As PartDocument) As List(Of HoleFeature)
-        Return DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable).Cast(Of HoleFeature)().ToList()
-    End Function
-
     ' GWINT: the target's top face and A's Ø9 holes picked; the target gets the M8 threads, and each clearance hole of
     ' the source the socket screw of the catalogue row long enough for the source plate and the thread, its head on A.
     <Fact>
     Public Sub GwintProjectionInsertsItsScrews()
-        Dim fam As New ContentFamily("ISO 4762", "ISO4762", "", Shank(), "THREAD", "LENGTH")
-        For Each length In {10, 16, 20, 25, 30, 40, 50}
-            fam.AddRow("M8x1.25", length)
-        Next
-        BoundFamily("Łączniki", fam, "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead")
+        SocketScrews()
         Dim source = Plate("A.ipt", 2, 3, 0.45)
         Dim occs = Assembly(source, _target)
         Dim walls = Faces(source).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f))

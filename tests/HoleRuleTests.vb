@@ -112,6 +112,59 @@ Public MustInherit Class RoboHoleSession
         Return CType(New Inventor.Application().Documents.Open(part.FullFileName, False), PartDocument)
     End Function
 
+    ' A family's template part: a shank Ø8 x 20 mm.
+    Protected Function Shank() As PartDocument
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False), PartDocument)
+        Import(part, _app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4))
+        Return part
+    End Function
+
+    ' The family in the stand-in's Content Center (under the category, if one is given), and its binding as a row of
+    ' the binding editor's grid (a new row is a screw; the grid has no family internal name), saved by the editor's OK.
+    Protected Sub BoundFamily(category As String, family As ContentFamily, bindingName As String, primaryColumn As String,
+                            lengthColumn As String, profile As String)
+        Dim node = _app.ContentCenter.TreeViewTopNode
+        If category <> "" Then
+            node = New ContentTreeViewNode(category)
+            _app.ContentCenter.TreeViewTopNode.ChildNodes.AddItem(node)
+        End If
+        node.Families.AddItem(family)
+        Dim row As New FastenerBindingRow With {.Kind = "Screw"}
+        row.DisplayName = bindingName
+        row.FamilyDisplayName = CStr(family.DisplayName)
+        row.FamilyFullPath = If(category = "", "", category & "\") & CStr(family.DisplayName)
+        row.PrimaryColumnName = primaryColumn
+        row.LengthColumnName = lengthColumn
+        row.InsertiMateName = "iInsert"
+        row.ScrewProfile = profile
+        FastenerBindingHelpers.SaveBindingList(_app, {row})
+    End Sub
+
+    ' The screws placed: the catalogue row's member file of each, read from the saved assembly, and the part whose hole
+    ' edge each is inserted on (the stand-in's file keeps only the constraints' names).
+    Protected Function Screws() As List(Of String)
+        Dim asm = CType(New Inventor.Application().Documents.Open(_asm.FullFileName, False), AssemblyDocument)
+        Dim occs = DirectCast(asm.ComponentDefinition.Occurrences, IEnumerable).Cast(Of ComponentOccurrence)()
+        Dim members = occs.Where(Function(o) CStr(o.Definition.Document.FullFileName).Contains("Content Center Files")).ToList()
+        Dim constraints = DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().ToList()
+        Assert.Equal(members.Count, constraints.Count)
+        Return members.Select(Function(o, i) Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " &
+                                             CStr(constraints(i).GetValue("EntityOne").ContainingOccurrence.Name)).ToList()
+    End Function
+
+    Protected Shared Function Holes(part As PartDocument) As List(Of HoleFeature)
+        Return DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable).Cast(Of HoleFeature)().ToList()
+    End Function
+
+    ' ISO 4762 socket screws M8 x 10..50 mm in the category Łączniki, bound as the screw.
+    Protected Sub SocketScrews()
+        Dim fam As New ContentFamily("ISO 4762", "ISO4762", "", Shank(), "THREAD", "LENGTH")
+        For Each length In {10, 16, 20, 25, 30, 40, 50}
+            fam.AddRow("M8x1.25", length)
+        Next
+        BoundFamily("Łączniki", fam, "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead")
+    End Sub
+
     ' Each hole's walls in the part: thread or diameter (mm), and the wall's axis at x, y (mm).
     Protected Shared Function HoleWalls(part As PartDocument) As List(Of String)
         Dim walls As New List(Of String)
@@ -150,6 +203,26 @@ Public Class HoleRuleTests
                     Proxy(occ, top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0))
 
         Assert.Equal({"M8x1.25 10,10", "M8x1.25 10,50", "M8x1.25 90,10", "M8x1.25 90,50", "Ø8 50,10", "Ø8 50,50"}, HoleWalls(Reopened(part)))
+    End Sub
+
+    ' POŁĄCZENIE, GWINT, METODA CENTERLINE: plate A (z 20..30 mm) on plate B (z 0..20 mm), A's top face picked, then
+    ' B's face under it: four holes on the long centre line (PITCH 30 / 70 mm), M8 threads through A (the first pick),
+    ' Ø9 clearance holes through B, counterbored from its far side, and in each the socket screw of the catalogue row
+    ' the join's length window takes (25 mm), its head in B's counterbore.
+    <Fact>
+    Public Sub JoinDrillsThroughBothPartsAndInsertsTheScrews()
+        SocketScrews()
+        Dim a = Plate("A.ipt", 2, 3)
+        Dim b = Plate("B.ipt", 0, 2)
+        Dim occs = Assembly(a, b)
+
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False",
+                     "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
+                    Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
+
+        Assert.Equal({"M8x1.25 15,30", "M8x1.25 35,30", "M8x1.25 65,30", "M8x1.25 85,30"}, HoleWalls(Reopened(a)))
+        Assert.Equal({"Ø9 15,30", "Ø9 15,30", "Ø9 35,30", "Ø9 35,30", "Ø9 65,30", "Ø9 65,30", "Ø9 85,30", "Ø9 85,30"}, HoleWalls(Reopened(b)))
+        Assert.Equal(Enumerable.Repeat("ISO 4762 M8x1.25 25.ipt @ B:1", 4), Screws())
     End Sub
 
 End Class
