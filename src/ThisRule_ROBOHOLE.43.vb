@@ -397,13 +397,13 @@ Partial Public Class ThisRule_ROBOHOLE
                 ' The ClearanceHoleType string is the only thing separating plain and countersunk
                 ' screw targets here.
                 tr.ClearanceHoleType = "BRAK"
-                tr.ThreadDesignation = item.SpecText
+                tr.ThreadDesignation = NormalizeMetricThreadDesignationForInventor(item.SpecText)
                 tr.DiameterMm = item.EdgeDiameterMm
 
             Case RoboManualFastenerRole.CountersunkScrew
                 tr.Intent = RoboJoinTargetHoleIntent.ClearanceOnTarget
                 tr.ClearanceHoleType = "STOŻEK"
-                tr.ThreadDesignation = item.SpecText
+                tr.ThreadDesignation = NormalizeMetricThreadDesignationForInventor(item.SpecText)
                 tr.DiameterMm = item.EdgeDiameterMm
 
             Case RoboManualFastenerRole.Dowel
@@ -430,7 +430,7 @@ Partial Public Class ThisRule_ROBOHOLE
              RoboManualFastenerRole.CountersunkScrew
 
                 fr.Kind = RoboJoinFastenerKind.Screw
-                fr.ThreadDesignation = item.SpecText
+                fr.ThreadDesignation = NormalizeMetricThreadDesignationForInventor(item.SpecText)
                 fr.NominalDiameterMm = item.NominalDiameterMm
 
             Case RoboManualFastenerRole.Dowel

@@ -61,7 +61,7 @@ Public MustInherit Class RoboHoleSession
     End Function
 
     ' The toolbar's controls set as the user sets them: "name" clicks a button, "name=True/False" ticks a check box,
-    ' "name:text" picks the combo box's item, "name=expr" types into a value editor.
+    ' "name:text" picks the combo box's item ("name:n" the dropdown's n-th), "name=expr" types into a value editor.
     Protected Shared Sub SetToolbar(rule As ThisRule_ROBOHOLE, ParamArray settings As String())
         Dim tb = CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
         For Each setting In settings
@@ -72,6 +72,8 @@ Public MustInherit Class RoboHoleSession
                 CType(c, MiniToolbarButton).Click()
             ElseIf TypeOf c Is MiniToolbarCheckBox Then
                 If CBool(CType(c, MiniToolbarCheckBox).Checked) <> CBool(value.Substring(1)) Then CType(c, MiniToolbarCheckBox).Click()
+            ElseIf TypeOf c Is MiniToolbarDropdown Then
+                CType(c, MiniToolbarDropdown).SelectItem(CInt(value.Substring(1)))
             ElseIf TypeOf c Is MiniToolbarComboBox Then
                 Dim combo = CType(c, MiniToolbarComboBox)
                 combo.SelectItem(Enumerable.Range(1, combo.Count).First(Function(i) combo.Item(i).Text = value.Substring(1)))
@@ -223,6 +225,29 @@ Public Class HoleRuleTests
         Assert.Equal({"M8x1.25 15,30", "M8x1.25 35,30", "M8x1.25 65,30", "M8x1.25 85,30"}, HoleWalls(Reopened(a)))
         Assert.Equal({"Ø9 15,30", "Ø9 15,30", "Ø9 35,30", "Ø9 35,30", "Ø9 65,30", "Ø9 65,30", "Ø9 85,30", "Ø9 85,30"}, HoleWalls(Reopened(b)))
         Assert.Equal(Enumerable.Repeat("ISO 4762 M8x1.25 25.ipt @ B:1", 4), Screws())
+    End Sub
+
+    ' The circular edge of the part's hole at x (cm) lying at height z (cm), as picked on the occurrence.
+    Private Shared Function HoleEdge(occ As ComponentOccurrence, part As PartDocument, x As Double, z As Double) As Object
+        Return Proxy(occ, Faces(part).SelectMany(Function(f) CType(f.Edges, IEnumerable).Cast(Of Edge)()).First(
+            Function(e) TypeOf e.Geometry Is Circle AndAlso Math.Abs(e.Geometry.Center.X - x) < 0.0001 AndAlso Math.Abs(e.Geometry.Center.Z - z) < 0.0001))
+    End Function
+
+    ' WSTAW NORMALIA, AUTO ŚRUBY: plate A (z 20..30 mm) with Ø9 holes on plate B (z 0..20 mm) with M8 tap drills on the
+    ' same axes; each Ø9 hole's edge on A's top picked, then B's hole edge at its bottom as that screw's length limit,
+    ' Esc: each hole takes the socket screw of the binding chosen on the toolbar, the row of M8 the join takes, as long
+    ' as the limit allows (30 mm), on A.
+    <Fact>
+    Public Sub ManualInsertPutsTheJoinsScrewIntoThePickedHoles()
+        SocketScrews()
+        Dim a = Plate("A.ipt", 2, 3, 0.45)
+        Dim b = Plate("B.ipt", 0, 2, 0.34)
+        Dim occs = Assembly(a, b)
+
+        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:1", "RH_ManualInsertBinding:ŚRUBA ISO 4762"},
+                    HoleEdge(occs(0), a, 3, 3), HoleEdge(occs(1), b, 3, 0), HoleEdge(occs(0), a, 7, 3), HoleEdge(occs(1), b, 7, 0), Nothing)
+
+        Assert.Equal({"ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 4762 M8x1.25 30.ipt @ A:1"}, Screws())
     End Sub
 
 End Class
