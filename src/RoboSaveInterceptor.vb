@@ -1,4 +1,4 @@
-﻿''' <summary>
+''' <summary>
 ''' Przechwytuje zapis rysunku w Inventorze (Ctrl+S) i zamiast niego uruchamia ROBO SAVE.
 ''' Włączany ustawieniem EnableSaveInterceptor, tylko z licencją EVTAVO (jak przycisk ROBO SAVE); przez
 ''' blokadę RoboSaveProxy nie działa w trakcie MASS DRAW ani wewnątrz zapisu, który sam ROBO SAVE wykonuje,
