@@ -304,7 +304,7 @@ Public Class MassDrawChoiceTests
 
     <Fact>
     Public Sub ClosingTheToolbarRaisesOnMiniToolbarClosedOnce()
-        _app.ActiveEditDocument = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
+        _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
         Dim rule As New ThisRule_MassDraw(_app, Nothing)
         Dim closed As Integer = 0
         AddHandler rule.OnMiniToolbarClosed, Sub(s, e) closed += 1

@@ -149,10 +149,10 @@ Public Class JobTests
             Next
             asm.SaveAs(Path.Combine(_ws, "Z750.iam"), False)
             Assert.True(BomTests.RoboBom(_app).Item1)
-            _app.ActiveDocument = part
+            part.Activate()
             Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
             CType(_app.ActiveDocument, Document).Close(True)
-            _app.ActiveDocument = asm
+            asm.Activate()
             Dim rule As New ThisRule_ROBOQUANTITY(_app)
             Dim statuses As New List(Of String)
 
