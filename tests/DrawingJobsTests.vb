@@ -29,10 +29,8 @@ Public Class DrawingJobsTests
     Public Sub PdfDxfExportsTheDrawingRoboSaveLeftOpen()
         Dim drawing = AssemblyDrawing("A-400")
         drawing.SaveAs(Path.Combine(_ws, "Szkic.idw"), False)
-        _app.ActiveDocument = drawing
-        Dim o = RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName,
-                                          Text.RegularExpressions.Regex.Replace(MySettings.Default.MaterialPropertiesList, "[;,]", ";"),
-                                          Text.RegularExpressions.Regex.Replace(MySettings.Default.AdditionalDrawingSuffixes, "[;,]", ";"))
+        drawing.Activate()
+        Dim o = CommonTests.RoboSave(_app)
         Assert.True(o.IsValid AndAlso Not (o.BrakBom OrElse o.BrakWBom))
         Dim modyfikacja = CStr(Krok(New ThisRule_PDF_DXF(_app), "EksportujPliki", CType(_app.ActiveDocument, DrawingDocument), _ws))
         Assert.Equal({"A-400.dxf", "A-400.pdf", "A-400.stp"}, Directory.GetFiles(modyfikacja).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f).ToArray())
