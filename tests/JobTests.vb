@@ -109,6 +109,7 @@ Public Class JobTests
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;LD_P|LD_A|LD_S;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "LD_P")
             Dim drawing = PartWithDrawing("P740")
 
             Krok(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, SymbolSettings.PobierzUstawieniaSymboli("InventorMaterialLibrary"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
@@ -129,6 +130,7 @@ Public Class JobTests
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "PD_P")
             _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
             Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
             Dim tb = template.TitleBlockDefinitions.Add("TB1")
