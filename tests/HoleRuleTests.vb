@@ -171,7 +171,7 @@ Public MustInherit Class RoboHoleSession
     Protected Shared Function HoleWalls(part As PartDocument) As List(Of String)
         Dim walls As New List(Of String)
         For Each h As HoleFeature In DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable)
-            For Each f As Face In DirectCast(h.Faces, IEnumerable)
+            For Each f As Face In DirectCast(h.Faces, IEnumerable).Cast(Of Face)().Where(Function(x) x.SurfaceType = SurfaceTypeEnum.kCylinderSurface)
                 walls.Add(String.Format(CultureInfo.InvariantCulture, "{0} {1:0.#},{2:0.#}",
                     If(CBool(h.Tapped), h.TapInfo.ThreadDesignation, "Ø" & (CDbl(h.HoleDiameter.Value) * 10).ToString(CultureInfo.InvariantCulture)),
                     f.Geometry.BasePoint.X * 10, f.Geometry.BasePoint.Y * 10))

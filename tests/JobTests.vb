@@ -63,23 +63,41 @@ Public Class JobTests
         Assert.Equal("False", props("ROBO_KEEP_ORIGIN").Value)
     End Sub
 
-    ' CHANGE REFERENCE: the picked view is repointed at the model chosen in the file dialog, and the drawing is
-    ' saved through ROBO SAVE under that model's part number (the closing question answered OK).
+    ' CHANGE REFERENCE: the picked view of A100's drawing is repointed at B200, chosen in the file dialog, and
+    ' the drawing is saved through ROBO SAVE under B200's part number (the closing question answered OK),
+    ' showing B200: its view's size, the width dimension and a hole table row per B200 hole.
     <Fact>
     Public Sub ChangeReferenceRepointsThePickedViewAndSavesUnderTheNewModel()
-        Dim drawing = PartWithDrawing("P730")
-        Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
-        asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z730"
-        asm.SaveAs(Path.Combine(_ws, "Z730.iam"), False)
+        Dim a100 = DrilledPlates.Plate(_app, _ws, "A100", 10, 6, 0.34, 2, 3)
+        Dim b200 = DrilledPlates.Plate(_app, _ws, "B200", 20, 8, 0.5, 5, 4, 15, 4)
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        For Each p In {a100, b200}
+            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, New Matrix())
+        Next
+        asm.SaveAs(Path.Combine(_ws, "Z100.iam"), False)
+        Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim sheet = drawing.ActiveSheet
+        Dim view = sheet.DrawingViews.AddBaseView(a100, New Point2d(20, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
+        Dim bottom = CType(view.DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().First(Function(c) Math.Abs(c.StartPoint.Y - view.Top + view.Height) < 0.000001 AndAlso Math.Abs(c.EndPoint.Y - c.StartPoint.Y) < 0.000001)
+        sheet.DrawingDimensions.GeneralDimensions.AddLinear(New Point2d(20, 10), sheet.CreateGeometryIntent(bottom), , DimensionTypeEnum.kHorizontalDimensionType)
+        sheet.HoleTables.Add(view, New Point2d(2, 28))
+        Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
+        drawing.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "A100.idw"), False)
         _app.ActiveDocument = drawing
-        _app.CommandManager.PickAnswers.Enqueue(drawing.ActiveSheet.DrawingViews(1))
-        _app.SetValue("FileDialog", New FileDialog With {.FileName = asm.FullFileName})
+        _app.CommandManager.PickAnswers.Enqueue(view)
+        _app.SetValue("FileDialog", New FileDialog With {.FileName = b200.FullFileName})
 
         ClosingMessageBoxes(Sub() Call New ThisRule_ROBOCHANGEREFERENCE(_app).Main())
 
-        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "Z730.idw"), False), DrawingDocument)
-        Assert.Equal(asm.FullFileName, saved.Sheets(1).DrawingViews(1).ReferencedDocumentDescriptor.FullDocumentName)
-        Assert.Equal("Z730", saved.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B200.idw"), False), DrawingDocument)
+        Dim shown = saved.Sheets(1).DrawingViews(1)
+        Assert.Equal(b200.FullFileName, shown.ReferencedDocumentDescriptor.FullDocumentName)
+        Assert.Equal("B200", saved.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+        Assert.Equal({20.0, 8.0}, {shown.Width, shown.Height})
+        Assert.Equal({20.0}, CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) CDbl(d.GetValue("ModelValue"))))
+        Dim rows = saved.Sheets(1).HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+        Assert.Equal({"A1 50.00 40.00 Ø10 THRU", "A2 150.00 40.00 Ø10 THRU"}, rows)
         Assert.False(_app.SilentOperation)
     End Sub
 
@@ -90,11 +108,11 @@ Public Class JobTests
     Public Sub FormWritesTheNotesAndPlacesTheCornerSymbol()
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;LD_P|LD_A|LD_S;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;LD_P|LD_A|LD_S;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "LD_P")
             Dim drawing = PartWithDrawing("P740")
 
-            Krok(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, SymbolSettings.PobierzUstawieniaSymboli("STAL"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
+            Krok(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, SymbolSettings.PobierzUstawieniaSymboli("InventorMaterialLibrary"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
 
             Assert.Equal({"6.Stępić krawędzie", " ", " ", "LD"}, {"UWAGA6", "UWAGA7", "UWAGA8", "UWAGA_ROG"}.Select(Function(p) Saved(drawing.FullFileName, p)))
             Assert.Contains(drawing.ActiveSheet.SketchedSymbols.Cast(Of SketchedSymbol)(), Function(s) s.Name = "LD_P")
@@ -103,30 +121,47 @@ Public Class JobTests
         End Try
     End Sub
 
-    ' ROBO QUANTITY: after the rebuild the BOM is written, the assembly's parts and their drawings found, and
-    ' each drawing gets its part's quantity from BOM.xls through TITLE BLOCK FIX's save.
+    ' ROBO QUANTITY, Start's steps (its spinner and questions need WPF), on assembly Z750 with two of plate P750,
+    ' whose drawing ROBO DRAW made (as MASS DRAW runs it) on the template the bindings name: after the rebuild
+    ' the BOM is written, the parts and their drawings found (the assembly's own is missing; the user goes on
+    ' without it), and the drawing gets its part's quantity from BOM.xls through TITLE BLOCK FIX's save.
     <Fact>
     Public Sub QuantityWritesEachPartsCountIntoItsDrawing()
         Dim bindings = MySettings.Default.TemplateBindingList
         Try
-            MySettings.Default.TemplateBindingList = "STAL;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
-            _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name = "STAL"
-            Dim drawing = PartWithDrawing("P750")
-            drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
-            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary(Nothing, "PD_P"), New Point2d(40, 1))
-            drawing.Close(True)
+            MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
+            SymbolLibrary(_app, _ws, "LIB", "PD_P")
+            _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
+            Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+            Dim tb = template.TitleBlockDefinitions.Add("TB1")
+            tb.Sketch.SketchLines().AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(18, 5.5))
+            template.ActiveSheet.AddTitleBlock(tb)
+            template.SaveAs(Path.Combine(_ws, "Szablon.idw"), False)
+            template.Close(True)
+            Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+            Dim box = _app.TransientGeometry.CreateBox()
+            box.Extend(New Point(0, 0, 0))
+            box.Extend(New Point(4, 2, 0.5))
+            Import(part, _app.TransientBRep.CreateSolidBlock(box))
+            part.PropertySets("Design Tracking Properties")("Part Number").Value = "P750"
+            part.SaveAs(Path.Combine(_ws, "P750.ipt"), False)
             Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
             For i = 1 To 2
-                asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P750.ipt"), New Matrix())
+                asm.ComponentDefinition.Occurrences.Add(part.FullFileName, _app.TransientGeometry.CreateMatrix())
             Next
             asm.SaveAs(Path.Combine(_ws, "Z750.iam"), False)
+            Assert.True(BomTests.RoboBom(_app).Item1)
+            part.Activate()
+            Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
+            CType(_app.ActiveDocument, Document).Close(True)
+            asm.Activate()
             Dim rule As New ThisRule_ROBOQUANTITY(_app)
             Dim statuses As New List(Of String)
 
             Assert.True(Krok(rule, "RebuildAssemblyBeforeBom", asm).Item1)
-            Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
-            Dim analyzer As New BudowanieDrzewaIJegoAnaliza(asm, _app)
-            analyzer.Build(Nothing, True, New HashSet(Of String)(StringComparer.OrdinalIgnoreCase), 0, 100, Nothing)
+            Assert.True(CBool(Krok(rule, "GenerujBom", asm)))
+            Dim analyzer = Krok(rule, "AnalizujZlozenie", asm)
+            Assert.Equal({"Z750.idw"}, Krok(rule, "BrakujaceRysunki", analyzer))
             ClosingMessageBoxes(Sub() Krok(rule, "AktualizujRysunki", analyzer, New Action(Of String)(AddressOf statuses.Add)))
 
             Assert.Equal({"Aktualizuję rysunek: P750.idw…"}, statuses)
@@ -136,16 +171,19 @@ Public Class JobTests
         End Try
     End Sub
 
-    ' ROBO STEP: the active model is exported as <ws>\<StpName>\<name>.stp.
+    ' ROBO STEP: the active model is exported as <ws>\<StpName>\<name>.stp, and the header's FILE_NAME entry
+    ' (the file's path and time, both lines of it) is taken out; the rest of the header stays.
     <Fact>
-    Public Sub StepExportsTheModelIntoTheStpFolder()
+    Public Sub StepExportsTheModelIntoTheStpFolderWithoutItsFileName()
         Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
         part.PropertySets("Design Tracking Properties")("Part Number").Value = "P700"
         part.SaveAs(Path.Combine(_ws, "P700.ipt"), False)
 
         Krok(New ThisRule_STP(_app), "EksportujStep", _app.ActiveDocument)
 
-        Assert.Contains(System.IO.File.ReadAllLines(Path.Combine(_ws, RoboFolders.StpName, "P700.stp")), Function(l) l.Contains("PRODUCT('P700'"))
+        Dim lines = System.IO.File.ReadAllLines(Path.Combine(_ws, RoboFolders.StpName, "P700.stp"))
+        Assert.DoesNotContain(lines, Function(l) l.Contains("FILE_NAME("))
+        Assert.StartsWith("FILE_SCHEMA(", lines(Array.FindIndex(lines, Function(l) l.StartsWith("FILE_DESCRIPTION(")) + 1))
     End Sub
 
     ' HEAT MANUAL: the window's machining and hardness go into OBROBKA/TWARDOSC and their *_Z_REKI

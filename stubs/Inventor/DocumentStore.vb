@@ -1,9 +1,9 @@
 ' Stand-in for Autodesk Inventor's API: the stand-in's own file format. A document is kept as one
 ' JSON object (its type, subtype, internal name, iProperties, attributes, iLogic rules, parameters,
 ' work features, model states, a part's material, bodies and features, an assembly's view
-' representations, occurrences or sheets with their referenced files and what was made on them
-' (views, origin indicators, dimensions, hole tables, parts lists), the workspace it was saved
-' in); the translators write plain PDF, DXF and STEP text files.
+' representations, occurrences or a drawing's styles, centreline settings and sheets with their
+' referenced files and what was made on them (views, origin indicators, dimensions, hole tables,
+' parts lists), the workspace it was saved in); the translators write plain PDF, DXF and STEP text files.
 Imports System.IO
 Imports Newtonsoft.Json.Linq
 
@@ -120,6 +120,9 @@ Namespace Inventor
             Dim part = TryCast(def, PartComponentDefinition)
             If part IsNot Nothing Then o("Material") = New JObject From {{"Name", Token(part.Material.Name)}, {"DisplayName", Token(part.Material.DisplayName)}}
             If part IsNot Nothing Then WriteBodies(part, o)
+            Dim flat = TryCast(def, SheetMetalComponentDefinition)?.FlatPattern
+            If flat IsNot Nothing Then o("FlatPattern") = New JObject From {{"Up", If(flat.Up Is Nothing, Nothing, New JArray(flat.Up))},
+                {"WorkPoints", New JArray(flat.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))}}
             o("Parameters") = New JArray(def.Parameters.Cast(Of Parameter)().Select(Function(p) New JObject From {
                 {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
             o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
@@ -138,6 +141,10 @@ Namespace Inventor
                                                                                                        {"AttributeSets", WriteAttributes(c.AttributeSets)}}
                                                                                                End Function))
             o("Constraints") = New JArray(asm.Constraints.Cast(Of AssemblyConstraint)().Select(Function(c) New JObject From {{"Name", c.Name}, {"Suppressed", c.Suppressed}}))
+            Dim pane = DirectCast(DirectCast(asm.Document, AssemblyDocument).BrowserPanes, BrowserPanes).ActivePane
+            o("BrowserFolders") = New JArray(pane.TopNode.BrowserFolders.Cast(Of BrowserFolder)().Select(Function(f) New JObject From {{"Name", f.Name},
+                {"Occurrences", New JArray(f.BrowserNodes.Cast(Of BrowserNode)().Select(Function(n) DirectCast(n.NativeObject, ComponentOccurrence)).
+                    Where(Function(c) asm.Occurrences.Cast(Of Object)().Contains(c)).Select(Function(c) c.Name))}}))
         End Sub
 
         ' A part's bodies are kept as the pieces they are made of, each face of a piece with the
@@ -156,7 +163,8 @@ Namespace Inventor
                 {"Block", x.IsBlock}, {"Subtract", x.Subtract}, {"Min", Token(x.Min)}, {"Max", Token(x.Max)}, {"Base", Token(x.Base)}, {"Axis", Token(x.Axis)},
                 {"Radius", x.Radius}, {"Height", x.Height}, {"Faces", New JArray(x.Faces.Select(madeBy))}}))}}))
             o("BaseFeatures") = New JArray(bases.Cast(Of NonParametricBaseFeature)().Select(Function(f) New JObject From {{"Name", Token(f.Name)},
-                {"Associative", CBool(f.IsAssociative)}, {"Bodies", New JArray(DirectCast(f.SurfaceBodies(), IEnumerable).Cast(Of Object)().Select(Function(b) bodies.IndexOf(b)))}}))
+                {"Associative", CBool(f.IsAssociative)}, {"Bodies", New JArray(DirectCast(f.SurfaceBodies(), IEnumerable).Cast(Of Object)().Select(Function(b) bodies.IndexOf(b)))},
+                {"AttributeSets", WriteAttributes(DirectCast(f.AttributeSets, AttributeSets))}}))
             o("HoleFeatures") = New JArray(holes.Select(Function(h)
                                                             Dim tap = TryCast(h.TapInfo, HoleTapInfo), clearance = TryCast(h.GetValue("ClearanceInfo"), HoleClearanceInfo)
                                                             Dim pts = If(TryCast(h.GetValue("PlacementDefinition"), IEnumerable), New Object() {}).OfType(Of SketchPoint)().ToList()
@@ -190,13 +198,18 @@ Namespace Inventor
 
         Private Function ParameterToken(p As Parameter) As JToken
             If p Is Nothing Then Return JValue.CreateNull()
-            Return New JObject From {{"Units", p.Units}, {"Value", Token(p.Value)}, {"Expression", p.Expression}}
+            Return New JObject From {{"Units", p.Units}, {"Value", Token(p.Value)}, {"Expression", p.Expression}, {"Tolerance", StubValues(p.Tolerance, ToleranceNames, Nothing)}}
         End Function
+
+        Private ReadOnly ToleranceNames As String() = {"ToleranceType", "Upper", "Lower", "HoleTolerance", "ShaftTolerance"}
 
         Private Function ParameterOf(t As JToken) As Parameter
             If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
             Dim p As New Parameter() With {.Units = CStr(t("Units"))}
             p.Restore(Value(t("Value")), CStr(t("Expression")))
+            For Each n In ToleranceNames
+                If t("Tolerance")?(n) IsNot Nothing Then p.Tolerance.SetValue(n, Value(t("Tolerance")(n)))
+            Next
             Return p
         End Function
 
@@ -234,6 +247,7 @@ Namespace Inventor
             For Each ft In If(o("BaseFeatures"), New JArray())
                 Dim f = features.NonParametricBaseFeatures.Add(ft("Bodies").Select(Function(i) bodies(CInt(i))), faces("Base:" & features.NonParametricBaseFeatures.Count), CBool(ft("Associative")))
                 f.Name = Value(ft("Name"))
+                LoadAttributes(DirectCast(f.AttributeSets, AttributeSets), TryCast(ft("AttributeSets"), JObject))
             Next
             For Each ht In If(o("HoleFeatures"), New JArray())
                 Dim h As New HoleFeature(features.HoleFeatures, part)
@@ -292,9 +306,14 @@ Namespace Inventor
         End Sub
 
         Private Sub WriteSheets(drawing As DrawingDocument, o As JObject)
+            ' The styles in their order: kind, name and state; the object defaults with the layers they name.
+            o("Styles") = New JArray(drawing.StylesManager.Styles.Cast(Of Style)().Select(Function(y) New JObject From {
+                {"Kind", y.GetType().Name}, {"Name", y.Name}, {"UpToDate", y.UpToDate},
+                {"VisibleEdgeLayer", Token(TryCast(y, ObjectDefaultsStyle)?.VisibleEdgeLayer?.Name)}, {"DimensionLayer", Token(TryCast(y, ObjectDefaultsStyle)?.DimensionLayer?.Name)}}))
             o("TitleBlockDefinitions") = New JArray(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) d.Name))
             o("SketchedSymbolDefinitions") = New JArray(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Select(Function(d) d.Name))
             o("TitleBlockLines") = New JObject(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) New JProperty(d.Name, New JArray(DirectCast(d.Sketch.SketchLines(), IEnumerable).Cast(Of SketchLine)().Select(Function(l) New JArray(l.StartSketchPoint.Geometry.X, l.StartSketchPoint.Geometry.Y, l.EndSketchPoint.Geometry.X, l.EndSketchPoint.Geometry.Y))))))
+            o("SketchedSymbolLines") = New JObject(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Where(Function(d) TypeOf d.Sketch Is DrawingSketch).Select(Function(d) New JProperty(d.Name, SketchLinesToken(d.Sketch))))
             Dim sheets As New JArray
             For Each s As Sheet In drawing.Sheets
                 Dim views = s.DrawingViews.Cast(Of DrawingView)().ToList()
@@ -307,12 +326,13 @@ Namespace Inventor
                         {"Name", v.Name}, {"File", If(v.ReferencedDocument?.FullFileName, "")}, {"X", v.Position.X}, {"Y", v.Position.Y},
                         {"Scale", v.Scale}, {"ViewType", CInt(v.ViewType)}, {"Suppressed", v.Suppressed},
                         {"ModelWidth", v.ModelWidth}, {"ModelHeight", v.ModelHeight}, {"Parent", views.IndexOf(v.ParentView)},
-                        {"Section", TypeOf v Is SectionDrawingView}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
+                        {"Section", TypeOf v Is SectionDrawingView}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
                         {"Origin", If(CBool(v.HasOriginIndicator), New JObject From {{"Intent", IntentToken(v.OriginIndicator.Intent, views)},
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
                     {"HoleTables", New JArray(s.HoleTables.Cast(Of HoleTable)().Select(Function(h) New JObject From {
-                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)},
+                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)}, {"Title", Token(h.Title)},
+                        {"Columns", New JArray(h.Columns().Select(Function(c) New JObject From {{"Property", Token(c.PropertyType)}, {"Title", c.Title}}))},
                         {"Rows", New JArray(h.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) New JObject From {
                             {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) c.Text))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)},
                             {"Tag", New JObject From {{"Text", Token(r.HoleTag.Text)}, {"Position", PointToken(r.HoleTag.Position)}, {"ShowLeader", Token(r.HoleTag.ShowLeader)},
@@ -322,10 +342,30 @@ Namespace Inventor
                         {"Columns", New JArray(DirectCast(l.PartsListColumns(), StubCollection).Cast(Of PartsListColumn)().Select(Function(c) New JObject From {{"Title", c.Title}, {"Width", Token(c.Width)}}))},
                         {"Rows", New JArray(DirectCast(l.PartsListRows(), StubCollection).Cast(Of PartsListRow)().Select(Function(r) New JObject From {
                             {"File", RowFile(r)}, {"Visible", Token(r.Visible)}, {"Ballooned", Token(r.Ballooned)},
-                            {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))}})
+                            {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))},
+                    {"Balloons", New JArray(DirectCast(s.Balloons, Balloons).Cast(Of Balloon)().Select(Function(b) New JObject From {
+                        {"Position", PointToken(b.Position)}, {"Attach", IntentToken(b.GetValue("Attach"), views)},
+                        {"Value", CStr(DirectCast(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().First().Value)}}))}})
             Next
             o("Sheets") = sheets
+            o("Centerlines") = CenterlineToken(drawing.DrawingSettings.AutomatedCenterlineSettings)
         End Sub
+
+        ' Automated centreline settings: their values by name.
+        Private Function CenterlineToken(x As Object) As JToken
+            Dim settings = TryCast(x, AutomatedCenterlineSettings)
+            If settings Is Nothing Then Return JValue.CreateNull()
+            Return StubValues(settings, AutomatedCenterlineSettings.Names, Nothing)
+        End Function
+
+        Private Function CenterlineOf(t As JToken) As AutomatedCenterlineSettings
+            If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
+            Dim settings As New AutomatedCenterlineSettings()
+            For Each n In AutomatedCenterlineSettings.Names
+                settings.SetValue(n, Value(t(n)))
+            Next
+            Return settings
+        End Function
 
         Private Function PointToken(p As Object) As JToken
             Dim q = TryCast(p, Point2d)
@@ -366,7 +406,7 @@ Namespace Inventor
         Private Function IntentOf(t As JToken, s As Sheet, views As List(Of DrawingView)) As Object
             If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
             Dim w = t("Intent"), curve = CurveOf(t("Curve"), views)
-            Dim where As Object = If(w.Type = JTokenType.Array, PointOf(w), If(w.Type = JTokenType.Null, Nothing, CType(CInt(w), PointIntentEnum)))
+            Dim where As Object = If(w.Type = JTokenType.Array, PointOf(w), If(w.Type = JTokenType.Null, Nothing, CObj(CType(CInt(w), PointIntentEnum))))
             If curve IsNot Nothing Then Return s.CreateGeometryIntent(curve, where)
             Return New GeometryIntent() With {.Intent = where, .PointOnSheet = PointOf(t("Point"))}
         End Function
@@ -455,6 +495,12 @@ Namespace Inventor
                 part.Material = New MaterialAsset() With {.Name = Value(o("Material")("Name")), .DisplayName = Value(o("Material")("DisplayName"))}
             End If
             If part IsNot Nothing Then LoadBodies(part, o)
+            If o("FlatPattern") IsNot Nothing AndAlso TypeOf def Is SheetMetalComponentDefinition Then
+                Dim sheet = DirectCast(def, SheetMetalComponentDefinition)
+                sheet._flatPattern = New FlatPattern(sheet)
+                If o("FlatPattern")("Up").HasValues Then sheet._flatPattern.Up = o("FlatPattern")("Up").Select(Function(x) CDbl(x)).ToArray()
+                LoadFeatures(sheet._flatPattern.WorkPoints, o("FlatPattern")("WorkPoints"), Function(n) New WorkPoint() With {.Name = n})
+            End If
             If o("Parameters") IsNot Nothing Then
                 For Each t In o("Parameters")
                     Dim name = CStr(t("Name"))
@@ -472,7 +518,7 @@ Namespace Inventor
             If o("Representations") IsNot Nothing Then
                 Dim reps = asm.RepresentationsManager
                 For Each n In o("Representations").Select(Function(x) CStr(x)).Where(Function(x) Not reps.DesignViewRepresentations.Cast(Of DesignViewRepresentation)().Any(Function(r) r.Name = x))
-                    reps.Add(n)
+                    reps.DesignViewRepresentations.Add(n)
                 Next
                 reps.DesignViewRepresentations(CStr(o("ActiveRepresentation"))).Activate()
             End If
@@ -493,9 +539,46 @@ Namespace Inventor
                     asm.Constraints.Add(New AssemblyConstraint() With {.Name = CStr(t("Name")), .Suppressed = CBool(t("Suppressed"))})
                 Next
             End If
+            If o("BrowserFolders") IsNot Nothing Then
+                Dim pane = DirectCast(DirectCast(doc, AssemblyDocument).BrowserPanes, BrowserPanes).ActivePane, dirty = doc.Dirty
+                For Each t In o("BrowserFolders")
+                    pane.AddBrowserFolder(CStr(t("Name")), t("Occurrences").Select(Function(x) pane.GetBrowserNodeFromObject(asm.Occurrences.ItemByName(CStr(x)))).ToList())
+                Next
+                doc.Dirty = dirty
+            End If
+        End Sub
+
+        Private Function SketchLinesToken(sketch As DrawingSketch) As JArray
+            Return New JArray(DirectCast(sketch.SketchLines(), IEnumerable).Cast(Of SketchLine)().Select(Function(l) New JArray(l.StartSketchPoint.Geometry.X, l.StartSketchPoint.Geometry.Y, l.EndSketchPoint.Geometry.X, l.EndSketchPoint.Geometry.Y)))
+        End Function
+
+        Private Sub LoadStyles(drawing As DrawingDocument, o As JObject)
+            If o("Styles") Is Nothing Then Return
+            Dim m As New StylesManager(False)
+            Dim layer = Function(n As JToken) m.Layers.Cast(Of Layer)().FirstOrDefault(Function(l) l.Name = CStr(n))
+            For Each t In o("Styles")
+                Dim y As Style
+                Select Case CStr(t("Kind"))
+                    Case "Layer" : y = New Layer()
+                    Case "CentermarkStyle" : y = New CentermarkStyle()
+                    Case "HoleTableStyle" : y = New HoleTableStyle()
+                    Case "BalloonStyle" : y = New BalloonStyle()
+                    Case "ObjectDefaultsStyle"
+                        y = New ObjectDefaultsStyle() With {.VisibleEdgeLayer = layer(t("VisibleEdgeLayer")), .DimensionLayer = layer(t("DimensionLayer")),
+                            .BalloonStyle = If(m.Styles.OfType(Of BalloonStyle)().FirstOrDefault(), New BalloonStyle())}
+                    Case "DrawingStandardStyle"
+                        y = New DrawingStandardStyle() With {.ActiveObjectDefaults = If(m.Styles.OfType(Of ObjectDefaultsStyle)().FirstOrDefault(), New ObjectDefaultsStyle())}
+                    Case Else : y = New Style()
+                End Select
+                y.Name = CStr(t("Name")) : y.UpToDate = CBool(t("UpToDate"))
+                m.Add(y)
+            Next
+            drawing.StylesManager = m
         End Sub
 
         Private Sub LoadSheets(drawing As DrawingDocument, o As JObject)
+            LoadStyles(drawing, o)
+            drawing.DrawingSettings.AutomatedCenterlineSettings = If(CenterlineOf(o("Centerlines")), drawing.DrawingSettings.AutomatedCenterlineSettings)
             If o("TitleBlockDefinitions") IsNot Nothing Then
                 For Each n In o("TitleBlockDefinitions")
                     Dim tbd = New TitleBlockDefinition() With {.Name = CStr(n), .Owner = drawing}
@@ -509,10 +592,21 @@ Namespace Inventor
             End If
             If o("SketchedSymbolDefinitions") IsNot Nothing Then
                 For Each n In o("SketchedSymbolDefinitions")
-                    drawing.SketchedSymbolDefinitions.AddItem(New SketchedSymbolDefinition() With {.Name = CStr(n), .Owner = drawing})
+                    Dim d As New SketchedSymbolDefinition() With {.Name = CStr(n), .Owner = drawing}
+                    If o("SketchedSymbolLines")?(CStr(n)) IsNot Nothing Then
+                        d.Sketch = New DrawingSketch()
+                        For Each l In o("SketchedSymbolLines")(CStr(n))
+                            d.Sketch.SketchLines().AddByTwoPoints(New Point2d(CDbl(l(0)), CDbl(l(1))), New Point2d(CDbl(l(2)), CDbl(l(3))))
+                        Next
+                    End If
+                    drawing.SketchedSymbolDefinitions.AddItem(d)
                 Next
             End If
             If o("Sheets") Is Nothing Then Return
+            ' The file's sheets take the place of the new drawing's first one.
+            For Each x In drawing.Sheets.Cast(Of Sheet)().ToList()
+                drawing.Sheets.RemoveItem(x)
+            Next
             For Each t In o("Sheets")
                 Dim s As New Sheet(drawing) With {.Name = CStr(t("Name"))}
                 s.Orientation = CType(CInt(t("Orientation")), PageOrientationTypeEnum)
@@ -547,6 +641,8 @@ Namespace Inventor
                         Dim a = Doubles(vt("Axes"))
                         v.U = a.Take(3).ToArray() : v.V = a.Skip(3).Take(3).ToArray() : v.W = a.Skip(6).Take(3).ToArray() : v._cu = a(9) : v._cv = a(10)
                     End If
+                    Dim centerlines = CenterlineOf(vt("Centerlines"))
+                    If centerlines IsNot Nothing Then v.SetAutomatedCenterlineSettings(centerlines)
                     placed.Add(v)
                     v.Sheet = s
                     s.DrawingViews.AddItem(v)
@@ -582,6 +678,14 @@ Namespace Inventor
             Next
             For Each ht In If(t("HoleTables"), New JArray())
                 Dim table = s.HoleTables.Make(viewOf(ht("View")), PointOf(ht("Position")), Nothing, Nothing)
+                table.Title = Value(ht("Title"))
+                If ht("Columns") IsNot Nothing Then
+                    Dim made = table.Columns(), saved = ht("Columns").ToList()
+                    table.SetValue("HoleTableColumns", New StubCollection(saved.Select(Function(c) made.First(Function(m) CInt(m.PropertyType) = CInt(c("Property")))).ToList()))
+                    For i = 0 To saved.Count - 1
+                        table.Columns()(i).Title = CStr(saved(i)("Title"))
+                    Next
+                End If
                 For Each rt In ht("Rows")
                     Dim gt = rt("Tag")
                     Dim tag As New HoleTag() With {.Text = Value(gt("Text")), .Position = PointOf(gt("Position")), .ShowLeader = Value(gt("ShowLeader")),
@@ -615,9 +719,16 @@ Namespace Inventor
                 Next
                 l.SetValue("PartsListRows", rows)
             Next
+            For Each bt In If(t("Balloons"), New JArray())
+                DirectCast(s.Balloons, Balloons).Keep(PointOf(bt("Position")), IntentOf(bt("Attach"), s, placed), CStr(bt("Value")))
+            Next
         End Sub
 
-        ' PDF and DXF list the drawing's sheets and views; STEP names the model. Each is plain text.
+        Private Function Num(x As Double) As String
+            Return x.ToString("0.######", Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        ' PDF lists the drawing's sheets and views; DXF its layers and the shown views' curves and dimensions; STEP names the model. Each is plain text.
         Friend Sub Translate(doc As Document, format As String, fileName As String, options As NameValueMap)
             Dim lines As New List(Of String)
             Dim drawing = TryCast(doc, DrawingDocument)
@@ -637,7 +748,7 @@ Namespace Inventor
                 Case "dxf"
                     ' Layer 0, then the drawing's layers (their names, as its styles hold them).
                     Dim layers As New List(Of String) From {"0"}
-                    If drawing IsNot Nothing Then layers.AddRange(drawing.StylesManager.Layers.Cast(Of Object)().Select(Function(x) CStr(x)))
+                    If drawing IsNot Nothing Then layers.AddRange(drawing.StylesManager.Layers.Cast(Of Layer)().Select(Function(x) x.Name))
                     lines.AddRange({"0", "SECTION", "2", "HEADER", "0", "ENDSEC", "0", "SECTION", "2", "TABLES", "0", "TABLE", "2", "LAYER", "70", CStr(layers.Count)})
                     For Each l In layers
                         lines.AddRange({"0", "LAYER", "2", l, "70", "0"})
@@ -647,10 +758,27 @@ Namespace Inventor
                     Dim ini = If(CStr(options?.Value("Export_Acad_IniFile")), "")
                     Dim allSheets = ini <> "" AndAlso File.Exists(ini) AndAlso
                         File.ReadAllLines(ini).Any(Function(l) l.Replace(" ", "").Equals("ALLSHEETS=Yes", StringComparison.OrdinalIgnoreCase))
+                    ' Each shown view's curves on the visible-edge layer, each dimension's text on the dimension layer.
                     If drawing IsNot Nothing Then
+                        Dim defaults = drawing.StylesManager.ActiveStandardStyle.ActiveObjectDefaults
+                        Dim onLayer = Function(l As Layer) If(l?.Name, "0")
                         For Each s As Sheet In If(allSheets, drawing.Sheets.Cast(Of Sheet)(), {drawing.ActiveSheet})
                             For Each v As DrawingView In s.DrawingViews
-                                If Not v.Suppressed Then lines.AddRange({"999", v.Name})
+                                If v.Suppressed Then Continue For
+                                lines.AddRange({"999", v.Name})
+                                For Each c As DrawingCurve In v.Curves()
+                                    If CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
+                                        lines.AddRange({"0", "CIRCLE", "8", onLayer(defaults.VisibleEdgeLayer), "10", Num(c.CenterPoint.X), "20", Num(c.CenterPoint.Y), "40", Num(CDbl(c.GetValue("Radius")))})
+                                    Else
+                                        lines.AddRange({"0", "LINE", "8", onLayer(defaults.VisibleEdgeLayer), "10", Num(c.StartPoint.X), "20", Num(c.StartPoint.Y), "11", Num(c.EndPoint.X), "21", Num(c.EndPoint.Y)})
+                                    End If
+                                Next
+                            Next
+                            For Each d As StubObject In DirectCast(s.DrawingDimensions(), DrawingDimensions)
+                                Dim at = TryCast(d.GetValue("Position"), Point2d)
+                                Dim view = TryCast(TryCast(TryCast(If(d.GetValue("IntentOne"), TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().FirstOrDefault()), GeometryIntent)?.Geometry, DrawingCurve)?.Parent, DrawingView)
+                                If at Is Nothing OrElse (view IsNot Nothing AndAlso view.Suppressed) Then Continue For
+                                lines.AddRange({"0", "TEXT", "8", onLayer(defaults.DimensionLayer), "10", Num(at.X), "20", Num(at.Y), "1", Num(CDbl(If(d.GetValue("ModelValue"), 0.0)))})
                             Next
                         Next
                     End If

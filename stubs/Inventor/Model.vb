@@ -68,6 +68,8 @@ Namespace Inventor
         Public ReadOnly Property iMateDefinitions As New StubCollection()
     End Class
 
+    ' The stand-in bends nothing: a sheet metal part has no bends, and its flat pattern (made by Unfold,
+    ' kept in the file) is the part's body as it lies.
     Partial Public Class SheetMetalComponentDefinition
         Public Sub New()
             MyBase.New(Nothing)
@@ -75,6 +77,79 @@ Namespace Inventor
 
         Friend Sub New(owner As Document)
             MyBase.New(owner)
+        End Sub
+
+        Public ReadOnly Property Bends As New StubCollection()
+        Public ReadOnly Property FlatPattern As FlatPattern
+            Get
+                Return _flatPattern
+            End Get
+        End Property
+        Friend _flatPattern As FlatPattern
+
+        Public ReadOnly Property HasFlatPattern As Boolean
+            Get
+                Return _flatPattern IsNot Nothing
+            End Get
+        End Property
+
+        ' Makes the flat pattern when there is none, and edits it.
+        Public Sub Unfold()
+            If _flatPattern Is Nothing Then
+                _flatPattern = New FlatPattern(Me)
+                Document.Dirty = True
+            End If
+            _flatPattern.Edit()
+        End Sub
+    End Class
+
+    Public Class FlatPattern
+        Inherits ComponentDefinition
+        Private ReadOnly _part As SheetMetalComponentDefinition
+        ' The side the top face looks to: at first that of the largest flat face.
+        Friend Up As Double()
+
+        Friend Sub New(part As SheetMetalComponentDefinition)
+            MyBase.New(part.Document)
+            _part = part
+        End Sub
+
+        Public Overrides Function SurfaceBodies(ParamArray args As Object()) As Object
+            Return _part.SurfaceBodies(args)
+        End Function
+
+        ' The largest flat face on the up side.
+        Public ReadOnly Property TopFace As Face
+            Get
+                Dim body = DirectCast(SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().FirstOrDefault()
+                If body Is Nothing Then Return Nothing
+                Dim flat = DirectCast(body.Faces, IEnumerable).OfType(Of Face)().Where(Function(f) TypeOf f.Geometry Is Plane).OrderByDescending(AddressOf Spread).ToList()
+                If flat.Count = 0 Then Return Nothing
+                If Up Is Nothing Then Up = Xyz(DirectCast(flat(0).Geometry, Plane).Normal)
+                Return flat.FirstOrDefault(Function(f) Dot(Xyz(DirectCast(f.Geometry, Plane).Normal), Up) > 0.999)
+            End Get
+        End Property
+
+        ' A face's size: the product of its range box's two largest sides.
+        Private Shared Function Spread(f As Face) As Double
+            Dim r = DirectCast(f.Evaluator, SurfaceEvaluator).RangeBox
+            Dim sides = {r.MaxPoint.X - r.MinPoint.X, r.MaxPoint.Y - r.MinPoint.Y, r.MaxPoint.Z - r.MinPoint.Z}.OrderByDescending(Function(d) d).ToArray()
+            Return sides(0) * sides(1)
+        End Function
+
+        ' The other side's face becomes the top.
+        Public Sub FlipBaseFace()
+            If TopFace Is Nothing Then Return
+            Up = {-Up(0), -Up(1), -Up(2)}
+            Document.Dirty = True
+        End Sub
+
+        Public Sub Edit()
+            If Document.App IsNot Nothing Then Document.App.ActiveEditObject = Me
+        End Sub
+
+        Public Sub ExitEdit()
+            If Document.App IsNot Nothing Then Document.App.ActiveEditObject = Document
         End Sub
     End Class
 
@@ -412,7 +487,8 @@ Namespace Inventor
         ' Occurrences at every depth whose document is the given definition's (or the given file's).
         Public ReadOnly Property AllReferencedOccurrences(target As Object) As ComponentOccurrencesEnumerator
             Get
-                Dim file = If(TypeOf target Is ComponentDefinition, DirectCast(target, ComponentDefinition).Document.FullFileName, CStr(CallByName(target, "FullFileName", CallType.Get)))
+                Dim file = If(TypeOf target Is ComponentDefinition, DirectCast(target, ComponentDefinition).Document.FullFileName,
+                              CStr(CallByName(target, If(TypeOf target Is DocumentDescriptor, "FullDocumentName", "FullFileName"), CallType.Get)))
                 Dim found As New List(Of Object)
                 Dim walk As Action(Of ComponentOccurrences) = Nothing
                 walk = Sub(occs)
@@ -507,6 +583,38 @@ Namespace Inventor
         Public Sub Delete()
             If _parent IsNot Nothing Then _parent.Remove(Me)
         End Sub
+
+        ' Editing in place: the component's document is the application's edit document until
+        ' ExitEdit gives it back to the assembly the occurrence is in.
+        Public Sub Edit()
+            If ReferencedDocument?.App IsNot Nothing Then ReferencedDocument.App.ActiveEditDocument = ReferencedDocument
+        End Sub
+
+        Public Sub ExitEdit(Optional exitTo As ExitTypeEnum = ExitTypeEnum.kExitToParent)
+            If ReferencedDocument?.App IsNot Nothing Then ReferencedDocument.App.ActiveEditDocument = _parent?.Owner.Document
+        End Sub
+
+        ' The range of its bodies (a subassembly's: of its occurrences), placed by its transformation.
+        Public ReadOnly Property RangeBox As Box
+            Get
+                Dim box As New Box() With {.IsEmpty = True}
+                Dim asm = TryCast(ReferencedDocument, AssemblyDocument), part = TryCast(Definition, PartComponentDefinition)
+                Dim ranges = If(asm IsNot Nothing, asm.ComponentDefinition.Occurrences.Cast(Of ComponentOccurrence)().Select(Function(o) o.RangeBox),
+                                If(part Is Nothing, Enumerable.Empty(Of Box)(), DirectCast(part.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().Select(Function(b) DirectCast(b.RangeBox, Box))))
+                For Each r In ranges.Where(Function(x) Not x.IsEmpty)
+                    For Each x In {r.MinPoint.X, r.MaxPoint.X}
+                        For Each y In {r.MinPoint.Y, r.MaxPoint.Y}
+                            For Each z In {r.MinPoint.Z, r.MaxPoint.Z}
+                                Dim c As New Point(x, y, z)
+                                c.TransformBy(Transformation)
+                                box.Extend(c)
+                            Next
+                        Next
+                    Next
+                Next
+                Return box
+            End Get
+        End Property
 
         Friend Function SeenFrom(parentOccurrence As ComponentOccurrence) As ComponentOccurrence
             Dim m = Transformation.Copy()
@@ -717,4 +825,89 @@ Namespace Inventor
             Return (value / CmPer(unitsSpecifier)).ToString("0.###", CultureInfo.InvariantCulture) & " mm"
         End Function
     End Class
+
+    ' An assembly's browser: the model pane (the active one), its top node with the folders made
+    ' under it, and a node per occurrence; a node is in one folder at most. The folders and the
+    ' occurrences in them are kept in the assembly's file (see DocumentStore).
+    Partial Public Class AssemblyDocument
+        Public Overrides Property BrowserPanes As Object
+            Get
+                If Not HasValue("BrowserPanes") Then
+                    Dim panes As New BrowserPanes()
+                    panes.ActivePane = DirectCast(panes.AddItem(New BrowserPane() With {.Assembly = Me}), BrowserPane)
+                    SetValue("BrowserPanes", panes)
+                End If
+                Return GetValue("BrowserPanes")
+            End Get
+            Set(value As Object)
+                SetValue("BrowserPanes", value)
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class BrowserPane
+        Friend Assembly As AssemblyDocument
+        Private ReadOnly _nodes As New Dictionary(Of ComponentOccurrence, BrowserNode)
+
+        Public Property Name As String = "Model"
+        Public ReadOnly Property TopNode As New BrowserNode()
+
+        ' A new folder under the top node with the given nodes in it.
+        Public Function AddBrowserFolder(name As String, Optional nodes As Object = Nothing) As BrowserFolder
+            Dim folder = DirectCast(TopNode.BrowserFolders.AddItem(New BrowserFolder() With {.Name = name, .Pane = Me}), BrowserFolder)
+            For Each n In If(TryCast(nodes, IEnumerable), New Object() {})
+                folder.Add(n)
+            Next
+            Assembly.Dirty = True
+            Return folder
+        End Function
+
+        ' An occurrence's node; anything else has none here.
+        Public Function GetBrowserNodeFromObject(obj As Object) As BrowserNode
+            Dim occ = TryCast(obj, ComponentOccurrence)
+            If occ Is Nothing OrElse Not Assembly.ComponentDefinition.Occurrences.Cast(Of Object)().Contains(occ) Then Throw New ArgumentException("No browser node for this object")
+            If Not _nodes.ContainsKey(occ) Then _nodes(occ) = New BrowserNode() With {.NativeObject = occ}
+            Return _nodes(occ)
+        End Function
+    End Class
+
+    Partial Public Class BrowserNode
+        Public Property NativeObject As Object
+        Public ReadOnly Property BrowserFolders As New StubCollection()
+
+        Public Sub MoveToFolder(folder As BrowserFolder)
+            folder.Add(Me)
+        End Sub
+    End Class
+
+    Partial Public Class BrowserFolder
+        Friend Pane As BrowserPane
+        Public Property Name As String = ""
+        Public ReadOnly Property BrowserNodes As New StubCollection()
+
+        ' The node leaves the folder it was in.
+        Public Sub Add(node As BrowserNode, Optional targetNode As Object = Nothing, Optional before As Boolean = True)
+            For Each f As BrowserFolder In Pane.TopNode.BrowserFolders
+                f.BrowserNodes.RemoveItem(node)
+            Next
+            BrowserNodes.AddItem(node)
+            Pane.Assembly.Dirty = True
+        End Sub
+
+        Public Sub AddBrowserNode(node As BrowserNode)
+            Add(node)
+        End Sub
+
+        ' The folder goes, and with deleteContents the occurrences in it; otherwise they stay under the top node.
+        Public Sub Delete(Optional deleteContents As Boolean = False)
+            If deleteContents Then
+                For Each n As BrowserNode In BrowserNodes
+                    DirectCast(n.NativeObject, ComponentOccurrence).Delete()
+                Next
+            End If
+            Pane.TopNode.BrowserFolders.RemoveItem(Me)
+            Pane.Assembly.Dirty = True
+        End Sub
+    End Class
+
 End Namespace
