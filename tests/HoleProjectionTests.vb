@@ -14,6 +14,29 @@ Public Class HoleProjectionTests
         _target = Plate("B.ipt", 0, 2)
     End Sub
 
+    ' OTWORY RZUTY with the settings' associative projection: the source body comes into the target as an associative
+    ' copy, following its source, and the target gets the M8 threads of A's Ø9 holes.
+    <Fact>
+    Public Sub AssociativeSettingReachesTheProjection()
+        Dim settings = Global.EVTAVO.My.MySettings.Default
+        Dim was = settings.RoboHole_AssociativeProjection
+        settings.RoboHole_AssociativeProjection = True
+        Try
+            Dim source = Plate("A.ipt", 2, 3, 0.45)
+            Dim occs = Assembly(source, _target)
+            Dim walls = Faces(source).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f))
+
+            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=False"}, {Proxy(occs(1), FaceZ(_target, 1))}.Concat(walls).Concat({Nothing}).ToArray())
+
+            Dim target = Reopened(_target)
+            Dim copies = DirectCast(target.ComponentDefinition.Features.NonParametricBaseFeatures, IEnumerable).Cast(Of NonParametricBaseFeature)()
+            Assert.Equal({False, True}, copies.Select(Function(c) CBool(c.IsAssociative)))
+            Assert.Equal({"M8x1.25 30,30", "M8x1.25 70,30"}, HoleWalls(target))
+        Finally
+            settings.RoboHole_AssociativeProjection = was
+        End Try
+    End Sub
+
     ' GWINT: the target's top face and A's Ø9 holes picked; the target gets the M8 threads, and each clearance hole of
     ' the source the socket screw of the catalogue row long enough for the source plate and the thread, its head on A.
     <Fact>

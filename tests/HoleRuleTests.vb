@@ -85,7 +85,8 @@ Public MustInherit Class RoboHoleSession
 
     ' ROBO HOLE started in the active assembly with the toolbar set, the picks answered in order (Nothing = Esc), then
     ' Esc on the target pick it starts again; the message loop is pumped until every answer is taken (a user asked for
-    ' more than the picks given presses Esc), message boxes closed; then the assembly is saved.
+    ' more than the picks given presses Esc; answers no pick takes are left after a minute), message boxes closed; then
+    ' the assembly is saved.
     Protected Sub RunRoboHole(settings As String(), ParamArray picks As Object())
         Dim answers = _app.CommandManager.PickAnswers
         For Each p In picks
@@ -100,7 +101,8 @@ Public MustInherit Class RoboHoleSession
             Sub()
                 rule.Main()
                 waiting.Start()
-                While answers.Count > 0
+                Dim giveUp = Date.Now.AddSeconds(60)
+                While answers.Count > 0 AndAlso Date.Now < giveUp
                     _app.UserInterfaceManager.DoEvents()
                     Threading.Thread.Sleep(5)
                 End While
