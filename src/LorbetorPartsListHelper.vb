@@ -32,8 +32,13 @@ Module LorbetorPartsListHelper
             UtworzPartsList(oSheet, oView, punktWstawienia, bindingRow)
 
         Catch ex As Exception
-            If (Not IsAutomatic) Then System.Windows.MessageBox.Show("Błąd podczas tworzenia listy części. Stwórz listę ręcznie", "Błąd", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
+            If (Not IsAutomatic) Then PokazBladListyCzesci()
         End Try
+    End Sub
+
+    ' Okno błędu (WPF) w osobnej metodzie.
+    Private Sub PokazBladListyCzesci()
+        System.Windows.MessageBox.Show("Błąd podczas tworzenia listy części. Stwórz listę ręcznie", "Błąd", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
     End Sub
 
     Public Function UtworzPartsList(oSheet As Sheet, oView As DrawingView, punktWstawienia As Point2d, bindingRow As TemplateBindingRow) As PartsList

@@ -496,77 +496,43 @@ Public Class ThisRule_Draw
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Otwieranie szablonu rysunku...") : spinnerManager.UpdateProgressIndeterminate(1, 9)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Otwieranie szablonu rysunku...", 1, 9)
-                If screenFrozen Then
-                    RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw before opening 2D template")
-                    screenFrozen = False
-                End If
-                oDrawingDoc = _inventor.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _inventor.FileOptions.TemplatesPath & ustawieniaSymboli.Szablon, True)
-                oDrawingDoc.Activate()
-                oSheet = oDrawingDoc.Sheets(1)
-                RoboInventorScreenFreeze.Freeze(_inventor, "RoboDraw 2D generation")
-                screenFrozen = True
+                ZespolOtworzRysunek(ustawieniaSymboli, screenFrozen, oDrawingDoc, oSheet)
 
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Tworzenie widoku bazowego złożenia...") : spinnerManager.UpdateProgressIndeterminate(2, 9)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Tworzenie widoku bazowego złożenia...", 2, 9)
-                Dim widoki As New UtworzWidoki(_inventor, oSheet, oPartDoc)
-                widoki.TworzenieWidokuBazowegoAssembly()
+                Dim widoki As UtworzWidoki = Nothing
+                ZespolTworzWidok(oSheet, oPartDoc, widoki)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Analiza listy części...") : spinnerManager.UpdateProgressIndeterminate(3, 9)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Analiza listy części...", 3, 9)
-                Dim analizatorTabel As New AnalizaTabeliIRzutow(_inventor, widoki, Nothing)
-                analizatorTabel.WykonajAnalize(oSheet, ustawieniaSymboli.SymbolInfoLG_ASSY.Wysokosc, Nothing, Nothing, Nothing, True)
+                Dim analizatorTabel As AnalizaTabeliIRzutow = Nothing
+                ZespolAnalizujListe(widoki, oSheet, ustawieniaSymboli, analizatorTabel)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Dopasowanie arkusza i skali...") : spinnerManager.UpdateProgressIndeterminate(4, 9)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Dopasowanie arkusza i skali...", 4, 9)
-                ' This is the only branch that passes the table width to the size manager; the
-                ' others pass 0.0.
-                Dim menadzerRozmiaru As New MenadzerRozmiaruArkusza(tg, analizatorTabel, widoki, ustawieniaSymboli, _inventor, TypSiatki.Siatka1x1, rodzajSymbolu, analizatorTabel.SzerokoscTabeli)
-                menadzerRozmiaru.Dopasuj(oSheet, rodzajSymbolu)
-                widoki.WidokGlowny.ScaleString = menadzerRozmiaru.Skala
+                Dim menadzerRozmiaru As MenadzerRozmiaruArkusza = Nothing
+                ZespolDopasujArkusz(tg, analizatorTabel, widoki, ustawieniaSymboli, rodzajSymbolu, oSheet, menadzerRozmiaru)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Rozmieszczanie widoków...") : spinnerManager.UpdateProgressIndeterminate(5, 9)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Rozmieszczanie widoków...", 5, 9)
-                widoki.PrzesunWidokiNaPozycje("1x1", menadzerRozmiaru.SrodkiKomorek, menadzerRozmiaru.WidokiIstnieniaPubliczne, oSheet, widoki.ListaWidokow)
+                ZespolRozmiescWidoki(widoki, menadzerRozmiaru, oSheet)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Tworzenie listy części...") : spinnerManager.UpdateProgressIndeterminate(6, 9)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Tworzenie listy części...", 6, 9)
-                Dim tabele As New TworzenieTabel(_inventor, analizatorTabel)
-                If analizatorTabel.TabelaPotrzebna Then
-                    tabele.TworzenieListyCzesci(oDrawingDoc, IsAutoStart, menadzerRozmiaru.Parametry.PozycjaPartsList)
-                End If
+                ZespolListaCzesci(analizatorTabel, oDrawingDoc, menadzerRozmiaru)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Aktualizacja rysunku...") : spinnerManager.UpdateProgressIndeterminate(7, 9)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Aktualizacja rysunku...", 7, 9)
-                oDrawingDoc.Update2(True)
+                ZespolAktualizujRysunek(oDrawingDoc)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Dodawanie balonów i symboli...") : spinnerManager.UpdateProgressIndeterminate(8, 9)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Dodawanie balonów i symboli...", 8, 9)
-                ' Balony dla widoku głównego (jeśli włączone w ustawieniach)
-                Dim menadzerBalonowZespolu As MenadzerBalonow = Nothing
-                ' When automatic balloons are off, the balloon manager stays Nothing. The fit
-                ' check then ignores balloons and cannot lower the scale on A0.
-                If My.Settings.EnableAutoBalloon Then
-                    menadzerBalonowZespolu = New MenadzerBalonow(_inventor)
-                    menadzerBalonowZespolu.DodajBalonyDlaWidokuGlownego(oDrawingDoc, widoki)
-                End If
-
-                ' Wstawianie symboli dla rysunku złożenia
-                ustawieniaSymboli.WstawSymbole(oDrawingDoc, tg, rodzajSymbolu)
-                ustawieniaSymboli.PrzeskalujWszystkieSymboleUniversal(oDrawingDoc, rodzajSymbolu)
-
-                ' Sprawdzenie zajętości arkusza: przesunięcie, powiększenie arkusza lub zmniejszenie skali
-                SprawdzZajetoscArkuszaZespolu(oSheet, widoki.WidokGlowny, widoki, menadzerBalonowZespolu, ustawieniaSymboli)
-
-                _inventor.ActiveView.Fit(True)
-                If screenFrozen Then
-                    RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw final drawing ready")
-                    screenFrozen = False
-                End If
+                ZespolBalonyISymbole(oDrawingDoc, widoki, ustawieniaSymboli, tg, rodzajSymbolu, oSheet, screenFrozen)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Zapisywanie rysunku...") : spinnerManager.UpdateProgressIndeterminate(9, 9)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Zapisywanie rysunku...", 9, 9)
-                Dim wynikZapisu As RoboSaver.WynikAktualizacji = RoboSaveProxy.ExecuteSave(_inventor, _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName, System.Text.RegularExpressions.Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), System.Text.RegularExpressions.Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+                Dim wynikZapisu As RoboSaver.WynikAktualizacji = ZespolZapisz()
                 If Not wynikZapisu.IsValid OrElse wynikZapisu.BladZapisu Then
                     If IsAutoStart Then
                         Return New List(Of String) From {"Nie można zapisać pliku rysunku: " & oPartDoc.DisplayName}
@@ -632,6 +598,81 @@ Public Class ThisRule_Draw
     Private Sub ZatrzymajSpinnerSukces(message As String)
         spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(0, 180, 0), message)
     End Sub
+
+    ' Kroki złożenia, które Main wykonuje między wywołaniami spinnera.
+
+    Private Sub ZespolOtworzRysunek(ustawieniaSymboli As SymbolSettings, ByRef screenFrozen As Boolean, ByRef oDrawingDoc As DrawingDocument, ByRef oSheet As Sheet)
+        If screenFrozen Then
+            RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw before opening 2D template")
+            screenFrozen = False
+        End If
+        oDrawingDoc = _inventor.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _inventor.FileOptions.TemplatesPath & ustawieniaSymboli.Szablon, True)
+        oDrawingDoc.Activate()
+        oSheet = oDrawingDoc.Sheets(1)
+        RoboInventorScreenFreeze.Freeze(_inventor, "RoboDraw 2D generation")
+        screenFrozen = True
+    End Sub
+
+    Private Sub ZespolTworzWidok(oSheet As Sheet, oPartDoc As Document, ByRef widoki As UtworzWidoki)
+        widoki = New UtworzWidoki(_inventor, oSheet, oPartDoc)
+        widoki.TworzenieWidokuBazowegoAssembly()
+    End Sub
+
+    Private Sub ZespolAnalizujListe(widoki As UtworzWidoki, oSheet As Sheet, ustawieniaSymboli As SymbolSettings, ByRef analizatorTabel As AnalizaTabeliIRzutow)
+        analizatorTabel = New AnalizaTabeliIRzutow(_inventor, widoki, Nothing)
+        analizatorTabel.WykonajAnalize(oSheet, ustawieniaSymboli.SymbolInfoLG_ASSY.Wysokosc, Nothing, Nothing, Nothing, True)
+    End Sub
+
+    Private Sub ZespolDopasujArkusz(tg As TransientGeometry, analizatorTabel As AnalizaTabeliIRzutow, widoki As UtworzWidoki, ustawieniaSymboli As SymbolSettings, rodzajSymbolu As TypSymbolu, oSheet As Sheet, ByRef menadzerRozmiaru As MenadzerRozmiaruArkusza)
+        ' This is the only branch that passes the table width to the size manager; the
+        ' others pass 0.0.
+        menadzerRozmiaru = New MenadzerRozmiaruArkusza(tg, analizatorTabel, widoki, ustawieniaSymboli, _inventor, TypSiatki.Siatka1x1, rodzajSymbolu, analizatorTabel.SzerokoscTabeli)
+        menadzerRozmiaru.Dopasuj(oSheet, rodzajSymbolu)
+        widoki.WidokGlowny.ScaleString = menadzerRozmiaru.Skala
+    End Sub
+
+    Private Sub ZespolRozmiescWidoki(widoki As UtworzWidoki, menadzerRozmiaru As MenadzerRozmiaruArkusza, oSheet As Sheet)
+        widoki.PrzesunWidokiNaPozycje("1x1", menadzerRozmiaru.SrodkiKomorek, menadzerRozmiaru.WidokiIstnieniaPubliczne, oSheet, widoki.ListaWidokow)
+    End Sub
+
+    Private Sub ZespolListaCzesci(analizatorTabel As AnalizaTabeliIRzutow, oDrawingDoc As DrawingDocument, menadzerRozmiaru As MenadzerRozmiaruArkusza)
+        Dim tabele As New TworzenieTabel(_inventor, analizatorTabel)
+        If analizatorTabel.TabelaPotrzebna Then
+            tabele.TworzenieListyCzesci(oDrawingDoc, IsAutoStart, menadzerRozmiaru.Parametry.PozycjaPartsList)
+        End If
+    End Sub
+
+    Private Sub ZespolAktualizujRysunek(oDrawingDoc As DrawingDocument)
+        oDrawingDoc.Update2(True)
+    End Sub
+
+    Private Sub ZespolBalonyISymbole(oDrawingDoc As DrawingDocument, widoki As UtworzWidoki, ustawieniaSymboli As SymbolSettings, tg As TransientGeometry, rodzajSymbolu As TypSymbolu, oSheet As Sheet, ByRef screenFrozen As Boolean)
+        ' Balony dla widoku głównego (jeśli włączone w ustawieniach)
+        Dim menadzerBalonowZespolu As MenadzerBalonow = Nothing
+        ' When automatic balloons are off, the balloon manager stays Nothing. The fit
+        ' check then ignores balloons and cannot lower the scale on A0.
+        If My.Settings.EnableAutoBalloon Then
+            menadzerBalonowZespolu = New MenadzerBalonow(_inventor)
+            menadzerBalonowZespolu.DodajBalonyDlaWidokuGlownego(oDrawingDoc, widoki)
+        End If
+
+        ' Wstawianie symboli dla rysunku złożenia
+        ustawieniaSymboli.WstawSymbole(oDrawingDoc, tg, rodzajSymbolu)
+        ustawieniaSymboli.PrzeskalujWszystkieSymboleUniversal(oDrawingDoc, rodzajSymbolu)
+
+        ' Sprawdzenie zajętości arkusza: przesunięcie, powiększenie arkusza lub zmniejszenie skali
+        SprawdzZajetoscArkuszaZespolu(oSheet, widoki.WidokGlowny, widoki, menadzerBalonowZespolu, ustawieniaSymboli)
+
+        _inventor.ActiveView.Fit(True)
+        If screenFrozen Then
+            RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw final drawing ready")
+            screenFrozen = False
+        End If
+    End Sub
+
+    Private Function ZespolZapisz() As RoboSaver.WynikAktualizacji
+        Return RoboSaveProxy.ExecuteSave(_inventor, _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName, System.Text.RegularExpressions.Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), System.Text.RegularExpressions.Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+    End Function
 
     ' Kroki części (standardowej lub blachy bez gięć), które Main wykonuje między wywołaniami spinnera.
 

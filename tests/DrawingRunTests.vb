@@ -123,47 +123,31 @@ Public Class DrawingRunTests
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
-    ' ROBO DRAW of an assembly, Main's assembly steps: two plates side by side make a base view of 20 x 6
-    ' cm at its scale, the analysis finds the parts list it needs, and the drawing is saved as Drawings\Z2.idw.
+    ' ROBO DRAW of an assembly as its button starts it (manual mode), Main's assembly steps between its
+    ' spinner calls: two plates side by side make a base view of 20 x 6 cm at its scale, the analysis finds
+    ' the parts list it needs, balloons and symbols are placed, and the drawing is saved as Drawings\Z2.idw.
     <Fact>
     Public Sub RoboDrawDrawsAnAssemblyAndSavesIt()
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        Dim shift As New Matrix()
-        shift.SetTranslation(New Vector(10, 0, 0))
-        asm.ComponentDefinition.Occurrences.Add(Plate("P6", 10, 6, 1, 0.34, 2, 3).FullFileName, New Matrix())
+        Dim tg = _app.TransientGeometry, shift = tg.CreateMatrix()
+        shift.SetTranslation(tg.CreateVector(10, 0, 0))
+        asm.ComponentDefinition.Occurrences.Add(Plate("P6", 10, 6, 1, 0.34, 2, 3).FullFileName, tg.CreateMatrix())
         asm.ComponentDefinition.Occurrences.Add(Plate("P7", 10, 6, 1, 0.34, 2, 3).FullFileName, shift)
         asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z2"
         asm.SaveAs(Path.Combine(_ws, "Z2.iam"), False)
         System.IO.File.AppendAllText(Path.Combine(_ws, "BOM.xls"), "3" & vbTab & "Z2" & vbTab & "1" & vbLf)
         _app.ActiveDocument = asm
-        Dim rule As New ThisRule_Draw(_app, Nothing, True), tg = _app.TransientGeometry
+        Dim state As New Dictionary(Of String, Object) From {{"tg", tg}, {"rodzajSymbolu", TypSymbolu.Assy}, {"screenFrozen", False},
+            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
 
-        Dim symbols = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
-        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _app.FileOptions.TemplatesPath & symbols.Szablon, True), DrawingDocument)
-        drawing.Activate()
-        Dim sheet = drawing.Sheets(1)
-        Dim widoki As New UtworzWidoki(_app, sheet, asm)
-        widoki.TworzenieWidokuBazowegoAssembly()
-        Dim analiza As New AnalizaTabeliIRzutow(_app, widoki, Nothing)
-        analiza.WykonajAnalize(sheet, symbols.SymbolInfoLG_ASSY.Wysokosc, Nothing, Nothing, Nothing, True)
-        Dim menadzer As New MenadzerRozmiaruArkusza(tg, analiza, widoki, symbols, _app, TypSiatki.Siatka1x1, TypSymbolu.Assy, analiza.SzerokoscTabeli)
-        menadzer.Dopasuj(sheet, TypSymbolu.Assy)
-        widoki.WidokGlowny.ScaleString = menadzer.Skala
-        widoki.PrzesunWidokiNaPozycje("1x1", menadzer.SrodkiKomorek, menadzer.WidokiIstnieniaPubliczne, sheet, widoki.ListaWidokow)
-        ' TworzenieListyCzesci's own step (its error box is WPF).
-        If analiza.TabelaPotrzebna Then LorbetorPartsListHelper.UtworzPartsList(sheet, sheet.DrawingViews(1), menadzer.Parametry.PozycjaPartsList, TemplateBindingResolver.ResolveForInventor(_app))
-        drawing.Update2(True)
-        Dim balony As New MenadzerBalonow(_app)
-        balony.DodajBalonyDlaWidokuGlownego(drawing, widoki)
-        symbols.WstawSymbole(drawing, tg, TypSymbolu.Assy)
-        symbols.PrzeskalujWszystkieSymboleUniversal(drawing, TypSymbolu.Assy)
-        Run(rule, "SprawdzZajetoscArkuszaZespolu", sheet, widoki.WidokGlowny, widoki, balony, symbols, True, True)
-        Assert.False(RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "").BladZapisu)
+        Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "ZespolOtworzRysunek", "ZespolTworzWidok", "ZespolAnalizujListe",
+              "ZespolDopasujArkusz", "ZespolRozmiescWidoki", "ZespolListaCzesci", "ZespolAktualizujRysunek", "ZespolBalonyISymbole", "ZespolZapisz")
 
+        Assert.False(CType(state("ZespolZapisz"), RoboSaver.WynikAktualizacji).BladZapisu)
+        Assert.True(CType(state("analizatorTabel"), AnalizaTabeliIRzutow).TabelaPotrzebna)
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "Z2.idw")), DrawingDocument).Sheets(1)
         Dim main = saved.DrawingViews(1)
         Assert.Equal({20.0, 6.0}, {main.Width / main.Scale, main.Height / main.Scale})
-        Assert.True(analiza.TabelaPotrzebna)
         Dim rows = CType(saved.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)()
         Assert.Equal({"P6", "P7"}, rows.Select(Function(r) r(1).Value))
         ' A balloon per part beside the view, showing its item, its row ballooned.
