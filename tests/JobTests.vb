@@ -86,7 +86,7 @@ Public Class JobTests
         drawing.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "A100.idw"), False)
         _app.ActiveDocument = drawing
         _app.CommandManager.PickAnswers.Enqueue(view)
-        _app.SetValue("FileDialog", New FileDialog With {.FileName = b200.FullFileName})
+        _app.FileDialogAnswers.Enqueue(b200.FullFileName)
 
         ClosingMessageBoxes(Sub() Call New ThisRule_ROBOCHANGEREFERENCE(_app).Main())
 

@@ -49,8 +49,10 @@ Namespace Inventor
                 Return GetValue("ColorSchemes")
             End Get
         End Property
+        ' What a user would choose in the file dialogs, in order; an empty queue answers like Cancel.
+        Public ReadOnly Property FileDialogAnswers As New Queue(Of String)
         Public Overridable Sub CreateFileDialog(ByRef dialog As FileDialog)
-            dialog = If(TryCast(GetValue("FileDialog"), FileDialog), New FileDialog())
+            dialog = New FileDialog() With {.Answers = FileDialogAnswers}
         End Sub
         Public Overridable Property DisplayAlerts As Object
             Get
@@ -2132,8 +2134,12 @@ Namespace Inventor
                 SetValue("InitialDirectory", value)
             End Set
         End Property
+        Friend Answers As Queue(Of String)
+        ' The user's next choice; a cancel leaves no name and, with CancelError on, throws.
         Public Overridable Function ShowOpen(ParamArray args As Object()) As Object
-            Return Invoke("ShowOpen", args)
+            FileName = If(Answers IsNot Nothing AndAlso Answers.Count > 0, Answers.Dequeue(), "")
+            If FileName = "" AndAlso CBool(If(CancelError, False)) Then Throw New System.Runtime.InteropServices.COMException("Cancelled")
+            Return Nothing
         End Function
     End Class
 
