@@ -250,8 +250,8 @@ Public Class DrawingJobsTests
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             SymbolLibrary(_app, _ws, "LIB", "PD_P", "PD_A", "NIEUZYWANY")
             Dim drawing = AssemblyDrawing("Z200")
-            Dim tb = (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
-            Call (New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(drawing)
+            Dim tb = TitleBlock(drawing, "TB1")
+            TitleBlock(drawing, "STARA")
             drawing.ActiveSheet.AddTitleBlock(tb)
             drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "NIEUZYWANY")
 
@@ -278,7 +278,7 @@ Public Class DrawingJobsTests
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             SymbolLibrary(_app, _ws, "LIB", "PD_P")
             Dim drawing = AssemblyDrawing("Z220")
-            drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
+            drawing.ActiveSheet.AddTitleBlock(TitleBlock(drawing, "TB1"))
 
             JobTests.ClosingMessageBoxes(Sub() Call New ThisRule_ROBOTITLEBLOCK(_app).Start())
 
@@ -298,8 +298,8 @@ Public Class DrawingJobsTests
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             SymbolLibrary(_app, _ws, "LIB", "PD_A")
             Dim drawing = AssemblyDrawing("Z210")
-            Call (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
-            drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TABELKA"}).CopyTo(drawing))
+            TitleBlock(drawing, "TB1")
+            drawing.ActiveSheet.AddTitleBlock(TitleBlock(drawing, "TABELKA"))
             drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "PD_A"), New Point2d(40, 1))
 
             Call New ThisRule_ROBOTITLEBLOCK(_app).Start()
@@ -461,6 +461,13 @@ End Module
 ' A symbol library as a user makes one: a drawing holding the symbols (each a 4 x 2 cm frame), saved as
 ' <folder>\<name>.idw, the folder set as the application's symbol library folder.
 Friend Module StandInSymbols
+    ' A title block as a user draws one in a drawing: its definition and the 18 x 5.5 cm frame of its sketch.
+    Friend Function TitleBlock(drawing As DrawingDocument, name As String) As TitleBlockDefinition
+        Dim tb = drawing.TitleBlockDefinitions.Add(name)
+        tb.Sketch.SketchLines().AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(18, 5.5))
+        Return tb
+    End Function
+
     Friend Sub SymbolLibrary(app As Inventor.Application, folder As String, name As String, ParamArray symbols As String())
         app.FileOptions.SymbolLibraryPath = folder
         Dim library = CType(app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)

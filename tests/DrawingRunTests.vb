@@ -23,10 +23,7 @@ Public Class DrawingRunTests
         _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
         SymbolLibrary(_app, _ws, "LIB", "PD", "LD", "LG", "PG")
         Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        ' The template's title block, 18 x 5.5 cm.
-        Dim tb As New TitleBlockDefinition With {.Name = "TB1"}
-        tb.Sketch.SketchLines().AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(18, 5.5))
-        template.ActiveSheet.AddTitleBlock(tb.CopyTo(template))
+        template.ActiveSheet.AddTitleBlock(TitleBlock(template, "TB1"))
         template.SaveAs(Path.Combine(_ws, "Standard.idw"), False)
         template.Close(True)
     End Sub
@@ -166,7 +163,7 @@ Public Class DrawingRunTests
     Public Sub MassDrawDrawsTheAssemblysPartsThatHaveNoDrawing()
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         For Each p In {Plate("P3", 10, 6, 1, 0.34, 2, 3), Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 60, 30, 2, 0.9, 10, 10)}
-            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, New Matrix())
+            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, _app.TransientGeometry.CreateMatrix())
         Next
         asm.SaveAs(Path.Combine(_ws, "Z1.iam"), False)
         _app.Documents.Open(Path.Combine(_ws, "P4.ipt"), True).Activate()
@@ -225,7 +222,7 @@ Public Class DrawingRunTests
         Dim source = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim oSheet = source.ActiveSheet
         oSheet.Size = DrawingSheetSizeEnum.kA2DrawingSheetSize
-        oSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(source))
+        oSheet.AddTitleBlock(TitleBlock(source, "STARA"))
         Dim main = oSheet.DrawingViews.AddBaseView(part, New Point2d(20, 25), 2.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
         main.Name = "WIDOK1"
         oSheet.DrawingViews.AddProjectedView(main, New Point2d(35, 25)).Name = "WIDOK PRAWY"

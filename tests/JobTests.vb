@@ -72,7 +72,7 @@ Public Class JobTests
         Dim b200 = DrilledPlates.Plate(_app, _ws, "B200", 20, 8, 0.5, 5, 4, 15, 4)
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         For Each p In {a100, b200}
-            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, New Matrix())
+            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, _app.TransientGeometry.CreateMatrix())
         Next
         asm.SaveAs(Path.Combine(_ws, "Z100.iam"), False)
         Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
@@ -133,9 +133,7 @@ Public Class JobTests
             SymbolLibrary(_app, _ws, "LIB", "PD_P")
             _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
             Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-            Dim tb = template.TitleBlockDefinitions.Add("TB1")
-            tb.Sketch.SketchLines().AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(18, 5.5))
-            template.ActiveSheet.AddTitleBlock(tb)
+            template.ActiveSheet.AddTitleBlock(TitleBlock(template, "TB1"))
             template.SaveAs(Path.Combine(_ws, "Szablon.idw"), False)
             template.Close(True)
             Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
