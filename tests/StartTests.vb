@@ -7,18 +7,16 @@ Imports Inventor
 ' buttons, the resources the add-in reads, the ribbon's panels and the settings kept across a save.
 Public Class StartTests
 
-    Public Class InventorWithLogin
-        Public Property LoginUserId As String
-    End Class
-
     <Fact>
     Public Sub LoginIdIsTheInventorUserOrElseAStableHardwareId()
-        Assert.Equal("A360:jan.kowalski", RoboLoginIdResolver.GetEffectiveLoginId(New InventorWithLogin With {.LoginUserId = "  jan.kowalski "}))
-
-        ' No login (blank, or an application without the property) falls back to the machine.
-        Dim hw = RoboLoginIdResolver.GetEffectiveLoginId(New InventorWithLogin With {.LoginUserId = " "})
+        ' Nobody signed in to Inventor: the machine's id, the same for every application.
+        Dim app As New Inventor.Application()
+        Dim hw = RoboLoginIdResolver.GetEffectiveLoginId(app)
         Assert.Matches("^HW:[0-9a-f]{64}$", hw)
         Assert.Equal(hw, RoboLoginIdResolver.GetEffectiveLoginId(New Inventor.Application()))
+
+        app.SignIn("jan.kowalski")
+        Assert.Equal("A360:jan.kowalski", RoboLoginIdResolver.GetEffectiveLoginId(app))
     End Sub
 
     <Fact>

@@ -38,6 +38,16 @@ Namespace Inventor
         Public Property SilentOperation As Boolean
         Public Property ScreenUpdating As Boolean = True
         Public Property StatusBarText As String = ""
+        ' The Autodesk account the user signed in with (Sign In on the title bar); "" while nobody is.
+        Public ReadOnly Property LoginUserId As String
+            Get
+                Return _loginUserId
+            End Get
+        End Property
+        Private _loginUserId As String = ""
+        Public Sub SignIn(userId As String)
+            _loginUserId = userId
+        End Sub
 
         ' The document last added, opened or activated; Nothing once every visible one is closed.
         Public Property ActiveDocument As Document
