@@ -248,7 +248,7 @@ Public Class DrawingRunTests
     ' fit (A3, 1:1), saved as Drawings\B1.idw.
     <Fact>
     Public Sub RoboDrawDrawsASheetMetalPlate()
-        ' A part made from the sheet-metal template.
+        ' A part turned into sheet metal (its SubType), as Convert to Sheet Metal does.
         Dim sheetMetal = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         sheetMetal.SubType = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
         Dim part = Plate(sheetMetal, "B1", 10, 6, 0.2, 0.34, {2, 3, 8, 3})
