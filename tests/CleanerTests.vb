@@ -3,9 +3,9 @@ Imports Inventor
 
 ''' <summary>
 ''' ROBO CLEANER's analysis beneath its window (the window itself cannot load under Mono), on a small
-''' project of stand-in documents made here: Top.iam with a normal part (Plate, with its drawing), a
-''' purchased part (Bolt), a reference part (Ref) and a sub-assembly (Sub, holding Washer), analysed as
-''' laid out when the window opens.
+''' project of stand-in documents made here: Top.iam with a normal part (Plate), a purchased part (Bolt),
+''' a reference part (Ref) and a sub-assembly (Sub, holding Washer), analysed as laid out when the window
+''' opens. The tree's sorting of parts is CommonTests' (the same analysis).
 ''' </summary>
 Public Class CleanerTests
     Inherits StandInWorkspace
@@ -43,21 +43,9 @@ Public Class CleanerTests
         Dim ref = SavePart(P("Ref.ipt"), BOMStructureEnum.kReferenceBOMStructure)
         Dim washer = SavePart(P("SUB", washerName), BOMStructureEnum.kNormalBOMStructure)
         Dim subAsm = SaveAssembly(P("SUB", subName), washer).FullFileName
-        Directory.CreateDirectory(P(RoboFolders.DrawingsName))
-        System.IO.File.WriteAllText(P(RoboFolders.DrawingsName, Path.ChangeExtension(plateName, ".idw")), "drawing")
         Dim top = SaveAssembly(P(topName), plate, bolt, ref, subAsm)
         Return New BudowanieDrzewaIJegoAnaliza(top, _app)
     End Function
-
-    <Fact>
-    Public Sub ProjectPartsAreSortedIntoNormalPurchasedAndReferenceWithTheDrawingFound()
-        Dim builder = MakeProject("Top.iam", "Plate.ipt", "Sub.iam", "Washer.ipt")
-
-        Assert.Equal({P("Plate.ipt"), P("SUB", "Sub.iam"), P("SUB", "Washer.ipt"), P("Top.iam")}, builder.NormalPartsDocuments.OrderBy(Function(x) x))
-        Assert.Equal({P("Bolt.ipt")}, builder.PurchasedPartsDocuments)
-        Assert.Equal({P("Ref.ipt")}, builder.ReferenceOnlyDocuments)
-        Assert.Equal({P(RoboFolders.DrawingsName, "Plate.idw")}, builder.DrawingDocuments)
-    End Sub
 
     <Fact>
     Public Sub FileNameUsedInTwoFoldersIsAConflictGroup()

@@ -36,24 +36,6 @@ Public Class CommonTests
                                          Text.RegularExpressions.Regex.Replace(MySettings.Default.AdditionalDrawingSuffixes, "[;,]", ";"))
     End Function
 
-    ' ROBO SAVE of an assembly drawing: the model's part number goes into NAZWA and the drawing's own part
-    ' number, and the drawing is saved as <workspace>\<DrawingsName>\<Part Number>.idw.
-    <Fact>
-    Public Sub ExecuteSaveWritesTheDrawingUnderItsPartNumber()
-        Dim asm = SavedDocument(DocumentTypeEnum.kAssemblyDocumentObject, "A-100.iam")
-        DrawingOf(asm)
-
-        Dim result = RoboSave(_app)
-
-        Assert.True(result.IsValid)
-        Assert.False(result.BrakBom Or result.BrakWBom Or result.BladZapisu)
-        Dim target = Path.Combine(_ws, RoboFolders.DrawingsName, "A-100.idw")
-        Assert.True(File.Exists(target))
-        Dim saved As Document = New Inventor.Application().Documents.Open(target)
-        Assert.Equal("A-100", saved.PropertySets("Design Tracking Properties")("Part Number").Value)
-        Assert.Equal("A-100", saved.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
-    End Sub
-
     ' A part drawing gets its name, its material and that material's machining and hardness from the settings'
     ' material map, but without BOM.xls the BOM check fails and the drawing is not saved.
     <Fact>
@@ -177,7 +159,7 @@ Public Class CommonTests
     ' Places the document in the assembly, moved x cm along X.
     Private Sub Place(asm As AssemblyDocument, doc As Document, x As Double)
         Dim at = _app.TransientGeometry.CreateMatrix()
-        at.SetTranslation(New Vector(x, 0, 0))
+        at.SetTranslation(_app.TransientGeometry.CreateVector(x, 0, 0))
         asm.ComponentDefinition.Occurrences.Add(doc.FullFileName, at)
     End Sub
 

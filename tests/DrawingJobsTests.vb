@@ -238,6 +238,7 @@ Public Class DrawingJobsTests
         Assert.Equal(0, _app.Documents.Count)
         Dim reopened = CType(_app.Documents.Open(saved, False), DrawingDocument)
         Assert.Equal("Z100", reopened.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+        Assert.Equal("Z100", reopened.PropertySets("Design Tracking Properties")("Part Number").Value)
     End Sub
 
     ' TITLE BLOCK FIX: a drawing with the expected title block but no PD symbol gets the assembly's PD symbol

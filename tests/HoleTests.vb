@@ -142,7 +142,7 @@ Public Class HoleTests
     Private Function Stacked(first As PartDocument, second As PartDocument) As AssemblyDocument
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         Dim onTop = _app.TransientGeometry.CreateMatrix()
-        onTop.SetTranslation(New Vector(0, 0, 1))
+        onTop.SetTranslation(_app.TransientGeometry.CreateVector(0, 0, 1))
         asm.ComponentDefinition.Occurrences.Add(first.FullFileName, _app.TransientGeometry.CreateMatrix())
         asm.ComponentDefinition.Occurrences.Add(second.FullFileName, onTop)
         asm.SaveAs(Path.Combine(_ws, "Z.iam"), False)

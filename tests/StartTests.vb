@@ -63,15 +63,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub EmbeddedResourcesAreReadByTheirNames()
-        ' The hole table: 4.2 mm is the M5 tap drill (diameters in cm, as Inventor measures).
-        Dim hit = HoleMapResolver.LoadFromEmbeddedCsv("hole_diameter_mapping.csv").Resolve(0.42)
-        Assert.True(hit.IsExact)
-        Assert.Equal("THREADED", hit.HoleType)
-        Assert.Equal("M5x0.8", hit.Spec)
-
-        LocalizationManager.ApplyLanguage("pl")
-        Assert.Equal("Ustawienia", Strings.Settings_WindowTitle)
-
+        ' The buttons' icons (the hole table and the texts: HoleTests, LanguageTests).
         Assert.Equal(16, Global.EVTAVO.My.Resources.Resources.ROBO_SAVE_16x16.Width)
     End Sub
 
