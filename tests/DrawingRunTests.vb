@@ -5,7 +5,7 @@ Imports EVTAVO.My
 Imports Inventor
 
 ' ROBO DRAW, MASS DRAW and COPY IDW from model to saved drawing (issue 17): the entries' steps, as they
-' call them, on plates made with the stand-in's features, a template and BOM.xls in the workspace. The BOM
+' call them, on plates made with the stand-in's features, a template and BOM.xls made by ROBO BOM. The BOM
 ' check opens BOM.xls through CreateObject, so these run last.
 <Collection(RunsLast.BeforeLast)>
 Public Class DrawingRunTests
@@ -34,7 +34,7 @@ Public Class DrawingRunTests
     End Sub
 
     ' A plate w x d x t cm (x, y, z from 0), an imported block with through holes of radius r drilled
-    ' from its top at the given (x, y), saved as <ws>\<name>.ipt with that part number and listed in BOM.xls.
+    ' from its top at the given (x, y), saved as <ws>\<name>.ipt with that part number.
     Private Function Plate(name As String, w As Double, d As Double, t As Double, r As Double, ParamArray holes As Double()) As PartDocument
         Return Plate(CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument), name, w, d, t, r, holes)
     End Function
@@ -56,10 +56,22 @@ Public Class DrawingRunTests
         part.ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("S235")
         part.PropertySets("Design Tracking Properties")("Part Number").Value = name
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
-        Dim bom = Path.Combine(_ws, "BOM.xls")
-        If Not System.IO.File.Exists(bom) Then System.IO.File.WriteAllText(bom, "Pozycja" & vbTab & "Numer części" & vbTab & "ILOŚĆ" & vbLf)
-        System.IO.File.AppendAllText(bom, "1" & vbTab & name & vbTab & "1" & vbLf)
         Return part
+    End Function
+
+    ' The assembly <ws>\<name>.iam of the parts, side by side, and its BOM.xls made by ROBO BOM.
+    Private Function Assembly(name As String, ParamArray parts As Document()) As AssemblyDocument
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        For i = 0 To parts.Length - 1
+            Dim at = _app.TransientGeometry.CreateMatrix()
+            at.SetTranslation(_app.TransientGeometry.CreateVector(10 * i, 0, 0))
+            asm.ComponentDefinition.Occurrences.Add(parts(i).FullFileName, at)
+        Next
+        asm.PropertySets("Design Tracking Properties")("Part Number").Value = name
+        asm.SaveAs(Path.Combine(_ws, name & ".iam"), False)
+        _app.ActiveDocument = asm
+        Assert.True(BomTests.RoboBom(_app).Item1)
+        Return asm
     End Function
 
     Private Shared Function Run(target As Object, name As String, ParamArray args As Object()) As Object
@@ -87,6 +99,7 @@ Public Class DrawingRunTests
     <Fact>
     Public Sub RoboDrawDrawsAPartFromThePickedContourAndSavesIt()
         Dim part = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
+        Assembly("Z0", part)
         _app.ActiveDocument = part
         Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
         _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
@@ -125,16 +138,8 @@ Public Class DrawingRunTests
     ' the parts list it needs, balloons and symbols are placed, and the drawing is saved as Drawings\Z2.idw.
     <Fact>
     Public Sub RoboDrawDrawsAnAssemblyAndSavesIt()
-        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        Dim tg = _app.TransientGeometry, shift = tg.CreateMatrix()
-        shift.SetTranslation(tg.CreateVector(10, 0, 0))
-        asm.ComponentDefinition.Occurrences.Add(Plate("P6", 10, 6, 1, 0.34, 2, 3).FullFileName, tg.CreateMatrix())
-        asm.ComponentDefinition.Occurrences.Add(Plate("P7", 10, 6, 1, 0.34, 2, 3).FullFileName, shift)
-        asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z2"
-        asm.SaveAs(Path.Combine(_ws, "Z2.iam"), False)
-        System.IO.File.AppendAllText(Path.Combine(_ws, "BOM.xls"), "3" & vbTab & "Z2" & vbTab & "1" & vbLf)
-        _app.ActiveDocument = asm
-        Dim state As New Dictionary(Of String, Object) From {{"tg", tg}, {"rodzajSymbolu", TypSymbolu.Assy}, {"screenFrozen", False},
+        Assembly("Z2", Plate("P6", 10, 6, 1, 0.34, 2, 3), Plate("P7", 10, 6, 1, 0.34, 2, 3))
+        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.Assy}, {"screenFrozen", False},
             {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
 
         Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "ZespolOtworzRysunek", "ZespolTworzWidok", "ZespolAnalizujListe",
@@ -155,17 +160,13 @@ Public Class DrawingRunTests
     End Sub
 
     ' MASS DRAW as its toolbar runs it in automatic mode, ExecuteOperation's steps between its spinner
-    ' calls: P4 already has its drawing, made by ROBO DRAW, and the assembly its own; BOM.xls is made from the assembly, P3 and P5
+    ' calls: P4 already has its drawing, made by ROBO DRAW after ROBO BOM, and the assembly its own; BOM.xls is made again, P3 and P5
     ' are drawn (ROBO DRAW's Main in automatic mode, each part turned to its view first), each on the
     ' sheet and scale its own size asks for, and saved; P4's drawing is left as it was; the summary box
     ' is closed, the assembly saved.
     <Fact>
     Public Sub MassDrawDrawsTheAssemblysPartsThatHaveNoDrawing()
-        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        For Each p In {Plate("P3", 10, 6, 1, 0.34, 2, 3), Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 60, 30, 2, 0.9, 10, 10)}
-            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, _app.TransientGeometry.CreateMatrix())
-        Next
-        asm.SaveAs(Path.Combine(_ws, "Z1.iam"), False)
+        Dim asm = Assembly("Z1", Plate("P3", 10, 6, 1, 0.34, 2, 3), Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 60, 30, 2, 0.9, 10, 10))
         _app.Documents.Open(Path.Combine(_ws, "P4.ipt"), True).Activate()
         Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
         Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName), p4 = System.IO.File.ReadAllBytes(Path.Combine(drawings, "P4.idw"))
@@ -219,6 +220,7 @@ Public Class DrawingRunTests
     <Fact>
     Public Sub CopyIdwRebuildsTheDrawingOnTheCurrentTemplate()
         Dim part = Plate("P2", 10, 6, 1, 0.34, 2, 3, 8, 3)
+        Assembly("Z0", part)
         Dim source = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim oSheet = source.ActiveSheet
         oSheet.Size = DrawingSheetSizeEnum.kA2DrawingSheetSize
@@ -252,6 +254,7 @@ Public Class DrawingRunTests
         Dim sheetMetal = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         sheetMetal.SubType = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
         Dim part = Plate(sheetMetal, "B1", 10, 6, 0.2, 0.34, {2, 3, 8, 3})
+        Assembly("Z0", part)
         _app.ActiveDocument = part
 
         Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
