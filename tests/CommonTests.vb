@@ -24,7 +24,7 @@ Public Class CommonTests
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         drawing.ActiveSheet.DrawingViews.AddBaseView(model, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
                                                      DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
-        _app.ActiveDocument = drawing
+        drawing.Activate()
         Return drawing
     End Function
 
@@ -67,7 +67,7 @@ Public Class CommonTests
             asm.ComponentDefinition.Occurrences.Add(d.FullFileName, _app.TransientGeometry.CreateMatrix())
         Next
         asm.Save()
-        _app.ActiveDocument = asm
+        asm.Activate()
         Assert.True(BomTests.RoboBom(_app).Item1)
         DrawingOf(part)
 

@@ -29,7 +29,7 @@ Public Class DrawingJobsTests
     Public Sub PdfDxfExportsTheDrawingRoboSaveLeftOpen()
         Dim drawing = AssemblyDrawing("A-400")
         drawing.SaveAs(Path.Combine(_ws, "Szkic.idw"), False)
-        _app.ActiveDocument = drawing
+        drawing.Activate()
         Dim o = RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName,
                                           Text.RegularExpressions.Regex.Replace(MySettings.Default.MaterialPropertiesList, "[;,]", ";"),
                                           Text.RegularExpressions.Regex.Replace(MySettings.Default.AdditionalDrawingSuffixes, "[;,]", ";"))

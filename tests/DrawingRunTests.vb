@@ -69,7 +69,7 @@ Public Class DrawingRunTests
         Next
         asm.PropertySets("Design Tracking Properties")("Part Number").Value = name
         asm.SaveAs(Path.Combine(_ws, name & ".iam"), False)
-        _app.ActiveDocument = asm
+        asm.Activate()
         Assert.True(BomTests.RoboBom(_app).Item1)
         Return asm
     End Function
@@ -100,7 +100,7 @@ Public Class DrawingRunTests
     Public Sub RoboDrawDrawsAPartFromThePickedContourAndSavesIt()
         Dim part = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
         Assembly("Z0", part)
-        _app.ActiveDocument = part
+        part.Activate()
         Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
         _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
         Dim rule As New ThisRule_Draw(_app, Nothing)
@@ -255,7 +255,7 @@ Public Class DrawingRunTests
         sheetMetal.SubType = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
         Dim part = Plate(sheetMetal, "B1", 10, 6, 0.2, 0.34, {2, 3, 8, 3})
         Assembly("Z0", part)
-        _app.ActiveDocument = part
+        part.Activate()
 
         Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
 

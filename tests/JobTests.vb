@@ -84,7 +84,7 @@ Public Class JobTests
         sheet.HoleTables.Add(view, New Point2d(2, 28))
         Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
         drawing.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "A100.idw"), False)
-        _app.ActiveDocument = drawing
+        drawing.Activate()
         _app.CommandManager.PickAnswers.Enqueue(view)
         _app.FileDialogAnswers.Enqueue(b200.FullFileName)
 
@@ -149,10 +149,10 @@ Public Class JobTests
             Next
             asm.SaveAs(Path.Combine(_ws, "Z750.iam"), False)
             Assert.True(BomTests.RoboBom(_app).Item1)
-            _app.ActiveDocument = part
+            part.Activate()
             Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
             CType(_app.ActiveDocument, Document).Close(True)
-            _app.ActiveDocument = asm
+            asm.Activate()
             Dim rule As New ThisRule_ROBOQUANTITY(_app)
             Dim statuses As New List(Of String)
 

@@ -30,7 +30,7 @@ Public Class RoboInsertTests
         Import(screw, brep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4))
         screw.SaveAs(Path.Combine(_ws, "SRUBA M8.ipt"), False)
         _asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        _app.ActiveDocument = _asm
+        _asm.Activate()
         Dim occs = _asm.ComponentDefinition.Occurrences
         _plate = occs.Add(plate.FullFileName, Nothing)
         Dim at As Matrix = _app.TransientGeometry.CreateMatrix()

@@ -156,7 +156,7 @@ Public Class SaveInterceptorTests
         dwg.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
                                                  DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
         dwg.SaveAs(Path.Combine(_ws, "Szkic.idw"), False)
-        _app.ActiveDocument = dwg
+        dwg.Activate()
         Return dwg
     End Function
 
