@@ -32,23 +32,21 @@ Public Class LibraryTests
     End Sub
 
     ''' <summary>
-    ''' A .mycc library: data.json listing the given model paths, and a file for each path in
-    ''' withFiles.
+    ''' A .mycc library as the settings window creates one and the browser adds files to it: each
+    ''' model path a file of its own (its text the content), listed as an ipt tagged ŚRUBY.
     ''' </summary>
-    Private Function MakeLibrary(name As String, items As String(), withFiles As String(), Optional content As String = "model") As String
+    Private Function MakeLibrary(name As String, items As String(), Optional content As String = "model") As String
         Dim libPath = Path.Combine(_dir, name)
-        Directory.CreateDirectory(Path.GetDirectoryName(libPath))
-        Dim list = items.Select(Function(p) New LibraryItem With {.ModelPath = p, .Type = "ipt", .Tags = New List(Of String) From {"ŚRUBY"}}).ToList()
-        Using zip = ZipFile.Open(libPath, ZipArchiveMode.Create)
-            Using w As New StreamWriter(zip.CreateEntry("data.json").Open())
-                w.Write(JsonConvert.SerializeObject(list))
-            End Using
-            For Each f In withFiles
-                Using w As New StreamWriter(zip.CreateEntry(f).Open())
-                    w.Write(content & ":" & f)
-                End Using
-            Next
-        End Using
+        LibraryBootstrap.CreateEmptyLibrary(libPath)
+        LibraryRepository.UpdateLibrary(libPath, Sub(ctx)
+                                                     For Each p In items
+                                                         Dim source = Path.Combine(_dir, "pliki", name, p)
+                                                         Directory.CreateDirectory(Path.GetDirectoryName(source))
+                                                         File.WriteAllText(source, content & ":" & p)
+                                                         ctx.AddOrReplaceFile(source, p)
+                                                         ctx.Items.Add(New LibraryItem With {.ModelPath = p, .Type = "ipt", .Tags = New List(Of String) From {"ŚRUBY"}})
+                                                     Next
+                                                 End Sub)
         Return libPath
     End Function
 
@@ -59,7 +57,7 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub AddingAUrlUpdatesTheLibrary()
-        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"})
         UseLocalLibrary(libPath)
         Assert.True(New LibraryManager(Nothing).AddUrlToLibrary("https://example.com/katalog", "Katalog", "opis", New List(Of String) From {"LINKI"}))
         Assert.True(New LibraryManager(Nothing).AddUrlToLibrary("https://example.com/inny", "Katalog", "", Nothing))
@@ -78,7 +76,7 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub AdminPasswordIsSetCheckedAndRemoved()
-        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"})
         Assert.False(LibrarySecurity.IsPasswordConfigured(libPath))
 
         LibrarySecurity.SetAdminPassword(libPath, "tajne")
@@ -95,14 +93,18 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub ValidationFindsAMissingModelAndAnEditThatLeavesOneIsRefused()
-        Dim broken = MakeLibrary("broken.mycc", {"parts/Bolt.ipt", "parts/Gone.ipt"}, {"parts/Bolt.ipt"})
+        ' A model file taken out of the library outside the add-in.
+        Dim broken = MakeLibrary("broken.mycc", {"parts/Bolt.ipt", "parts/Gone.ipt"})
+        Using zip = ZipFile.Open(broken, ZipArchiveMode.Update)
+            zip.GetEntry("parts/Gone.ipt").Delete()
+        End Using
         Dim result = LibraryValidator.Validate(broken)
         Assert.True(result.HasErrors)
         Dim issue = Assert.Single(result.Issues)
         Assert.Equal("MODEL_MISSING", issue.Code)
         Assert.Equal("parts/Gone.ipt", issue.ModelPath)
 
-        Dim good = MakeLibrary("good.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        Dim good = MakeLibrary("good.mycc", {"parts/Bolt.ipt"})
         Dim before = File.ReadAllBytes(good)
         Assert.Throws(Of InvalidOperationException)(Sub() LibraryRepository.UpdateLibrary(good, Sub(ctx) ctx.DeleteEntry("parts/Bolt.ipt")))
         Assert.Equal(before, File.ReadAllBytes(good))
@@ -111,7 +113,7 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub WarningsAreRepairedWithoutTouchingFiles()
-        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"})
         LibraryRepository.UpdateLibrary(libPath, Sub(ctx)
                                                      Dim bolt = ctx.FindItem("PARTS/bolt.ipt")
                                                      bolt.PreviewPath = "previews/Bolt.png"
@@ -127,8 +129,8 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub AnItemIsTransferredToASecondLibraryAndAConflictBlocksTheTransfer()
-        Dim source = MakeLibrary("src.mycc", {"parts/Bolt.ipt", "parts/Nut.ipt"}, {"parts/Bolt.ipt", "parts/Nut.ipt"})
-        Dim target = MakeLibrary("dst.mycc", {"parts/Pin.ipt"}, {"parts/Pin.ipt"})
+        Dim source = MakeLibrary("src.mycc", {"parts/Bolt.ipt", "parts/Nut.ipt"})
+        Dim target = MakeLibrary("dst.mycc", {"parts/Pin.ipt"})
 
         Dim plan = LibraryTransferService.BuildTransferPlan(source, target, {"parts/Nut.ipt"})
         Dim result = LibraryTransferService.ExecuteTransfer(plan)
@@ -136,7 +138,7 @@ Public Class LibraryTests
         Assert.Equal(1, result.CopiedItems)
         Assert.Equal({"parts/Pin.ipt", "parts/Nut.ipt"}, LibraryRepository.ReadItems(target).Select(Function(i) i.ModelPath).ToArray())
 
-        Dim other = MakeLibrary("other.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"}, "inna zawartość")
+        Dim other = MakeLibrary("other.mycc", {"parts/Bolt.ipt"}, "inna zawartość")
         Dim conflict = LibraryTransferService.BuildTransferPlan(other, source, {"parts/Bolt.ipt"})
         Assert.True(conflict.HasConflicts)
         Assert.False(LibraryTransferService.ExecuteTransfer(conflict).Success)
@@ -145,8 +147,8 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub APublishedLibraryIsSyncedAndOneWithAWrongHashIsRefused()
-        Dim published = MakeLibrary("admin/lib.mycc", {"parts/Bolt.ipt", "parts/Nut.ipt"}, {"parts/Bolt.ipt", "parts/Nut.ipt"})
-        Dim local = MakeLibrary("local/lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        Dim published = MakeLibrary("admin/lib.mycc", {"parts/Bolt.ipt", "parts/Nut.ipt"})
+        Dim local = MakeLibrary("local/lib.mycc", {"parts/Bolt.ipt"})
         UseLocalLibrary(local)
         _settings.ROBO_LIBRARY_REMOTE_FILE = Path.Combine(_dir, "remote", "lib.mycc")
         _settings.ROBO_LIBRARY_REMOTE_MANIFEST = Path.Combine(_dir, "remote", "lib.manifest.json")
@@ -166,7 +168,7 @@ Public Class LibraryTests
 
         ' The remote file changes without a new manifest: the download is refused, the local
         ' library stays.
-        MakeLibrary("remote/lib.mycc.new", {"parts/Pin.ipt"}, {"parts/Pin.ipt"})
+        MakeLibrary("remote/lib.mycc.new", {"parts/Pin.ipt"})
         File.Copy(Path.Combine(_dir, "remote", "lib.mycc.new"), publish.PublishedLibraryPath, True)
         Assert.Throws(Of InvalidDataException)(Sub() LibrarySyncService.SyncFromRemote())
         Assert.Equal(publish.Sha256, LibraryManifestService.ComputeSha256(local))
@@ -195,7 +197,7 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub AReplacedFileKeepsItsEntryAndTakesTheNewDate()
-        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"}, {"parts/Bolt.ipt"})
+        Dim libPath = MakeLibrary("lib.mycc", {"parts/Bolt.ipt"})
         UseLocalLibrary(libPath)
         Dim newer = Path.Combine(_dir, "Bolt.ipt")
         File.WriteAllText(newer, "nowa wersja")
@@ -234,7 +236,7 @@ Public Class LibraryTests
         Dim app As New Inventor.Application()
         Dim partPath = Path.Combine(_dir, "Bolt.ipt")
         CType(app.Documents.Add(Inventor.DocumentTypeEnum.kPartDocumentObject), Inventor.PartDocument).SaveAs(partPath, False)
-        Dim libPath = MakeLibrary("lib.mycc", {"Bolt.ipt"}, {})
+        Dim libPath = MakeLibrary("lib.mycc", {"Bolt.ipt"})
         LibraryRepository.UpdateLibrary(libPath, Sub(ctx) ctx.AddOrReplaceFile(partPath, "Bolt.ipt"))
 
         Dim steps As New List(Of LibraryMigrationProgress)()
