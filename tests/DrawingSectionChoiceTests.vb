@@ -2,65 +2,60 @@ Imports System.Reflection
 Imports EVTAVO
 Imports Inventor
 
-' ROBO DRAW's section choice (issue 7): after the hole table is made, WykonajAnalize hands it to
-' AnalizujRzuty, which plans section A through the table's rows for the view manager. Called here
-' beneath WykonajAnalize, on a stand-in sheet and hole table.
+' ROBO DRAW's section choice (issue 7): Main's steps as MASS DRAW runs them make the part's views and
+' its hole table (HoleTables.Add); the analysis (WykonajAnalize) hands the table to AnalizujRzuty, which
+' plans section A through the table's rows for the view manager. The drawing is made as
+' CzescOtworzRysunek makes it, without a template.
 Public Class DrawingSectionChoiceTests
+    Inherits StandInWorkspace
 
-    ''' <summary>A hole-table cell as the analysis reads it (its Text).</summary>
-    Private Class Cell
-        Public Property Text As String
-    End Class
+    Public Sub New()
+        MyBase.New("evtavo-section-")
+    End Sub
 
-    Private Shared Function HoleTableWithRow(curve As DrawingCurve, opis As String, x As String, y As String) As HoleTable
-        Dim cols As New List(Of HoleTableColumn)
-        For Each p In {HolePropertyEnum.kDescriptionHoleProperty, HolePropertyEnum.kXDimHoleProperty, HolePropertyEnum.kYDimHoleProperty}
-            Dim col As New HoleTableColumn()
-            col.SetValue("PropertyType", p)
-            cols.Add(col)
+    ' The rule's private steps in order, each taking the state's values by its parameters' names and
+    ' leaving there what it sets (ByRef).
+    Friend Shared Sub Steps(target As Object, state As Dictionary(Of String, Object), ParamArray names As String())
+        For Each name In names
+            Dim m = target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim ps = m.GetParameters()
+            Dim args = ps.Select(Function(p) If(state.ContainsKey(p.Name), state(p.Name), Nothing)).ToArray()
+            m.Invoke(target, args)
+            For i = 0 To ps.Length - 1
+                If ps(i).ParameterType.IsByRef Then state(ps(i).Name) = args(i)
+            Next
         Next
-        Dim row As New HoleTableRow()
-        For Each t In {opis, x, y}
-            row.AddItem(New Cell With {.Text = t})
-        Next
-        row.ReferencedHole = curve
-        Dim table As New HoleTable With {.HoleTableRows = New HoleTableRows()}
-        table.SetValue("HoleTableColumns", New Func(Of Object(), Object)(Function(a) If(a.Length = 0, New StubCollection(cols), cols(CInt(a(0)) - 1))))
-        table.HoleTableRows.AddItem(row)
-        Return table
+    End Sub
+
+    Private Function PlanSections(part As PartDocument) As AnalizaTabeliIRzutow
+        part.Activate()
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim rule As New ThisRule_Draw(_app, Nothing, True)
+        Dim state As New Dictionary(Of String, Object) From {{"oPartDoc", part}, {"screenFrozen", False}, {"cutoutsDetected", False}, {"oSheet", drawing.Sheets(1)},
+            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
+        Steps(rule, state, "CzescPrzygotujKontur", "CzescWybierzKontur")
+        state("widoki") = New UtworzWidoki(_app, drawing.Sheets(1), part) With {.DetectedCutouts = CType(state("cutoutFeatures"), List(Of RoboCutoutDetector.RoboCutoutFeature3D))}
+        Steps(rule, state, "CzescTworzWidoki", "CzescAnalizujTabele")
+        Return CType(state("analizatorTabel"), AnalizaTabeliIRzutow)
     End Function
 
-    ''' <summary>Runs the section planning of one part as WykonajAnalize does, on its hole table (or none).</summary>
-    Private Shared Function PlanSections(table As HoleTable) As AnalizaTabeliIRzutow
-        Dim drawing As New DrawingDocument()
-        Dim sheet = drawing.Sheets.Add()
-        sheet.SetValue("CreateGeometryIntent", New Func(Of Object(), Object)(
-            Function(args) New GeometryIntent() With {.Geometry = args(0), .PointOnSheet = DirectCast(args(0), DrawingCurve).CenterPoint}))
-        Dim widoki As New UtworzWidoki(New Inventor.Application(), sheet, New PartDocument())
-        widoki.ListaWidokow.AddRange({"WIDOK1", "WIDOK PRAWY"})
-        Dim analiza As New AnalizaTabeliIRzutow(Nothing, widoki) With {.ListaWidokow = widoki.ListaWidokow, .TabelaOtworowZAnalizy = table}
-        GetType(AnalizaTabeliIRzutow).GetMethod("AnalizujRzuty", BindingFlags.NonPublic Or BindingFlags.Instance).
-            Invoke(analiza, {sheet, analiza.TabelaOtworowZAnalizy, Nothing})
-        Return analiza
-    End Function
-
-    ' A drilled hole in the table is cut by section A through its centre; a part with no hole table
-    ' gets no section.
+    ' A drilled hole in the table is cut by section A through its centre; a part with no holes gets
+    ' no hole table and no section.
     <Fact>
     Public Sub HoleRowGetsSectionA_PartWithoutHolesGetsNone()
-        Dim hole As New DrawingCurve() With {.CenterPoint = New Point2d(12.5, 8.0)}
-        Dim drilled = PlanSections(HoleTableWithRow(hole, "Ø6,6 WSKROŚ", "25", "10"))
+        Dim drilled = PlanSections(DrilledPlates.Plate(_app, _ws, "S1", 10, 6, 0.33, 2.5, 4))
 
         Assert.True(drilled.RzutAPotrzebny)
         Assert.False(drilled.RzutBPotrzebny)
-        Assert.Equal({"WIDOK1", "WIDOK PRAWY", "A"}, drilled.ListaWidokow)
-        Dim cut = Assert.Single(drilled.MenadzerWidokow.OtworyDoPrzekroju)
-        Assert.Same(hole, cut.Geometry)
+        Assert.Contains("A", drilled.ListaWidokow)
+        Dim hole = CType(drilled.TabelaOtworowZAnalizy.HoleTableRows(1), HoleTableRow).ReferencedHole
+        Assert.Same(hole, Assert.Single(drilled.MenadzerWidokow.OtworyDoPrzekroju).Geometry)
         Assert.Empty(drilled.MenadzerWidokow.OtworyPozaZakresem)
 
-        Dim plain = PlanSections(Nothing)
+        Dim plain = PlanSections(DrilledPlates.Plate(_app, _ws, "S2", 10, 6, 0.33))
+        Assert.Null(plain.TabelaOtworowZAnalizy)
         Assert.False(plain.RzutAPotrzebny)
-        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, plain.ListaWidokow)
+        Assert.DoesNotContain("A", plain.ListaWidokow)
         Assert.Empty(plain.MenadzerWidokow.OtworyDoPrzekroju)
     End Sub
 
