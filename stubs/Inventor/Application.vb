@@ -40,13 +40,16 @@ Namespace Inventor
         Public Property StatusBarText As String = ""
 
         ' The document last added, opened or activated; Nothing once every visible one is closed.
+        ' Another document's window becoming active makes its view the active view (OnActivateView).
         Public Property ActiveDocument As Document
             Get
                 Return _activeDocument
             End Get
             Set(value As Document)
+                Dim switched = value IsNot Nothing AndAlso value IsNot _activeDocument
                 _activeDocument = value
                 _activeEditDocument = _activeDocument
+                If switched Then ApplicationEvents.RaiseActivateView(ActiveView, EventTimingEnum.kAfter)
             End Set
         End Property
         Private _activeDocument As Document
