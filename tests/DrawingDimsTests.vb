@@ -304,16 +304,17 @@ Public Class MassDrawChoiceTests
 
     <Fact>
     Public Sub ClosingTheToolbarRaisesOnMiniToolbarClosedOnce()
-        _app.ActiveEditDocument = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
+        Dim asm = _app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject)
+        asm.Activate()
         Dim rule As New ThisRule_MassDraw(_app, Nothing)
         Dim closed As Integer = 0
         AddHandler rule.OnMiniToolbarClosed, Sub(s, e) closed += 1
         rule.Main()
         Assert.Equal(0, closed)
 
-        ' Another view activated: the toolbar closes; a later switch finds no toolbar.
-        _app.ApplicationEvents.RaiseActivateView(New View(), EventTimingEnum.kAfter)
-        _app.ApplicationEvents.RaiseActivateView(New View(), EventTimingEnum.kAfter)
+        ' The user switches to another document's window: the toolbar closes; switching back finds no toolbar.
+        _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject).Activate()
+        asm.Activate()
         Assert.Equal(1, closed)
     End Sub
 End Class
