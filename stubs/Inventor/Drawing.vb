@@ -185,11 +185,11 @@ Namespace Inventor
         End Function
 
         Public Function AddAuxiliaryView(parentView As DrawingView, lineOrEdge As Object, position As Point2d, Optional viewStyle As DrawingViewStyleEnum = DrawingViewStyleEnum.kFromBaseDrawingViewStyle,
-                                         Optional label As Object = Nothing, Optional showLabel As Object = Nothing, Optional scale As Object = Nothing,
+                                         Optional scale As Object = Nothing, Optional showLabel As Object = Nothing, Optional label As Object = Nothing,
                                          Optional additionalOptions As Object = Nothing) As DrawingView
-            Dim v = New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
+            Dim v = New DrawingView() With {.Name = CStr(If(label, "")), .ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
                                             .Scale = If(scale Is Nothing, parentView.Scale, DrawingView.ScaleOf(scale)), .ViewType = DrawingViewTypeEnum.kAuxiliaryDrawingViewType}
-            v.LookFrom(parentView)
+            If TypeOf lineOrEdge Is DrawingCurve Then v.LookSquareAt(parentView, DirectCast(lineOrEdge, DrawingCurve)) Else v.LookFrom(parentView)
             Return Place(v)
         End Function
 

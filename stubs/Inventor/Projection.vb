@@ -65,6 +65,18 @@ Namespace Inventor
             End If
         End Sub
 
+        ' An auxiliary view: looks square at the parent's curve from the side it is placed on. The curve
+        ' keeps its direction on the sheet; the parent's line of sight points back towards the curve.
+        Friend Sub LookSquareAt(parent As DrawingView, curve As DrawingCurve)
+            Dim ex = curve.EndPoint.X - curve.StartPoint.X, ey = curve.EndPoint.Y - curve.StartPoint.Y, l = Math.Sqrt(ex * ex + ey * ey)
+            ex /= l : ey /= l
+            Dim nx = -ey, ny = ex
+            If (Position.X - curve.MidPoint.X) * nx + (Position.Y - curve.MidPoint.Y) * ny < 0 Then nx = -nx : ny = -ny
+            Dim e = {ex * parent.U(0) + ey * parent.V(0), ex * parent.U(1) + ey * parent.V(1), ex * parent.U(2) + ey * parent.V(2)}
+            LookAlong({ex * e(0) - nx * parent.W(0), ex * e(1) - nx * parent.W(1), ex * e(2) - nx * parent.W(2)},
+                      {ey * e(0) - ny * parent.W(0), ey * e(1) - ny * parent.W(1), ey * e(2) - ny * parent.W(2)})
+        End Sub
+
         ' The model's edges, each with the transformation of the occurrence that holds it.
         Friend Function ModelEdges() As List(Of KeyValuePair(Of Edge, Matrix))
             Dim found As New List(Of KeyValuePair(Of Edge, Matrix))
