@@ -77,18 +77,29 @@ Namespace Inventor
                     Next
                     Return xy
             End Select
-            If name <> "GetParamAtPoint" Then Return MyBase.Invoke(name, args)
-            Dim pts = DirectCast(args(0), Double())
-            Dim p As New Point2d(pts(0), pts(1)), a = Curve.StartPoint, b = Curve.EndPoint, off As Double
-            If CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
-                off = Math.Abs(p.DistanceTo(Curve.CenterPoint) - CDbl(Curve.GetValue("Radius")))
-            Else
-                Dim dx = b.X - a.X, dy = b.Y - a.Y, t = Math.Max(0, Math.Min(1, ((p.X - a.X) * dx + (p.Y - a.Y) * dy) / (dx * dx + dy * dy)))
-                off = p.DistanceTo(New Point2d(a.X + t * dx, a.Y + t * dy))
-            End If
-            If off > 0.000001 Then Throw New ArgumentException("The point is not on the curve.")
-            Return Nothing
+            Return MyBase.Invoke(name, args)
         End Function
+
+        ' The curve's parameter at each point (as GetPointAtParam counts it) and how far the point lies
+        ' from the curve; a point off the curve is refused.
+        Public Sub GetParamAtPoint(points As Double(), ByRef guessParams As Double(), ByRef deviations As Double(), ByRef params As Double(),
+                                   ByRef solutionNatures As SolutionNatureEnum())
+            Dim n = points.Length \ 2
+            ReDim deviations(n - 1) : ReDim params(n - 1) : ReDim solutionNatures(n - 1)
+            For k = 0 To n - 1
+                Dim p As New Point2d(points(2 * k), points(2 * k + 1)), a = Curve.StartPoint, b = Curve.EndPoint, off, t As Double
+                If CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
+                    off = Math.Abs(p.DistanceTo(Curve.CenterPoint) - CDbl(Curve.GetValue("Radius")))
+                    t = Math.Atan2(p.Y - Curve.CenterPoint.Y, p.X - Curve.CenterPoint.X)
+                Else
+                    Dim dx = b.X - a.X, dy = b.Y - a.Y
+                    t = Math.Max(0, Math.Min(1, ((p.X - a.X) * dx + (p.Y - a.Y) * dy) / (dx * dx + dy * dy)))
+                    off = p.DistanceTo(New Point2d(a.X + t * dx, a.Y + t * dy))
+                End If
+                If off > 0.000001 Then Throw New ArgumentException("The point is not on the curve.")
+                deviations(k) = off : params(k) = t ' solutionNatures(k) stays 0: on the curve
+            Next
+        End Sub
 
         ' Length per unit of parameter: a line's length, a circle's radius.
         Private Function Whole() As Double
