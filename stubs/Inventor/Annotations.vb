@@ -167,7 +167,19 @@ Namespace Inventor
     Partial Public Class DrawingNotes
         Public Sub New()
             SetValue("GeneralNotes", New GeneralNotes())
+            SetValue("ChamferNotes", New ChamferNotes())
         End Sub
+    End Class
+
+    ' A chamfer note at its position, on the chamfer's curve, measured against the neighbouring curve.
+    Public Class ChamferNotes
+        Inherits StubCollection
+
+        Public Function Add(position As Point2d, chamferEdge As Object, referenceEdge As Object, Optional dimensionStyle As Object = Nothing) As ChamferNote
+            Dim n As New ChamferNote()
+            n.SetValue("Position", position.Copy()) : n.SetValue("ChamferEdge", chamferEdge) : n.SetValue("ReferenceEdge", referenceEdge)
+            Return DirectCast(AddItem(n), ChamferNote)
+        End Function
     End Class
 
     Public Class GeneralNotes

@@ -15,6 +15,9 @@ Namespace Inventor
         Public ReadOnly Property HoleFeatures As HoleFeatures
         Public ReadOnly Property NonParametricBaseFeatures As NonParametricBaseFeatures
         Public ReadOnly Property DeleteFaceFeatures As DeleteFaceFeatures
+        ' The stand-in makes no chamfers or fillets: a part has none.
+        Public ReadOnly Property ChamferFeatures As New StubCollection()
+        Public ReadOnly Property FilletFeatures As New StubCollection()
 
         ' A new feature, sketch or work plane leaves the part changed and waiting for its update.
         Friend Shared Sub Changed(def As ComponentDefinition)
