@@ -15,7 +15,7 @@ Public Class DrawingSectionChoiceTests
 
     ' The rule's private steps in order, each taking the state's values by its parameters' names and
     ' leaving there what it sets (ByRef).
-    Friend Shared Sub Steps(target As Object, state As Dictionary(Of String, Object), ParamArray names As String())
+    Private Shared Sub Steps(target As Object, state As Dictionary(Of String, Object), ParamArray names As String())
         For Each name In names
             Dim m = target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance)
             Dim ps = m.GetParameters()
