@@ -83,8 +83,8 @@ Namespace Inventor
             tap.SetValue("ThreadClass", threadClass)
             tap.SetValue("NominalSize", "M" & nominal.ToString("0.###", CultureInfo.InvariantCulture))
             tap.SetValue("FullThreadDepth", fullThreadDepth)
-            tap.SetValue("MajorDiameterMax", nominal / 10.0)
-            tap.SetValue("MinorDiameterMin", (nominal - pitch) / 10.0)
+            tap.SetValue("MajorDiameterMax", nominal)
+            tap.SetValue("MinorDiameterMin", nominal - pitch)
             If Not fullThreadDepth AndAlso threadDepth IsNot Nothing Then tap.ThreadDepth = LengthParameter(threadDepth)
             Return tap
         End Function
@@ -271,7 +271,7 @@ Namespace Inventor
         End Function
     End Class
 
-    ' What CreateTapInfo was given, with the thread's nominal size and its diameters (cm).
+    ' What CreateTapInfo was given, with the thread's nominal size and its diameters (mm, as the add-in reads them).
     Partial Public Class HoleTapInfo
         Public ReadOnly Property ThreadDesignation As String
             Get
