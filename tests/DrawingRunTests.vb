@@ -113,7 +113,8 @@ Public Class DrawingRunTests
         Assert.Equal("1:1", main.ScaleString)
         Assert.Equal({10.0, 6.0, 1.0}, {main.Width, main.Height, side.Width})
         Dim dims = CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)()
-        Assert.Equal({10.0, 6.0, 1.0}, dims.Select(Function(d) CDbl(d.GetValue("ModelValue"))))
+        ' The overall sizes, and in section A through the holes their diameter.
+        Assert.Equal({10.0, 6.0, 1.0, 0.68}, dims.Select(Function(d) Math.Round(CDbl(d.GetValue("ModelValue")), 6)))
         ' Their text moved with the views onto the sheet: within 3 cm of the view they stand on.
         For Each d In dims
             Dim v = DirectCast(DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView), p = DirectCast(d.GetValue("Position"), Point2d)

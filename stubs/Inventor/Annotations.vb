@@ -157,6 +157,26 @@ Namespace Inventor
         Public Sub New()
             SetValue("GeneralNotes", New GeneralNotes())
         End Sub
+
+        Public ReadOnly Property HoleThreadNotes As New HoleThreadNotes()
+    End Class
+
+    ' Thread notes, each where asked on a hole's curve (or an intent on it), showing the hole's thread.
+    Public Class HoleThreadNotes
+        Inherits StubCollection
+
+        Public Function Add(position As Point2d, curve As Object, Optional useDefault As Object = Nothing, Optional other As Object = Nothing) As HoleThreadNote
+            Dim c = TryCast(If(TryCast(curve, GeometryIntent)?.Geometry, curve), DrawingCurve)
+            Dim n As New HoleThreadNote()
+            n.SetValue("Position", position.Copy()) : n.SetValue("Curve", c)
+            n.SetValue("Text", If(HoleTable.HoleOf(c)?.TapInfo?.ThreadDesignation, ""))
+            n.SetValue("Delete", New Func(Of Object(), Object)(Function(a)
+                                                                  RemoveItem(n)
+                                                                  Return Nothing
+                                                              End Function))
+            AddItem(n)
+            Return n
+        End Function
     End Class
 
     Public Class GeneralNotes
@@ -195,6 +215,7 @@ Namespace Inventor
 
         Friend Function Keep(d As DrawingDimension, textOrigin As Point2d, intentOne As Object, intentTwo As Object, type As Object) As DrawingDimension
             d.SetValue("Position", textOrigin?.Copy())
+            If d.GetValue("Text") Is Nothing Then d.SetValue("Text", New TextBox() With {.Origin = textOrigin?.Copy()})
             d.SetValue("IntentOne", intentOne) : d.SetValue("Intent", intentOne) : d.SetValue("IntentTwo", intentTwo)
             d.SetValue("DimensionType", type)
             d.SetValue("ModelValue", If(TypeOf d Is DiameterGeneralDimension, Diameter(intentOne), Measure(intentOne, intentTwo, type)))

@@ -1429,11 +1429,12 @@ Namespace Inventor
         End Property
     End Class
 
+    ' A drawing curve's projected type: the same values as Curve2dTypeEnum, which ProjectedCurveType holds.
     Public Enum DrawingCurveTypeEnum
-        kLineCurve = 1
-        kLineSegmentCurve = 2
-        kCircleCurve = 3
-        kCircularArcCurve = 4
+        kLineCurve = 5
+        kLineSegmentCurve = 6
+        kCircleCurve = 1
+        kCircularArcCurve = 2
     End Enum
 
     Partial Public Class DrawingCurvesEnumerator
@@ -2663,7 +2664,7 @@ Namespace Inventor
     End Class
 
     Partial Public Class HoleThreadNote
-        Inherits StubObject
+        Inherits DrawingDimension
         Public Overridable Property ArrowheadsInside As Object
             Get
                 Return GetValue("ArrowheadsInside")
