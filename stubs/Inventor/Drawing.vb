@@ -197,7 +197,8 @@ Namespace Inventor
                                        Optional scale As Object = Nothing, Optional showLabel As Object = Nothing, Optional label As Object = Nothing,
                                        Optional sliceOnly As Object = Nothing, Optional additionalOptions As Object = Nothing) As DrawingView
             Dim v = New SectionDrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
-                                                   .Scale = If(scale Is Nothing, parentView.Scale, DrawingView.ScaleOf(scale)), .ViewType = DrawingViewTypeEnum.kSectionDrawingViewType}
+                                                   .Scale = If(scale Is Nothing, parentView.Scale, DrawingView.ScaleOf(scale)), .ViewType = DrawingViewTypeEnum.kSectionDrawingViewType,
+                                                   .SectionLines = DrawingView.SectionLinesOf(sketch, parentView)}
             v.LookFrom(parentView)
             Return Place(v)
         End Function

@@ -169,6 +169,7 @@ Namespace Inventor
             Dim shown As New DrawingCurvesEnumerator()
             Dim occurrence = TryCast(only, ComponentOccurrence), its As New List(Of KeyValuePair(Of Edge, Matrix))
             If occurrence IsNot Nothing Then CollectEdges(occurrence.ReferencedDocument, Nothing, its)
+            If SectionLines IsNot Nothing Then Return SectionCurves(only)
             For Each kv In ModelEdges()
                 Dim e = kv.Key
                 If occurrence IsNot Nothing Then
@@ -176,15 +177,177 @@ Namespace Inventor
                 ElseIf only IsNot Nothing AndAlso only IsNot e AndAlso Not Object.Equals(TryCast(only, EdgeProxy)?.NativeObject, e) Then
                     Continue For
                 End If
-                Dim c As DrawingCurve = Nothing
-                If Not _curves.TryGetValue(e, c) Then
-                    c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
-                    c.SetValue("Type", ObjectTypeEnum.kDrawingCurveObject)
-                    c.Evaluator2D = New Curve2dEvaluator() With {.Curve = c}
-                End If
+                Dim c = CurveOf(e)
                 If Project(c, e, kv.Value) Then shown.AddItem(c)
             Next
             Return shown
+        End Function
+
+        Private Function CurveOf(e As Edge) As DrawingCurve
+            Dim c As DrawingCurve = Nothing
+            If Not _curves.TryGetValue(e, c) Then
+                c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
+                c.SetValue("Type", ObjectTypeEnum.kDrawingCurveObject)
+                c.Evaluator2D = New Curve2dEvaluator() With {.Curve = c}
+            End If
+            Return c
+        End Function
+
+        ' A section view's cutting lines (model points, each pair a line of its sketch parallel to the first);
+        ' Nothing for any other view.
+        Friend SectionLines As List(Of Double()())
+        Private _cut As List(Of Edge)
+
+        ' A sheet point of this view in the model (on the plane through the model's origin facing the viewer).
+        Friend Function ModelAt(p As Point2d) As Double()
+            Dim x = (p.X - Position.X) / Scale + _cu, y = (p.Y - Position.Y) / Scale + _cv
+            Return {U(0) * x + V(0) * y, U(1) * x + V(1) * y, U(2) * x + V(2) * y}
+        End Function
+
+        ' The cutting lines of a section's sketch drawn on its parent view.
+        Friend Shared Function SectionLinesOf(sketch As Object, parent As DrawingView) As List(Of Double()())
+            Dim found As New List(Of Double()())
+            For Each l In If(TryCast(TryCast(sketch, StubObject)?.GetValue("SketchLines"), IEnumerable), New Object() {})
+                Dim a = parent.ModelAt(DirectCast(l.StartSketchPoint.Geometry, Point2d)), b = parent.ModelAt(DirectCast(l.EndSketchPoint.Geometry, Point2d))
+                If Norm(Sub3(b, a)) < 0.000001 Then Continue For
+                If found.Count > 0 AndAlso Norm(Cross(Unit(Sub3(b, a)), Unit(Sub3(found(0)(1), found(0)(0))))) > 0.000001 Then Continue For
+                found.Add({a, b})
+            Next
+            Return found
+        End Function
+
+        ' A section shows the part cut by the plane of each cutting line (square to the view, along the line's
+        ' stretch): where the plane meets the part's faces (its outline in the cut, a hole's walls and a blind
+        ' hole's bottom, as lines), the circle edges it passes through seen edge-on (a hole's rims: the half
+        ' behind the plane) and a tapped hole's thread (its major diameter over the thread depth, closed by a
+        ' line across where a blind thread ends). Each line cut from a face is an edge of that face.
+        Private Function SectionCurves(only As Object) As DrawingCurvesEnumerator
+            If _cut Is Nothing Then _cut = CutEdges()
+            Dim shown As New DrawingCurvesEnumerator(), rims As New List(Of Point2d())
+            For Each kv In ModelEdges()
+                Dim circle = TryCast(kv.Key.Geometry, Circle)
+                If circle Is Nothing OrElse kv.Value IsNot Nothing OrElse (only IsNot Nothing AndAlso only IsNot kv.Key) Then Continue For
+                Dim ctr = Xyz(circle.Center), n = Xyz(circle.Normal), r = CDbl(circle.Radius)
+                If Math.Abs(Dot(n, W)) > 0.000001 Then Continue For
+                ' A rim inside a wider hole of the same axis (a counterbore's) bounds nothing.
+                Dim body = TryCast(kv.Key.Faces(1).SurfaceBody, SurfaceBody), rimPoint = Add3(ctr, BodyMath.Scale(Unit(Cross(n, W)), r))
+                If body IsNot Nothing AndAlso body.Pieces.Any(Function(x) x.Subtract AndAlso Not x.Edges.Contains(kv.Key) AndAlso x.Covers(rimPoint, 0.00001)) Then Continue For
+                For Each s In SectionLines
+                    Dim dd = Dot(Sub3(ctr, s(0)), W), along = Dot(Sub3(ctr, s(0)), Unit(Sub3(s(1), s(0))))
+                    If Math.Abs(dd) >= r OrElse along < 0 OrElse along > Norm(Sub3(s(1), s(0))) Then Continue For
+                    Dim half = If(dd <= 0, r, Math.Sqrt(r * r - dd * dd)), e = Unit(Cross(n, W))
+                    Dim c = CurveOf(kv.Key)
+                    c.CenterPoint = ToSheet(ctr)
+                    ShowLine(c, ToSheet(Add3(ctr, BodyMath.Scale(e, -half))), ToSheet(Add3(ctr, BodyMath.Scale(e, half))))
+                    rims.Add({c.StartPoint, c.EndPoint})
+                    shown.AddItem(c)
+                    Exit For
+                Next
+            Next
+            For Each e In _cut
+                If only IsNot Nothing AndAlso only IsNot e Then Continue For
+                Dim c = CurveOf(e), l = DirectCast(e.Geometry, LineSegment)
+                ShowLine(c, ToSheet(Xyz(l.StartPoint)), ToSheet(Xyz(l.EndPoint)))
+                If rims.Any(Function(x) (x(0).DistanceTo(c.StartPoint) < 0.000001 AndAlso x(1).DistanceTo(c.EndPoint) < 0.000001) OrElse
+                                        (x(0).DistanceTo(c.EndPoint) < 0.000001 AndAlso x(1).DistanceTo(c.StartPoint) < 0.000001)) Then Continue For
+                shown.AddItem(c)
+            Next
+            Return shown
+        End Function
+
+        Private Shared Sub ShowLine(c As DrawingCurve, a As Point2d, b As Point2d)
+            c.SetValue("CurveType", CurveTypeEnum.kLineSegmentCurve)
+            c.ProjectedCurveType = Curve2dTypeEnum.kLineSegmentCurve2d
+            c.MidPoint = New Point2d((a.X + b.X) / 2, (a.Y + b.Y) / 2)
+            Finish(c, a, b)
+        End Sub
+
+        ' The lines the cutting planes make on the part's plane faces and on the walls of cylinders lying
+        ' along the plane, where the face bounds the part; with a tapped hole's thread lines.
+        Private Function CutEdges() As List(Of Edge)
+            Dim found As New List(Of Edge)
+            Dim bodies = TryCast(TryCast(ReferencedDocument, PartDocument)?.ComponentDefinition.GetValue("SurfaceBodies"), IEnumerable)
+            If bodies Is Nothing Then Return found
+            For Each s In SectionLines
+                Dim p0 = s(0), d = Unit(Sub3(s(1), s(0))), stretch = Norm(Sub3(s(1), s(0)))
+                Dim inStretch = Function(x As Double()) Dot(Sub3(x, p0), d) >= -0.000001 AndAlso Dot(Sub3(x, p0), d) <= stretch + 0.000001
+                For Each b As SurfaceBody In bodies
+                    Dim box = b.PiecesBox, mid = BodyMath.Scale(Add3(Xyz(box.MinPoint), Xyz(box.MaxPoint)), 0.5), reach = Norm(Sub3(Xyz(box.MaxPoint), Xyz(box.MinPoint)))
+                    For Each f As Face In b.FaceList
+                        Dim piece = b.Pieces.FirstOrDefault(Function(x) x.Faces.Contains(f))
+                        If piece Is Nothing Then Continue For
+                        Dim lines As New List(Of Double()())
+                        Dim pl = TryCast(f.Geometry, Plane), cyl = TryCast(f.Geometry, Cylinder)
+                        If pl IsNot Nothing Then
+                            Dim n = Xyz(pl.Normal)
+                            If Math.Abs(Dot(n, W)) > 0.999999 Then Continue For
+                            Dim m = Sub3(n, BodyMath.Scale(W, Dot(n, W)))
+                            lines.Add({Add3(p0, BodyMath.Scale(m, Dot(Sub3(Xyz(pl.RootPoint), p0), n) / Dot(m, n))), Unit(Cross(n, W))})
+                        ElseIf cyl IsNot Nothing AndAlso Not piece.IsBlock AndAlso Math.Abs(Dot(piece.Axis, W)) < 0.000001 Then
+                            Dim dd = Dot(Sub3(piece.Base, p0), W)
+                            If Math.Abs(dd) >= piece.Radius Then Continue For
+                            Dim e = Unit(Cross(piece.Axis, W)), foot = Sub3(piece.Base, BodyMath.Scale(W, dd)), half = Math.Sqrt(piece.Radius ^ 2 - dd * dd)
+                            lines.Add({Add3(foot, BodyMath.Scale(e, half)), piece.Axis}) : lines.Add({Add3(foot, BodyMath.Scale(e, -half)), piece.Axis})
+                            Dim hole = TryCast(f.CreatedByFeature, HoleFeature)
+                            If hole IsNot Nothing AndAlso hole.Tapped AndAlso hole.TapInfo IsNot Nothing AndAlso Math.Abs(2 * piece.Radius - CDbl(hole.HoleDiameter.Value)) < 0.000001 Then
+                                Dim major = CDbl(hole.TapInfo.MajorDiameterMax) / 20, depth = piece.Height
+                                If Not CBool(hole.TapInfo.FullThreadDepth) AndAlso hole.TapInfo.ThreadDepth IsNot Nothing Then depth = Math.Min(depth, CDbl(hole.TapInfo.ThreadDepth.Value))
+                                If Math.Abs(dd) < major AndAlso inStretch(foot) Then
+                                    Dim t = Math.Sqrt(major * major - dd * dd), ends = Add3(foot, BodyMath.Scale(piece.Axis, depth))
+                                    For Each k In {t, -t}
+                                        found.Add(CutEdge(f, Add3(foot, BodyMath.Scale(e, k)), Add3(ends, BodyMath.Scale(e, k))))
+                                    Next
+                                    If depth < piece.Height - 0.000001 Then found.Add(CutEdge(f, Add3(ends, BodyMath.Scale(e, -t)), Add3(ends, BodyMath.Scale(e, t))))
+                                End If
+                            End If
+                        End If
+                        ' Where along each line the face bounds the part: sampled, each run's ends found by halving.
+                        For Each ln In lines
+                            Dim o = ln(0), dir = ln(1), t0 = Dot(Sub3(mid, o), dir) - reach, steps = 600, dt = 2 * reach / steps
+                            Dim at = Function(t As Double) Add3(o, BodyMath.Scale(dir, t))
+                            Dim inside = Function(t As Double) inStretch(at(t)) AndAlso OnFaceOf(b, piece, f, at(t))
+                            Dim edge = Function(outT As Double, inT As Double)
+                                           For i = 1 To 40
+                                               Dim h = (outT + inT) / 2
+                                               If inside(h) Then inT = h Else outT = h
+                                           Next
+                                           Return inT
+                                       End Function
+                            Dim start = Double.NaN
+                            For i = 0 To steps
+                                Dim t = t0 + i * dt, isIn = inside(t)
+                                If isIn AndAlso Double.IsNaN(start) Then start = If(i = 0, t, edge(t - dt, t))
+                                If (Not isIn OrElse i = steps) AndAlso Not Double.IsNaN(start) Then
+                                    Dim finish = If(isIn, t, edge(t, t - dt))
+                                    ' Less the tolerance a point is taken on a face with.
+                                    If finish - start > 0.00003 Then found.Add(CutEdge(f, at(start + 0.00001), at(finish - 0.00001)))
+                                    start = Double.NaN
+                                End If
+                            Next
+                        Next
+                    Next
+                Next
+            Next
+            Return found
+        End Function
+
+        ' A point of the face's surface where it bounds the body, within the piece that made it.
+        Private Shared Function OnFaceOf(b As SurfaceBody, piece As BodyPiece, f As Face, p As Double()) As Boolean
+            If Not piece.IsBlock Then
+                Dim t = Dot(Sub3(p, piece.Base), piece.Axis)
+                If t < -0.00001 OrElse t > piece.Height + 0.00001 Then Return False
+            ElseIf piece.Where(p, 0.00001) <> 0 Then
+                Return False
+            End If
+            If b.Pieces.Any(Function(x) x.Subtract AndAlso x IsNot piece AndAlso x.Covers(p, 0.00001)) Then Return False
+            Return b.Where(p) = 0
+        End Function
+
+        Private Shared Function CutEdge(f As Face, a As Double(), b As Double()) As Edge
+            Dim e As New Edge() With {.Geometry = NewLine(a, b)}
+            e.SetValue("GeometryType", CurveTypeEnum.kLineSegmentCurve)
+            e.SetValue("Faces", New Faces({f}))
+            Return e
         End Function
 
         ' Sets the curve's sheet geometry from its edge; False when the edge is seen end-on (a point).
@@ -314,7 +477,7 @@ Namespace Inventor
             Dim c = If(TypeOf Me Is SectionDrawingView, New SectionDrawingView(), New DrawingView())
             c.Name = Name : c.ReferencedDocument = ReferencedDocument : c.Position = Position.Copy() : c._scale = _scale : c.ScaleFromBase = ScaleFromBase
             c.ViewType = ViewType : c.Suppressed = Suppressed : c.ModelWidth = ModelWidth : c.ModelHeight = ModelHeight
-            c.U = U : c.V = V : c.W = W : c._cu = _cu : c._cv = _cv
+            c.U = U : c.V = V : c.W = W : c._cu = _cu : c._cv = _cv : c.SectionLines = SectionLines
             Return target.DrawingViews.Place(c)
         End Function
 
@@ -333,6 +496,10 @@ Namespace Inventor
                 Case "SetAutomatedCenterlineSettings"
                     ' The view keeps the settings' values as they are now.
                     If args.Length > 0 Then SetValue("AutomatedCenterlineSettings", DirectCast(args(0), AutomatedCenterlineSettings).Copy())
+                    Return Nothing
+                Case "ReverseDirection"
+                    ' The section seen from its other side.
+                    If SectionLines IsNot Nothing Then LookAlong(Neg(U), V) : _cut = Nothing
                     Return Nothing
                 Case "CreateOriginIndicator"
                     OriginIndicator = New OriginIndicator() With {.Intent = args(0)} : HasOriginIndicator = True : Return Nothing
