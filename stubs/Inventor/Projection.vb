@@ -1,7 +1,8 @@
 ' Stand-in for Autodesk Inventor's API: what a drawing view shows of its model, by plain orthographic
 ' projection (no hidden-line removal, no kernel): each model edge seen along the view's direction,
 ' times the view's scale, placed at the view's position, as a drawing curve that keeps its edge.
-' The view's size is the model's range seen the same way. Geometry intents and the sheet's
+' A section view shows the part where the plane of its sketch's line cuts it. The view's size is the
+' model's range seen the same way. Geometry intents and the sheet's
 ' annotations (dimensions, hole tables, parts lists, origin indicators) are made on those curves.
 Namespace Inventor
 
