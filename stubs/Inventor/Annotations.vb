@@ -40,6 +40,16 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A centerline through the points of the intents given (a collection), from the first to the last.
+    Partial Public Class Centerlines
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name <> "Add" OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            Dim pts = DirectCast(args(0), IEnumerable).Cast(Of Object)().Select(Function(i) DirectCast(If(TryCast(i, GeometryIntent)?.PointOnSheet, i), Point2d)).ToList()
+            If pts.Count < 2 OrElse pts.Any(Function(p) p Is Nothing) Then Throw New ArgumentException("A centerline needs two points.")
+            Return AddItem(New Centerline() With {.StartPoint = pts.First().Copy(), .EndPoint = pts.Last().Copy(), .Visible = True})
+        End Function
+    End Class
+
     ' A drawing curve's range on the sheet: its circle's square, or its two ends.
     Partial Public Class DrawingCurve
         Friend Function Extent() As Box2d
@@ -225,11 +235,17 @@ Namespace Inventor
         End Function
 
         ' The distance the dimension shows, in model cm: between the two intents' points (along x or y
-        ' for a horizontal or vertical one), or the length of the one curve.
+        ' for a horizontal or vertical one), twice a point's from a centerline, or the length of the one curve.
         Private Shared Function Measure(one As Object, two As Object, type As Object) As Double
             Dim i1 = TryCast(one, GeometryIntent), i2 = TryCast(two, GeometryIntent)
             Dim c = TryCast(i1?.Geometry, DrawingCurve)
             Dim scale = If(TryCast(c?.Parent, DrawingView)?.Scale, 1.0)
+            Dim axis = TryCast(i2?.Geometry, Centerline)
+            If axis IsNot Nothing AndAlso i1.PointOnSheet IsNot Nothing Then
+                ' From a point to a centerline and as far again beyond it (symmetric).
+                Dim s = axis.StartPoint, e = axis.EndPoint, p = i1.PointOnSheet
+                Return 2 * Math.Abs((e.X - s.X) * (p.Y - s.Y) - (e.Y - s.Y) * (p.X - s.X)) / s.DistanceTo(e) / scale
+            End If
             Dim a, b As Point2d
             If i2 IsNot Nothing AndAlso i1.PointOnSheet IsNot Nothing AndAlso i2.PointOnSheet IsNot Nothing Then
                 a = i1.PointOnSheet : b = i2.PointOnSheet
