@@ -60,6 +60,14 @@ Public Class SectionDimensionTests
         Return sheet
     End Function
 
+    ''' <summary>The user's centerline through the middles of the two curves given.</summary>
+    Private Sub CenterlineThrough(sheet As Sheet, a As DrawingCurve, b As DrawingCurve)
+        Dim points = app.TransientObjects.CreateObjectCollection()
+        points.Add(sheet.CreateGeometryIntent(a, PointIntentEnum.kMidPointIntent))
+        points.Add(sheet.CreateGeometryIntent(b, PointIntentEnum.kMidPointIntent))
+        sheet.Centerlines.Add(points)
+    End Sub
+
     Private Shared Function Dims(sheet As Sheet) As List(Of DrawingDimension)
         Return CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().ToList()
     End Function
@@ -104,6 +112,42 @@ Public Class SectionDimensionTests
         Assert.Equal({"A"}, sectionA)
         Assert.Equal({"Hole1 1 across Ø<DimensionValue/>", "Hole1 2 along ", "Hole2 1 across Ø<DimensionValue/>"},
                      made.Select(Function(d) $"{HoleOf(d)} {Value(d)} {If(Across(d), "across", "along")} {CStr(d.Text.FormattedText)}").OrderBy(Function(t) t).ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' A blind Ø10 hole drilled 20 deep into the plate's side along the cut lies in section A with its
+    ''' walls along the section and its rims across it, so no line across it gives its diameter: with
+    ''' only a centerline crossing it (through its walls' middles) it gets nothing. Once the user draws
+    ''' its axis (through its rims' middles) it gets its diameter from a wall to that axis, doubled,
+    ''' shown with Ø, the crossing centerline notwithstanding.
+    ''' </summary>
+    <Fact>
+    Public Sub SideHole_TakesItsDiameterFromAWallToItsAxisCenterline_NotFromACrossingOne()
+        Dim def = Plate()
+        Dim side = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5)
+        Dim sketch As PlanarSketch = def.Sketches.Add(side)
+        Dim pts As New ObjectCollection()
+        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(0, 3, 1.5))))
+        def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, 1.0, 2.0, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        Dim sheet = Draw(def)
+        Dim curves = CType(sheet.DrawingViews("A").DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().ToList()
+        Dim ofHole = Function(round As Boolean) curves.Where(Function(c) TypeOf CType(c.ModelGeometry, Edge).Geometry Is Circle = round AndAlso
+                                                                CType(c.ModelGeometry, Edge).Faces(1).SurfaceType = SurfaceTypeEnum.kCylinderSurface).ToList()
+        Dim rims = ofHole(True), walls = ofHole(False)
+        Assert.Equal(2, rims.Count)
+        Assert.Equal(2, walls.Count)
+
+        CenterlineThrough(sheet, walls(0), walls(1))
+        Call New WymiarowaniePrzekrojowNowe(sheet, app).UruchomWymiarowanie()
+        Assert.Empty(Dims(sheet))
+
+        CenterlineThrough(sheet, rims(0), rims(1))
+        Call New WymiarowaniePrzekrojowNowe(sheet, app).UruchomWymiarowanie()
+        Dim made = Dims(sheet).Single()
+        Assert.Equal(1.0, Value(made))
+        Assert.Equal("Ø<DimensionValue/>", CStr(made.Text.FormattedText))
+        Assert.Contains(CurveOf(made), walls)
+        Assert.IsType(Of Centerline)(CType(made.IntentTwo, GeometryIntent).Geometry)
     End Sub
 
     ''' <summary>
