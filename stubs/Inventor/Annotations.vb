@@ -311,6 +311,13 @@ Namespace Inventor
     Partial Public Class DrawingDimension
         Friend Owners As StubCollection() = {}
 
+        ' The value it measured when made, in model units.
+        Public ReadOnly Property ModelValue As Double
+            Get
+                Return CDbl(If(GetValue("ModelValue"), 0.0))
+            End Get
+        End Property
+
         ' What the dimension stands on: one intent (a radius or diameter), or two.
         Public ReadOnly Property Intent As Object
             Get
