@@ -60,11 +60,12 @@ Public Class SectionDimensionTests
         Return sheet
     End Function
 
-    ''' <summary>The user's centerline through the middles of the two curves given.</summary>
-    Private Sub CenterlineThrough(sheet As Sheet, a As DrawingCurve, b As DrawingCurve)
+    ''' <summary>The user's centerline through the two curves given: their middles, or points lifted from them.</summary>
+    Private Sub CenterlineThrough(sheet As Sheet, a As DrawingCurve, b As DrawingCurve, Optional lift As Double = 0)
         Dim points = app.TransientObjects.CreateObjectCollection()
-        points.Add(sheet.CreateGeometryIntent(a, PointIntentEnum.kMidPointIntent))
-        points.Add(sheet.CreateGeometryIntent(b, PointIntentEnum.kMidPointIntent))
+        For Each c In {a, b}
+            points.Add(sheet.CreateGeometryIntent(c, app.TransientGeometry.CreatePoint2d(c.MidPoint.X, c.MidPoint.Y + lift)))
+        Next
         sheet.Centerlines.Add(points)
     End Sub
 
@@ -117,9 +118,10 @@ Public Class SectionDimensionTests
     ''' <summary>
     ''' A blind Ø10 hole drilled 20 deep into the plate's side along the cut lies in section A with its
     ''' walls along the section and its rims across it, so no line across it gives its diameter: with
-    ''' only a centerline crossing it (through its walls' middles) it gets nothing. Once the user draws
-    ''' its axis (through its rims' middles) it gets its diameter from a wall to that axis, doubled,
-    ''' shown with Ø, the crossing centerline notwithstanding.
+    ''' only a centerline crossing it (through its walls' middles) it gets nothing; with one drawn along
+    ''' it 0.08 mm off its axis nothing either (the dimension measures Ø9.84, not the hole's Ø10). Once
+    ''' the user draws its axis (through its rims' middles) it gets its diameter from a wall to that axis,
+    ''' doubled, shown with Ø, the other centerlines notwithstanding.
     ''' </summary>
     <Fact>
     Public Sub SideHole_TakesItsDiameterFromAWallToItsAxisCenterline_NotFromACrossingOne()
@@ -138,6 +140,9 @@ Public Class SectionDimensionTests
         Assert.Equal(2, walls.Count)
 
         CenterlineThrough(sheet, walls(0), walls(1))
+        Call New WymiarowaniePrzekrojowNowe(sheet, app).UruchomWymiarowanie()
+        Assert.Empty(Dims(sheet))
+        CenterlineThrough(sheet, rims(0), rims(1), 0.008)
         Call New WymiarowaniePrzekrojowNowe(sheet, app).UruchomWymiarowanie()
         Assert.Empty(Dims(sheet))
 
