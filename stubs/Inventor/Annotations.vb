@@ -225,7 +225,7 @@ Namespace Inventor
 
         Friend Function Keep(d As DrawingDimension, textOrigin As Point2d, intentOne As Object, intentTwo As Object, type As Object) As DrawingDimension
             d.SetValue("Position", textOrigin?.Copy())
-            If d.GetValue("Text") Is Nothing Then d.SetValue("Text", New TextBox() With {.Origin = textOrigin?.Copy()})
+            If d.GetValue("Text") Is Nothing Then d.SetValue("Text", New DimensionText() With {.Dimension = d, .Origin = textOrigin?.Copy()})
             d.SetValue("IntentOne", intentOne) : d.SetValue("Intent", intentOne) : d.SetValue("IntentTwo", intentTwo)
             d.SetValue("DimensionType", type)
             d.SetValue("ModelValue", If(TypeOf d Is DiameterGeneralDimension, Diameter(intentOne), Measure(intentOne, intentTwo, type)))
@@ -306,6 +306,27 @@ Namespace Inventor
             AddItem(s) : Owner.AddItem(s)
             Return s
         End Function
+    End Class
+
+    ' A dimension's text: its box is centred on its origin, as high as the drawing's text (0.35 cm) and as
+    ' wide as what it shows (its formatted text, the value in mm for <DimensionValue/>), a character as wide
+    ' as the text is high.
+    Friend Class DimensionText
+        Inherits TextBox
+        Friend Dimension As DrawingDimension
+
+        Public Overrides Property RangeBox As Object
+            Get
+                Dim o = TryCast(Origin, Point2d)
+                If HasValue("RangeBox") OrElse o Is Nothing Then Return MyBase.RangeBox
+                Dim shown = If(CStr(FormattedText), "<DimensionValue/>").Replace("<DimensionValue/>", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture))
+                Dim w = 0.35 * shown.Length / 2, h = 0.35 / 2
+                Return New Box2d() With {.MinPoint = New Point2d(o.X - w, o.Y - h), .MaxPoint = New Point2d(o.X + w, o.Y + h)}
+            End Get
+            Set(value As Object)
+                MyBase.RangeBox = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class DrawingDimension
