@@ -73,6 +73,32 @@ Public Class SectionDimensionTests
         Return CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().ToList()
     End Function
 
+    ''' <summary>
+    ''' The dimensions' texts on section A stand clear of its lines and of each other: no line passes
+    ''' through a text's box, no two boxes overlap.
+    ''' </summary>
+    Private Shared Sub AssertTextsClear(sheet As Sheet)
+        Dim lines = CType(sheet.DrawingViews("A").DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().ToList()
+        Dim boxes = Dims(sheet).Select(Function(d) CType(d.Text.RangeBox, Box2d)).ToList()
+        For Each b In boxes
+            For Each c In lines
+                ' The part of the line within the box's x and y spans (Liang-Barsky).
+                Dim t0 = 0.0, t1 = 1.0, a = c.StartPoint, dx = c.EndPoint.X - a.X, dy = c.EndPoint.Y - a.Y
+                For Each edge In {({-dx, a.X - b.MinPoint.X}), ({dx, b.MaxPoint.X - a.X}), ({-dy, a.Y - b.MinPoint.Y}), ({dy, b.MaxPoint.Y - a.Y})}
+                    If edge(0) = 0 Then
+                        If edge(1) < 0 Then t0 = 2
+                    ElseIf edge(0) < 0 Then
+                        t0 = Math.Max(t0, edge(1) / edge(0))
+                    Else
+                        t1 = Math.Min(t1, edge(1) / edge(0))
+                    End If
+                Next
+                Assert.True(t0 > t1, $"a line crosses the text at {b.MinPoint.X}, {b.MinPoint.Y}")
+            Next
+            Assert.Single(boxes.Where(Function(o) o.MinPoint.X < b.MaxPoint.X AndAlso b.MinPoint.X < o.MaxPoint.X AndAlso o.MinPoint.Y < b.MaxPoint.Y AndAlso b.MinPoint.Y < o.MaxPoint.Y))
+        Next
+    End Sub
+
     Private Shared Function Value(d As DrawingDimension) As Double
         Return Math.Round(CDbl(d.GetValue("ModelValue")), 6)
     End Function
@@ -107,12 +133,14 @@ Public Class SectionDimensionTests
         def.Features.HoleFeatures.AddDrilledByDistanceExtent(At(def, 3), 1.0, 2.0, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
         def.Features.HoleFeatures.AddDrilledByThroughAllExtent(At(def, 7), 1.0, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
 
-        Dim made = Dims(Draw(def, 7))
+        Dim sheet = Draw(def, 7)
+        Dim made = Dims(sheet)
 
         Dim sectionA = made.Select(Function(d) CType(CurveOf(d).Parent, DrawingView).Name).Distinct()
         Assert.Equal({"A"}, sectionA)
         Assert.Equal({"Hole1 1 across Ø<DimensionValue/>", "Hole1 2 along ", "Hole2 1 across Ø<DimensionValue/>"},
                      made.Select(Function(d) $"{HoleOf(d)} {Value(d)} {If(Across(d), "across", "along")} {CStr(d.Text.FormattedText)}").OrderBy(Function(t) t).ToArray())
+        AssertTextsClear(sheet)
     End Sub
 
     ''' <summary>
@@ -188,6 +216,7 @@ Public Class SectionDimensionTests
 
         Assert.Equal({"Hole1 0.85", "Hole1 1.5", "Hole1 2", "Hole2 0.85", "Hole2 2"},
                      Dims(sheet).Select(Function(d) $"{HoleOf(d)} {Value(d)}").OrderBy(Function(t) t).ToArray())
+        AssertTextsClear(sheet)
         Dim notes = CType(sheet.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().ToList()
         Assert.Equal({"M10x1.5", "M10x1.5"}, notes.Select(Function(n) CStr(n.GetValue("Text"))))
         ' The partial thread's note stands on its major diameter, where the thread ends.
