@@ -4,7 +4,7 @@ Imports Inventor
 ''' <summary>
 ''' The section-view hole dimensioning of ROBO DRAW (WymiarowaniePrzekrojowNowe running
 ''' RoboSectionHoleDimensionEngine and its layout engine), on a plate made as a user makes it (an
-''' imported block with hole features drilled from its top), drawn with a top base view and section A
+''' imported block with hole features drilled into it), drawn with a top base view and section A
 ''' cut along the holes, placed under it and reversed as ROBO DRAW makes it; the dimensions are read
 ''' back from the sheet. Scale 1, sheet cm.
 ''' </summary>
@@ -100,7 +100,7 @@ Public Class SectionDimensionTests
     End Sub
 
     Private Shared Function Value(d As DrawingDimension) As Double
-        Return Math.Round(CDbl(d.GetValue("ModelValue")), 6)
+        Return Math.Round(d.ModelValue, 6)
     End Function
 
     Private Shared Function CurveOf(d As DrawingDimension) As DrawingCurve
@@ -218,7 +218,7 @@ Public Class SectionDimensionTests
                      Dims(sheet).Select(Function(d) $"{HoleOf(d)} {Value(d)}").OrderBy(Function(t) t).ToArray())
         AssertTextsClear(sheet)
         Dim notes = CType(sheet.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().ToList()
-        Assert.Equal({"M10x1.5", "M10x1.5"}, notes.Select(Function(n) CStr(n.GetValue("Text"))))
+        Assert.Equal({"M10x1.5", "M10x1.5"}, notes.Select(Function(n) CStr(n.Text)))
         ' The partial thread's note stands on its major diameter, where the thread ends.
         Dim curve = CType(notes.First(Function(n) HoleOf(CType(n.GetValue("Curve"), DrawingCurve)) = "Hole1").GetValue("Curve"), DrawingCurve)
         Assert.Equal(1.0, curve.StartPoint.DistanceTo(curve.EndPoint), 6)
