@@ -40,6 +40,16 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A centerline through the points of the intents given (a collection), from the first to the last.
+    Partial Public Class Centerlines
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name <> "Add" OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            Dim pts = DirectCast(args(0), IEnumerable).Cast(Of Object)().Select(Function(i) DirectCast(If(TryCast(i, GeometryIntent)?.PointOnSheet, i), Point2d)).ToList()
+            If pts.Count < 2 OrElse pts.Any(Function(p) p Is Nothing) Then Throw New ArgumentException("A centerline needs two points.")
+            Return AddItem(New Centerline() With {.StartPoint = pts.First().Copy(), .EndPoint = pts.Last().Copy(), .Visible = True})
+        End Function
+    End Class
+
     ' A drawing curve's range on the sheet: its circle's square, or its two ends.
     Partial Public Class DrawingCurve
         Friend Function Extent() As Box2d
@@ -169,6 +179,26 @@ Namespace Inventor
             SetValue("GeneralNotes", New GeneralNotes())
             SetValue("ChamferNotes", New ChamferNotes())
         End Sub
+
+        Public ReadOnly Property HoleThreadNotes As New HoleThreadNotes()
+    End Class
+
+    ' Thread notes, each where asked on a hole's curve (or an intent on it), showing the hole's thread.
+    Public Class HoleThreadNotes
+        Inherits StubCollection
+
+        Public Function Add(position As Point2d, curve As Object, Optional useDefault As Object = Nothing, Optional other As Object = Nothing) As HoleThreadNote
+            Dim c = TryCast(If(TryCast(curve, GeometryIntent)?.Geometry, curve), DrawingCurve)
+            Dim n As New HoleThreadNote()
+            n.SetValue("Position", position.Copy()) : n.SetValue("Curve", c)
+            n.SetValue("Text", If(HoleTable.HoleOf(c)?.TapInfo?.ThreadDesignation, ""))
+            n.SetValue("Delete", New Func(Of Object(), Object)(Function(a)
+                                                                  RemoveItem(n)
+                                                                  Return Nothing
+                                                              End Function))
+            AddItem(n)
+            Return n
+        End Function
     End Class
 
     ' A chamfer note at its position, on the chamfer's curve, measured against the neighbouring curve.
@@ -218,6 +248,7 @@ Namespace Inventor
 
         Friend Function Keep(d As DrawingDimension, textOrigin As Point2d, intentOne As Object, intentTwo As Object, type As Object) As DrawingDimension
             d.SetValue("Position", textOrigin?.Copy())
+            If d.GetValue("Text") Is Nothing Then d.SetValue("Text", New DimensionText() With {.Dimension = d, .Origin = textOrigin?.Copy()})
             d.SetValue("IntentOne", intentOne) : d.SetValue("Intent", intentOne) : d.SetValue("IntentTwo", intentTwo)
             d.SetValue("DimensionType", type)
             d.SetValue("ModelValue", If(TypeOf d Is DiameterGeneralDimension, Diameter(intentOne), Measure(intentOne, intentTwo, type)))
@@ -227,11 +258,17 @@ Namespace Inventor
         End Function
 
         ' The distance the dimension shows, in model cm: between the two intents' points (along x or y
-        ' for a horizontal or vertical one), or the length of the one curve.
+        ' for a horizontal or vertical one), twice a point's from a centerline, or the length of the one curve.
         Private Shared Function Measure(one As Object, two As Object, type As Object) As Double
             Dim i1 = TryCast(one, GeometryIntent), i2 = TryCast(two, GeometryIntent)
             Dim c = TryCast(i1?.Geometry, DrawingCurve)
             Dim scale = If(TryCast(c?.Parent, DrawingView)?.Scale, 1.0)
+            Dim axis = TryCast(i2?.Geometry, Centerline)
+            If axis IsNot Nothing AndAlso i1.PointOnSheet IsNot Nothing Then
+                ' From a point to a centerline and as far again beyond it (symmetric).
+                Dim s = axis.StartPoint, e = axis.EndPoint, p = i1.PointOnSheet
+                Return 2 * Math.Abs((e.X - s.X) * (p.Y - s.Y) - (e.Y - s.Y) * (p.X - s.X)) / s.DistanceTo(e) / scale
+            End If
             Dim a, b As Point2d
             If i2 IsNot Nothing AndAlso i1.PointOnSheet IsNot Nothing AndAlso i2.PointOnSheet IsNot Nothing Then
                 a = i1.PointOnSheet : b = i2.PointOnSheet
@@ -294,8 +331,36 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A dimension's text: its box is centred on its origin, as high as the drawing's text (0.35 cm) and as
+    ' wide as what it shows (its formatted text, the value in mm for <DimensionValue/>), a character as wide
+    ' as the text is high.
+    Friend Class DimensionText
+        Inherits TextBox
+        Friend Dimension As DrawingDimension
+
+        Public Overrides Property RangeBox As Object
+            Get
+                Dim o = TryCast(Origin, Point2d)
+                If HasValue("RangeBox") OrElse o Is Nothing Then Return MyBase.RangeBox
+                Dim shown = If(CStr(FormattedText), "<DimensionValue/>").Replace("<DimensionValue/>", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture))
+                Dim w = 0.35 * shown.Length / 2, h = 0.35 / 2
+                Return New Box2d() With {.MinPoint = New Point2d(o.X - w, o.Y - h), .MaxPoint = New Point2d(o.X + w, o.Y + h)}
+            End Get
+            Set(value As Object)
+                MyBase.RangeBox = value
+            End Set
+        End Property
+    End Class
+
     Partial Public Class DrawingDimension
         Friend Owners As StubCollection() = {}
+
+        ' The value it measured when made, in model units.
+        Public ReadOnly Property ModelValue As Double
+            Get
+                Return CDbl(If(GetValue("ModelValue"), 0.0))
+            End Get
+        End Property
 
         ' What the dimension stands on: one intent (a radius or diameter), or two.
         Public ReadOnly Property Intent As Object
