@@ -28,12 +28,9 @@ Public Class ThisRule_ROBOINSERT
             Dim oAsm As AssemblyDocument = DirectCast(oDoc, AssemblyDocument)
             Dim oDef As AssemblyComponentDefinition = oAsm.ComponentDefinition
 
-            ' ===== BROWSER: aktywny pane + folder NORMALIA =====
-            Dim modelPane As BrowserPane = GetModelBrowserPane(oAsm)
+            Dim modelPane As BrowserPane = Nothing
             Dim folderNormalia As BrowserFolder = Nothing
-            If modelPane IsNot Nothing Then
-                folderNormalia = GetOrCreateFolder(modelPane, "NORMALIA")
-            End If
+            PrzygotujFolder(oAsm, modelPane, folderNormalia)
 
             ' ===== 1) Zbierz wiele otworów (spinner wstrzymany na czas wyboru) =====
             spinnerManager.StartForInventor(_invApp, "Wybieranie otworów…")
@@ -48,14 +45,7 @@ Public Class ThisRule_ROBOINSERT
             End If
 
 
-            ' Flushes pending UI messages from the finished multi-pick before the next Pick
-            ' starts.
-            _invApp.UserInterfaceManager.DoEvents()
-            Threading.Thread.Sleep(150)
-            _invApp.UserInterfaceManager.DoEvents()
-
-            ' ===== 2) Wybór krawędzi wzorca =====
-            Dim pattern1 As EdgeProxy = PickCircularEdgeSingle("Wskaż okrągłą krawędź na śrubie/kołku (WZORZEC).")
+            Dim pattern1 As EdgeProxy = WybierzWzorzec()
             If pattern1 Is Nothing Then
 
                 spinnerManager.ResumeSpinner(Nothing)
@@ -84,47 +74,20 @@ Public Class ThisRule_ROBOINSERT
 
 
             ' ===== 3) Główna transakcja =====
-            Dim tx As Transaction = _invApp.TransactionManager.StartTransaction(oAsm, "ROBO Insert + Copy fasteners")
+            Dim tx As Transaction = Nothing
             Try
 
                 ' Opposed axes are the default passed to the first insert and to the dialog.
                 Dim axesOpposed As Boolean = True
                 Dim discriminator As InsertConstraint = Nothing
-                ' The proxy is built from the pattern's native edge. The same native edge is later
-                ' re-proxied into each copy, so every copy is constrained by the matching edge.
-                Dim targetEdgeProxy_ As EdgeProxy = CreateEdgeProxyForOccurrence(patternOcc, nativeEdge1)
-
-
-                discriminator = AddInsert(oDef, edgesPresent(0), targetEdgeProxy_, axesOpposed, 0.0)
-                TrySetLockRotation(discriminator, True)
-
-                ' dodaj wzorzec do folderu NORMALIA
-                If modelPane IsNot Nothing AndAlso folderNormalia IsNot Nothing Then
-                    AddOccurrenceToFolder(modelPane, folderNormalia, patternOcc)
-                End If
-
-                oAsm.Update()
-                _invApp.UserInterfaceManager.DoEvents()
-                ' The margin of 2.5 makes the view 2.5 times the occurrence's largest box
-                ' dimension.
-                ZoomToOccurrence(patternOcc, 2.5)
+                Dim targetEdgeProxy_ As EdgeProxy = Nothing
+                WstawWzorzec(oAsm, oDef, edgesPresent, patternOcc, nativeEdge1, axesOpposed, modelPane, folderNormalia, tx, targetEdgeProxy_, discriminator)
 
                 spinnerManager.PauseSpinner()
 
 
                 ' Callback offset -> InsertConstraint
-                Dim applyOffset As Action(Of Boolean, Double) = Sub(ax As Boolean, offMm As Double)
-
-                                      ' Usuń i odtwórz dyskryminator z nowym offsetem
-                                      Dim offCmToInsert = MmToInternalLength(oAsm, offMm)
-                                      Try : discriminator.Delete() : Catch : End Try
-                                      discriminator = AddInsert(oDef, edgesPresent(0), targetEdgeProxy_, ax, offCmToInsert)
-
-                                      TrySetLockRotation(discriminator, True)
-
-                                      oAsm.Update()
-                                      _invApp.UserInterfaceManager.DoEvents()
-                                  End Sub
+                Dim applyOffset As Action(Of Boolean, Double) = Sub(ax As Boolean, offMm As Double) ZmienOffset(oAsm, oDef, edgesPresent, targetEdgeProxy_, discriminator, ax, offMm)
 
 
                 Dim okno = New ROBO_INSERT_OKNO(axesOpposed, 0.0, applyOffset)
@@ -171,33 +134,11 @@ Public Class ThisRule_ROBOINSERT
 
                 ' dane z okna
                 axesOpposed = okno.AxesOpposed
-                ' The offset is in internal length and is reused for every copy.
-                Dim offCm = MmToInternalLength(oAsm, okno.OffsetMm)
 
 
                 spinnerManager.ResumeSpinner("Wstawianie elementów złącznych…")
 
-                ' Wymuś nowy offset na pierwszym
-                applyOffset(axesOpposed, okno.OffsetMm)
-                ' Usuń i dodaj pierwszy
-                Try : discriminator.Delete() : Catch : End Try
-                discriminator = AddInsert(oDef, edgesPresent(0), targetEdgeProxy_, axesOpposed, offCm)
-
-
-                TrySetLockRotation(discriminator, True)
-
-                oAsm.Update()
-
-                _invApp.UserInterfaceManager.DoEvents()
-
-                ' =======================
-                ' 4) Dla reszty wybranych otworów: DODAJ KOLEJNY WZORZEC (pełny occurrence) + wstaw do folderu
-                ' =======================
-                WstawKopie(oDef, edgesPresent, patternOcc, nativeEdge1, axesOpposed, offCm, modelPane, folderNormalia)
-                ' =======================
-                ' 5) Zakończ
-                ' =======================
-                tx.End()
+                WstawReszte(oAsm, oDef, edgesPresent, patternOcc, nativeEdge1, targetEdgeProxy_, discriminator, axesOpposed, okno.OffsetMm, modelPane, folderNormalia, tx)
 
                 spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(0, 180, 0), "Gotowe. Obsłużono: " & edgesPresent.Count & " szt.")
 
@@ -217,6 +158,96 @@ Public Class ThisRule_ROBOINSERT
         End Try
     End Sub
 
+
+    ' Kroki, które Start wykonuje między wywołaniami spinnera.
+
+    Private Sub PrzygotujFolder(oAsm As AssemblyDocument, ByRef modelPane As BrowserPane, ByRef folderNormalia As BrowserFolder)
+        ' ===== BROWSER: aktywny pane + folder NORMALIA =====
+        modelPane = GetModelBrowserPane(oAsm)
+        If modelPane IsNot Nothing Then
+            folderNormalia = GetOrCreateFolder(modelPane, "NORMALIA")
+        End If
+    End Sub
+
+    Private Function WybierzWzorzec() As EdgeProxy
+        ' Flushes pending UI messages from the finished multi-pick before the next Pick
+        ' starts.
+        _invApp.UserInterfaceManager.DoEvents()
+        Threading.Thread.Sleep(150)
+        _invApp.UserInterfaceManager.DoEvents()
+
+        ' ===== 2) Wybór krawędzi wzorca =====
+        Return PickCircularEdgeSingle("Wskaż okrągłą krawędź na śrubie/kołku (WZORZEC).")
+    End Function
+
+    Private Sub WstawWzorzec(oAsm As AssemblyDocument, oDef As AssemblyComponentDefinition, edgesPresent As List(Of EdgeProxy), patternOcc As ComponentOccurrence, nativeEdge1 As Edge,
+                             axesOpposed As Boolean, modelPane As BrowserPane, folderNormalia As BrowserFolder,
+                             ByRef tx As Transaction, ByRef targetEdgeProxy_ As EdgeProxy, ByRef discriminator As InsertConstraint)
+        tx = _invApp.TransactionManager.StartTransaction(oAsm, "ROBO Insert + Copy fasteners")
+
+        ' The proxy is built from the pattern's native edge. The same native edge is later
+        ' re-proxied into each copy, so every copy is constrained by the matching edge.
+        targetEdgeProxy_ = CreateEdgeProxyForOccurrence(patternOcc, nativeEdge1)
+
+
+        discriminator = AddInsert(oDef, edgesPresent(0), targetEdgeProxy_, axesOpposed, 0.0)
+        TrySetLockRotation(discriminator, True)
+
+        ' dodaj wzorzec do folderu NORMALIA
+        If modelPane IsNot Nothing AndAlso folderNormalia IsNot Nothing Then
+            AddOccurrenceToFolder(modelPane, folderNormalia, patternOcc)
+        End If
+
+        oAsm.Update()
+        _invApp.UserInterfaceManager.DoEvents()
+        ' The margin of 2.5 makes the view 2.5 times the occurrence's largest box
+        ' dimension.
+        ZoomToOccurrence(patternOcc, 2.5)
+    End Sub
+
+    ' Callback okna: offset -> InsertConstraint
+    Private Sub ZmienOffset(oAsm As AssemblyDocument, oDef As AssemblyComponentDefinition, edgesPresent As List(Of EdgeProxy), targetEdgeProxy_ As EdgeProxy,
+                            ByRef discriminator As InsertConstraint, ax As Boolean, offMm As Double)
+        ' Usuń i odtwórz dyskryminator z nowym offsetem
+        Dim offCmToInsert = MmToInternalLength(oAsm, offMm)
+        Try : discriminator.Delete() : Catch : End Try
+        discriminator = AddInsert(oDef, edgesPresent(0), targetEdgeProxy_, ax, offCmToInsert)
+
+        TrySetLockRotation(discriminator, True)
+
+        oAsm.Update()
+        _invApp.UserInterfaceManager.DoEvents()
+    End Sub
+
+    ' axesOpposed i offsetMm: odpowiedź okna.
+    Private Sub WstawReszte(oAsm As AssemblyDocument, oDef As AssemblyComponentDefinition, edgesPresent As List(Of EdgeProxy), patternOcc As ComponentOccurrence, nativeEdge1 As Edge,
+                            targetEdgeProxy_ As EdgeProxy, ByRef discriminator As InsertConstraint, axesOpposed As Boolean, offsetMm As Double,
+                            modelPane As BrowserPane, folderNormalia As BrowserFolder, tx As Transaction)
+        ' The offset is in internal length and is reused for every copy.
+        Dim offCm = MmToInternalLength(oAsm, offsetMm)
+
+        ' Wymuś nowy offset na pierwszym
+        ZmienOffset(oAsm, oDef, edgesPresent, targetEdgeProxy_, discriminator, axesOpposed, offsetMm)
+        ' Usuń i dodaj pierwszy
+        Try : discriminator.Delete() : Catch : End Try
+        discriminator = AddInsert(oDef, edgesPresent(0), targetEdgeProxy_, axesOpposed, offCm)
+
+
+        TrySetLockRotation(discriminator, True)
+
+        oAsm.Update()
+
+        _invApp.UserInterfaceManager.DoEvents()
+
+        ' =======================
+        ' 4) Dla reszty wybranych otworów: DODAJ KOLEJNY WZORZEC (pełny occurrence) + wstaw do folderu
+        ' =======================
+        WstawKopie(oDef, edgesPresent, patternOcc, nativeEdge1, axesOpposed, offCm, modelPane, folderNormalia)
+        ' =======================
+        ' 5) Zakończ
+        ' =======================
+        tx.End()
+    End Sub
 
     Private Sub WstawKopie(oDef As AssemblyComponentDefinition, edgesPresent As List(Of EdgeProxy), patternOcc As ComponentOccurrence, nativeEdge1 As Edge,
                            axesOpposed As Boolean, offCm As Double, modelPane As BrowserPane, folderNormalia As BrowserFolder)

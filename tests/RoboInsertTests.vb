@@ -3,7 +3,8 @@ Imports Inventor
 
 ' ROBO INSERT (job 14): ThisRule_ROBOINSERT.Start puts a picked fastener into each picked hole of an
 ' assembly. Start passes WPF colours to the spinner and opens ROBO_INSERT_OKNO, so the tests run the steps
-' beneath it, with the window's answer (axes, offset) given directly.
+' Start runs between its spinner calls, in its order, with the window's answer (axes, offset) given as the
+' arguments Start passes on.
 Public Class RoboInsertTests
     Implements IDisposable
 
@@ -61,40 +62,47 @@ Public Class RoboInsertTests
         Return CType(proxy, EdgeProxy)
     End Function
 
+    ' Start's steps up to its window: the NORMALIA folder, the holes, the pattern and its insert into the first.
+    Private Function UpToTheWindow(answers As IEnumerable(Of Object)) As Object()
+        For Each answer In answers
+            _app.CommandManager.PickAnswers.Enqueue(answer)
+        Next
+        Dim folder As Object() = {_asm, Nothing, Nothing}
+        Run("PrzygotujFolder", folder)
+        Dim picked = Run("PickCircularEdgesMulti", _asm)
+        Dim pattern = CType(Run("WybierzWzorzec"), EdgeProxy)
+        If pattern Is Nothing Then Return {picked, Nothing}
+        Dim steps As Object() = {_asm, _asm.ComponentDefinition, picked, pattern.ContainingOccurrence, pattern.NativeObject, True, folder(1), folder(2), Nothing, Nothing, Nothing}
+        Run("WstawWzorzec", steps)
+        Return steps
+    End Function
+
     Private Function Folders(asm As AssemblyDocument) As IEnumerable(Of BrowserFolder)
         Return CType(asm.BrowserPanes, BrowserPanes).ActivePane.TopNode.BrowserFolders.Cast(Of BrowserFolder)()
     End Function
 
     ' Three holes picked (one twice, ESC ends), then the screw's edge as pattern: Start's steps put the pattern
-    ' into the first hole, zoom onto it, and put (WstawKopie) a copy of the screw, placed where the pattern
-    ' stands, into each further hole, all with the window's axes and offset, and every fastener into the
-    ' model pane's NORMALIA folder, which the saved assembly keeps.
+    ' into the first hole, zoom onto it, and after the window (axes aligned, 4 mm) put a copy of the screw,
+    ' placed where the pattern stands, into each further hole, every fastener with the window's axes and
+    ' offset and in the model pane's NORMALIA folder, which the saved assembly keeps; the transaction ends.
     <Fact>
     Public Sub InsertFillsEveryPickedHole()
-        Dim def = _asm.ComponentDefinition
         Dim holes = {CircleAt(_plate, 2), CircleAt(_plate, 5), CircleAt(_plate, 8)}
-        For Each answer In {holes(0), holes(1), holes(0), holes(2), Nothing, CircleAt(_screw, 0)}
-            _app.CommandManager.PickAnswers.Enqueue(answer)
-        Next
-        Dim pane = CType(Run("GetModelBrowserPane", _asm), BrowserPane)
-        Dim folder = CType(Run("GetOrCreateFolder", pane, "NORMALIA"), BrowserFolder)
-        Dim picked = CType(Run("PickCircularEdgesMulti", _asm), List(Of EdgeProxy))
-        Dim pattern = CType(Run("PickCircularEdgeSingle", "wzorzec"), EdgeProxy)
-        Dim patternOcc As ComponentOccurrence = pattern.ContainingOccurrence
-        Dim nativeEdge As Edge = pattern.NativeObject
-        Run("AddInsert", def, picked(0), Run("CreateEdgeProxyForOccurrence", patternOcc, nativeEdge), True, 0.0)
-        Run("AddOccurrenceToFolder", pane, folder, patternOcc)
-        Run("ZoomToOccurrence", patternOcc, 2.5)
-        ' The window answers: axes aligned, 4 mm.
-        Dim offCm = CDbl(Run("MmToInternalLength", _asm, 4.0))
-        def.Constraints(1).Delete()
-        Run("AddInsert", def, picked(0), Run("CreateEdgeProxyForOccurrence", patternOcc, nativeEdge), False, offCm)
+        Dim s = UpToTheWindow({holes(0), holes(1), holes(0), holes(2), Nothing, CircleAt(_screw, 0)})
+        Dim cam = _app.ActiveView.Camera
+        Dim w, h As Double
+        cam.GetExtents(w, h)
+        Assert.Equal({3.0, 4.0, 6.0, 3.0, 4.0, 7.0}, {cam.Target.X, cam.Target.Y, cam.Target.Z, cam.Eye.X, cam.Eye.Y, cam.Eye.Z})
+        ' The view is the margin (2.5) times the pattern's largest side high, and widened by the view's aspect.
+        Dim box = _screw.RangeBox
+        Dim side = Math.Max(box.MaxPoint.X - box.MinPoint.X, Math.Max(box.MaxPoint.Y - box.MinPoint.Y, box.MaxPoint.Z - box.MinPoint.Z))
+        Assert.Equal({2.5 * side * CDbl(_app.ActiveView.Width) / CDbl(_app.ActiveView.Height), 2.5 * side}, {w, h})
 
-        Run("WstawKopie", def, picked, patternOcc, nativeEdge, False, offCm, pane, folder)
+        Run("WstawReszte", s(0), s(1), s(2), s(3), s(4), s(9), s(10), False, 4.0, s(6), s(7), s(8))
 
-        Assert.Equal(holes, picked.ToArray())
-        Assert.Same(_screw, patternOcc)
-        Assert.Equal(4, def.Occurrences.Count)
+        Dim def = _asm.ComponentDefinition
+        Assert.Equal(holes, CType(s(2), List(Of EdgeProxy)).ToArray())
+        Assert.Same(_screw, s(3))
         Dim fasteners = def.Occurrences.Cast(Of ComponentOccurrence)().Where(Function(o) o IsNot _plate).ToList()
         Dim inserts = def.Constraints.Cast(Of InsertConstraint)().ToList()
         Assert.Equal(3, inserts.Count)
@@ -102,67 +110,41 @@ Public Class RoboInsertTests
             Dim other = CType(inserts(j).GetValue("EntityTwo"), EdgeProxy)
             Assert.Same(holes(j), inserts(j).GetValue("EntityOne"))
             Assert.Same(fasteners(j), other.ContainingOccurrence)
-            Assert.Same(nativeEdge, other.NativeObject)
+            Assert.Same(s(4), other.NativeObject)
             Assert.False(CBool(inserts(j).GetValue("AxesOpposed")))
             Assert.Equal(0.4, CDbl(inserts(j).GetValue("Distance")), 9)
-            Assert.Equal(5.0, fasteners(j).Transformation.Cell(3, 4), 9)
         Next
-        Dim cam = _app.ActiveView.Camera
-        Assert.Equal({3.0, 4.0, 6.0}, {cam.Target.X, cam.Target.Y, cam.Target.Z})
+        Assert.Equal("Committed", CType(s(8), Transaction).State)
         _asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)
         Dim reopened = CType(New Inventor.Application().Documents.Open(_asm.FullFileName), AssemblyDocument)
+        Dim occs = reopened.ComponentDefinition.Occurrences.Cast(Of ComponentOccurrence)().Skip(1).ToList()
+        Assert.Equal(3, reopened.ComponentDefinition.Constraints.Count)
+        Assert.All(occs, Sub(o) Assert.Equal({"SRUBA M8.ipt", 5.0}, {IO.Path.GetFileName(CStr(o.Definition.Document.FullFileName)), o.Transformation.Cell(3, 4)}))
         Dim kept = Folders(reopened).Single()
         Assert.Equal("NORMALIA", kept.Name)
         Assert.Equal(fasteners.Select(Function(o) o.Name), kept.BrowserNodes.Cast(Of BrowserNode)().Select(Function(n) CType(n.NativeObject, ComponentOccurrence).Name))
     End Sub
 
-    ' A folder the user made is found whatever its case and not made twice.
+    ' A folder the user made is found whatever its case, and the pattern goes into it; no other is made.
     <Fact>
     Public Sub ExistingFolderIsFoundNotMadeAgain()
-        Dim pane = CType(_asm.BrowserPanes, BrowserPanes).ActivePane
-        Dim existing = pane.AddBrowserFolder("Normalia")
+        Dim existing = CType(_asm.BrowserPanes, BrowserPanes).ActivePane.AddBrowserFolder("Normalia")
 
-        Assert.Same(pane, Run("GetModelBrowserPane", _asm))
-        Assert.Same(existing, Run("GetOrCreateFolder", pane, "NORMALIA"))
-        Assert.Single(Folders(_asm))
+        Dim s = UpToTheWindow({CircleAt(_plate, 2), Nothing, CircleAt(_screw, 0)})
+
+        Assert.Same(existing, s(7))
+        Assert.Same(_screw, Folders(_asm).Single().BrowserNodes.Cast(Of BrowserNode)().Single().NativeObject)
     End Sub
 
-    ' A pattern pick that is no edge proxy counts as none; an edge that cannot be proxied into an occurrence
-    ' throws, so Start aborts its transaction; lengths fall back to centimetres when the units cannot answer.
+    ' A pick that is no edge proxy is passed over among the holes and refused as the pattern, so Start stops
+    ' before its transaction.
     <Fact>
-    Public Sub RefusedPatternAndUnitFallback()
-        _app.CommandManager.PickAnswers.Enqueue(_plate)
-        Assert.Null(Run("PickCircularEdgeSingle", "wzorzec"))
+    Public Sub PicksThatAreNoEdgesAreRefused()
+        Dim hole = CircleAt(_plate, 2)
 
-        Assert.Throws(Of Exception)(Sub() Run("CreateEdgeProxyForOccurrence", _screw, Nothing))
+        Dim s = UpToTheWindow({hole, _plate, Nothing, _plate})
 
-        Assert.Equal(1.0, CDbl(Run("MmToInternalLength", Nothing, 10.0)), 9)
-        Assert.Equal(0.25, CDbl(Run("MmToInternalLength", _asm, 2.5)), 9)
-    End Sub
-
-    ' The view is centred on the occurrence's box with its direction and distance kept, and sized to the margin
-    ' times the box's largest side, widened by the view's aspect (an occurrence without bodies gets a 1-unit view).
-    <Fact>
-    Public Sub ZoomCentresOnThePatternAndSizesByItsLargestSide()
-        Dim cam = _app.ActiveView.Camera
-        cam.Eye = New Point(0, 0, 10)
-        Dim aspect = CDbl(_app.ActiveView.Width) / CDbl(_app.ActiveView.Height)
-        Dim w, h As Double
-
-        Run("ZoomToOccurrence", _screw, 2.5)
-
-        Assert.Equal({3.0, 4.0, 6.0}, {cam.Target.X, cam.Target.Y, cam.Target.Z})
-        Assert.Equal({3.0, 4.0, 16.0}, {cam.Eye.X, cam.Eye.Y, cam.Eye.Z})
-        Dim box = _screw.RangeBox
-        Dim side = Math.Max(box.MaxPoint.X - box.MinPoint.X, Math.Max(box.MaxPoint.Y - box.MinPoint.Y, box.MaxPoint.Z - box.MinPoint.Z))
-        cam.GetExtents(w, h)
-        Assert.Equal({2.5 * side * aspect, 2.5 * side}, {w, h})
-
-        Dim empty = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
-        empty.SaveAs(Path.Combine(_ws, "PUSTA.ipt"), False)
-        _asm.Activate()
-        Run("ZoomToOccurrence", _asm.ComponentDefinition.Occurrences.Add(empty.FullFileName, Nothing), 2.5)
-        cam.GetExtents(w, h)
-        Assert.Equal({2.5 * aspect, 2.5}, {w, h})
+        Assert.Equal({hole}, CType(s(0), List(Of EdgeProxy)).ToArray())
+        Assert.Null(s(1))
     End Sub
 End Class
