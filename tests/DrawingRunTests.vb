@@ -5,7 +5,7 @@ Imports EVTAVO.My
 Imports Inventor
 
 ' ROBO DRAW, MASS DRAW and COPY IDW from model to saved drawing (issue 17): the entries' steps, as they
-' call them, on plates made with the stand-in's features, a template and BOM.xls in the workspace. The BOM
+' call them, on plates made with the stand-in's features, a template and BOM.xls made by ROBO BOM. The BOM
 ' check opens BOM.xls through CreateObject, so these run last.
 <Collection(RunsLast.BeforeLast)>
 Public Class DrawingRunTests
@@ -23,10 +23,7 @@ Public Class DrawingRunTests
         _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
         SymbolLibrary(_app, _ws, "LIB", "PD", "LD", "LG", "PG")
         Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        ' The template's title block, 18 x 5.5 cm.
-        Dim tb As New TitleBlockDefinition With {.Name = "TB1"}
-        tb.Sketch.SketchLines().AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(18, 5.5))
-        template.ActiveSheet.AddTitleBlock(tb.CopyTo(template))
+        template.ActiveSheet.AddTitleBlock(TitleBlock(template, "TB1"))
         template.SaveAs(Path.Combine(_ws, "Standard.idw"), False)
         template.Close(True)
     End Sub
@@ -37,7 +34,7 @@ Public Class DrawingRunTests
     End Sub
 
     ' A plate w x d x t cm (x, y, z from 0), an imported block with through holes of radius r drilled
-    ' from its top at the given (x, y), saved as <ws>\<name>.ipt with that part number and listed in BOM.xls.
+    ' from its top at the given (x, y), saved as <ws>\<name>.ipt with that part number.
     Private Function Plate(name As String, w As Double, d As Double, t As Double, r As Double, ParamArray holes As Double()) As PartDocument
         Return Plate(CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument), name, w, d, t, r, holes)
     End Function
@@ -59,10 +56,22 @@ Public Class DrawingRunTests
         part.ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("S235")
         part.PropertySets("Design Tracking Properties")("Part Number").Value = name
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
-        Dim bom = Path.Combine(_ws, "BOM.xls")
-        If Not System.IO.File.Exists(bom) Then System.IO.File.WriteAllText(bom, "Pozycja" & vbTab & "Numer części" & vbTab & "ILOŚĆ" & vbLf)
-        System.IO.File.AppendAllText(bom, "1" & vbTab & name & vbTab & "1" & vbLf)
         Return part
+    End Function
+
+    ' The assembly <ws>\<name>.iam of the parts, side by side, and its BOM.xls made by ROBO BOM.
+    Private Function Assembly(name As String, ParamArray parts As Document()) As AssemblyDocument
+        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        For i = 0 To parts.Length - 1
+            Dim at = _app.TransientGeometry.CreateMatrix()
+            at.SetTranslation(_app.TransientGeometry.CreateVector(10 * i, 0, 0))
+            asm.ComponentDefinition.Occurrences.Add(parts(i).FullFileName, at)
+        Next
+        asm.PropertySets("Design Tracking Properties")("Part Number").Value = name
+        asm.SaveAs(Path.Combine(_ws, name & ".iam"), False)
+        asm.Activate()
+        Assert.True(BomTests.RoboBom(_app).Item1)
+        Return asm
     End Function
 
     Private Shared Function Run(target As Object, name As String, ParamArray args As Object()) As Object
@@ -90,7 +99,8 @@ Public Class DrawingRunTests
     <Fact>
     Public Sub RoboDrawDrawsAPartFromThePickedContourAndSavesIt()
         Dim part = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
-        _app.ActiveDocument = part
+        Assembly("Z0", part)
+        part.Activate()
         Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
         _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
         Dim rule As New ThisRule_Draw(_app, Nothing)
@@ -113,7 +123,8 @@ Public Class DrawingRunTests
         Assert.Equal("1:1", main.ScaleString)
         Assert.Equal({10.0, 6.0, 1.0}, {main.Width, main.Height, side.Width})
         Dim dims = CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)()
-        Assert.Equal({10.0, 6.0, 1.0}, dims.Select(Function(d) CDbl(d.GetValue("ModelValue"))))
+        ' The overall sizes, and in section A through the holes their diameter.
+        Assert.Equal({10.0, 6.0, 1.0, 0.68}, dims.Select(Function(d) Math.Round(CDbl(d.GetValue("ModelValue")), 6)))
         ' Their text moved with the views onto the sheet: within 3 cm of the view they stand on.
         For Each d In dims
             Dim v = DirectCast(DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView), p = DirectCast(d.GetValue("Position"), Point2d)
@@ -123,47 +134,23 @@ Public Class DrawingRunTests
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
-    ' ROBO DRAW of an assembly, Main's assembly steps: two plates side by side make a base view of 20 x 6
-    ' cm at its scale, the analysis finds the parts list it needs, and the drawing is saved as Drawings\Z2.idw.
+    ' ROBO DRAW of an assembly as its button starts it (manual mode), Main's assembly steps between its
+    ' spinner calls: two plates side by side make a base view of 20 x 6 cm at its scale, the analysis finds
+    ' the parts list it needs, balloons and symbols are placed, and the drawing is saved as Drawings\Z2.idw.
     <Fact>
     Public Sub RoboDrawDrawsAnAssemblyAndSavesIt()
-        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        Dim shift As New Matrix()
-        shift.SetTranslation(New Vector(10, 0, 0))
-        asm.ComponentDefinition.Occurrences.Add(Plate("P6", 10, 6, 1, 0.34, 2, 3).FullFileName, New Matrix())
-        asm.ComponentDefinition.Occurrences.Add(Plate("P7", 10, 6, 1, 0.34, 2, 3).FullFileName, shift)
-        asm.PropertySets("Design Tracking Properties")("Part Number").Value = "Z2"
-        asm.SaveAs(Path.Combine(_ws, "Z2.iam"), False)
-        System.IO.File.AppendAllText(Path.Combine(_ws, "BOM.xls"), "3" & vbTab & "Z2" & vbTab & "1" & vbLf)
-        _app.ActiveDocument = asm
-        Dim rule As New ThisRule_Draw(_app, Nothing, True), tg = _app.TransientGeometry
+        Assembly("Z2", Plate("P6", 10, 6, 1, 0.34, 2, 3), Plate("P7", 10, 6, 1, 0.34, 2, 3))
+        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.Assy}, {"screenFrozen", False},
+            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
 
-        Dim symbols = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
-        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _app.FileOptions.TemplatesPath & symbols.Szablon, True), DrawingDocument)
-        drawing.Activate()
-        Dim sheet = drawing.Sheets(1)
-        Dim widoki As New UtworzWidoki(_app, sheet, asm)
-        widoki.TworzenieWidokuBazowegoAssembly()
-        Dim analiza As New AnalizaTabeliIRzutow(_app, widoki, Nothing)
-        analiza.WykonajAnalize(sheet, symbols.SymbolInfoLG_ASSY.Wysokosc, Nothing, Nothing, Nothing, True)
-        Dim menadzer As New MenadzerRozmiaruArkusza(tg, analiza, widoki, symbols, _app, TypSiatki.Siatka1x1, TypSymbolu.Assy, analiza.SzerokoscTabeli)
-        menadzer.Dopasuj(sheet, TypSymbolu.Assy)
-        widoki.WidokGlowny.ScaleString = menadzer.Skala
-        widoki.PrzesunWidokiNaPozycje("1x1", menadzer.SrodkiKomorek, menadzer.WidokiIstnieniaPubliczne, sheet, widoki.ListaWidokow)
-        ' TworzenieListyCzesci's own step (its error box is WPF).
-        If analiza.TabelaPotrzebna Then LorbetorPartsListHelper.UtworzPartsList(sheet, sheet.DrawingViews(1), menadzer.Parametry.PozycjaPartsList, TemplateBindingResolver.ResolveForInventor(_app))
-        drawing.Update2(True)
-        Dim balony As New MenadzerBalonow(_app)
-        balony.DodajBalonyDlaWidokuGlownego(drawing, widoki)
-        symbols.WstawSymbole(drawing, tg, TypSymbolu.Assy)
-        symbols.PrzeskalujWszystkieSymboleUniversal(drawing, TypSymbolu.Assy)
-        Run(rule, "SprawdzZajetoscArkuszaZespolu", sheet, widoki.WidokGlowny, widoki, balony, symbols, True, True)
-        Assert.False(RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName, "", "").BladZapisu)
+        Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "ZespolOtworzRysunek", "ZespolTworzWidok", "ZespolAnalizujListe",
+              "ZespolDopasujArkusz", "ZespolRozmiescWidoki", "ZespolListaCzesci", "ZespolAktualizujRysunek", "ZespolBalonyISymbole", "ZespolZapisz")
 
+        Assert.False(CType(state("ZespolZapisz"), RoboSaver.WynikAktualizacji).BladZapisu)
+        Assert.True(CType(state("analizatorTabel"), AnalizaTabeliIRzutow).TabelaPotrzebna)
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "Z2.idw")), DrawingDocument).Sheets(1)
         Dim main = saved.DrawingViews(1)
         Assert.Equal({20.0, 6.0}, {main.Width / main.Scale, main.Height / main.Scale})
-        Assert.True(analiza.TabelaPotrzebna)
         Dim rows = CType(saved.PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)()
         Assert.Equal({"P6", "P7"}, rows.Select(Function(r) r(1).Value))
         ' A balloon per part beside the view, showing its item, its row ballooned.
@@ -174,17 +161,13 @@ Public Class DrawingRunTests
     End Sub
 
     ' MASS DRAW as its toolbar runs it in automatic mode, ExecuteOperation's steps between its spinner
-    ' calls: P4 already has its drawing, made by ROBO DRAW, and the assembly its own; BOM.xls is made from the assembly, P3 and P5
+    ' calls: P4 already has its drawing, made by ROBO DRAW after ROBO BOM, and the assembly its own; BOM.xls is made again, P3 and P5
     ' are drawn (ROBO DRAW's Main in automatic mode, each part turned to its view first), each on the
     ' sheet and scale its own size asks for, and saved; P4's drawing is left as it was; the summary box
     ' is closed, the assembly saved.
     <Fact>
     Public Sub MassDrawDrawsTheAssemblysPartsThatHaveNoDrawing()
-        Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
-        For Each p In {Plate("P3", 10, 6, 1, 0.34, 2, 3), Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 60, 30, 2, 0.9, 10, 10)}
-            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, New Matrix())
-        Next
-        asm.SaveAs(Path.Combine(_ws, "Z1.iam"), False)
+        Dim asm = Assembly("Z1", Plate("P3", 10, 6, 1, 0.34, 2, 3), Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 60, 30, 2, 0.9, 10, 10))
         _app.Documents.Open(Path.Combine(_ws, "P4.ipt"), True).Activate()
         Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
         Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName), p4 = System.IO.File.ReadAllBytes(Path.Combine(drawings, "P4.idw"))
@@ -238,10 +221,11 @@ Public Class DrawingRunTests
     <Fact>
     Public Sub CopyIdwRebuildsTheDrawingOnTheCurrentTemplate()
         Dim part = Plate("P2", 10, 6, 1, 0.34, 2, 3, 8, 3)
+        Assembly("Z0", part)
         Dim source = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim oSheet = source.ActiveSheet
         oSheet.Size = DrawingSheetSizeEnum.kA2DrawingSheetSize
-        oSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(source))
+        oSheet.AddTitleBlock(TitleBlock(source, "STARA"))
         Dim main = oSheet.DrawingViews.AddBaseView(part, New Point2d(20, 25), 2.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
         main.Name = "WIDOK1"
         oSheet.DrawingViews.AddProjectedView(main, New Point2d(35, 25)).Name = "WIDOK PRAWY"
@@ -267,11 +251,12 @@ Public Class DrawingRunTests
     ' fit (A3, 1:1), saved as Drawings\B1.idw.
     <Fact>
     Public Sub RoboDrawDrawsASheetMetalPlate()
-        ' A part made from the sheet-metal template.
+        ' A part turned into sheet metal (its SubType), as Convert to Sheet Metal does.
         Dim sheetMetal = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         sheetMetal.SubType = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
         Dim part = Plate(sheetMetal, "B1", 10, 6, 0.2, 0.34, {2, 3, 8, 3})
-        _app.ActiveDocument = part
+        Assembly("Z0", part)
+        part.Activate()
 
         Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
 

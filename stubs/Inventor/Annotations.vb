@@ -40,6 +40,16 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A centerline through the points of the intents given (a collection), from the first to the last.
+    Partial Public Class Centerlines
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name <> "Add" OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            Dim pts = DirectCast(args(0), IEnumerable).Cast(Of Object)().Select(Function(i) DirectCast(If(TryCast(i, GeometryIntent)?.PointOnSheet, i), Point2d)).ToList()
+            If pts.Count < 2 OrElse pts.Any(Function(p) p Is Nothing) Then Throw New ArgumentException("A centerline needs two points.")
+            Return AddItem(New Centerline() With {.StartPoint = pts.First().Copy(), .EndPoint = pts.Last().Copy(), .Visible = True})
+        End Function
+    End Class
+
     ' A drawing curve's range on the sheet: its circle's square, or its two ends.
     Partial Public Class DrawingCurve
         Friend Function Extent() As Box2d
@@ -77,18 +87,29 @@ Namespace Inventor
                     Next
                     Return xy
             End Select
-            If name <> "GetParamAtPoint" Then Return MyBase.Invoke(name, args)
-            Dim pts = DirectCast(args(0), Double())
-            Dim p As New Point2d(pts(0), pts(1)), a = Curve.StartPoint, b = Curve.EndPoint, off As Double
-            If CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
-                off = Math.Abs(p.DistanceTo(Curve.CenterPoint) - CDbl(Curve.GetValue("Radius")))
-            Else
-                Dim dx = b.X - a.X, dy = b.Y - a.Y, t = Math.Max(0, Math.Min(1, ((p.X - a.X) * dx + (p.Y - a.Y) * dy) / (dx * dx + dy * dy)))
-                off = p.DistanceTo(New Point2d(a.X + t * dx, a.Y + t * dy))
-            End If
-            If off > 0.000001 Then Throw New ArgumentException("The point is not on the curve.")
-            Return Nothing
+            Return MyBase.Invoke(name, args)
         End Function
+
+        ' The curve's parameter at each point (as GetPointAtParam counts it) and how far the point lies
+        ' from the curve; a point off the curve is refused.
+        Public Sub GetParamAtPoint(points As Double(), ByRef guessParams As Double(), ByRef deviations As Double(), ByRef params As Double(),
+                                   ByRef solutionNatures As SolutionNatureEnum())
+            Dim n = points.Length \ 2
+            ReDim deviations(n - 1) : ReDim params(n - 1) : ReDim solutionNatures(n - 1)
+            For k = 0 To n - 1
+                Dim p As New Point2d(points(2 * k), points(2 * k + 1)), a = Curve.StartPoint, b = Curve.EndPoint, off, t As Double
+                If CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
+                    off = Math.Abs(p.DistanceTo(Curve.CenterPoint) - CDbl(Curve.GetValue("Radius")))
+                    t = Math.Atan2(p.Y - Curve.CenterPoint.Y, p.X - Curve.CenterPoint.X)
+                Else
+                    Dim dx = b.X - a.X, dy = b.Y - a.Y
+                    t = Math.Max(0, Math.Min(1, ((p.X - a.X) * dx + (p.Y - a.Y) * dy) / (dx * dx + dy * dy)))
+                    off = p.DistanceTo(New Point2d(a.X + t * dx, a.Y + t * dy))
+                End If
+                If off > 0.000001 Then Throw New ArgumentException("The point is not on the curve.")
+                deviations(k) = off : params(k) = t ' solutionNatures(k) stays 0: on the curve
+            Next
+        End Sub
 
         ' Length per unit of parameter: a line's length, a circle's radius.
         Private Function Whole() As Double
@@ -156,7 +177,39 @@ Namespace Inventor
     Partial Public Class DrawingNotes
         Public Sub New()
             SetValue("GeneralNotes", New GeneralNotes())
+            SetValue("ChamferNotes", New ChamferNotes())
         End Sub
+
+        Public ReadOnly Property HoleThreadNotes As New HoleThreadNotes()
+    End Class
+
+    ' Thread notes, each where asked on a hole's curve (or an intent on it), showing the hole's thread.
+    Public Class HoleThreadNotes
+        Inherits StubCollection
+
+        Public Function Add(position As Point2d, curve As Object, Optional useDefault As Object = Nothing, Optional other As Object = Nothing) As HoleThreadNote
+            Dim c = TryCast(If(TryCast(curve, GeometryIntent)?.Geometry, curve), DrawingCurve)
+            Dim n As New HoleThreadNote()
+            n.SetValue("Position", position.Copy()) : n.SetValue("Curve", c)
+            n.SetValue("Text", If(HoleTable.HoleOf(c)?.TapInfo?.ThreadDesignation, ""))
+            n.SetValue("Delete", New Func(Of Object(), Object)(Function(a)
+                                                                  RemoveItem(n)
+                                                                  Return Nothing
+                                                              End Function))
+            AddItem(n)
+            Return n
+        End Function
+    End Class
+
+    ' A chamfer note at its position, on the chamfer's curve, measured against the neighbouring curve.
+    Public Class ChamferNotes
+        Inherits StubCollection
+
+        Public Function Add(position As Point2d, chamferEdge As Object, referenceEdge As Object, Optional dimensionStyle As Object = Nothing) As ChamferNote
+            Dim n As New ChamferNote()
+            n.SetValue("Position", position.Copy()) : n.SetValue("ChamferEdge", chamferEdge) : n.SetValue("ReferenceEdge", referenceEdge)
+            Return DirectCast(AddItem(n), ChamferNote)
+        End Function
     End Class
 
     Public Class GeneralNotes
@@ -195,6 +248,7 @@ Namespace Inventor
 
         Friend Function Keep(d As DrawingDimension, textOrigin As Point2d, intentOne As Object, intentTwo As Object, type As Object) As DrawingDimension
             d.SetValue("Position", textOrigin?.Copy())
+            If d.GetValue("Text") Is Nothing Then d.SetValue("Text", New DimensionText() With {.Dimension = d, .Origin = textOrigin?.Copy()})
             d.SetValue("IntentOne", intentOne) : d.SetValue("Intent", intentOne) : d.SetValue("IntentTwo", intentTwo)
             d.SetValue("DimensionType", type)
             d.SetValue("ModelValue", If(TypeOf d Is DiameterGeneralDimension, Diameter(intentOne), Measure(intentOne, intentTwo, type)))
@@ -204,11 +258,17 @@ Namespace Inventor
         End Function
 
         ' The distance the dimension shows, in model cm: between the two intents' points (along x or y
-        ' for a horizontal or vertical one), or the length of the one curve.
+        ' for a horizontal or vertical one), twice a point's from a centerline, or the length of the one curve.
         Private Shared Function Measure(one As Object, two As Object, type As Object) As Double
             Dim i1 = TryCast(one, GeometryIntent), i2 = TryCast(two, GeometryIntent)
             Dim c = TryCast(i1?.Geometry, DrawingCurve)
             Dim scale = If(TryCast(c?.Parent, DrawingView)?.Scale, 1.0)
+            Dim axis = TryCast(i2?.Geometry, Centerline)
+            If axis IsNot Nothing AndAlso i1.PointOnSheet IsNot Nothing Then
+                ' From a point to a centerline and as far again beyond it (symmetric).
+                Dim s = axis.StartPoint, e = axis.EndPoint, p = i1.PointOnSheet
+                Return 2 * Math.Abs((e.X - s.X) * (p.Y - s.Y) - (e.Y - s.Y) * (p.X - s.X)) / s.DistanceTo(e) / scale
+            End If
             Dim a, b As Point2d
             If i2 IsNot Nothing AndAlso i1.PointOnSheet IsNot Nothing AndAlso i2.PointOnSheet IsNot Nothing Then
                 a = i1.PointOnSheet : b = i2.PointOnSheet
@@ -271,8 +331,36 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A dimension's text: its box is centred on its origin, as high as the drawing's text (0.35 cm) and as
+    ' wide as what it shows (its formatted text, the value in mm for <DimensionValue/>), a character as wide
+    ' as the text is high.
+    Friend Class DimensionText
+        Inherits TextBox
+        Friend Dimension As DrawingDimension
+
+        Public Overrides Property RangeBox As Object
+            Get
+                Dim o = TryCast(Origin, Point2d)
+                If HasValue("RangeBox") OrElse o Is Nothing Then Return MyBase.RangeBox
+                Dim shown = If(CStr(FormattedText), "<DimensionValue/>").Replace("<DimensionValue/>", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture))
+                Dim w = 0.35 * shown.Length / 2, h = 0.35 / 2
+                Return New Box2d() With {.MinPoint = New Point2d(o.X - w, o.Y - h), .MaxPoint = New Point2d(o.X + w, o.Y + h)}
+            End Get
+            Set(value As Object)
+                MyBase.RangeBox = value
+            End Set
+        End Property
+    End Class
+
     Partial Public Class DrawingDimension
         Friend Owners As StubCollection() = {}
+
+        ' The value it measured when made, in model units.
+        Public ReadOnly Property ModelValue As Double
+            Get
+                Return CDbl(If(GetValue("ModelValue"), 0.0))
+            End Get
+        End Property
 
         ' What the dimension stands on: one intent (a radius or diameter), or two.
         Public ReadOnly Property Intent As Object

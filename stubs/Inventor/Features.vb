@@ -15,6 +15,9 @@ Namespace Inventor
         Public ReadOnly Property HoleFeatures As HoleFeatures
         Public ReadOnly Property NonParametricBaseFeatures As NonParametricBaseFeatures
         Public ReadOnly Property DeleteFaceFeatures As DeleteFaceFeatures
+        ' The stand-in makes no chamfers or fillets: a part has none.
+        Public ReadOnly Property ChamferFeatures As New StubCollection()
+        Public ReadOnly Property FilletFeatures As New StubCollection()
 
         ' A new feature, sketch or work plane leaves the part changed and waiting for its update.
         Friend Shared Sub Changed(def As ComponentDefinition)
@@ -83,8 +86,8 @@ Namespace Inventor
             tap.SetValue("ThreadClass", threadClass)
             tap.SetValue("NominalSize", "M" & nominal.ToString("0.###", CultureInfo.InvariantCulture))
             tap.SetValue("FullThreadDepth", fullThreadDepth)
-            tap.SetValue("MajorDiameterMax", nominal / 10.0)
-            tap.SetValue("MinorDiameterMin", (nominal - pitch) / 10.0)
+            tap.SetValue("MajorDiameterMax", nominal)
+            tap.SetValue("MinorDiameterMin", nominal - pitch)
             If Not fullThreadDepth AndAlso threadDepth IsNot Nothing Then tap.ThreadDepth = LengthParameter(threadDepth)
             Return tap
         End Function
@@ -272,7 +275,7 @@ Namespace Inventor
         End Function
     End Class
 
-    ' What CreateTapInfo was given, with the thread's nominal size and its diameters (cm).
+    ' What CreateTapInfo was given, with the thread's nominal size and its diameters (mm, as the add-in reads them).
     Partial Public Class HoleTapInfo
         Public ReadOnly Property ThreadDesignation As String
             Get
