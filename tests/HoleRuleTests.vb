@@ -40,7 +40,7 @@ Public MustInherit Class RoboHoleSession
         _asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         Dim occs = parts.Select(Function(p) _asm.ComponentDefinition.Occurrences.Add(p.FullFileName, _app.TransientGeometry.CreateMatrix())).ToArray()
         _asm.SaveAs(Path.Combine(_ws, "TOP.iam"), False)
-        _app.ActiveDocument = _asm
+        _asm.Activate()
         Return occs
     End Function
 
