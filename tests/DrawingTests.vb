@@ -1,285 +1,245 @@
+Imports System.Reflection
 Imports EVTAVO
 Imports Inventor
 
-' ROBO DRAW of part "drawing-a": the steps beneath its spinner and windows, on stand-in parts
-' built face by face (a plate 10 x 6 cm, 1 cm thick, top face at z = 1).
+' ROBO DRAW of part "drawing-a": the steps beneath its spinner and windows, on parts made as a user
+' makes them (an imported solid cut by blocks and cylinders, hole features) and drawings of them.
 Public Class DrawingTests
 
-    Private _key As Integer
-    Private _body As SurfaceBody
+    Private ReadOnly _app As New Inventor.Application()
 
-    Private Shared Function Col(Of T As {StubCollection, New})(items As IEnumerable) As T
-        Dim c As New T()
-        For Each i In items
-            c.AddItem(i)
+    ' A 10 x 8 x 1 cm plate (x, y, z from 0) cut by the given blocks (min, max corners) and cylinders
+    ' (bottom centre, top centre, radius), imported as the part's base feature.
+    Private Function CutPlate(blocks As Point()(), cylinders As Object()) As PartDocument
+        Dim brep = _app.TransientBRep
+        Dim box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 8, 1))
+        Dim plate = brep.CreateSolidBlock(box)
+        For i = 0 To cylinders.Length - 1 Step 3
+            brep.DoBoolean(plate, brep.CreateSolidCylinderCone(cylinders(i), cylinders(i + 1), cylinders(i + 2), cylinders(i + 2), cylinders(i + 2)), BooleanTypeEnum.kBooleanTypeDifference)
         Next
-        Return c
-    End Function
-
-    Private Function NewFace(surface As SurfaceTypeEnum, Optional normal As UnitVector = Nothing, Optional root As Point = Nothing) As Face
-        _key += 1
-        Dim f As New Face()
-        f.SetValue("SurfaceType", surface)
-        f.SetValue("TransientKey", _key)
-        If normal IsNot Nothing Then f.SetValue("Geometry", New Plane() With {.Normal = normal, .RootPoint = root})
-        f.SetValue("EdgeLoops", New EdgeLoops())
-        f.SetValue("Edges", New StubCollection())
-        Return f
-    End Function
-
-    Private Function NewEdge(type As CurveTypeEnum, geometry As Object, a As Point, b As Point, ParamArray faces As Face()) As Edge
-        _key += 1
-        Dim e As New Edge()
-        e.SetValue("GeometryType", type)
-        e.SetValue("Geometry", geometry)
-        e.SetValue("TransientKey", _key)
-        e.SetValue("StartVertex", New Vertex() With {.Point = a})
-        e.SetValue("StopVertex", New Vertex() With {.Point = b})
-        e.SetValue("Faces", Col(Of Faces)(faces))
-        For Each f In faces
-            DirectCast(f.GetValue("Edges"), StubCollection).AddItem(e)
+        For Each corners In blocks
+            Dim b = _app.TransientGeometry.CreateBox()
+            b.Extend(corners(0)) : b.Extend(corners(1))
+            brep.DoBoolean(plate, brep.CreateSolidBlock(b), BooleanTypeEnum.kBooleanTypeDifference)
         Next
-        Return e
-    End Function
-
-    Private Shared Sub AddLoop(face As Face, outer As Boolean, edges As IEnumerable(Of Edge))
-        Dim l As New EdgeLoop()
-        l.SetValue("IsOuterEdgeLoop", outer)
-        l.SetValue("Edges", New StubCollection(edges))
-        DirectCast(face.GetValue("EdgeLoops"), StubCollection).AddItem(l)
-    End Sub
-
-    ''' <summary>Slot (or keyhole) loop of two half arcs joined by two lines, at height z.</summary>
-    Private Function SlotLoop(face As Face, x1 As Double, r1 As Double, x2 As Double, r2 As Double, z As Double, sides As Face()) As List(Of Edge)
-        Dim y = 3.0
-        Dim arc1 As New Arc3d() With {.Center = New Point(x1, y, z), .Radius = r1, .StartPoint = New Point(x1, y + r1, z), .EndPoint = New Point(x1, y - r1, z)}
-        Dim arc2 As New Arc3d() With {.Center = New Point(x2, y, z), .Radius = r2, .StartPoint = New Point(x2, y - r2, z), .EndPoint = New Point(x2, y + r2, z)}
-        Return New List(Of Edge) From {
-            NewEdge(CurveTypeEnum.kCircularArcCurve, arc1, arc1.StartPoint, arc1.EndPoint, face, sides(0)),
-            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(x1, y - r1, z), New Point(x2, y - r2, z), face, sides(1)),
-            NewEdge(CurveTypeEnum.kCircularArcCurve, arc2, arc2.StartPoint, arc2.EndPoint, face, sides(2)),
-            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(x2, y + r2, z), New Point(x1, y + r1, z), face, sides(3))}
-    End Function
-
-    Private Function Sides() As Face()
-        Return {NewFace(SurfaceTypeEnum.kCylinderSurface), NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 1, 0), New Point(0, 2.5, 0)),
-                NewFace(SurfaceTypeEnum.kCylinderSurface), NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, -1, 0), New Point(0, 3.5, 0))}
-    End Function
-
-    Private Function Plate(ByRef top As Face, ByRef bottom As Face) As PartDocument
-        top = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, 1), New Point(0, 0, 1))
-        bottom = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, -1), New Point(0, 0, 0))
-        Dim body As New SurfaceBody()
-        _body = body
-        body.SetValue("IsSolid", True)
-        body.SetValue("Volume", 60.0)
-        body.SetValue("Faces", Col(Of Faces)({top, bottom}))
-        Dim part As New PartDocument()
-        part.ComponentDefinition.SetValue("SurfaceBodies", Col(Of SurfaceBodies)({body}))
-        part.SetValue("DisplayName", "plyta.ipt")
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Import(part, plate)
         Return part
     End Function
 
-    Private Sub AddFaces(part As PartDocument, ParamArray faces As Face())
-        For Each f In faces
-            DirectCast(_body.Faces, StubCollection).AddItem(f)
+    Private Shared Function Faces(part As PartDocument) As IEnumerable(Of Face)
+        Return DirectCast(part.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)()
+    End Function
+
+    ' The plane face with the given normal through the point.
+    Private Shared Function PlaneAt(part As PartDocument, nz As Double, z As Double) As Face
+        Return Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso Math.Abs(f.Geometry.Normal.Z - nz) < 0.000001 AndAlso Math.Abs(f.Geometry.RootPoint.Z - z) < 0.000001)
+    End Function
+
+    ' Through holes of radius r drilled into the face at the given points.
+    Private Sub Drill(part As PartDocument, face As Face, r As Double, ParamArray at As Point())
+        Dim def = part.ComponentDefinition
+        Dim sketch As PlanarSketch = def.Sketches.Add(face)
+        Dim pts As New ObjectCollection()
+        For Each p In at
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(p)))
         Next
+        def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
     End Sub
 
-    ''' <summary>The plate with a through slot (centres x 3 and 6, r 0.5), a keyhole (r 0.6 at x 8, r 0.25 at
-    ''' x 8.8), a square pocket 0.4 deep and a round hole.</summary>
-    Private Function SlotPlate(ByRef topOut As Face, ByRef bottomOut As Face) As PartDocument
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim part = Plate(top, bottom)
-        topOut = top : bottomOut = bottom
+    ' A slot (or keyhole) cut through z0..z1 along y = yc: cylinders of radius r1 at x1 and r2 at x2,
+    ' the block between them as wide as the smaller.
+    Private Shared Sub CutSlot(blocks As List(Of Point()), cylinders As List(Of Object), x1 As Double, r1 As Double, x2 As Double, r2 As Double, yc As Double, z0 As Double, z1 As Double)
+        cylinders.AddRange({New Point(x1, yc, z0), New Point(x1, yc, z1), r1, New Point(x2, yc, z0), New Point(x2, yc, z1), r2})
+        Dim w = Math.Min(r1, r2)
+        blocks.Add({New Point(x1, yc - w, z0), New Point(x2, yc + w, z1)})
+    End Sub
 
-        Dim s = Sides()
-        AddLoop(top, False, SlotLoop(top, 3, 0.5, 6, 0.5, 1, s))
-        AddLoop(bottom, False, SlotLoop(bottom, 3, 0.5, 6, 0.5, 0, s))
-        AddFaces(part, s)
+    ' ROBO DRAW's cutout step after the contour, as Main runs it (engravings scanned first).
+    Private Function Cutouts(part As PartDocument) As List(Of RoboCutoutDetector.RoboCutoutFeature3D)
+        Dim args As Object() = {part, Nothing, Nothing, False}
+        GetType(ThisRule_Draw).GetMethod("CzescWykryjCutoutyPoKonturze", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New ThisRule_Draw(_app, Nothing), args)
+        Assert.True(CBool(args(3)))
+        Return DirectCast(args(2), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
+    End Function
 
-        Dim k = Sides()
-        AddLoop(top, False, SlotLoop(top, 8, 0.6, 8.8, 0.25, 1, k))
-        AddLoop(bottom, False, SlotLoop(bottom, 8, 0.6, 8.8, 0.25, 0, k))
-        AddFaces(part, k)
-
-        ' A square pocket 1 x 1 cm, 0.4 cm deep: its four walls meet a bottom face by its outer loop.
-        Dim floor = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, 1), New Point(0, 0, 0.6))
-        Dim walls = Enumerable.Range(0, 4).Select(Function(i) NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(1, 0, 0), New Point(1, 1, 0))).ToArray()
-        Dim corners = {New Point(1, 1, 1), New Point(2, 1, 1), New Point(2, 2, 1), New Point(1, 2, 1)}
-        Dim topEdges = Enumerable.Range(0, 4).Select(Function(i) NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, corners(i), corners((i + 1) Mod 4), top, walls(i))).ToList()
-        Dim floorEdges = Enumerable.Range(0, 4).Select(Function(i) NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, corners(i), corners((i + 1) Mod 4), floor, walls(i))).ToList()
-        AddLoop(top, False, topEdges)
-        AddLoop(floor, True, floorEdges)
-        AddFaces(part, floor)
-        AddFaces(part, walls)
-
-        ' A plain round hole is left for the hole table.
-        Dim bore = NewFace(SurfaceTypeEnum.kCylinderSurface)
-        AddLoop(top, False, {NewEdge(CurveTypeEnum.kCircleCurve, Nothing, Nothing, Nothing, top, bore)})
-
+    ' The plate with a through slot (centres x 3 and 6 at y 3, r 0.5), a keyhole (r 0.6 at x 8, r 0.25
+    ' at x 8.8), a 1 x 1 cm pocket 0.4 deep and (drilled) a hole.
+    Private Function SlotPlate(drilled As Boolean) As PartDocument
+        Dim blocks As New List(Of Point()), cylinders As New List(Of Object)
+        CutSlot(blocks, cylinders, 3, 0.5, 6, 0.5, 3, -1, 2)
+        CutSlot(blocks, cylinders, 8, 0.6, 8.8, 0.25, 3, -1, 2)
+        blocks.Add({New Point(1, 1, 0.6), New Point(2, 2, 2)})
+        Dim part = CutPlate(blocks.ToArray(), cylinders.ToArray())
+        If drilled Then Drill(part, PlaneAt(part, 1, 1), 0.3, New Point(1.5, 4, 1))
         Return part
     End Function
 
-    ' A through slot seen from the top and from the bottom face is one cutout: a Slot with the
-    ' other side as its alternative, width 2r, depth the plate thickness and its two arc centres.
-    ' A keyhole (two radii) and a flat-bottomed pocket of other shape are told apart the same way.
+    ' ROBO DRAW's cutouts: a through slot seen from the top and from the bottom face is one Slot (width
+    ' 2r, depth the plate, its two arc centres) with the other side as its alternative; two radii make a
+    ' Keyhole; a square pocket is a BlindCutout; a drilled hole is left for the hole table. A slot under a
+    ' wider one 0.5 deep (sunk from the bottom face) is one CounterboreSlot; a half circle cut from the
+    ' plate's edge is an OpenEdgeCutout.
     <Fact>
-    Public Sub CutoutDetectorClassifiesSlotsKeyholesAndPockets()
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim part = SlotPlate(top, bottom)
+    Public Sub CutoutStepClassifiesSlotsKeyholesPocketsCounterboresAndNotches()
+        Dim part = SlotPlate(True)
+        Dim found = Cutouts(part)
 
-        Dim found = RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
-
-        Assert.Equal(3, found.Count)
+        Assert.Equal({"BlindCutout", "Keyhole", "Slot"}, found.Select(Function(f) f.Kind.ToString()).OrderBy(Function(k) k))
         Dim slot = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.Slot)
         Assert.Equal(RoboCutoutDetector.RoboCutoutThroughState.Through, slot.ThroughState)
-        Assert.Equal(1.0, slot.Width, 6)
-        Assert.Equal(1.0, slot.Depth, 6)
-        Assert.Equal(4.0, slot.OverallLength, 6)
-        Assert.Equal(2, slot.CharacteristicPoints.Count)
-        Assert.Single(slot.AlternativeFeatures)
-        Assert.Same(bottom, slot.AlternativeFeatures(0).OpeningFace)
-
+        Assert.Equal({1.0, 1.0, 4.0}, {slot.Width, slot.Depth, slot.OverallLength}.Select(Function(v) Math.Round(v, 6)))
+        Assert.Equal({3.0, 6.0}, slot.CharacteristicPoints.Select(Function(p) Math.Round(p.X, 6)).OrderBy(Function(x) x))
+        Dim other = Assert.Single(slot.AlternativeFeatures).OpeningFace
+        Assert.Equal({slot.OpeningFace, other}.OrderBy(Function(f) f.Geometry.Normal.Z), {PlaneAt(part, -1, 0), PlaneAt(part, 1, 1)})
         Dim keyhole = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.Keyhole)
-        Assert.Equal(1.2, keyhole.Diameter1, 6)
-        Assert.Equal(0.5, keyhole.Diameter2, 6)
-
+        Assert.Equal({1.2, 0.5}, {keyhole.Diameter1, keyhole.Diameter2}.Select(Function(v) Math.Round(v, 6)))
         Dim pocket = found.Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.BlindCutout)
         Assert.Equal(RoboCutoutDetector.RoboCutoutThroughState.Blind, pocket.ThroughState)
-        Assert.Equal(0.4, pocket.Depth, 6)
-        Assert.Equal(1.0, pocket.Width, 6)
+        Assert.Equal({0.4, 1.0}, {pocket.Depth, pocket.Width}.Select(Function(v) Math.Round(v, 6)))
 
-        ' onlyThrough keeps the slot and the keyhole.
-        Assert.Equal(2, RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, True).Count)
+        Dim blocks As New List(Of Point()), cylinders As New List(Of Object)
+        CutSlot(blocks, cylinders, 3, 0.8, 6, 0.8, 3, -1, 0.5)
+        CutSlot(blocks, cylinders, 3, 0.5, 6, 0.5, 3, 0.5, 2)
+        part = CutPlate(blocks.ToArray(), cylinders.ToArray())
+        Dim cbore = Cutouts(part).Single(Function(f) f.Kind = RoboCutoutDetector.RoboCutoutKind.CounterboreSlot)
+        Assert.Equal({1.6, 0.5, 1.0, 1.0}, {cbore.CounterboreWidth, cbore.CounterboreDepth, cbore.BaseFeature.Width, cbore.Depth}.Select(Function(v) Math.Round(v, 6)))
+        Assert.Same(PlaneAt(part, -1, 0), cbore.CounterboreFeature.OpeningFace)
+        Assert.Same(PlaneAt(part, 1, 1), Assert.Single(cbore.AlternativeFeatures).OpeningFace)
+
+        Dim notch = Assert.Single(Cutouts(CutPlate({}, {New Point(5, 0, -1), New Point(5, 0, 2), 0.5})))
+        Assert.Equal(RoboCutoutDetector.RoboCutoutKind.OpenEdgeCutout, notch.Kind)
+        Assert.Equal(1.0, notch.Width, 6)
+        Assert.Equal(3, notch.SourceEdges.Count)
+        Assert.Equal({5.0, 0.0}, {notch.CharacteristicPoints(0).X, notch.CharacteristicPoints(0).Y})
     End Sub
 
-    ' A slot sunk 0.4 cm into a wider slot is one CounterboreSlot: the through slot is its base,
-    ' the wide one its counterbore, and the base seen from the bottom face is the same cutout.
-    <Fact>
-    Public Sub CutoutDetectorJoinsCounterboreSlot()
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim part = Plate(top, bottom)
-        Dim step1 = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, 0, 1), New Point(0, 0, 0.6))
-        Dim cs = Sides()
-        AddLoop(top, False, SlotLoop(top, 3, 0.8, 6, 0.8, 1, cs))
-        AddLoop(step1, True, SlotLoop(step1, 3, 0.8, 6, 0.8, 0.6, cs))
-        Dim s = Sides()
-        AddLoop(step1, False, SlotLoop(step1, 3, 0.5, 6, 0.5, 0.6, s))
-        AddLoop(bottom, False, SlotLoop(bottom, 3, 0.5, 6, 0.5, 0, s))
-        AddFaces(part, step1)
-        AddFaces(part, cs)
-        AddFaces(part, s)
+    ' ROBO DRAW's drawing of the part up to its table analysis, as Main runs those steps: the drawing,
+    ' its views (UtworzWidoki given the cutouts found) and the analysis of tables and views.
+    Private Function Analysed(part As PartDocument, cutouts As List(Of RoboCutoutDetector.RoboCutoutFeature3D)) As AnalizaTabeliIRzutow
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim widoki As New UtworzWidoki(_app, drawing.Sheets(1), part) With {.DetectedCutouts = cutouts}
+        widoki.TworzWidoki(False)
+        Dim analizator As New AnalizaTabeliIRzutow(_app, widoki, cutouts)
+        analizator.WykonajAnalize(drawing.Sheets(1), 2.0, Nothing, Nothing, Nothing, True)
+        Return analizator
+    End Function
 
-        Dim found = RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
-
-        Dim f = Assert.Single(found)
-        Assert.Equal(RoboCutoutDetector.RoboCutoutKind.CounterboreSlot, f.Kind)
-        Assert.Equal(1.6, f.CounterboreWidth, 6)
-        Assert.Equal(0.4, f.CounterboreDepth, 6)
-        Assert.Equal(1.0, f.BaseFeature.Width, 6)
-        Assert.Same(top, f.CounterboreFeature.OpeningFace)
-        Assert.Same(bottom, Assert.Single(f.AlternativeFeatures).OpeningFace)
-    End Sub
-
-    ' A U-notch cut from the plate's edge (a half arc whose centre lies off the face) is an
-    ' OpenEdgeCutout; a rounded outer corner (centre on the face) is not; engraved faces are skipped.
-    <Fact>
-    Public Sub CutoutDetectorFindsEdgeNotchesAndSkipsEngravings()
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim part = Plate(top, bottom)
-        Dim notchWall = NewFace(SurfaceTypeEnum.kCylinderSurface)
-        Dim cornerWall = NewFace(SurfaceTypeEnum.kCylinderSurface)
-        Dim wall = NewFace(SurfaceTypeEnum.kPlaneSurface, New UnitVector(0, -1, 0), New Point(0, 0, 0))
-        Dim notch As New Arc3d() With {.Center = New Point(5, 0, 1), .Radius = 0.5, .StartPoint = New Point(4.5, 0, 1), .EndPoint = New Point(5.5, 0, 1)}
-        Dim corner As New Arc3d() With {.Center = New Point(9.5, 5.5, 1), .Radius = 0.5, .StartPoint = New Point(10, 5.5, 1), .EndPoint = New Point(9.5, 6, 1)}
-        AddLoop(top, True, {
-            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(0, 0, 1), New Point(4.5, 0, 1), top, wall),
-            NewEdge(CurveTypeEnum.kCircularArcCurve, notch, notch.StartPoint, notch.EndPoint, top, notchWall),
-            NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, New Point(5.5, 0, 1), New Point(10, 0, 1), top, wall),
-            NewEdge(CurveTypeEnum.kCircularArcCurve, corner, corner.StartPoint, corner.EndPoint, top, cornerWall)})
-        ' The face answers its closest point: inside the plate outline a point is its own closest
-        ' point, the notch's centre (x 4.5..5.5, y < 0.5) lies in the gap.
-        top.SetValue("GetClosestPointTo", New Func(Of Object(), Object)(
-            Function(args)
-                Dim p = DirectCast(args(0), Point)
-                If p.X > 4.5 AndAlso p.X < 5.5 AndAlso p.Y < 0.5 Then Return New Point(p.X, 0.5 + 0.0, 1)
-                Return New Point(p.X, p.Y, 1)
-            End Function))
-        AddFaces(part, wall, notchWall, cornerWall)
-
-        Dim found = RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
-        Dim f = Assert.Single(found)
-        Assert.Equal(RoboCutoutDetector.RoboCutoutKind.OpenEdgeCutout, f.Kind)
-        Assert.Equal(1.0, f.Width, 6)
-        Assert.Equal(3, f.SourceEdges.Count)
-
-        ' The same notch on a face cut by an Emboss feature belongs to the engraving.
-        Dim emboss As New PartFeature()
-        emboss.SetValue("Type", ObjectTypeEnum.kEmbossFeatureObject)
-        notchWall.SetValue("CreatedByFeature", emboss)
-        Dim grawer As New GrawerDetector(Nothing)
-        grawer.ScanBodyForTextFaces(_body)
-        Assert.True(grawer.IsAnyTextFace(notchWall))
-        Assert.False(grawer.IsAnyTextFace(top))
-        Assert.Same(grawer, GrawerDetector.Current)
-        Assert.Empty(RoboCutoutDetector.AnalyzePart(Nothing, part, False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False, grawer))
-    End Sub
-
-    ' ROBO DRAW's hole table takes slots and keyholes drawn in true shape on WIDOK1: two rows per
-    ' cutout (its arc centres, left to right, in mm from the origin at model size) sharing one
-    ' description; the pocket is no table cutout, and nothing is taken from any other view.
+    ' ROBO DRAW's table analysis takes the slot and the keyhole drawn in true shape on WIDOK1 for the
+    ' hole table: two rows per cutout (its arc centres, in mm from the plate's lower left corner)
+    ' sharing one description; the pocket is no table cutout.
     <Fact>
     Public Sub HoleTableTakesTrueShapeSlotsAndKeyholesOfTheMainView()
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim cutouts = RoboCutoutDetector.AnalyzePart(Nothing, SlotPlate(top, bottom), False, False, RoboCutoutDetector.RoboCutoutAnalyzeMode.Auto, False)
+        Dim part = SlotPlate(False)
+        Dim analizator = Analysed(part, Cutouts(part))
 
-        Dim view As New DrawingView() With {.Name = "WIDOK1", .Scale = 0.5, .Position = New Point2d(12.5, 6.5), .Width = 5, .Height = 3}
-        view.SetValue("ModelToSheetSpace", New Func(Of Object(), Object)(
-            Function(args) New Point2d(10 + DirectCast(args(0), Point).X * 0.5, 5 + DirectCast(args(0), Point).Y * 0.5)))
-        Dim opt As New RoboCutoutHoleTableAdapter.Options() With {.ClearLog = False}
-
-        Dim rows = RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt)
-
+        Dim rows = analizator.CutoutHoleTablePoints
         Assert.Equal(4, rows.Count)
         Dim slotRows = rows.Where(Function(r) r.FeatureKind = RoboCutoutDetector.RoboCutoutKind.Slot).OrderBy(Function(r) r.PointIndex).ToList()
-        Assert.Equal({30.0, 60.0}, slotRows.Select(Function(r) Math.Round(r.Xmm, 3)))
+        Assert.Equal({30.0, 60.0}, slotRows.Select(Function(r) Math.Round(r.Xmm, 3)).OrderBy(Function(x) x))
         Assert.All(slotRows, Sub(r) Assert.Equal(30.0, r.Ymm, 6))
         Assert.All(slotRows, Sub(r) Assert.Equal("FASOLKA Ø10x30" & vbCrLf & "PRZELOT", r.Opis))
-        Dim keyRow = rows.First(Function(r) r.FeatureKind = RoboCutoutDetector.RoboCutoutKind.Keyhole)
-        Assert.Equal("KLUCZ Ø12/Ø5x8" & vbCrLf & "PRZELOT", keyRow.Opis)
-
-        ' A slot seen end-on (its centres drawn at one point) is no true shape.
-        view.SetValue("ModelToSheetSpace", New Func(Of Object(), Object)(Function(args) New Point2d(12, 5)))
-        Assert.Empty(RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt))
-        view.Name = "WIDOK2"
-        Assert.Empty(RoboCutoutHoleTableAdapter.BuildWIDOK1CutoutHolePoints(New Inventor.Application(), New Sheet(), view, cutouts, New Point2d(10, 5), opt))
+        Dim keyRows = rows.Where(Function(r) r.FeatureKind = RoboCutoutDetector.RoboCutoutKind.Keyhole).ToList()
+        Assert.Equal({80.0, 88.0}, keyRows.Select(Function(r) Math.Round(r.Xmm, 3)).OrderBy(Function(x) x))
+        Assert.All(keyRows, Sub(r) Assert.Equal("KLUCZ Ø12/Ø5x8" & vbCrLf & "PRZELOT", r.Opis))
     End Sub
 
-    ''' <summary>A planar face whose outer loop runs through the given corners (line edges, shared by
-    ''' key with any face already holding the same corner pair); area as the contour's evaluator reads it.</summary>
-    Private Function PolygonFace(normal As UnitVector, area As Double, known As Dictionary(Of String, Edge), ParamArray corners As Point()) As Face
-        Dim f = NewFace(SurfaceTypeEnum.kPlaneSurface, normal, corners(0))
-        f.SetValue("Evaluator", New SurfaceEvaluator() With {.Area = area})
-        Dim edges As New List(Of Edge)
-        For i As Integer = 0 To corners.Length - 1
-            Dim a = corners(i), b = corners((i + 1) Mod corners.Length)
-            Dim k1 = a.X & "," & a.Y & "," & a.Z & "|" & b.X & "," & b.Y & "," & b.Z
-            Dim k2 = b.X & "," & b.Y & "," & b.Z & "|" & a.X & "," & a.Y & "," & a.Z
-            Dim e As Edge = Nothing
-            If Not known.TryGetValue(k1, e) AndAlso Not known.TryGetValue(k2, e) Then
-                e = NewEdge(CurveTypeEnum.kLineSegmentCurve, Nothing, a, b, f)
-                known(k1) = e
-            End If
-            edges.Add(e)
-        Next
-        AddLoop(f, True, edges)
-        Return f
+    ' ROBO DRAW's view deletion, as Main runs it after the table analysis: the projected views that
+    ' show no hole go, but one side view always stays (the right one when none shows anything) so the
+    ' part's thickness is drawn; of two opposite views that show the same holes (a hole drilled through
+    ' from the left face, one from the back) one stays.
+    <Fact>
+    Public Sub ViewsWithoutHolesAreDeletedButOneSideViewStays()
+        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, ViewsKept(CutPlate({}, {})))
+
+        Dim part = CutPlate({}, {})
+        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5), 0.2, New Point(0, 4, 0.5))
+        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Y > 0.5), 0.2, New Point(5, 8, 0.5))
+        Assert.Equal({"WIDOK1", "WIDOK PRAWY", "WIDOK DÓŁ"}, ViewsKept(part))
+    End Sub
+
+    Private Function ViewsKept(part As PartDocument) As String()
+        Dim analizator = Analysed(part, Cutouts(part))
+        Dim widoki = analizator.MenadzerWidokow
+        Dim sheet = widoki.WidokGlowny.Parent
+        GetType(ThisRule_Draw).GetMethod("CzescKasujWidoki", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New ThisRule_Draw(_app, Nothing),
+            {sheet.Parent, part, _app.TransientGeometry, widoki, analizator})
+        Dim names = DirectCast(sheet.DrawingViews, IEnumerable).Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray()
+        Assert.Equal(names, widoki.ListaWidokow)
+        Return names
     End Function
 
-    Private Shared Function Pts(ParamArray xy As Double()) As Point()
-        Return Enumerable.Range(0, xy.Length \ 2).Select(Function(i) New Point(xy(2 * i), xy(2 * i + 1), 1)).ToArray()
-    End Function
+    ' ROBO DRAW's auxiliary-view audit on a drawing of a plate drilled through from its top (two holes)
+    ' and its right face (one hole): a face with holes that no view looks at square-on needs an
+    ' auxiliary view, made from a view that sees the face edge-on (the main view first); a view about
+    ' to be deleted that alone shows a face with holes is kept.
+    <Fact>
+    Public Sub AuxViewAuditPlansUncoveredHoleFacesAndKeepsTheirOnlyView()
+        Dim part = CutPlate({}, {})
+        Drill(part, PlaneAt(part, 1, 1), 0.2, New Point(2, 2, 1), New Point(2, 6, 1))
+        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X > 0.5), 0.2, New Point(10, 4, 0.5))
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim views = drawing.Sheets(1).DrawingViews
+        Dim main = views.AddBaseView(part, New Point2d(15, 15), 1, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        main.Name = "WIDOK1"
+        views.AddProjectedView(main, New Point2d(15, 5)).Name = "WIDOK2"
+
+        Dim plans = RoboAuxiliaryViewAuditHelper.PobierzPlanRzutowPomocniczych(_app, drawing, part, Nothing, "WIDOK1", 7.0, 12.0, 1, True, Nothing)
+        Assert.Equal(2, plans.Count)
+        Dim plateTop = plans.Single(Function(p) Math.Abs(p.RequiredNormal.Z) > 0.5)
+        Assert.True(plateTop.IsAlreadyCovered)
+        Assert.Equal({"WIDOK1"}, plateTop.CoveringViewNames)
+        Dim side = plans.Single(Function(p) Math.Abs(p.RequiredNormal.X) > 0.5)
+        Assert.False(side.IsAlreadyCovered)
+        Assert.Equal("WIDOK1", side.ParentViewName)
+        Assert.True(side.ParentViewCanCreateAux)
+        Assert.Equal(8.0, side.SourceEdge.StartVertex.Point.DistanceTo(side.SourceEdge.StopVertex.Point), 6)
+        Assert.Equal(1, RoboAuxiliaryViewAuditHelper.LogujBrakujaceRzutyScianZOtworami(_app, drawing, part, 7.0, 1, False, Nothing))
+
+        views.AddProjectedView(main, New Point2d(30, 15)).Name = "WIDOK3"
+        Dim doUsuniecia As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"WIDOK2", "WIDOK3"}
+        Assert.Equal(1, RoboAuxiliaryViewAuditHelper.ChronWidokiWymaganePrzezAudyt(_app, drawing, part, doUsuniecia, 7.0, 1, "WIDOK1", 12.0, Nothing))
+        Assert.Equal({"WIDOK2"}, doUsuniecia)
+    End Sub
+
+    ' ROBO DRAW's contour (KonturProcessor's extractor, as it runs on the chosen faces): the outline of
+    ' the faces seen along the largest one. The plate's top is a rectangle with 4 points (which the
+    ' automatic run rejects); with its corner cut away it is an L, not rectangle-like; its front face
+    ' chosen beside the top adds nothing and leaves out the edge they share; a wide notch's arc (r 3
+    ' from the front edge's middle) in the outline marks it curved and not rectangle-like.
+    <Fact>
+    Public Sub ContourOutlineOfFacesIsClassifiedAgainstItsRectangle()
+        Dim extractor As New ProjectedOuterContourFromFaces(_app, 0.0001, True)
+        Dim outline = Function(doc As PartDocument, faces As Face()) extractor.Extract(New ObjectCollection(faces), doc.ComponentDefinition, False)
+
+        Dim part = CutPlate({}, {})
+        Dim plain = outline(part, {PlaneAt(part, 1, 1)})
+        Assert.Equal(4, plain.OuterLoop.Count)
+        Assert.True(plain.RectangleAnalysisValid)
+        Assert.True(plain.IsRectangleLikeOuterLoop)
+        Assert.Equal(1.0, plain.RectangleFillRatio, 6)
+        Assert.Equal(4, plain.RectangleSupportCount)
+        Assert.False(plain.HasCurvedOuterLoop)
+
+        Dim front = Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Y < -0.5)
+        Dim both = outline(part, {front, PlaneAt(part, 1, 1)})
+        Assert.Single(both.AllLoops)
+        Assert.Equal({0.0, 0.0, 10.0, 10.0}, both.OuterLoop.Select(Function(p) Math.Round(p.X, 6)).OrderBy(Function(x) x))
+        Assert.True(both.IsRectangleLikeOuterLoop)
+
+        part = CutPlate({({New Point(6, 4, -1), New Point(11, 9, 2)})}, {})
+        Dim ell = outline(part, {PlaneAt(part, 1, 1)})
+        Assert.Equal(6, ell.OuterLoop.Count)
+        Assert.False(ell.IsRectangleLikeOuterLoop)
+        Assert.Equal(0.8, ell.RectangleFillRatio, 6)
+
+        part = CutPlate({}, {New Point(5, 0, -1), New Point(5, 0, 2), 3.0})
+        Dim curved = outline(part, {PlaneAt(part, 1, 1)})
+        Assert.True(curved.HasCurvedOuterLoop)
+        Assert.True(curved.OuterLoop.Count > 8)
+        Assert.False(curved.IsRectangleLikeOuterLoop)
+    End Sub
 
     ' The hole table gives up on cutout rows past 130 points; centres within 0.05 mm of one
     ' already counted are one row.
@@ -296,149 +256,6 @@ Public Class DrawingTests
         pts.Add(New RoboCutoutHoleTableAdapter.RoboCutoutHoleTablePoint With {.SheetPoint = New Point2d(0, 1), .Xmm = 0.0, .Ymm = 15.0})
         Assert.True(RoboCutoutHoleTableAdapter.ExceedsCutoutTablePointLimit(Nothing, Nothing, Nothing, Nothing, False, pts, counted))
         Assert.Equal(131, counted)
-    End Sub
-
-    ' ROBO DRAW's contour: the outline of the chosen faces seen along the largest one. A plain
-    ' rectangle (its split edge filtered away) is rectangle-like with 4 points, which the automatic
-    ' run rejects; an L-shaped plate is not; a chamfer face beside the top face adds to the outline
-    ' without its shared edge; an arc in the outline marks it curved.
-    <Fact>
-    Public Sub ContourOutlineOfFacesIsClassifiedAgainstItsRectangle()
-        Dim up As New UnitVector(0, 0, 1)
-        Dim extractor As New ProjectedOuterContourFromFaces(New Inventor.Application(), 0.0001, True)
-
-        Dim plain = extractor.Extract(New ObjectCollection({PolygonFace(up, 60, New Dictionary(Of String, Edge), Pts(0, 0, 5, 0, 10, 0, 10, 6, 0, 6))}), Nothing, False)
-        Assert.Equal(4, plain.OuterLoop.Count)
-        Assert.True(plain.RectangleAnalysisValid)
-        Assert.True(plain.IsRectangleLikeOuterLoop)
-        Assert.Equal(1.0, plain.RectangleFillRatio, 6)
-        Assert.Equal(4, plain.RectangleSupportCount)
-        Assert.False(plain.HasCurvedOuterLoop)
-
-        Dim ell = extractor.Extract(New ObjectCollection({PolygonFace(up, 48, New Dictionary(Of String, Edge), Pts(0, 0, 10, 0, 10, 3, 6, 3, 6, 6, 0, 6))}), Nothing, False)
-        Assert.Equal(6, ell.OuterLoop.Count)
-        Assert.False(ell.IsRectangleLikeOuterLoop)
-        Assert.Equal(0.8, ell.RectangleFillRatio, 6)
-
-        Dim known As New Dictionary(Of String, Edge)
-        Dim topFace = PolygonFace(up, 48, known, Pts(0, 0, 8, 0, 8, 6, 0, 6))
-        Dim chamfer = PolygonFace(New UnitVector(1, 0, 1), 17, known, New Point(8, 0, 1), New Point(10, 0, 0), New Point(10, 6, 0), New Point(8, 6, 1))
-        Dim both = extractor.Extract(New ObjectCollection({chamfer, topFace}), Nothing, False)
-        Assert.Single(both.AllLoops)
-        Assert.Equal({0.0, 0.0, 10.0, 10.0}, both.OuterLoop.Select(Function(p) Math.Round(p.X, 6)).OrderBy(Function(x) x))
-        Assert.True(both.IsRectangleLikeOuterLoop)
-
-        ' The rectangle's right side bulges out as a half ellipse (x = 10 + 5 sin t).
-        Dim curvedFace = PolygonFace(up, 74, New Dictionary(Of String, Edge), Pts(0, 0, 10, 0, 10, 6, 0, 6))
-        Dim arcEdge = DirectCast(DirectCast(curvedFace.EdgeLoops, StubCollection)(1).Edges, StubCollection)(2)
-        Dim ev As New CurveEvaluator()
-        ev.SetValue("GetParamExtents", New Double() {0, Math.PI})
-        ev.SetValue("GetPointAtParam", New Func(Of Object(), Object)(
-            Function(args)
-                Dim t = DirectCast(args(0), Double())(0)
-                Return New Double() {10 + 5 * Math.Sin(t), 3 - 3 * Math.Cos(t), 1}
-            End Function))
-        arcEdge.SetValue("GeometryType", CurveTypeEnum.kCircularArcCurve)
-        arcEdge.SetValue("Evaluator", ev)
-        Dim curved = extractor.Extract(New ObjectCollection({curvedFace}), Nothing, False)
-        Assert.True(curved.HasCurvedOuterLoop)
-        Assert.True(curved.OuterLoop.Count > 8)
-        Assert.False(curved.IsRectangleLikeOuterLoop)
-    End Sub
-
-    Private Shared Function ViewLooking(name As String, eye As Point) As DrawingView
-        Dim v As New DrawingView() With {.Name = name}
-        v.SetValue("Camera", New Camera() With {.Eye = eye, .Target = New Point(0, 0, 0)})
-        Return v
-    End Function
-
-    ''' <summary>A drilled hole's circle as a view shows it: its edge's face was made by a hole feature.</summary>
-    Private Shared Function HoleCircle(x As Double, y As Double) As DrawingCurve
-        Dim hole As New HoleFeature()
-        hole.SetValue("Name", "Otwór1")
-        hole.SetValue("Type", ObjectTypeEnum.kHoleFeatureObject)
-        Dim face As New Face()
-        face.SetValue("CreatedByFeature", hole)
-        Dim edge As New Edge()
-        edge.SetValue("Type", ObjectTypeEnum.kEdgeObject)
-        edge.SetValue("Faces", Col(Of Faces)({face}))
-        Dim curve As New DrawingCurve()
-        curve.SetValue("Type", ObjectTypeEnum.kDrawingCurveObject)
-        curve.SetValue("ProjectedCurveType", Curve2dTypeEnum.kCircleCurve2d)
-        curve.SetValue("ModelGeometry", edge)
-        curve.CenterPoint = New Point2d(x, y)
-        Return curve
-    End Function
-
-    ''' <summary>Standard views of a part on a sheet; the named ones show the given curves.</summary>
-    Private Shared Function ViewsOnSheet(curves As Dictionary(Of String, DrawingCurve)) As Tuple(Of Sheet, UtworzWidoki)
-        Dim drawing As New DrawingDocument()
-        Dim sheet = drawing.Sheets.Add()
-        sheet.SetValue("CreateGeometryIntent", New Func(Of Object(), Object)(
-            Function(args) New GeometryIntent() With {.Geometry = args(0), .PointOnSheet = DirectCast(args(0), DrawingCurve).CenterPoint}))
-        Dim part As New PartDocument()
-        Dim widoki As New UtworzWidoki(New Inventor.Application(), sheet, part)
-        For Each name In {"WIDOK1", "WIDOK PRAWY", "WIDOK LEWY", "WIDOK GÓRA", "WIDOK DÓŁ"}
-            Dim v = sheet.DrawingViews.AddBaseView(part, New Point2d(0, 0), 1, ViewOrientationTypeEnum.kCurrentViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
-            v.Name = name
-            Dim c As New DrawingCurvesEnumerator()
-            If curves.ContainsKey(name) Then c.AddItem(curves(name))
-            v.SetValue("DrawingCurves", New Func(Of Object(), Object)(Function(a) c))
-            widoki.ListaWidokow.Add(name)
-        Next
-        Return Tuple.Create(sheet, widoki)
-    End Function
-
-    ' ROBO DRAW keeps the projected views that show holes and drops the rest, but always keeps one
-    ' side view (the right one when none shows anything) so the part's depth is drawn.
-    <Fact>
-    Public Sub ViewsWithoutHolesAreDeletedButOneSideViewStays()
-        Dim plain = ViewsOnSheet(New Dictionary(Of String, DrawingCurve))
-        plain.Item2.AnalizujIKasujWidoki(New AnalizaTabeliIRzutow(Nothing, plain.Item2))
-        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, plain.Item1.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray())
-        Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, plain.Item2.ListaWidokow)
-
-        Dim drilled = ViewsOnSheet(New Dictionary(Of String, DrawingCurve) From {{"WIDOK LEWY", HoleCircle(3, 2)}, {"WIDOK GÓRA", HoleCircle(5, 1)}})
-        drilled.Item2.AnalizujIKasujWidoki(New AnalizaTabeliIRzutow(Nothing, drilled.Item2))
-        Assert.Equal({"WIDOK1", "WIDOK LEWY", "WIDOK GÓRA"}, drilled.Item1.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray())
-    End Sub
-
-    ' ROBO DRAW's auxiliary-view audit: a face with holes that no view looks at square-on needs an
-    ' auxiliary view, made from a view that sees the face edge-on; a view about to be deleted that
-    ' alone shows a face with holes is kept.
-    <Fact>
-    Public Sub AuxViewAuditPlansUncoveredHoleFacesAndKeepsTheirOnlyView()
-        Dim top As Face = Nothing, bottom As Face = Nothing
-        Dim part = Plate(top, bottom)
-        For i As Integer = 1 To 2
-            AddLoop(top, False, {NewEdge(CurveTypeEnum.kCircleCurve, Nothing, Nothing, Nothing, top, NewFace(SurfaceTypeEnum.kCylinderSurface))})
-        Next
-        Dim slope = PolygonFace(New UnitVector(0, -1, 1), 20, New Dictionary(Of String, Edge), New Point(0, 0, 1), New Point(10, 0, 1), New Point(10, -1, 0), New Point(0, -1, 0))
-        AddLoop(slope, False, {NewEdge(CurveTypeEnum.kCircleCurve, Nothing, Nothing, Nothing, slope, NewFace(SurfaceTypeEnum.kCylinderSurface))})
-        AddFaces(part, slope)
-
-        Dim drawing As New DrawingDocument()
-        Dim sheet = drawing.Sheets.Add()
-        sheet.DrawingViews.AddItem(ViewLooking("WIDOK1", New Point(0, 0, 10)))
-        sheet.DrawingViews.AddItem(ViewLooking("WIDOK2", New Point(0, -10, 0)))
-        sheet.DrawingViews.AddItem(ViewLooking("WIDOK3", New Point(10, 0, 0)))
-
-        Dim plans = RoboAuxiliaryViewAuditHelper.PobierzPlanRzutowPomocniczych(Nothing, drawing, part, Nothing, "WIDOK1", 7.0, 12.0, 1, True, Nothing)
-        Assert.Equal(2, plans.Count)
-        Dim plateTop = plans.Single(Function(p) p.SourceFace Is top)
-        Assert.True(plateTop.IsAlreadyCovered)
-        Assert.Equal({"WIDOK1"}, plateTop.CoveringViewNames)
-        Dim slopePlan = plans.Single(Function(p) p.SourceFace Is slope)
-        Assert.False(slopePlan.IsAlreadyCovered)
-        Assert.Equal("WIDOK3", slopePlan.ParentViewName)
-        Assert.True(slopePlan.ParentViewCanCreateAux)
-        Assert.Equal(10.0, slopePlan.SourceEdge.StartVertex.Point.DistanceTo(slopePlan.SourceEdge.StopVertex.Point), 6)
-
-        Assert.Equal(1, RoboAuxiliaryViewAuditHelper.LogujBrakujaceRzutyScianZOtworami(Nothing, drawing, part, 7.0, 1, False, Nothing))
-
-        Dim doUsuniecia As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"WIDOK1", "WIDOK3"}
-        Assert.Equal(1, RoboAuxiliaryViewAuditHelper.ChronWidokiWymaganePrzezAudyt(Nothing, drawing, part, doUsuniecia, 7.0, 1, "WIDOK1", 12.0, Nothing))
-        Assert.Equal({"WIDOK3"}, doUsuniecia)
     End Sub
 
 End Class

@@ -27,9 +27,11 @@ Namespace Inventor
             Return {-a(0), -a(1), -a(2)}
         End Function
 
-        ' Looks at the model with u to the right and v up; the view's size becomes the model's range so seen.
+        ' Looks at the model with u to the right and v up (its camera's eye towards the viewer); the
+        ' view's size becomes the model's range so seen.
         Friend Sub LookAlong(uAxis As Double(), vAxis As Double())
             U = uAxis : V = vAxis : W = Cross(uAxis, vAxis)
+            Camera = New Camera() With {.Eye = New Point(W(0), W(1), W(2)), .Target = New Point(0, 0, 0), .UpVector = New UnitVector(V(0), V(1), V(2))}
             Dim box = Range()
             If box Is Nothing Then Return
             ModelWidth = box(1) - box(0) : ModelHeight = box(3) - box(2)
@@ -503,6 +505,7 @@ Namespace Inventor
             If HasValue(name) Then Return MyBase.Invoke(name, args)
             Select Case name
                 Case "DrawingCurves" : Return Curves(If(args IsNot Nothing AndAlso args.Length > 0, args(0), Nothing))
+                Case "ModelToSheetSpace" : Return ToSheet(Xyz(args(0)))
                 Case "Sketches"
                     If Not HasValue("Sketches") Then SetValue("Sketches", New DrawingSketches() With {.View = Me})
                     Return GetValue("Sketches")
