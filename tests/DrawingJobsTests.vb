@@ -29,10 +29,8 @@ Public Class DrawingJobsTests
     Public Sub PdfDxfExportsTheDrawingRoboSaveLeftOpen()
         Dim drawing = AssemblyDrawing("A-400")
         drawing.SaveAs(Path.Combine(_ws, "Szkic.idw"), False)
-        _app.ActiveDocument = drawing
-        Dim o = RoboSaveProxy.ExecuteSave(_app, _ws, RoboFolders.DrawingsName,
-                                          Text.RegularExpressions.Regex.Replace(MySettings.Default.MaterialPropertiesList, "[;,]", ";"),
-                                          Text.RegularExpressions.Regex.Replace(MySettings.Default.AdditionalDrawingSuffixes, "[;,]", ";"))
+        drawing.Activate()
+        Dim o = CommonTests.RoboSave(_app)
         Assert.True(o.IsValid AndAlso Not (o.BrakBom OrElse o.BrakWBom))
         Dim modyfikacja = CStr(Krok(New ThisRule_PDF_DXF(_app), "EksportujPliki", CType(_app.ActiveDocument, DrawingDocument), _ws))
         Assert.Equal({"A-400.dxf", "A-400.pdf", "A-400.stp"}, Directory.GetFiles(modyfikacja).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f).ToArray())
@@ -238,6 +236,7 @@ Public Class DrawingJobsTests
         Assert.Equal(0, _app.Documents.Count)
         Dim reopened = CType(_app.Documents.Open(saved, False), DrawingDocument)
         Assert.Equal("Z100", reopened.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+        Assert.Equal("Z100", reopened.PropertySets("Design Tracking Properties")("Part Number").Value)
     End Sub
 
     ' TITLE BLOCK FIX: a drawing with the expected title block but no PD symbol gets the assembly's PD symbol
@@ -250,8 +249,8 @@ Public Class DrawingJobsTests
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             SymbolLibrary(_app, _ws, "LIB", "PD_P", "PD_A", "NIEUZYWANY")
             Dim drawing = AssemblyDrawing("Z200")
-            Dim tb = (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
-            Call (New TitleBlockDefinition With {.Name = "STARA"}).CopyTo(drawing)
+            Dim tb = TitleBlock(drawing, "TB1")
+            TitleBlock(drawing, "STARA")
             drawing.ActiveSheet.AddTitleBlock(tb)
             drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "NIEUZYWANY")
 
@@ -278,7 +277,7 @@ Public Class DrawingJobsTests
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             SymbolLibrary(_app, _ws, "LIB", "PD_P")
             Dim drawing = AssemblyDrawing("Z220")
-            drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing))
+            drawing.ActiveSheet.AddTitleBlock(TitleBlock(drawing, "TB1"))
 
             JobTests.ClosingMessageBoxes(Sub() Call New ThisRule_ROBOTITLEBLOCK(_app).Start())
 
@@ -298,8 +297,8 @@ Public Class DrawingJobsTests
             MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Szablon.idw;PD_P|PD_A|PD_S;;;;LIB"
             SymbolLibrary(_app, _ws, "LIB", "PD_A")
             Dim drawing = AssemblyDrawing("Z210")
-            Call (New TitleBlockDefinition With {.Name = "TB1"}).CopyTo(drawing)
-            drawing.ActiveSheet.AddTitleBlock((New TitleBlockDefinition With {.Name = "TABELKA"}).CopyTo(drawing))
+            TitleBlock(drawing, "TB1")
+            drawing.ActiveSheet.AddTitleBlock(TitleBlock(drawing, "TABELKA"))
             drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "PD_A"), New Point2d(40, 1))
 
             Call New ThisRule_ROBOTITLEBLOCK(_app).Start()
@@ -461,6 +460,13 @@ End Module
 ' A symbol library as a user makes one: a drawing holding the symbols (each a 4 x 2 cm frame), saved as
 ' <folder>\<name>.idw, the folder set as the application's symbol library folder.
 Friend Module StandInSymbols
+    ' A title block as a user draws one in a drawing: its definition and the 18 x 5.5 cm frame of its sketch.
+    Friend Function TitleBlock(drawing As DrawingDocument, name As String) As TitleBlockDefinition
+        Dim tb = drawing.TitleBlockDefinitions.Add(name)
+        tb.Sketch.SketchLines().AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(18, 5.5))
+        Return tb
+    End Function
+
     Friend Sub SymbolLibrary(app As Inventor.Application, folder As String, name As String, ParamArray symbols As String())
         app.FileOptions.SymbolLibraryPath = folder
         Dim library = CType(app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)

@@ -1,114 +1,255 @@
+Imports System.Globalization
+Imports System.IO
+Imports System.Reflection
 Imports Inventor
 
-' ROBO HOLE's hole executor (part "hole"): ThisRule_ROBOHOLE as the IRoboHoleExecutor the pattern
-' classes call, on a stand-in plate 100 x 60 x 20 mm imported as a base body.
-Public Class HoleRuleTests
+' ROBO HOLE from its entry (part "hole"): the rule as its button starts it (ThisRule_ROBOHOLE.Main in the active
+' assembly), the mode chosen on its mini toolbar, the user's picks given as CommandManager.PickAnswers, taken by the
+' running pick sessions from the host's message loop (UserInterfaceManager.DoEvents), which the test pumps after Main
+' returns; the assembly is saved and its parts read back from disk.
+Public MustInherit Class RoboHoleSession
+    Inherits StandInWorkspace
 
-    Private ReadOnly _app As New Inventor.Application()
+    Protected _asm As AssemblyDocument
 
-    ' The plate's part; top is its face at z = 2 cm.
-    Friend Shared Function ImportedPlate(app As Inventor.Application, ByRef top As Face) As PartDocument
-        Dim part As New PartDocument()
-        Dim box = app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0))
-        box.Extend(New Point(10, 6, 2))
-        Import(part, app.TransientBRep.CreateSolidBlock(box))
-        top = TopOf(part)
+    Protected Sub New(folderPrefix As String)
+        MyBase.New(folderPrefix)
+    End Sub
+
+    ' A plate 100 x 60 mm from z0 to z1 (cm), imported as a base body and saved as <ws>\<name>, with through holes of
+    ' the radius at x = 3 and 7 cm, y = 3 cm.
+    Protected Function Plate(name As String, z0 As Double, z1 As Double, Optional holeRadius As Double = 0) As PartDocument
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Dim brep = _app.TransientBRep
+        Dim box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, z0))
+        box.Extend(New Point(10, 6, z1))
+        Dim body = brep.CreateSolidBlock(box)
+        If holeRadius > 0 Then
+            For Each x In {3.0, 7.0}
+                brep.DoBoolean(body, brep.CreateSolidCylinderCone(New Point(x, 3, z0), New Point(x, 3, z1), holeRadius, holeRadius, holeRadius), BooleanTypeEnum.kBooleanTypeDifference)
+            Next
+        End If
+        Import(part, body)
+        part.SaveAs(Path.Combine(_ws, name), False)
         Return part
     End Function
 
-    Friend Shared Function TopOf(part As PartDocument) As Face
-        Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
-        Return faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5 AndAlso f.Geometry.RootPoint.Z > 1.9)
+    ' The assembly TOP.iam of the parts, each placed once where it was modelled, saved and active.
+    Protected Function Assembly(ParamArray parts As PartDocument()) As ComponentOccurrence()
+        _asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
+        Dim occs = parts.Select(Function(p) _asm.ComponentDefinition.Occurrences.Add(p.FullFileName, _app.TransientGeometry.CreateMatrix())).ToArray()
+        _asm.SaveAs(Path.Combine(_ws, "TOP.iam"), False)
+        _asm.Activate()
+        Return occs
     End Function
 
-    Private Function PointsOnTop(part As PartDocument, ParamArray xy As Double()) As ObjectCollection
-        Dim top = TopOf(part)
-        Dim sketch As PlanarSketch = part.ComponentDefinition.Sketches.Add(top)
-        Dim pts As New ObjectCollection()
-        For i = 0 To xy.Length - 1 Step 2
-            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(xy(i), xy(i + 1), 2))))
+    ' What the user picks on an occurrence: the proxy of the part's face or edge.
+    Protected Shared Function Proxy(occ As ComponentOccurrence, entity As Object) As Object
+        Dim p As Object = Nothing
+        occ.CreateGeometryProxy(entity, p)
+        Return p
+    End Function
+
+    Protected Shared Function Faces(part As PartDocument) As IEnumerable(Of Face)
+        Return CType(part.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)()
+    End Function
+
+    ' The plane face of the part whose normal is n (+1 / -1 along z).
+    Protected Shared Function FaceZ(part As PartDocument, n As Integer) As Face
+        Return Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z * n > 0.5)
+    End Function
+
+    ' The toolbar's controls set as the user sets them: "name" clicks a button, "name=True/False" ticks a check box,
+    ' "name:text" picks the combo box's item ("name:n" the dropdown's n-th), "name=expr" types into a value editor.
+    Protected Shared Sub SetToolbar(rule As ThisRule_ROBOHOLE, ParamArray settings As String())
+        Dim tb = CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
+        For Each setting In settings
+            Dim name = setting.Split("="c, ":"c)(0)
+            Dim value = setting.Substring(name.Length)
+            Dim c = tb._toolBar.Controls.Cast(Of StubObject)().First(Function(x) CStr(x.GetValue("InternalName")) = name)
+            If TypeOf c Is MiniToolbarButton Then
+                CType(c, MiniToolbarButton).Click()
+            ElseIf TypeOf c Is MiniToolbarCheckBox Then
+                If CBool(CType(c, MiniToolbarCheckBox).Checked) <> CBool(value.Substring(1)) Then CType(c, MiniToolbarCheckBox).Click()
+            ElseIf TypeOf c Is MiniToolbarDropdown Then
+                CType(c, MiniToolbarDropdown).SelectItem(CInt(value.Substring(1)))
+            ElseIf TypeOf c Is MiniToolbarComboBox Then
+                Dim combo = CType(c, MiniToolbarComboBox)
+                combo.SelectItem(Enumerable.Range(1, combo.Count).First(Function(i) combo.Item(i).Text = value.Substring(1)))
+            Else
+                CType(c, MiniToolbarValueEditor).Change(value.Substring(1))
+            End If
         Next
-        Return pts
+    End Sub
+
+    ' ROBO HOLE started in the active assembly with the toolbar set, the picks answered in order (Nothing = Esc), then
+    ' Esc on the target pick it starts again; the message loop is pumped until every answer is taken (a user asked for
+    ' more than the picks given presses Esc; answers no pick takes are left after a minute), message boxes closed; then
+    ' the assembly is saved.
+    Protected Sub RunRoboHole(settings As String(), ParamArray picks As Object())
+        Dim answers = _app.CommandManager.PickAnswers
+        For Each p In picks
+            answers.Enqueue(p)
+        Next
+        answers.Enqueue(Nothing)
+        Dim rule As New ThisRule_ROBOHOLE(_app, Nothing)
+        SetToolbar(rule, settings)
+        Dim waiting As New System.Windows.Forms.Timer() With {.Interval = 20000}
+        AddHandler waiting.Tick, Sub() answers.Enqueue(Nothing)
+        JobTests.ClosingMessageBoxes(
+            Sub()
+                rule.Main()
+                waiting.Start()
+                Dim giveUp = Date.Now.AddSeconds(60)
+                While answers.Count > 0 AndAlso Date.Now < giveUp
+                    _app.UserInterfaceManager.DoEvents()
+                    Threading.Thread.Sleep(5)
+                End While
+                waiting.Stop()
+            End Sub)
+        _asm.Save()
+    End Sub
+
+    ' The part as saved: opened from its file by a new session.
+    Protected Shared Function Reopened(part As PartDocument) As PartDocument
+        Return CType(New Inventor.Application().Documents.Open(part.FullFileName, False), PartDocument)
     End Function
 
-    ' The rule of a ROBO HOLE session, as MyButton starts it, seen as the pattern classes see it.
-    Private Function Executor() As IRoboHoleExecutor
-        Return New ThisRule_ROBOHOLE(_app, Nothing)
+    ' A family's template part: a shank Ø8 x 20 mm.
+    Protected Function Shank() As PartDocument
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False), PartDocument)
+        Import(part, _app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4))
+        Return part
     End Function
 
-    Private Shared Function Holes(part As PartDocument) As List(Of HoleFeature)
+    ' The family in the stand-in's Content Center (under the category, if one is given), and its binding as a row of
+    ' the binding editor's grid (a new row is a screw; the grid has no family internal name), saved by the editor's OK.
+    Protected Sub BoundFamily(category As String, family As ContentFamily, bindingName As String, primaryColumn As String,
+                            lengthColumn As String, profile As String)
+        Dim node = _app.ContentCenter.TreeViewTopNode
+        If category <> "" Then
+            node = New ContentTreeViewNode(category)
+            _app.ContentCenter.TreeViewTopNode.ChildNodes.AddItem(node)
+        End If
+        node.Families.AddItem(family)
+        Dim row As New FastenerBindingRow With {.Kind = "Screw"}
+        row.DisplayName = bindingName
+        row.FamilyDisplayName = CStr(family.DisplayName)
+        row.FamilyFullPath = If(category = "", "", category & "\") & CStr(family.DisplayName)
+        row.PrimaryColumnName = primaryColumn
+        row.LengthColumnName = lengthColumn
+        row.InsertiMateName = "iInsert"
+        row.ScrewProfile = profile
+        FastenerBindingHelpers.SaveBindingList(_app, {row})
+    End Sub
+
+    ' The screws placed: the catalogue row's member file of each, read from the saved assembly, and the part whose hole
+    ' edge each is inserted on (the stand-in's file keeps only the constraints' names).
+    Protected Function Screws() As List(Of String)
+        Dim asm = CType(New Inventor.Application().Documents.Open(_asm.FullFileName, False), AssemblyDocument)
+        Dim occs = DirectCast(asm.ComponentDefinition.Occurrences, IEnumerable).Cast(Of ComponentOccurrence)()
+        Dim members = occs.Where(Function(o) CStr(o.Definition.Document.FullFileName).Contains("Content Center Files")).ToList()
+        Dim constraints = DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().ToList()
+        Assert.Equal(members.Count, constraints.Count)
+        Return members.Select(Function(o, i) Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " &
+                                             CStr(constraints(i).GetValue("EntityOne").ContainingOccurrence.Name)).ToList()
+    End Function
+
+    Protected Shared Function Holes(part As PartDocument) As List(Of HoleFeature)
         Return DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable).Cast(Of HoleFeature)().ToList()
     End Function
 
-    <Fact>
-    Public Sub ThroughHole_IsDrilledThroughAllWithTheGivenDiameter()
-        Dim top As Face = Nothing
-        Dim part = ImportedPlate(_app, top)
-
-        Executor().WykonajOtwZwyklyPrzechodni(part.ComponentDefinition, PointsOnTop(part, 2, 3), 0.9)
-
-        Dim hole = Holes(part).Single()
-        Assert.Equal(PartFeatureExtentEnum.kThroughAllExtent, hole.ExtentType)
-        Assert.Equal(0.9, CDbl(hole.HoleDiameter.Value), 6)
-        ' The hole's wall is in the plate: Ø9 on the point's axis, through the 20 mm.
-        Dim wall = DirectCast(hole.Faces, IEnumerable).Cast(Of Face)().Single()
-        Assert.Same(part.ComponentDefinition.SurfaceBodies(1), wall.SurfaceBody)
-        Assert.Equal(0.45, wall.Geometry.Radius, 6)
-        Assert.Equal(2.0, wall.Geometry.BasePoint.X, 6)
-        Assert.Equal(ContainmentEnum.kOutsideContainment, wall.SurfaceBody.IsPointInside(New Point(2, 3, 0.5)))
+    ' ISO 4762 socket screws M8 x 10..50 mm in the category Łączniki, bound as the screw.
+    Protected Sub SocketScrews()
+        Dim fam As New ContentFamily("ISO 4762", "ISO4762", "", Shank(), "THREAD", "LENGTH")
+        For Each length In {10, 16, 20, 25, 30, 40, 50}
+            fam.AddRow("M8x1.25", length)
+        Next
+        BoundFamily("Łączniki", fam, "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead")
     End Sub
 
-    <Fact>
-    Public Sub ThreadedBlindHole_TapsTheThreadDepthAndDrillsPastIt()
-        Dim top As Face = Nothing
-        Dim part = ImportedPlate(_app, top)
+    ' Each hole's walls in the part: thread or diameter (mm), and the wall's axis at x, y (mm).
+    Protected Shared Function HoleWalls(part As PartDocument) As List(Of String)
+        Dim walls As New List(Of String)
+        For Each h As HoleFeature In DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable)
+            For Each f As Face In DirectCast(h.Faces, IEnumerable).Cast(Of Face)().Where(Function(x) x.SurfaceType = SurfaceTypeEnum.kCylinderSurface)
+                walls.Add(String.Format(CultureInfo.InvariantCulture, "{0} {1:0.#},{2:0.#}",
+                    If(CBool(h.Tapped), h.TapInfo.ThreadDesignation, "Ø" & (CDbl(h.HoleDiameter.Value) * 10).ToString(CultureInfo.InvariantCulture)),
+                    f.Geometry.BasePoint.X * 10, f.Geometry.BasePoint.Y * 10))
+            Next
+        Next
+        walls.Sort()
+        Return walls
+    End Function
+End Class
 
-        Executor().WykonajOtwGwintowanyNieprzechodni(part.ComponentDefinition, PointsOnTop(part, 5, 3), "M8", 12.0)
+Public Class HoleRuleTests
+    Inherits RoboHoleSession
 
-        Dim hole = Holes(part).Single()
-        Assert.True(CBool(hole.Tapped))
-        Assert.Equal("M8x1.25", CStr(hole.TapInfo.ThreadDesignation))
-        Assert.False(CBool(hole.TapInfo.FullThreadDepth))
-        Assert.Equal(1.2, CDbl(hole.TapInfo.ThreadDepth.Value), 6)
-        ' 12 mm of thread, drilled 3 mm further: 1.5 cm, so the plate is whole 5 mm under it.
-        Assert.Equal(1.5, CDbl(hole.Extent.Distance.Value), 6)
-        Dim body = part.ComponentDefinition.SurfaceBodies(1)
-        Assert.Equal(ContainmentEnum.kOutsideContainment, body.IsPointInside(New Point(5, 3, 1.0)))
-        Assert.Equal(ContainmentEnum.kInsideContainment, body.IsPointInside(New Point(5, 3, 0.2)))
+    Public Sub New()
+        MyBase.New("evtavo-robohole-")
     End Sub
 
+    ' OTWORY NOWE, METODA OFFSETU on the top face of a plate 100 x 60 x 20 mm, its four edges picked: M8 through the
+    ' corners 10 mm in, Ø8 H7 dowel holes midway along the long sides.
     <Fact>
-    Public Sub BlindHole_WithoutDepth_MakesNoHole()
-        Dim top As Face = Nothing
-        Dim part = ImportedPlate(_app, top)
+    Public Sub OffsetPatternFromTheToolbar()
+        Dim part = Plate("P.ipt", 0, 2)
+        Dim occ = Assembly(part).Single()
+        Dim top = FaceZ(part, 1)
+        Dim edge = Function(y As Double, x As Double) Proxy(occ, CType(top.Edges, IEnumerable).Cast(Of Edge)().First(
+            Function(e) If(y >= 0, Math.Abs(e.Geometry.StartPoint.Y - y) + Math.Abs(e.Geometry.EndPoint.Y - y),
+                                   Math.Abs(e.Geometry.StartPoint.X - x) + Math.Abs(e.Geometry.EndPoint.X - x)) < 0.0001))
 
-        Executor().WykonajOtwZwyklyNieprzechodni(part.ComponentDefinition, PointsOnTop(part, 2, 3), 0.8, 0.0)
+        RunRoboHole({"RH_Wzorce", "RH_Wzor1", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=True",
+                     "RH_WzDowelSize:Ø8 H7", "RH_WzOffset=10 mm"},
+                    Proxy(occ, top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0))
 
-        Assert.Empty(Holes(part))
+        Assert.Equal({"M8x1.25 10,10", "M8x1.25 10,50", "M8x1.25 90,10", "M8x1.25 90,50", "Ø8 50,10", "Ø8 50,50"}, HoleWalls(Reopened(part)))
     End Sub
 
-    ' OTWORY NOWE, METODA SZKICU: the pattern class ExecutePatternMode starts, on this rule.
+    ' POŁĄCZENIE, GWINT, METODA CENTERLINE: plate A (z 20..30 mm) on plate B (z 0..20 mm), A's top face picked, then
+    ' B's face under it: four holes on the long centre line (PITCH 30 / 70 mm), M8 threads through A (the first pick),
+    ' Ø9 clearance holes through B, counterbored from its far side, and in each the socket screw of the catalogue row
+    ' the join's length window takes (25 mm), its head in B's counterbore.
     <Fact>
-    Public Sub SketchPattern_TapsTheScrewPointsAndDrillsFittedDowelHoles()
-        Dim top As Face = Nothing
-        Dim part = ImportedPlate(_app, top)
-        Dim rule As New ThisRule_ROBOHOLE(_app, Nothing)
-        Dim wz As New WzSettings() With {.FastenerFamily = "GWINT", .ScrewSize = "M8", .DowelSize = "Ø6 H7", .Through = False}
-        Dim prm As New RoboHolePatternParams() With {.TapDepthExpr = "12 mm", .DowelDepthExpr = "15 mm", .UseDowels = True}
-        Dim screws = PointsOnTop(part, 2, 2, 8, 2).Cast(Of SketchPoint)().ToList()
-        Dim dowels = PointsOnTop(part, 5, 4).Cast(Of SketchPoint)().ToList()
+    Public Sub JoinDrillsThroughBothPartsAndInsertsTheScrews()
+        SocketScrews()
+        Dim a = Plate("A.ipt", 2, 3)
+        Dim b = Plate("B.ipt", 0, 2)
+        Dim occs = Assembly(a, b)
 
-        Dim made = New RoboHolePattern_FromSketch(_app, rule).Execute(part.ComponentDefinition, New FaceProxy() With {.NativeObject = top}, wz, prm, screws, dowels)
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False",
+                     "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
+                    Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
 
-        Assert.True(made)
-        Dim holes = HoleRuleTests.Holes(part)
-        Assert.Equal(2, holes.Count)
-        Assert.Equal("M8x1.25", CStr(holes(0).TapInfo.ThreadDesignation))
-        Assert.Equal(2, DirectCast(holes(0).Faces, IEnumerable).Cast(Of Face)().Count(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface))
-        ' The dowel hole: Ø6 (0.6 cm), 15 mm deep.
-        Assert.Equal(0.6, CDbl(holes(1).HoleDiameter.Value), 6)
-        Assert.Equal(1.5, CDbl(holes(1).Extent.Distance.Value), 6)
+        Assert.Equal({"M8x1.25 15,30", "M8x1.25 35,30", "M8x1.25 65,30", "M8x1.25 85,30"}, HoleWalls(Reopened(a)))
+        Assert.Equal({"Ø9 15,30", "Ø9 15,30", "Ø9 35,30", "Ø9 35,30", "Ø9 65,30", "Ø9 65,30", "Ø9 85,30", "Ø9 85,30"}, HoleWalls(Reopened(b)))
+        Assert.Equal(Enumerable.Repeat("ISO 4762 M8x1.25 25.ipt @ B:1", 4), Screws())
+    End Sub
+
+    ' The circular edge of the part's hole at x (cm) lying at height z (cm), as picked on the occurrence.
+    Private Shared Function HoleEdge(occ As ComponentOccurrence, part As PartDocument, x As Double, z As Double) As Object
+        Return Proxy(occ, Faces(part).SelectMany(Function(f) CType(f.Edges, IEnumerable).Cast(Of Edge)()).First(
+            Function(e) TypeOf e.Geometry Is Circle AndAlso Math.Abs(e.Geometry.Center.X - x) < 0.0001 AndAlso Math.Abs(e.Geometry.Center.Z - z) < 0.0001))
+    End Function
+
+    ' WSTAW NORMALIA, AUTO ŚRUBY: plate A (z 20..30 mm) with Ø9 holes on plate B (z 0..20 mm) with M8 tap drills on the
+    ' same axes; each Ø9 hole's edge on A's top picked, then B's hole edge at its bottom as that screw's length limit,
+    ' Esc: each hole takes the socket screw of the binding chosen on the toolbar, the row of M8 the join takes, as long
+    ' as the limit allows (30 mm), on A.
+    <Fact>
+    Public Sub ManualInsertPutsTheJoinsScrewIntoThePickedHoles()
+        SocketScrews()
+        Dim a = Plate("A.ipt", 2, 3, 0.45)
+        Dim b = Plate("B.ipt", 0, 2, 0.34)
+        Dim occs = Assembly(a, b)
+
+        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:1", "RH_ManualInsertBinding:ŚRUBA ISO 4762"},
+                    HoleEdge(occs(0), a, 3, 3), HoleEdge(occs(1), b, 3, 0), HoleEdge(occs(0), a, 7, 3), HoleEdge(occs(1), b, 7, 0), Nothing)
+
+        Assert.Equal({"ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 4762 M8x1.25 30.ipt @ A:1"}, Screws())
     End Sub
 
 End Class

@@ -72,7 +72,7 @@ Public Class JobTests
         Dim b200 = DrilledPlates.Plate(_app, _ws, "B200", 20, 8, 0.5, 5, 4, 15, 4)
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         For Each p In {a100, b200}
-            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, New Matrix())
+            asm.ComponentDefinition.Occurrences.Add(p.FullFileName, _app.TransientGeometry.CreateMatrix())
         Next
         asm.SaveAs(Path.Combine(_ws, "Z100.iam"), False)
         Assert.True(New ThisRule_BOM(_app, Nothing).CreateBOM(asm, _ws, "BOM.xls", False))
@@ -84,9 +84,9 @@ Public Class JobTests
         sheet.HoleTables.Add(view, New Point2d(2, 28))
         Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
         drawing.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "A100.idw"), False)
-        _app.ActiveDocument = drawing
+        drawing.Activate()
         _app.CommandManager.PickAnswers.Enqueue(view)
-        _app.SetValue("FileDialog", New FileDialog With {.FileName = b200.FullFileName})
+        _app.FileDialogAnswers.Enqueue(b200.FullFileName)
 
         ClosingMessageBoxes(Sub() Call New ThisRule_ROBOCHANGEREFERENCE(_app).Main())
 
@@ -133,9 +133,7 @@ Public Class JobTests
             SymbolLibrary(_app, _ws, "LIB", "PD_P")
             _app.FileOptions.TemplatesPath = _ws & Path.DirectorySeparatorChar
             Dim template = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-            Dim tb = template.TitleBlockDefinitions.Add("TB1")
-            tb.Sketch.SketchLines().AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(18, 5.5))
-            template.ActiveSheet.AddTitleBlock(tb)
+            template.ActiveSheet.AddTitleBlock(TitleBlock(template, "TB1"))
             template.SaveAs(Path.Combine(_ws, "Szablon.idw"), False)
             template.Close(True)
             Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
@@ -151,10 +149,10 @@ Public Class JobTests
             Next
             asm.SaveAs(Path.Combine(_ws, "Z750.iam"), False)
             Assert.True(BomTests.RoboBom(_app).Item1)
-            _app.ActiveDocument = part
+            part.Activate()
             Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
             CType(_app.ActiveDocument, Document).Close(True)
-            _app.ActiveDocument = asm
+            asm.Activate()
             Dim rule As New ThisRule_ROBOQUANTITY(_app)
             Dim statuses As New List(Of String)
 

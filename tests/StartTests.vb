@@ -7,18 +7,16 @@ Imports Inventor
 ' buttons, the resources the add-in reads, the ribbon's panels and the settings kept across a save.
 Public Class StartTests
 
-    Public Class InventorWithLogin
-        Public Property LoginUserId As String
-    End Class
-
     <Fact>
     Public Sub LoginIdIsTheInventorUserOrElseAStableHardwareId()
-        Assert.Equal("A360:jan.kowalski", RoboLoginIdResolver.GetEffectiveLoginId(New InventorWithLogin With {.LoginUserId = "  jan.kowalski "}))
-
-        ' No login (blank, or an application without the property) falls back to the machine.
-        Dim hw = RoboLoginIdResolver.GetEffectiveLoginId(New InventorWithLogin With {.LoginUserId = " "})
+        ' Nobody signed in to Inventor: the machine's id, the same for every application.
+        Dim app As New Inventor.Application()
+        Dim hw = RoboLoginIdResolver.GetEffectiveLoginId(app)
         Assert.Matches("^HW:[0-9a-f]{64}$", hw)
         Assert.Equal(hw, RoboLoginIdResolver.GetEffectiveLoginId(New Inventor.Application()))
+
+        app.SignIn("jan.kowalski")
+        Assert.Equal("A360:jan.kowalski", RoboLoginIdResolver.GetEffectiveLoginId(app))
     End Sub
 
     <Fact>
@@ -65,15 +63,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub EmbeddedResourcesAreReadByTheirNames()
-        ' The hole table: 4.2 mm is the M5 tap drill (diameters in cm, as Inventor measures).
-        Dim hit = HoleMapResolver.LoadFromEmbeddedCsv("hole_diameter_mapping.csv").Resolve(0.42)
-        Assert.True(hit.IsExact)
-        Assert.Equal("THREADED", hit.HoleType)
-        Assert.Equal("M5x0.8", hit.Spec)
-
-        LocalizationManager.ApplyLanguage("pl")
-        Assert.Equal("Ustawienia", Strings.Settings_WindowTitle)
-
+        ' The buttons' icons (the hole table and the texts: HoleTests, LanguageTests).
         Assert.Equal(16, Global.EVTAVO.My.Resources.Resources.ROBO_SAVE_16x16.Width)
     End Sub
 
@@ -166,7 +156,7 @@ Public Class SaveInterceptorTests
         dwg.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
                                                  DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
         dwg.SaveAs(Path.Combine(_ws, "Szkic.idw"), False)
-        _app.ActiveDocument = dwg
+        dwg.Activate()
         Return dwg
     End Function
 

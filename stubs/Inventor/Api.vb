@@ -49,8 +49,10 @@ Namespace Inventor
                 Return GetValue("ColorSchemes")
             End Get
         End Property
+        ' What a user would choose in the file dialogs, in order; an empty queue answers like Cancel.
+        Public ReadOnly Property FileDialogAnswers As New Queue(Of String)
         Public Overridable Sub CreateFileDialog(ByRef dialog As FileDialog)
-            dialog = If(TryCast(GetValue("FileDialog"), FileDialog), New FileDialog())
+            dialog = New FileDialog() With {.Answers = FileDialogAnswers}
         End Sub
         Public Overridable Property DisplayAlerts As Object
             Get
@@ -1429,11 +1431,12 @@ Namespace Inventor
         End Property
     End Class
 
+    ' A drawing curve's projected type: the same values as Curve2dTypeEnum, which ProjectedCurveType holds.
     Public Enum DrawingCurveTypeEnum
-        kLineCurve = 1
-        kLineSegmentCurve = 2
-        kCircleCurve = 3
-        kCircularArcCurve = 4
+        kLineCurve = 5
+        kLineSegmentCurve = 6
+        kCircleCurve = 1
+        kCircularArcCurve = 2
     End Enum
 
     Partial Public Class DrawingCurvesEnumerator
@@ -2132,8 +2135,12 @@ Namespace Inventor
                 SetValue("InitialDirectory", value)
             End Set
         End Property
+        Friend Answers As Queue(Of String)
+        ' The user's next choice; a cancel leaves no name and, with CancelError on, throws.
         Public Overridable Function ShowOpen(ParamArray args As Object()) As Object
-            Return Invoke("ShowOpen", args)
+            FileName = If(Answers IsNot Nothing AndAlso Answers.Count > 0, Answers.Dequeue(), "")
+            If FileName = "" AndAlso CBool(If(CancelError, False)) Then Throw New System.Runtime.InteropServices.COMException("Cancelled")
+            Return Nothing
         End Function
     End Class
 
@@ -2663,7 +2670,7 @@ Namespace Inventor
     End Class
 
     Partial Public Class HoleThreadNote
-        Inherits StubObject
+        Inherits DrawingDimension
         Public Overridable Property ArrowheadsInside As Object
             Get
                 Return GetValue("ArrowheadsInside")

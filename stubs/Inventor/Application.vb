@@ -11,7 +11,7 @@ Namespace Inventor
             TransientGeometry = New TransientGeometry()
             TransientObjects = New TransientObjects()
             CommandManager = New CommandManager(Me)
-            UserInterfaceManager = New UserInterfaceManager()
+            UserInterfaceManager = New UserInterfaceManager(Me)
             DesignProjectManager = New DesignProjectManager() With {.App = Me}
             ApplicationEvents = New ApplicationEvents()
             ApplicationAddIns = New ApplicationAddIns(Me)
@@ -38,15 +38,28 @@ Namespace Inventor
         Public Property SilentOperation As Boolean
         Public Property ScreenUpdating As Boolean = True
         Public Property StatusBarText As String = ""
+        ' The Autodesk account the user signed in with (Sign In on the title bar); "" while nobody is.
+        Public ReadOnly Property LoginUserId As String
+            Get
+                Return _loginUserId
+            End Get
+        End Property
+        Private _loginUserId As String = ""
+        Public Sub SignIn(userId As String)
+            _loginUserId = userId
+        End Sub
 
         ' The document last added, opened or activated; Nothing once every visible one is closed.
+        ' Another document's window becoming active makes its view the active view (OnActivateView).
         Public Property ActiveDocument As Document
             Get
                 Return _activeDocument
             End Get
             Set(value As Document)
+                Dim switched = value IsNot Nothing AndAlso value IsNot _activeDocument
                 _activeDocument = value
                 _activeEditDocument = _activeDocument
+                If switched Then ApplicationEvents.RaiseActivateView(ActiveView, EventTimingEnum.kAfter)
             End Set
         End Property
         Private _activeDocument As Document

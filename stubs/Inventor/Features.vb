@@ -15,6 +15,9 @@ Namespace Inventor
         Public ReadOnly Property HoleFeatures As HoleFeatures
         Public ReadOnly Property NonParametricBaseFeatures As NonParametricBaseFeatures
         Public ReadOnly Property DeleteFaceFeatures As DeleteFaceFeatures
+        ' The stand-in makes no chamfers or fillets: a part has none.
+        Public ReadOnly Property ChamferFeatures As New StubCollection()
+        Public ReadOnly Property FilletFeatures As New StubCollection()
 
         ' A new feature, sketch or work plane leaves the part changed and waiting for its update.
         Friend Shared Sub Changed(def As ComponentDefinition)
@@ -83,8 +86,8 @@ Namespace Inventor
             tap.SetValue("ThreadClass", threadClass)
             tap.SetValue("NominalSize", "M" & nominal.ToString("0.###", CultureInfo.InvariantCulture))
             tap.SetValue("FullThreadDepth", fullThreadDepth)
-            tap.SetValue("MajorDiameterMax", nominal / 10.0)
-            tap.SetValue("MinorDiameterMin", (nominal - pitch) / 10.0)
+            tap.SetValue("MajorDiameterMax", nominal)
+            tap.SetValue("MinorDiameterMin", nominal - pitch)
             If Not fullThreadDepth AndAlso threadDepth IsNot Nothing Then tap.ThreadDepth = LengthParameter(threadDepth)
             Return tap
         End Function
@@ -130,8 +133,8 @@ Namespace Inventor
         End Function
 
         ' A number is in cm; text is an expression ("12 mm").
-        Friend Shared Function LengthParameter(value As Object) As Parameter
-            Dim p As New Parameter() With {.Units = "mm"}
+        Friend Shared Function LengthParameter(value As Object, Optional owner As Document = Nothing) As Parameter
+            Dim p As New Parameter(owner) With {.Units = "mm"}
             If TypeOf value Is String Then p.Expression = CStr(value) Else p.Value = CDbl(value)
             Return p
         End Function
@@ -139,6 +142,7 @@ Namespace Inventor
         Private Function Make(kind As HoleTypeEnum, placement As Object, diameter As Object, depth As Object, direction As PartFeatureExtentDirectionEnum,
                               recessDiameter As Object, recessDepthOrAngle As Object) As HoleFeature
             Dim hole As New HoleFeature(Me, _def)
+            Dim owner = CType(_def.Document, Document) ' a change of its sizes changes the part
             hole.Name = "Hole" & (Count + 1).ToString()
             hole.HoleType = kind
             hole.SetValue("PlacementDefinition", placement)
@@ -163,13 +167,13 @@ Namespace Inventor
             End If
             If holeDiameter <= 0 Then Throw New ArgumentException("The hole diameter must be positive.")
             hole.Tapped = hole.TapInfo IsNot Nothing
-            hole.HoleDiameter = LengthParameter(holeDiameter)
+            hole.HoleDiameter = LengthParameter(holeDiameter, owner)
             Select Case kind
                 Case HoleTypeEnum.kCounterBoreHole
-                    hole.CBoreDiameter = LengthParameter(If(recessDiameter, 2 * holeDiameter))
-                    hole.CBoreDepth = LengthParameter(If(recessDepthOrAngle, holeDiameter))
+                    hole.CBoreDiameter = LengthParameter(If(recessDiameter, 2 * holeDiameter), owner)
+                    hole.CBoreDepth = LengthParameter(If(recessDepthOrAngle, holeDiameter), owner)
                 Case HoleTypeEnum.kCounterSinkHole
-                    hole.CSinkDiameter = LengthParameter(If(recessDiameter, 2 * holeDiameter))
+                    hole.CSinkDiameter = LengthParameter(If(recessDiameter, 2 * holeDiameter), owner)
                     hole.CSinkAngle = New Parameter() With {.Units = "deg", .Value = CDbl(If(recessDepthOrAngle, Math.PI / 2))}
             End Select
             If depth Is Nothing Then
@@ -271,7 +275,7 @@ Namespace Inventor
         End Function
     End Class
 
-    ' What CreateTapInfo was given, with the thread's nominal size and its diameters (cm).
+    ' What CreateTapInfo was given, with the thread's nominal size and its diameters (mm, as the add-in reads them).
     Partial Public Class HoleTapInfo
         Public ReadOnly Property ThreadDesignation As String
             Get
