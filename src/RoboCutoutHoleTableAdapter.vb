@@ -2012,8 +2012,8 @@ Module RoboCutoutHoleTableAdapter
 
         If table Is Nothing Then Return False
 
-        Dim xCol As Integer = LorbetorHoleTableHelper.PobierzIndeksKolumny(table, HolePropertyEnum.kXLocationHoleProperty)
-        Dim yCol As Integer = LorbetorHoleTableHelper.PobierzIndeksKolumny(table, HolePropertyEnum.kYLocationHoleProperty)
+        Dim xCol As Integer = LorbetorHoleTableHelper.PobierzIndeksKolumny(table, HolePropertyEnum.kXDimHoleProperty)
+        Dim yCol As Integer = LorbetorHoleTableHelper.PobierzIndeksKolumny(table, HolePropertyEnum.kYDimHoleProperty)
 
         ' A missing X or Y column gives an index of 0 or less, and the row then has no
         ' coordinates.

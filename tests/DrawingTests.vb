@@ -139,10 +139,11 @@ Public Class DrawingTests
 
     ' ROBO DRAW's table analysis takes the slot and the keyhole drawn in true shape on WIDOK1 for the
     ' hole table: two rows per cutout (its arc centres, in mm from the plate's lower left corner)
-    ' sharing one description; the pocket is no table cutout.
+    ' sharing one description; the pocket is no table cutout. The drilled hole stands in the table's point
+    ' count beside them (its XDIM/YDIM cells read).
     <Fact>
     Public Sub HoleTableTakesTrueShapeSlotsAndKeyholesOfTheMainView()
-        Dim part = SlotPlate(False)
+        Dim part = SlotPlate(True)
         Dim analizator = Analysed(part, Cutouts(part))
 
         Dim rows = analizator.CutoutHoleTablePoints
