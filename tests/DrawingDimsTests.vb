@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports EVTAVO
 Imports Inventor
 
@@ -43,6 +44,75 @@ Public Class DrawingDimsTests
         ' The view's centre (15, 10) is the wall's (5, 3) in x and z.
         Assert.Equal({10.0, 12.0, 15.0}, points(sets(0)).Select(Function(p) Math.Round(p.X, 6)).ToArray())
         Assert.Equal({7.0, 9.0, 11.0}, points(sets(1)).Select(Function(p) Math.Round(p.Y, 6)).ToArray())
+    End Sub
+
+    ' A 10 x 8 x 1 cm plate whose top corners are cut round by cylinders (r 1 at the right, r 0.5 at
+    ' the left) with a through slot (r 0.3, centres x 4 and 6 at y 4), imported as the part's base feature.
+    Private Function RoundedPlate() As PartDocument
+        Dim brep = _app.TransientBRep, tg = _app.TransientGeometry
+        Dim box = tg.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 8, 1))
+        Dim plate = brep.CreateSolidBlock(box)
+        For Each c In {({10.0, 8, 1}), ({0.0, 8, 0.5}), ({4.0, 4, 0.3}), ({6.0, 4, 0.3})}
+            brep.DoBoolean(plate, brep.CreateSolidCylinderCone(New Point(c(0), c(1), -1), New Point(c(0), c(1), 2), c(2), c(2), c(2)), BooleanTypeEnum.kBooleanTypeDifference)
+        Next
+        Dim slot = tg.CreateBox()
+        slot.Extend(New Point(4, 3.7, -1)) : slot.Extend(New Point(6, 4.3, 2))
+        brep.DoBoolean(plate, brep.CreateSolidBlock(slot), BooleanTypeEnum.kBooleanTypeDifference)
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        StandInParts.Import(part, plate)
+        part.Activate()
+        Return part
+    End Function
+
+    ' ROBO DRAW of the part up to its table analysis, as Main runs it in manual mode: the contour the
+    ' user picks (the given faces, then Esc), the cutouts, the views and the analysis of tables and views.
+    Private Function Analysed(part As PartDocument, ParamArray picks As Object()) As AnalizaTabeliIRzutow
+        For Each p In picks.Concat({Nothing})
+            _app.CommandManager.PickAnswers.Enqueue(p)
+        Next
+        Dim rule As New ThisRule_Draw(_app, Nothing)
+        Dim state As New Dictionary(Of String, Object) From {{"oPartDoc", part}, {"screenFrozen", False}, {"cutoutsDetected", False}}
+        For Each name In {"CzescBrylaNaArkusz", "CzescWykryjGrawery", "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze"}
+            Dim m = GetType(ThisRule_Draw).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim ps = m.GetParameters()
+            Dim args = ps.Select(Function(p) If(state.ContainsKey(p.Name), state(p.Name), Nothing)).ToArray()
+            m.Invoke(rule, args)
+            For i = 0 To ps.Length - 1
+                If ps(i).ParameterType.IsByRef Then state(ps(i).Name) = args(i)
+            Next
+        Next
+        Dim cutouts = DirectCast(state("cutoutFeatures"), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim widoki As New UtworzWidoki(_app, drawing.Sheets(1), part) With {.DetectedCutouts = cutouts}
+        widoki.TworzWidoki(False)
+        Dim analizator As New AnalizaTabeliIRzutow(_app, widoki, cutouts)
+        analizator.WykonajAnalize(drawing.Sheets(1), 2.0, Nothing, Nothing, state("wynik"), True)
+        Return analizator
+    End Function
+
+    ' The arcs the sheet's radius dimensions stand on, as (centre x, y, radius) on the sheet.
+    Private Shared Function Radii(sheet As Sheet) As Double()()
+        Return CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve)).
+            Where(Function(c) c.ProjectedCurveType = Curve2dTypeEnum.kCircularArcCurve2d).Select(Function(c) {Math.Round(c.CenterPoint.X, 6), Math.Round(c.CenterPoint.Y, 6), Math.Round(c.CenterPoint.DistanceTo(c.StartPoint), 6)}).ToArray()
+    End Function
+
+    ' WymiarujZwyklaCzesc's radius step on the main view: with no contour table (no contour picked)
+    ' the arcs of the outer outline get a radius each (the corners), the slot's arcs inside do not.
+    <Fact>
+    Public Sub ContourRadii_OutlineRadiiOnlyOnTheOuterChain()
+        Dim analiza = Analysed(RoundedPlate())
+        Dim main = analiza.MenadzerWidokow.WidokGlowny, sheet = main.Parent
+        Assert.False(analiza.TabelaKonturuPotrzebna)
+        Dim arcs = CType(main.DrawingCurves(), IEnumerable).Cast(Of DrawingCurve)().Where(Function(c) c.ProjectedCurveType = Curve2dTypeEnum.kCircularArcCurve2d)
+        Assert.Equal({0.3, 0.5, 1.0}, arcs.Select(Function(c) Math.Round(c.CenterPoint.DistanceTo(c.MidPoint) / main.Scale, 6)).Distinct().OrderBy(Function(r) r))
+
+        RoboRadiusDimensionHelper.WymiarowaniePromieniZewnetrznegoObrysuBezTabeli(_app, sheet, main, 0.03)
+
+        ' Sheet corners of the plate: its lower left at the view's, 10 x 8 at the view's scale.
+        Dim s = main.Scale, x0 = main.Left, y0 = main.Top - main.Height
+        Assert.Equal({({x0 + 10 * s, y0 + 8 * s, 1 * s}), ({x0, y0 + 8 * s, 0.5 * s})}.Select(Function(r) r.Select(Function(v) Math.Round(v, 6)).ToArray()).OrderBy(Function(r) r(0)).ToArray(),
+                     Radii(sheet).OrderBy(Function(r) r(0)).ToArray())
     End Sub
 
 End Class

@@ -385,6 +385,27 @@ Namespace Inventor
                 Dim nu = Dot(n, U), nv = Dot(n, V), l = Math.Sqrt(nu * nu + nv * nv)
                 Dim du = -nv / l * r * Scale, dv = nu / l * r * Scale
                 a = New Point2d(c2.X - du, c2.Y - dv) : b = New Point2d(c2.X + du, c2.Y + dv)
+            ElseIf TypeOf e.Geometry Is Arc3d Then
+                ' An arc (about its normal from its start to its end) seen square-on is an arc from its
+                ' start to its end counter-clockwise on the sheet; seen edge-on, the line across it.
+                Dim arc = DirectCast(e.Geometry, Arc3d), ctr = At(arc.Center, m), n = Along(arc.Normal, m), r = CDbl(arc.Radius)
+                Dim s = At(arc.StartPoint, m), f = At(arc.EndPoint, m), u = Unit(Sub3(s, ctr)), v = Cross(Unit(n), u)
+                Dim sweep = Math.Atan2(Dot(Sub3(f, ctr), v), Dot(Sub3(f, ctr), u))
+                If sweep <= 0 Then sweep += 2 * Math.PI
+                Dim mid = ToSheet(Add3(ctr, Add3(BodyMath.Scale(u, r * Math.Cos(sweep / 2)), BodyMath.Scale(v, r * Math.Sin(sweep / 2)))))
+                a = ToSheet(s) : b = ToSheet(f)
+                If Math.Abs(Dot(n, W)) > 0.999999 Then
+                    If Dot(n, W) < 0 Then Dim t = a : a = b : b = t
+                    c.CenterPoint = ToSheet(ctr)
+                    c.SetValue("CurveType", CurveTypeEnum.kCircularArcCurve)
+                    c.ProjectedCurveType = Curve2dTypeEnum.kCircularArcCurve2d
+                    c.SetValue("Radius", r * Scale)
+                    c.MidPoint = mid
+                    Return Finish(c, a, b)
+                End If
+                Dim pts = {a, mid, b}.OrderBy(Function(p) p.X * (b.X - a.X) + p.Y * (b.Y - a.Y)).ToArray()
+                a = pts(0) : b = pts(2)
+                If a.DistanceTo(b) < 0.0000001 Then Return False
             Else
                 Dim tips = Ends(e)
                 If tips.Length < 2 Then Return False
@@ -403,7 +424,8 @@ Namespace Inventor
             ev.RangeBox = c.Extent()
             Dim s As New DrawingCurveSegment() With {.Parent = c, .StartPoint = a, .EndPoint = b, .Visible = True,
                 .Geometry = If(CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d, CObj(New Circle2d() With {.Evaluator = ev}),
-                               New LineSegment2d() With {.StartPoint = a, .EndPoint = b, .Evaluator = ev})}
+                               If(CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d, CObj(New Arc2d() With {.StartPoint = a, .EndPoint = b}),
+                               New LineSegment2d() With {.StartPoint = a, .EndPoint = b, .Evaluator = ev}))}
             c.Segments = New DrawingCurveSegments() : c.Segments.AddItem(s)
             Return True
         End Function
