@@ -97,22 +97,31 @@ Public Class DrawingDimsTests
             Where(Function(c) c.ProjectedCurveType = Curve2dTypeEnum.kCircularArcCurve2d).Select(Function(c) {Math.Round(c.CenterPoint.X, 6), Math.Round(c.CenterPoint.Y, 6), Math.Round(c.CenterPoint.DistanceTo(c.StartPoint), 6)}).ToArray()
     End Function
 
-    ' WymiarujZwyklaCzesc's radius step on the main view: with no contour table (no contour picked)
+    ' WymiarujZwyklaCzesc's radius step on the main view. With no contour table (no contour picked)
     ' the arcs of the outer outline get a radius each (the corners), the slot's arcs inside do not.
+    ' With the top face picked as the contour, its table's points are the outline's: an arc whose ends
+    ' are both table points gets its radius (the corners), the slot's arcs do not.
     <Fact>
-    Public Sub ContourRadii_OutlineRadiiOnlyOnTheOuterChain()
-        Dim analiza = Analysed(RoundedPlate())
+    Public Sub ContourRadii_OnlyArcsWhoseEndsAreContourTablePoints_OutlineRadiiOnlyOnTheOuterChain()
+        Dim part = RoundedPlate()
+        Dim analiza = Analysed(part)
         Dim main = analiza.MenadzerWidokow.WidokGlowny, sheet = main.Parent
         Assert.False(analiza.TabelaKonturuPotrzebna)
         Dim arcs = CType(main.DrawingCurves(), IEnumerable).Cast(Of DrawingCurve)().Where(Function(c) c.ProjectedCurveType = Curve2dTypeEnum.kCircularArcCurve2d)
         Assert.Equal({0.3, 0.5, 1.0}, arcs.Select(Function(c) Math.Round(c.CenterPoint.DistanceTo(c.MidPoint) / main.Scale, 6)).Distinct().OrderBy(Function(r) r))
 
         RoboRadiusDimensionHelper.WymiarowaniePromieniZewnetrznegoObrysuBezTabeli(_app, sheet, main, 0.03)
+        ' The plate's corners on the sheet: its lower left at the view's, 10 x 8 at the view's scale.
+        Dim corners = Function(v As DrawingView) {({v.Left + 10 * v.Scale, v.Top - v.Height + 8 * v.Scale, 1 * v.Scale}), ({v.Left, v.Top - v.Height + 8 * v.Scale, 0.5 * v.Scale})}.
+            Select(Function(r) r.Select(Function(x) Math.Round(x, 6)).ToArray()).OrderBy(Function(r) r(0)).ToArray()
+        Assert.Equal(corners(main), Radii(sheet).OrderBy(Function(r) r(0)).ToArray())
 
-        ' Sheet corners of the plate: its lower left at the view's, 10 x 8 at the view's scale.
-        Dim s = main.Scale, x0 = main.Left, y0 = main.Top - main.Height
-        Assert.Equal({({x0 + 10 * s, y0 + 8 * s, 1 * s}), ({x0, y0 + 8 * s, 0.5 * s})}.Select(Function(r) r.Select(Function(v) Math.Round(v, 6)).ToArray()).OrderBy(Function(r) r(0)).ToArray(),
-                     Radii(sheet).OrderBy(Function(r) r(0)).ToArray())
+        Dim top = CType(part.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
+        analiza = Analysed(part, top)
+        main = analiza.MenadzerWidokow.WidokGlowny : sheet = main.Parent
+        Assert.True(analiza.TabelaKonturuPotrzebna)
+        RoboRadiusDimensionHelper.WymiarowaniePromieniKonturuNaWidoku(_app, sheet, main, analiza.CentermarksKonturu, 0.05)
+        Assert.Equal(corners(main), Radii(sheet).OrderBy(Function(r) r(0)).ToArray())
     End Sub
 
 End Class

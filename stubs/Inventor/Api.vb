@@ -4693,9 +4693,6 @@ Namespace Inventor
 
     Partial Public Class WorkPoints
         Inherits StubCollection
-        Public Overridable Function AddFixed(ParamArray args As Object()) As Object
-            Return Invoke("AddFixed", args)
-        End Function
     End Class
 
     Partial Public Class _Document

@@ -32,6 +32,15 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A sheet's centre marks; one on a work feature stands where the view shows its point.
+    Public Class Centermarks
+        Inherits StubCollection
+
+        Public Function AddByWorkFeature(workFeature As Object, view As DrawingView) As Centermark
+            Return DirectCast(AddItem(New Centermark() With {.AttachedEntity = workFeature, .Position = view.ModelToSheetSpace(workFeature.Point)}), Centermark)
+        End Function
+    End Class
+
     ' Width and Height in cm follow the size and orientation (ISO A sizes) unless set.
     Partial Public Class Sheet
         Friend ReadOnly Owner As DrawingDocument
@@ -41,9 +50,8 @@ Namespace Inventor
             SketchedSymbols = New SketchedSymbols(Me)
             ' Collections without behaviour of their own start empty; a test fills them.
             SetValue("Centerlines", New Centerlines())
-            For Each n In {"Centermarks", "Sketches"}
-                SetValue(n, New StubCollection())
-            Next
+            SetValue("Centermarks", New Centermarks())
+            SetValue("Sketches", New StubCollection())
             SetValue("Balloons", New Balloons() With {.Sheet = Me})
             SetValue("DrawingNotes", New DrawingNotes())
             SetValue("DrawingDimensions", New DrawingDimensions())

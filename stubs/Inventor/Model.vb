@@ -239,6 +239,15 @@ Namespace Inventor
     Partial Public Class WorkPoint
         Public Property Name As String = ""
         Public Property Visible As Boolean = True
+        Public Property Point As Point
+    End Class
+
+    Partial Public Class WorkPoints
+        ' A work point fixed at the point given, with no attribute sets yet.
+        Public Function AddFixed(point As Object, Optional construction As Boolean = False) As WorkPoint
+            Dim p = DirectCast(point, Point)
+            Return DirectCast(AddItem(New WorkPoint() With {.Name = "Work Point" & (Count + 1).ToString(), .Point = New Point(p.X, p.Y, p.Z), .AttributeSets = New AttributeSets()}), WorkPoint)
+        End Function
     End Class
 
     ' Every parameter of a part or assembly, by name; user parameters are also in UserParameters.
