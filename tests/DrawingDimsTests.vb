@@ -124,6 +124,49 @@ Public Class DrawingDimsTests
         Assert.Equal(corners(main), Radii(sheet).OrderBy(Function(r) r(0)).ToArray())
     End Sub
 
+    ' Each ordinate set made on the view: its direction and its members' sheet X (horizontal) or Y.
+    Private Shared Function Ordinates(view As DrawingView) As Tuple(Of DimensionTypeEnum, Double())()
+        Return CType(view.Parent.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Select(Function(o) Tuple.Create(CType(o.GetValue("DimensionType"), DimensionTypeEnum),
+            CType(o.GetValue("Members"), IEnumerable).Cast(Of GeometryIntent)().Where(Function(i) DirectCast(i.Geometry, DrawingCurve).Parent Is view).
+            Select(Function(i) Math.Round(If(CType(o.GetValue("DimensionType"), DimensionTypeEnum) = DimensionTypeEnum.kHorizontalDimensionType, i.PointOnSheet.X, i.PointOnSheet.Y), 6)).ToArray())).
+            Where(Function(t) t.Item2.Length > 0).ToArray()
+    End Function
+
+    ' WymiarujZwyklaCzesc's side-hole step, then its cutout step on the side views as it calls them: a
+    ' 10 x 8 x 4 cm block with a half-round notch (r 1) run along its top edge (x) at y 4 is seen in
+    ' true shape on the left and right views; with no side hole there, each view gets a horizontal set
+    ' from its outer edge (the right one on WIDOK PRAWY) and a vertical one from its lowest point, then
+    ' each new X and Y of the notch (the arc's centre, the ends of the top edges beside it).
+    <Fact>
+    Public Sub CutoutOrdinates_AMissingSetIsMadeFromTheViewBase()
+        Dim brep = _app.TransientBRep, box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 8, 4))
+        Dim block = brep.CreateSolidBlock(box)
+        brep.DoBoolean(block, brep.CreateSolidCylinderCone(New Point(-1, 4, 4), New Point(11, 4, 4), 1, 1, 1), BooleanTypeEnum.kBooleanTypeDifference)
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        StandInParts.Import(part, block)
+        part.Activate()
+        Dim analiza = Analysed(part)
+        Dim widoki = analiza.MenadzerWidokow, sheet = widoki.WidokGlowny.Parent
+        Assert.Equal(RoboCutoutDetector.RoboCutoutKind.OpenEdgeCutout, Assert.Single(widoki.DetectedCutouts).Kind)
+
+        WymiarowanieWidokow.Inicjalizuj(_app)
+        Dim sets As New Dictionary(Of String, LorbetorSideOrdinateSetPair)(StringComparer.OrdinalIgnoreCase)
+        RoboSideHoleDimensionHelper.WymiarowanieOtwNaRzutachBocznych(_app, sheet, widoki.ListaWidokow, 1.0, False, _app.TransientGeometry, sets)
+        Assert.Empty(sets)
+        GetType(WymiarowanieWidokow).GetMethod("WymiarujWycieciaNaWidokachBocznych", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {sheet, widoki, sets, analiza, True})
+
+        For Each name In {"WIDOK LEWY", "WIDOK PRAWY"}
+            Dim v = sheet.DrawingViews(name)
+            Dim near As Double = If(name = "WIDOK PRAWY", v.Left + v.Width, v.Left), far As Double = If(name = "WIDOK PRAWY", v.Left, v.Left + v.Width), bottom As Double = v.Top - v.Height
+            Dim made = Ordinates(v)
+            Assert.Equal({DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kVerticalDimensionType}, made.Select(Function(t) t.Item1).ToArray())
+            Assert.Equal({near, far}.Select(Function(x) Math.Round(x, 6)).ToArray(), made(0).Item2)
+            Assert.Equal({0.0, 3, 4, 5, 8}.Select(Function(y) Math.Round(bottom + y * CDbl(v.Scale), 6)).ToArray(), made(1).Item2.OrderBy(Function(y) y).ToArray())
+        Next
+        Assert.Empty(Ordinates(widoki.WidokGlowny))
+    End Sub
+
 End Class
 
 
