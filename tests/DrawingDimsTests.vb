@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports EVTAVO
+Imports EVTAVO.My
 Imports Inventor
 
 ''' <summary>
@@ -165,6 +166,59 @@ Public Class DrawingDimsTests
             Assert.Equal({0.0, 3, 4, 5, 8}.Select(Function(y) Math.Round(bottom + y * CDbl(v.Scale), 6)).ToArray(), made(1).Item2.OrderBy(Function(y) y).ToArray())
         Next
         Assert.Empty(Ordinates(widoki.WidokGlowny))
+    End Sub
+
+    ' WymiarujZwyklaCzesc's cutout step on the main view (WIDOK1), as it calls it, on a 10 x 8 x 1 cm
+    ' plate with a through slot (r 0.5, centres x 3 and 6 at y 3) and (pocket) a 1 x 1 cm pocket 0.4
+    ' deep. The slot is a closed cutout: with the internal contour table setting off it gets nothing;
+    ' with it on, ordinate sets from the view's lower left corner to its points, and its radius; when
+    ' the analysis needs the internal contour table (the pocket is listed there), only its radius.
+    <Fact>
+    Public Sub ClosedCutouts_NeedTheirSetting_AndOnTheMainViewGetOnlyRadiiWhenTheContourTableListsThem()
+        Dim saved = MySettings.Default.RD_EnableInternalContourTable
+        Dim run = Function(setting As Boolean, pocket As Boolean) As DrawingView
+                      MySettings.Default.RD_EnableInternalContourTable = setting
+                      Dim brep = _app.TransientBRep, tg = _app.TransientGeometry
+                      Dim block = Function(a As Point, b As Point)
+                                      Dim box = tg.CreateBox()
+                                      box.Extend(a) : box.Extend(b)
+                                      Return brep.CreateSolidBlock(box)
+                                  End Function
+                      Dim plate = block(New Point(0, 0, 0), New Point(10, 8, 1))
+                      Dim cut = Sub(a As Point, b As Point) brep.DoBoolean(plate, block(a, b), BooleanTypeEnum.kBooleanTypeDifference)
+                      For Each x In {3.0, 6.0}
+                          brep.DoBoolean(plate, brep.CreateSolidCylinderCone(New Point(x, 3, -1), New Point(x, 3, 2), 0.5, 0.5, 0.5), BooleanTypeEnum.kBooleanTypeDifference)
+                      Next
+                      cut(New Point(3, 2.5, -1), New Point(6, 3.5, 2))
+                      If pocket Then cut(New Point(1, 5, 0.6), New Point(2, 6, 2))
+                      Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+                      StandInParts.Import(part, plate)
+                      part.Activate()
+                      Dim analiza = Analysed(part)
+                      Assert.Equal(setting AndAlso pocket, analiza.TabelaKonturuWewPotrzebna)
+                      WymiarowanieWidokow.Inicjalizuj(_app)
+                      GetType(WymiarowanieWidokow).GetMethod("WymiarujWycieciaWidokuGlownego", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {analiza.MenadzerWidokow.WidokGlowny.Parent, analiza.MenadzerWidokow, analiza, True})
+                      Return analiza.MenadzerWidokow.WidokGlowny
+                  End Function
+        Try
+            Dim main = run(False, False)
+            Assert.Empty(Ordinates(main))
+            Assert.Empty(Radii(main.Parent))
+
+            main = run(True, False)
+            Dim x0 As Double = main.Left, y0 As Double = main.Top - main.Height, s As Double = main.Scale
+            Dim made = Ordinates(main)
+            Assert.Equal({DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kVerticalDimensionType}, made.Select(Function(t) t.Item1).ToArray())
+            Assert.Equal({0.0, 3, 6}.Select(Function(x) Math.Round(x0 + x * s, 6)).ToArray(), made(0).Item2.OrderBy(Function(x) x).ToArray())
+            Assert.Equal({0.0, 2.5, 3, 3.5}.Select(Function(y) Math.Round(y0 + y * s, 6)).ToArray(), made(1).Item2.OrderBy(Function(y) y).ToArray())
+            Assert.Equal(0.5 * s, Assert.Single(Radii(main.Parent))(2), 6)
+
+            main = run(True, True)
+            Assert.Empty(Ordinates(main))
+            Assert.Equal(0.5 * main.Scale, Assert.Single(Radii(main.Parent))(2), 6)
+        Finally
+            MySettings.Default.RD_EnableInternalContourTable = saved
+        End Try
     End Sub
 
 End Class

@@ -16,6 +16,9 @@ Namespace Inventor
             Dim p As Point2d = Nothing
             If TypeOf where Is Point2d Then
                 p = DirectCast(where, Point2d).Copy()
+            ElseIf TypeOf geometry Is SketchCircle AndAlso where IsNot Nothing AndAlso CType(where, PointIntentEnum) = PointIntentEnum.kCenterPointIntent Then
+                ' A drawing sketch's circle (sheet cm): its centre.
+                p = DirectCast(DirectCast(DirectCast(geometry, SketchCircle).CenterSketchPoint(), SketchPoint).Geometry, Point2d).Copy()
             ElseIf c IsNot Nothing AndAlso where IsNot Nothing AndAlso TypeOf where IsNot GeometryIntent Then
                 Dim r = CDbl(If(c.GetValue("Radius"), 0.0)), ctr = c.CenterPoint
                 Dim round = c.ProjectedCurveType IsNot Nothing AndAlso CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d
@@ -305,7 +308,10 @@ Namespace Inventor
 
         Public Function AddRadius(textOrigin As Point2d, intent As Object, Optional arrowheadsInside As Object = Nothing, Optional dimensionStyle As Object = Nothing,
                                   Optional layer As Object = Nothing) As DrawingDimension
-            Return Keep(New DrawingDimension(), textOrigin, intent, Nothing, Nothing)
+            ' Its value is the arc's radius.
+            Dim d = Keep(New DrawingDimension(), textOrigin, intent, Nothing, Nothing)
+            d.SetValue("ModelValue", Diameter(intent) / 2)
+            Return d
         End Function
 
         Public Function AddAngular(textOrigin As Point2d, lineOrPointOne As Object, Optional lineOrPointTwo As Object = Nothing, Optional lineOrPointThree As Object = Nothing,

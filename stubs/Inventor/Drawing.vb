@@ -32,9 +32,14 @@ Namespace Inventor
         End Function
     End Class
 
-    ' A sheet's centre marks; one on a work feature stands where the view shows its point.
+    ' A sheet's centre marks: one on an intent stands at its point, one on a work feature where the
+    ' view shows its point.
     Public Class Centermarks
         Inherits StubCollection
+
+        Public Function Add(intent As GeometryIntent, Optional extensionLines As Object = Nothing, Optional centerlineStyle As Object = Nothing) As Centermark
+            Return DirectCast(AddItem(New Centermark() With {.AttachedEntity = intent, .Position = intent.PointOnSheet}), Centermark)
+        End Function
 
         Public Function AddByWorkFeature(workFeature As Object, view As DrawingView) As Centermark
             Return DirectCast(AddItem(New Centermark() With {.AttachedEntity = workFeature, .Position = view.ModelToSheetSpace(workFeature.Point)}), Centermark)
@@ -51,7 +56,7 @@ Namespace Inventor
             ' Collections without behaviour of their own start empty; a test fills them.
             SetValue("Centerlines", New Centerlines())
             SetValue("Centermarks", New Centermarks())
-            SetValue("Sketches", New StubCollection())
+            SetValue("Sketches", New DrawingSketches())
             SetValue("Balloons", New Balloons() With {.Sheet = Me})
             SetValue("DrawingNotes", New DrawingNotes())
             SetValue("DrawingDimensions", New DrawingDimensions())

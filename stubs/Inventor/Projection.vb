@@ -645,6 +645,7 @@ Namespace Inventor
         Public Sub New()
             SetValue("SketchPoints", New SketchPoints(Me))
             SetValue("SketchLines", New SketchLines(Me))
+            SetValue("SketchCircles", New SketchCircles(Me))
             SetValue("TextBoxes", New StubCollection())
             GeometricConstraints = New GeometricConstraints()
             DimensionConstraints = New DimensionConstraints()

@@ -186,9 +186,9 @@ Namespace Inventor
 
     Public Class SketchCircles
         Inherits StubCollection
-        Private ReadOnly _sketch As PlanarSketch
+        Private ReadOnly _sketch As Object
 
-        Friend Sub New(sketch As PlanarSketch)
+        Friend Sub New(sketch As Sketch)
             _sketch = sketch
         End Sub
 
