@@ -74,7 +74,7 @@ Public Class DrawingDimsTests
         Next
         Dim rule As New ThisRule_Draw(_app, Nothing)
         Dim state As New Dictionary(Of String, Object) From {{"oPartDoc", part}, {"screenFrozen", False}, {"cutoutsDetected", False}}
-        For Each name In {"CzescBrylaNaArkusz", "CzescWykryjGrawery", "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze"}
+        For Each name In {"CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery", "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze"}
             Dim m = GetType(ThisRule_Draw).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance)
             Dim ps = m.GetParameters()
             Dim args = ps.Select(Function(p) If(state.ContainsKey(p.Name), state(p.Name), Nothing)).ToArray()
