@@ -1,4 +1,6 @@
+Imports System.Reflection
 Imports EVTAVO
+Imports EVTAVO.My
 Imports Inventor
 
 ''' <summary>
@@ -43,6 +45,180 @@ Public Class DrawingDimsTests
         ' The view's centre (15, 10) is the wall's (5, 3) in x and z.
         Assert.Equal({10.0, 12.0, 15.0}, points(sets(0)).Select(Function(p) Math.Round(p.X, 6)).ToArray())
         Assert.Equal({7.0, 9.0, 11.0}, points(sets(1)).Select(Function(p) Math.Round(p.Y, 6)).ToArray())
+    End Sub
+
+    ' A 10 x 8 x 1 cm plate whose top corners are cut round by cylinders (r 1 at the right, r 0.5 at
+    ' the left) with a through slot (r 0.3, centres x 4 and 6 at y 4), imported as the part's base feature.
+    Private Function RoundedPlate() As PartDocument
+        Dim brep = _app.TransientBRep, tg = _app.TransientGeometry
+        Dim box = tg.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 8, 1))
+        Dim plate = brep.CreateSolidBlock(box)
+        For Each c In {({10.0, 8, 1}), ({0.0, 8, 0.5}), ({4.0, 4, 0.3}), ({6.0, 4, 0.3})}
+            brep.DoBoolean(plate, brep.CreateSolidCylinderCone(New Point(c(0), c(1), -1), New Point(c(0), c(1), 2), c(2), c(2), c(2)), BooleanTypeEnum.kBooleanTypeDifference)
+        Next
+        Dim slot = tg.CreateBox()
+        slot.Extend(New Point(4, 3.7, -1)) : slot.Extend(New Point(6, 4.3, 2))
+        brep.DoBoolean(plate, brep.CreateSolidBlock(slot), BooleanTypeEnum.kBooleanTypeDifference)
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        StandInParts.Import(part, plate)
+        part.Activate()
+        Return part
+    End Function
+
+    ' ROBO DRAW of the part up to its table analysis, as Main runs it in manual mode: the contour the
+    ' user picks (the given faces, then Esc), the cutouts, the views and the analysis of tables and views.
+    Private Function Analysed(part As PartDocument, ParamArray picks As Object()) As AnalizaTabeliIRzutow
+        For Each p In picks.Concat({Nothing})
+            _app.CommandManager.PickAnswers.Enqueue(p)
+        Next
+        Dim rule As New ThisRule_Draw(_app, Nothing)
+        Dim state As New Dictionary(Of String, Object) From {{"oPartDoc", part}, {"screenFrozen", False}, {"cutoutsDetected", False}}
+        For Each name In {"CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery", "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze"}
+            Dim m = GetType(ThisRule_Draw).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim ps = m.GetParameters()
+            Dim args = ps.Select(Function(p) If(state.ContainsKey(p.Name), state(p.Name), Nothing)).ToArray()
+            m.Invoke(rule, args)
+            For i = 0 To ps.Length - 1
+                If ps(i).ParameterType.IsByRef Then state(ps(i).Name) = args(i)
+            Next
+        Next
+        Dim cutouts = DirectCast(state("cutoutFeatures"), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim widoki As New UtworzWidoki(_app, drawing.Sheets(1), part) With {.DetectedCutouts = cutouts}
+        widoki.TworzWidoki(False)
+        Dim analizator As New AnalizaTabeliIRzutow(_app, widoki, cutouts)
+        analizator.WykonajAnalize(drawing.Sheets(1), 2.0, Nothing, Nothing, state("wynik"), True)
+        Return analizator
+    End Function
+
+    ' The arcs the sheet's radius dimensions stand on, as (centre x, y, radius) on the sheet.
+    Private Shared Function Radii(sheet As Sheet) As Double()()
+        Return CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve)).
+            Where(Function(c) c.ProjectedCurveType = Curve2dTypeEnum.kCircularArcCurve2d).Select(Function(c) {Math.Round(c.CenterPoint.X, 6), Math.Round(c.CenterPoint.Y, 6), Math.Round(c.CenterPoint.DistanceTo(c.StartPoint), 6)}).ToArray()
+    End Function
+
+    ' WymiarujZwyklaCzesc's radius step on the main view. With no contour table (no contour picked)
+    ' the arcs of the outer outline get a radius each (the corners), the slot's arcs inside do not.
+    ' With the top face picked as the contour, its table's points are the outline's: an arc whose ends
+    ' are both table points gets its radius (the corners), the slot's arcs do not.
+    <Fact>
+    Public Sub ContourRadii_OnlyArcsWhoseEndsAreContourTablePoints_OutlineRadiiOnlyOnTheOuterChain()
+        Dim part = RoundedPlate()
+        Dim analiza = Analysed(part)
+        Dim main = analiza.MenadzerWidokow.WidokGlowny, sheet = main.Parent
+        Assert.False(analiza.TabelaKonturuPotrzebna)
+        Dim arcs = CType(main.DrawingCurves(), IEnumerable).Cast(Of DrawingCurve)().Where(Function(c) c.ProjectedCurveType = Curve2dTypeEnum.kCircularArcCurve2d)
+        Assert.Equal({0.3, 0.5, 1.0}, arcs.Select(Function(c) Math.Round(c.CenterPoint.DistanceTo(c.MidPoint) / main.Scale, 6)).Distinct().OrderBy(Function(r) r))
+
+        RoboRadiusDimensionHelper.WymiarowaniePromieniZewnetrznegoObrysuBezTabeli(_app, sheet, main, 0.03)
+        ' The plate's corners on the sheet: its lower left at the view's, 10 x 8 at the view's scale.
+        Dim corners = Function(v As DrawingView) {({v.Left + 10 * v.Scale, v.Top - v.Height + 8 * v.Scale, 1 * v.Scale}), ({v.Left, v.Top - v.Height + 8 * v.Scale, 0.5 * v.Scale})}.
+            Select(Function(r) r.Select(Function(x) Math.Round(x, 6)).ToArray()).OrderBy(Function(r) r(0)).ToArray()
+        Assert.Equal(corners(main), Radii(sheet).OrderBy(Function(r) r(0)).ToArray())
+
+        Dim top = CType(part.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
+        analiza = Analysed(part, top)
+        main = analiza.MenadzerWidokow.WidokGlowny : sheet = main.Parent
+        Assert.True(analiza.TabelaKonturuPotrzebna)
+        RoboRadiusDimensionHelper.WymiarowaniePromieniKonturuNaWidoku(_app, sheet, main, analiza.CentermarksKonturu, 0.05)
+        Assert.Equal(corners(main), Radii(sheet).OrderBy(Function(r) r(0)).ToArray())
+    End Sub
+
+    ' Each ordinate set made on the view: its direction and its members' sheet X (horizontal) or Y.
+    Private Shared Function Ordinates(view As DrawingView) As Tuple(Of DimensionTypeEnum, Double())()
+        Return CType(view.Parent.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Select(Function(o) Tuple.Create(CType(o.GetValue("DimensionType"), DimensionTypeEnum),
+            CType(o.GetValue("Members"), IEnumerable).Cast(Of GeometryIntent)().Where(Function(i) DirectCast(i.Geometry, DrawingCurve).Parent Is view).
+            Select(Function(i) Math.Round(If(CType(o.GetValue("DimensionType"), DimensionTypeEnum) = DimensionTypeEnum.kHorizontalDimensionType, i.PointOnSheet.X, i.PointOnSheet.Y), 6)).ToArray())).
+            Where(Function(t) t.Item2.Length > 0).ToArray()
+    End Function
+
+    ' WymiarujZwyklaCzesc's side-hole step, then its cutout step on the side views as it calls them: a
+    ' 10 x 8 x 4 cm block with a half-round notch (r 1) run along its top edge (x) at y 4 is seen in
+    ' true shape on the left and right views; with no side hole there, each view gets a horizontal set
+    ' from its outer edge (the right one on WIDOK PRAWY) and a vertical one from its lowest point, then
+    ' each new X and Y of the notch (the arc's centre, the ends of the top edges beside it).
+    <Fact>
+    Public Sub CutoutOrdinates_AMissingSetIsMadeFromTheViewBase()
+        Dim brep = _app.TransientBRep, box = _app.TransientGeometry.CreateBox()
+        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 8, 4))
+        Dim block = brep.CreateSolidBlock(box)
+        brep.DoBoolean(block, brep.CreateSolidCylinderCone(New Point(-1, 4, 4), New Point(11, 4, 4), 1, 1, 1), BooleanTypeEnum.kBooleanTypeDifference)
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        StandInParts.Import(part, block)
+        part.Activate()
+        Dim analiza = Analysed(part)
+        Dim widoki = analiza.MenadzerWidokow, sheet = widoki.WidokGlowny.Parent
+        Assert.Equal(RoboCutoutDetector.RoboCutoutKind.OpenEdgeCutout, Assert.Single(widoki.DetectedCutouts).Kind)
+
+        WymiarowanieWidokow.Inicjalizuj(_app)
+        Dim sets As New Dictionary(Of String, LorbetorSideOrdinateSetPair)(StringComparer.OrdinalIgnoreCase)
+        RoboSideHoleDimensionHelper.WymiarowanieOtwNaRzutachBocznych(_app, sheet, widoki.ListaWidokow, 1.0, False, _app.TransientGeometry, sets)
+        Assert.Empty(sets)
+        GetType(WymiarowanieWidokow).GetMethod("WymiarujWycieciaNaWidokachBocznych", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {sheet, widoki, sets, analiza, True})
+
+        For Each name In {"WIDOK LEWY", "WIDOK PRAWY"}
+            Dim v = sheet.DrawingViews(name)
+            Dim near As Double = If(name = "WIDOK PRAWY", v.Left + v.Width, v.Left), far As Double = If(name = "WIDOK PRAWY", v.Left, v.Left + v.Width), bottom As Double = v.Top - v.Height
+            Dim made = Ordinates(v)
+            Assert.Equal({DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kVerticalDimensionType}, made.Select(Function(t) t.Item1).ToArray())
+            Assert.Equal({near, far}.Select(Function(x) Math.Round(x, 6)).ToArray(), made(0).Item2)
+            Assert.Equal({0.0, 3, 4, 5, 8}.Select(Function(y) Math.Round(bottom + y * CDbl(v.Scale), 6)).ToArray(), made(1).Item2.OrderBy(Function(y) y).ToArray())
+        Next
+        Assert.Empty(Ordinates(widoki.WidokGlowny))
+    End Sub
+
+    ' WymiarujZwyklaCzesc's cutout step on the main view (WIDOK1), as it calls it, on a 10 x 8 x 1 cm
+    ' plate with a through slot (r 0.5, centres x 3 and 6 at y 3) and (pocket) a 1 x 1 cm pocket 0.4
+    ' deep. The slot is a closed cutout: with the internal contour table setting off it gets nothing;
+    ' with it on, ordinate sets from the view's lower left corner to its points, and its radius; when
+    ' the analysis needs the internal contour table (the pocket is listed there), only its radius.
+    <Fact>
+    Public Sub ClosedCutouts_NeedTheirSetting_AndOnTheMainViewGetOnlyRadiiWhenTheContourTableListsThem()
+        Dim saved = MySettings.Default.RD_EnableInternalContourTable
+        Dim run = Function(setting As Boolean, pocket As Boolean) As DrawingView
+                      MySettings.Default.RD_EnableInternalContourTable = setting
+                      Dim brep = _app.TransientBRep, tg = _app.TransientGeometry
+                      Dim block = Function(a As Point, b As Point)
+                                      Dim box = tg.CreateBox()
+                                      box.Extend(a) : box.Extend(b)
+                                      Return brep.CreateSolidBlock(box)
+                                  End Function
+                      Dim plate = block(New Point(0, 0, 0), New Point(10, 8, 1))
+                      Dim cut = Sub(a As Point, b As Point) brep.DoBoolean(plate, block(a, b), BooleanTypeEnum.kBooleanTypeDifference)
+                      For Each x In {3.0, 6.0}
+                          brep.DoBoolean(plate, brep.CreateSolidCylinderCone(New Point(x, 3, -1), New Point(x, 3, 2), 0.5, 0.5, 0.5), BooleanTypeEnum.kBooleanTypeDifference)
+                      Next
+                      cut(New Point(3, 2.5, -1), New Point(6, 3.5, 2))
+                      If pocket Then cut(New Point(1, 5, 0.6), New Point(2, 6, 2))
+                      Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+                      StandInParts.Import(part, plate)
+                      part.Activate()
+                      Dim analiza = Analysed(part)
+                      Assert.Equal(setting AndAlso pocket, analiza.TabelaKonturuWewPotrzebna)
+                      WymiarowanieWidokow.Inicjalizuj(_app)
+                      GetType(WymiarowanieWidokow).GetMethod("WymiarujWycieciaWidokuGlownego", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {analiza.MenadzerWidokow.WidokGlowny.Parent, analiza.MenadzerWidokow, analiza, True})
+                      Return analiza.MenadzerWidokow.WidokGlowny
+                  End Function
+        Try
+            Dim main = run(False, False)
+            Assert.Empty(Ordinates(main))
+            Assert.Empty(Radii(main.Parent))
+
+            main = run(True, False)
+            Dim x0 As Double = main.Left, y0 As Double = main.Top - main.Height, s As Double = main.Scale
+            Dim made = Ordinates(main)
+            Assert.Equal({DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kVerticalDimensionType}, made.Select(Function(t) t.Item1).ToArray())
+            Assert.Equal({0.0, 3, 6}.Select(Function(x) Math.Round(x0 + x * s, 6)).ToArray(), made(0).Item2.OrderBy(Function(x) x).ToArray())
+            Assert.Equal({0.0, 2.5, 3, 3.5}.Select(Function(y) Math.Round(y0 + y * s, 6)).ToArray(), made(1).Item2.OrderBy(Function(y) y).ToArray())
+            Assert.Equal(0.5 * s, Assert.Single(Radii(main.Parent))(2), 6)
+
+            main = run(True, True)
+            Assert.Empty(Ordinates(main))
+            Assert.Equal(0.5 * main.Scale, Assert.Single(Radii(main.Parent))(2), 6)
+        Finally
+            MySettings.Default.RD_EnableInternalContourTable = saved
+        End Try
     End Sub
 
 End Class
