@@ -153,9 +153,11 @@ Namespace Inventor
             Dim features = DirectCast(part.GetValue("Features"), PartFeatures)
             Dim bases = features.NonParametricBaseFeatures.Cast(Of Object)().ToList()
             Dim holes = features.HoleFeatures.Cast(Of HoleFeature)().ToList()
+            Dim cuts = features.ExtrudeFeatures.Cast(Of Object)().ToList()
             Dim madeBy = Function(f As Face) As JToken
                              If bases.Contains(f.CreatedByFeature) Then Return "Base:" & bases.IndexOf(f.CreatedByFeature)
-                             If holes.Contains(f.CreatedByFeature) Then Return "Hole:" & holes.IndexOf(f.CreatedByFeature)
+                             If TypeOf f.CreatedByFeature Is HoleFeature AndAlso holes.Contains(f.CreatedByFeature) Then Return "Hole:" & holes.IndexOf(f.CreatedByFeature)
+                             If cuts.Contains(f.CreatedByFeature) Then Return "Extrude:" & cuts.IndexOf(f.CreatedByFeature)
                              Return JValue.CreateNull()
                          End Function
             Dim bodies = DirectCast(part.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
@@ -181,6 +183,9 @@ Namespace Inventor
                                                                 {"AttributeSets", WriteAttributes(h.AttributeSets)}}
                                                         End Function))
             o("DeleteFaceFeatures") = New JArray(features.DeleteFaceFeatures.Cast(Of DeleteFaceFeature)().Select(Function(f) Token(f.Name)))
+            o("ExtrudeFeatures") = New JArray(cuts.Cast(Of ExtrudeFeature)().Select(Function(f) New JObject From {{"Name", Token(f.Name)},
+                {"Direction", CInt(f.GetValue("Direction"))}, {"Operation", CInt(f.GetValue("Operation"))},
+                {"Depth", ParameterToken(TryCast(f.GetValue("Extent"), DistanceExtent)?.Distance)}, {"AttributeSets", WriteAttributes(DirectCast(f.AttributeSets, AttributeSets))}}))
         End Sub
 
         Private ReadOnly TapNames As String() = {"RightHanded", "ThreadType", "ThreadDesignation", "ThreadClass", "NominalSize", "FullThreadDepth", "MajorDiameterMax", "MinorDiameterMin"}
@@ -302,6 +307,12 @@ Namespace Inventor
                 Dim d As New DeleteFaceFeature() With {.Name = Value(n), .HealthStatus = HealthStatusEnum.kHealthy, .AttributeSets = New AttributeSets()}
                 d.SetValue("Faces", New Faces())
                 features.DeleteFaceFeatures.AddItem(d)
+            Next
+            For Each et In If(o("ExtrudeFeatures"), New JArray())
+                Dim f = features.ExtrudeFeatures.Add(Value(et("Name")), CType(CInt(et("Direction")), PartFeatureExtentDirectionEnum),
+                                                     CType(CInt(et("Operation")), PartFeatureOperationEnum), ParameterOf(et("Depth")))
+                f.Own(faces("Extrude:" & (features.ExtrudeFeatures.Count - 1)))
+                LoadAttributes(DirectCast(f.AttributeSets, AttributeSets), TryCast(et("AttributeSets"), JObject))
             Next
         End Sub
 

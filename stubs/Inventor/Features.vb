@@ -1,5 +1,5 @@
-' Stand-in for Autodesk Inventor's API: a part's features (holes, base features of imported bodies,
-' deleted faces), written from the add-in's calls. No CAD kernel: a feature keeps what it was made
+' Stand-in for Autodesk Inventor's API: a part's features (holes, cut extrusions, base features of imported
+' bodies, deleted faces), written from the add-in's calls. No CAD kernel: a feature keeps what it was made
 ' with; a hole adds its cylindrical face to the part's body by plain geometry (Bodies.vb).
 Imports System.Globalization
 
@@ -10,11 +10,13 @@ Namespace Inventor
             HoleFeatures = New HoleFeatures(def)
             NonParametricBaseFeatures = New NonParametricBaseFeatures(def)
             DeleteFaceFeatures = New DeleteFaceFeatures(def)
+            ExtrudeFeatures = New ExtrudeFeatures(def)
         End Sub
 
         Public ReadOnly Property HoleFeatures As HoleFeatures
         Public ReadOnly Property NonParametricBaseFeatures As NonParametricBaseFeatures
         Public ReadOnly Property DeleteFaceFeatures As DeleteFaceFeatures
+        Public ReadOnly Property ExtrudeFeatures As ExtrudeFeatures
         ' The stand-in makes no chamfers or fillets: a part has none.
         Public ReadOnly Property ChamferFeatures As New StubCollection()
         Public ReadOnly Property FilletFeatures As New StubCollection()
@@ -187,6 +189,108 @@ Namespace Inventor
             PartFeatures.Changed(_def)
             Return hole
         End Function
+    End Class
+
+    ' Cut extrusions of a sketch profile, positive along the sketch's normal, negative against it: a given distance
+    ' (a number is cm) or through the part's body. The swept region is taken out of the body as plain pieces: each
+    ' closed loop of the profile a block spanning its lines' ends (a rectangle, a slot's straight part; square to the
+    ' axes, as the stand-in's blocks are), each arc and circle a cylinder (a slot's ends, a round hole).
+    Public Class ExtrudeFeatures
+        Inherits StubCollection
+        Private ReadOnly _def As PartComponentDefinition
+
+        Friend Sub New(def As PartComponentDefinition)
+            _def = def
+        End Sub
+
+        Public Function AddByThroughAllExtent(profile As Object, direction As PartFeatureExtentDirectionEnum, operation As PartFeatureOperationEnum) As ExtrudeFeature
+            Return Make(profile, Nothing, direction, operation)
+        End Function
+
+        Public Function AddByDistanceExtent(profile As Object, distance As Object, direction As PartFeatureExtentDirectionEnum, operation As PartFeatureOperationEnum) As ExtrudeFeature
+            Return Make(profile, distance, direction, operation)
+        End Function
+
+        Private Function Make(profile As Object, distance As Object, direction As PartFeatureExtentDirectionEnum, operation As PartFeatureOperationEnum) As ExtrudeFeature
+            Dim length = If(distance Is Nothing, Nothing, HoleFeatures.LengthParameter(distance, CType(_def.Document, Document)))
+            Dim feature = Add("Extrusion" & (Count + 1).ToString(), direction, operation, length)
+            feature.SetValue("Profile", profile)
+            Dim entities = DirectCast(profile, IEnumerable).Cast(Of ProfilePath)().SelectMany(Function(p) p.Cast(Of ProfileEntity)()).Select(Function(e) DirectCast(e.SketchEntity, StubObject)).ToList()
+            Dim sketch = entities.Select(Function(e) TryCast(e.GetValue("Parent"), PlanarSketch)).FirstOrDefault(Function(k) k IsNot Nothing)
+            If sketch Is Nothing Then sketch = entities.Select(Function(e) TryCast(DirectCast(e.GetValue("CenterSketchPoint"), SketchPoint)?.Parent, PlanarSketch)).FirstOrDefault(Function(k) k IsNot Nothing)
+            Dim body = DirectCast(_def.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().FirstOrDefault()
+            If sketch Is Nothing OrElse body Is Nothing Then Throw New InvalidOperationException("The profile cuts no body.")
+            Dim axis = If(direction = PartFeatureExtentDirectionEnum.kNegativeExtentDirection, Scale(sketch.Frame(3), -1), sketch.Frame(3))
+            Dim depth As Double
+            If length IsNot Nothing Then
+                depth = CDbl(length.Value)
+            Else
+                Dim box = body.PiecesBox
+                For Each x In {box.MinPoint.X, box.MaxPoint.X}
+                    For Each y In {box.MinPoint.Y, box.MaxPoint.Y}
+                        For Each z In {box.MinPoint.Z, box.MaxPoint.Z}
+                            depth = Math.Max(depth, Dot(Sub3({x, y, z}, sketch.Frame(0)), axis))
+                        Next
+                    Next
+                Next
+            End If
+            If depth <= 0 Then Throw New InvalidOperationException("The extrusion misses the body.")
+            Dim at = Function(p As Object) DirectCast(p, SketchPoint).Geometry
+            For Each region In Loops(entities)
+                Dim ends = region.Where(Function(e) TypeOf e Is SketchLine).SelectMany(Function(e) {at(e.GetValue("StartSketchPoint")), at(e.GetValue("EndSketchPoint"))}).ToList()
+                If ends.Count >= 4 Then
+                    Dim box As New Box() With {.IsEmpty = True}
+                    For Each p As Point2d In ends
+                        Dim q = Xyz(sketch.ToModel(p))
+                        box.Extend(ToPoint(q)) : box.Extend(ToPoint(Add3(q, Scale(axis, depth))))
+                    Next
+                    Dim block As New BodyPiece() With {.IsBlock = True, .Subtract = True, .Min = Xyz(box.MinPoint), .Max = Xyz(box.MaxPoint)}
+                    body.AddBlock(block)
+                    feature.Own(block.Faces)
+                End If
+                For Each round In region.Where(Function(e) e.GetValue("CenterSketchPoint") IsNot Nothing)
+                    feature.Own(body.Cut(sketch.ToModel(at(round.GetValue("CenterSketchPoint"))), axis, CDbl(round.GetValue("Radius")), depth))
+                Next
+            Next
+            PartFeatures.Changed(_def)
+            Return feature
+        End Function
+
+        ' The feature as made (or read from the part's file): its faces are taken as it owns them.
+        Friend Function Add(name As String, direction As PartFeatureExtentDirectionEnum, operation As PartFeatureOperationEnum, distance As Parameter) As ExtrudeFeature
+            Dim feature As New ExtrudeFeature() With {.Name = name, .HealthStatus = HealthStatusEnum.kHealthy, .Suppressed = False, .Parent = _def}
+            feature.SetValue("Faces", New Faces())
+            feature.SetValue("Direction", direction)
+            feature.SetValue("Operation", operation)
+            feature.SetValue("ExtentType", If(distance Is Nothing, PartFeatureExtentEnum.kThroughAllExtent, PartFeatureExtentEnum.kDistanceExtent))
+            feature.SetValue("Extent", If(distance Is Nothing, CObj(New ThroughAllExtent()), New DistanceExtent() With {.Distance = distance}))
+            Items.Add(feature)
+            Return feature
+        End Function
+
+        ' The entities joined end to end (a slot's lines and arcs); a circle is a loop of its own.
+        Private Shared Function Loops(entities As List(Of StubObject)) As List(Of List(Of StubObject))
+            Dim ends = Function(e As StubObject) {e.GetValue("StartSketchPoint"), e.GetValue("EndSketchPoint")}.OfType(Of SketchPoint)().Select(Function(p) DirectCast(p.Geometry, Point2d))
+            Dim found As New List(Of List(Of StubObject))
+            For Each e In entities
+                Dim joined = found.Where(Function(l) l.Any(Function(o) ends(o).Any(Function(p) ends(e).Any(Function(q) p.DistanceTo(q) < 0.00001)))).ToList()
+                Dim merged As New List(Of StubObject) From {e}
+                For Each l In joined
+                    merged.AddRange(l) : found.Remove(l)
+                Next
+                found.Add(merged)
+            Next
+            Return found
+        End Function
+    End Class
+
+    Partial Public Class ExtrudeFeature
+        Friend Sub Own(cut As IEnumerable(Of Face))
+            For Each face In If(cut, New List(Of Face))
+                face.CreatedByFeature = Me
+                DirectCast(GetValue("Faces"), Faces).AddItem(face)
+            Next
+        End Sub
     End Class
 
     Partial Public Class HoleClearanceInfo

@@ -308,7 +308,7 @@ Namespace Inventor
         End Property
     End Class
 
-    ' A solid profile: the sketch's closed loops of lines, arcs and circles that are not construction.
+    ' A solid profile: the curves given, else the sketch's closed loops of lines, arcs and circles that are not construction.
     Public Class Profiles
         Inherits StubCollection
         Private ReadOnly _sketch As PlanarSketch
@@ -319,7 +319,9 @@ Namespace Inventor
 
         Public Function AddForSolid(Optional combine As Boolean = True, Optional entities As Object = Nothing, Optional reserved As Object = Nothing) As Profile
             Dim path As New ProfilePath()
-            For Each group In {DirectCast(_sketch.SketchLines, IEnumerable), DirectCast(_sketch.SketchArcs, IEnumerable), DirectCast(_sketch.GetValue("SketchCircles"), IEnumerable)}
+            Dim groups = If(TypeOf entities Is IEnumerable, {DirectCast(entities, IEnumerable)},
+                            {DirectCast(_sketch.SketchLines, IEnumerable), DirectCast(_sketch.SketchArcs, IEnumerable), DirectCast(_sketch.GetValue("SketchCircles"), IEnumerable)})
+            For Each group In groups
                 For Each e As SketchEntity In group
                     If CBool(If(e.Construction, False)) Then Continue For
                     Dim pe As New ProfileEntity() With {.SketchEntity = e}
