@@ -1,16 +1,18 @@
 ' Stand-in for Autodesk Inventor's API: the geometry proxies an occurrence makes of its part's edges,
-' their vertices and faces (ROBO INSERT re-proxies the pattern's edge into each copy, ROBO HOLE and the inspector
-' its faces) and coplanar planes, written from the add-in's calls.
+' their vertices, faces and sketch points (ROBO INSERT re-proxies the pattern's edge into each copy, ROBO HOLE and the
+' inspector its faces, ROBO HOLE's sketch method picks sketch points) and coplanar planes, written from the add-in's calls.
 Namespace Inventor
 
     Partial Public Class ComponentOccurrence
         Private ReadOnly _proxies As New Dictionary(Of Object, Object)
 
-        ' The proxy comes back through result: an edge or face of the part gets its proxy in this
+        ' The proxy comes back through result: an edge, face or sketch point of the part gets its proxy in this
         ' occurrence, its geometry placed by the occurrence's transformation (one proxy per entity,
-        ' so a face's edges and an edge's faces and vertices are proxies too); anything else leaves result as it was.
+        ' so a face's edges and an edge's faces and vertices are proxies too; a sketch point keeps its place in its
+        ' sketch); anything else leaves result as it was.
         Public Overridable Sub CreateGeometryProxy(geometry As Object, ByRef result As Object)
-            If (TypeOf geometry Is Edge AndAlso Not TypeOf geometry Is EdgeProxy) OrElse (TypeOf geometry Is Face AndAlso Not TypeOf geometry Is FaceProxy) Then
+            If (TypeOf geometry Is Edge AndAlso Not TypeOf geometry Is EdgeProxy) OrElse (TypeOf geometry Is Face AndAlso Not TypeOf geometry Is FaceProxy) OrElse
+               (TypeOf geometry Is SketchPoint AndAlso Not TypeOf geometry Is SketchPointProxy) Then
                 result = ProxyOf(geometry)
             End If
         End Sub
@@ -33,6 +35,12 @@ Namespace Inventor
                 Dim vp As New VertexProxy() With {.Point = Placed(DirectCast(native, Vertex).Point)}
                 _proxies(native) = vp
                 Return vp
+            End If
+            If TypeOf native Is SketchPoint Then
+                Dim sp = DirectCast(native, SketchPoint)
+                Dim spp As New SketchPointProxy() With {.ContainingOccurrence = Me, .NativeObject = sp, .Geometry = sp.Geometry, .Parent = sp.Parent}
+                _proxies(native) = spp
+                Return spp
             End If
             If TypeOf native Is SurfaceBody Then
                 ' The body seen in the assembly: its pieces placed by the transformation.
@@ -84,6 +92,11 @@ Namespace Inventor
             End If
             Return g
         End Function
+    End Class
+
+    Partial Public Class SketchPointProxy
+        Public Property ContainingOccurrence As ComponentOccurrence
+        Public Property NativeObject As SketchPoint
     End Class
 
     Partial Public Class Plane
