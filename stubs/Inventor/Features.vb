@@ -285,6 +285,12 @@ Namespace Inventor
     End Class
 
     Partial Public Class ExtrudeFeature
+        Public ReadOnly Property Faces As Faces
+            Get
+                Return DirectCast(GetValue("Faces"), Faces)
+            End Get
+        End Property
+
         Friend Sub Own(cut As IEnumerable(Of Face))
             For Each face In If(cut, New List(Of Face))
                 face.CreatedByFeature = Me
