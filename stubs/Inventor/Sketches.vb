@@ -36,7 +36,7 @@ Namespace Inventor
 
         Friend Sub New(owner As PlanarSketches, planarEntity As Object)
             _owner = owner
-            PlanarEntity = planarEntity
+            Me.PlanarEntity = planarEntity
             Frame = FrameOf(planarEntity)
             PlanarEntityGeometry = NewPlane(Frame(0), Frame(3))
             Visible = True
