@@ -90,17 +90,19 @@ Public Class HoleProjectionTests
         Assert.Equal({"ISO 7379 8 30 M6 10.ipt @ B:1", "ISO 7379 8 30 M6 10.ipt @ B:1"}, Screws())
     End Sub
 
-    ' FASOLKI RZUTY: the target's top face, A's Ø9 holes and an edge along x picked: each hole gives B a slot along the
-    ' edge, its end holes Ø9 10 mm apart and its straight part cut through between them, its walls 9 mm apart.
+    ' FASOLKI RZUTY with fasteners: the target's far face, A's M8 threads (Ø6.8) and an edge along x picked: each thread
+    ' gives B a slot along the edge, its end holes Ø9 10 mm apart and its straight part cut through between them, its
+    ' walls 9 mm apart, and takes the socket screw long enough for B and the thread, put in from B's far face.
     <Fact>
-    Public Sub SlotProjectionCutsTheSlotsBetweenTheirEndHoles()
-        Dim source = Plate("A.ipt", 2, 3, 0.45)
+    Public Sub SlotProjectionCutsTheSlotsAndInsertsTheirScrews()
+        SocketScrews()
+        Dim source = Plate("A.ipt", 2, 3, 0.34)
         Dim occs = Assembly(source, _target)
         Dim walls = Faces(source).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f))
         Dim alongX = CType(FaceZ(source, 1).Edges, IEnumerable).Cast(Of Edge)().First(Function(e) Math.Abs(e.Geometry.StartPoint.Y - e.Geometry.EndPoint.Y) < 0.0001)
 
-        RunRoboHole({"RH_Fasolka", "RH_FasolkaInsertFasteners=False"},
-                    {Proxy(occs(1), FaceZ(_target, 1))}.Concat(walls).Concat({Nothing, Proxy(occs(0), alongX)}).ToArray())
+        RunRoboHole({"RH_Fasolka", "RH_FasolkaInsertFasteners=True"},
+                    {Proxy(occs(1), FaceZ(_target, -1))}.Concat(walls).Concat({Nothing, Proxy(occs(0), alongX)}).ToArray())
 
         Dim target = Reopened(_target)
         Assert.Equal({"Ø9 25,30", "Ø9 35,30", "Ø9 65,30", "Ø9 75,30"}, HoleWalls(target))
@@ -109,6 +111,7 @@ Public Class HoleProjectionTests
                      cut.Faces.Cast(Of Face)().Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kPlaneSurface AndAlso Math.Abs(f.Geometry.Normal.Y) > 0.5).
                          Select(Function(f) String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.#},{1:0.#} {2:0.#}..{3:0.#}", f.PointOnFace.X * 10, f.PointOnFace.Y * 10,
                                                           f.Evaluator.RangeBox.MinPoint.Z * 10, f.Evaluator.RangeBox.MaxPoint.Z * 10)).OrderBy(Function(x) x))
+        Assert.Equal({"ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 4762 M8x1.25 30.ipt @ A:1"}, Screws())
     End Sub
 
 End Class
