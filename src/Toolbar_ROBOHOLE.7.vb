@@ -31,10 +31,13 @@ Partial Public Class Toolbar_ROBOHOLE
     End Property
 
     ''' <summary>
-    ''' The slot width typed in the toolbar, in mm (the editor holds cm).
+    ''' The slot width chosen in the toolbar, in mm: the combo's, or with INNA the one typed in the
+    ''' editor (which holds cm).
     ''' </summary>
     Friend ReadOnly Property SlotWidthMm As Double
         Get
+            Dim chosen = SafeSelectedComboText(_comboBoxSlotWidth)
+            If chosen <> "" AndAlso chosen <> "INNA" Then Return Val(chosen)
             If _valueEditorCustomWidth Is Nothing Then Return 0.0
             Return CDbl(_valueEditorCustomWidth.Value) * 10.0
         End Get
