@@ -233,6 +233,14 @@ Namespace Inventor
             Collect(piece)
         End Sub
 
+        ' A block taken away from the body as made: its sides and edges against the pieces there, the
+        ' edges it cuts trimmed.
+        Friend Sub CutBlock(piece As BodyPiece)
+            AddBlock(piece)
+            BlockEdges(piece)
+            TrimEdges()
+        End Sub
+
         ' The pieces whose boxes meet the box lo..hi.
         Private Function Near(lo As Double(), hi As Double()) As List(Of BodyPiece)
             Return Pieces.Where(Function(x) x.Reaches(lo, hi)).ToList()

@@ -234,7 +234,13 @@ Namespace Inventor
                 For Each pt In bt("Pieces")
                     Dim piece As New BodyPiece() With {.IsBlock = CBool(pt("Block")), .Subtract = CBool(pt("Subtract")), .Min = Doubles(pt("Min")), .Max = Doubles(pt("Max")),
                         .Base = Doubles(pt("Base")), .Axis = Doubles(pt("Axis")), .Radius = CDbl(pt("Radius")), .Height = CDbl(pt("Height"))}
-                    If piece.IsBlock Then body.AddBlock(piece) Else body.AddCylinder(piece)
+                    If piece.IsBlock AndAlso piece.Subtract Then
+                        body.CutBlock(piece)
+                    ElseIf piece.IsBlock Then
+                        body.AddBlock(piece)
+                    Else
+                        body.AddCylinder(piece)
+                    End If
                     Dim owners = pt("Faces").ToList()
                     For i = 0 To Math.Min(owners.Count, piece.Faces.Count) - 1
                         If owners(i).Type = JTokenType.Null Then Continue For

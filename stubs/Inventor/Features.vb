@@ -237,6 +237,7 @@ Namespace Inventor
             If depth <= 0 Then Throw New InvalidOperationException("The extrusion misses the body.")
             Dim at = Function(p As Object) DirectCast(p, SketchPoint).Geometry
             For Each region In Loops(entities)
+                Dim block As BodyPiece = Nothing
                 Dim ends = region.Where(Function(e) TypeOf e Is SketchLine).SelectMany(Function(e) {at(e.GetValue("StartSketchPoint")), at(e.GetValue("EndSketchPoint"))}).ToList()
                 If ends.Count >= 4 Then
                     Dim box As New Box() With {.IsEmpty = True}
@@ -244,13 +245,13 @@ Namespace Inventor
                         Dim q = Xyz(sketch.ToModel(p))
                         box.Extend(ToPoint(q)) : box.Extend(ToPoint(Add3(q, Scale(axis, depth))))
                     Next
-                    Dim block As New BodyPiece() With {.IsBlock = True, .Subtract = True, .Min = Xyz(box.MinPoint), .Max = Xyz(box.MaxPoint)}
-                    body.AddBlock(block)
-                    feature.Own(block.Faces)
+                    block = New BodyPiece() With {.IsBlock = True, .Subtract = True, .Min = Xyz(box.MinPoint), .Max = Xyz(box.MaxPoint)}
                 End If
                 For Each round In region.Where(Function(e) e.GetValue("CenterSketchPoint") IsNot Nothing)
                     feature.Own(body.Cut(sketch.ToModel(at(round.GetValue("CenterSketchPoint"))), axis, CDbl(round.GetValue("Radius")), depth))
                 Next
+                ' The block after the round ends, so its sides and edges are found against them.
+                If block IsNot Nothing Then body.CutBlock(block) : feature.Own(block.Faces)
             Next
             PartFeatures.Changed(_def)
             Return feature
