@@ -39,14 +39,20 @@ Namespace Inventor
         ' Its box meets the box lo..hi (its own box taken once it is in a body).
         Private _lo, _hi As Double()
         Public Function Reaches(lo As Double(), hi As Double()) As Boolean
-            If _lo Is Nothing Then
-                _lo = If(IsBlock, Min, Enumerable.Range(0, 3).Select(Function(i) Math.Min(Base(i), Base(i) + Axis(i) * Height) - Radius).ToArray())
-                _hi = If(IsBlock, Max, Enumerable.Range(0, 3).Select(Function(i) Math.Max(Base(i), Base(i) + Axis(i) * Height) + Radius).ToArray())
-            End If
+            Bounds()
             For i = 0 To 2
                 If _lo(i) > hi(i) + 0.000001 OrElse _hi(i) < lo(i) - 0.000001 Then Return False
             Next
             Return True
+        End Function
+
+        ' Its box's corners, lowest and highest.
+        Public Function Bounds() As Double()()
+            If _lo Is Nothing Then
+                _lo = If(IsBlock, Min, Enumerable.Range(0, 3).Select(Function(i) Math.Min(Base(i), Base(i) + Axis(i) * Height) - Radius).ToArray())
+                _hi = If(IsBlock, Max, Enumerable.Range(0, 3).Select(Function(i) Math.Max(Base(i), Base(i) + Axis(i) * Height) + Radius).ToArray())
+            End If
+            Return {_lo, _hi}
         End Function
 
         ' Within the cylinder's cross-section along its length: a hole's mouth, not the face it opens in.
@@ -177,8 +183,30 @@ Namespace Inventor
             SetValue("Faces", New Faces())
             SetValue("Edges", New Edges())
             SetValue("IsPointInside", New Func(Of Object(), Object)(Function(a) Containment(a(0))))
-            SetValue("Volume", New Func(Of Object(), Object)(Function(a) Pieces.Sum(Function(x) If(x.Subtract, -x.Volume, x.Volume))))
+            SetValue("Volume", New Func(Of Object(), Object)(Function(a) Pieces.Sum(Function(x) If(x.Subtract, -CutVolume(x), x.Volume))))
         End Sub
+
+        ' What a piece taken away takes: all its volume when it lies in a block of material and meets no
+        ' piece taken away before it; else its volume by the share of 24 x 24 x 24 points across its box,
+        ' of those in it, that lie in material and in no piece taken away before it (cuts overlap).
+        Private Function CutVolume(piece As BodyPiece) As Double
+            Dim box = piece.Bounds(), around = Near(box(0), box(1))
+            Dim added = around.Where(Function(x) Not x.Subtract).ToList(), before = around.Where(Function(x) x.Subtract AndAlso Pieces.IndexOf(x) < Pieces.IndexOf(piece)).ToList()
+            If before.Count = 0 AndAlso added.Any(Function(x) x.IsBlock AndAlso x.Where(box(0), 0.000001) >= 0 AndAlso x.Where(box(1), 0.000001) >= 0) Then Return piece.Volume
+            Const n = 24
+            Dim inside = 0, taken = 0
+            For i = 0 To n - 1
+                For j = 0 To n - 1
+                    For k = 0 To n - 1
+                        Dim p = {box(0)(0) + (box(1)(0) - box(0)(0)) * (i + 0.5) / n, box(0)(1) + (box(1)(1) - box(0)(1)) * (j + 0.5) / n, box(0)(2) + (box(1)(2) - box(0)(2)) * (k + 0.5) / n}
+                        If piece.Where(p, 0) < 0 Then Continue For
+                        inside += 1
+                        If added.Any(Function(x) x.Where(p, 0) = 1) AndAlso Not before.Any(Function(x) x.Where(p, 0) >= 0) Then taken += 1
+                    Next
+                Next
+            Next
+            Return If(inside = 0, 0, piece.Volume * taken / inside)
+        End Function
 
         Friend ReadOnly Property FaceList As StubCollection
             Get
