@@ -74,15 +74,7 @@ Public Class DrawingDimsTests
         Next
         Dim rule As New ThisRule_Draw(_app, Nothing)
         Dim state As New Dictionary(Of String, Object) From {{"oPartDoc", part}, {"screenFrozen", False}, {"cutoutsDetected", False}}
-        For Each name In {"CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery", "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze"}
-            Dim m = GetType(ThisRule_Draw).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance)
-            Dim ps = m.GetParameters()
-            Dim args = ps.Select(Function(p) If(state.ContainsKey(p.Name), state(p.Name), Nothing)).ToArray()
-            m.Invoke(rule, args)
-            For i = 0 To ps.Length - 1
-                If ps(i).ParameterType.IsByRef Then state(ps(i).Name) = args(i)
-            Next
-        Next
+        Steps(rule, state, "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery", "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze")
         Dim cutouts = DirectCast(state("cutoutFeatures"), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim widoki As New UtworzWidoki(_app, drawing.Sheets(1), part) With {.DetectedCutouts = cutouts}

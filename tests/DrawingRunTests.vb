@@ -78,20 +78,6 @@ Public Class DrawingRunTests
         Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
     End Function
 
-    ' Runs the rule's private steps in order: each takes the state's values by its parameters' names
-    ' and leaves there what it sets (ByRef) and what it returns (under its own name).
-    Private Shared Sub Steps(target As Object, state As Dictionary(Of String, Object), ParamArray names As String())
-        For Each name In names
-            Dim m = target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance)
-            Dim ps = m.GetParameters()
-            Dim args = ps.Select(Function(p) If(state.ContainsKey(p.Name), state(p.Name), Nothing)).ToArray()
-            state(name) = m.Invoke(target, args)
-            For i = 0 To ps.Length - 1
-                If ps(i).ParameterType.IsByRef Then state(ps(i).Name) = args(i)
-            Next
-        Next
-    End Sub
-
     ' ROBO DRAW of a part as its button starts it (manual mode), Main's steps between its spinner
     ' calls: the user picks the 100 x 60 x 10 mm plate's top face as its contour and ends with Esc; the
     ' drawing gets its views, sized by the model, dimensions, a hole table with a row per hole, the

@@ -13,19 +13,6 @@ Public Class DrawingSectionChoiceTests
         MyBase.New("evtavo-section-")
     End Sub
 
-    ' The rule's private steps in order, each taking the state's values by its parameters' names and
-    ' leaving there what it sets (ByRef).
-    Private Shared Sub Steps(target As Object, state As Dictionary(Of String, Object), ParamArray names As String())
-        For Each name In names
-            Dim m = target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance)
-            Dim ps = m.GetParameters()
-            Dim args = ps.Select(Function(p) If(state.ContainsKey(p.Name), state(p.Name), Nothing)).ToArray()
-            m.Invoke(target, args)
-            For i = 0 To ps.Length - 1
-                If ps(i).ParameterType.IsByRef Then state(ps(i).Name) = args(i)
-            Next
-        Next
-    End Sub
 
     Private Function PlanSections(part As PartDocument) As AnalizaTabeliIRzutow
         part.Activate()

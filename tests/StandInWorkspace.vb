@@ -54,3 +54,19 @@ Friend Module StandInParts
         features.AddByDefinition(definition)
     End Sub
 End Module
+
+' A job's private steps run in its entry's order: each takes the state's values by its parameters' names
+' and leaves there what it sets (ByRef) and what it returns (under its own name).
+Friend Module JobSteps
+    Friend Sub Steps(target As Object, state As Dictionary(Of String, Object), ParamArray names As String())
+        For Each name In names
+            Dim m = target.GetType().GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Dim ps = m.GetParameters()
+            Dim args = ps.Select(Function(p) If(state.ContainsKey(p.Name), state(p.Name), Nothing)).ToArray()
+            state(name) = m.Invoke(target, args)
+            For i = 0 To ps.Length - 1
+                If ps(i).ParameterType.IsByRef Then state(ps(i).Name) = args(i)
+            Next
+        Next
+    End Sub
+End Module
