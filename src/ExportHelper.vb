@@ -171,7 +171,7 @@ Public Class ExportHelper
 
             ' The laser access and part-drawing checks were made by ExportDXF_Laser.
             EksportujDxfZIni(doc, outputFolder, fileName, "TELDENEX_L.ini")
-            ' This must match the path ExportDXF_WithIni builds from outputFolder and fileName.
+            ' This must match the path EksportujDxfZIni builds from outputFolder and fileName.
             Dim laserDxfPath As String = IO.Path.Combine(outputFolder, fileName & ".dxf")
             CleanLaserDxfLayers(laserDxfPath, GetLaserLayersToKeep())
         Finally
