@@ -86,6 +86,10 @@ Namespace Inventor
         Friend Function ToPoint(a As Double()) As Point
             Return New Point(a(0), a(1), a(2))
         End Function
+        ' How far a circle of radius r square to the unit axis reaches along x, y and z from its centre.
+        Friend Function CircleReach(axis As Double(), r As Double) As Double()
+            Return axis.Select(Function(a) r * Math.Sqrt(Math.Max(0, 1 - a * a))).ToArray()
+        End Function
         ' Any unit vector square to n.
         Friend Function Perpendicular(n As Double()) As Double()
             Return Unit(Cross(n, If(Math.Abs(n(0)) < 0.9, New Double() {1, 0, 0}, New Double() {0, 1, 0})))
@@ -673,8 +677,8 @@ Namespace Inventor
                     Else
                         For Each t In {0.0, piece.Height}
                             Dim c = Add3(piece.Base, Scale(piece.Axis, t))
-                            box.Extend(ToPoint(Sub3(c, {piece.Radius, piece.Radius, piece.Radius})))
-                            box.Extend(ToPoint(Add3(c, {piece.Radius, piece.Radius, piece.Radius})))
+                            box.Extend(ToPoint(Sub3(c, CircleReach(piece.Axis, piece.Radius))))
+                            box.Extend(ToPoint(Add3(c, CircleReach(piece.Axis, piece.Radius))))
                         Next
                     End If
                 Next
@@ -895,8 +899,8 @@ Namespace Inventor
                         box.Extend(DirectCast(e.Geometry, LineSegment).StartPoint) : box.Extend(DirectCast(e.Geometry, LineSegment).EndPoint)
                     ElseIf TypeOf e.Geometry Is Circle Then
                         Dim c = DirectCast(e.Geometry, Circle)
-                        Dim r = CDbl(c.Radius), o = Xyz(c.Center)
-                        box.Extend(ToPoint(Sub3(o, {r, r, r}))) : box.Extend(ToPoint(Add3(o, {r, r, r})))
+                        Dim reach = CircleReach(Unit(Xyz(c.Normal)), CDbl(c.Radius)), o = Xyz(c.Center)
+                        box.Extend(ToPoint(Sub3(o, reach))) : box.Extend(ToPoint(Add3(o, reach)))
                     End If
                 Next
                 Return box
