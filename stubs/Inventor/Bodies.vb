@@ -86,6 +86,14 @@ Namespace Inventor
         Friend Function ToPoint(a As Double()) As Point
             Return New Point(a(0), a(1), a(2))
         End Function
+        ' The last point still inside between tIn (inside) and tOut (outside), found by halving n times.
+        Friend Function LastInside(inside As Func(Of Double, Boolean), tIn As Double, tOut As Double, n As Integer) As Double
+            For k = 1 To n
+                Dim m = (tIn + tOut) / 2
+                If inside(m) Then tIn = m Else tOut = m
+            Next
+            Return tIn
+        End Function
         ' How far a circle of radius r square to the unit axis reaches along x, y and z from its centre.
         Friend Function CircleReach(axis As Double(), r As Double) As Double()
             Return axis.Select(Function(a) r * Math.Sqrt(Math.Max(0, 1 - a * a))).ToArray()
@@ -379,13 +387,7 @@ Namespace Inventor
                 Dim ok = ts.Select(kept).ToList()
                 If ok.All(Function(k) k) Then Continue For
                 ' Where a kept sample is next to one cut away, the end of the stretch, by halving.
-                Dim edgeOf = Function(tIn As Double, tOut As Double) As Double
-                                 For k = 1 To 50
-                                     Dim m = (tIn + tOut) / 2
-                                     If kept(m) Then tIn = m Else tOut = m
-                                 Next
-                                 Return tIn
-                             End Function
+                Dim edgeOf = Function(tIn As Double, tOut As Double) LastInside(kept, tIn, tOut, 50)
                 ' Stretches as (start, end) parameters; on a circle one may run on past 2 pi.
                 Dim runs As New List(Of Double())
                 Dim first = If(circle Is Nothing, 0, ok.IndexOf(False))

@@ -321,13 +321,7 @@ Namespace Inventor
                             Dim o = ln(0), dir = ln(1), t0 = Dot(Sub3(mid, o), dir) - reach, steps = 600, dt = 2 * reach / steps
                             Dim at = Function(t As Double) Add3(o, BodyMath.Scale(dir, t))
                             Dim inside = Function(t As Double) inStretch(at(t)) AndAlso OnFaceOf(b, piece, f, at(t))
-                            Dim edge = Function(outT As Double, inT As Double)
-                                           For i = 1 To 40
-                                               Dim h = (outT + inT) / 2
-                                               If inside(h) Then inT = h Else outT = h
-                                           Next
-                                           Return inT
-                                       End Function
+                            Dim edge = Function(outT As Double, inT As Double) BodyMath.LastInside(inside, inT, outT, 40)
                             Dim start = Double.NaN
                             For i = 0 To steps
                                 Dim t = t0 + i * dt, isIn = inside(t)
