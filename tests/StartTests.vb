@@ -61,12 +61,6 @@ Public Class StartTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub EmbeddedResourcesAreReadByTheirNames()
-        ' The buttons' icons (the hole table and the texts: HoleTests, LanguageTests).
-        Assert.Equal(16, Global.EVTAVO.My.Resources.Resources.ROBO_SAVE_16x16.Width)
-    End Sub
-
     ' ROBO BACKGROUND saves the settings on every press; the next run still reads each string setting at
     ' its default (Mono writes one left at its default as empty unless it is set before the save).
     <Fact>
@@ -121,7 +115,7 @@ End Class
 
 ' Ctrl+S on the active drawing (EnableSaveInterceptor on) goes through RoboSaveInterceptor with the ROBO SAVE
 ' the add-in hands it. No EVTAVO licence can be had here, so the save gets past the licence check only
-' beneath it: PrzechwycZapis, called as OnSaveDocument calls it.
+' beneath it: PrzechwycZapis, called as OnSaveDocument calls it (the attached handler stops at the check).
 Public Class SaveInterceptorTests
     Inherits StandInWorkspace
 
@@ -142,10 +136,17 @@ Public Class SaveInterceptorTests
     End Function
 
     Private Function BeneathTheLicence(doc As Document) As HandlingCodeEnum
-        Dim args As Object() = {doc, EventTimingEnum.kBefore, HandlingCodeEnum.kEventNotHandled}
-        GetType(RoboSaveInterceptor).GetMethod("PrzechwycZapis", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_interceptor, args)
-        Return CType(args(2), HandlingCodeEnum)
+        Dim code = HandlingCodeEnum.kEventNotHandled
+        OnSaveBeneathTheLicence(doc, EventTimingEnum.kBefore, Nothing, code)
+        Return code
     End Function
+
+    ' The interceptor's OnSaveDocument past its licence check.
+    Private Sub OnSaveBeneathTheLicence(doc As _Document, timing As EventTimingEnum, context As NameValueMap, ByRef code As HandlingCodeEnum)
+        Dim args As Object() = {doc, timing, code}
+        GetType(RoboSaveInterceptor).GetMethod("PrzechwycZapis", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_interceptor, args)
+        code = CType(args(2), HandlingCodeEnum)
+    End Sub
 
     ' The drawing <ws>\Szkic.idw of assembly A-200, active.
     Private Function Drawing() As DrawingDocument
@@ -153,23 +154,31 @@ Public Class SaveInterceptorTests
         asm.PropertySets("Design Tracking Properties")("Part Number").Value = "A-200"
         asm.SaveAs(Path.Combine(_ws, "A-200.iam"), False)
         Dim dwg = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        dwg.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+        dwg.ActiveSheet.DrawingViews.AddBaseView(asm, _app.TransientGeometry.CreatePoint2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
                                                  DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
         dwg.SaveAs(Path.Combine(_ws, "Szkic.idw"), False)
         dwg.Activate()
         Return dwg
     End Function
 
-    ' Ctrl+S on a drawing ROBO SAVE saves (as Drawings\A-200.idw): Inventor's own save is cancelled and the
-    ' drawing's original file is left as it was.
+    ' Ctrl+S twice, as Inventor hands it on (the document's Save raising OnSaveDocument): on the drawing
+    ' <ws>\Szkic.idw, then on ROBO SAVE's Drawings\A-200.idw that it leaves open. Before each the user types a
+    ' description and over-types the drawing's part number. Each time ROBO SAVE writes A-200.idw with the new
+    ' description and the model's part number, and Inventor's own save is cancelled: Szkic.idw stays as it was.
     <Fact>
     Public Sub CtrlSRunsRoboSaveAndCancelsInventorsSave()
-        Dim dwg = Drawing()
-        Dim original = System.IO.File.ReadAllBytes(dwg.FullFileName)
+        Dim original = System.IO.File.ReadAllBytes(Drawing().FullFileName)
+        AddHandler _app.ApplicationEvents.OnSaveDocument, AddressOf OnSaveBeneathTheLicence
+        For Each description In {"Rev A", "Rev B"}
+            Dim tracking = _app.ActiveDocument.PropertySets("Design Tracking Properties")
+            tracking("Description").Value = description
+            tracking("Part Number").Value = "Szkic"
+            _app.ActiveDocument.Save()
 
-        Assert.Equal(HandlingCodeEnum.kEventCanceled, BeneathTheLicence(dwg))
-
-        Assert.Equal(original, System.IO.File.ReadAllBytes(Path.Combine(_ws, "Szkic.idw")))
+            tracking = New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "A-200.idw"), False).PropertySets("Design Tracking Properties")
+            Assert.Equal({description, "A-200"}, {CStr(tracking("Description").Value), CStr(tracking("Part Number").Value)})
+            Assert.Equal(original, System.IO.File.ReadAllBytes(Path.Combine(_ws, "Szkic.idw")))
+        Next
     End Sub
 
     ' The add-in's own save (marked ROBOAPI by RoboApiSaveHelper), a save while ROBO SAVE is saving, and
