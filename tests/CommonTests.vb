@@ -22,7 +22,7 @@ Public Class CommonTests
 
     Private Function DrawingOf(model As Document) As DrawingDocument
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        drawing.ActiveSheet.DrawingViews.AddBaseView(model, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+        drawing.ActiveSheet.DrawingViews.AddBaseView(model, _app.TransientGeometry.CreatePoint2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
                                                      DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
         drawing.Activate()
         Return drawing
@@ -150,8 +150,8 @@ Public Class CommonTests
     Private Function Cube(name As String) As Document
         Dim part = CType(SavedDocument(DocumentTypeEnum.kPartDocumentObject, name), PartDocument)
         Dim box = _app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0))
-        box.Extend(New Point(1, 1, 1))
+        box.Extend(_app.TransientGeometry.CreatePoint(0, 0, 0))
+        box.Extend(_app.TransientGeometry.CreatePoint(1, 1, 1))
         Import(part, _app.TransientBRep.CreateSolidBlock(box))
         Return part
     End Function

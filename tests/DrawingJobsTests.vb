@@ -17,7 +17,7 @@ Public Class DrawingJobsTests
         asm.PropertySets("Design Tracking Properties")("Part Number").Value = partNumber
         asm.SaveAs(Path.Combine(_ws, partNumber & ".iam"), False)
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        drawing.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+        drawing.ActiveSheet.DrawingViews.AddBaseView(asm, _app.TransientGeometry.CreatePoint2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
                                                      DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
         Return drawing
     End Function
@@ -47,17 +47,18 @@ Public Class DrawingJobsTests
         Try
             MySettings.Default.TemplateBindingList = "_;;Standard.idw;;;;;LIB;;;;;;;Krawędzie widoczne (ISO)"
             Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-            Dim box = _app.TransientGeometry.CreateBox()
-            box.Extend(New Point(0, 0, 0))
-            box.Extend(New Point(4, 2, 1))
+            Dim tg = _app.TransientGeometry
+            Dim box = tg.CreateBox()
+            box.Extend(tg.CreatePoint(0, 0, 0))
+            box.Extend(tg.CreatePoint(4, 2, 1))
             Import(part, _app.TransientBRep.CreateSolidBlock(box))
             part.SaveAs(Path.Combine(_ws, "P200.ipt"), False)
             Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
             Dim sheet = drawing.ActiveSheet
-            Dim front = sheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
-            sheet.DrawingViews.AddBaseView(part, New Point2d(30, 15), 1.0, ViewOrientationTypeEnum.kIsoTopRightViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = "WIDOK ISO"
+            Dim front = sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+            sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(30, 15), 1.0, ViewOrientationTypeEnum.kIsoTopRightViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = "WIDOK ISO"
             Dim edge = front.DrawingCurves().Cast(Of DrawingCurve)().First()
-            sheet.DrawingDimensions.GeneralDimensions.AddLinear(New Point2d(15, 20), sheet.CreateGeometryIntent(edge, PointIntentEnum.kStartPointIntent), sheet.CreateGeometryIntent(edge, PointIntentEnum.kEndPointIntent))
+            sheet.DrawingDimensions.GeneralDimensions.AddLinear(tg.CreatePoint2d(15, 20), sheet.CreateGeometryIntent(edge, PointIntentEnum.kStartPointIntent), sheet.CreateGeometryIntent(edge, PointIntentEnum.kEndPointIntent))
             Dim helper As New ExportHelper(_app)
             Dim folder = Path.Combine(_ws, RoboFolders.DxfName, "LASER")
             Directory.CreateDirectory(folder)
@@ -130,7 +131,7 @@ Public Class DrawingJobsTests
     ' A pin of 1 cm diameter saved as <ws>\<name>.ipt with the given BOM structure and text parameter OTWARCIE.
     Private Function SavedPin(name As String, bom As BOMStructureEnum) As PartDocument
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Import(part, _app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.5, 0.5, 0.5))
+        Import(part, _app.TransientBRep.CreateSolidCylinderCone(_app.TransientGeometry.CreatePoint(0, 0, 0), _app.TransientGeometry.CreatePoint(0, 0, 2), 0.5, 0.5, 0.5))
         part.ComponentDefinition.BOMStructure = bom
         part.ComponentDefinition.Parameters.UserParameters.AddByValue("OTWARCIE", "", "Text")
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
@@ -299,7 +300,7 @@ Public Class DrawingJobsTests
             Dim drawing = AssemblyDrawing("Z210")
             TitleBlock(drawing, "TB1")
             drawing.ActiveSheet.AddTitleBlock(TitleBlock(drawing, "TABELKA"))
-            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "PD_A"), New Point2d(40, 1))
+            drawing.ActiveSheet.SketchedSymbols.Add(drawing.SketchedSymbolDefinitions.AddFromLibrary("LIB", "PD_A"), _app.TransientGeometry.CreatePoint2d(40, 1))
 
             Call New ThisRule_ROBOTITLEBLOCK(_app).Start()
 
@@ -317,9 +318,9 @@ Public Class DrawingJobsTests
     <Fact>
     Public Sub CopyIdwReadsTheHoleTablePointsFromItsCsvExport()
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        Dim view = drawing.ActiveSheet.DrawingViews.AddBaseView(DrilledPlates.Plate(_app, _ws, "P210", 10, 6, 0.34, 2, 3, 7.5, 4.25), New Point2d(20, 15), 1.0,
+        Dim view = drawing.ActiveSheet.DrawingViews.AddBaseView(DrilledPlates.Plate(_app, _ws, "P210", 10, 6, 0.34, 2, 3, 7.5, 4.25), _app.TransientGeometry.CreatePoint2d(20, 15), 1.0,
                                                                 ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
-        Dim table = drawing.ActiveSheet.HoleTables.Add(view, New Point2d(2, 28))
+        Dim table = drawing.ActiveSheet.HoleTables.Add(view, _app.TransientGeometry.CreatePoint2d(2, 28))
         ' The user moved the description to the front.
         table.HoleTableColumns(4).Reposition(1, True)
         Dim titles = Function() String.Join(" ", CType(table.HoleTableColumns, IEnumerable).Cast(Of HoleTableColumn)().Select(Function(c) c.Title))
@@ -338,7 +339,7 @@ Public Class DrawingJobsTests
         Dim part = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         drawing.ActiveSheet.Size = size
-        drawing.ActiveSheet.DrawingViews.AddBaseView(part, New Point2d(25, 20), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+        drawing.ActiveSheet.DrawingViews.AddBaseView(part, _app.TransientGeometry.CreatePoint2d(25, 20), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
                                                      DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = "WIDOK1"
         Return drawing
     End Function
@@ -350,7 +351,7 @@ Public Class DrawingJobsTests
         Dim saved = MySettings.Default.TemplateBindingList
         Try
             Dim drawing = PartDrawingOnSheet(DrawingSheetSizeEnum.kA3DrawingSheetSize)
-            Dim table = drawing.ActiveSheet.HoleTables.Add(drawing.ActiveSheet.DrawingViews("WIDOK1"), New Point2d(5, 25))
+            Dim table = drawing.ActiveSheet.HoleTables.Add(drawing.ActiveSheet.DrawingViews("WIDOK1"), _app.TransientGeometry.CreatePoint2d(5, 25))
 
             Call New ThisRule_SheetUp(_app, Nothing).Main()
 
@@ -442,13 +443,13 @@ Friend Module DrilledPlates
         Dim part = CType(app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         Dim def = part.ComponentDefinition
         Dim box = app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(w, d, 1))
+        box.Extend(app.TransientGeometry.CreatePoint(0, 0, 0)) : box.Extend(app.TransientGeometry.CreatePoint(w, d, 1))
         StandInParts.Import(part, app.TransientBRep.CreateSolidBlock(box))
         Dim top = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
         Dim sketch As PlanarSketch = def.Sketches.Add(top)
-        Dim pts As New ObjectCollection()
+        Dim pts = app.TransientObjects.CreateObjectCollection()
         For i = 0 To holes.Length - 1 Step 2
-            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(holes(i), holes(i + 1), 1))))
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(app.TransientGeometry.CreatePoint(holes(i), holes(i + 1), 1))))
         Next
         def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
         part.PropertySets("Design Tracking Properties")("Part Number").Value = name
@@ -463,15 +464,17 @@ Friend Module StandInSymbols
     ' A title block as a user draws one in a drawing: its definition and the 18 x 5.5 cm frame of its sketch.
     Friend Function TitleBlock(drawing As DrawingDocument, name As String) As TitleBlockDefinition
         Dim tb = drawing.TitleBlockDefinitions.Add(name)
-        tb.Sketch.SketchLines().AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(18, 5.5))
+        Dim tg = drawing.Parent.TransientGeometry
+        tb.Sketch.SketchLines().AddAsTwoPointRectangle(tg.CreatePoint2d(0, 0), tg.CreatePoint2d(18, 5.5))
         Return tb
     End Function
 
     Friend Sub SymbolLibrary(app As Inventor.Application, folder As String, name As String, ParamArray symbols As String())
         app.FileOptions.SymbolLibraryPath = folder
         Dim library = CType(app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim tg = app.TransientGeometry
         For Each symbol In symbols
-            CType(library.SketchedSymbolDefinitions.Add(symbol).Sketch, DrawingSketch).SketchLines.AddAsTwoPointRectangle(New Point2d(0, 0), New Point2d(4, 2))
+            CType(library.SketchedSymbolDefinitions.Add(symbol).Sketch, DrawingSketch).SketchLines.AddAsTwoPointRectangle(tg.CreatePoint2d(0, 0), tg.CreatePoint2d(4, 2))
         Next
         library.SaveAs(Path.Combine(folder, name & ".idw"), False)
         library.Close(True)

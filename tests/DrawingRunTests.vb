@@ -42,15 +42,15 @@ Public Class DrawingRunTests
     Private Function Plate(part As PartDocument, name As String, w As Double, d As Double, t As Double, r As Double, holes As Double()) As PartDocument
         Dim def = part.ComponentDefinition
         Dim box = _app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(w, d, t))
+        box.Extend(_app.TransientGeometry.CreatePoint(0, 0, 0)) : box.Extend(_app.TransientGeometry.CreatePoint(w, d, t))
         Dim base = def.Features.NonParametricBaseFeatures.CreateDefinition()
         base.BRepEntities = _app.TransientObjects.CreateObjectCollection({_app.TransientBRep.CreateSolidBlock(box)})
         def.Features.NonParametricBaseFeatures.AddByDefinition(base)
         Dim top = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
         Dim sketch As PlanarSketch = def.Sketches.Add(top)
-        Dim pts As New ObjectCollection()
+        Dim pts = _app.TransientObjects.CreateObjectCollection()
         For i = 0 To holes.Length - 1 Step 2
-            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(holes(i), holes(i + 1), t))))
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(holes(i), holes(i + 1), t))))
         Next
         def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
         part.ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("S235")
@@ -159,7 +159,7 @@ Public Class DrawingRunTests
         Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName), p4 = System.IO.File.ReadAllBytes(Path.Combine(drawings, "P4.idw"))
         ' The assembly's own drawing, made by hand.
         Dim z1 = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        z1.ActiveSheet.DrawingViews.AddBaseView(asm, New Point2d(20, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        z1.ActiveSheet.DrawingViews.AddBaseView(asm, _app.TransientGeometry.CreatePoint2d(20, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
         z1.SaveAs(Path.Combine(drawings, "Z1.idw"), False)
         z1.Close(True)
         asm.Activate()

@@ -59,7 +59,7 @@ Public Class HoleProjectionTests
         Dim sketch As PlanarSketch = def.Sketches.Add(FaceZ(part, -1))
         Dim pts = _app.TransientObjects.CreateObjectCollection()
         For Each x In {3.0, 7.0}
-            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(x, 3, 2))))
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(x, 3, 2))))
         Next
         Dim holes = def.Features.HoleFeatures
         holes.AddCBoreByDistanceExtent(pts, holes.CreateTapInfo(True, "ISO Metric profile", "M6x1", "6H", True), 0.8,

@@ -20,14 +20,14 @@ Public MustInherit Class RoboHoleSession
     ' the radius at x = 3 and 7 cm, y = 3 cm.
     Protected Function Plate(name As String, z0 As Double, z1 As Double, Optional holeRadius As Double = 0) As PartDocument
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Dim brep = _app.TransientBRep
-        Dim box = _app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, z0))
-        box.Extend(New Point(10, 6, z1))
+        Dim brep = _app.TransientBRep, tg = _app.TransientGeometry
+        Dim box = tg.CreateBox()
+        box.Extend(tg.CreatePoint(0, 0, z0))
+        box.Extend(tg.CreatePoint(10, 6, z1))
         Dim body = brep.CreateSolidBlock(box)
         If holeRadius > 0 Then
             For Each x In {3.0, 7.0}
-                brep.DoBoolean(body, brep.CreateSolidCylinderCone(New Point(x, 3, z0), New Point(x, 3, z1), holeRadius, holeRadius, holeRadius), BooleanTypeEnum.kBooleanTypeDifference)
+                brep.DoBoolean(body, brep.CreateSolidCylinderCone(tg.CreatePoint(x, 3, z0), tg.CreatePoint(x, 3, z1), holeRadius, holeRadius, holeRadius), BooleanTypeEnum.kBooleanTypeDifference)
             Next
         End If
         Import(part, body)
@@ -119,7 +119,7 @@ Public MustInherit Class RoboHoleSession
     ' A family's template part: a shank Ø8 x 20 mm.
     Protected Function Shank() As PartDocument
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False), PartDocument)
-        Import(part, _app.TransientBRep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4))
+        Import(part, _app.TransientBRep.CreateSolidCylinderCone(_app.TransientGeometry.CreatePoint(0, 0, 0), _app.TransientGeometry.CreatePoint(0, 0, 2), 0.4, 0.4, 0.4))
         Return part
     End Function
 

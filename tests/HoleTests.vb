@@ -19,8 +19,8 @@ Public Class HoleTests
     Private Shared Function ImportedPlate(app As Inventor.Application, cuts As Object(), Optional added As Object() = Nothing) As PartDocument
         Dim brep = app.TransientBRep
         Dim box = app.TransientGeometry.CreateBox()
-        box.Extend(New Point(-5, -3, 0))
-        box.Extend(New Point(5, 3, 1))
+        box.Extend(app.TransientGeometry.CreatePoint(-5, -3, 0))
+        box.Extend(app.TransientGeometry.CreatePoint(5, 3, 1))
         Dim plate = brep.CreateSolidBlock(box)
         For Each kind In {BooleanTypeEnum.kBooleanTypeDifference, BooleanTypeEnum.kBooleanTypeUnion}
             Dim c = If(kind = BooleanTypeEnum.kBooleanTypeUnion, If(added, {}), cuts)
@@ -70,9 +70,10 @@ Public Class HoleTests
     <Fact>
     Public Sub RoboNativeTurnsTheImportedHolesIntoHoleFeatures()
         Dim app As New Inventor.Application()
-        ImportedPlate(app, {New Point(-3.5, 0, 1), New Point(-3.5, 0, 0), 0.34, New Point(-1.5, 0, 1), New Point(-1.5, 0, 0), 0.45,
-                            New Point(1, 0, 1), New Point(1, 0, 0.5), 0.275, New Point(3.5, 0, 1), New Point(3.5, 0, 0), 0.4},
-                      {New Point(-3, 2, 1), New Point(-3, 2, 2), 0.25})
+        Dim tg = app.TransientGeometry
+        ImportedPlate(app, {tg.CreatePoint(-3.5, 0, 1), tg.CreatePoint(-3.5, 0, 0), 0.34, tg.CreatePoint(-1.5, 0, 1), tg.CreatePoint(-1.5, 0, 0), 0.45,
+                            tg.CreatePoint(1, 0, 1), tg.CreatePoint(1, 0, 0.5), 0.275, tg.CreatePoint(3.5, 0, 1), tg.CreatePoint(3.5, 0, 0), 0.4},
+                      {tg.CreatePoint(-3, 2, 1), tg.CreatePoint(-3, 2, 2), 0.25})
         Dim part = TryCast(app.ActiveDocument, PartDocument)
         Dim engine = PreparedEngine(app, part)
         Dim result As New RoboNativeResult()
@@ -98,7 +99,8 @@ Public Class HoleTests
     Public Sub NativeEngineReadsCounterboreAndSkipsItsWall()
         Dim app As New Inventor.Application()
         Dim reason As String = Nothing
-        Dim part = ImportedPlate(app, {New Point(0, 0, 1), New Point(0, 0, 0.6), 0.5, New Point(0, 0, 0.6), New Point(0, 0, 0), 0.25})
+        Dim tg = app.TransientGeometry
+        Dim part = ImportedPlate(app, {tg.CreatePoint(0, 0, 1), tg.CreatePoint(0, 0, 0.6), 0.5, tg.CreatePoint(0, 0, 0.6), tg.CreatePoint(0, 0, 0), 0.25})
         Dim engine = PreparedEngine(app, part)
         Dim hole = ReadHole(engine, Walls(part, 0.25).Single(), reason)
         Assert.True(hole IsNot Nothing, reason)
@@ -123,14 +125,14 @@ Public Class HoleTests
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         Dim def = part.ComponentDefinition
         Dim box = _app.TransientGeometry.CreateBox()
-        box.Extend(New Point(-5, -3, 0)) : box.Extend(New Point(5, 3, 1))
+        box.Extend(_app.TransientGeometry.CreatePoint(-5, -3, 0)) : box.Extend(_app.TransientGeometry.CreatePoint(5, 3, 1))
         Import(part, _app.TransientBRep.CreateSolidBlock(box))
         Dim faces As IEnumerable = def.SurfaceBodies(1).Faces
         Dim top = faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
         For i = 0 To holes.Length - 1 Step 3
             Dim sketch As PlanarSketch = def.Sketches.Add(top)
-            Dim pts As New ObjectCollection()
-            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(CDbl(holes(i)), CDbl(holes(i + 1)), 1))))
+            Dim pts = _app.TransientObjects.CreateObjectCollection()
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(CDbl(holes(i)), CDbl(holes(i + 1)), 1))))
             Dim size = If(TypeOf holes(i + 2) Is String, def.Features.HoleFeatures.CreateTapInfo(True, "ISO Metric profile", CStr(holes(i + 2)), "6H", True), holes(i + 2))
             def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, size, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
         Next

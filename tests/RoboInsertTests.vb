@@ -19,16 +19,16 @@ Public Class RoboInsertTests
         Directory.CreateDirectory(_ws)
         ' The plate: 100 x 60 x 10 mm with three through holes of 8.4 mm; the screw: a cylinder of 8 x 20 mm.
         Dim plate = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
-        Dim brep = _app.TransientBRep, box = _app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 6, 1))
+        Dim brep = _app.TransientBRep, tg = _app.TransientGeometry, box = tg.CreateBox()
+        box.Extend(tg.CreatePoint(0, 0, 0)) : box.Extend(tg.CreatePoint(10, 6, 1))
         Dim body = brep.CreateSolidBlock(box)
         For Each x In {2.0, 5.0, 8.0}
-            brep.DoBoolean(body, brep.CreateSolidCylinderCone(New Point(x, 3, 0), New Point(x, 3, 1), 0.42, 0.42, 0.42), BooleanTypeEnum.kBooleanTypeDifference)
+            brep.DoBoolean(body, brep.CreateSolidCylinderCone(tg.CreatePoint(x, 3, 0), tg.CreatePoint(x, 3, 1), 0.42, 0.42, 0.42), BooleanTypeEnum.kBooleanTypeDifference)
         Next
         Import(plate, body)
         plate.SaveAs(Path.Combine(_ws, "PLYTA.ipt"), False)
         Dim screw = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
-        Import(screw, brep.CreateSolidCylinderCone(New Point(0, 0, 0), New Point(0, 0, 2), 0.4, 0.4, 0.4))
+        Import(screw, brep.CreateSolidCylinderCone(tg.CreatePoint(0, 0, 0), tg.CreatePoint(0, 0, 2), 0.4, 0.4, 0.4))
         screw.SaveAs(Path.Combine(_ws, "SRUBA M8.ipt"), False)
         _asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         _asm.Activate()

@@ -16,17 +16,17 @@ Public Class SectionDimensionTests
     Private Function Plate() As PartComponentDefinition
         Dim part = CType(app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         Dim box = app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 6, 3))
+        box.Extend(app.TransientGeometry.CreatePoint(0, 0, 0)) : box.Extend(app.TransientGeometry.CreatePoint(10, 6, 3))
         StandInParts.Import(part, app.TransientBRep.CreateSolidBlock(box))
         Return part.ComponentDefinition
     End Function
 
-    Private Shared Function At(def As PartComponentDefinition, ParamArray xs As Double()) As ObjectCollection
+    Private Function At(def As PartComponentDefinition, ParamArray xs As Double()) As ObjectCollection
         Dim top = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5)
         Dim sketch As PlanarSketch = def.Sketches.Add(top)
-        Dim pts As New ObjectCollection()
+        Dim pts = app.TransientObjects.CreateObjectCollection()
         For Each x In xs
-            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(x, 3, 3))))
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(app.TransientGeometry.CreatePoint(x, 3, 3))))
         Next
         Return pts
     End Function
@@ -39,7 +39,7 @@ Public Class SectionDimensionTests
     Private Function Draw(def As PartComponentDefinition, Optional bx As Double = -1) As Sheet
         Dim drawing = CType(app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim sheet = drawing.ActiveSheet
-        Dim base = sheet.DrawingViews.AddBaseView(def.Document, New Point2d(20, 20), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+        Dim base = sheet.DrawingViews.AddBaseView(def.Document, app.TransientGeometry.CreatePoint2d(20, 20), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
                                                   DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
         base.Name = "WIDOK1"
         Dim section = Function(name As String, a As Point2d, b As Point2d, position As Point2d)
@@ -53,8 +53,9 @@ Public Class SectionDimensionTests
                           Return v
                       End Function
         ' The base view shows the plate's x, y from 15, 17: y = 3 is the sheet's 20.
-        section("A", New Point2d(14, 20), New Point2d(26, 20), New Point2d(20, 9))
-        If bx >= 0 Then section("B", New Point2d(15 + bx, 16), New Point2d(15 + bx, 24), New Point2d(8, 20))
+        Dim tg = app.TransientGeometry
+        section("A", tg.CreatePoint2d(14, 20), tg.CreatePoint2d(26, 20), tg.CreatePoint2d(20, 9))
+        If bx >= 0 Then section("B", tg.CreatePoint2d(15 + bx, 16), tg.CreatePoint2d(15 + bx, 24), tg.CreatePoint2d(8, 20))
 
         Call New WymiarowaniePrzekrojowNowe(sheet, app).UruchomWymiarowanie()
         Return sheet
@@ -156,8 +157,8 @@ Public Class SectionDimensionTests
         Dim def = Plate()
         Dim side = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5)
         Dim sketch As PlanarSketch = def.Sketches.Add(side)
-        Dim pts As New ObjectCollection()
-        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(0, 3, 1.5))))
+        Dim pts = app.TransientObjects.CreateObjectCollection()
+        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(app.TransientGeometry.CreatePoint(0, 3, 1.5))))
         def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, 1.0, 2.0, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
         Dim sheet = Draw(def)
         Dim curves = CType(sheet.DrawingViews("A").DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().ToList()

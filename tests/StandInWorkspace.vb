@@ -32,7 +32,7 @@ Public MustInherit Class StandInWorkspace
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         For Each viewName In If(viewNames.Length = 0, {"WIDOK1"}, viewNames)
-            drawing.ActiveSheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+            drawing.ActiveSheet.DrawingViews.AddBaseView(part, _app.TransientGeometry.CreatePoint2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
                                                          DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = viewName
         Next
         Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
@@ -50,7 +50,7 @@ Friend Module StandInParts
     Friend Sub Import(part As Inventor.PartDocument, ParamArray bodies As Object())
         Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
         Dim definition = features.CreateDefinition()
-        definition.BRepEntities = New Inventor.ObjectCollection(bodies)
+        definition.BRepEntities = part.Parent.TransientObjects.CreateObjectCollection(bodies)
         features.AddByDefinition(definition)
     End Sub
 End Module
