@@ -222,6 +222,8 @@ Public Class ThisRule_ROBOCOPYIDW
 
         Dim oAnalizaWidokow As New AnalizaTabeliIRzutow(_invApp, oTabeleModelu, Nothing)
         oAnalizaWidokow.WykonajAnalize(oNowySheet, ustawieniaSymboli.SymbolInfoLG_ASSY.Wysokosc, oWidokBazowySheet, wszystkieWidokiNazwy, Nothing, False)
+        ' The analysis's hole table only measured the sheet; the table COPY IDW positions is made below.
+        If oAnalizaWidokow.TabelaOtworowZAnalizy IsNot Nothing Then oAnalizaWidokow.TabelaOtworowZAnalizy.Delete()
 
         Dim oParametryArkusza As New ParametryArkusza(oNowySheet, tg, ustawieniaSymboli, TypModelu, oAnalizaWidokow.SzerokoscTabeli, oAnalizaWidokow.SzerokoscTabeliKonturu, oAnalizaWidokow.SzerokoscTabeliKonturu, 0, 0)
 

@@ -202,7 +202,7 @@ Public Class DrawingRunTests
 
     ' COPY IDW, ThisRule_ROBOCOPYIDW.Start's copy (KopiujRysunek; Start passes WPF colours to its spinner) of
     ' an A2 part drawing with a hole table on an old title block: the views are copied onto a new drawing
-    ' from the current template (title block TB1), on a sheet of the same size, the hole table is made
+    ' from the current template (title block TB1), on a sheet of the same size, one hole table is made
     ' again on the copied view with the source's holes, and the copy is saved over Drawings\P2.idw.
     <Fact>
     Public Sub CopyIdwRebuildsTheDrawingOnTheCurrentTemplate()
@@ -212,10 +212,10 @@ Public Class DrawingRunTests
         Dim oSheet = source.ActiveSheet
         oSheet.Size = DrawingSheetSizeEnum.kA2DrawingSheetSize
         oSheet.AddTitleBlock(TitleBlock(source, "STARA"))
-        Dim main = oSheet.DrawingViews.AddBaseView(part, New Point2d(20, 25), 2.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
+        Dim main = oSheet.DrawingViews.AddBaseView(part, _app.TransientGeometry.CreatePoint2d(20, 25), 2.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
         main.Name = "WIDOK1"
-        oSheet.DrawingViews.AddProjectedView(main, New Point2d(35, 25)).Name = "WIDOK PRAWY"
-        oSheet.HoleTables.Add(main, New Point2d(3, 40))
+        oSheet.DrawingViews.AddProjectedView(main, _app.TransientGeometry.CreatePoint2d(35, 25)).Name = "WIDOK PRAWY"
+        oSheet.HoleTables.Add(main, _app.TransientGeometry.CreatePoint2d(3, 40))
         Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
         source.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "P2.idw"), False)
         source.Activate()
@@ -228,7 +228,8 @@ Public Class DrawingRunTests
         Assert.Equal("TB1", saved.TitleBlock.Name)
         Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, saved.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name))
         Assert.Equal({20.0, 2.0}, saved.DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Width))
-        Dim rows = saved.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+        Dim table = Assert.Single(saved.HoleTables.Cast(Of HoleTable)())
+        Dim rows = table.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
