@@ -146,13 +146,7 @@ Partial Public Class ROBOEND
                                    Dim idwCopy = idw
                                    uiDispatcher.Invoke(Sub() lblDetailProgress4.Text = $"MAPA {doneCount + failedFiles.Count + 1} z {totalCount}: {idwCopy.Name}")
                                    Try
-                                       Dim drawing = _inventor.Documents.Open(idw.FullName, True)
-                                       drawing.Activate()
-                                       With _inventor.ActiveView.Camera
-                                           .Fit() : .Apply()
-                                           .SaveAsBitmap(System.IO.Path.Combine(mapFolder, System.IO.Path.GetFileNameWithoutExtension(idw.Name) & "_MAPA.png"), 1300, 800)
-                                       End With
-                                       drawing.Close(True)
+                                       ROBOENDMapa.ZapiszMapeRysunku(_inventor, idw, mapFolder)
                                        doneCount += 1
                                    Catch ex As Exception
                                        failedFiles.Add(idw.Name & ": " & ex.Message)
@@ -222,3 +216,21 @@ Partial Public Class ROBOEND
 
 
 End Class
+
+''' <summary>
+''' ROBO END's map picture of one drawing, which GenerateMap takes for each drawing of the drawings
+''' folder: the picture name_MAPA.png in the map folder.
+''' </summary>
+Friend Module ROBOENDMapa
+    Friend Sub ZapiszMapeRysunku(_inventor As Inventor.Application, idw As FileInfo, mapFolder As String)
+        ' A drawing the user already had open stays open with its unsaved changes.
+        Dim bylOtwarty As Boolean = _inventor.Documents.Cast(Of Document)().Any(Function(d) String.Equals(d.FullFileName, idw.FullName, StringComparison.OrdinalIgnoreCase))
+        Dim drawing = _inventor.Documents.Open(idw.FullName, True)
+        drawing.Activate()
+        With _inventor.ActiveView.Camera
+            .Fit() : .Apply()
+            .SaveAsBitmap(System.IO.Path.Combine(mapFolder, System.IO.Path.GetFileNameWithoutExtension(idw.Name) & "_MAPA.png"), 1300, 800)
+        End With
+        If Not bylOtwarty Then drawing.Close(True)
+    End Sub
+End Module
