@@ -23,11 +23,7 @@ Namespace RibbonAddIn
         Public Sub Activate(AddInSiteObject As Inventor.ApplicationAddInSite, FirstTime As Boolean) Implements Inventor.ApplicationAddInServer.Activate
             _inventor = AddInSiteObject.Application
 
-            ' Kolejność ma znaczenie: MyButton tworzy przyciski licencjonowane z cache, więc cache
-            ' musi być wczytany przed nim.
-            Dim loginId As String = RoboLoginIdResolver.GetEffectiveLoginId(_inventor)
-            LicenseCacheManager.GetAllLicensesIfNeeded(loginId, LicenseEndpoint)
-            LicenseCacheManager.InitFromCache(loginId)
+            Dim loginId As String = PrzedWstazka(_inventor)
 
             _myButton = New MyButton(_inventor)
 
@@ -43,6 +39,21 @@ Namespace RibbonAddIn
             _saveInterceptor = New RoboSaveInterceptor(_inventor, AddressOf _myButton.TryUruchomRoboSave)
             _saveInterceptor.Attach()
         End Sub
+
+        ''' <summary>
+        ''' What the start does before the ribbon: the stored language, so the buttons and the jobs'
+        ''' boxes speak it from the start, and the licence cache. Returns the login id.
+        ''' </summary>
+        Private Shared Function PrzedWstazka(app As Inventor.Application) As String
+            LocalizationManager.ApplyLanguageFromSettings()
+
+            ' Kolejność ma znaczenie: MyButton tworzy przyciski licencjonowane z cache, więc cache
+            ' musi być wczytany przed nim.
+            Dim loginId As String = RoboLoginIdResolver.GetEffectiveLoginId(app)
+            LicenseCacheManager.GetAllLicensesIfNeeded(loginId, LicenseEndpoint)
+            LicenseCacheManager.InitFromCache(loginId)
+            Return loginId
+        End Function
 
         Public Sub Deactivate() Implements Inventor.ApplicationAddInServer.Deactivate
             If _saveInterceptor IsNot Nothing Then

@@ -18,4 +18,24 @@ Public Class LanguageTests
             LocalizationManager.ApplyLanguage("pl")
         End Try
     End Sub
+
+    ' After a restart with English stored, the add-in's start applies it before it builds the ribbon
+    ' (PrzedWstazka, which Activate calls; Activate itself can't load under Mono): ROBO DRAW's box for an
+    ' unsupported document is in English before any window has run.
+    <Fact>
+    Public Sub StoredLanguageIsAppliedAtStart()
+        Dim saved = MySettings.Default.Language
+        Try
+            MySettings.Default.Language = "en"
+            Strings.Culture = Nothing ' a new session: no language applied yet
+
+            GetType(Global.EVTAVO.RibbonAddIn.StandardAddInServer).GetMethod("PrzedWstazka", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static) _
+                .Invoke(Nothing, {New Inventor.Application()})
+
+            Assert.Equal("Unsupported document type.", Strings.NieobslugiwanyTyp)
+        Finally
+            MySettings.Default.Language = saved
+            LocalizationManager.ApplyLanguage("pl")
+        End Try
+    End Sub
 End Class
