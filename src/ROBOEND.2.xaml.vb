@@ -222,12 +222,12 @@ End Class
 ''' folder: the picture name_MAPA.png in the map folder.
 ''' </summary>
 Friend Module ROBOENDMapa
-    Friend Sub ZapiszMapeRysunku(_inventor As Inventor.Application, idw As FileInfo, mapFolder As String)
+    Friend Sub ZapiszMapeRysunku(app As Inventor.Application, idw As FileInfo, mapFolder As String)
         ' A drawing the user already had open stays open with its unsaved changes.
-        Dim bylOtwarty As Boolean = _inventor.Documents.Cast(Of Document)().Any(Function(d) String.Equals(d.FullFileName, idw.FullName, StringComparison.OrdinalIgnoreCase))
-        Dim drawing = _inventor.Documents.Open(idw.FullName, True)
+        Dim bylOtwarty As Boolean = app.Documents.Cast(Of Document)().Any(Function(d) String.Equals(d.FullFileName, idw.FullName, StringComparison.OrdinalIgnoreCase))
+        Dim drawing = app.Documents.Open(idw.FullName, True)
         drawing.Activate()
-        With _inventor.ActiveView.Camera
+        With app.ActiveView.Camera
             .Fit() : .Apply()
             .SaveAsBitmap(System.IO.Path.Combine(mapFolder, System.IO.Path.GetFileNameWithoutExtension(idw.Name) & "_MAPA.png"), 1300, 800)
         End With
