@@ -67,21 +67,9 @@ Public Class DrawingDimsTests
     End Function
 
     ' ROBO DRAW of the part up to its table analysis, as Main runs it in manual mode: the contour the
-    ' user picks (the given faces, then Esc), the cutouts, the views and the analysis of tables and views.
+    ' user picks (the given faces, then Esc), the cutouts, the drawing, its views and the analysis.
     Private Function Analysed(part As PartDocument, ParamArray picks As Object()) As AnalizaTabeliIRzutow
-        For Each p In picks.Concat({Nothing})
-            _app.CommandManager.PickAnswers.Enqueue(p)
-        Next
-        Dim rule As New ThisRule_Draw(_app, Nothing)
-        Dim state As New Dictionary(Of String, Object) From {{"oPartDoc", part}, {"screenFrozen", False}, {"cutoutsDetected", False}}
-        Steps(rule, state, "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery", "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze")
-        Dim cutouts = DirectCast(state("cutoutFeatures"), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
-        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        Dim widoki As New UtworzWidoki(_app, drawing.Sheets(1), part) With {.DetectedCutouts = cutouts}
-        widoki.TworzWidoki(False)
-        Dim analizator As New AnalizaTabeliIRzutow(_app, widoki, cutouts)
-        analizator.WykonajAnalize(drawing.Sheets(1), 2.0, Nothing, Nothing, state("wynik"), True)
-        Return analizator
+        Return CType(RoboDrawPart(_app, part, "CzescAnalizujTabele", False, picks)("analizatorTabel"), AnalizaTabeliIRzutow)
     End Function
 
     ' The arcs the sheet's radius dimensions stand on, as (centre x, y, radius) on the sheet.

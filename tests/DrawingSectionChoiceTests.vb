@@ -1,11 +1,9 @@
-Imports System.Reflection
 Imports EVTAVO
 Imports Inventor
 
 ' ROBO DRAW's section choice (issue 7): Main's steps as MASS DRAW runs them make the part's views and
 ' its hole table (HoleTables.Add); the analysis (WykonajAnalize) hands the table to AnalizujRzuty, which
-' plans section A through the table's rows for the view manager. The drawing is made as
-' CzescOtworzRysunek makes it, without a template.
+' plans section A through the table's rows for the view manager.
 Public Class DrawingSectionChoiceTests
     Inherits StandInWorkspace
 
@@ -13,17 +11,9 @@ Public Class DrawingSectionChoiceTests
         MyBase.New("evtavo-section-")
     End Sub
 
-
+    ' ROBO DRAW as MASS DRAW runs it, up to its table analysis.
     Private Function PlanSections(part As PartDocument) As AnalizaTabeliIRzutow
-        part.Activate()
-        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        Dim rule As New ThisRule_Draw(_app, Nothing, True)
-        Dim state As New Dictionary(Of String, Object) From {{"oPartDoc", part}, {"screenFrozen", False}, {"cutoutsDetected", False}, {"oSheet", drawing.Sheets(1)},
-            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
-        Steps(rule, state, "CzescPrzygotujKontur", "CzescWybierzKontur")
-        state("widoki") = New UtworzWidoki(_app, drawing.Sheets(1), part) With {.DetectedCutouts = CType(state("cutoutFeatures"), List(Of RoboCutoutDetector.RoboCutoutFeature3D))}
-        Steps(rule, state, "CzescTworzWidoki", "CzescAnalizujTabele")
-        Return CType(state("analizatorTabel"), AnalizaTabeliIRzutow)
+        Return CType(RoboDrawPart(_app, part, "CzescAnalizujTabele", True)("analizatorTabel"), AnalizaTabeliIRzutow)
     End Function
 
     ' A drilled hole in the table is cut by section A through its centre; a part with no holes gets

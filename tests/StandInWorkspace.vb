@@ -69,4 +69,28 @@ Friend Module JobSteps
             Next
         Next
     End Sub
+
+    ' ROBO DRAW's part steps in Main's order; its BOM check, which only lets the run go on, is left out
+    ' (it reaches CreateObject, see RunsLast; DrawingRunTests runs it). The second list Main runs in
+    ' manual mode only.
+    Private ReadOnly DrawPartSteps As String() = {"PobierzIPodmienModelZRysunku", "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery",
+        "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
+        "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz"}
+    Private ReadOnly ManualOnly As String() = {"CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery", "CzescWykryjCutoutyPoKonturze"}
+
+    ' ROBO DRAW pressed on the part: Main's part steps up to and including upTo, in manual mode (the
+    ' user picks the given faces as the contour, then Esc) or as MASS DRAW runs it (auto). The state
+    ' holds what the steps left: analizatorTabel, widoki, oSheet, menadzerRozmiaru, ...
+    Friend Function RoboDrawPart(app As Inventor.Application, part As PartDocument, upTo As String, auto As Boolean, ParamArray picks As Object()) As Dictionary(Of String, Object)
+        part.Activate()
+        For Each p In picks
+            app.CommandManager.PickAnswers.Enqueue(p)
+        Next
+        Dim state As New Dictionary(Of String, Object) From {{"tg", app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.part}, {"screenFrozen", False},
+            {"cutoutFeatures", New List(Of RoboCutoutDetector.RoboCutoutFeature3D)}, {"cutoutsDetected", False},
+            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
+        Dim names = DrawPartSteps.Take(Array.IndexOf(DrawPartSteps, upTo) + 1).Where(Function(n) Not (auto AndAlso ManualOnly.Contains(n)))
+        Steps(New ThisRule_Draw(app, Nothing, auto), state, names.ToArray())
+        Return state
+    End Function
 End Module
