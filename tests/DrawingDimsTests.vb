@@ -14,6 +14,8 @@ Public Class DrawingDimsTests
         MyBase.New("evtavo-dims-")
     End Sub
 
+    Private ReadOnly _tg As TransientGeometry = _app.TransientGeometry
+
     ' WymiarujZwyklaCzesc's auxiliary-view step: a wall 10 x 1 x 6 cm with two holes drilled through its
     ' front; the user adds an auxiliary view below the top view, square to its front edge. The holes are
     ' seen as circles there: a horizontal and a vertical ordinate set from the view's lowest left point
@@ -23,19 +25,19 @@ Public Class DrawingDimsTests
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         Dim def = part.ComponentDefinition
         Dim box = _app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 1, 6))
+        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(10, 1, 6))
         StandInParts.Import(part, _app.TransientBRep.CreateSolidBlock(box))
         Dim front = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Y < -0.5)
         Dim sketch As PlanarSketch = def.Sketches.Add(front)
-        Dim pts As New ObjectCollection()
-        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(2, 0, 2))))
-        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(New Point(5, 0, 4))))
+        Dim pts = _app.TransientObjects.CreateObjectCollection()
+        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_tg.CreatePoint(2, 0, 2))))
+        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_tg.CreatePoint(5, 0, 4))))
         def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 0.66, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim sheet = drawing.Sheets(1)
-        Dim top = sheet.DrawingViews.AddBaseView(part, New Point2d(15, 20), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        Dim top = sheet.DrawingViews.AddBaseView(part, _tg.CreatePoint2d(15, 20), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
         Dim edge = top.DrawingCurves().Cast(Of DrawingCurve)().Where(Function(c) c.ProjectedCurveType = Curve2dTypeEnum.kLineSegmentCurve2d AndAlso c.StartPoint.Y = c.EndPoint.Y).OrderBy(Function(c) c.StartPoint.Y).First()
-        sheet.DrawingViews.AddAuxiliaryView(top, edge, New Point2d(15, 10), DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle, "1:1", True, "AUX 1")
+        sheet.DrawingViews.AddAuxiliaryView(top, edge, _tg.CreatePoint2d(15, 10), DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle, "1:1", True, "AUX 1")
 
         RoboAuxHoleDimensionHelper.WymiarujIOpiszRzutyPomocnicze(_app, sheet, 1.0, _app.TransientGeometry, Nothing)
 
@@ -52,17 +54,16 @@ Public Class DrawingDimsTests
     Private Function RoundedPlate() As PartDocument
         Dim brep = _app.TransientBRep, tg = _app.TransientGeometry
         Dim box = tg.CreateBox()
-        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 8, 1))
+        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(10, 8, 1))
         Dim plate = brep.CreateSolidBlock(box)
         For Each c In {({10.0, 8, 1}), ({0.0, 8, 0.5}), ({4.0, 4, 0.3}), ({6.0, 4, 0.3})}
-            brep.DoBoolean(plate, brep.CreateSolidCylinderCone(New Point(c(0), c(1), -1), New Point(c(0), c(1), 2), c(2), c(2), c(2)), BooleanTypeEnum.kBooleanTypeDifference)
+            brep.DoBoolean(plate, brep.CreateSolidCylinderCone(_tg.CreatePoint(c(0), c(1), -1), _tg.CreatePoint(c(0), c(1), 2), c(2), c(2), c(2)), BooleanTypeEnum.kBooleanTypeDifference)
         Next
         Dim slot = tg.CreateBox()
-        slot.Extend(New Point(4, 3.7, -1)) : slot.Extend(New Point(6, 4.3, 2))
+        slot.Extend(_tg.CreatePoint(4, 3.7, -1)) : slot.Extend(_tg.CreatePoint(6, 4.3, 2))
         brep.DoBoolean(plate, brep.CreateSolidBlock(slot), BooleanTypeEnum.kBooleanTypeDifference)
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         StandInParts.Import(part, plate)
-        part.Activate()
         Return part
     End Function
 
@@ -121,12 +122,11 @@ Public Class DrawingDimsTests
     <Fact>
     Public Sub CutoutOrdinates_AMissingSetIsMadeFromTheViewBase()
         Dim brep = _app.TransientBRep, box = _app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(10, 8, 4))
+        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(10, 8, 4))
         Dim block = brep.CreateSolidBlock(box)
-        brep.DoBoolean(block, brep.CreateSolidCylinderCone(New Point(-1, 4, 4), New Point(11, 4, 4), 1, 1, 1), BooleanTypeEnum.kBooleanTypeDifference)
+        brep.DoBoolean(block, brep.CreateSolidCylinderCone(_tg.CreatePoint(-1, 4, 4), _tg.CreatePoint(11, 4, 4), 1, 1, 1), BooleanTypeEnum.kBooleanTypeDifference)
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         StandInParts.Import(part, block)
-        part.Activate()
         Dim analiza = Analysed(part)
         Dim widoki = analiza.MenadzerWidokow, sheet = widoki.WidokGlowny.Parent
         Assert.Equal(RoboCutoutDetector.RoboCutoutKind.OpenEdgeCutout, Assert.Single(widoki.DetectedCutouts).Kind)
@@ -164,16 +164,15 @@ Public Class DrawingDimsTests
                                       box.Extend(a) : box.Extend(b)
                                       Return brep.CreateSolidBlock(box)
                                   End Function
-                      Dim plate = block(New Point(0, 0, 0), New Point(10, 8, 1))
+                      Dim plate = block(_tg.CreatePoint(0, 0, 0), _tg.CreatePoint(10, 8, 1))
                       Dim cut = Sub(a As Point, b As Point) brep.DoBoolean(plate, block(a, b), BooleanTypeEnum.kBooleanTypeDifference)
                       For Each x In {3.0, 6.0}
-                          brep.DoBoolean(plate, brep.CreateSolidCylinderCone(New Point(x, 3, -1), New Point(x, 3, 2), 0.5, 0.5, 0.5), BooleanTypeEnum.kBooleanTypeDifference)
+                          brep.DoBoolean(plate, brep.CreateSolidCylinderCone(_tg.CreatePoint(x, 3, -1), _tg.CreatePoint(x, 3, 2), 0.5, 0.5, 0.5), BooleanTypeEnum.kBooleanTypeDifference)
                       Next
-                      cut(New Point(3, 2.5, -1), New Point(6, 3.5, 2))
-                      If pocket Then cut(New Point(1, 5, 0.6), New Point(2, 6, 2))
+                      cut(_tg.CreatePoint(3, 2.5, -1), _tg.CreatePoint(6, 3.5, 2))
+                      If pocket Then cut(_tg.CreatePoint(1, 5, 0.6), _tg.CreatePoint(2, 6, 2))
                       Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
                       StandInParts.Import(part, plate)
-                      part.Activate()
                       Dim analiza = Analysed(part)
                       Assert.Equal(setting AndAlso pocket, analiza.TabelaKonturuWewPotrzebna)
                       WymiarowanieWidokow.Inicjalizuj(_app)

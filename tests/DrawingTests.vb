@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports EVTAVO
 Imports Inventor
 
@@ -7,6 +6,7 @@ Imports Inventor
 Public Class DrawingTests
 
     Private ReadOnly _app As New Inventor.Application()
+    Private ReadOnly _tg As TransientGeometry = _app.TransientGeometry
 
     ' A 10 x 8 x 1 cm plate (or w x d; x, y, z from 0) cut by the given cylinders (bottom centre, top
     ' centre, radius) and blocks (min, max corners) one by one, or (joined) all at once as one tool,
@@ -14,7 +14,7 @@ Public Class DrawingTests
     Private Function CutPlate(blocks As Point()(), cylinders As Object(), Optional w As Double = 10, Optional d As Double = 8, Optional joined As Boolean = False) As PartDocument
         Dim brep = _app.TransientBRep
         Dim box = _app.TransientGeometry.CreateBox()
-        box.Extend(New Point(0, 0, 0)) : box.Extend(New Point(w, d, 1))
+        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(w, d, 1))
         Dim plate = brep.CreateSolidBlock(box)
         Dim tools As New List(Of SurfaceBody)
         For i = 0 To cylinders.Length - 1 Step 3
@@ -52,7 +52,7 @@ Public Class DrawingTests
     Private Sub Drill(part As PartDocument, face As Face, r As Double, ParamArray at As Point())
         Dim def = part.ComponentDefinition
         Dim sketch As PlanarSketch = def.Sketches.Add(face)
-        Dim pts As New ObjectCollection()
+        Dim pts = _app.TransientObjects.CreateObjectCollection()
         For Each p In at
             pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(p)))
         Next
@@ -61,18 +61,17 @@ Public Class DrawingTests
 
     ' A slot (or keyhole) cut through z0..z1 along y = yc: cylinders of radius r1 at x1 and r2 at x2,
     ' the block between them as wide as the smaller.
-    Private Shared Sub CutSlot(blocks As List(Of Point()), cylinders As List(Of Object), x1 As Double, r1 As Double, x2 As Double, r2 As Double, yc As Double, z0 As Double, z1 As Double)
-        cylinders.AddRange({New Point(x1, yc, z0), New Point(x1, yc, z1), r1, New Point(x2, yc, z0), New Point(x2, yc, z1), r2})
+    Private Sub CutSlot(blocks As List(Of Point()), cylinders As List(Of Object), x1 As Double, r1 As Double, x2 As Double, r2 As Double, yc As Double, z0 As Double, z1 As Double)
+        cylinders.AddRange({_tg.CreatePoint(x1, yc, z0), _tg.CreatePoint(x1, yc, z1), r1, _tg.CreatePoint(x2, yc, z0), _tg.CreatePoint(x2, yc, z1), r2})
         Dim w = Math.Min(r1, r2)
-        blocks.Add({New Point(x1, yc - w, z0), New Point(x2, yc + w, z1)})
+        blocks.Add({_tg.CreatePoint(x1, yc - w, z0), _tg.CreatePoint(x2, yc + w, z1)})
     End Sub
 
-    ' ROBO DRAW's cutout step after the contour, as Main runs it (engravings scanned first).
+    ' ROBO DRAW's cutouts, as Main finds them in manual mode after the contour (none picked).
     Private Function Cutouts(part As PartDocument) As List(Of RoboCutoutDetector.RoboCutoutFeature3D)
-        Dim args As Object() = {part, Nothing, Nothing, False}
-        GetType(ThisRule_Draw).GetMethod("CzescWykryjCutoutyPoKonturze", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New ThisRule_Draw(_app, Nothing), args)
-        Assert.True(CBool(args(3)))
-        Return DirectCast(args(2), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
+        Dim state = RoboDrawPart(_app, part, "CzescWykryjCutoutyPoKonturze", False)
+        Assert.True(CBool(state("cutoutsDetected")))
+        Return DirectCast(state("cutoutFeatures"), List(Of RoboCutoutDetector.RoboCutoutFeature3D))
     End Function
 
     ' The plate with a through slot (centres x 3 and 6 at y 3, r 0.5), a keyhole (r 0.6 at x 8, r 0.25
@@ -81,9 +80,9 @@ Public Class DrawingTests
         Dim blocks As New List(Of Point()), cylinders As New List(Of Object)
         CutSlot(blocks, cylinders, 3, 0.5, 6, 0.5, 3, -1, 2)
         CutSlot(blocks, cylinders, 8, 0.6, 8.8, 0.25, 3, -1, 2)
-        blocks.Add({New Point(1, 1, 0.6), New Point(2, 2, 2)})
+        blocks.Add({_tg.CreatePoint(1, 1, 0.6), _tg.CreatePoint(2, 2, 2)})
         Dim part = CutPlate(blocks.ToArray(), cylinders.ToArray())
-        If drilled Then Drill(part, PlaneAt(part, 1, 1), 0.3, New Point(1.5, 4, 1))
+        If drilled Then Drill(part, PlaneAt(part, 1, 1), 0.3, _tg.CreatePoint(1.5, 4, 1))
         Return part
     End Function
 
@@ -119,22 +118,16 @@ Public Class DrawingTests
         Assert.Same(PlaneAt(part, -1, 0), cbore.CounterboreFeature.OpeningFace)
         Assert.Same(PlaneAt(part, 1, 1), Assert.Single(cbore.AlternativeFeatures).OpeningFace)
 
-        Dim notch = Assert.Single(Cutouts(CutPlate({}, {New Point(5, 0, -1), New Point(5, 0, 2), 0.5})))
+        Dim notch = Assert.Single(Cutouts(CutPlate({}, {_tg.CreatePoint(5, 0, -1), _tg.CreatePoint(5, 0, 2), 0.5})))
         Assert.Equal(RoboCutoutDetector.RoboCutoutKind.OpenEdgeCutout, notch.Kind)
         Assert.Equal(1.0, notch.Width, 6)
         Assert.Equal(3, notch.SourceEdges.Count)
         Assert.Equal({5.0, 0.0}, {notch.CharacteristicPoints(0).X, notch.CharacteristicPoints(0).Y})
     End Sub
 
-    ' ROBO DRAW's drawing of the part up to its table analysis, as Main runs those steps: the drawing,
-    ' its views (UtworzWidoki given the cutouts found) and the analysis of tables and views.
-    Private Function Analysed(part As PartDocument, cutouts As List(Of RoboCutoutDetector.RoboCutoutFeature3D)) As AnalizaTabeliIRzutow
-        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
-        Dim widoki As New UtworzWidoki(_app, drawing.Sheets(1), part) With {.DetectedCutouts = cutouts}
-        widoki.TworzWidoki(False)
-        Dim analizator As New AnalizaTabeliIRzutow(_app, widoki, cutouts)
-        analizator.WykonajAnalize(drawing.Sheets(1), 2.0, Nothing, Nothing, Nothing, True)
-        Return analizator
+    ' ROBO DRAW of the part as Main runs it in manual mode (no contour picked), up to the given step.
+    Private Function Analysed(part As PartDocument, Optional upTo As String = "CzescAnalizujTabele") As AnalizaTabeliIRzutow
+        Return CType(RoboDrawPart(_app, part, upTo, False)("analizatorTabel"), AnalizaTabeliIRzutow)
     End Function
 
     ' ROBO DRAW's table analysis takes the slot and the keyhole drawn in true shape on WIDOK1 for the
@@ -144,7 +137,7 @@ Public Class DrawingTests
     <Fact>
     Public Sub HoleTableTakesTrueShapeSlotsAndKeyholesOfTheMainView()
         Dim part = SlotPlate(True)
-        Dim analizator = Analysed(part, Cutouts(part))
+        Dim analizator = Analysed(part)
 
         Dim rows = analizator.CutoutHoleTablePoints
         Assert.Equal(4, rows.Count)
@@ -166,18 +159,14 @@ Public Class DrawingTests
         Assert.Equal({"WIDOK1", "WIDOK PRAWY"}, ViewsKept(CutPlate({}, {})))
 
         Dim part = CutPlate({}, {})
-        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5), 0.2, New Point(0, 4, 0.5))
-        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Y > 0.5), 0.2, New Point(5, 8, 0.5))
+        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5), 0.2, _tg.CreatePoint(0, 4, 0.5))
+        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Y > 0.5), 0.2, _tg.CreatePoint(5, 8, 0.5))
         Assert.Equal({"WIDOK1", "WIDOK PRAWY", "WIDOK DÓŁ"}, ViewsKept(part))
     End Sub
 
     Private Function ViewsKept(part As PartDocument) As String()
-        Dim analizator = Analysed(part, Cutouts(part))
-        Dim widoki = analizator.MenadzerWidokow
-        Dim sheet = widoki.WidokGlowny.Parent
-        GetType(ThisRule_Draw).GetMethod("CzescKasujWidoki", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New ThisRule_Draw(_app, Nothing),
-            {sheet.Parent, part, _app.TransientGeometry, widoki, analizator})
-        Dim names = DirectCast(sheet.DrawingViews, IEnumerable).Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray()
+        Dim widoki = Analysed(part, "CzescKasujWidoki").MenadzerWidokow
+        Dim names = DirectCast(widoki.WidokGlowny.Parent.DrawingViews, IEnumerable).Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray()
         Assert.Equal(names, widoki.ListaWidokow)
         Return names
     End Function
@@ -189,13 +178,13 @@ Public Class DrawingTests
     <Fact>
     Public Sub AuxViewAuditPlansUncoveredHoleFacesAndKeepsTheirOnlyView()
         Dim part = CutPlate({}, {})
-        Drill(part, PlaneAt(part, 1, 1), 0.2, New Point(2, 2, 1), New Point(2, 6, 1))
-        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X > 0.5), 0.2, New Point(10, 4, 0.5))
+        Drill(part, PlaneAt(part, 1, 1), 0.2, _tg.CreatePoint(2, 2, 1), _tg.CreatePoint(2, 6, 1))
+        Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X > 0.5), 0.2, _tg.CreatePoint(10, 4, 0.5))
         Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim views = drawing.Sheets(1).DrawingViews
-        Dim main = views.AddBaseView(part, New Point2d(15, 15), 1, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+        Dim main = views.AddBaseView(part, _tg.CreatePoint2d(15, 15), 1, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
         main.Name = "WIDOK1"
-        views.AddProjectedView(main, New Point2d(15, 5)).Name = "WIDOK2"
+        views.AddProjectedView(main, _tg.CreatePoint2d(15, 5)).Name = "WIDOK2"
 
         Dim plans = RoboAuxiliaryViewAuditHelper.PobierzPlanRzutowPomocniczych(_app, drawing, part, Nothing, "WIDOK1", 7.0, 12.0, 1, True, Nothing)
         Assert.Equal(2, plans.Count)
@@ -209,7 +198,7 @@ Public Class DrawingTests
         Assert.Equal(8.0, side.SourceEdge.StartVertex.Point.DistanceTo(side.SourceEdge.StopVertex.Point), 6)
         Assert.Equal(1, RoboAuxiliaryViewAuditHelper.LogujBrakujaceRzutyScianZOtworami(_app, drawing, part, 7.0, 1, False, Nothing))
 
-        views.AddProjectedView(main, New Point2d(30, 15)).Name = "WIDOK3"
+        views.AddProjectedView(main, _tg.CreatePoint2d(30, 15)).Name = "WIDOK3"
         Dim doUsuniecia As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"WIDOK2", "WIDOK3"}
         Assert.Equal(1, RoboAuxiliaryViewAuditHelper.ChronWidokiWymaganePrzezAudyt(_app, drawing, part, doUsuniecia, 7.0, 1, "WIDOK1", 12.0, Nothing))
         Assert.Equal({"WIDOK2"}, doUsuniecia)
@@ -240,13 +229,13 @@ Public Class DrawingTests
         Assert.Equal({0.0, 0.0, 10.0, 10.0}, both.OuterLoop.Select(Function(p) Math.Round(p.X, 6)).OrderBy(Function(x) x))
         Assert.True(both.IsRectangleLikeOuterLoop)
 
-        part = CutPlate({({New Point(6, 4, -1), New Point(11, 9, 2)})}, {})
+        part = CutPlate({({_tg.CreatePoint(6, 4, -1), _tg.CreatePoint(11, 9, 2)})}, {})
         Dim ell = outline(part, {PlaneAt(part, 1, 1)})
         Assert.Equal(6, ell.OuterLoop.Count)
         Assert.False(ell.IsRectangleLikeOuterLoop)
         Assert.Equal(0.8, ell.RectangleFillRatio, 6)
 
-        part = CutPlate({}, {New Point(5, 0, -1), New Point(5, 0, 2), 3.0})
+        part = CutPlate({}, {_tg.CreatePoint(5, 0, -1), _tg.CreatePoint(5, 0, 2), 3.0})
         Dim curved = outline(part, {PlaneAt(part, 1, 1)})
         Assert.True(curved.HasCurvedOuterLoop)
         Assert.True(curved.OuterLoop.Count > 8)
@@ -263,7 +252,7 @@ Public Class DrawingTests
             CutSlot(blocks, cylinders, 1 + 2.5 * (i Mod 11), 0.2, 1.6 + 2.5 * (i Mod 11), 0.2, 1.5 + 3 * (i \ 11), -1, 2)
         Next
         Dim part = CutPlate(blocks.ToArray(), cylinders.ToArray(), 28, 18, True)
-        Dim analizator = Analysed(part, Cutouts(part))
+        Dim analizator = Analysed(part)
         Assert.True(analizator.TabelaOtworowPominietaPrzezLimit)
         Assert.Empty(analizator.CutoutHoleTablePoints)
     End Sub
