@@ -116,8 +116,16 @@ Public Class DrawingRunTests
             Dim v = DirectCast(DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView), p = DirectCast(d.GetValue("Position"), Point2d)
             Assert.True(Math.Abs(p.X - v.Position.X) < v.Width / 2 + 3 AndAlso Math.Abs(p.Y - v.Position.Y) < v.Height / 2 + 3, $"{p.X} {p.Y} {v.Name}")
         Next
-        Dim rows = saved.Sheets(1).HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
-        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
+        Dim tables = saved.Sheets(1).HoleTables.Cast(Of HoleTable)().ToList()
+        Dim rows = Function(t As HoleTable) t.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)).Trim())
+        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows(tables(0)))
+        ' The contour table: a centre mark on each corner of the picked face, in the main view and still on its
+        ' corners after the view moved; the table belongs to that view and measures from it as the hole table does.
+        Dim live = CType(state("oSheet"), Sheet), x0 As Double = live.DrawingViews("WIDOK1").Left, y0 As Double = live.DrawingViews("WIDOK1").Top - live.DrawingViews("WIDOK1").Height
+        Dim marks = CType(live.Centermarks, IEnumerable).Cast(Of Centermark)().Select(Function(m) CType(m.Position, Point2d))
+        Assert.Equal({x0 + 10, y0, x0 + 10, y0 + 6, x0, y0 + 6, x0, y0}.Select(Function(v) Math.Round(v, 6)), marks.SelectMany(Function(p) {Math.Round(p.X, 6), Math.Round(p.Y, 6)}))
+        Assert.Equal({"A1 100.00 0.00", "A2 100.00 60.00", "A3 0.00 60.00", "A4 0.00 0.00"}, rows(tables(1)))
+        Assert.All(tables, Sub(t) Assert.Same(main, t.ParentView))
     End Sub
 
     ' ROBO DRAW of an assembly as its button starts it (manual mode), Main's assembly steps between its

@@ -452,6 +452,8 @@ Namespace Inventor
                     If view Is Nothing Then view = c.Parent
                     holes.Add(c)
                 ElseIf TypeOf s Is Centermark Then
+                    ' A centre mark's view: the one it was put in on a work feature, or its intent's curve's.
+                    If view Is Nothing Then view = If(TryCast(s, WorkFeatureCentermark)?.View, TryCast(TryCast(TryCast(s.AttachedEntity, GeometryIntent)?.Geometry, DrawingCurve)?.Parent, DrawingView))
                     holes.Add(s)
                 End If
             Next
@@ -477,7 +479,8 @@ Namespace Inventor
             Dim centre As Point2d = If(curve IsNot Nothing, curve.CenterPoint, TryCast(TryCast(hole, Centermark)?.Position, Point2d))
             If centre Is Nothing Then Throw New ArgumentException("Not a hole.")
             Dim scale = If(view?.Scale, 1.0), zero = Origin(view)
-            Dim desc = Description(HoleTable.HoleOf(curve), CDbl(If(curve?.GetValue("Radius"), 0.0)) * 2 / scale)
+            ' A centre mark is no hole: it has no description.
+            Dim desc = If(curve Is Nothing, "", Description(HoleTable.HoleOf(curve), CDbl(If(curve.GetValue("Radius"), 0.0)) * 2 / scale))
             Dim descOf = Function(r As HoleTableRow) Table.Cell(r, HolePropertyEnum.kDescriptionHoleProperty)
             Dim same = Items.Cast(Of HoleTableRow)().FirstOrDefault(Function(r) descOf(r) = desc)
             Dim letter = If(same Is Nothing, ChrW(AscW("A"c) + Items.Cast(Of HoleTableRow)().Select(descOf).Distinct().Count()).ToString(), CStr(same.HoleTag.Text).Substring(0, 1))

@@ -32,18 +32,32 @@ Namespace Inventor
         End Function
     End Class
 
-    ' A sheet's centre marks: one on an intent stands at its point, one on a work feature where the
-    ' view shows its point.
+    ' A sheet's centre marks: one on an intent stands at its point, one on a work feature belongs to its
+    ' view and stands where the view shows its point, wherever the view goes.
     Public Class Centermarks
         Inherits StubCollection
 
         Public Function Add(intent As GeometryIntent, Optional extensionLines As Object = Nothing, Optional centerlineStyle As Object = Nothing) As Centermark
-            Return DirectCast(AddItem(New Centermark() With {.AttachedEntity = intent, .Position = intent.PointOnSheet}), Centermark)
+            Return DirectCast(AddItem(New Centermark() With {.AttachedEntity = intent, .Position = intent.PointOnSheet, .Visible = True}), Centermark)
         End Function
 
         Public Function AddByWorkFeature(workFeature As Object, view As DrawingView) As Centermark
-            Return DirectCast(AddItem(New Centermark() With {.AttachedEntity = workFeature, .Position = view.ModelToSheetSpace(workFeature.Point)}), Centermark)
+            Return DirectCast(AddItem(New WorkFeatureCentermark() With {.AttachedEntity = workFeature, .View = view, .Visible = True}), Centermark)
         End Function
+    End Class
+
+    Friend Class WorkFeatureCentermark
+        Inherits Centermark
+        Friend View As DrawingView
+
+        Public Overrides Property Position As Object
+            Get
+                Return View.ModelToSheetSpace(AttachedEntity.Point)
+            End Get
+            Set(value As Object)
+                Throw New InvalidOperationException("A centre mark on a work feature stands at the feature's point.")
+            End Set
+        End Property
     End Class
 
     ' Width and Height in cm follow the size and orientation (ISO A sizes) unless set.
