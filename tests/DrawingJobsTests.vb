@@ -400,17 +400,18 @@ Public Class DrawingJobsTests
         Try
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pl-PL")
             ' A 4 x 2 x 1 cm plate, its drawing's view dimensioned along two of its edges; those two are picked, ESC ends.
-            Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-            Dim box = _app.TransientGeometry.CreateBox()
-            box.Extend(New Point(0, 0, 0))
-            box.Extend(New Point(4, 2, 1))
+            Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument), tg = _app.TransientGeometry
+            Dim box = tg.CreateBox()
+            box.Extend(tg.CreatePoint(0, 0, 0))
+            box.Extend(tg.CreatePoint(4, 2, 1))
             Import(part, _app.TransientBRep.CreateSolidBlock(box))
             part.SaveAs(Path.Combine(_ws, "P600.ipt"), False)
-            Dim sheet = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument).ActiveSheet
-            Dim view = sheet.DrawingViews.AddBaseView(part, New Point2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
+            Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument), sheet = drawing.ActiveSheet
+            Dim view = sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation,
                                                       DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
             Dim dims = view.DrawingCurves.Cast(Of DrawingCurve)().Take(2).Select(
-                Function(c) CType(sheet.DrawingDimensions.GeneralDimensions.AddLinear(New Point2d(15, 20), sheet.CreateGeometryIntent(c)), DrawingDimension)).ToArray()
+                Function(c) CType(sheet.DrawingDimensions.GeneralDimensions.AddLinear(tg.CreatePoint2d(15, 20), sheet.CreateGeometryIntent(c)), DrawingDimension)).ToArray()
+            drawing.SaveAs(Path.Combine(_ws, "P600.idw"), False)
             For Each d In {dims(0), dims(1), Nothing}
                 _app.CommandManager.PickAnswers.Enqueue(d)
             Next
@@ -427,6 +428,13 @@ Public Class DrawingJobsTests
 
             Assert.All(dims, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CType(d.Text, TextBox).FormattedText, CStr(d.Tolerance.HoleTolerance)}))
             Assert.All(dims, Sub(d) Assert.Equal(ToleranceTypeEnum.kLimitsFitsStackedTolerance, d.Tolerance.ToleranceType))
+            ' Closed as a changed drawing is (saved first) and opened again: both dimensions keep the text and the fit.
+            drawing.Close()
+            Dim reopened = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, "P600.idw")), DrawingDocument)
+            Dim kept = CType(reopened.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().ToList()
+            Assert.Equal(2, kept.Count)
+            Assert.All(kept, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CType(d.Text, TextBox).FormattedText, CStr(d.Tolerance.HoleTolerance)}))
+            Assert.All(kept, Sub(d) Assert.Equal(ToleranceTypeEnum.kLimitsFitsStackedTolerance, d.Tolerance.ToleranceType))
         Finally
             MySettings.Default.DimFullTextList = saved
             Threading.Thread.CurrentThread.CurrentCulture = culture

@@ -237,6 +237,7 @@ Namespace Inventor
     ' All dimensions of a sheet; the general ones are also in GeneralDimensions.
     Public Class DrawingDimensions
         Inherits StubCollection
+        Friend Sheet As Sheet
         Public ReadOnly Property GeneralDimensions As New GeneralDimensions(Me)
         Public ReadOnly Property OrdinateDimensionSets As New OrdinateDimensionSets(Me)
     End Class
@@ -252,6 +253,7 @@ Namespace Inventor
         Friend Function Keep(d As DrawingDimension, textOrigin As Point2d, intentOne As Object, intentTwo As Object, type As Object) As DrawingDimension
             d.SetValue("Position", textOrigin?.Copy())
             If d.GetValue("Text") Is Nothing Then d.SetValue("Text", New DimensionText() With {.Dimension = d, .Origin = textOrigin?.Copy()})
+            If d.GetValue("Tolerance") Is Nothing Then d.SetValue("Tolerance", New DimensionTolerance() With {.Dimension = d})
             d.SetValue("IntentOne", intentOne) : d.SetValue("Intent", intentOne) : d.SetValue("IntentTwo", intentTwo)
             d.SetValue("DimensionType", type)
             d.SetValue("ModelValue", If(TypeOf d Is DiameterGeneralDimension, Diameter(intentOne), Measure(intentOne, intentTwo, type)))
@@ -339,10 +341,20 @@ Namespace Inventor
 
     ' A dimension's text: its box is centred on its origin, as high as the drawing's text (0.35 cm) and as
     ' wide as what it shows (its formatted text, the value in mm for <DimensionValue/>), a character as wide
-    ' as the text is high.
+    ' as the text is high. A new formatted text changes the drawing.
     Friend Class DimensionText
         Inherits TextBox
         Friend Dimension As DrawingDimension
+
+        Public Overrides Property FormattedText As Object
+            Get
+                Return MyBase.FormattedText
+            End Get
+            Set(value As Object)
+                MyBase.FormattedText = value
+                Dimension.Changed()
+            End Set
+        End Property
 
         Public Overrides Property RangeBox As Object
             Get
@@ -393,6 +405,35 @@ Namespace Inventor
                 Return Nothing
             End If
             Return MyBase.Invoke(name, args)
+        End Function
+
+        ' A change of its text or tolerance is a change of its drawing.
+        Friend Sub Changed()
+            Dim drawing = Owners.OfType(Of DrawingDimensions)().FirstOrDefault()?.Sheet?.Owner
+            If drawing IsNot Nothing Then drawing.Dirty = True
+        End Sub
+    End Class
+
+    ' A dimension's tolerance: set anew, it changes the drawing.
+    Friend Class DimensionTolerance
+        Inherits Tolerance
+        Friend Dimension As DrawingDimension
+
+        Public Overrides Function SetToDefault(ParamArray args As Object()) As Object
+            MyBase.SetToDefault(args) : Dimension.Changed()
+            Return Nothing
+        End Function
+        Public Overrides Function SetToDeviation(ParamArray args As Object()) As Object
+            MyBase.SetToDeviation(args) : Dimension.Changed()
+            Return Nothing
+        End Function
+        Public Overrides Function SetToFits(ParamArray args As Object()) As Object
+            MyBase.SetToFits(args) : Dimension.Changed()
+            Return Nothing
+        End Function
+        Public Overrides Function SetToSymmetric(ParamArray args As Object()) As Object
+            MyBase.SetToSymmetric(args) : Dimension.Changed()
+            Return Nothing
         End Function
     End Class
 

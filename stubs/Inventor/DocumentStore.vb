@@ -435,6 +435,9 @@ Namespace Inventor
                 o("Members") = New JArray(If(TryCast(d.GetValue("Members"), IEnumerable), New Object() {}).Cast(Of Object)().Select(Function(i) IntentToken(i, views)))
             Else
                 o("One") = IntentToken(d.GetValue("IntentOne"), views) : o("Two") = IntentToken(d.GetValue("IntentTwo"), views) : o("ModelValue") = Token(d.GetValue("ModelValue"))
+                o("Text") = Token(TryCast(d.GetValue("Text"), TextBox)?.FormattedText)
+                Dim tolerance = TryCast(d.GetValue("Tolerance"), Tolerance)
+                o("Tolerance") = If(tolerance Is Nothing, JValue.CreateNull(), StubValues(tolerance, ToleranceNames, Nothing))
             End If
             Return o
         End Function
@@ -692,6 +695,14 @@ Namespace Inventor
                     Case Else : d = New DrawingDimension()
                 End Select
                 dims.GeneralDimensions.Keep(d, PointOf(dt("Position")), IntentOf(dt("One"), s, placed), IntentOf(dt("Two"), s, placed), type).SetValue("ModelValue", Value(dt("ModelValue")))
+                ' Its text and tolerance as they were set.
+                If dt("Text") IsNot Nothing AndAlso dt("Text").Type <> JTokenType.Null Then d.Text.FormattedText = CStr(dt("Text"))
+                Dim tt = dt("Tolerance")
+                If tt Is Nothing OrElse tt.Type = JTokenType.Null Then Continue For
+                For Each n In ToleranceNames
+                    d.Tolerance.SetValue(n, Value(tt(n)))
+                Next
+                If tt("ToleranceType").Type <> JTokenType.Null Then d.Tolerance.SetValue("ToleranceType", CType(CInt(tt("ToleranceType")), ToleranceTypeEnum))
             Next
             For Each ht In If(t("HoleTables"), New JArray())
                 Dim table = s.HoleTables.Make(viewOf(ht("View")), PointOf(ht("Position")), Nothing, Nothing)

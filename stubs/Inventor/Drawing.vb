@@ -73,7 +73,7 @@ Namespace Inventor
             SetValue("Sketches", New DrawingSketches())
             SetValue("Balloons", New Balloons() With {.Sheet = Me})
             SetValue("DrawingNotes", New DrawingNotes())
-            SetValue("DrawingDimensions", New DrawingDimensions())
+            SetValue("DrawingDimensions", New DrawingDimensions() With {.Sheet = Me})
             SetValue("HoleTables", New HoleTables() With {.Sheet = Me})
             SetValue("PartsLists", New PartsLists())
         End Sub
