@@ -32,6 +32,12 @@ Public Class HoleProjectionTests
             Dim copies = DirectCast(target.ComponentDefinition.Features.NonParametricBaseFeatures, IEnumerable).Cast(Of NonParametricBaseFeature)()
             Assert.Equal({False, True}, copies.Select(Function(c) CBool(c.IsAssociative)))
             Assert.Equal({"M8x1.25 30,30", "M8x1.25 70,30"}, HoleWalls(target))
+            ' The source's copy stays hidden, and the anchor sketch and the work sketch, with the projected holes' circles, are kept hidden.
+            Assert.Equal({True, False}, CType(target.ComponentDefinition.SurfaceBodies, IEnumerable).Cast(Of SurfaceBody)().Select(Function(b) CBool(b.Visible)))
+            Dim sketches = CType(target.ComponentDefinition.Sketches, IEnumerable).Cast(Of PlanarSketch)().ToList()
+            Assert.Equal({"Sketch1", "Sketch2"}, sketches.Select(Function(k) CStr(k.Name)))
+            Assert.Equal({0, 4}, sketches.Select(Function(k) CType(k.SketchCircles, IEnumerable).Cast(Of Object)().Count()))
+            Assert.All(sketches, Sub(k) Assert.False(CBool(k.Visible)))
         Finally
             settings.RoboHole_AssociativeProjection = was
         End Try

@@ -1,6 +1,6 @@
 ' Stand-in for Autodesk Inventor's API: the stand-in's own file format. A document is kept as one
 ' JSON object (its type, subtype, internal name, iProperties, attributes, iLogic rules, parameters,
-' work features, model states, a part's material, bodies and features, an assembly's view
+' work features, model states, a part's material, bodies, sketches and features, an assembly's view
 ' representations, occurrences or a drawing's styles, centreline settings and sheets with their
 ' referenced files and what was made on them (views, origin indicators, dimensions, hole tables,
 ' parts lists), the workspace it was saved in); the translators write plain PDF, DXF and STEP text files.
@@ -161,12 +161,14 @@ Namespace Inventor
                              Return JValue.CreateNull()
                          End Function
             Dim bodies = DirectCast(part.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
-            o("Bodies") = New JArray(bodies.Select(Function(b) New JObject From {{"Name", Token(b.Name)}, {"Pieces", New JArray(b.Pieces.Select(Function(x) New JObject From {
+            o("Bodies") = New JArray(bodies.Select(Function(b) New JObject From {{"Name", Token(b.Name)}, {"Visible", Token(b.Visible)}, {"Pieces", New JArray(b.Pieces.Select(Function(x) New JObject From {
                 {"Block", x.IsBlock}, {"Subtract", x.Subtract}, {"Min", Token(x.Min)}, {"Max", Token(x.Max)}, {"Base", Token(x.Base)}, {"Axis", Token(x.Axis)},
                 {"Radius", x.Radius}, {"Height", x.Height}, {"Faces", New JArray(x.Faces.Select(madeBy))}}))}}))
             o("BaseFeatures") = New JArray(bases.Cast(Of NonParametricBaseFeature)().Select(Function(f) New JObject From {{"Name", Token(f.Name)},
                 {"Associative", CBool(f.IsAssociative)}, {"Bodies", New JArray(DirectCast(f.SurfaceBodies(), IEnumerable).Cast(Of Object)().Select(Function(b) bodies.IndexOf(b)))},
                 {"AttributeSets", WriteAttributes(DirectCast(f.AttributeSets, AttributeSets))}}))
+            Dim sketches = DirectCast(part.GetValue("Sketches"), PlanarSketches).Cast(Of PlanarSketch)().ToList()
+            o("Sketches") = New JArray(sketches.Select(AddressOf SketchToken))
             o("HoleFeatures") = New JArray(holes.Select(Function(h)
                                                             Dim tap = TryCast(h.TapInfo, HoleTapInfo), clearance = TryCast(h.GetValue("ClearanceInfo"), HoleClearanceInfo)
                                                             Dim pts = If(TryCast(h.GetValue("PlacementDefinition"), IEnumerable), New Object() {}).OfType(Of SketchPoint)().ToList()
@@ -178,8 +180,8 @@ Namespace Inventor
                                                                 {"Depth", ParameterToken(TryCast(h.Extent, DistanceExtent)?.Distance)},
                                                                 {"Tap", If(tap Is Nothing, JValue.CreateNull(), StubValues(tap, TapNames, ParameterToken(tap.ThreadDepth)))},
                                                                 {"Clearance", If(clearance Is Nothing, JValue.CreateNull(), StubValues(clearance, ClearanceNames, Nothing))},
-                                                                {"Sketch", If(sketch Is Nothing, JValue.CreateNull(), New JObject From {{"Name", Token(sketch.Name)}, {"Frame", Token(sketch.Frame)},
-                                                                    {"Points", New JArray(pts.Select(Function(p) New JArray(p.Geometry.X, p.Geometry.Y)))}})},
+                                                                {"Sketch", If(Not sketches.Contains(sketch), JValue.CreateNull(), New JObject From {{"Index", sketches.IndexOf(sketch)},
+                                                                    {"Points", New JArray(pts.Select(Function(p) PointsOf(sketch).IndexOf(p)).Where(Function(i) i >= 0))}})},
                                                                 {"AttributeSets", WriteAttributes(h.AttributeSets)}}
                                                         End Function))
             o("DeleteFaceFeatures") = New JArray(features.DeleteFaceFeatures.Cast(Of DeleteFaceFeature)().Select(Function(f) Token(f.Name)))
@@ -187,6 +189,40 @@ Namespace Inventor
                 {"Direction", CInt(f.GetValue("Direction"))}, {"Operation", CInt(f.GetValue("Operation"))},
                 {"Depth", ParameterToken(TryCast(f.GetValue("Extent"), DistanceExtent)?.Distance)}, {"AttributeSets", WriteAttributes(DirectCast(f.AttributeSets, AttributeSets))}}))
         End Sub
+
+        Private Function PointsOf(sketch As PlanarSketch) As List(Of Object)
+            Return DirectCast(sketch.SketchPoints, IEnumerable).Cast(Of Object)().ToList()
+        End Function
+
+        ' A sketch: its name, plane, visibility and points; its lines, circles and arcs on those points.
+        Private Function SketchToken(sketch As PlanarSketch) As JObject
+            Dim pts = PointsOf(sketch), at = Function(p As Object) pts.IndexOf(p)
+            Return New JObject From {{"Name", Token(sketch.Name)}, {"Frame", Token(sketch.Frame)}, {"Visible", Token(sketch.Visible)},
+                {"Points", New JArray(pts.Cast(Of SketchPoint)().Select(Function(p) New JArray(p.Geometry.X, p.Geometry.Y)))},
+                {"Lines", New JArray(DirectCast(sketch.SketchLines, IEnumerable).Cast(Of SketchLine)().Select(Function(l) New JArray(at(l.StartSketchPoint), at(l.EndSketchPoint), CBool(l.Construction))))},
+                {"Circles", New JArray(DirectCast(sketch.GetValue("SketchCircles"), IEnumerable).Cast(Of SketchCircle)().Select(Function(c) New JArray(at(c.GetValue("CenterSketchPoint")), CDbl(c.GetValue("Radius")), CBool(c.Construction))))},
+                {"Arcs", New JArray(DirectCast(sketch.SketchArcs, IEnumerable).Cast(Of SketchArc)().Select(Function(a) New JArray(at(a.CenterSketchPoint), at(a.StartSketchPoint), at(a.EndSketchPoint), CBool(a.Construction))))}}
+        End Function
+
+        ' The sketches made again on planes of the same frames, in their order.
+        Private Function LoadSketches(part As PartComponentDefinition, o As JObject) As List(Of PlanarSketch)
+            Dim all = DirectCast(part.GetValue("Sketches"), PlanarSketches), made As New List(Of PlanarSketch)
+            For Each st In If(o("Sketches"), New JArray())
+                Dim k = DirectCast(all.AddItem(New PlanarSketch(all, New WorkPlane(st("Frame").Select(AddressOf Doubles).ToArray())) With {.Name = Value(st("Name")), .Visible = CBool(st("Visible"))}), PlanarSketch)
+                Dim pts = st("Points").Select(Function(q) k.SketchPoints.Add(New Point2d(CDbl(q(0)), CDbl(q(1))))).ToList()
+                For Each l In st("Lines")
+                    k.SketchLines.AddByTwoPoints(pts(CInt(l(0))), pts(CInt(l(1)))).Construction = CBool(l(2))
+                Next
+                For Each c In st("Circles")
+                    k.GetValue("SketchCircles").AddByCenterRadius(pts(CInt(c(0))), CDbl(c(1))).Construction = CBool(c(2))
+                Next
+                For Each a In st("Arcs")
+                    k.SketchArcs.AddByCenterStartEndPoint(pts(CInt(a(0))), pts(CInt(a(1))), pts(CInt(a(2)))).Construction = CBool(a(3))
+                Next
+                made.Add(k)
+            Next
+            Return made
+        End Function
 
         Private ReadOnly TapNames As String() = {"RightHanded", "ThreadType", "ThreadDesignation", "ThreadClass", "NominalSize", "FullThreadDepth", "MajorDiameterMax", "MinorDiameterMin"}
         Private ReadOnly ClearanceNames As String() = {"Standard", "FastenerType", "FastenerSize", "Diameter", "CBoreDiameter", "CBoreDepth"}
@@ -230,7 +266,7 @@ Namespace Inventor
             Dim made As New Dictionary(Of String, List(Of Face))
             Dim bodies As New List(Of SurfaceBody)
             For Each bt In o("Bodies")
-                Dim body As New SurfaceBody() With {.Name = Value(bt("Name"))}
+                Dim body As New SurfaceBody() With {.Name = Value(bt("Name")), .Visible = CBool(If(Value(bt("Visible")), True))}
                 For Each pt In bt("Pieces")
                     Dim piece As New BodyPiece() With {.IsBlock = CBool(pt("Block")), .Subtract = CBool(pt("Subtract")), .Min = Doubles(pt("Min")), .Max = Doubles(pt("Max")),
                         .Base = Doubles(pt("Base")), .Axis = Doubles(pt("Axis")), .Radius = CDbl(pt("Radius")), .Height = CDbl(pt("Height"))}
@@ -253,7 +289,7 @@ Namespace Inventor
                 DirectCast(part.SurfaceBodies(), StubCollection).AddItem(body)
             Next
             Dim faces = Function(key As String) If(made.ContainsKey(key), made(key), New List(Of Face))
-            Dim sketches As New Dictionary(Of String, PlanarSketch)
+            Dim sketches = LoadSketches(part, o)
             Dim features = DirectCast(part.GetValue("Features"), PartFeatures)
             For Each ft In If(o("BaseFeatures"), New JArray())
                 Dim f = features.NonParametricBaseFeatures.Add(ft("Bodies").Select(Function(i) bodies(CInt(i))), faces("Base:" & features.NonParametricBaseFeatures.Count), CBool(ft("Associative")))
@@ -293,15 +329,11 @@ Namespace Inventor
                     h.SetValue("ClearanceInfo", info)
                 End If
                 LoadAttributes(DirectCast(h.AttributeSets, AttributeSets), TryCast(ht("AttributeSets"), JObject))
-                ' The hole's points, on its sketch made again on a plane of the same frame.
+                ' The hole's points, on its sketch made again.
                 Dim st = ht("Sketch")
                 If st IsNot Nothing AndAlso st.Type <> JTokenType.Null Then
-                    Dim name = CStr(st("Name"))
-                    If Not sketches.ContainsKey(name) Then
-                        Dim all = DirectCast(part.GetValue("Sketches"), PlanarSketches)
-                        sketches(name) = DirectCast(all.AddItem(New PlanarSketch(all, New WorkPlane(st("Frame").Select(AddressOf Doubles).ToArray())) With {.Name = name}), PlanarSketch)
-                    End If
-                    h.SetValue("PlacementDefinition", New ObjectCollection(st("Points").Select(Function(q) sketches(name).SketchPoints.Add(New Point2d(CDbl(q(0)), CDbl(q(1))))).ToList()))
+                    Dim pts = PointsOf(sketches(CInt(st("Index"))))
+                    h.SetValue("PlacementDefinition", New ObjectCollection(st("Points").Select(Function(i) pts(CInt(i))).ToList()))
                 End If
                 For Each face In faces("Hole:" & features.HoleFeatures.Count)
                     face.CreatedByFeature = h
