@@ -380,7 +380,7 @@ Namespace Inventor
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
                     {"HoleTables", New JArray(s.HoleTables.Cast(Of HoleTable)().Select(Function(h) New JObject From {
-                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)}, {"Title", Token(h.Title)},
+                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)}, {"Title", Token(h.Title)}, {"Selected", h.HasValue("Selection")},
                         {"Columns", New JArray(h.Columns().Select(Function(c) New JObject From {{"Property", Token(c.PropertyType)}, {"Title", c.Title}}))},
                         {"Rows", New JArray(h.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) New JObject From {
                             {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) c.Text))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)},
@@ -756,6 +756,8 @@ Namespace Inventor
                     Next
                     table.HoleTableRows.AddItem(row)
                 Next
+                ' A table of selected holes stays one: it lists no other holes of its view.
+                If CBool(If(Value(ht("Selected")), False)) Then table.SetValue("Selection", New ObjectCollection(table.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) r.ReferencedHole).Where(Function(x) x IsNot Nothing).ToList()))
             Next
             ' A parts list is made again from its view's BOM, its rows kept in the saved order with the saved cells.
             For Each pt In If(t("PartsLists"), New JArray())
