@@ -80,8 +80,8 @@ Public Class DrawingRunTests
 
     ' ROBO DRAW of a part as its button starts it (manual mode), Main's steps between its spinner
     ' calls: the user picks the 100 x 60 x 10 mm plate's top face as its contour and ends with Esc; the
-    ' drawing gets its views, sized by the model, dimensions, a hole table with a row per hole, the
-    ' sheet and scale that fit them, and is saved as Drawings\P1.idw.
+    ' drawing gets its views, sized by the model, dimensions, a hole table with a row per hole, a contour
+    ' table with a row per corner of the face, the sheet and scale that fit them, and is saved as Drawings\P1.idw.
     <Fact>
     Public Sub RoboDrawDrawsAPartFromThePickedContourAndSavesIt()
         Dim part = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
