@@ -49,10 +49,10 @@ Namespace Inventor
         Public Property Y As Double
         Public Property Z As Double
 
-        Public Sub New()
+        Friend Sub New()
         End Sub
 
-        Public Sub New(x As Double, y As Double, z As Double)
+        Friend Sub New(x As Double, y As Double, z As Double)
             Me.X = x : Me.Y = y : Me.Z = z
         End Sub
 
@@ -89,10 +89,10 @@ Namespace Inventor
         Public Property X As Double
         Public Property Y As Double
 
-        Public Sub New()
+        Friend Sub New()
         End Sub
 
-        Public Sub New(x As Double, y As Double)
+        Friend Sub New(x As Double, y As Double)
             Me.X = x : Me.Y = y
         End Sub
 
@@ -130,10 +130,10 @@ Namespace Inventor
         Public Property Y As Double
         Public Property Z As Double
 
-        Public Sub New()
+        Friend Sub New()
         End Sub
 
-        Public Sub New(x As Double, y As Double, z As Double)
+        Friend Sub New(x As Double, y As Double, z As Double)
             Me.X = x : Me.Y = y : Me.Z = z
         End Sub
 
@@ -201,11 +201,11 @@ Namespace Inventor
     Partial Public Class UnitVector
         Private _x As Double, _y As Double, _z As Double = 1
 
-        Public Sub New()
+        Friend Sub New()
         End Sub
 
         ' The direction is kept at length one, whatever length it is given with.
-        Public Sub New(x As Double, y As Double, z As Double)
+        Friend Sub New(x As Double, y As Double, z As Double)
             PutUnitVector(x, y, z)
         End Sub
 
@@ -270,10 +270,10 @@ Namespace Inventor
         Public Property X As Double
         Public Property Y As Double
 
-        Public Sub New()
+        Friend Sub New()
         End Sub
 
-        Public Sub New(x As Double, y As Double)
+        Friend Sub New(x As Double, y As Double)
             Me.X = x : Me.Y = y
         End Sub
 
@@ -331,7 +331,7 @@ Namespace Inventor
         Public ReadOnly Property X As Double
         Public ReadOnly Property Y As Double
 
-        Public Sub New(x As Double, y As Double)
+        Friend Sub New(x As Double, y As Double)
             Dim n = Math.Sqrt(x * x + y * y)
             If n = 0 Then Throw New ArgumentException("A unit vector cannot have zero length.")
             _X = x / n : _Y = y / n
@@ -352,7 +352,7 @@ Namespace Inventor
     Partial Public Class Matrix
         Private ReadOnly _m(3, 3) As Double
 
-        Public Sub New()
+        Friend Sub New()
             SetToIdentity()
         End Sub
 
@@ -485,7 +485,7 @@ Namespace Inventor
     Partial Public Class Matrix2d
         Private ReadOnly _m(2, 2) As Double
 
-        Public Sub New()
+        Friend Sub New()
             SetToIdentity()
         End Sub
 

@@ -84,10 +84,10 @@ Namespace Inventor
     End Class
 
     Partial Public Class ObjectCollection
-        Public Sub New()
+        Friend Sub New()
         End Sub
 
-        Public Sub New(values As IEnumerable)
+        Friend Sub New(values As IEnumerable)
             MyBase.New(values)
         End Sub
 
@@ -109,10 +109,10 @@ Namespace Inventor
     End Class
 
     Partial Public Class FaceCollection
-        Public Sub New()
+        Friend Sub New()
         End Sub
 
-        Public Sub New(values As IEnumerable)
+        Friend Sub New(values As IEnumerable)
             MyBase.New(values)
         End Sub
 
