@@ -181,9 +181,35 @@ Namespace Inventor
         Public Sub New()
             SetValue("GeneralNotes", New GeneralNotes())
             SetValue("ChamferNotes", New ChamferNotes())
+            SetValue("BendNotes", New BendNotes())
         End Sub
 
         Public ReadOnly Property HoleThreadNotes As New HoleThreadNotes()
+    End Class
+
+    ' Bend notes, each on its bend line's curve.
+    Partial Public Class BendNotes
+        Implements IEnumerable
+        Private ReadOnly _notes As New List(Of BendNote)
+
+        Public Sub New()
+            SetValue("Add", New Func(Of Object(), Object)(Function(a)
+                                                               Dim n As New BendNote()
+                                                               n.SetValue("Curve", a(0))
+                                                               _notes.Add(n)
+                                                               Return n
+                                                           End Function))
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _notes.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _notes.ToList().GetEnumerator()
+        End Function
     End Class
 
     ' Thread notes, each where asked on a hole's curve (or an intent on it), showing the hole's thread.

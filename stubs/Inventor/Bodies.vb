@@ -615,7 +615,7 @@ Namespace Inventor
             Rebuild(moved)
         End Sub
 
-        Private Sub Rebuild(result As List(Of BodyPiece))
+        Friend Sub Rebuild(result As List(Of BodyPiece))
             Pieces.Clear()
             _vertices.Clear()
             DirectCast(FaceList, Faces).Clear() : DirectCast(EdgeList, Edges).Clear()

@@ -123,6 +123,17 @@ Namespace Inventor
             Dim flat = TryCast(def, SheetMetalComponentDefinition)?.FlatPattern
             If flat IsNot Nothing Then o("FlatPattern") = New JObject From {{"Up", If(flat.Up Is Nothing, Nothing, New JArray(flat.Up))},
                 {"WorkPoints", New JArray(flat.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))}}
+            ' A sheet metal part's flanges: what they were made with, their block and sheet among their body's pieces, and how they lie.
+            Dim sheetMetal = TryCast(def, SheetMetalComponentDefinition)
+            If sheetMetal IsNot Nothing Then
+                Dim bodies = DirectCast(sheetMetal.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
+                o("Flanges") = New JArray(sheetMetal.Flanges.Select(Function(f)
+                                                                         Dim b = bodies.First(Function(x) x.Pieces.Contains(f.Lay.Block)), l = f.Lay
+                                                                         Return New JObject From {{"Name", f.Name}, {"Angle", ParameterToken(DirectCast(f.GetValue("FlangeAngle"), Parameter))},
+                                                                             {"Distance", ParameterToken(DirectCast(f.GetValue("Distance"), Parameter))}, {"Body", bodies.IndexOf(b)},
+                                                                             {"Block", b.Pieces.IndexOf(l.Block)}, {"Sheet", b.Pieces.IndexOf(l.Sheet)}, {"Fold", New JArray(l.S, l.SS, l.F, l.SF, l.S0, l.FB, l.T)}}
+                                                                     End Function))
+            End If
             o("Parameters") = New JArray(def.Parameters.Cast(Of Parameter)().Select(Function(p) New JObject From {
                 {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
             o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
@@ -343,7 +354,7 @@ Namespace Inventor
                         {"Name", v.Name}, {"File", If(v.ReferencedDocument?.FullFileName, "")}, {"X", v.Position.X}, {"Y", v.Position.Y},
                         {"Scale", v.Scale}, {"ViewType", CInt(v.ViewType)}, {"Suppressed", v.Suppressed},
                         {"ModelWidth", v.ModelWidth}, {"ModelHeight", v.ModelHeight}, {"Parent", views.IndexOf(v.ParentView)},
-                        {"Section", TypeOf v Is SectionDrawingView}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
+                        {"Section", TypeOf v Is SectionDrawingView}, {"Flat", v.Flat}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
                         {"Origin", If(CBool(v.HasOriginIndicator), New JObject From {{"Intent", IntentToken(v.OriginIndicator.Intent, views)},
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
@@ -512,6 +523,14 @@ Namespace Inventor
                 part.Material = New MaterialAsset() With {.Name = Value(o("Material")("Name")), .DisplayName = Value(o("Material")("DisplayName"))}
             End If
             If part IsNot Nothing Then LoadBodies(part, o)
+            If o("Flanges") IsNot Nothing AndAlso TypeOf def Is SheetMetalComponentDefinition Then
+                Dim sheetMetal = DirectCast(def, SheetMetalComponentDefinition), bodies = DirectCast(sheetMetal.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
+                For Each ft In o("Flanges")
+                    Dim b = bodies(CInt(ft("Body"))), f = Doubles(ft("Fold"))
+                    Dim lay As New FlangeFold() With {.Block = b.Pieces(CInt(ft("Block"))), .Sheet = b.Pieces(CInt(ft("Sheet"))), .S = CInt(f(0)), .SS = CInt(f(1)), .F = CInt(f(2)), .SF = CInt(f(3)), .S0 = f(4), .FB = f(5), .T = f(6)}
+                    DirectCast(sheetMetal.GetValue("Features"), SheetMetalFeatures).FlangeFeatures.Keep(CStr(ft("Name")), ParameterOf(ft("Angle")), ParameterOf(ft("Distance")), lay)
+                Next
+            End If
             If o("FlatPattern") IsNot Nothing AndAlso TypeOf def Is SheetMetalComponentDefinition Then
                 Dim sheet = DirectCast(def, SheetMetalComponentDefinition)
                 sheet._flatPattern = New FlatPattern(sheet)
@@ -652,6 +671,7 @@ Namespace Inventor
                     v.ViewType = CType(CInt(vt("ViewType")), DrawingViewTypeEnum)
                     v.Suppressed = CBool(vt("Suppressed"))
                     v.ModelWidth = CDbl(vt("ModelWidth")) : v.ModelHeight = CDbl(vt("ModelHeight"))
+                    v.Flat = vt("Flat") IsNot Nothing AndAlso CBool(vt("Flat"))
                     Dim parent = CInt(vt("Parent"))
                     If parent >= 0 AndAlso parent < placed.Count Then v.ParentView = placed(parent)
                     If vt("Axes") IsNot Nothing Then

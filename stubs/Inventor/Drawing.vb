@@ -181,9 +181,11 @@ Namespace Inventor
                                     Optional additionalOptions As Object = Nothing) As DrawingView
             Dim doc = TryCast(model, Document)
             If doc Is Nothing Then Throw New ArgumentException("A base view needs a model document.")
+            ' With SheetMetalFoldedModel False a sheet metal part's flat pattern, seen from its top face.
+            Dim folded = TryCast(additionalOptions, NameValueMap)?.Value("SheetMetalFoldedModel")
             Dim v = New DrawingView() With {.ReferencedDocument = doc, .Position = position.Copy(), .Scale = scale,
-                                            .ViewType = DrawingViewTypeEnum.kStandardDrawingViewType}
-            v.LookAs(viewOrientation)
+                                            .ViewType = DrawingViewTypeEnum.kStandardDrawingViewType, .Flat = folded IsNot Nothing AndAlso Not CBool(folded)}
+            If v.Flat Then v.LookAtFlat() Else v.LookAs(viewOrientation)
             Return Place(v)
         End Function
 
@@ -192,7 +194,7 @@ Namespace Inventor
                                          Optional scale As Object = Nothing) As DrawingView
             Dim v = New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
                                             .Scale = If(scale Is Nothing, parentView.Scale, DrawingView.ScaleOf(scale)), .ViewType = DrawingViewTypeEnum.kProjectedDrawingViewType,
-                                            .ScaleFromBase = scale Is Nothing}
+                                            .ScaleFromBase = scale Is Nothing, .Flat = parentView.Flat}
             v.LookFrom(parentView)
             Return Place(v)
         End Function

@@ -503,6 +503,145 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A sheet metal part's features: a part's, with its flanges.
+    Public Class SheetMetalFeatures
+        Inherits PartFeatures
+
+        Friend Sub New(def As SheetMetalComponentDefinition)
+            MyBase.New(def)
+            FlangeFeatures = New FlangeFeatures(def)
+        End Sub
+
+        Public ReadOnly Property FlangeFeatures As FlangeFeatures
+    End Class
+
+    ' Flanges on a straight edge of the sheet's block (square to the axes, as the stand-in's blocks are),
+    ' bent square with no bend radius: a block of the sheet's thickness outside the edge's side face,
+    ' Distance long from the sheet's face away from the one it rises from, and a bend in the part's Bends.
+    Public Class FlangeFeatures
+        Inherits StubCollection
+        Private ReadOnly _def As SheetMetalComponentDefinition
+
+        Friend Sub New(def As SheetMetalComponentDefinition)
+            _def = def
+        End Sub
+
+        ' An angle or distance is a number in database units (rad, cm) or an expression ("90 deg", "30 mm").
+        Public Function CreateFlangeDefinition(edges As Object, flangeAngle As Object, distance As Object) As FlangeDefinition
+            Dim angle As New Parameter() With {.Units = "deg"}
+            If TypeOf flangeAngle Is String Then angle.Expression = CStr(flangeAngle) Else angle.Value = CDbl(flangeAngle)
+            Dim d As New FlangeDefinition()
+            d.SetValue("Edges", edges) : d.SetValue("FlangeAngle", angle) : d.SetValue("Distance", HoleFeatures.LengthParameter(distance))
+            Return d
+        End Function
+
+        Public Function Add(definition As FlangeDefinition) As FlangeFeature
+            Dim angle = DirectCast(definition.GetValue("FlangeAngle"), Parameter), distance = DirectCast(definition.GetValue("Distance"), Parameter)
+            If Math.Abs(CDbl(angle.Value) - Math.PI / 2) > 0.000001 Then Throw New ArgumentException("The stand-in bends flanges at 90 deg only.")
+            Dim edge = DirectCast(DirectCast(definition.GetValue("Edges"), IEnumerable).Cast(Of Object)().First(), Edge)
+            Dim body = DirectCast(edge.Faces(1).SurfaceBody, SurfaceBody)
+            Dim faces = DirectCast(edge.Faces, IEnumerable).Cast(Of Face)().ToArray()
+            Dim sheet = body.Pieces.FirstOrDefault(Function(x) x.IsBlock AndAlso Not x.Subtract AndAlso faces.All(Function(f) x.Faces.Contains(f)))
+            If sheet Is Nothing OrElse faces.Length <> 2 Then Throw New ArgumentException("A flange needs a straight edge of the sheet's block.")
+            Dim size = Enumerable.Range(0, 3).Select(Function(i) sheet.Max(i) - sheet.Min(i)).ToArray()
+            Dim thin = Array.IndexOf(size, size.Min())
+            Dim normal = Function(f As Face) Xyz(DirectCast(f.Geometry, Plane).Normal)
+            Dim top = faces.First(Function(f) Math.Abs(normal(f)(thin)) > 0.5), side = faces.First(Function(f) f IsNot top)
+            Dim fold As New FlangeFold() With {.Sheet = sheet, .F = thin, .SF = Math.Sign(normal(top)(thin)), .T = size(thin)}
+            fold.S = Enumerable.Range(0, 3).First(Function(i) Math.Abs(normal(side)(i)) > 0.5)
+            fold.SS = Math.Sign(normal(side)(fold.S))
+            fold.S0 = If(fold.SS > 0, sheet.Max(fold.S), sheet.Min(fold.S))
+            fold.FB = If(fold.SF > 0, sheet.Min(thin), sheet.Max(thin))
+            Dim ends = DrawingView.Ends(edge).Select(Function(p) Xyz(p)).ToArray()
+            Dim lo = {0.0, 0.0, 0.0}, hi = {0.0, 0.0, 0.0}
+            For i = 0 To 2
+                lo(i) = Math.Min(ends(0)(i), ends(1)(i)) : hi(i) = Math.Max(ends(0)(i), ends(1)(i))
+            Next
+            lo(fold.S) = Math.Min(fold.S0, fold.S0 + fold.SS * fold.T) : hi(fold.S) = Math.Max(fold.S0, fold.S0 + fold.SS * fold.T)
+            Dim length = CDbl(distance.Value)
+            lo(thin) = Math.Min(fold.FB, fold.FB + fold.SF * length) : hi(thin) = Math.Max(fold.FB, fold.FB + fold.SF * length)
+            fold.Block = New BodyPiece() With {.IsBlock = True, .Min = lo, .Max = hi}
+            body.AddBlock(fold.Block)
+            Dim flange = Keep("Flange" & (Count + 1).ToString(), angle, distance, fold)
+            PartFeatures.Changed(_def)
+            Return flange
+        End Function
+
+        ' The flange as made (or read from the part's file): the faces of its block are its own.
+        Friend Function Keep(name As String, angle As Parameter, distance As Parameter, fold As FlangeFold) As FlangeFeature
+            Dim flange As New FlangeFeature() With {.Name = name, .HealthStatus = HealthStatusEnum.kHealthy, .Suppressed = False, .Parent = _def, .Lay = fold}
+            flange.SetValue("FlangeAngle", angle) : flange.SetValue("Distance", distance)
+            flange.SetValue("Faces", New Faces(fold.Block.Faces))
+            For Each f In fold.Block.Faces
+                f.CreatedByFeature = flange
+            Next
+            flange.MadeBend = New Bend() With {.Parent = flange}
+            Items.Add(flange)
+            Return flange
+        End Function
+    End Class
+
+    Partial Public Class FlangeDefinition
+        Inherits StubObject
+    End Class
+
+    Partial Public Class FlangeFeature
+        Inherits PartFeature
+        Friend Lay As FlangeFold
+        Friend MadeBend As Bend
+    End Class
+
+    ' A bend of the part, made by its flange.
+    Public Class Bend
+        Inherits StubObject
+        Public Property Parent As FlangeFeature
+    End Class
+
+    ' How a flange lies against its sheet: S the axis of the edge's side face (SS its sign, S0 where it is),
+    ' F the axis of the face it rises from (SF its sign, FB where the sheet's other face is), T the thickness.
+    ' Laid flat, what was U out from the side face and W up from the other face is W out and T - U up.
+    Friend Class FlangeFold
+        Public Sheet, Block As BodyPiece
+        Public S, SS, F, SF As Integer
+        Public S0, FB, T As Double
+
+        Private Function Flat(p As Double()) As Double()
+            Dim u = (p(S) - S0) * SS, w = (p(F) - FB) * SF, q = CType(p.Clone(), Double())
+            q(S) = S0 + SS * w : q(F) = FB + SF * (T - u)
+            Return q
+        End Function
+
+        ' In the flange: its block, and a cut whose box (a cylinder: its start) lies in it.
+        Public Function Holds(x As BodyPiece) As Boolean
+            If x Is Block Then Return True
+            Dim b = Block.Bounds(), inBlock = Function(p As Double()) Enumerable.Range(0, 3).All(Function(i) p(i) >= b(0)(i) - 0.000001 AndAlso p(i) <= b(1)(i) + 0.000001)
+            Return x.Subtract AndAlso If(x.IsBlock, inBlock(x.Min) AndAlso inBlock(x.Max), inBlock(x.Base))
+        End Function
+
+        ' The piece turned flat about the edge.
+        Public Function LaidFlat(x As BodyPiece) As BodyPiece
+            Dim c = x.Copy()
+            If x.IsBlock Then
+                Dim a = Flat(x.Min), b = Flat(x.Max)
+                c.Min = Enumerable.Range(0, 3).Select(Function(i) Math.Min(a(i), b(i))).ToArray() : c.Max = Enumerable.Range(0, 3).Select(Function(i) Math.Max(a(i), b(i))).ToArray()
+            Else
+                c.Base = Flat(x.Base)
+                Dim o = Flat({0.0, 0.0, 0.0}), e = Flat(x.Axis)
+                c.Axis = Sub3(e, o)
+            End If
+            Return c
+        End Function
+
+        ' The bend line laid flat: along the edge on the sheet's face the flange rose from.
+        Public Function BendLine() As Double()()
+            Dim a = CType(Block.Min.Clone(), Double()), b = CType(Block.Max.Clone(), Double())
+            For Each p In {a, b}
+                p(S) = S0 : p(F) = FB + SF * T
+            Next
+            Return {a, b}
+        End Function
+    End Class
+
     Public Class DistanceExtent
         Inherits StubObject
         Public Property Distance As Parameter

@@ -68,8 +68,8 @@ Namespace Inventor
         Public ReadOnly Property iMateDefinitions As New StubCollection()
     End Class
 
-    ' The stand-in bends nothing: a sheet metal part has no bends, and its flat pattern (made by Unfold,
-    ' kept in the file) is the part's body as it lies.
+    ' A sheet metal part is bent by its flanges (Features.FlangeFeatures), a bend each. Its flat pattern
+    ' (made by Unfold, kept in the file) is the part's body with each flange laid flat beside its edge.
     Partial Public Class SheetMetalComponentDefinition
         Public Sub New()
             MyBase.New(Nothing)
@@ -77,9 +77,21 @@ Namespace Inventor
 
         Friend Sub New(owner As Document)
             MyBase.New(owner)
+            SetValue("Features", New SheetMetalFeatures(Me))
         End Sub
 
-        Public ReadOnly Property Bends As New StubCollection()
+        Friend ReadOnly Property Flanges As List(Of FlangeFeature)
+            Get
+                Return DirectCast(GetValue("Features"), SheetMetalFeatures).FlangeFeatures.Cast(Of FlangeFeature)().ToList()
+            End Get
+        End Property
+
+        Public ReadOnly Property Bends As StubCollection
+            Get
+                Return New StubCollection(Flanges.Select(Function(f) f.MadeBend))
+            End Get
+        End Property
+
         Public ReadOnly Property FlatPattern As FlatPattern
             Get
                 Return _flatPattern
@@ -103,11 +115,18 @@ Namespace Inventor
         End Sub
     End Class
 
+    ' A bend line of the flat pattern: the way its flange rises from the sheet.
+    Friend Class BendLine
+        Inherits Edge
+        Friend Rises As Double()
+    End Class
+
     Public Class FlatPattern
         Inherits ComponentDefinition
         Private ReadOnly _part As SheetMetalComponentDefinition
         ' The side the top face looks to: at first that of the largest flat face.
         Friend Up As Double()
+        Private _bodies As SurfaceBodies, _madeFrom As String, _bendLines As List(Of BendLine)
 
         Friend Sub New(part As SheetMetalComponentDefinition)
             MyBase.New(part.Document)
@@ -115,8 +134,64 @@ Namespace Inventor
         End Sub
 
         Public Overrides Function SurfaceBodies(ParamArray args As Object()) As Object
-            Return _part.SurfaceBodies(args)
+            LayOut()
+            If args IsNot Nothing AndAlso args.Length = 1 Then Return _bodies(args(0))
+            Return _bodies
         End Function
+
+        ' A bend is up when its flange rises towards the top face's side, else down.
+        Friend Function KindOf(line As BendLine) As DrawingEdgeTypeEnum
+            If Up Is Nothing AndAlso TopFace Is Nothing Then Return DrawingEdgeTypeEnum.kBendUpEdge
+            Return If(Dot(line.Rises, Up) > 0, DrawingEdgeTypeEnum.kBendUpEdge, DrawingEdgeTypeEnum.kBendDownEdge)
+        End Function
+
+        Friend ReadOnly Property BendLines As List(Of BendLine)
+            Get
+                LayOut()
+                Return _bendLines
+            End Get
+        End Property
+
+        ' The part's bodies laid out, made again when a body or a flange has changed. Each flange's pieces
+        ' are turned flat about its edge; its block becomes one block with its sheet's where they make one.
+        ' A face keeps the feature that made it.
+        Private Sub LayOut()
+            Dim bodies = DirectCast(_part.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList(), flanges = _part.Flanges
+            Dim key = String.Join(";", bodies.Select(Function(b) String.Join(",", b.Pieces.Select(Function(x) Runtime.CompilerServices.RuntimeHelpers.GetHashCode(x))))) & "|" & flanges.Count
+            If _bodies IsNot Nothing AndAlso key = _madeFrom Then Return
+            _bodies = New SurfaceBodies() : _bendLines = New List(Of BendLine) : _madeFrom = key
+            For Each b In bodies
+                Dim copyOf = b.Pieces.ToDictionary(Function(x) x, Function(x) x.Copy())
+                Dim owners = b.Pieces.ToDictionary(Function(x) x, Function(x) x.Faces.Select(Function(f) f.CreatedByFeature).ToList())
+                For Each fl In flanges.Where(Function(f) b.Pieces.Contains(f.Lay.Block))
+                    Dim lay = fl.Lay
+                    For Each x In b.Pieces.Where(AddressOf lay.Holds)
+                        copyOf(x) = lay.LaidFlat(x)
+                    Next
+                    Dim flat = copyOf(lay.Block), sheet = copyOf(lay.Sheet)
+                    Dim others = Enumerable.Range(0, 3).Where(Function(i) i <> lay.S)
+                    If others.All(Function(i) Math.Abs(flat.Min(i) - sheet.Min(i)) < 0.000001 AndAlso Math.Abs(flat.Max(i) - sheet.Max(i)) < 0.000001) Then
+                        sheet.Min = Enumerable.Range(0, 3).Select(Function(i) Math.Min(flat.Min(i), sheet.Min(i))).ToArray()
+                        sheet.Max = Enumerable.Range(0, 3).Select(Function(i) Math.Max(flat.Max(i), sheet.Max(i))).ToArray()
+                        copyOf.Remove(lay.Block)
+                    End If
+                    Dim ends = lay.BendLine()
+                    Dim line As New BendLine() With {.Geometry = NewLine(ends(0), ends(1)), .Rises = {0.0, 0.0, 0.0}}
+                    line.Rises(lay.F) = lay.SF
+                    line.SetValue("GeometryType", CurveTypeEnum.kLineSegmentCurve) : line.SetValue("Faces", New Faces())
+                    line.StartVertex = New Vertex() With {.Point = ToPoint(ends(0))} : line.StopVertex = New Vertex() With {.Point = ToPoint(ends(1))}
+                    _bendLines.Add(line)
+                Next
+                Dim laid As New SurfaceBody() With {.Name = b.Name}
+                laid.Rebuild(copyOf.Values.ToList())
+                For Each kv In copyOf
+                    For j = 0 To Math.Min(kv.Value.Faces.Count, owners(kv.Key).Count) - 1
+                        kv.Value.Faces(j).CreatedByFeature = owners(kv.Key)(j)
+                    Next
+                Next
+                _bodies.AddItem(laid)
+            Next
+        End Sub
 
         ' The largest flat face on the up side.
         Public ReadOnly Property TopFace As Face

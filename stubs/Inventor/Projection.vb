@@ -80,9 +80,36 @@ Namespace Inventor
                       {ey * e(0) - ny * parent.W(0), ey * e(1) - ny * parent.W(1), ey * e(2) - ny * parent.W(2)})
         End Sub
 
+        ' A view of a sheet metal part's flat pattern (made with SheetMetalFoldedModel False, and the views
+        ' projected from it) shows the laid-out sheet and its bend lines.
+        Friend Flat As Boolean
+
+        Private ReadOnly Property FlatPattern As FlatPattern
+            Get
+                Dim fp = TryCast(TryCast(ReferencedDocument, PartDocument)?.ComponentDefinition, SheetMetalComponentDefinition)?.FlatPattern
+                If fp Is Nothing Then Throw New InvalidOperationException("The model has no flat pattern.")
+                Return fp
+            End Get
+        End Property
+
+        ' Looks at the flat pattern's top face, the sheet's Y (or Z) axis up.
+        Friend Sub LookAtFlat()
+            Dim fp = FlatPattern
+            If fp.TopFace Is Nothing Then Throw New InvalidOperationException("The flat pattern has no top face.")
+            Dim up As Double() = If(Math.Abs(fp.Up(1)) > 0.9, {0.0, 0.0, 1.0}, {0.0, 1.0, 0.0})
+            LookAlong(Cross(up, fp.Up), up)
+        End Sub
+
         ' The model's edges, each with the transformation of the occurrence that holds it.
         Friend Function ModelEdges() As List(Of KeyValuePair(Of Edge, Matrix))
             Dim found As New List(Of KeyValuePair(Of Edge, Matrix))
+            If Flat Then
+                For Each b As SurfaceBody In DirectCast(FlatPattern.SurfaceBodies(), IEnumerable)
+                    found.AddRange(DirectCast(b.Edges, IEnumerable).Cast(Of Edge)().Select(Function(e) New KeyValuePair(Of Edge, Matrix)(e, Nothing)))
+                Next
+                found.AddRange(FlatPattern.BendLines.Select(Function(e) New KeyValuePair(Of Edge, Matrix)(e, Nothing)))
+                Return found
+            End If
             CollectEdges(ReferencedDocument, Nothing, found)
             Return found
         End Function
@@ -204,6 +231,7 @@ Namespace Inventor
                 c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = e : _curves(e) = c
                 c.SetValue("Type", ObjectTypeEnum.kDrawingCurveObject)
                 c.Evaluator2D = New Curve2dEvaluator() With {.Curve = c}
+                If TypeOf e Is BendLine Then c.EdgeType = FlatPattern.KindOf(DirectCast(e, BendLine))
             End If
             Return c
         End Function
@@ -507,7 +535,7 @@ Namespace Inventor
         Friend Function CopyTo(target As Sheet) As DrawingView
             Dim c = If(TypeOf Me Is SectionDrawingView, New SectionDrawingView(), New DrawingView())
             c.Name = Name : c.ReferencedDocument = ReferencedDocument : c.Position = Position.Copy() : c._scale = _scale : c.ScaleFromBase = ScaleFromBase
-            c.ViewType = ViewType : c.Suppressed = Suppressed : c.ModelWidth = ModelWidth : c.ModelHeight = ModelHeight
+            c.ViewType = ViewType : c.Suppressed = Suppressed : c.ModelWidth = ModelWidth : c.ModelHeight = ModelHeight : c.Flat = Flat
             c.U = U : c.V = V : c.W = W : c._cu = _cu : c._cv = _cv : c.SectionLines = SectionLines
             Return target.DrawingViews.Place(c)
         End Function

@@ -15,6 +15,10 @@ Namespace Inventor
             Return New FaceCollection(TryCast(fromVariant, IEnumerable))
         End Function
 
+        Public Function CreateEdgeCollection(Optional fromVariant As Object = Nothing) As EdgeCollection
+            Return New EdgeCollection(TryCast(fromVariant, IEnumerable))
+        End Function
+
         Public Function CreateColor(red As Integer, green As Integer, blue As Integer, Optional opacity As Double = 1.0) As Color
             Return New Color() With {.Red = red, .Green = green, .Blue = blue, .Opacity = opacity}
         End Function
@@ -122,6 +126,18 @@ Namespace Inventor
 
         Public Sub Clear()
             Items.Clear()
+        End Sub
+    End Class
+
+    Public Class EdgeCollection
+        Inherits StubCollection
+
+        Public Sub New(values As IEnumerable)
+            MyBase.New(values)
+        End Sub
+
+        Public Sub Add(edge As Object)
+            Items.Add(edge)
         End Sub
     End Class
 
