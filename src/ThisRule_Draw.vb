@@ -124,11 +124,7 @@ Public Class ThisRule_Draw
                 If Not IsAutoStart Then
                     ' Only manual mode makes sure the flat pattern exists and opens it. Auto mode
                     ' goes straight to contour processing.
-                    RoboSheetMetalHelper.SprawdzLubUtworzRozwiniecie(CType(oPartDoc, PartDocument), tg)
-                    Dim compDef As SheetMetalComponentDefinition = oPartDoc.ComponentDefinition
-                    compDef.FlatPattern.Edit()
-                    ' Fit, żeby model wypełnił okno.
-                    _inventor.ActiveView.Fit(True)
+                    BlachaRozwiniecie(oPartDoc, tg)
                 End If
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Wybór i analiza konturu...") : spinnerManager.UpdateProgressIndeterminate(3, 16)
@@ -137,15 +133,14 @@ Public Class ThisRule_Draw
                 ' resumed afterwards.
                 If Not IsAutoStart Then spinnerManager.PauseSpinner()
 
-                ' Przetwarzanie konturów
-                Dim processor As New KonturProcessor(CType(oPartDoc, PartDocument), _inventor, IsAutoStart)
-                Dim wynik As KonturResult = processor.PrzetworzKontury()
+                Dim wynik As KonturResult = Nothing
+                BlachaWybierzKontur(oPartDoc, wynik)
 
                 ' Wznowienie spinnera po wyborze konturu
                 If Not IsAutoStart Then spinnerManager.ResumeSpinner("Sprawdzanie danych BOM...") : spinnerManager.UpdateProgressIndeterminate(4, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Sprawdzanie danych BOM...", 4, 16)
                 ' Standardowa procedura zapisu - sprawdź tylko BOM
-                Dim wynikAktualizacja As RoboSaver.WynikAktualizacji = RoboSaveProxy.CheckBomOnly(_inventor, _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName, System.Text.RegularExpressions.Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), System.Text.RegularExpressions.Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+                Dim wynikAktualizacja As RoboSaver.WynikAktualizacji = CzescSprawdzBom()
 
                 ' Only a valid BOM result can stop generation here. An invalid result lets it
                 ' continue.
@@ -177,169 +172,63 @@ Public Class ThisRule_Draw
                 ' drawing is activated, because activation changes ActiveView. If anything fails,
                 ' savedCam stays Nothing and the flat view is created without it.
                 Dim savedCam As Camera = Nothing
-                Try
-                    Dim camUsera As Camera = _inventor.ActiveView.Camera
-                    If camUsera IsNot Nothing Then
-                        Dim kopiaKamery As Camera = _inventor.TransientObjects.CreateCamera()
-                        kopiaKamery.Eye = _inventor.TransientGeometry.CreatePoint(camUsera.Eye.X, camUsera.Eye.Y, camUsera.Eye.Z)
-                        kopiaKamery.Target = _inventor.TransientGeometry.CreatePoint(camUsera.Target.X, camUsera.Target.Y, camUsera.Target.Z)
-                        kopiaKamery.UpVector = _inventor.TransientGeometry.CreateUnitVector(camUsera.UpVector.X, camUsera.UpVector.Y, camUsera.UpVector.Z)
-                        ' Extents (zoom) — defensywnie. Niektóre widoki mogą rzucać.
-                        Try
-                            Dim w As Double = 0.0
-                            Dim h As Double = 0.0
-                            ' If reading or setting the extents throws, the copy keeps eye, target
-                            ' and up vector but no zoom.
-                            camUsera.GetExtents(w, h)
-                            kopiaKamery.SetExtents(w, h)
-                        Catch
-                            ' ignore — fallback bez zoom
-                        End Try
-                        savedCam = kopiaKamery
-                    End If
-                Catch ex As Exception
-                    savedCam = Nothing
-                End Try
+                BlachaZapamietajKamere(savedCam)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Otwieranie szablonu rysunku...") : spinnerManager.UpdateProgressIndeterminate(5, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Otwieranie szablonu rysunku...", 5, 16)
-                If screenFrozen Then
-                    RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw before opening 2D template")
-                    screenFrozen = False
-                End If
-                ' The path is built by plain concatenation, so Szablon must be a name that fits
-                ' directly after TemplatesPath.
-                oDrawingDoc = _inventor.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _inventor.FileOptions.TemplatesPath & ustawieniaSymboli.Szablon, True)
-                oDrawingDoc.Activate()
-                oSheet = oDrawingDoc.Sheets(1)
-                ' The screen is frozen only after the template drawing is open and active. The
-                ' Finally block releases it on every exit.
-                RoboInventorScreenFreeze.Freeze(_inventor, "RoboDraw 2D generation")
-                screenFrozen = True
-
-                ' Sheet-metal parts run detection after the drawing is opened and without an
-                ' engraving filter.
-                If Not cutoutsDetected Then
-                    cutoutFeatures = WykryjCutoutyRaz(TryCast(oPartDoc, PartDocument), Nothing)
-                    cutoutsDetected = True
-                End If
-
-                Dim widoki As New UtworzWidoki(_inventor, oSheet, oPartDoc)
-
-                ' Przekazanie wykrytych wycięć
-                widoki.DetectedCutouts = cutoutFeatures
+                Dim widoki As UtworzWidoki = Nothing
+                BlachaOtworzRysunek(ustawieniaSymboli, oPartDoc, screenFrozen, oDrawingDoc, oSheet, cutoutFeatures, cutoutsDetected, widoki)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Tworzenie widoku rozwinięcia...") : spinnerManager.UpdateProgressIndeterminate(6, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Tworzenie widoku rozwinięcia...", 6, 16)
-                ' Krok 2: Tworzenie widoku rozwiniętego arkusza
-                widoki.TworzWidokRozwinietyBlachy(savedCam)
+                BlachaWidokRozwiniety(widoki, savedCam)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Analiza tabel i przekrojów...") : spinnerManager.UpdateProgressIndeterminate(7, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Analiza tabel i przekrojów...", 7, 16)
-                ' Krok 3: Analiza tabel dla widoku blachy
-                Dim analizatorBlachaRozwinieta As New AnalizaTabeliIRzutow(_inventor, widoki, cutoutFeatures)
-                analizatorBlachaRozwinieta.WykonajAnalize(oSheet, ustawieniaSymboli.SymbolInfoLG.Wysokosc, Nothing, Nothing, wynik, True)
+                Dim analizatorBlachaRozwinieta As AnalizaTabeliIRzutow = Nothing
+                BlachaAnalizujTabele(widoki, cutoutFeatures, oSheet, ustawieniaSymboli, wynik, analizatorBlachaRozwinieta)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Dopasowanie arkusza dla rozwinięcia...") : spinnerManager.UpdateProgressIndeterminate(8, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Dopasowanie arkusza dla rozwinięcia...", 8, 16)
-                ' Krok 4: Dopasowanie arkusza dla widoku blachy
-                Dim menadzerRozmiaruBlacha As New MenadzerRozmiaruArkusza(tg, analizatorBlachaRozwinieta, widoki, ustawieniaSymboli, _inventor, TypSiatki.Siatka1x2, rodzajSymbolu, 0.0)
-                menadzerRozmiaruBlacha.Dopasuj(oSheet, rodzajSymbolu)
-                widoki.WidokGlowny.ScaleString = menadzerRozmiaruBlacha.Skala
-
-                widoki.PrzesunWidokiNaPozycje("1x2", menadzerRozmiaruBlacha.SrodkiKomorek, menadzerRozmiaruBlacha.WidokiIstnieniaPubliczne, oSheet, widoki.ListaWidokow)
+                Dim menadzerRozmiaruBlacha As MenadzerRozmiaruArkusza = Nothing
+                BlachaDopasujArkusz(tg, analizatorBlachaRozwinieta, widoki, ustawieniaSymboli, rodzajSymbolu, oSheet, menadzerRozmiaruBlacha)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Wymiarowanie rozwinięcia...") : spinnerManager.UpdateProgressIndeterminate(9, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Wymiarowanie rozwinięcia...", 9, 16)
-                ' Krok 5: Dodanie wymiarowania
-                WymiarowanieWidokow.Inicjalizuj(_inventor)
-                WymiarowanieWidokow.WymiarujBlachaRozwinieta(oSheet, oDrawingDoc, widoki, tg, analizatorBlachaRozwinieta)
-
-                widoki.PrzesunLabelNadWidokiem(widoki.WidokGlowny, tg, menadzerRozmiaruBlacha.Parametry.SrodekPolaRoboczegoBlacha.X, 2.7, 1.0, False)
+                BlachaWymiarujRozwiniecie(oSheet, oDrawingDoc, widoki, tg, analizatorBlachaRozwinieta, menadzerRozmiaruBlacha)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Tworzenie widoków blachy po gięciu...") : spinnerManager.UpdateProgressIndeterminate(10, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Tworzenie widoków blachy po gięciu...", 10, 16)
-                ' Krok 6: Tworzenie widoków blachy po gięciu
-                widoki.DodajWidokISO("WIDOK1", tg, menadzerRozmiaruBlacha.Parametry.PozycjaWidokuISOBlachaRozwiniecie, Nothing, "ROZWINIECIE", menadzerRozmiaruBlacha.Parametry.TargetWidthISO, menadzerRozmiaruBlacha.Parametry.TargetHeightISO, -1.0)
-                widoki.TworzWidokiZagietejBlachy()
+                BlachaWidokiZagiete(widoki, tg, menadzerRozmiaruBlacha)
 
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Dopasowanie widoków po gięciu...") : spinnerManager.UpdateProgressIndeterminate(11, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Dopasowanie widoków po gięciu...", 11, 16)
-                ' Krok 7: Dopasowanie arkusza dla blachy zgiętej
-                Dim menadzerRozmiaruBlachaZgieta As New MenadzerRozmiaruArkusza(tg, analizatorBlachaRozwinieta, widoki, ustawieniaSymboli, _inventor, TypSiatki.Siatka2x2, rodzajSymbolu, 0.0)
-                menadzerRozmiaruBlachaZgieta.DopasujBlachaZgieta(oSheet)
-                widoki.WidokZagiety.ScaleString = menadzerRozmiaruBlachaZgieta.Skala
-
-                widoki.PrzesunWidokiNaPozycje("2x2", menadzerRozmiaruBlachaZgieta.SrodkiKomorek, menadzerRozmiaruBlachaZgieta.WidokiIstnieniaPubliczne, oSheet, widoki.ListaWidokow)
+                Dim menadzerRozmiaruBlachaZgieta As MenadzerRozmiaruArkusza = Nothing
+                BlachaDopasujZagieta(tg, analizatorBlachaRozwinieta, widoki, ustawieniaSymboli, rodzajSymbolu, oSheet, menadzerRozmiaruBlachaZgieta)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Aktualizacja rysunku...") : spinnerManager.UpdateProgressIndeterminate(12, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Aktualizacja rysunku...", 12, 16)
                 ' The drawing is updated after the views are placed and before the bent-part
                 ' dimensioning.
-                oDrawingDoc.Update2(True)
+                ZespolAktualizujRysunek(oDrawingDoc)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Wymiarowanie blachy po gięciu...") : spinnerManager.UpdateProgressIndeterminate(13, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Wymiarowanie blachy po gięciu...", 13, 16)
-                ' Krok 7: Dodanie wymiarowania
-                WymiarowanieWidokow.WymiarujBlachaZgieta(oSheet, oDrawingDoc, widoki, tg)
-                widoki.PrzesunLabelNadWidokiem(widoki.WidokZagiety, tg, menadzerRozmiaruBlacha.Parametry.SrodekPolaRoboczegoBlachaZagieta.X, 2.7, 1.0, True)
-
-                widoki.DodajWidokISOZgodnyZSiatka("BLACHA PO GIECIU", tg, menadzerRozmiaruBlachaZgieta, "ZGIETA")
+                BlachaWymiarujZagieta(oSheet, oDrawingDoc, widoki, tg, menadzerRozmiaruBlacha, menadzerRozmiaruBlachaZgieta)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Tworzenie tabel...") : spinnerManager.UpdateProgressIndeterminate(14, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Tworzenie tabel...", 14, 16)
-                ' Krok 8: Tworzenie tabel
-                Dim tworzenieTabelBlacha As New TworzenieTabel(_inventor, analizatorBlachaRozwinieta)
-                Dim tabelaOtworow As HoleTable = Nothing
-                Dim holeTableKonturWew As HoleTable = Nothing
-                ' Hole and outer contour table failures are ignored. The inner contour table call
-                ' is not guarded, so an error there aborts through the outer Catch.
-                If analizatorBlachaRozwinieta.TabelaPotrzebna Then
-                    Try
-                        tabelaOtworow = tworzenieTabelBlacha.UtworzTabeleOtworow(oSheet, widoki.WidokGlowny, False, Nothing, Nothing, ustawieniaSymboli.SymbolInfoLG.Wysokosc, widoki)
-                    Catch : End Try
-                End If
-                ' The contour table insertion point is moved relative to the hole table only when
-                ' one was created. Otherwise the manager's default point is used.
-                If tabelaOtworow IsNot Nothing Then
-                    menadzerRozmiaruBlacha.Parametry.AktualizujPunktWstawieniaKonturu(tworzenieTabelBlacha.ObliczPunktWstawieniaKonturu(tabelaOtworow, menadzerRozmiaruBlacha.Parametry.LeftTopCorner, ustawieniaSymboli.SymbolInfoLG.Wysokosc, tg))
-                End If
-                If analizatorBlachaRozwinieta.TabelaKonturuPotrzebna Then
-                    Try
-                        tworzenieTabelBlacha.DodajWskaznikiOrazTabeleKonturu(oSheet, widoki.WidokGlowny, menadzerRozmiaruBlacha.Parametry.PunktWstawieniaTabeliKonturu, widoki)
-                    Catch : End Try
-                End If
-                If analizatorBlachaRozwinieta.TabelaKonturuWewPotrzebna Then
-                    holeTableKonturWew = tworzenieTabelBlacha.UtworzTabeleKonturuWew(oSheet, widoki.WidokGlowny, menadzerRozmiaruBlacha.Parametry.PunktWstawieniaTabeliKonturu, ustawieniaSymboli.SymbolInfoLG.Wysokosc, widoki)
-                End If
+                BlachaTabele(analizatorBlachaRozwinieta, oSheet, widoki, menadzerRozmiaruBlacha, ustawieniaSymboli, tg)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Wstawianie symboli...") : spinnerManager.UpdateProgressIndeterminate(15, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Wstawianie symboli...", 15, 16)
-                ' Krok 10: Symbole
-                ustawieniaSymboli.WstawSymbole(oDrawingDoc, tg, rodzajSymbolu)
-
-                ' Przeskaluj wszystkie wstawione symbole na poprawny rozmiar
-                Try
-                    ustawieniaSymboli.PrzeskalujWszystkieSymboleUniversal(oDrawingDoc, rodzajSymbolu)
-                Catch
-                End Try
-
-                ' Przesunięcie symbolu uwagi (LD)
-                Try
-                    ustawieniaSymboli.PrzesunSymbolUwagaUniversal(oDrawingDoc, tg, "LD", rodzajSymbolu)
-                Catch
-                End Try
+                BlachaSymbole(ustawieniaSymboli, oDrawingDoc, tg, rodzajSymbolu)
 
                 If Not IsAutoStart Then spinnerManager.UpdateStatus("Zapisywanie rysunku...") : spinnerManager.UpdateProgressIndeterminate(16, 16)
                 If Not IsAutoStart AndAlso RoboLog.ENABLE_ROBODRAW_TIMING_LOG Then LogDrawStage("Zapisywanie rysunku...", 16, 16)
-                _inventor.ActiveView.Fit(True)
-                If screenFrozen Then
-                    RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw final drawing ready")
-                    screenFrozen = False
-                End If
-                ' Standardowa procedura zapisu - bezpośrednio na dysk
-                Dim wynikZapisu As RoboSaver.WynikAktualizacji = RoboSaveProxy.ExecuteSave(_inventor, _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName, System.Text.RegularExpressions.Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), System.Text.RegularExpressions.Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+                Dim wynikZapisu As RoboSaver.WynikAktualizacji = Nothing
+                BlachaZapisz(screenFrozen, wynikZapisu)
                 ' Manual mode reports a failed save on the spinner, closes the model and returns
                 ' an empty list. Auto mode returns the message instead.
                 If Not wynikZapisu.IsValid OrElse wynikZapisu.BladZapisu Then
@@ -673,6 +562,181 @@ Public Class ThisRule_Draw
     Private Function ZespolZapisz() As RoboSaver.WynikAktualizacji
         Return RoboSaveProxy.ExecuteSave(_inventor, _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName, System.Text.RegularExpressions.Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), System.Text.RegularExpressions.Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
     End Function
+
+    ' Kroki blachy z faktycznymi gięciami (rozwinięcie), które Main wykonuje między wywołaniami spinnera.
+
+    Private Sub BlachaRozwiniecie(oPartDoc As Document, tg As TransientGeometry)
+        RoboSheetMetalHelper.SprawdzLubUtworzRozwiniecie(CType(oPartDoc, PartDocument), tg)
+        Dim compDef As SheetMetalComponentDefinition = oPartDoc.ComponentDefinition
+        compDef.FlatPattern.Edit()
+        ' Fit, żeby model wypełnił okno.
+        _inventor.ActiveView.Fit(True)
+    End Sub
+
+    Private Sub BlachaWybierzKontur(oPartDoc As Document, ByRef wynik As KonturResult)
+        ' Przetwarzanie konturów
+        Dim processor As New KonturProcessor(CType(oPartDoc, PartDocument), _inventor, IsAutoStart)
+        wynik = processor.PrzetworzKontury()
+    End Sub
+
+    Private Sub BlachaZapamietajKamere(ByRef savedCam As Camera)
+        Try
+            Dim camUsera As Camera = _inventor.ActiveView.Camera
+            If camUsera IsNot Nothing Then
+                Dim kopiaKamery As Camera = _inventor.TransientObjects.CreateCamera()
+                kopiaKamery.Eye = _inventor.TransientGeometry.CreatePoint(camUsera.Eye.X, camUsera.Eye.Y, camUsera.Eye.Z)
+                kopiaKamery.Target = _inventor.TransientGeometry.CreatePoint(camUsera.Target.X, camUsera.Target.Y, camUsera.Target.Z)
+                kopiaKamery.UpVector = _inventor.TransientGeometry.CreateUnitVector(camUsera.UpVector.X, camUsera.UpVector.Y, camUsera.UpVector.Z)
+                ' Extents (zoom) — defensywnie. Niektóre widoki mogą rzucać.
+                Try
+                    Dim w As Double = 0.0
+                    Dim h As Double = 0.0
+                    ' If reading or setting the extents throws, the copy keeps eye, target
+                    ' and up vector but no zoom.
+                    camUsera.GetExtents(w, h)
+                    kopiaKamery.SetExtents(w, h)
+                Catch
+                    ' ignore — fallback bez zoom
+                End Try
+                savedCam = kopiaKamery
+            End If
+        Catch ex As Exception
+            savedCam = Nothing
+        End Try
+    End Sub
+
+    Private Sub BlachaOtworzRysunek(ustawieniaSymboli As SymbolSettings, oPartDoc As Document, ByRef screenFrozen As Boolean, ByRef oDrawingDoc As DrawingDocument, ByRef oSheet As Sheet, ByRef cutoutFeatures As List(Of RoboCutoutDetector.RoboCutoutFeature3D), ByRef cutoutsDetected As Boolean, ByRef widoki As UtworzWidoki)
+        If screenFrozen Then
+            RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw before opening 2D template")
+            screenFrozen = False
+        End If
+        ' The path is built by plain concatenation, so Szablon must be a name that fits
+        ' directly after TemplatesPath.
+        oDrawingDoc = _inventor.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject, _inventor.FileOptions.TemplatesPath & ustawieniaSymboli.Szablon, True)
+        oDrawingDoc.Activate()
+        oSheet = oDrawingDoc.Sheets(1)
+        ' The screen is frozen only after the template drawing is open and active. The
+        ' Finally block releases it on every exit.
+        RoboInventorScreenFreeze.Freeze(_inventor, "RoboDraw 2D generation")
+        screenFrozen = True
+
+        ' Sheet-metal parts run detection after the drawing is opened and without an
+        ' engraving filter.
+        If Not cutoutsDetected Then
+            cutoutFeatures = WykryjCutoutyRaz(TryCast(oPartDoc, PartDocument), Nothing)
+            cutoutsDetected = True
+        End If
+
+        widoki = New UtworzWidoki(_inventor, oSheet, oPartDoc)
+
+        ' Przekazanie wykrytych wycięć
+        widoki.DetectedCutouts = cutoutFeatures
+    End Sub
+
+    Private Sub BlachaWidokRozwiniety(widoki As UtworzWidoki, savedCam As Camera)
+        ' Krok 2: Tworzenie widoku rozwiniętego arkusza
+        widoki.TworzWidokRozwinietyBlachy(savedCam)
+    End Sub
+
+    Private Sub BlachaAnalizujTabele(widoki As UtworzWidoki, cutoutFeatures As List(Of RoboCutoutDetector.RoboCutoutFeature3D), oSheet As Sheet, ustawieniaSymboli As SymbolSettings, wynik As KonturResult, ByRef analizatorBlachaRozwinieta As AnalizaTabeliIRzutow)
+        ' Krok 3: Analiza tabel dla widoku blachy
+        analizatorBlachaRozwinieta = New AnalizaTabeliIRzutow(_inventor, widoki, cutoutFeatures)
+        analizatorBlachaRozwinieta.WykonajAnalize(oSheet, ustawieniaSymboli.SymbolInfoLG.Wysokosc, Nothing, Nothing, wynik, True)
+    End Sub
+
+    Private Sub BlachaDopasujArkusz(tg As TransientGeometry, analizatorBlachaRozwinieta As AnalizaTabeliIRzutow, widoki As UtworzWidoki, ustawieniaSymboli As SymbolSettings, rodzajSymbolu As TypSymbolu, oSheet As Sheet, ByRef menadzerRozmiaruBlacha As MenadzerRozmiaruArkusza)
+        ' Krok 4: Dopasowanie arkusza dla widoku blachy
+        menadzerRozmiaruBlacha = New MenadzerRozmiaruArkusza(tg, analizatorBlachaRozwinieta, widoki, ustawieniaSymboli, _inventor, TypSiatki.Siatka1x2, rodzajSymbolu, 0.0)
+        menadzerRozmiaruBlacha.Dopasuj(oSheet, rodzajSymbolu)
+        widoki.WidokGlowny.ScaleString = menadzerRozmiaruBlacha.Skala
+
+        widoki.PrzesunWidokiNaPozycje("1x2", menadzerRozmiaruBlacha.SrodkiKomorek, menadzerRozmiaruBlacha.WidokiIstnieniaPubliczne, oSheet, widoki.ListaWidokow)
+    End Sub
+
+    Private Sub BlachaWymiarujRozwiniecie(oSheet As Sheet, oDrawingDoc As DrawingDocument, widoki As UtworzWidoki, tg As TransientGeometry, analizatorBlachaRozwinieta As AnalizaTabeliIRzutow, menadzerRozmiaruBlacha As MenadzerRozmiaruArkusza)
+        ' Krok 5: Dodanie wymiarowania
+        WymiarowanieWidokow.Inicjalizuj(_inventor)
+        WymiarowanieWidokow.WymiarujBlachaRozwinieta(oSheet, oDrawingDoc, widoki, tg, analizatorBlachaRozwinieta)
+
+        widoki.PrzesunLabelNadWidokiem(widoki.WidokGlowny, tg, menadzerRozmiaruBlacha.Parametry.SrodekPolaRoboczegoBlacha.X, 2.7, 1.0, False)
+    End Sub
+
+    Private Sub BlachaWidokiZagiete(widoki As UtworzWidoki, tg As TransientGeometry, menadzerRozmiaruBlacha As MenadzerRozmiaruArkusza)
+        ' Krok 6: Tworzenie widoków blachy po gięciu
+        widoki.DodajWidokISO("WIDOK1", tg, menadzerRozmiaruBlacha.Parametry.PozycjaWidokuISOBlachaRozwiniecie, Nothing, "ROZWINIECIE", menadzerRozmiaruBlacha.Parametry.TargetWidthISO, menadzerRozmiaruBlacha.Parametry.TargetHeightISO, -1.0)
+        widoki.TworzWidokiZagietejBlachy()
+    End Sub
+
+    Private Sub BlachaDopasujZagieta(tg As TransientGeometry, analizatorBlachaRozwinieta As AnalizaTabeliIRzutow, widoki As UtworzWidoki, ustawieniaSymboli As SymbolSettings, rodzajSymbolu As TypSymbolu, oSheet As Sheet, ByRef menadzerRozmiaruBlachaZgieta As MenadzerRozmiaruArkusza)
+        ' Krok 7: Dopasowanie arkusza dla blachy zgiętej
+        menadzerRozmiaruBlachaZgieta = New MenadzerRozmiaruArkusza(tg, analizatorBlachaRozwinieta, widoki, ustawieniaSymboli, _inventor, TypSiatki.Siatka2x2, rodzajSymbolu, 0.0)
+        menadzerRozmiaruBlachaZgieta.DopasujBlachaZgieta(oSheet)
+        widoki.WidokZagiety.ScaleString = menadzerRozmiaruBlachaZgieta.Skala
+
+        widoki.PrzesunWidokiNaPozycje("2x2", menadzerRozmiaruBlachaZgieta.SrodkiKomorek, menadzerRozmiaruBlachaZgieta.WidokiIstnieniaPubliczne, oSheet, widoki.ListaWidokow)
+    End Sub
+
+    Private Sub BlachaWymiarujZagieta(oSheet As Sheet, oDrawingDoc As DrawingDocument, widoki As UtworzWidoki, tg As TransientGeometry, menadzerRozmiaruBlacha As MenadzerRozmiaruArkusza, menadzerRozmiaruBlachaZgieta As MenadzerRozmiaruArkusza)
+        ' Krok 7: Dodanie wymiarowania
+        WymiarowanieWidokow.WymiarujBlachaZgieta(oSheet, oDrawingDoc, widoki, tg)
+        widoki.PrzesunLabelNadWidokiem(widoki.WidokZagiety, tg, menadzerRozmiaruBlacha.Parametry.SrodekPolaRoboczegoBlachaZagieta.X, 2.7, 1.0, True)
+
+        widoki.DodajWidokISOZgodnyZSiatka("BLACHA PO GIECIU", tg, menadzerRozmiaruBlachaZgieta, "ZGIETA")
+    End Sub
+
+    Private Sub BlachaTabele(analizatorBlachaRozwinieta As AnalizaTabeliIRzutow, oSheet As Sheet, widoki As UtworzWidoki, menadzerRozmiaruBlacha As MenadzerRozmiaruArkusza, ustawieniaSymboli As SymbolSettings, tg As TransientGeometry)
+        ' Krok 8: Tworzenie tabel
+        Dim tworzenieTabelBlacha As New TworzenieTabel(_inventor, analizatorBlachaRozwinieta)
+        Dim tabelaOtworow As HoleTable = Nothing
+        Dim holeTableKonturWew As HoleTable = Nothing
+        ' Hole and outer contour table failures are ignored. The inner contour table call
+        ' is not guarded, so an error there aborts through the outer Catch.
+        If analizatorBlachaRozwinieta.TabelaPotrzebna Then
+            Try
+                tabelaOtworow = tworzenieTabelBlacha.UtworzTabeleOtworow(oSheet, widoki.WidokGlowny, False, Nothing, Nothing, ustawieniaSymboli.SymbolInfoLG.Wysokosc, widoki)
+            Catch : End Try
+        End If
+        ' The contour table insertion point is moved relative to the hole table only when
+        ' one was created. Otherwise the manager's default point is used.
+        If tabelaOtworow IsNot Nothing Then
+            menadzerRozmiaruBlacha.Parametry.AktualizujPunktWstawieniaKonturu(tworzenieTabelBlacha.ObliczPunktWstawieniaKonturu(tabelaOtworow, menadzerRozmiaruBlacha.Parametry.LeftTopCorner, ustawieniaSymboli.SymbolInfoLG.Wysokosc, tg))
+        End If
+        If analizatorBlachaRozwinieta.TabelaKonturuPotrzebna Then
+            Try
+                tworzenieTabelBlacha.DodajWskaznikiOrazTabeleKonturu(oSheet, widoki.WidokGlowny, menadzerRozmiaruBlacha.Parametry.PunktWstawieniaTabeliKonturu, widoki)
+            Catch : End Try
+        End If
+        If analizatorBlachaRozwinieta.TabelaKonturuWewPotrzebna Then
+            holeTableKonturWew = tworzenieTabelBlacha.UtworzTabeleKonturuWew(oSheet, widoki.WidokGlowny, menadzerRozmiaruBlacha.Parametry.PunktWstawieniaTabeliKonturu, ustawieniaSymboli.SymbolInfoLG.Wysokosc, widoki)
+        End If
+    End Sub
+
+    Private Sub BlachaSymbole(ustawieniaSymboli As SymbolSettings, oDrawingDoc As DrawingDocument, tg As TransientGeometry, rodzajSymbolu As TypSymbolu)
+        ' Krok 10: Symbole
+        ustawieniaSymboli.WstawSymbole(oDrawingDoc, tg, rodzajSymbolu)
+
+        ' Przeskaluj wszystkie wstawione symbole na poprawny rozmiar
+        Try
+            ustawieniaSymboli.PrzeskalujWszystkieSymboleUniversal(oDrawingDoc, rodzajSymbolu)
+        Catch
+        End Try
+
+        ' Przesunięcie symbolu uwagi (LD)
+        Try
+            ustawieniaSymboli.PrzesunSymbolUwagaUniversal(oDrawingDoc, tg, "LD", rodzajSymbolu)
+        Catch
+        End Try
+    End Sub
+
+    Private Sub BlachaZapisz(ByRef screenFrozen As Boolean, ByRef wynikZapisu As RoboSaver.WynikAktualizacji)
+        _inventor.ActiveView.Fit(True)
+        If screenFrozen Then
+            RoboInventorScreenFreeze.Thaw(_inventor, "RoboDraw final drawing ready")
+            screenFrozen = False
+        End If
+        ' Standardowa procedura zapisu - bezpośrednio na dysk
+        wynikZapisu = RoboSaveProxy.ExecuteSave(_inventor, _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath, RoboFolders.DrawingsName, System.Text.RegularExpressions.Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"), System.Text.RegularExpressions.Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+    End Sub
 
     ' Kroki części (standardowej lub blachy bez gięć), które Main wykonuje między wywołaniami spinnera.
 

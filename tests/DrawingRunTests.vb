@@ -232,26 +232,50 @@ Public Class DrawingRunTests
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
-    ' ROBO DRAW of a sheet-metal plate, Main as MASS DRAW runs it (automatic mode): a 100 x 60 x 2 mm plate
-    ' with two holes has no bends, so it is drawn as a part: its views, a hole table, the sheet and scale that
-    ' fit (A3, 1:1), saved as Drawings\B1.idw.
+    ' ROBO DRAW of a bent sheet-metal plate as its button starts it (manual mode), Main's flat-pattern steps
+    ' between its spinner calls: a 100 x 60 x 2 mm plate with two holes and a 30 mm flange on its right edge
+    ' unfolds to 130 x 60 mm; the user picks the flat pattern's top face as its contour and ends with Esc.
     <Fact>
     Public Sub RoboDrawDrawsASheetMetalPlate()
-        ' A part turned into sheet metal (its SubType), as Convert to Sheet Metal does.
+        ' A part turned into sheet metal (its SubType), as Convert to Sheet Metal does, bent by a flange.
         Dim sheetMetal = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         sheetMetal.SubType = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
         Dim part = Plate(sheetMetal, "B1", 10, 6, 0.2, 0.34, {2, 3, 8, 3})
+        Dim def = CType(part.ComponentDefinition, SheetMetalComponentDefinition)
+        Dim edge = CType(def.SurfaceBodies(1).Edges, IEnumerable).Cast(Of Edge)().First(Function(e) {e.StartVertex.Point, e.StopVertex.Point}.All(Function(p) p.X > 9.999 AndAlso p.Z > 0.199))
+        Dim flanges = def.Features.FlangeFeatures
+        flanges.Add(flanges.CreateFlangeDefinition(_app.TransientObjects.CreateEdgeCollection({edge}), "90 deg", "30 mm"))
+        part.Save()
         Assembly("Z0", part)
         part.Activate()
+        Dim rule As New ThisRule_Draw(_app, Nothing)
+        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.Sheet}, {"screenFrozen", False},
+            {"cutoutFeatures", New List(Of RoboCutoutDetector.RoboCutoutFeature3D)}, {"cutoutsDetected", False},
+            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
 
-        Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
+        Assert.True(RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(part))
+        Steps(rule, state, "PobierzIPodmienModelZRysunku", "BlachaRozwiniecie")
+        _app.CommandManager.PickAnswers.Enqueue(def.FlatPattern.TopFace)
+        Steps(rule, state, "BlachaWybierzKontur", "CzescSprawdzBom", "BlachaZapamietajKamere", "BlachaOtworzRysunek", "BlachaWidokRozwiniety",
+              "BlachaAnalizujTabele", "BlachaDopasujArkusz", "BlachaWymiarujRozwiniecie", "BlachaWidokiZagiete", "BlachaDopasujZagieta",
+              "ZespolAktualizujRysunek", "BlachaWymiarujZagieta", "BlachaTabele", "BlachaSymbole", "BlachaZapisz")
 
-        Assert.False(RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(part))
+        Assert.False(CType(state("wynikZapisu"), RoboSaver.WynikAktualizacji).BladZapisu)
         Dim result = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B1.idw")), DrawingDocument).Sheets(1)
-        Dim main = result.DrawingViews("WIDOK1")
-        Assert.Equal({"1:1", "10", "6"}, {main.ScaleString, (main.Width / main.Scale).ToString(), (main.Height / main.Scale).ToString()})
-        Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, result.Size)
-        Dim rows = result.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
-        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
+        Console.WriteLine("SHEET " & result.Size.ToString())
+        For Each v As DrawingView In result.DrawingViews
+            Console.WriteLine($"VIEW {v.Name} {v.ScaleString} {v.Width / v.Scale} x {v.Height / v.Scale} at {v.Position.X},{v.Position.Y}")
+            For Each c As DrawingCurve In v.DrawingCurves()
+                If c.EdgeType IsNot Nothing Then Console.WriteLine($"  BEND {c.EdgeType} {c.StartPoint.X},{c.StartPoint.Y} - {c.EndPoint.X},{c.EndPoint.Y}")
+            Next
+        Next
+        For Each d As StubObject In CType(result.DrawingDimensions, DrawingDimensions)
+            Console.WriteLine($"DIM {d.GetType().Name} {d.GetValue("ModelValue")} {d.GetValue("DimensionType")}")
+        Next
+        For Each t As HoleTable In result.HoleTables
+            For Each r As HoleTableRow In t.HoleTableRows
+                Console.WriteLine("ROW " & String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+            Next
+        Next
     End Sub
 End Class

@@ -129,7 +129,7 @@ Namespace Inventor
                 Dim bodies = DirectCast(sheetMetal.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
                 o("Flanges") = New JArray(sheetMetal.Flanges.Select(Function(f)
                                                                          Dim b = bodies.First(Function(x) x.Pieces.Contains(f.Lay.Block)), l = f.Lay
-                                                                         Return New JObject From {{"Name", f.Name}, {"Angle", ParameterToken(DirectCast(f.GetValue("FlangeAngle"), Parameter))},
+                                                                         Return New JObject From {{"Name", Token(f.Name)}, {"Angle", ParameterToken(DirectCast(f.GetValue("FlangeAngle"), Parameter))},
                                                                              {"Distance", ParameterToken(DirectCast(f.GetValue("Distance"), Parameter))}, {"Body", bodies.IndexOf(b)},
                                                                              {"Block", b.Pieces.IndexOf(l.Block)}, {"Sheet", b.Pieces.IndexOf(l.Sheet)}, {"Fold", New JArray(l.S, l.SS, l.F, l.SF, l.S0, l.FB, l.T)}}
                                                                      End Function))

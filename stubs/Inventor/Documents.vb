@@ -244,11 +244,35 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A document's views: the one in its window (made, with its camera, when first asked for).
+    Public Class DocumentViews
+        Inherits StubCollection
+        Friend Owner As Document
+
+        Public Overrides ReadOnly Property Count As Integer
+            Get
+                Return 1
+            End Get
+        End Property
+
+        Default Public Overrides ReadOnly Property Item(index As Object) As Object
+            Get
+                If CInt(index) <> 1 Then Throw New ArgumentException("No view " & CStr(index))
+                If Owner.Window Is Nothing Then
+                    Owner.Window = New View() With {.Width = 1280, .Height = 720}
+                    Owner.Window.SetValue("Camera", New Camera())
+                End If
+                Return Owner.Window
+            End Get
+        End Property
+    End Class
+
     Partial Public Class PartDocument
         Public Sub New()
             Definition = New PartComponentDefinition(Me)
             ComponentDefinition.Material = New MaterialAsset() With {.Name = AssetLibrary.Materials(0), .DisplayName = AssetLibrary.Materials(0)}
             SubType = PartSubType
+            SetValue("Views", New DocumentViews() With {.Owner = Me})
         End Sub
 
         Public Overrides ReadOnly Property DocumentType As DocumentTypeEnum

@@ -220,6 +220,11 @@ Namespace Inventor
     End Class
 
     Partial Public Class DrawingView
+        ' A view has its label, hidden until shown.
+        Public Sub New()
+            SetValue("Label", New DrawingViewLabel())
+        End Sub
+
         Friend Sheet As Sheet
         Friend ReferencedDocument As Document
         Friend ModelWidth As Double = 10.0
@@ -335,6 +340,14 @@ Namespace Inventor
             If Sheet.Owner IsNot Nothing Then Sheet.Owner.Dirty = True
         End Sub
     End Class
+    ' A view's label: its text (the view's name and scale at first), where it stands and how it is aligned.
+    Partial Public Class DrawingViewLabel
+        Public Property FormattedText As String = "<DrawingViewName/> (<DrawingViewScale/>)"
+        Public Property Position As Point2d
+        Public Property HorizontalJustification As HorizontalTextAlignmentEnum
+        Public Property VerticalJustification As VerticalTextAlignmentEnum
+    End Class
+
     ' Title block and sketched symbol definitions of a drawing, by name.
     Public Class TitleBlockDefinitions
         Inherits StubCollection

@@ -548,7 +548,7 @@ Namespace Inventor
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If HasValue(name) Then Return MyBase.Invoke(name, args)
             Select Case name
-                Case "DrawingCurves" : Return Curves(If(args IsNot Nothing AndAlso args.Length > 0, args(0), Nothing))
+                Case "DrawingCurves" : Return Curves(If(args IsNot Nothing AndAlso args.Length > 0 AndAlso Not TypeOf args(0) Is Reflection.Missing, args(0), Nothing))
                 Case "ModelToSheetSpace" : Return ToSheet(Xyz(args(0)))
                 Case "Sketches"
                     If Not HasValue("Sketches") Then SetValue("Sketches", New DrawingSketches() With {.View = Me})
