@@ -233,11 +233,13 @@ Public Class DrawingRunTests
     End Sub
 
     ' ROBO DRAW of a bent sheet-metal plate as its button starts it (manual mode), Main's flat-pattern steps
-    ' between its spinner calls: a 100 x 60 x 2 mm plate with two holes and a 30 mm flange on its right edge
-    ' unfolds to 130 x 60 mm; the user picks the flat pattern's top face as its contour and ends with Esc.
+    ' between its spinner calls: a 100 x 60 x 2 mm plate with two holes and a 30 mm flange on its right edge is
+    ' unfolded and shown; the user picks the flat pattern's top face as its contour and ends with Esc. The
+    ' drawing, saved as Drawings\B1.idw, shows the flat pattern 130 x 60 mm at 1:1 with the bend line up,
+    ' dimensioned from the sheet's edge and noted, the bent plate's views and the hole table.
     <Fact>
     Public Sub RoboDrawDrawsASheetMetalPlate()
-        ' A part turned into sheet metal (its SubType), as Convert to Sheet Metal does, bent by a flange.
+        ' A part turned into sheet metal (its SubType), as Convert to Sheet Metal does, and bent by a flange.
         Dim sheetMetal = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         sheetMetal.SubType = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
         Dim part = Plate(sheetMetal, "B1", 10, 6, 0.2, 0.34, {2, 3, 8, 3})
@@ -260,22 +262,23 @@ Public Class DrawingRunTests
               "BlachaAnalizujTabele", "BlachaDopasujArkusz", "BlachaWymiarujRozwiniecie", "BlachaWidokiZagiete", "BlachaDopasujZagieta",
               "ZespolAktualizujRysunek", "BlachaWymiarujZagieta", "BlachaTabele", "BlachaSymbole", "BlachaZapisz")
 
+        Assert.Empty(_app.CommandManager.PickAnswers)
+        Assert.NotNull(state("wynik"))
         Assert.False(CType(state("wynikZapisu"), RoboSaver.WynikAktualizacji).BladZapisu)
         Dim result = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B1.idw")), DrawingDocument).Sheets(1)
-        Console.WriteLine("SHEET " & result.Size.ToString())
-        For Each v As DrawingView In result.DrawingViews
-            Console.WriteLine($"VIEW {v.Name} {v.ScaleString} {v.Width / v.Scale} x {v.Height / v.Scale} at {v.Position.X},{v.Position.Y}")
-            For Each c As DrawingCurve In v.DrawingCurves()
-                If c.EdgeType IsNot Nothing Then Console.WriteLine($"  BEND {c.EdgeType} {c.StartPoint.X},{c.StartPoint.Y} - {c.EndPoint.X},{c.EndPoint.Y}")
-            Next
-        Next
-        For Each d As StubObject In CType(result.DrawingDimensions, DrawingDimensions)
-            Console.WriteLine($"DIM {d.GetType().Name} {d.GetValue("ModelValue")} {d.GetValue("DimensionType")}")
-        Next
-        For Each t As HoleTable In result.HoleTables
-            For Each r As HoleTableRow In t.HoleTableRows
-                Console.WriteLine("ROW " & String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
-            Next
-        Next
+        Assert.Equal(DrawingSheetSizeEnum.kA2DrawingSheetSize, result.Size)
+        Dim flat = result.DrawingViews("WIDOK1"), bent = result.DrawingViews("BLACHA PO GIECIU")
+        Assert.Equal({"1:1", "13", "6"}, {flat.ScaleString, (flat.Width / flat.Scale).ToString(), (flat.Height / flat.Scale).ToString()})
+        Assert.Equal({10.2, 6.0}, {Math.Round(bent.Width / bent.Scale, 6), Math.Round(bent.Height / bent.Scale, 6)})
+        ' The bend: a line up across the sheet 100 mm from its left edge, its ordinate set from that edge, its note.
+        Dim bend = CType(flat.DrawingCurves(), IEnumerable).Cast(Of DrawingCurve)().Single(Function(c) c.EdgeType IsNot Nothing)
+        Assert.Equal(DrawingEdgeTypeEnum.kBendUpEdge, CType(bend.EdgeType, DrawingEdgeTypeEnum))
+        Assert.Equal({10.0, 6.0}, {Math.Round((bend.StartPoint.X - flat.Left) / flat.Scale, 6), Math.Round(Math.Abs(bend.EndPoint.Y - bend.StartPoint.Y) / flat.Scale, 6)})
+        Dim ordinates = CType(CType(result.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets, IEnumerable).Cast(Of OrdinateDimensionSet)().Single()
+        Dim xs = CType(ordinates.GetValue("Members"), IEnumerable).Cast(Of GeometryIntent)().Select(Function(i) Math.Round((i.PointOnSheet.X - flat.Left) / flat.Scale, 6))
+        Assert.Equal({0.0, 10.0}, xs.OrderBy(Function(x) x))
+        Assert.Equal(1, CType(CType(result.DrawingNotes, DrawingNotes).BendNotes(), BendNotes).Count)
+        Dim rows = result.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 End Class

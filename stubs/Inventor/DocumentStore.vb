@@ -371,6 +371,7 @@ Namespace Inventor
                         {"Rows", New JArray(DirectCast(l.PartsListRows(), StubCollection).Cast(Of PartsListRow)().Select(Function(r) New JObject From {
                             {"File", RowFile(r)}, {"Visible", Token(r.Visible)}, {"Ballooned", Token(r.Ballooned)},
                             {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))},
+                    {"BendNotes", New JArray(DirectCast(DirectCast(s.DrawingNotes, DrawingNotes).BendNotes(), BendNotes).Cast(Of BendNote)().Select(Function(n) CurveToken(n.GetValue("Curve"), views)))},
                     {"Balloons", New JArray(DirectCast(s.Balloons, Balloons).Cast(Of Balloon)().Select(Function(b) New JObject From {
                         {"Position", PointToken(b.Position)}, {"Attach", IntentToken(b.GetValue("Attach"), views)},
                         {"Value", CStr(DirectCast(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().First().Value)}}))}})
@@ -755,6 +756,9 @@ Namespace Inventor
                     rows.AddItem(row)
                 Next
                 l.SetValue("PartsListRows", rows)
+            Next
+            For Each nt In If(t("BendNotes"), New JArray())
+                DirectCast(s.DrawingNotes, DrawingNotes).BendNotes().Add(CurveOf(nt, placed))
             Next
             For Each bt In If(t("Balloons"), New JArray())
                 DirectCast(s.Balloons, Balloons).Keep(PointOf(bt("Position")), IntentOf(bt("Attach"), s, placed), CStr(bt("Value")))
