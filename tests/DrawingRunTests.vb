@@ -239,15 +239,8 @@ Public Class DrawingRunTests
     ' dimensioned from the sheet's edge and noted, the bent plate's views and the hole table.
     <Fact>
     Public Sub RoboDrawDrawsASheetMetalPlate()
-        ' A part turned into sheet metal (its SubType), as Convert to Sheet Metal does, and bent by a flange.
-        Dim sheetMetal = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        sheetMetal.SubType = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
-        Dim part = Plate(sheetMetal, "B1", 10, 6, 0.2, 0.34, {2, 3, 8, 3})
+        Dim part = BentPlate("B1")
         Dim def = CType(part.ComponentDefinition, SheetMetalComponentDefinition)
-        Dim edge = CType(def.SurfaceBodies(1).Edges, IEnumerable).Cast(Of Edge)().First(Function(e) {e.StartVertex.Point, e.StopVertex.Point}.All(Function(p) p.X > 9.999 AndAlso p.Z > 0.199))
-        Dim flanges = def.Features.FlangeFeatures
-        flanges.Add(flanges.CreateFlangeDefinition(_app.TransientObjects.CreateEdgeCollection({edge}), "90 deg", "30 mm"))
-        part.Save()
         Assembly("Z0", part)
         part.Activate()
         Dim rule As New ThisRule_Draw(_app, Nothing)
@@ -278,6 +271,48 @@ Public Class DrawingRunTests
         Dim xs = CType(ordinates.GetValue("Members"), IEnumerable).Cast(Of GeometryIntent)().Select(Function(i) Math.Round((i.PointOnSheet.X - flat.Left) / flat.Scale, 6))
         Assert.Equal({0.0, 10.0}, xs.OrderBy(Function(x) x))
         Assert.Equal(1, CType(CType(result.DrawingNotes, DrawingNotes).BendNotes(), BendNotes).Count)
+        Dim rows = result.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
+        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
+    End Sub
+
+    ' A 100 x 60 x 2 mm plate with two holes, turned into sheet metal (its SubType) as Convert to Sheet Metal
+    ' does, and bent by a 30 mm flange on its top face's right edge; saved as <ws>\<name>.ipt.
+    Private Function BentPlate(name As String) As PartDocument
+        Dim sheetMetal = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        sheetMetal.SubType = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
+        Dim part = Plate(sheetMetal, name, 10, 6, 0.2, 0.34, {2, 3, 8, 3})
+        Dim def = CType(part.ComponentDefinition, SheetMetalComponentDefinition)
+        Dim edge = CType(def.SurfaceBodies(1).Edges, IEnumerable).Cast(Of Edge)().First(Function(e) {e.StartVertex.Point, e.StopVertex.Point}.All(Function(p) p.X > 9.999 AndAlso p.Z > 0.199))
+        Dim flanges = def.Features.FlangeFeatures
+        flanges.Add(flanges.CreateFlangeDefinition(_app.TransientObjects.CreateEdgeCollection({edge}), "90 deg", "30 mm"))
+        part.Save()
+        Return part
+    End Function
+
+    ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on an assembly of a bent
+    ' plate: the plate is turned to its flat pattern (SetViewForSheetMetal) and drawn by ROBO DRAW's Main in
+    ' automatic mode through its flat-pattern branch: the flat pattern 130 x 60 mm with its bend line up, the
+    ' holes in the table; saved as Drawings\B2.idw.
+    <Fact>
+    Public Sub MassDrawDrawsABentPlateFromItsFlatPattern()
+        Assembly("Z3", BentPlate("B2"))
+        Dim mass As New ThisRule_MassDraw(_app, Nothing)
+        mass.Main()
+        Dim toolbar = DirectCast(GetType(ThisRule_MassDraw).GetField("miniToolBar", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), MiniToolbarWrapper)
+        toolbar._toolBar.Controls.Cast(Of StubObject)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) CStr(c.GetValue("InternalName")) = "TrybAutomatyczny").Click()
+        Dim state As New Dictionary(Of String, Object)
+        Steps(mass, state, "MassPoczatek")
+        Run(mass, "RebuildAssemblyBeforeBom", state("asmDoc"))
+        Steps(mass, state, "MassUtworzBom", "MassPoBom", "MassFolderRysunkow", "MassAnaliza", "MassPodzielRysunki", "MassListaDoRysowania")
+        state("normalDocPath") = CType(state("normalDocsToGenerate"), List(Of String)).Single(Function(f) f.EndsWith("B2.ipt"))
+        Steps(mass, state, "MassDokumentStart", "MassRysujDokument")
+
+        Assert.Empty(CType(GetType(ThisRule_MassDraw).GetField("errorList", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), List(Of String)))
+        Dim result = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B2.idw")), DrawingDocument).Sheets(1)
+        Dim flat = result.DrawingViews("WIDOK1")
+        Assert.Equal({13.0, 6.0}, {flat.Width / flat.Scale, flat.Height / flat.Scale})
+        Dim bend = CType(flat.DrawingCurves(), IEnumerable).Cast(Of DrawingCurve)().Single(Function(c) c.EdgeType IsNot Nothing)
+        Assert.Equal({CObj(DrawingEdgeTypeEnum.kBendUpEdge), 10.0}, {CType(bend.EdgeType, DrawingEdgeTypeEnum), Math.Round((bend.StartPoint.X - flat.Left) / flat.Scale, 6)})
         Dim rows = result.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub

@@ -168,7 +168,7 @@ Public Class DrawingTests
         Dim part = CutPlate({}, {})
         Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5), 0.2, New Point(0, 4, 0.5))
         Drill(part, Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Y > 0.5), 0.2, New Point(5, 8, 0.5))
-        Assert.Equal({"WIDOK1", "WIDOK PRAWY", "WIDOK DÓŁ"}, ViewsKept(part))
+        Assert.Equal({"WIDOK1", "WIDOK LEWY", "WIDOK GÓRA"}, ViewsKept(part))
     End Sub
 
     Private Function ViewsKept(part As PartDocument) As String()
