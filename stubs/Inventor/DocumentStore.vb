@@ -122,7 +122,8 @@ Namespace Inventor
             If part IsNot Nothing Then WriteBodies(part, o)
             Dim flat = TryCast(def, SheetMetalComponentDefinition)?.FlatPattern
             If flat IsNot Nothing Then o("FlatPattern") = New JObject From {{"Up", If(flat.Up Is Nothing, Nothing, New JArray(flat.Up))},
-                {"WorkPoints", New JArray(flat.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))}}
+                {"WorkPoints", New JArray(flat.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible},
+                    {"Point", If(w.Point Is Nothing, JValue.CreateNull(), New JArray(w.Point.X, w.Point.Y, w.Point.Z))}}))}}
             ' A sheet metal part's flanges: what they were made with, their block and sheet among their body's pieces, and how they lie.
             Dim sheetMetal = TryCast(def, SheetMetalComponentDefinition)
             If sheetMetal IsNot Nothing Then
@@ -537,6 +538,9 @@ Namespace Inventor
                 sheet._flatPattern = New FlatPattern(sheet)
                 If o("FlatPattern")("Up").HasValues Then sheet._flatPattern.Up = o("FlatPattern")("Up").Select(Function(x) CDbl(x)).ToArray()
                 LoadFeatures(sheet._flatPattern.WorkPoints, o("FlatPattern")("WorkPoints"), Function(n) New WorkPoint() With {.Name = n})
+                For Each w In o("FlatPattern")("WorkPoints").Where(Function(t) t("Point") IsNot Nothing AndAlso t("Point").Type = JTokenType.Array)
+                    DirectCast(sheet._flatPattern.WorkPoints(CStr(w("Name"))), WorkPoint).Point = New Point(CDbl(w("Point")(0)), CDbl(w("Point")(1)), CDbl(w("Point")(2)))
+                Next
             End If
             If o("Parameters") IsNot Nothing Then
                 For Each t In o("Parameters")

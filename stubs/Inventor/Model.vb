@@ -193,6 +193,21 @@ Namespace Inventor
             Next
         End Sub
 
+        ' The laid-out sheet's range.
+        Public Overrides Property RangeBox As Object
+            Get
+                Dim box As New Box() With {.IsEmpty = True}
+                For Each b As SurfaceBody In DirectCast(SurfaceBodies(), IEnumerable)
+                    Dim r = b.RangeBox
+                    If Not r.IsEmpty Then box.Extend(r.MinPoint) : box.Extend(r.MaxPoint)
+                Next
+                Return box
+            End Get
+            Set(value As Object)
+                Throw New InvalidOperationException("A flat pattern's range is read-only.")
+            End Set
+        End Property
+
         ' The largest flat face on the up side.
         Public ReadOnly Property TopFace As Face
             Get
