@@ -262,6 +262,7 @@ Public Class DrawingRunTests
         Assert.Equal(DrawingSheetSizeEnum.kA2DrawingSheetSize, result.Size)
         Dim flat = result.DrawingViews("WIDOK1"), bent = result.DrawingViews("BLACHA PO GIECIU")
         Assert.Equal({"1:1", "13", "6"}, {flat.ScaleString, (flat.Width / flat.Scale).ToString(), (flat.Height / flat.Scale).ToString()})
+        Assert.Equal("<Br/>ROZWINIĘCIE BLACHY (<DrawingViewScale/>)", CType(flat.Label, DrawingViewLabel).FormattedText)
         Assert.Equal({10.2, 6.0}, {Math.Round(bent.Width / bent.Scale, 6), Math.Round(bent.Height / bent.Scale, 6)})
         ' The bend: a line up across the sheet 100 mm from its left edge, its ordinate set from that edge, its note.
         Dim bend = CType(flat.DrawingCurves(), IEnumerable).Cast(Of DrawingCurve)().Single(Function(c) c.EdgeType IsNot Nothing)

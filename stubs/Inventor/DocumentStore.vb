@@ -355,7 +355,7 @@ Namespace Inventor
                         {"Name", v.Name}, {"File", If(v.ReferencedDocument?.FullFileName, "")}, {"X", v.Position.X}, {"Y", v.Position.Y},
                         {"Scale", v.Scale}, {"ViewType", CInt(v.ViewType)}, {"Suppressed", v.Suppressed},
                         {"ModelWidth", v.ModelWidth}, {"ModelHeight", v.ModelHeight}, {"Parent", views.IndexOf(v.ParentView)},
-                        {"Section", TypeOf v Is SectionDrawingView}, {"Flat", v.Flat}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
+                        {"Section", TypeOf v Is SectionDrawingView}, {"Flat", v.Flat}, {"Label", DirectCast(v.Label, DrawingViewLabel).FormattedText}, {"ShowLabel", Token(v.ShowLabel)}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
                         {"Origin", If(CBool(v.HasOriginIndicator), New JObject From {{"Intent", IntentToken(v.OriginIndicator.Intent, views)},
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
@@ -677,6 +677,7 @@ Namespace Inventor
                     v.Suppressed = CBool(vt("Suppressed"))
                     v.ModelWidth = CDbl(vt("ModelWidth")) : v.ModelHeight = CDbl(vt("ModelHeight"))
                     v.Flat = vt("Flat") IsNot Nothing AndAlso CBool(vt("Flat"))
+                    If vt("Label") IsNot Nothing Then DirectCast(v.Label, DrawingViewLabel).FormattedText = CStr(vt("Label")) : v.ShowLabel = Value(vt("ShowLabel"))
                     Dim parent = CInt(vt("Parent"))
                     If parent >= 0 AndAlso parent < placed.Count Then v.ParentView = placed(parent)
                     If vt("Axes") IsNot Nothing Then

@@ -246,25 +246,30 @@ Namespace Inventor
 
     ' A document's views: the one in its window (made, with its camera, when first asked for).
     Public Class DocumentViews
-        Inherits StubCollection
+        Inherits StubObject
+        Implements IEnumerable
         Friend Owner As Document
 
-        Public Overrides ReadOnly Property Count As Integer
+        Private Function Window() As View
+            If Owner.Window Is Nothing Then
+                Owner.Window = New View() With {.Width = 1280, .Height = 720}
+                Owner.Window.SetValue("Camera", New Camera())
+            End If
+            Return Owner.Window
+        End Function
+
+        Public ReadOnly Property Count As Integer = 1
+
+        Default Public ReadOnly Property Item(index As Object) As View
             Get
-                Return 1
+                If CInt(index) <> 1 Then Throw New ArgumentException("No view " & CStr(index))
+                Return Window()
             End Get
         End Property
 
-        Default Public Overrides ReadOnly Property Item(index As Object) As Object
-            Get
-                If CInt(index) <> 1 Then Throw New ArgumentException("No view " & CStr(index))
-                If Owner.Window Is Nothing Then
-                    Owner.Window = New View() With {.Width = 1280, .Height = 720}
-                    Owner.Window.SetValue("Camera", New Camera())
-                End If
-                Return Owner.Window
-            End Get
-        End Property
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return New View() {Window()}.GetEnumerator()
+        End Function
     End Class
 
     Partial Public Class PartDocument
