@@ -122,7 +122,19 @@ Namespace Inventor
             If part IsNot Nothing Then WriteBodies(part, o)
             Dim flat = TryCast(def, SheetMetalComponentDefinition)?.FlatPattern
             If flat IsNot Nothing Then o("FlatPattern") = New JObject From {{"Up", If(flat.Up Is Nothing, Nothing, New JArray(flat.Up))},
-                {"WorkPoints", New JArray(flat.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))}}
+                {"WorkPoints", New JArray(flat.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible},
+                    {"Point", If(w.Point Is Nothing, JValue.CreateNull(), New JArray(w.Point.X, w.Point.Y, w.Point.Z))}}))}}
+            ' A sheet metal part's flanges: what they were made with, their block and sheet among their body's pieces, and how they lie.
+            Dim sheetMetal = TryCast(def, SheetMetalComponentDefinition)
+            If sheetMetal IsNot Nothing Then
+                Dim bodies = DirectCast(sheetMetal.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
+                o("Flanges") = New JArray(sheetMetal.Flanges.Select(Function(f)
+                                                                         Dim b = bodies.First(Function(x) x.Pieces.Contains(f.Lay.Block)), l = f.Lay
+                                                                         Return New JObject From {{"Name", Token(f.Name)}, {"Angle", ParameterToken(DirectCast(f.GetValue("FlangeAngle"), Parameter))},
+                                                                             {"Distance", ParameterToken(DirectCast(f.GetValue("Distance"), Parameter))}, {"Body", bodies.IndexOf(b)},
+                                                                             {"Block", b.Pieces.IndexOf(l.Block)}, {"Sheet", b.Pieces.IndexOf(l.Sheet)}, {"Fold", New JArray(l.S, l.SS, l.F, l.SF, l.S0, l.FB, l.T)}}
+                                                                     End Function))
+            End If
             o("Parameters") = New JArray(def.Parameters.Cast(Of Parameter)().Select(Function(p) New JObject From {
                 {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
             o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
@@ -375,7 +387,7 @@ Namespace Inventor
                         {"Name", v.Name}, {"File", If(v.ReferencedDocument?.FullFileName, "")}, {"X", v.Position.X}, {"Y", v.Position.Y},
                         {"Scale", v.Scale}, {"ViewType", CInt(v.ViewType)}, {"Suppressed", v.Suppressed},
                         {"ModelWidth", v.ModelWidth}, {"ModelHeight", v.ModelHeight}, {"Parent", views.IndexOf(v.ParentView)},
-                        {"Section", TypeOf v Is SectionDrawingView}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
+                        {"Section", TypeOf v Is SectionDrawingView}, {"Flat", v.Flat}, {"Label", DirectCast(v.Label, DrawingViewLabel).FormattedText}, {"ShowLabel", Token(v.ShowLabel)}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
                         {"Origin", If(CBool(v.HasOriginIndicator), New JObject From {{"Intent", IntentToken(v.OriginIndicator.Intent, views)},
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
@@ -392,6 +404,7 @@ Namespace Inventor
                         {"Rows", New JArray(DirectCast(l.PartsListRows(), StubCollection).Cast(Of PartsListRow)().Select(Function(r) New JObject From {
                             {"File", RowFile(r)}, {"Visible", Token(r.Visible)}, {"Ballooned", Token(r.Ballooned)},
                             {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))},
+                    {"BendNotes", New JArray(DirectCast(DirectCast(s.DrawingNotes, DrawingNotes).BendNotes(), BendNotes).Cast(Of BendNote)().Select(Function(n) CurveToken(n.GetValue("Curve"), views)))},
                     {"Balloons", New JArray(DirectCast(s.Balloons, Balloons).Cast(Of Balloon)().Select(Function(b) New JObject From {
                         {"Position", PointToken(b.Position)}, {"Attach", IntentToken(b.GetValue("Attach"), views)},
                         {"Value", CStr(DirectCast(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().First().Value)}}))}})
@@ -547,11 +560,22 @@ Namespace Inventor
                 part.Material = New MaterialAsset() With {.Name = Value(o("Material")("Name")), .DisplayName = Value(o("Material")("DisplayName"))}
             End If
             If part IsNot Nothing Then LoadBodies(part, o)
+            If o("Flanges") IsNot Nothing AndAlso TypeOf def Is SheetMetalComponentDefinition Then
+                Dim sheetMetal = DirectCast(def, SheetMetalComponentDefinition), bodies = DirectCast(sheetMetal.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
+                For Each ft In o("Flanges")
+                    Dim b = bodies(CInt(ft("Body"))), f = Doubles(ft("Fold"))
+                    Dim lay As New FlangeFold() With {.Block = b.Pieces(CInt(ft("Block"))), .Sheet = b.Pieces(CInt(ft("Sheet"))), .S = CInt(f(0)), .SS = CInt(f(1)), .F = CInt(f(2)), .SF = CInt(f(3)), .S0 = f(4), .FB = f(5), .T = f(6)}
+                    DirectCast(sheetMetal.GetValue("Features"), SheetMetalFeatures).FlangeFeatures.Keep(CStr(ft("Name")), ParameterOf(ft("Angle")), ParameterOf(ft("Distance")), lay)
+                Next
+            End If
             If o("FlatPattern") IsNot Nothing AndAlso TypeOf def Is SheetMetalComponentDefinition Then
                 Dim sheet = DirectCast(def, SheetMetalComponentDefinition)
                 sheet._flatPattern = New FlatPattern(sheet)
                 If o("FlatPattern")("Up").HasValues Then sheet._flatPattern.Up = o("FlatPattern")("Up").Select(Function(x) CDbl(x)).ToArray()
                 LoadFeatures(sheet._flatPattern.WorkPoints, o("FlatPattern")("WorkPoints"), Function(n) New WorkPoint() With {.Name = n})
+                For Each w In o("FlatPattern")("WorkPoints").Where(Function(t) t("Point") IsNot Nothing AndAlso t("Point").Type = JTokenType.Array)
+                    DirectCast(sheet._flatPattern.WorkPoints(CStr(w("Name"))), WorkPoint).Point = New Point(CDbl(w("Point")(0)), CDbl(w("Point")(1)), CDbl(w("Point")(2)))
+                Next
             End If
             If o("Parameters") IsNot Nothing Then
                 For Each t In o("Parameters")
@@ -687,6 +711,8 @@ Namespace Inventor
                     v.ViewType = CType(CInt(vt("ViewType")), DrawingViewTypeEnum)
                     v.Suppressed = CBool(vt("Suppressed"))
                     v.ModelWidth = CDbl(vt("ModelWidth")) : v.ModelHeight = CDbl(vt("ModelHeight"))
+                    v.Flat = vt("Flat") IsNot Nothing AndAlso CBool(vt("Flat"))
+                    If vt("Label") IsNot Nothing Then DirectCast(v.Label, DrawingViewLabel).FormattedText = CStr(vt("Label")) : v.ShowLabel = Value(vt("ShowLabel"))
                     Dim parent = CInt(vt("Parent"))
                     If parent >= 0 AndAlso parent < placed.Count Then v.ParentView = placed(parent)
                     If vt("Axes") IsNot Nothing Then
@@ -780,6 +806,9 @@ Namespace Inventor
                     rows.AddItem(row)
                 Next
                 l.SetValue("PartsListRows", rows)
+            Next
+            For Each nt In If(t("BendNotes"), New JArray())
+                DirectCast(s.DrawingNotes, DrawingNotes).BendNotes().Add(CurveOf(nt, placed))
             Next
             For Each bt In If(t("Balloons"), New JArray())
                 DirectCast(s.Balloons, Balloons).Keep(PointOf(bt("Position")), IntentOf(bt("Attach"), s, placed), CStr(bt("Value")))

@@ -195,9 +195,11 @@ Namespace Inventor
                                     Optional additionalOptions As Object = Nothing) As DrawingView
             Dim doc = TryCast(model, Document)
             If doc Is Nothing Then Throw New ArgumentException("A base view needs a model document.")
+            ' With SheetMetalFoldedModel False a sheet metal part's flat pattern, seen from its top face.
+            Dim folded = TryCast(additionalOptions, NameValueMap)?.Value("SheetMetalFoldedModel")
             Dim v = New DrawingView() With {.ReferencedDocument = doc, .Position = position.Copy(), .Scale = scale,
-                                            .ViewType = DrawingViewTypeEnum.kStandardDrawingViewType}
-            v.LookAs(viewOrientation)
+                                            .ViewType = DrawingViewTypeEnum.kStandardDrawingViewType, .Flat = folded IsNot Nothing AndAlso Not CBool(folded)}
+            If v.Flat Then v.LookAtFlat() Else v.LookAs(viewOrientation)
             Return Place(v)
         End Function
 
@@ -206,7 +208,7 @@ Namespace Inventor
                                          Optional scale As Object = Nothing) As DrawingView
             Dim v = New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
                                             .Scale = If(scale Is Nothing, parentView.Scale, DrawingView.ScaleOf(scale)), .ViewType = DrawingViewTypeEnum.kProjectedDrawingViewType,
-                                            .ScaleFromBase = scale Is Nothing}
+                                            .ScaleFromBase = scale Is Nothing, .Flat = parentView.Flat}
             v.LookFrom(parentView)
             Return Place(v)
         End Function
@@ -232,6 +234,11 @@ Namespace Inventor
     End Class
 
     Partial Public Class DrawingView
+        ' A view has its label, hidden until shown.
+        Public Sub New()
+            SetValue("Label", New DrawingViewLabel())
+        End Sub
+
         Friend Sheet As Sheet
         Friend ReferencedDocument As Document
         Friend ModelWidth As Double = 10.0
@@ -347,6 +354,14 @@ Namespace Inventor
             If Sheet.Owner IsNot Nothing Then Sheet.Owner.Dirty = True
         End Sub
     End Class
+    ' A view's label: its text (the view's name and scale at first), where it stands and how it is aligned.
+    Partial Public Class DrawingViewLabel
+        Public Property FormattedText As String = "<DrawingViewName/> (<DrawingViewScale/>)"
+        Public Property Position As Point2d
+        Public Property HorizontalJustification As HorizontalTextAlignmentEnum
+        Public Property VerticalJustification As VerticalTextAlignmentEnum
+    End Class
+
     ' Title block and sketched symbol definitions of a drawing, by name.
     Public Class TitleBlockDefinitions
         Inherits StubCollection
