@@ -326,4 +326,36 @@ Public Class DrawingRunTests
         Dim rows = result.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
+
+    ' ROBO FORM, its window's step (the window is WPF), on the bent plate's drawing Drawings\B3.idw made by ROBO
+    ' DRAW's flat-pattern steps and opened again: with note 8 only, the drawing's model has bends, so the lower
+    ' left corner gets the sheet-metal symbol (UWAGA: 1, a part gets LD), raised 1 cm above the border's
+    ' corner for its one note line, and the drawing is saved.
+    <Fact>
+    Public Sub FormPlacesTheSheetMetalNoteOnABentPlatesDrawing()
+        MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Standard.idw;PD;LD x40x20||UWAGA: 1 x40x20;LG x40x10;PG;LIB"
+        SymbolLibrary(_app, _ws, "LIB", "PD", "LD", "LG", "PG", "UWAGA: 1")
+        Dim part = BentPlate("B3")
+        Assembly("Z0", part)
+        part.Activate()
+        Dim ustawienia = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
+        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.Sheet}, {"screenFrozen", False},
+            {"cutoutFeatures", New List(Of RoboCutoutDetector.RoboCutoutFeature3D)}, {"cutoutsDetected", False}, {"ustawieniaSymboli", ustawienia}}
+        Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "BlachaRozwiniecie")
+        _app.CommandManager.PickAnswers.Enqueue(CType(part.ComponentDefinition, SheetMetalComponentDefinition).FlatPattern.TopFace)
+        Steps(New ThisRule_Draw(_app, Nothing), state, "BlachaWybierzKontur", "CzescSprawdzBom", "BlachaZapamietajKamere", "BlachaOtworzRysunek", "BlachaWidokRozwiniety",
+              "BlachaAnalizujTabele", "BlachaDopasujArkusz", "BlachaWymiarujRozwiniecie", "BlachaWidokiZagiete", "BlachaDopasujZagieta",
+              "ZespolAktualizujRysunek", "BlachaWymiarujZagieta", "BlachaTabele", "BlachaSymbole", "BlachaZapisz")
+        Dim file = Path.Combine(_ws, RoboFolders.DrawingsName, "B3.idw")
+        _app.Documents.CloseAll()
+        Dim drawing = CType(_app.Documents.Open(file), DrawingDocument)
+
+        Run(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, ustawienia, _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
+
+        Dim saved = CType(New Inventor.Application().Documents.Open(file), DrawingDocument)
+        Dim corner = saved.Sheets(1).Border.RangeBox.MinPoint
+        Dim symbols = saved.Sheets(1).SketchedSymbols.Cast(Of SketchedSymbol)().Select(Function(s) $"{s.Name} {Math.Round(s.Position.X - corner.X, 6)} {Math.Round(s.Position.Y - corner.Y, 6)}")
+        Assert.Equal({"UWAGA: 1 0 1"}, symbols)
+        Assert.Equal("6.Stępić krawędzie", saved.PropertySets("Inventor User Defined Properties")("UWAGA6").Value)
+    End Sub
 End Class
