@@ -79,11 +79,8 @@ Public Class HoleProjectionTests
     ' (30 mm), from the target.
     <Fact>
     Public Sub PodSrubeFitProjectionInsertTakesTheSavedFamilyTable()
-        Dim fam As New ContentFamily("ISO 7379", "ISO7379", "", Shank(), "D1", "L1", "THREADDESC", "SLG")
-        For Each length In {10, 12, 16, 20, 25, 30, 40}
-            fam.AddRow(8, length, "M6", 10)
-        Next
-        BoundFamily("", fam, "ŚRUBA PASOWANA ISO 7379", "D1", "L1", "Shoulder")
+        BoundFamily("", "ISO 7379", "ISO7379", {"D1", "L1", "THREADDESC", "SLG"}, {10, 12, 16, 20, 25, 30, 40}.Select(Function(length) New Object() {8, length, "M6", 10}),
+                    "ŚRUBA PASOWANA ISO 7379", "D1", "L1", "Shoulder")
         Dim source = Plate("A.ipt", 2, 3)
         FittedSeats(source)
         Dim occs = Assembly(source, _target)

@@ -2,6 +2,7 @@ Imports System.Globalization
 Imports System.IO
 Imports System.Reflection
 Imports Inventor
+Imports Newtonsoft.Json.Linq
 
 ' ROBO HOLE from its entry (part "hole"): the rule as its button starts it (ThisRule_ROBOHOLE.Main in the active
 ' assembly), the mode chosen on its mini toolbar, the user's picks given as CommandManager.PickAnswers, taken by the
@@ -11,9 +12,16 @@ Public MustInherit Class RoboHoleSession
     Inherits StandInWorkspace
 
     Protected _asm As AssemblyDocument
+    Protected ReadOnly _library As String
 
+    ' The user's project ROBOHOLE.ipj in the workspace, naming its Content Center library folder, added and activated.
     Protected Sub New(folderPrefix As String)
         MyBase.New(folderPrefix)
+        _library = Path.Combine(_ws, "Biblioteka CC")
+        Dim ipj = Path.Combine(_ws, "ROBOHOLE.ipj")
+        File.WriteAllText(ipj, "<?xml version=""1.0"" encoding=""utf-8""?>" & vbLf & "<InventorProject><Workspace><Path>.\</Path></Workspace>" &
+                               "<ContentCenterLibraryPath>.\Biblioteka CC</ContentCenterLibraryPath></InventorProject>" & vbLf)
+        _app.DesignProjectManager.DesignProjects.AddExisting(ipj).Activate()
     End Sub
 
     ' A plate 100 x 60 mm from z0 to z1 (cm), imported as a base body and saved as <ws>\<name>, with through holes of
@@ -123,20 +131,22 @@ Public MustInherit Class RoboHoleSession
         Return part
     End Function
 
-    ' The family in the stand-in's Content Center (under the category, if one is given), and its binding as a row of
-    ' the binding editor's grid (a new row is a screw; the grid has no family internal name), saved by the editor's OK.
-    Protected Sub BoundFamily(category As String, family As ContentFamily, bindingName As String, primaryColumn As String,
-                            lengthColumn As String, profile As String)
-        Dim node = _app.ContentCenter.TreeViewTopNode
-        If category <> "" Then
-            node = New ContentTreeViewNode(category)
-            _app.ContentCenter.TreeViewTopNode.ChildNodes.AddItem(node)
-        End If
-        node.Families.AddItem(family)
+    ' The family as a file of the project's Content Center library (under the category, if one is given; its template
+    ' the shank saved beside it), and its binding as a row of the binding editor's grid (a new row is a screw; the grid
+    ' has no family internal name), saved by the editor's OK.
+    Protected Sub BoundFamily(category As String, family As String, internalName As String, columns As String(), rows As IEnumerable(Of Object()),
+                              bindingName As String, primaryColumn As String, lengthColumn As String, profile As String)
+        Directory.CreateDirectory(_library)
+        Dim template = Shank()
+        template.SaveAs(Path.Combine(_library, family & ".ipt"), False)
+        template.Close()
+        File.WriteAllText(Path.Combine(_library, family & ".json"), New JObject From {
+            {"Category", category}, {"DisplayName", family}, {"InternalName", internalName}, {"Template", family & ".ipt"},
+            {"Columns", New JArray(columns)}, {"Rows", New JArray(rows.Select(Function(r) New JArray(r)))}}.ToString())
         Dim row As New FastenerBindingRow With {.Kind = "Screw"}
         row.DisplayName = bindingName
-        row.FamilyDisplayName = CStr(family.DisplayName)
-        row.FamilyFullPath = If(category = "", "", category & "\") & CStr(family.DisplayName)
+        row.FamilyDisplayName = family
+        row.FamilyFullPath = If(category = "", "", category & "\") & family
         row.PrimaryColumnName = primaryColumn
         row.LengthColumnName = lengthColumn
         row.InsertiMateName = "iInsert"
@@ -162,11 +172,8 @@ Public MustInherit Class RoboHoleSession
 
     ' ISO 4762 socket screws M8 x 10..50 mm in the category Łączniki, bound as the screw.
     Protected Sub SocketScrews()
-        Dim fam As New ContentFamily("ISO 4762", "ISO4762", "", Shank(), "THREAD", "LENGTH")
-        For Each length In {10, 16, 20, 25, 30, 40, 50}
-            fam.AddRow("M8x1.25", length)
-        Next
-        BoundFamily("Łączniki", fam, "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead")
+        BoundFamily("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, {10, 16, 20, 25, 30, 40, 50}.Select(Function(length) New Object() {"M8x1.25", length}),
+                    "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead")
     End Sub
 
     ' Each hole's walls in the part: thread or diameter (mm), and the wall's axis at x, y (mm).

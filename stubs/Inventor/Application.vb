@@ -324,9 +324,11 @@ Namespace Inventor
     End Class
 
     ' A project read from its .ipj: named after the file; its workspace is the Path under Workspace,
-    ' taken from the file's folder when relative.
+    ' and its Content Center library folder the ContentCenterLibraryPath, each taken from the file's
+    ' folder when relative.
     Partial Public Class DesignProject
         Friend Manager As DesignProjectManager
+        Friend ContentCenterLibraryPath As String = ""
         Public Property Name As String = ""
         Public Property FullFileName As String = ""
         Public Property WorkspacePath As String = ""
@@ -377,15 +379,22 @@ Namespace Inventor
             Dim full = Path.GetFullPath(fullFileName)
             Dim known = Items.Cast(Of DesignProject)().FirstOrDefault(Function(p) String.Equals(p.FullFileName, full, StringComparison.OrdinalIgnoreCase))
             If known IsNot Nothing Then Return known
-            Dim workspace = Xml.Linq.XDocument.Load(full).Descendants().Where(Function(e) e.Name.LocalName = "Workspace") _
+            Dim ipj = Xml.Linq.XDocument.Load(full)
+            Dim workspace = ipj.Descendants().Where(Function(e) e.Name.LocalName = "Workspace") _
                 .SelectMany(Function(w) w.Elements().Where(Function(e) e.Name.LocalName = "Path")).Select(Function(e) e.Value).FirstOrDefault()
+            Dim library = ipj.Descendants().Where(Function(e) e.Name.LocalName = "ContentCenterLibraryPath").Select(Function(e) e.Value).FirstOrDefault()
             Dim project As New DesignProject() With {.Manager = _manager, .Name = Path.GetFileNameWithoutExtension(full), .FullFileName = full}
-            If Not String.IsNullOrWhiteSpace(workspace) Then
-                workspace = workspace.Trim().Replace("\"c, Path.DirectorySeparatorChar)
-                project.WorkspacePath = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(full), workspace)).TrimEnd(Path.DirectorySeparatorChar)
-            End If
+            project.WorkspacePath = FolderOf(full, workspace)
+            project.ContentCenterLibraryPath = FolderOf(full, library)
             Items.Add(project)
             Return project
+        End Function
+
+        ' A folder the .ipj names, from the .ipj's folder when relative; "" when it names none.
+        Private Shared Function FolderOf(ipj As String, folder As String) As String
+            If String.IsNullOrWhiteSpace(folder) Then Return ""
+            folder = folder.Trim().Replace("\"c, Path.DirectorySeparatorChar)
+            Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(ipj), folder)).TrimEnd(Path.DirectorySeparatorChar)
         End Function
     End Class
 

@@ -1,9 +1,13 @@
 ' Stand-in for Autodesk Inventor's API: the Content Center. A tree of categories (nodes) holding
 ' families; a family is made from a part (its template) and has a table of columns and rows of
 ' values. A member of a row is that part copied, with the row's values as its iProperties, saved
-' as a content member under the workspace's "Content Center Files" folder. The tree starts empty:
-' families are data a host or test adds, as documents are files on disk.
+' as a content member under the workspace's "Content Center Files" folder. The families are the
+' library the active project's .ipj names (ContentCenterLibraryPath): each *.json file there is one
+' family, {"Category": "A\B", "DisplayName", "InternalName", "ContentIdentifier" (optional),
+' "Template": its part file (from the library folder when relative), "Columns": [internal names],
+' "Rows": [[a value for each column], ...]}, read as the tree is asked for.
 Imports System.IO
+Imports Newtonsoft.Json.Linq
 
 Namespace Inventor
 
@@ -12,7 +16,7 @@ Namespace Inventor
 
         Public ReadOnly Property ContentCenter As ContentCenter
             Get
-                If _contentCenter Is Nothing Then _contentCenter = New ContentCenter()
+                If _contentCenter Is Nothing Then _contentCenter = New ContentCenter() With {.App = Me}
                 Return _contentCenter
             End Get
         End Property
@@ -20,8 +24,26 @@ Namespace Inventor
 
     Public Class ContentCenter
         Inherits StubObject
+        Friend App As Application
 
-        Public ReadOnly Property TreeViewTopNode As New ContentTreeViewNode("")
+        ' The categories and families of the active project's library files, as they are now.
+        Public ReadOnly Property TreeViewTopNode As ContentTreeViewNode
+            Get
+                Dim top As New ContentTreeViewNode("")
+                Dim folder = App.DesignProjectManager.ActiveDesignProject.ContentCenterLibraryPath
+                If folder = "" OrElse Not Directory.Exists(folder) Then Return top
+                For Each file In Directory.GetFiles(folder, "*.json").OrderBy(Function(f) f, StringComparer.OrdinalIgnoreCase)
+                    Dim o = JObject.Parse(IO.File.ReadAllText(file))
+                    Dim node = top
+                    For Each name In If(CStr(o("Category")), "").Split({"\"c}, StringSplitOptions.RemoveEmptyEntries)
+                        node = If(node.ChildNodes.Cast(Of ContentTreeViewNode)().FirstOrDefault(Function(c) String.Equals(c.DisplayName, name, StringComparison.OrdinalIgnoreCase)),
+                                  DirectCast(node.ChildNodes.AddItem(New ContentTreeViewNode(name)), ContentTreeViewNode))
+                    Next
+                    node.Families.AddItem(New ContentFamily(App, file, o))
+                Next
+                Return top
+            End Get
+        End Property
 
         ' The family of the content identifier, anywhere in the tree; an unknown identifier throws.
         Public Function GetContentObject(contentIdentifier As String) As Object
@@ -35,11 +57,11 @@ Namespace Inventor
         End Function
     End Class
 
-    ' A category: its child categories and its families, each added with AddItem.
+    ' A category: its child categories and its families.
     Public Class ContentTreeViewNode
         Inherits StubObject
 
-        Public Sub New(displayName As String)
+        Friend Sub New(displayName As String)
             Me.DisplayName = displayName
         End Sub
 
@@ -49,23 +71,25 @@ Namespace Inventor
     End Class
 
     Partial Public Class ContentFamily
-        Private ReadOnly _template As PartDocument
+        Private ReadOnly _app As Application
+        Private ReadOnly _template As String
 
-        Public Sub New(displayName As String, internalName As String, contentIdentifier As String, template As PartDocument, ParamArray columns As String())
-            Me.DisplayName = displayName
-            Me.InternalName = internalName
-            Me.ContentIdentifier = contentIdentifier
-            _template = template
-            TableColumns = New ContentTableColumns(columns.Select(Function(c) New ContentTableColumn() With {.InternalName = c}))
+        ' The family of a library file (see above).
+        Friend Sub New(app As Application, file As String, o As JObject)
+            _app = app
+            DisplayName = CStr(o("DisplayName"))
+            InternalName = CStr(o("InternalName"))
+            ContentIdentifier = If(CStr(o("ContentIdentifier")), "")
+            _template = Path.Combine(Path.GetDirectoryName(file), CStr(o("Template")).Replace("\"c, Path.DirectorySeparatorChar))
+            Dim columns As New ContentTableColumns(o("Columns").Select(Function(c) New ContentTableColumn() With {.InternalName = CStr(c)}))
+            TableColumns = columns
+            For Each r In o("Rows")
+                TableRows.AddItem(New ContentTableRow(columns, r.Select(Function(v) DirectCast(v, JValue).Value).ToArray()))
+            Next
         End Sub
 
         Public ReadOnly Property ContentIdentifier As String
         Public ReadOnly Property TableRows As New StubCollection()
-
-        ' A row of values, one for each column in order.
-        Public Function AddRow(ParamArray values As Object()) As ContentTableRow
-            Return DirectCast(TableRows.AddItem(New ContentTableRow(DirectCast(TableColumns, ContentTableColumns), values)), ContentTableRow)
-        End Function
 
         ' The member of the row (its index or the row): the template's bodies in a new part, the row's
         ' values as its iProperties, saved once and reused while it is open; returns the file's path.
@@ -75,15 +99,18 @@ Namespace Inventor
             For Each c In Path.GetInvalidFileNameChars()
                 name = name.Replace(c, "_"c)
             Next
-            Dim app = _template.App
+            Dim app = _app
             Dim folder = Path.Combine(app.DesignProjectManager.ActiveDesignProject.WorkspacePath, "Content Center Files", CStr(DisplayName))
             Dim file = Path.Combine(folder, name & ".ipt")
             If app.Documents.FindOpen(file) IsNot Nothing Then Return file
 
+            Dim template = DirectCast(Document.Create(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+            template.App = app
+            DocumentStore.Load(template, _template)
             Dim part = DirectCast(app.Documents.Add(DocumentTypeEnum.kPartDocumentObject, "", False), PartDocument)
             Dim features = part.ComponentDefinition.Features.NonParametricBaseFeatures
             Dim definition = features.CreateDefinition()
-            definition.BRepEntities = app.TransientObjects.CreateObjectCollection(_template.ComponentDefinition.SurfaceBodies)
+            definition.BRepEntities = app.TransientObjects.CreateObjectCollection(template.ComponentDefinition.SurfaceBodies)
             features.AddByDefinition(definition)
             part.ComponentDefinition.SetValue("IsContentMember", True)
             part.PropertySets("Design Tracking Properties")("Part Number").Value = name
@@ -100,7 +127,7 @@ Namespace Inventor
     End Class
 
     Partial Public Class ContentTableColumns
-        Public Sub New(values As IEnumerable)
+        Friend Sub New(values As IEnumerable)
             MyBase.New(values)
         End Sub
     End Class
