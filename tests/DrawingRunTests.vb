@@ -111,6 +111,7 @@ Public Class DrawingRunTests
         Dim dims = CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)()
         ' The overall sizes, and in section A through the holes their diameter.
         Assert.Equal({10.0, 6.0, 1.0, 0.68}, dims.Select(Function(d) Math.Round(CDbl(d.GetValue("ModelValue")), 6)))
+        Assert.All(dims, Sub(d) Assert.Equal(ToleranceTypeEnum.kDefaultTolerance, d.Tolerance.ToleranceType))
         ' Their text moved with the views onto the sheet: within 3 cm of the view they stand on.
         For Each d In dims
             Dim v = DirectCast(DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView), p = DirectCast(d.GetValue("Position"), Point2d)
@@ -126,6 +127,14 @@ Public Class DrawingRunTests
         Assert.Equal({x0 + 10, y0, x0 + 10, y0 + 6, x0, y0 + 6, x0, y0}.Select(Function(v) Math.Round(v, 6)), marks.SelectMany(Function(p) {Math.Round(p.X, 6), Math.Round(p.Y, 6)}))
         Assert.Equal({"A1 100.00 0.00", "A2 100.00 60.00", "A3 0.00 60.00", "A4 0.00 0.00"}, rows(tables(1)))
         Assert.All(tables, Sub(t) Assert.Same(main, t.ParentView))
+        ' Reopened, the contour table's rows still refer to their centre marks, on the part's contour points (ROBO_KONTUR
+        ' work points) kept in P1.ipt where they were made; each tag stands beside its hole or mark, as the tag layout left it.
+        Dim points = tables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) CType(CType(r.ReferencedHole, Centermark).AttachedEntity, WorkPoint))
+        Assert.Equal({10.0, 0, 1, 10, 6, 1, 0, 6, 1, 0, 0, 1}, points.Where(Function(w) w.AttributeSets.NameIsUsed("ROBO_KONTUR")).SelectMany(Function(w) {w.Point.X, w.Point.Y, w.Point.Z}))
+        For Each r In tables.SelectMany(Function(t) t.HoleTableRows.Cast(Of HoleTableRow)())
+            Dim centre = If(TypeOf r.ReferencedHole Is Centermark, CType(CType(r.ReferencedHole, Centermark).Position, Point2d), CType(r.ReferencedHole, DrawingCurve).CenterPoint)
+            Assert.InRange(CType(r.HoleTag.Position, Point2d).DistanceTo(centre), 0.1, 1.0)
+        Next
     End Sub
 
     ' ROBO DRAW of an assembly as its button starts it (manual mode), Main's assembly steps between its

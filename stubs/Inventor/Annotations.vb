@@ -440,10 +440,14 @@ Namespace Inventor
         End Sub
     End Class
 
-    ' A dimension's tolerance: set anew, it changes the drawing.
+    ' A dimension's tolerance: the default one until set anew, which changes the drawing.
     Friend Class DimensionTolerance
         Inherits Tolerance
         Friend Dimension As DrawingDimension
+
+        Public Sub New()
+            SetValue("ToleranceType", ToleranceTypeEnum.kDefaultTolerance)
+        End Sub
 
         Public Overrides Function SetToDefault(ParamArray args As Object()) As Object
             MyBase.SetToDefault(args) : Dimension.Changed()
@@ -551,8 +555,9 @@ Namespace Inventor
             Dim descOf = Function(r As HoleTableRow) Table.Cell(r, HolePropertyEnum.kDescriptionHoleProperty)
             Dim same = Items.Cast(Of HoleTableRow)().FirstOrDefault(Function(r) descOf(r) = desc)
             Dim letter = If(same Is Nothing, ChrW(AscW("A"c) + Items.Cast(Of HoleTableRow)().Select(descOf).Distinct().Count()).ToString(), CStr(same.HoleTag.Text).Substring(0, 1))
-            Dim tag As New HoleTag() With {.Text = letter & (Items.Cast(Of HoleTableRow)().Count(Function(r) descOf(r) = desc) + 1), .Position = centre.Copy(), .ShowLeader = False}
-            tag.RangeBox = New Box2d() With {.MinPoint = New Point2d(centre.X, centre.Y), .MaxPoint = New Point2d(centre.X + 0.7, centre.Y + 0.35)}
+            ' The tag stands beside its hole, up-right of it: its hole's radius and 0.1 cm off the centre.
+            Dim off = (If(curve Is Nothing, 0.0, CDbl(If(curve.GetValue("Radius"), 0.0))) + 0.1) / Math.Sqrt(2)
+            Dim tag As New SheetHoleTag() With {.Text = letter & (Items.Cast(Of HoleTableRow)().Count(Function(r) descOf(r) = desc) + 1), .Position = New Point2d(centre.X + off, centre.Y + off), .ShowLeader = False}
             Dim row As New HoleTableRow() With {.Parent = Table, .ReferencedHole = hole, .HoleTag = tag, .Height = 0.5}
             Dim mm = Function(v As Double) (v * 10).ToString("0.00", Globalization.CultureInfo.InvariantCulture)
             Dim cells As New Dictionary(Of HolePropertyEnum, String) From {{HolePropertyEnum.kHoleTagHoleProperty, CStr(tag.Text)},
@@ -582,6 +587,22 @@ Namespace Inventor
             If hole.ExtentType = PartFeatureExtentEnum.kThroughAllExtent Then Return text & " THRU"
             Return text & " x " & (CDbl(DirectCast(hole.Extent, DistanceExtent).Distance.Value) * 10).ToString("0.##", inv)
         End Function
+    End Class
+
+    ' A hole's tag: its text's box stands up-right of its position (a character as wide as the text is
+    ' high, 0.35 cm) and goes where the tag goes.
+    Friend Class SheetHoleTag
+        Inherits HoleTag
+
+        Public Overrides Property RangeBox As Object
+            Get
+                Dim p = DirectCast(Position, Point2d)
+                Return New Box2d() With {.MinPoint = New Point2d(p.X, p.Y), .MaxPoint = New Point2d(p.X + 0.35 * CStr(Text).Length, p.Y + 0.35)}
+            End Get
+            Set(value As Object)
+                Throw New InvalidOperationException("A hole tag's box is where its text stands.")
+            End Set
+        End Property
     End Class
 
     Partial Public Class HoleTableCell

@@ -2,8 +2,8 @@
 ' JSON object (its type, subtype, internal name, iProperties, attributes, iLogic rules, parameters,
 ' work features, model states, a part's material, bodies, sketches and features, an assembly's view
 ' representations, occurrences or a drawing's styles, centreline settings and sheets with their
-' referenced files and what was made on them (views, origin indicators, dimensions, hole tables,
-' parts lists), the workspace it was saved in); the translators write plain PDF, DXF and STEP text files.
+' referenced files and what was made on them (views, origin indicators, dimensions, centre marks, hole
+' tables, parts lists), the workspace it was saved in); the translators write plain PDF, DXF and STEP text files.
 Imports System.IO
 Imports Newtonsoft.Json.Linq
 
@@ -121,9 +121,7 @@ Namespace Inventor
             If part IsNot Nothing Then o("Material") = New JObject From {{"Name", Token(part.Material.Name)}, {"DisplayName", Token(part.Material.DisplayName)}}
             If part IsNot Nothing Then WriteBodies(part, o)
             Dim flat = TryCast(def, SheetMetalComponentDefinition)?.FlatPattern
-            If flat IsNot Nothing Then o("FlatPattern") = New JObject From {{"Up", If(flat.Up Is Nothing, Nothing, New JArray(flat.Up))},
-                {"WorkPoints", New JArray(flat.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible},
-                    {"Point", If(w.Point Is Nothing, JValue.CreateNull(), New JArray(w.Point.X, w.Point.Y, w.Point.Z))}}))}}
+            If flat IsNot Nothing Then o("FlatPattern") = New JObject From {{"Up", If(flat.Up Is Nothing, Nothing, New JArray(flat.Up))}, {"WorkPoints", WorkPointsToken(flat.WorkPoints)}}
             ' A sheet metal part's flanges: what they were made with, their block and sheet among their body's pieces, and how they lie.
             Dim sheetMetal = TryCast(def, SheetMetalComponentDefinition)
             If sheetMetal IsNot Nothing Then
@@ -139,7 +137,7 @@ Namespace Inventor
                 {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
             o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
             o("WorkAxes") = New JArray(def.WorkAxes.Cast(Of WorkAxis)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
-            o("WorkPoints") = New JArray(def.WorkPoints.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
+            o("WorkPoints") = WorkPointsToken(def.WorkPoints)
             Dim asm = TryCast(def, AssemblyComponentDefinition)
             If asm Is Nothing Then Return
             o("Representations") = New JArray(asm.RepresentationsManager.DesignViewRepresentations.Cast(Of DesignViewRepresentation)().Select(Function(r) r.Name))
@@ -157,6 +155,22 @@ Namespace Inventor
             o("BrowserFolders") = New JArray(pane.TopNode.BrowserFolders.Cast(Of BrowserFolder)().Select(Function(f) New JObject From {{"Name", f.Name},
                 {"Occurrences", New JArray(f.BrowserNodes.Cast(Of BrowserNode)().Select(Function(n) DirectCast(n.NativeObject, ComponentOccurrence)).
                     Where(Function(c) asm.Occurrences.Cast(Of Object)().Contains(c)).Select(Function(c) c.Name))}}))
+        End Sub
+
+        ' Work points: each one's name, visibility, point and attribute sets.
+        Private Function WorkPointsToken(points As WorkPoints) As JArray
+            Return New JArray(points.Cast(Of WorkPoint)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible},
+                {"Point", If(w.Point Is Nothing, JValue.CreateNull(), New JArray(w.Point.X, w.Point.Y, w.Point.Z))},
+                {"AttributeSets", If(w.AttributeSets Is Nothing, JValue.CreateNull(), WriteAttributes(DirectCast(w.AttributeSets, AttributeSets)))}}))
+        End Function
+
+        Private Sub LoadWorkPoints(points As WorkPoints, arr As JToken)
+            LoadFeatures(points, arr, Function(n) New WorkPoint() With {.Name = n, .AttributeSets = New AttributeSets()})
+            For Each w In If(arr, New JArray())
+                Dim p = DirectCast(points(CStr(w("Name"))), WorkPoint)
+                If w("Point") IsNot Nothing AndAlso w("Point").Type = JTokenType.Array Then p.Point = New Point(CDbl(w("Point")(0)), CDbl(w("Point")(1)), CDbl(w("Point")(2)))
+                LoadAttributes(TryCast(p.AttributeSets, AttributeSets), TryCast(w("AttributeSets"), JObject))
+            Next
         End Sub
 
         ' A part's bodies are kept as the pieces they are made of, each face of a piece with the
@@ -377,7 +391,7 @@ Namespace Inventor
             o("SketchedSymbolLines") = New JObject(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Where(Function(d) TypeOf d.Sketch Is DrawingSketch).Select(Function(d) New JProperty(d.Name, SketchLinesToken(d.Sketch))))
             Dim sheets As New JArray
             For Each s As Sheet In drawing.Sheets
-                Dim views = s.DrawingViews.Cast(Of DrawingView)().ToList()
+                Dim views = s.DrawingViews.Cast(Of DrawingView)().ToList(), marks = DirectCast(s.Centermarks(), IEnumerable).Cast(Of Object)().ToList()
                 sheets.Add(New JObject From {
                     {"Name", s.Name}, {"Size", CInt(s.Size)}, {"Orientation", CInt(s.Orientation)}, {"Width", s.Width}, {"Height", s.Height},
                     {"TitleBlock", If(s.TitleBlock?.Definition?.Name, "")},
@@ -391,13 +405,13 @@ Namespace Inventor
                         {"Origin", If(CBool(v.HasOriginIndicator), New JObject From {{"Intent", IntentToken(v.OriginIndicator.Intent, views)},
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
+                    {"Centermarks", New JArray(marks.Select(Function(m) MarkToken(DirectCast(m, Centermark), views)))},
                     {"HoleTables", New JArray(s.HoleTables.Cast(Of HoleTable)().Select(Function(h) New JObject From {
                         {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)}, {"Title", Token(h.Title)}, {"Selected", h.HasValue("Selection")},
                         {"Columns", New JArray(h.Columns().Select(Function(c) New JObject From {{"Property", Token(c.PropertyType)}, {"Title", c.Title}}))},
                         {"Rows", New JArray(h.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) New JObject From {
-                            {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) c.Text))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)},
-                            {"Tag", New JObject From {{"Text", Token(r.HoleTag.Text)}, {"Position", PointToken(r.HoleTag.Position)}, {"ShowLeader", Token(r.HoleTag.ShowLeader)},
-                                {"RangeBox", New JArray(PointToken(r.HoleTag.RangeBox?.MinPoint), PointToken(r.HoleTag.RangeBox?.MaxPoint))}}}}))}}))},
+                            {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) c.Text))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)}, {"Mark", marks.IndexOf(r.ReferencedHole)},
+                            {"Tag", New JObject From {{"Text", Token(r.HoleTag.Text)}, {"Position", PointToken(r.HoleTag.Position)}, {"ShowLeader", Token(r.HoleTag.ShowLeader)}}}}))}}))},
                     {"PartsLists", New JArray(s.PartsLists.Cast(Of PartsList)().Select(Function(l) New JObject From {
                         {"View", views.IndexOf(TryCast(l.GetValue("ParentView"), DrawingView))}, {"Position", PointToken(l.Position)}, {"Level", Token(l.GetValue("Level"))},
                         {"Columns", New JArray(DirectCast(l.PartsListColumns(), StubCollection).Cast(Of PartsListColumn)().Select(Function(c) New JObject From {{"Title", c.Title}, {"Width", Token(c.Width)}}))},
@@ -412,6 +426,15 @@ Namespace Inventor
             o("Sheets") = sheets
             o("Centerlines") = CenterlineToken(drawing.DrawingSettings.AutomatedCenterlineSettings)
         End Sub
+
+        ' A centre mark: the view and the work point (the part's or its flat pattern's) it marks, or its intent.
+        Private Function MarkToken(m As Centermark, views As List(Of DrawingView)) As JObject
+            Dim w = TryCast(m, WorkFeatureCentermark)
+            If w Is Nothing Then Return New JObject From {{"Intent", IntentToken(m.AttachedEntity, views)}}
+            Dim flat = TryCast(TryCast(w.View.ReferencedDocument, PartDocument)?.ComponentDefinition, SheetMetalComponentDefinition)?.FlatPattern
+            Return New JObject From {{"View", views.IndexOf(w.View)}, {"WorkPoint", CStr(w.AttachedEntity.Name)},
+                {"Flat", flat IsNot Nothing AndAlso flat.WorkPoints.Cast(Of Object)().Contains(w.AttachedEntity)}}
+        End Function
 
         ' Automated centreline settings: their values by name.
         Private Function CenterlineToken(x As Object) As JToken
@@ -572,10 +595,7 @@ Namespace Inventor
                 Dim sheet = DirectCast(def, SheetMetalComponentDefinition)
                 sheet._flatPattern = New FlatPattern(sheet)
                 If o("FlatPattern")("Up").HasValues Then sheet._flatPattern.Up = o("FlatPattern")("Up").Select(Function(x) CDbl(x)).ToArray()
-                LoadFeatures(sheet._flatPattern.WorkPoints, o("FlatPattern")("WorkPoints"), Function(n) New WorkPoint() With {.Name = n})
-                For Each w In o("FlatPattern")("WorkPoints").Where(Function(t) t("Point") IsNot Nothing AndAlso t("Point").Type = JTokenType.Array)
-                    DirectCast(sheet._flatPattern.WorkPoints(CStr(w("Name"))), WorkPoint).Point = New Point(CDbl(w("Point")(0)), CDbl(w("Point")(1)), CDbl(w("Point")(2)))
-                Next
+                LoadWorkPoints(sheet._flatPattern.WorkPoints, o("FlatPattern")("WorkPoints"))
             End If
             If o("Parameters") IsNot Nothing Then
                 For Each t In o("Parameters")
@@ -587,7 +607,7 @@ Namespace Inventor
             End If
             LoadFeatures(def.WorkPlanes, o("WorkPlanes"), Function(n) New WorkPlane() With {.Name = n})
             LoadFeatures(def.WorkAxes, o("WorkAxes"), Function(n) New WorkAxis() With {.Name = n})
-            LoadFeatures(def.WorkPoints, o("WorkPoints"), Function(n) New WorkPoint() With {.Name = n})
+            LoadWorkPoints(def.WorkPoints, o("WorkPoints"))
 
             Dim asm = TryCast(def, AssemblyComponentDefinition)
             If asm Is Nothing Then Return
@@ -762,6 +782,14 @@ Namespace Inventor
                 Next
                 If tt("ToleranceType").Type <> JTokenType.Null Then d.Tolerance.SetValue("ToleranceType", CType(CInt(tt("ToleranceType")), ToleranceTypeEnum))
             Next
+            ' Centre marks, on the views' work points or on their intents.
+            Dim marks As New List(Of Centermark), centermarks = DirectCast(s.Centermarks(), Centermarks)
+            For Each mt In If(t("Centermarks"), New JArray())
+                If mt("WorkPoint") Is Nothing Then marks.Add(centermarks.Add(DirectCast(IntentOf(mt("Intent"), s, placed), GeometryIntent))) : Continue For
+                Dim v = placed(CInt(mt("View"))), def = DirectCast(v.ReferencedDocument, PartDocument).ComponentDefinition
+                Dim points = If(CBool(mt("Flat")), DirectCast(def, SheetMetalComponentDefinition).FlatPattern.WorkPoints, def.WorkPoints)
+                marks.Add(centermarks.AddByWorkFeature(points(CStr(mt("WorkPoint"))), v))
+            Next
             For Each ht In If(t("HoleTables"), New JArray())
                 Dim table = s.HoleTables.Make(viewOf(ht("View")), PointOf(ht("Position")), Nothing, Nothing)
                 table.Title = Value(ht("Title"))
@@ -774,9 +802,9 @@ Namespace Inventor
                 End If
                 For Each rt In ht("Rows")
                     Dim gt = rt("Tag")
-                    Dim tag As New HoleTag() With {.Text = Value(gt("Text")), .Position = PointOf(gt("Position")), .ShowLeader = Value(gt("ShowLeader")),
-                        .RangeBox = New Box2d() With {.MinPoint = PointOf(gt("RangeBox")(0)), .MaxPoint = PointOf(gt("RangeBox")(1))}}
-                    Dim row As New HoleTableRow() With {.Parent = table, .ReferencedHole = CurveOf(rt("Hole"), placed), .HoleTag = tag, .Height = Value(rt("Height"))}
+                    Dim tag As New SheetHoleTag() With {.Text = Value(gt("Text")), .Position = PointOf(gt("Position")), .ShowLeader = Value(gt("ShowLeader"))}
+                    Dim mark = CInt(If(rt("Mark"), -1))
+                    Dim row As New HoleTableRow() With {.Parent = table, .ReferencedHole = If(mark >= 0, marks(mark), CurveOf(rt("Hole"), placed)), .HoleTag = tag, .Height = Value(rt("Height"))}
                     For Each c In rt("Cells")
                         row.AddItem(New HoleTableCell() With {.Text = CStr(c)})
                     Next

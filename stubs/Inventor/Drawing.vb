@@ -32,13 +32,13 @@ Namespace Inventor
         End Function
     End Class
 
-    ' A sheet's centre marks: one on an intent stands at its point, one on a work feature belongs to its
-    ' view and stands where the view shows its point, wherever the view goes.
+    ' A sheet's centre marks: one on an intent stands at its point (which follows its curve's view), one
+    ' on a work feature belongs to its view and stands where the view shows its point, wherever the view goes.
     Public Class Centermarks
         Inherits StubCollection
 
         Public Function Add(intent As GeometryIntent, Optional extensionLines As Object = Nothing, Optional centerlineStyle As Object = Nothing) As Centermark
-            Return DirectCast(AddItem(New Centermark() With {.AttachedEntity = intent, .Position = intent.PointOnSheet, .Visible = True}), Centermark)
+            Return DirectCast(AddItem(New IntentCentermark() With {.AttachedEntity = intent, .Visible = True}), Centermark)
         End Function
 
         Public Function AddByWorkFeature(workFeature As Object, view As DrawingView) As Centermark
@@ -56,6 +56,19 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 Throw New InvalidOperationException("A centre mark on a work feature stands at the feature's point.")
+            End Set
+        End Property
+    End Class
+
+    Friend Class IntentCentermark
+        Inherits Centermark
+
+        Public Overrides Property Position As Object
+            Get
+                Return DirectCast(AttachedEntity, GeometryIntent).PointOnSheet
+            End Get
+            Set(value As Object)
+                Throw New InvalidOperationException("A centre mark on an intent stands at the intent's point.")
             End Set
         End Property
     End Class

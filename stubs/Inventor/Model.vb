@@ -18,7 +18,7 @@ Namespace Inventor
             BOM = New BOM(Me)
             WorkPlanes = New WorkPlanes() With {.Owner = Me}
             WorkAxes = New WorkAxes()
-            WorkPoints = New WorkPoints()
+            WorkPoints = New WorkPoints() With {.Owner = Me}
             Dim o = {0.0, 0.0, 0.0}, x = {1.0, 0.0, 0.0}, y = {0.0, 1.0, 0.0}, z = {0.0, 0.0, 1.0}
             WorkPlanes.AddItem(New WorkPlane({o, y, z, x}) With {.Name = "YZ Plane", .Visible = False})
             WorkPlanes.AddItem(New WorkPlane({o, z, x, y}) With {.Name = "XZ Plane", .Visible = False})
@@ -333,9 +333,12 @@ Namespace Inventor
     End Class
 
     Partial Public Class WorkPoints
-        ' A work point fixed at the point given, with no attribute sets yet.
+        Friend Owner As ComponentDefinition
+
+        ' A work point fixed at the point given, with no attribute sets yet; it changes its part.
         Public Function AddFixed(point As Object, Optional construction As Boolean = False) As WorkPoint
             Dim p = DirectCast(point, Point)
+            PartFeatures.Changed(Owner)
             Return DirectCast(AddItem(New WorkPoint() With {.Name = "Work Point" & (Count + 1).ToString(), .Point = New Point(p.X, p.Y, p.Z), .AttributeSets = New AttributeSets()}), WorkPoint)
         End Function
     End Class

@@ -453,7 +453,7 @@ Namespace Inventor
         End Function
 
         ' After a move by dx, dy: the curves, the intents on them, the text of the dimensions and ordinate
-        ' sets standing on them, the origin indicator's point and the tags of the view's hole tables.
+        ' sets standing on them, the origin indicator's point, centre marks and the tags of the view's hole tables.
         Private Sub Follow(dx As Double, dy As Double)
             If dx = 0 AndAlso dy = 0 Then Return
             Dim moved As New HashSet(Of Object)
@@ -467,12 +467,13 @@ Namespace Inventor
                 intents.ForEach(take)
             Next
             If HasOriginIndicator Then take(OriginIndicator.Intent)
+            For Each m As Centermark In DirectCast(Sheet.Centermarks, IEnumerable)
+                take(m.AttachedEntity)
+            Next
             For Each t As HoleTable In Sheet.HoleTables
                 If t.ParentView IsNot Me Then Continue For
                 For Each r As HoleTableRow In t.HoleTableRows
                     r.HoleTag.Position = shift(r.HoleTag.Position)
-                    Dim b = TryCast(r.HoleTag.RangeBox, Box2d)
-                    If b IsNot Nothing Then r.HoleTag.RangeBox = New Box2d() With {.MinPoint = shift(b.MinPoint), .MaxPoint = shift(b.MaxPoint)}
                 Next
             Next
             Curves()
@@ -651,13 +652,13 @@ Namespace Inventor
         Public Property Sketch As New DrawingSketch()
     End Class
 
-    ' A view's sketches.
+    ' A view's sketches, named in the order they are made.
     Public Class DrawingSketches
         Inherits StubCollection
         Friend View As DrawingView
 
         Public Function Add() As DrawingSketch
-            Return DirectCast(AddItem(New DrawingSketch() With {.Parent = View}), DrawingSketch)
+            Return DirectCast(AddItem(New DrawingSketch() With {.Parent = View, .Name = "Sketch" & (Count + 1)}), DrawingSketch)
         End Function
     End Class
 
