@@ -42,8 +42,8 @@ Public Class DrawingDimsTests
         RoboAuxHoleDimensionHelper.WymiarujIOpiszRzutyPomocnicze(_app, sheet, 1.0, _app.TransientGeometry, Nothing)
 
         Dim sets = CType(sheet.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().ToList()
-        Assert.Equal({DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kVerticalDimensionType}, sets.Select(Function(o) CType(o.GetValue("DimensionType"), DimensionTypeEnum)).ToArray())
-        Dim points = Function(o As OrdinateDimensionSet) CType(o.GetValue("Members"), IEnumerable).Cast(Of GeometryIntent)().Select(Function(i) CType(i.PointOnSheet, Point2d))
+        Assert.Equal({DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kVerticalDimensionType}, sets.Select(Function(o) o.DimensionType).ToArray())
+        Dim points = Function(o As OrdinateDimensionSet) o.Members.Cast(Of OrdinateDimension)().Select(Function(m) CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d))
         ' The view's centre (15, 10) is the wall's (5, 3) in x and z.
         Assert.Equal({10.0, 12.0, 15.0}, points(sets(0)).Select(Function(p) Math.Round(p.X, 6)).ToArray())
         Assert.Equal({7.0, 9.0, 11.0}, points(sets(1)).Select(Function(p) Math.Round(p.Y, 6)).ToArray())
@@ -108,9 +108,9 @@ Public Class DrawingDimsTests
 
     ' Each ordinate set made on the view: its direction and its members' sheet X (horizontal) or Y.
     Private Shared Function Ordinates(view As DrawingView) As Tuple(Of DimensionTypeEnum, Double())()
-        Return CType(view.Parent.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Select(Function(o) Tuple.Create(CType(o.GetValue("DimensionType"), DimensionTypeEnum),
-            CType(o.GetValue("Members"), IEnumerable).Cast(Of GeometryIntent)().Where(Function(i) DirectCast(i.Geometry, DrawingCurve).Parent Is view).
-            Select(Function(i) Math.Round(If(CType(o.GetValue("DimensionType"), DimensionTypeEnum) = DimensionTypeEnum.kHorizontalDimensionType, i.PointOnSheet.X, i.PointOnSheet.Y), 6)).ToArray())).
+        Return CType(view.Parent.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Select(Function(o) Tuple.Create(o.DimensionType,
+            o.Members.Cast(Of OrdinateDimension)().Select(Function(m) CType(m.Intent, GeometryIntent)).Where(Function(i) DirectCast(i.Geometry, DrawingCurve).Parent Is view).
+            Select(Function(i) Math.Round(If(o.DimensionType = DimensionTypeEnum.kHorizontalDimensionType, i.PointOnSheet.X, i.PointOnSheet.Y), 6)).ToArray())).
             Where(Function(t) t.Item2.Length > 0).ToArray()
     End Function
 

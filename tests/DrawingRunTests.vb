@@ -110,10 +110,10 @@ Public Class DrawingRunTests
         Assert.Equal({10.0, 6.0, 1.0}, {main.Width, main.Height, side.Width})
         Dim dims = CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)()
         ' The overall sizes, and in section A through the holes their diameter.
-        Assert.Equal({10.0, 6.0, 1.0, 0.68}, dims.Select(Function(d) Math.Round(CDbl(d.GetValue("ModelValue")), 6)))
+        Assert.Equal({10.0, 6.0, 1.0, 0.68}, dims.Select(Function(d) Math.Round(d.ModelValue, 6)))
         ' Their text moved with the views onto the sheet: within 3 cm of the view they stand on.
         For Each d In dims
-            Dim v = DirectCast(DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView), p = DirectCast(d.GetValue("Position"), Point2d)
+            Dim v = DirectCast(DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView), p = DirectCast(d.Text.Origin, Point2d)
             Assert.True(Math.Abs(p.X - v.Position.X) < v.Width / 2 + 3 AndAlso Math.Abs(p.Y - v.Position.Y) < v.Height / 2 + 3, $"{p.X} {p.Y} {v.Name}")
         Next
         Dim tables = saved.Sheets(1).HoleTables.Cast(Of HoleTable)().ToList()
@@ -149,7 +149,7 @@ Public Class DrawingRunTests
         Assert.Equal({"P6", "P7"}, rows.Select(Function(r) r(1).Value))
         ' A balloon per part beside the view, showing its item, its row ballooned.
         Dim balloons = CType(saved.Balloons, IEnumerable).Cast(Of Balloon)().ToList()
-        Assert.Equal({"1", "2"}, balloons.Select(Function(b) CStr(CType(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().Single().Value)).OrderBy(Function(v) v))
+        Assert.Equal({"1", "2"}, balloons.Select(Function(b) CStr(CType(b.BalloonValueSets, IEnumerable).Cast(Of BalloonValueSet)().Single().Value)).OrderBy(Function(v) v))
         Assert.All(balloons, Sub(b) Assert.False(main.Left < b.Position.X AndAlso b.Position.X < main.Left + main.Width AndAlso main.Top - main.Height < b.Position.Y AndAlso b.Position.Y < main.Top))
         Assert.All(rows, Sub(r) Assert.True(r.Ballooned))
     End Sub
@@ -174,7 +174,7 @@ Public Class DrawingRunTests
         Dim mass As New ThisRule_MassDraw(_app, Nothing)
         mass.Main()
         Dim toolbar = DirectCast(GetType(ThisRule_MassDraw).GetField("miniToolBar", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), MiniToolbarWrapper)
-        toolbar._toolBar.Controls.Cast(Of StubObject)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) CStr(c.GetValue("InternalName")) = "TrybAutomatyczny").Click()
+        toolbar._toolBar.Controls.Cast(Of MiniToolbarControl)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) c.InternalName = "TrybAutomatyczny").Click()
 
         Dim state As New Dictionary(Of String, Object)
         Steps(mass, state, "MassPoczatek")
@@ -278,7 +278,7 @@ Public Class DrawingRunTests
         Assert.Equal(DrawingEdgeTypeEnum.kBendUpEdge, CType(bend.EdgeType, DrawingEdgeTypeEnum))
         Assert.Equal({10.0, 6.0}, {Math.Round((bend.StartPoint.X - flat.Left) / flat.Scale, 6), Math.Round(Math.Abs(bend.EndPoint.Y - bend.StartPoint.Y) / flat.Scale, 6)})
         Dim ordinates = CType(CType(result.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets, IEnumerable).Cast(Of OrdinateDimensionSet)().Single()
-        Dim xs = CType(ordinates.GetValue("Members"), IEnumerable).Cast(Of GeometryIntent)().Select(Function(i) Math.Round((i.PointOnSheet.X - flat.Left) / flat.Scale, 6))
+        Dim xs = ordinates.Members.Cast(Of OrdinateDimension)().Select(Function(m) Math.Round((CType(m.Intent, GeometryIntent).PointOnSheet.X - flat.Left) / flat.Scale, 6))
         Assert.Equal({0.0, 10.0}, xs.OrderBy(Function(x) x))
         Assert.Equal(1, CType(CType(result.DrawingNotes, DrawingNotes).BendNotes(), BendNotes).Count)
         Dim rows = result.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
@@ -309,7 +309,7 @@ Public Class DrawingRunTests
         Dim mass As New ThisRule_MassDraw(_app, Nothing)
         mass.Main()
         Dim toolbar = DirectCast(GetType(ThisRule_MassDraw).GetField("miniToolBar", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), MiniToolbarWrapper)
-        toolbar._toolBar.Controls.Cast(Of StubObject)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) CStr(c.GetValue("InternalName")) = "TrybAutomatyczny").Click()
+        toolbar._toolBar.Controls.Cast(Of MiniToolbarControl)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) c.InternalName = "TrybAutomatyczny").Click()
         Dim state As New Dictionary(Of String, Object)
         Steps(mass, state, "MassPoczatek")
         Run(mass, "RebuildAssemblyBeforeBom", state("asmDoc"))

@@ -67,7 +67,7 @@ Public MustInherit Class RoboHoleSession
         For Each setting In settings
             Dim name = setting.Split("="c, ":"c)(0)
             Dim value = setting.Substring(name.Length)
-            Dim c = tb._toolBar.Controls.Cast(Of StubObject)().First(Function(x) CStr(x.GetValue("InternalName")) = name)
+            Dim c = tb._toolBar.Controls.Cast(Of MiniToolbarControl)().First(Function(x) x.InternalName = name)
             If TypeOf c Is MiniToolbarButton Then
                 CType(c, MiniToolbarButton).Click()
             ElseIf TypeOf c Is MiniToolbarCheckBox Then
@@ -153,7 +153,7 @@ Public MustInherit Class RoboHoleSession
         Dim constraints = DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().ToList()
         Assert.Equal(members.Count, constraints.Count)
         Return members.Select(Function(o, i) Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " &
-                                             CStr(constraints(i).GetValue("EntityOne").ContainingOccurrence.Name)).ToList()
+                                             CStr(constraints(i).EntityOne.ContainingOccurrence.Name)).ToList()
     End Function
 
     Protected Shared Function Holes(part As PartDocument) As List(Of HoleFeature)

@@ -212,8 +212,8 @@ Public Class HoleTests
         Dim toolbar As New Toolbar_ROBOHOLE(New Inventor.Application())
         Dim changes = 0
         AddHandler toolbar.ToolbarChanged, Sub(sender, e) changes += 1
-        Dim controls = toolbar._toolBar.Controls.Cast(Of Object)().ToList()
-        Dim named = Function(name As String) controls.First(Function(c) CStr(DirectCast(c, StubObject).GetValue("InternalName")) = name)
+        Dim controls = toolbar._toolBar.Controls.Cast(Of MiniToolbarControl)().ToList()
+        Dim named = Function(name As String) controls.First(Function(c) c.InternalName = name)
 
         DirectCast(named("RH_JoinMode"), MiniToolbarButton).Click()
         DirectCast(named("RH_WzGwintFit"), MiniToolbarButton).Click()
@@ -238,7 +238,7 @@ Public Class HoleTests
             ToDictionary(Function(p) p, Function(p) p.GetValue(settings))
         Try
             Dim first As New Toolbar_ROBOHOLE(New Inventor.Application())
-            Dim named = Function(tb As Toolbar_ROBOHOLE, name As String) tb._toolBar.Controls.Cast(Of StubObject)().First(Function(c) CStr(c.GetValue("InternalName")) = name)
+            Dim named = Function(tb As Toolbar_ROBOHOLE, name As String) tb._toolBar.Controls.Cast(Of MiniToolbarControl)().First(Function(c) c.InternalName = name)
             DirectCast(named(first, "RH_Wzorce"), MiniToolbarButton).Click()
             DirectCast(named(first, "RH_WzPodSrube"), MiniToolbarButton).Click()
             DirectCast(named(first, "RH_WzDowels"), MiniToolbarCheckBox).Click()

@@ -95,7 +95,7 @@ Public Class JobTests
         Assert.Equal(b200.FullFileName, shown.ReferencedDocumentDescriptor.FullDocumentName)
         Assert.Equal("B200", saved.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
         Assert.Equal({20.0, 8.0}, {shown.Width, shown.Height})
-        Assert.Equal({20.0}, CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) CDbl(d.GetValue("ModelValue"))))
+        Assert.Equal({20.0}, CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) d.ModelValue))
         Dim rows = saved.Sheets(1).HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
         Assert.Equal({"A1 50.00 40.00 Ø10 THRU", "A2 150.00 40.00 Ø10 THRU"}, rows)
         Assert.False(_app.SilentOperation)

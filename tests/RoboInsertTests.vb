@@ -107,12 +107,12 @@ Public Class RoboInsertTests
         Dim inserts = def.Constraints.Cast(Of InsertConstraint)().ToList()
         Assert.Equal(3, inserts.Count)
         For j = 0 To 2
-            Dim other = CType(inserts(j).GetValue("EntityTwo"), EdgeProxy)
-            Assert.Same(holes(j), inserts(j).GetValue("EntityOne"))
+            Dim other = CType(inserts(j).EntityTwo, EdgeProxy)
+            Assert.Same(holes(j), inserts(j).EntityOne)
             Assert.Same(fasteners(j), other.ContainingOccurrence)
             Assert.Same(s(4), other.NativeObject)
-            Assert.False(CBool(inserts(j).GetValue("AxesOpposed")))
-            Assert.Equal(0.4, CDbl(inserts(j).GetValue("Distance")), 9)
+            Assert.False(inserts(j).AxesOpposed)
+            Assert.Equal(0.4, CDbl(inserts(j).Distance.Value), 9)
         Next
         Assert.Equal("Committed", CType(s(8), Transaction).State)
         _asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)

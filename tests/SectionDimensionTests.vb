@@ -221,7 +221,8 @@ Public Class SectionDimensionTests
         Dim notes = CType(sheet.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().ToList()
         Assert.Equal({"M10x1.5", "M10x1.5"}, notes.Select(Function(n) CStr(n.Text)))
         ' The partial thread's note stands on its major diameter, where the thread ends.
-        Dim curve = CType(notes.First(Function(n) HoleOf(CType(n.GetValue("Curve"), DrawingCurve)) = "Hole1").GetValue("Curve"), DrawingCurve)
+        Dim curveOf = Function(n As HoleThreadNote) CType(CType(n.Intent, GeometryIntent).Geometry, DrawingCurve)
+        Dim curve = curveOf(notes.First(Function(n) HoleOf(curveOf(n)) = "Hole1"))
         Assert.Equal(1.0, curve.StartPoint.DistanceTo(curve.EndPoint), 6)
     End Sub
 

@@ -219,7 +219,7 @@ Namespace Inventor
         Public Function Add(position As Point2d, curve As Object, Optional useDefault As Object = Nothing, Optional other As Object = Nothing) As HoleThreadNote
             Dim c = TryCast(If(TryCast(curve, GeometryIntent)?.Geometry, curve), DrawingCurve)
             Dim n As New HoleThreadNote()
-            n.SetValue("Position", position.Copy()) : n.SetValue("Curve", c)
+            n.SetValue("Position", position.Copy()) : n.SetValue("Curve", c) : n.SetValue("Intent", If(TryCast(curve, GeometryIntent), New GeometryIntent() With {.Geometry = c}))
             n.SetValue("Text", If(HoleTable.HoleOf(c)?.TapInfo?.ThreadDesignation, ""))
             n.SetValue("Delete", New Func(Of Object(), Object)(Function(a)
                                                                   RemoveItem(n)

@@ -2761,9 +2761,29 @@ Namespace Inventor
 
     Partial Public Class InsertConstraint
         Inherits AssemblyConstraint
+        Public Overridable ReadOnly Property AxesOpposed As Boolean
+            Get
+                Return CBool(GetValue("AxesOpposed"))
+            End Get
+        End Property
         Public Overridable Function Delete(ParamArray args As Object()) As Object
             Return Invoke("Delete", args)
         End Function
+        Public Overridable ReadOnly Property Distance As Parameter
+            Get
+                Return DirectCast(GetValue("Distance"), Parameter)
+            End Get
+        End Property
+        Public Overridable ReadOnly Property EntityOne As Object
+            Get
+                Return GetValue("EntityOne")
+            End Get
+        End Property
+        Public Overridable ReadOnly Property EntityTwo As Object
+            Get
+                Return GetValue("EntityTwo")
+            End Get
+        End Property
     End Class
 
     Partial Public Class InteractionEvents
@@ -2984,6 +3004,11 @@ Namespace Inventor
 
     Partial Public Class MiniToolbarControl
         Inherits StubObject
+        Public Overridable ReadOnly Property InternalName As String
+            Get
+                Return CStr(GetValue("InternalName"))
+            End Get
+        End Property
         Public Overridable Property Visible As Object
             Get
                 Return GetValue("Visible")
@@ -3141,6 +3166,14 @@ Namespace Inventor
         End Property
     End Class
 
+    ' A member of an ordinate set: the dimension on one of the set's intents.
+    Partial Public Class OrdinateDimension
+        Inherits DrawingDimension
+        Friend Sub New(intent As Object)
+            SetValue("Intent", intent)
+        End Sub
+    End Class
+
     Partial Public Class OrdinateDimensionSet
         Inherits StubObject
         Public Overridable Function AddMember(ParamArray args As Object()) As Object
@@ -3154,6 +3187,11 @@ Namespace Inventor
                 SetValue("AlignMembers", value)
             End Set
         End Property
+        Public Overridable ReadOnly Property DimensionType As DimensionTypeEnum
+            Get
+                Return CType(GetValue("DimensionType"), DimensionTypeEnum)
+            End Get
+        End Property
         Public Overridable Property DirectionReversed As Object
             Get
                 Return GetValue("DirectionReversed")
@@ -3161,6 +3199,12 @@ Namespace Inventor
             Set(value As Object)
                 SetValue("DirectionReversed", value)
             End Set
+        End Property
+        ' A member on each intent the set stands on.
+        Public Overridable ReadOnly Property Members As IEnumerable
+            Get
+                Return DirectCast(GetValue("Members"), IEnumerable).Cast(Of Object)().Select(Function(i) New OrdinateDimension(i)).ToList()
+            End Get
         End Property
         Public Overridable Property PositiveBothDirections As Object
             Get

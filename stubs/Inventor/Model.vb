@@ -270,7 +270,7 @@ Namespace Inventor
             c.SetValue("EntityOne", entityOne)
             c.SetValue("EntityTwo", entityTwo)
             c.SetValue("AxesOpposed", axesOpposed)
-            c.SetValue("Distance", distance)
+            c.SetValue("Distance", HoleFeatures.LengthParameter(distance))
             c.SetValue("Delete", New Func(Of Object(), Object)(Function(a) RemoveConstraint(c)))
             Items.Add(c)
             Return c
