@@ -95,7 +95,8 @@ Public Class DrawingJobsTests
         Dim views = CType(_app.Documents.Open(file, False), DrawingDocument).Sheets(1).DrawingViews.Cast(Of DrawingView)().ToList()
         Assert.Equal(2, views.Count)
         For Each v In views
-            Dim s = v.GetAutomatedCenterlineSettings()
+            Dim s As AutomatedCenterlineSettings = Nothing
+            v.GetAutomatedCenterlineSettings(s)
             Assert.Equal({True, True, True, True, False, False, False, True, True},
                          {s.ApplyToHoles, s.ApplyToCylinders, s.ApplyToRevolutions, s.ApplyToCircularPatterns, s.ApplyToFillets, s.ApplyToBends, s.ApplyToSketches,
                           s.ProjectionNormalAxis, s.ProjectionParallelAxis}.Select(Function(x) CBool(x)).ToArray())
@@ -424,17 +425,17 @@ Public Class DrawingJobsTests
 
             Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(0))
             Assert.All(dims, Sub(d) Assert.Equal({"2x <DimensionValue/>", "0,01", "-0,005"},
-                                                 {CType(d.Text, TextBox).FormattedText, CStr(d.Tolerance.Upper), CStr(d.Tolerance.Lower)}))
+                                                 {CStr(d.Text.FormattedText), CStr(d.Tolerance.Upper), CStr(d.Tolerance.Lower)}))
             Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(1))
 
-            Assert.All(dims, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CType(d.Text, TextBox).FormattedText, CStr(d.Tolerance.HoleTolerance)}))
+            Assert.All(dims, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CStr(d.Text.FormattedText), CStr(d.Tolerance.HoleTolerance)}))
             Assert.All(dims, Sub(d) Assert.Equal(ToleranceTypeEnum.kLimitsFitsStackedTolerance, d.Tolerance.ToleranceType))
             ' Closed as a changed drawing is (saved first) and opened again: both dimensions keep the text and the fit.
             drawing.Close()
             Dim reopened = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, "P600.idw")), DrawingDocument)
             Dim kept = CType(reopened.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().ToList()
             Assert.Equal(2, kept.Count)
-            Assert.All(kept, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CType(d.Text, TextBox).FormattedText, CStr(d.Tolerance.HoleTolerance)}))
+            Assert.All(kept, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CStr(d.Text.FormattedText), CStr(d.Tolerance.HoleTolerance)}))
             Assert.All(kept, Sub(d) Assert.Equal(ToleranceTypeEnum.kLimitsFitsStackedTolerance, d.Tolerance.ToleranceType))
         Finally
             MySettings.Default.DimFullTextList = saved

@@ -540,10 +540,10 @@ Namespace Inventor
             Return target.DrawingViews.Place(c)
         End Function
 
-        ' The centreline settings last set on the view.
-        Public Function GetAutomatedCenterlineSettings() As AutomatedCenterlineSettings
-            Return DirectCast(GetValue("AutomatedCenterlineSettings"), AutomatedCenterlineSettings)
-        End Function
+        ' The centreline settings last set on the view, given back in the argument.
+        Public Sub GetAutomatedCenterlineSettings(ByRef settings As AutomatedCenterlineSettings)
+            settings = DirectCast(GetValue("AutomatedCenterlineSettings"), AutomatedCenterlineSettings)
+        End Sub
 
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If HasValue(name) Then Return MyBase.Invoke(name, args)
