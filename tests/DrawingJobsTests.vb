@@ -75,7 +75,7 @@ Public Class DrawingJobsTests
             Assert.Contains(front.Name, lines)
             Assert.DoesNotContain("WIDOK ISO", lines)
             Assert.DoesNotContain(lines, Function(l) l.Contains("Wymiary") OrElse l.Contains("Osie"))
-            Assert.False(sheet.DrawingViews("WIDOK ISO").Suppressed)
+            Assert.False(sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK ISO").Suppressed)
         Finally
             MySettings.Default.TemplateBindingList = saved
         End Try
@@ -352,7 +352,7 @@ Public Class DrawingJobsTests
         Dim saved = MySettings.Default.TemplateBindingList
         Try
             Dim drawing = PartDrawingOnSheet(DrawingSheetSizeEnum.kA3DrawingSheetSize)
-            Dim table = drawing.ActiveSheet.HoleTables.Add(drawing.ActiveSheet.DrawingViews("WIDOK1"), _app.TransientGeometry.CreatePoint2d(5, 25))
+            Dim table = drawing.ActiveSheet.HoleTables.Add(drawing.ActiveSheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1"), _app.TransientGeometry.CreatePoint2d(5, 25))
 
             Call New ThisRule_SheetUp(_app, Nothing).Main()
 
@@ -360,7 +360,7 @@ Public Class DrawingJobsTests
             Assert.Equal(DrawingSheetSizeEnum.kA2DrawingSheetSize, sheet.Size)
             Assert.Equal("A2 POZIOMO", sheet.Name)
             Assert.Equal("A2 POZIOMO", drawing.PropertySets("Inventor User Defined Properties")("FORMAT").Value)
-            Dim view = sheet.DrawingViews("WIDOK1")
+            Dim view = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1")
             Assert.Equal(29.7 + 4, view.Position.X, 6)
             Assert.Equal(21 + 5.15, view.Position.Y, 6)
             Assert.Equal(5, CDbl(table.Position.X), 6)
@@ -386,7 +386,7 @@ Public Class DrawingJobsTests
             Dim sheet = drawing.ActiveSheet
             Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, sheet.Size)
             Assert.Equal("A3 POZIOMO", sheet.Name)
-            Dim view = sheet.DrawingViews("WIDOK1")
+            Dim view = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1")
             Assert.Equal(21 - 4.7, view.Position.X, 6)
             Assert.Equal(14.85 - 1, view.Position.Y, 6)
         Finally

@@ -79,7 +79,7 @@ Public Class SectionDimensionTests
     ''' through a text's box, no two boxes overlap.
     ''' </summary>
     Private Shared Sub AssertTextsClear(sheet As Sheet)
-        Dim lines = CType(sheet.DrawingViews("A").DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().ToList()
+        Dim lines = CType(sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "A").DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().ToList()
         Dim boxes = Dims(sheet).Select(Function(d) CType(d.Text.RangeBox, Box2d)).ToList()
         For Each b In boxes
             For Each c In lines
@@ -161,7 +161,7 @@ Public Class SectionDimensionTests
         pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(app.TransientGeometry.CreatePoint(0, 3, 1.5))))
         def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, 1.0, 2.0, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
         Dim sheet = Draw(def)
-        Dim curves = CType(sheet.DrawingViews("A").DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().ToList()
+        Dim curves = CType(sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "A").DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().ToList()
         Dim ofHole = Function(round As Boolean) curves.Where(Function(c) TypeOf CType(c.ModelGeometry, Edge).Geometry Is Circle = round AndAlso
                                                                 CType(c.ModelGeometry, Edge).Faces(1).SurfaceType = SurfaceTypeEnum.kCylinderSurface).ToList()
         Dim rims = ofHole(True), walls = ofHole(False)
