@@ -75,7 +75,7 @@ Public Class DrawingJobsTests
             Assert.Contains(front.Name, lines)
             Assert.DoesNotContain("WIDOK ISO", lines)
             Assert.DoesNotContain(lines, Function(l) l.Contains("Wymiary") OrElse l.Contains("Osie"))
-            Assert.False(sheet.DrawingViews("WIDOK ISO").Suppressed)
+            Assert.False(sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK ISO").Suppressed)
         Finally
             MySettings.Default.TemplateBindingList = saved
         End Try
@@ -95,7 +95,8 @@ Public Class DrawingJobsTests
         Dim views = CType(_app.Documents.Open(file, False), DrawingDocument).Sheets(1).DrawingViews.Cast(Of DrawingView)().ToList()
         Assert.Equal(2, views.Count)
         For Each v In views
-            Dim s = v.GetAutomatedCenterlineSettings()
+            Dim s As AutomatedCenterlineSettings = Nothing
+            v.GetAutomatedCenterlineSettings(s)
             Assert.Equal({True, True, True, True, False, False, False, True, True},
                          {s.ApplyToHoles, s.ApplyToCylinders, s.ApplyToRevolutions, s.ApplyToCircularPatterns, s.ApplyToFillets, s.ApplyToBends, s.ApplyToSketches,
                           s.ProjectionNormalAxis, s.ProjectionParallelAxis}.Select(Function(x) CBool(x)).ToArray())
@@ -351,7 +352,7 @@ Public Class DrawingJobsTests
         Dim saved = MySettings.Default.TemplateBindingList
         Try
             Dim drawing = PartDrawingOnSheet(DrawingSheetSizeEnum.kA3DrawingSheetSize)
-            Dim table = drawing.ActiveSheet.HoleTables.Add(drawing.ActiveSheet.DrawingViews("WIDOK1"), _app.TransientGeometry.CreatePoint2d(5, 25))
+            Dim table = drawing.ActiveSheet.HoleTables.Add(drawing.ActiveSheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1"), _app.TransientGeometry.CreatePoint2d(5, 25))
 
             Call New ThisRule_SheetUp(_app, Nothing).Main()
 
@@ -359,7 +360,7 @@ Public Class DrawingJobsTests
             Assert.Equal(DrawingSheetSizeEnum.kA2DrawingSheetSize, sheet.Size)
             Assert.Equal("A2 POZIOMO", sheet.Name)
             Assert.Equal("A2 POZIOMO", drawing.PropertySets("Inventor User Defined Properties")("FORMAT").Value)
-            Dim view = sheet.DrawingViews("WIDOK1")
+            Dim view = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1")
             Assert.Equal(29.7 + 4, view.Position.X, 6)
             Assert.Equal(21 + 5.15, view.Position.Y, 6)
             Assert.Equal(5, CDbl(table.Position.X), 6)
@@ -385,7 +386,7 @@ Public Class DrawingJobsTests
             Dim sheet = drawing.ActiveSheet
             Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, sheet.Size)
             Assert.Equal("A3 POZIOMO", sheet.Name)
-            Dim view = sheet.DrawingViews("WIDOK1")
+            Dim view = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1")
             Assert.Equal(21 - 4.7, view.Position.X, 6)
             Assert.Equal(14.85 - 1, view.Position.Y, 6)
         Finally
@@ -424,17 +425,17 @@ Public Class DrawingJobsTests
 
             Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(0))
             Assert.All(dims, Sub(d) Assert.Equal({"2x <DimensionValue/>", "0,01", "-0,005"},
-                                                 {CType(d.Text, TextBox).FormattedText, CStr(d.Tolerance.Upper), CStr(d.Tolerance.Lower)}))
+                                                 {CStr(d.Text.FormattedText), CStr(d.Tolerance.Upper), CStr(d.Tolerance.Lower)}))
             Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(1))
 
-            Assert.All(dims, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CType(d.Text, TextBox).FormattedText, CStr(d.Tolerance.HoleTolerance)}))
+            Assert.All(dims, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CStr(d.Text.FormattedText), CStr(d.Tolerance.HoleTolerance)}))
             Assert.All(dims, Sub(d) Assert.Equal(ToleranceTypeEnum.kLimitsFitsStackedTolerance, d.Tolerance.ToleranceType))
             ' Closed as a changed drawing is (saved first) and opened again: both dimensions keep the text and the fit.
             drawing.Close()
             Dim reopened = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, "P600.idw")), DrawingDocument)
             Dim kept = CType(reopened.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().ToList()
             Assert.Equal(2, kept.Count)
-            Assert.All(kept, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CType(d.Text, TextBox).FormattedText, CStr(d.Tolerance.HoleTolerance)}))
+            Assert.All(kept, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CStr(d.Text.FormattedText), CStr(d.Tolerance.HoleTolerance)}))
             Assert.All(kept, Sub(d) Assert.Equal(ToleranceTypeEnum.kLimitsFitsStackedTolerance, d.Tolerance.ToleranceType))
         Finally
             MySettings.Default.DimFullTextList = saved

@@ -110,11 +110,11 @@ Public Class DrawingRunTests
         Assert.Equal({10.0, 6.0, 1.0}, {main.Width, main.Height, side.Width})
         Dim dims = CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)()
         ' The overall sizes, and in section A through the holes their diameter.
-        Assert.Equal({10.0, 6.0, 1.0, 0.68}, dims.Select(Function(d) Math.Round(CDbl(d.GetValue("ModelValue")), 6)))
+        Assert.Equal({10.0, 6.0, 1.0, 0.68}, dims.Select(Function(d) Math.Round(d.ModelValue, 6)))
         Assert.All(dims, Sub(d) Assert.Equal(ToleranceTypeEnum.kDefaultTolerance, d.Tolerance.ToleranceType))
         ' Their text moved with the views onto the sheet: within 3 cm of the view they stand on.
         For Each d In dims
-            Dim v = DirectCast(DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView), p = DirectCast(d.GetValue("Position"), Point2d)
+            Dim v = DirectCast(DirectCast(DirectCast(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView), p = DirectCast(d.Text.Origin, Point2d)
             Assert.True(Math.Abs(p.X - v.Position.X) < v.Width / 2 + 3 AndAlso Math.Abs(p.Y - v.Position.Y) < v.Height / 2 + 3, $"{p.X} {p.Y} {v.Name}")
         Next
         Dim tables = saved.Sheets(1).HoleTables.Cast(Of HoleTable)().ToList()
@@ -158,7 +158,7 @@ Public Class DrawingRunTests
         Assert.Equal({"P6", "P7"}, rows.Select(Function(r) r(1).Value))
         ' A balloon per part beside the view, showing its item, its row ballooned.
         Dim balloons = CType(saved.Balloons, IEnumerable).Cast(Of Balloon)().ToList()
-        Assert.Equal({"1", "2"}, balloons.Select(Function(b) CStr(CType(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().Single().Value)).OrderBy(Function(v) v))
+        Assert.Equal({"1", "2"}, balloons.Select(Function(b) CStr(CType(b.BalloonValueSets, IEnumerable).Cast(Of BalloonValueSet)().Single().Value)).OrderBy(Function(v) v))
         Assert.All(balloons, Sub(b) Assert.False(main.Left < b.Position.X AndAlso b.Position.X < main.Left + main.Width AndAlso main.Top - main.Height < b.Position.Y AndAlso b.Position.Y < main.Top))
         Assert.All(rows, Sub(r) Assert.True(r.Ballooned))
     End Sub
@@ -183,7 +183,7 @@ Public Class DrawingRunTests
         Dim mass As New ThisRule_MassDraw(_app, Nothing)
         mass.Main()
         Dim toolbar = DirectCast(GetType(ThisRule_MassDraw).GetField("miniToolBar", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), MiniToolbarWrapper)
-        toolbar._toolBar.Controls.Cast(Of StubObject)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) CStr(c.GetValue("InternalName")) = "TrybAutomatyczny").Click()
+        toolbar._toolBar.Controls.Cast(Of MiniToolbarControl)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) c.InternalName = "TrybAutomatyczny").Click()
 
         Dim state As New Dictionary(Of String, Object)
         Steps(mass, state, "MassPoczatek")
@@ -211,8 +211,9 @@ Public Class DrawingRunTests
         Assert.Equal({"P3", "P4", "P5"}, numbers.OrderBy(Function(n) n))
         Dim small = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P3.idw")), DrawingDocument).Sheets(1)
         Dim large = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P5.idw")), DrawingDocument).Sheets(1)
-        Assert.Equal({"1:1", "1:1"}, {small.DrawingViews("WIDOK1").ScaleString, large.DrawingViews("WIDOK1").ScaleString})
-        Assert.Equal({60.0, 30.0}, {large.DrawingViews("WIDOK1").Width, large.DrawingViews("WIDOK1").Height})
+        Dim smallMain = small.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1"), largeMain = large.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1")
+        Assert.Equal({"1:1", "1:1"}, {smallMain.ScaleString, largeMain.ScaleString})
+        Assert.Equal({60.0, 30.0}, {largeMain.Width, largeMain.Height})
         Assert.Equal({DrawingSheetSizeEnum.kA3DrawingSheetSize, DrawingSheetSizeEnum.kA1DrawingSheetSize}, {small.Size, large.Size})
         Assert.Equal({asm.FullFileName}, _app.Documents.VisibleDocuments.Cast(Of Document)().Select(Function(d) d.FullFileName))
     End Sub
@@ -278,7 +279,7 @@ Public Class DrawingRunTests
         Assert.False(CType(state("wynikZapisu"), RoboSaver.WynikAktualizacji).BladZapisu)
         Dim result = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B1.idw")), DrawingDocument).Sheets(1)
         Assert.Equal(DrawingSheetSizeEnum.kA2DrawingSheetSize, result.Size)
-        Dim flat = result.DrawingViews("WIDOK1"), bent = result.DrawingViews("BLACHA PO GIECIU")
+        Dim flat = result.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1"), bent = result.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "BLACHA PO GIECIU")
         Assert.Equal({"1:1", "13", "6"}, {flat.ScaleString, (flat.Width / flat.Scale).ToString(), (flat.Height / flat.Scale).ToString()})
         Assert.Equal("<Br/>ROZWINIĘCIE BLACHY (<DrawingViewScale/>)", CType(flat.Label, DrawingViewLabel).FormattedText)
         Assert.Equal({10.2, 6.0}, {Math.Round(bent.Width / bent.Scale, 6), Math.Round(bent.Height / bent.Scale, 6)})
@@ -287,7 +288,7 @@ Public Class DrawingRunTests
         Assert.Equal(DrawingEdgeTypeEnum.kBendUpEdge, CType(bend.EdgeType, DrawingEdgeTypeEnum))
         Assert.Equal({10.0, 6.0}, {Math.Round((bend.StartPoint.X - flat.Left) / flat.Scale, 6), Math.Round(Math.Abs(bend.EndPoint.Y - bend.StartPoint.Y) / flat.Scale, 6)})
         Dim ordinates = CType(CType(result.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets, IEnumerable).Cast(Of OrdinateDimensionSet)().Single()
-        Dim xs = CType(ordinates.GetValue("Members"), IEnumerable).Cast(Of GeometryIntent)().Select(Function(i) Math.Round((i.PointOnSheet.X - flat.Left) / flat.Scale, 6))
+        Dim xs = ordinates.Members.Cast(Of OrdinateDimension)().Select(Function(m) Math.Round((CType(m.Intent, GeometryIntent).PointOnSheet.X - flat.Left) / flat.Scale, 6))
         Assert.Equal({0.0, 10.0}, xs.OrderBy(Function(x) x))
         Assert.Equal(1, CType(CType(result.DrawingNotes, DrawingNotes).BendNotes(), BendNotes).Count)
         Dim rows = result.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
@@ -318,7 +319,7 @@ Public Class DrawingRunTests
         Dim mass As New ThisRule_MassDraw(_app, Nothing)
         mass.Main()
         Dim toolbar = DirectCast(GetType(ThisRule_MassDraw).GetField("miniToolBar", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), MiniToolbarWrapper)
-        toolbar._toolBar.Controls.Cast(Of StubObject)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) CStr(c.GetValue("InternalName")) = "TrybAutomatyczny").Click()
+        toolbar._toolBar.Controls.Cast(Of MiniToolbarControl)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) c.InternalName = "TrybAutomatyczny").Click()
         Dim state As New Dictionary(Of String, Object)
         Steps(mass, state, "MassPoczatek")
         Run(mass, "RebuildAssemblyBeforeBom", state("asmDoc"))
@@ -328,7 +329,7 @@ Public Class DrawingRunTests
 
         Assert.Empty(CType(GetType(ThisRule_MassDraw).GetField("errorList", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), List(Of String)))
         Dim result = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B2.idw")), DrawingDocument).Sheets(1)
-        Dim flat = result.DrawingViews("WIDOK1")
+        Dim flat = result.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1")
         Assert.Equal({13.0, 6.0}, {flat.Width / flat.Scale, flat.Height / flat.Scale})
         Dim bend = CType(flat.DrawingCurves(), IEnumerable).Cast(Of DrawingCurve)().Single(Function(c) c.EdgeType IsNot Nothing)
         Assert.Equal({CObj(DrawingEdgeTypeEnum.kBendUpEdge), 10.0}, {CType(bend.EdgeType, DrawingEdgeTypeEnum), Math.Round((bend.StartPoint.X - flat.Left) / flat.Scale, 6)})
