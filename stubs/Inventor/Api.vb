@@ -1620,9 +1620,6 @@ Namespace Inventor
         Public Overridable Function Solve(ParamArray args As Object()) As Object
             Return Invoke("Solve", args)
         End Function
-        Public Overridable Function TextBoxes(ParamArray args As Object()) As Object
-            Return Invoke("TextBoxes", args)
-        End Function
         Public Overridable Property Visible As Object
             Get
                 Return GetValue("Visible")
@@ -3123,6 +3120,7 @@ Namespace Inventor
         kSketchDrivenPatternFeatureObject = 10
         kThreadFeatureObject = 11
         kEmbossFeatureObject = 12
+        kExtrudeFeatureObject = 13
     End Enum
 
     Partial Public Class ObjectsEnumerator
@@ -4142,8 +4140,9 @@ Namespace Inventor
                 SetValue("Name", value)
             End Set
         End Property
-        Public Overridable Function GetResultText(ParamArray args As Object()) As Object
-            Return Invoke("GetResultText", args)
+        ' What a text box of its definition's sketch shows on this symbol: its text, without formatting tags.
+        Public Overridable Function GetResultText(textBox As TextBox) As String
+            Return TextBoxes.Shown(textBox.FormattedText)
         End Function
         Public Overridable Property Position As Point2d
             Get
@@ -4711,6 +4710,27 @@ Namespace Inventor
 
     Partial Public Class ExtrudeFeature
         Inherits PartFeature
+        Public Sub New()
+            SetValue("Type", ObjectTypeEnum.kExtrudeFeatureObject)
+        End Sub
+        Public ReadOnly Property Definition As New ExtrudeDefinition(Me)
+    End Class
+
+    ' An extrusion's definition: the profile it was made from.
+    Public Class ExtrudeDefinition
+        Inherits StubObject
+        Private ReadOnly _feature As ExtrudeFeature
+        Friend Sub New(feature As ExtrudeFeature)
+            _feature = feature
+        End Sub
+        Public Property Profile As Object
+            Get
+                Return _feature.GetValue("Profile")
+            End Get
+            Set(value As Object)
+                _feature.SetValue("Profile", value)
+            End Set
+        End Property
     End Class
 
     Public Enum PartFeatureOperationEnum

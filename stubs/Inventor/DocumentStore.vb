@@ -199,7 +199,8 @@ Namespace Inventor
             o("DeleteFaceFeatures") = New JArray(features.DeleteFaceFeatures.Cast(Of DeleteFaceFeature)().Select(Function(f) Token(f.Name)))
             o("ExtrudeFeatures") = New JArray(cuts.Cast(Of ExtrudeFeature)().Select(Function(f) New JObject From {{"Name", Token(f.Name)},
                 {"Direction", CInt(f.GetValue("Direction"))}, {"Operation", CInt(f.GetValue("Operation"))},
-                {"Depth", ParameterToken(TryCast(f.GetValue("Extent"), DistanceExtent)?.Distance)}, {"AttributeSets", WriteAttributes(DirectCast(f.AttributeSets, AttributeSets))}}))
+                {"Depth", ParameterToken(TryCast(f.GetValue("Extent"), DistanceExtent)?.Distance)}, {"AttributeSets", WriteAttributes(DirectCast(f.AttributeSets, AttributeSets))},
+                {"Sketch", sketches.IndexOf(TryCast(f.Definition.Profile, Profile)?.Parent)}}))
         End Sub
 
         Private Function PointsOf(sketch As PlanarSketch) As List(Of Object)
@@ -213,8 +214,20 @@ Namespace Inventor
                 {"Points", New JArray(pts.Cast(Of SketchPoint)().Select(Function(p) New JArray(p.Geometry.X, p.Geometry.Y)))},
                 {"Lines", New JArray(DirectCast(sketch.SketchLines, IEnumerable).Cast(Of SketchLine)().Select(Function(l) New JArray(at(l.StartSketchPoint), at(l.EndSketchPoint), CBool(l.Construction))))},
                 {"Circles", New JArray(DirectCast(sketch.GetValue("SketchCircles"), IEnumerable).Cast(Of SketchCircle)().Select(Function(c) New JArray(at(c.GetValue("CenterSketchPoint")), CDbl(c.GetValue("Radius")), CBool(c.Construction))))},
-                {"Arcs", New JArray(DirectCast(sketch.SketchArcs, IEnumerable).Cast(Of SketchArc)().Select(Function(a) New JArray(at(a.CenterSketchPoint), at(a.StartSketchPoint), at(a.EndSketchPoint), CBool(a.Construction))))}}
+                {"Arcs", New JArray(DirectCast(sketch.SketchArcs, IEnumerable).Cast(Of SketchArc)().Select(Function(a) New JArray(at(a.CenterSketchPoint), at(a.StartSketchPoint), at(a.EndSketchPoint), CBool(a.Construction))))},
+                {"Text", TextToken(sketch)}}
         End Function
+
+        ' A sketch's text boxes: origin, formatted text and height.
+        Private Function TextToken(sketch As Sketch) As JArray
+            Return New JArray(sketch.TextBoxes.Cast(Of TextBox)().Select(Function(t) New JArray(DirectCast(t.Origin, Point2d).X, DirectCast(t.Origin, Point2d).Y, t.FormattedText, t.FittedTextHeight)))
+        End Function
+
+        Private Sub LoadText(sketch As Sketch, token As JToken)
+            For Each t In If(token, New JArray())
+                sketch.TextBoxes.AddFitted(New Point2d(CDbl(t(0)), CDbl(t(1))), CStr(t(2)), New TextStyle() With {.FontSize = CDbl(t(3))})
+            Next
+        End Sub
 
         ' The sketches made again on planes of the same frames, in their order.
         Private Function LoadSketches(part As PartComponentDefinition, o As JObject) As List(Of PlanarSketch)
@@ -231,6 +244,7 @@ Namespace Inventor
                 For Each a In st("Arcs")
                     k.SketchArcs.AddByCenterStartEndPoint(pts(CInt(a(0))), pts(CInt(a(1))), pts(CInt(a(2)))).Construction = CBool(a(3))
                 Next
+                LoadText(k, st("Text"))
                 made.Add(k)
             Next
             Return made
@@ -362,6 +376,7 @@ Namespace Inventor
                 Dim f = features.ExtrudeFeatures.Add(Value(et("Name")), CType(CInt(et("Direction")), PartFeatureExtentDirectionEnum),
                                                      CType(CInt(et("Operation")), PartFeatureOperationEnum), ParameterOf(et("Depth")))
                 f.Own(faces("Extrude:" & (features.ExtrudeFeatures.Count - 1)))
+                If CInt(If(et("Sketch"), -1)) >= 0 Then f.Definition.Profile = New Profile() With {.Parent = sketches(CInt(et("Sketch")))}
                 LoadAttributes(DirectCast(f.AttributeSets, AttributeSets), TryCast(et("AttributeSets"), JObject))
             Next
         End Sub
@@ -375,6 +390,8 @@ Namespace Inventor
             o("SketchedSymbolDefinitions") = New JArray(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Select(Function(d) d.Name))
             o("TitleBlockLines") = New JObject(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) New JProperty(d.Name, New JArray(DirectCast(d.Sketch.SketchLines(), IEnumerable).Cast(Of SketchLine)().Select(Function(l) New JArray(l.StartSketchPoint.Geometry.X, l.StartSketchPoint.Geometry.Y, l.EndSketchPoint.Geometry.X, l.EndSketchPoint.Geometry.Y))))))
             o("SketchedSymbolLines") = New JObject(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Where(Function(d) TypeOf d.Sketch Is DrawingSketch).Select(Function(d) New JProperty(d.Name, SketchLinesToken(d.Sketch))))
+            o("SketchedSymbolText") = New JObject(drawing.SketchedSymbolDefinitions.Cast(Of SketchedSymbolDefinition)().Where(Function(d) TypeOf d.Sketch Is DrawingSketch).Select(Function(d) New JProperty(d.Name, TextToken(d.Sketch))))
+            o("TitleBlockText") = New JObject(drawing.TitleBlockDefinitions.Cast(Of TitleBlockDefinition)().Select(Function(d) New JProperty(d.Name, TextToken(d.Sketch))))
             Dim sheets As New JArray
             For Each s As Sheet In drawing.Sheets
                 Dim views = s.DrawingViews.Cast(Of DrawingView)().ToList()
@@ -663,6 +680,7 @@ Namespace Inventor
                             tbd.Sketch.SketchLines().AddByTwoPoints(New Point2d(CDbl(l(0)), CDbl(l(1))), New Point2d(CDbl(l(2)), CDbl(l(3))))
                         Next
                     End If
+                    LoadText(tbd.Sketch, o("TitleBlockText")?(CStr(n)))
                     drawing.TitleBlockDefinitions.AddItem(tbd)
                 Next
             End If
@@ -674,6 +692,7 @@ Namespace Inventor
                         For Each l In o("SketchedSymbolLines")(CStr(n))
                             d.Sketch.SketchLines().AddByTwoPoints(New Point2d(CDbl(l(0)), CDbl(l(1))), New Point2d(CDbl(l(2)), CDbl(l(3))))
                         Next
+                        LoadText(d.Sketch, o("SketchedSymbolText")?(CStr(n)))
                     End If
                     drawing.SketchedSymbolDefinitions.AddItem(d)
                 Next

@@ -668,7 +668,6 @@ Namespace Inventor
             SetValue("SketchPoints", New SketchPoints(Me))
             SetValue("SketchLines", New SketchLines(Me))
             SetValue("SketchCircles", New SketchCircles(Me))
-            SetValue("TextBoxes", New StubCollection())
             GeometricConstraints = New GeometricConstraints()
             DimensionConstraints = New DimensionConstraints()
             SetValue("SketchEntities", New Func(Of Object(), Object)(Function(a) New StubCollection(DirectCast(GetValue("SketchPoints"), IEnumerable).Cast(Of Object)().Concat(DirectCast(GetValue("SketchLines"), IEnumerable).Cast(Of Object)()))))

@@ -1,7 +1,7 @@
 ' Stand-in for Autodesk Inventor's API: planar sketches of a part (points, lines, circles, arcs,
-' constraints, dimensions, profiles), written from the add-in's calls. No solver: what is drawn stays
-' where it was put; a constraint or dimension is kept with what it binds, a dimension's parameter
-' is kept as set. Sketch space is the plane's origin and two axes, in cm.
+' constraints, dimensions, profiles) and any sketch's text, written from the add-in's calls. No
+' solver: what is drawn stays where it was put; a constraint or dimension is kept with what it binds,
+' a dimension's parameter is kept as set. Sketch space is the plane's origin and two axes, in cm.
 Namespace Inventor
 
     Public Class PlanarSketches
@@ -330,10 +330,48 @@ Namespace Inventor
             Next
             If path.Count = 0 Then Throw New InvalidOperationException("The sketch has no closed profile.")
             path.Closed = True
-            Dim profile As New Profile()
+            Dim profile As New Profile() With {.Parent = _sketch}
             profile.AddItem(path)
             Items.Add(profile)
             Return profile
+        End Function
+    End Class
+
+    Partial Public Class Profile
+        Public Property Parent As PlanarSketch
+    End Class
+
+    Partial Public Class Sketch
+        Private _textBoxes As TextBoxes
+        Public ReadOnly Property TextBoxes As TextBoxes
+            Get
+                If _textBoxes Is Nothing Then _textBoxes = New TextBoxes(Me)
+                Return _textBoxes
+            End Get
+        End Property
+    End Class
+
+    ' A sketch's text, each box fitted to its text: the position is its upper left corner, the text as high as
+    ' the style's font (a drawing's 0.35 cm when none is given) and each character as wide as it is high.
+    Public Class TextBoxes
+        Inherits StubCollection
+        Private ReadOnly _sketch As Sketch
+
+        Friend Sub New(sketch As Sketch)
+            _sketch = sketch
+        End Sub
+
+        Public Function AddFitted(position As Point2d, formattedText As String, Optional textStyle As Object = Nothing) As TextBox
+            Dim h = CDbl(If(TryCast(textStyle, TextStyle)?.FontSize, 0.35)), w = h * Shown(formattedText).Length
+            Dim t As New TextBox() With {.Origin = position.Copy(), .FormattedText = formattedText, .FittedTextWidth = w, .FittedTextHeight = h,
+                .RangeBox = New Box2d() With {.MinPoint = New Point2d(position.X, position.Y - h), .MaxPoint = New Point2d(position.X + w, position.Y)}}
+            t.SetValue("Parent", _sketch)
+            Return DirectCast(AddItem(t), TextBox)
+        End Function
+
+        ' The text shown: the formatted text without its tags.
+        Friend Shared Function Shown(formattedText As Object) As String
+            Return Text.RegularExpressions.Regex.Replace(If(CStr(formattedText), ""), "<[^>]*>", "")
         End Function
     End Class
 
