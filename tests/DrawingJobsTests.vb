@@ -477,12 +477,15 @@ Friend Module StandInSymbols
         Return tb
     End Function
 
+    ' A symbol library <folder>\<name>.idw: each symbol a 4 x 2 cm rectangle with its name written inside.
     Friend Sub SymbolLibrary(app As Inventor.Application, folder As String, name As String, ParamArray symbols As String())
         app.FileOptions.SymbolLibraryPath = folder
         Dim library = CType(app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
         Dim tg = app.TransientGeometry
         For Each symbol In symbols
-            CType(library.SketchedSymbolDefinitions.Add(symbol).Sketch, DrawingSketch).SketchLines.AddAsTwoPointRectangle(tg.CreatePoint2d(0, 0), tg.CreatePoint2d(4, 2))
+            Dim sketch = CType(library.SketchedSymbolDefinitions.Add(symbol).Sketch, DrawingSketch)
+            sketch.SketchLines.AddAsTwoPointRectangle(tg.CreatePoint2d(0, 0), tg.CreatePoint2d(4, 2))
+            sketch.TextBoxes.AddFitted(tg.CreatePoint2d(0.2, 1.2), symbol)
         Next
         library.SaveAs(Path.Combine(folder, name & ".idw"), False)
         library.Close(True)

@@ -329,8 +329,9 @@ Public Class DrawingRunTests
 
     ' ROBO FORM, its window's step (the window is WPF), on the bent plate's drawing Drawings\B3.idw made by ROBO
     ' DRAW's flat-pattern steps and opened again: with note 8 only, the drawing's model has bends, so the lower
-    ' left corner gets the sheet-metal symbol (UWAGA: 1, a part gets LD), raised 1 cm above the border's
-    ' corner for its one note line, and the drawing is saved.
+    ' left corner gets the sheet-metal symbol (UWAGA: 1, a part gets LD), its text (2.8 x 0.35 cm) scaled to
+    ' fill its 4 x 2 cm area (4 / 2.8), raised 1 cm times that scale above the border's corner for its one
+    ' note line, and the drawing is saved.
     <Fact>
     Public Sub FormPlacesTheSheetMetalNoteOnABentPlatesDrawing()
         MySettings.Default.TemplateBindingList = "InventorMaterialLibrary;TB1;Standard.idw;PD;LD x40x20||UWAGA: 1 x40x20;LG x40x10;PG;LIB"
@@ -354,8 +355,8 @@ Public Class DrawingRunTests
 
         Dim saved = CType(New Inventor.Application().Documents.Open(file), DrawingDocument)
         Dim corner = saved.Sheets(1).Border.RangeBox.MinPoint
-        Dim symbols = saved.Sheets(1).SketchedSymbols.Cast(Of SketchedSymbol)().Select(Function(s) $"{s.Name} {Math.Round(s.Position.X - corner.X, 6)} {Math.Round(s.Position.Y - corner.Y, 6)}")
-        Assert.Equal({"UWAGA: 1 0 1"}, symbols)
+        Dim symbols = saved.Sheets(1).SketchedSymbols.Cast(Of SketchedSymbol)().Select(Function(s) $"{s.Name} {Math.Round(s.Position.X - corner.X, 6)} {Math.Round(s.Position.Y - corner.Y, 6)} {Math.Round(s.Scale, 6)}")
+        Assert.Equal({"UWAGA: 1 0 1.428571 1.428571"}, symbols)
         Assert.Equal("6.Stępić krawędzie", saved.PropertySets("Inventor User Defined Properties")("UWAGA6").Value)
     End Sub
 End Class

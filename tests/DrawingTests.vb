@@ -257,4 +257,20 @@ Public Class DrawingTests
         Assert.Empty(analizator.CutoutHoleTablePoints)
     End Sub
 
+    ' ROBO DRAW's engraving rule: a 3 x 1 cm pocket 0.1 deep cut by an extrusion of a sketch on the plate's
+    ' top face is a BlindCutout, but with text written in that sketch it is an engraving and no cutout.
+    <Fact>
+    Public Sub EngravingCutFromASketchWithTextIsNoCutout()
+        Dim engraved = Function(text As String)
+                           Dim part = CutPlate({}, {})
+                           Dim sketch As PlanarSketch = part.ComponentDefinition.Sketches.Add(PlaneAt(part, 1, 1))
+                           sketch.SketchLines.AddAsTwoPointRectangle(sketch.ModelToSketchSpace(_tg.CreatePoint(2, 2, 1)), sketch.ModelToSketchSpace(_tg.CreatePoint(5, 3, 1)))
+                           If text IsNot Nothing Then sketch.TextBoxes.AddFitted(sketch.ModelToSketchSpace(_tg.CreatePoint(2.2, 2.8, 1)), text)
+                           part.ComponentDefinition.Features.ExtrudeFeatures.AddByDistanceExtent(sketch.Profiles.AddForSolid(), 0.1, PartFeatureExtentDirectionEnum.kNegativeExtentDirection, PartFeatureOperationEnum.kCutOperation)
+                           Return Cutouts(part).Select(Function(f) f.Kind.ToString())
+                       End Function
+        Assert.Equal({"BlindCutout"}, engraved(Nothing))
+        Assert.Empty(engraved("EVTAVO"))
+    End Sub
+
 End Class
