@@ -219,7 +219,7 @@ Public Class SectionDimensionTests
                      Dims(sheet).Select(Function(d) $"{HoleOf(d)} {Value(d)}").OrderBy(Function(t) t).ToArray())
         AssertTextsClear(sheet)
         Dim notes = CType(sheet.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().ToList()
-        Assert.Equal({"M10x1.5", "M10x1.5"}, notes.Select(Function(n) CStr(n.Text)))
+        Assert.Equal({"M10x1.5", "M10x1.5"}, notes.Select(Function(n) CStr(n.Text.FormattedText)))
         ' The partial thread's note stands on its major diameter, where the thread ends.
         Dim curveOf = Function(n As HoleThreadNote) CType(CType(n.Intent, GeometryIntent).Geometry, DrawingCurve)
         Dim curve = curveOf(notes.First(Function(n) HoleOf(curveOf(n)) = "Hole1"))

@@ -212,15 +212,15 @@ Namespace Inventor
         End Function
     End Class
 
-    ' Thread notes, each where asked on a hole's curve (or an intent on it), showing the hole's thread.
+    ' Thread notes, each on a hole's curve (or an intent on it), its text where asked, showing the hole's thread.
     Public Class HoleThreadNotes
         Inherits StubCollection
 
         Public Function Add(position As Point2d, curve As Object, Optional useDefault As Object = Nothing, Optional other As Object = Nothing) As HoleThreadNote
             Dim c = TryCast(If(TryCast(curve, GeometryIntent)?.Geometry, curve), DrawingCurve)
             Dim n As New HoleThreadNote()
-            n.SetValue("Position", position.Copy()) : n.SetValue("Curve", c) : n.SetValue("Intent", If(TryCast(curve, GeometryIntent), New GeometryIntent() With {.Geometry = c}))
-            n.SetValue("Text", If(HoleTable.HoleOf(c)?.TapInfo?.ThreadDesignation, ""))
+            n.SetValue("Curve", c) : n.SetValue("Intent", If(TryCast(curve, GeometryIntent), New GeometryIntent() With {.Geometry = c}))
+            n.SetValue("Text", New DimensionText() With {.Dimension = n, .Origin = position.Copy(), .FormattedText = If(HoleTable.HoleOf(c)?.TapInfo?.ThreadDesignation, "")})
             n.SetValue("Delete", New Func(Of Object(), Object)(Function(a)
                                                                   RemoveItem(n)
                                                                   Return Nothing
