@@ -344,7 +344,7 @@ Partial Friend Class RoboHybridRightHoleNotePlacer
                     Continue For
                 End If
 
-                If curve.ProjectedCurveType <> Inventor.CurveTypeEnum.kCircleCurve Then
+                If curve.ProjectedCurveType <> Inventor.Curve2dTypeEnum.kCircleCurve2d Then
                     If RoboLog.ENABLE_ANNOTATION_COLLISION_LOG Then
                         LogTrace("CURVE_SKIP", "view=" & view.Name & " | curveIndex=" & idx.ToString() & " | reason=not_circle | type=" & curve.ProjectedCurveType.ToString())
                     End If

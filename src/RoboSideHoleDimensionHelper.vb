@@ -87,7 +87,7 @@ Module RoboSideHoleDimensionHelper
                     If IsWalek Then
                         Dim drawingCurve As Inventor.DrawingCurve = TryCast(gi_object.Geometry, Inventor.DrawingCurve)
                         ' Sprawdzamy, czy krzywa to okrąg
-                        If drawingCurve IsNot Nothing AndAlso drawingCurve.ProjectedCurveType = Inventor.CurveTypeEnum.kCircleCurve Then
+                        If drawingCurve IsNot Nothing AndAlso drawingCurve.ProjectedCurveType = Inventor.Curve2dTypeEnum.kCircleCurve2d Then
                             Dim edge As Inventor.Edge = TryCast(drawingCurve.ModelGeometry, Inventor.Edge)
                             If edge IsNot Nothing Then
                                 Dim circle As Inventor.Circle = TryCast(edge.Geometry, Inventor.Circle)
@@ -167,7 +167,7 @@ Module RoboSideHoleDimensionHelper
                 ' Each circular curve adds at most one centre point. The loop exits after the
                 ' first non-empty hole name, however many names the curve matches.
                 For Each loopcurve_ukl As Inventor.DrawingCurve In oView_tr.DrawingCurves()
-                    If loopcurve_ukl.ProjectedCurveType = CurveTypeEnum.kCircleCurve Then
+                    If loopcurve_ukl.ProjectedCurveType = Curve2dTypeEnum.kCircleCurve2d Then
                         Dim holeNames = GeometriaHelper.SprawdzCzyOtwor(loopcurve_ukl)
                         If holeNames IsNot Nothing AndAlso holeNames.Count > 0 Then
 

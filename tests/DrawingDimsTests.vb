@@ -200,6 +200,42 @@ Public Class DrawingDimsTests
         End Try
     End Sub
 
+    ' ROBO DRAW's dimension step (CzescWymiaruj) on a 10 x 6 x 3 cm block with two M6x1 holes 2 deep tapped
+    ' into its right face at (y, z) (2, 1.5) and (4, 1): seen as circles on the side view WIDOK LEWY, they get
+    ' a horizontal set from the view's leftmost point and a vertical one from its lowest point through each
+    ' hole's centre, and a thread note each (its thread, formatted with its depth) right of the view.
+    <Fact>
+    Public Sub SideViewHoles_GetOrdinateSetsAndThreadNotes()
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Dim def = part.ComponentDefinition, box = _tg.CreateBox()
+        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(10, 6, 3))
+        StandInParts.Import(part, _app.TransientBRep.CreateSolidBlock(box))
+        Dim right = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X > 0.5)
+        Dim sketch As PlanarSketch = def.Sketches.Add(right)
+        Dim pts = _app.TransientObjects.CreateObjectCollection()
+        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_tg.CreatePoint(10, 2, 1.5))))
+        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_tg.CreatePoint(10, 4, 1))))
+        Dim holes = def.Features.HoleFeatures
+        holes.AddDrilledByDistanceExtent(pts, holes.CreateTapInfo(True, "ISO Metric profile", "M6x1", "6H", True), 2, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        Dim state = RoboDrawPart(_app, part, "CzescDopasujArkusz", False)
+        Steps(New ThisRule_Draw(_app, Nothing, False), state, "CzescWymiaruj")
+
+        Dim v = CType(state("oSheet"), Sheet).DrawingViews.Cast(Of DrawingView)().First(Function(w) w.Name = "WIDOK LEWY")
+        Dim s As Double = v.Scale, bottom As Double = v.Top - v.Height
+        Dim made = Ordinates(v)
+        Assert.Equal({DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kVerticalDimensionType}, made.Select(Function(t) t.Item1).ToArray())
+        Assert.Equal({0.0, 1, 1.5}.Select(Function(z) Math.Round(v.Left + z * s, 6)).ToArray(), made(0).Item2.OrderBy(Function(x) x).ToArray())
+        Assert.Equal({0.0, 2, 4}.Select(Function(y) Math.Round(bottom + y * s, 6)).ToArray(), made(1).Item2.OrderBy(Function(y) y).ToArray())
+        Dim notes = CType(v.Parent.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().ToList()
+        Assert.Equal({v.Left + 1 * s, bottom + 4 * s, v.Left + 1.5 * s, bottom + 2 * s}.Select(Function(c) Math.Round(c, 6)),
+                     notes.Select(Function(n) CType(CType(n.Intent, GeometryIntent).Geometry, DrawingCurve).CenterPoint).OrderBy(Function(c) c.X).SelectMany(Function(c) {Math.Round(c.X, 6), Math.Round(c.Y, 6)}))
+        Assert.All(notes, Sub(n)
+                              Assert.Equal("M6x1", CStr(n.Text.FormattedText))
+                              Assert.Contains("kThreadDepthHoleProperty", CStr(n.FormattedHoleThreadNote))
+                              Assert.True(CType(n.Text.Origin, Point2d).X > v.Left + v.Width)
+                          End Sub)
+    End Sub
+
 End Class
 
 
