@@ -138,7 +138,7 @@ Public Class DrawingDimsTests
         GetType(WymiarowanieWidokow).GetMethod("WymiarujWycieciaNaWidokachBocznych", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {sheet, widoki, sets, analiza, True})
 
         For Each name In {"WIDOK LEWY", "WIDOK PRAWY"}
-            Dim v = sheet.DrawingViews(name)
+            Dim v = CType(sheet, Sheet).DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = name)
             Dim near As Double = If(name = "WIDOK PRAWY", v.Left + v.Width, v.Left), far As Double = If(name = "WIDOK PRAWY", v.Left, v.Left + v.Width), bottom As Double = v.Top - v.Height
             Dim made = Ordinates(v)
             Assert.Equal({DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kVerticalDimensionType}, made.Select(Function(t) t.Item1).ToArray())

@@ -105,7 +105,7 @@ Public Class DrawingRunTests
         Assert.False(CType(state("wynikZapisu"), RoboSaver.WynikAktualizacji).BladZapisu)
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P1.idw")), DrawingDocument)
         Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, saved.Sheets(1).Size)
-        Dim main = saved.Sheets(1).DrawingViews("WIDOK1"), side = saved.Sheets(1).DrawingViews("WIDOK PRAWY")
+        Dim main = saved.Sheets(1).DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1"), side = saved.Sheets(1).DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK PRAWY")
         Assert.Equal("1:1", main.ScaleString)
         Assert.Equal({10.0, 6.0, 1.0}, {main.Width, main.Height, side.Width})
         Dim dims = CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)()
@@ -122,7 +122,8 @@ Public Class DrawingRunTests
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows(tables(0)))
         ' The contour table: a centre mark on each corner of the picked face, in the main view and still on its
         ' corners after the view moved; the table belongs to that view and measures from it as the hole table does.
-        Dim live = CType(state("oSheet"), Sheet), x0 As Double = live.DrawingViews("WIDOK1").Left, y0 As Double = live.DrawingViews("WIDOK1").Top - live.DrawingViews("WIDOK1").Height
+        Dim live = CType(state("oSheet"), Sheet), liveMain = live.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1")
+        Dim x0 As Double = liveMain.Left, y0 As Double = liveMain.Top - liveMain.Height
         Dim marks = CType(live.Centermarks, IEnumerable).Cast(Of Centermark)().Select(Function(m) CType(m.Position, Point2d))
         Assert.Equal({x0 + 10, y0, x0 + 10, y0 + 6, x0, y0 + 6, x0, y0}.Select(Function(v) Math.Round(v, 6)), marks.SelectMany(Function(p) {Math.Round(p.X, 6), Math.Round(p.Y, 6)}))
         Assert.Equal({"A1 100.00 0.00", "A2 100.00 60.00", "A3 0.00 60.00", "A4 0.00 0.00"}, rows(tables(1)))

@@ -114,7 +114,7 @@ Public Class RoboInsertTests
             Assert.False(inserts(j).AxesOpposed)
             Assert.Equal(0.4, CDbl(inserts(j).Distance.Value), 9)
         Next
-        Assert.Equal("Committed", CType(s(8), Transaction).State)
+        Assert.Equal(TransactionStateEnum.kDoneState, CType(s(8), Transaction).State)
         _asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)
         Dim reopened = CType(New Inventor.Application().Documents.Open(_asm.FullFileName), AssemblyDocument)
         Dim occs = reopened.ComponentDefinition.Occurrences.Cast(Of ComponentOccurrence)().Skip(1).ToList()

@@ -4554,6 +4554,12 @@ Namespace Inventor
         Inherits StubObject
     End Class
 
+    Public Enum TransactionStateEnum
+        kUncommittedState = 36865
+        kDoneState = 36866
+        kUndoneState = 36867
+    End Enum
+
     Partial Public Class TransactionManager
         Inherits StubObject
     End Class

@@ -234,8 +234,8 @@ Namespace Inventor
             Return t
         End Function
 
-        Friend Sub Finish(t As Transaction, state As String)
-            If t.State <> "Open" Then Throw New InvalidOperationException("The transaction " & t.DisplayName & " has ended already.")
+        Friend Sub Finish(t As Transaction, state As TransactionStateEnum)
+            If t.State <> TransactionStateEnum.kUncommittedState Then Throw New InvalidOperationException("The transaction " & t.DisplayName & " has ended already.")
             t.State = state
             ' A transaction ends the ones started inside it.
             While _open.Count > 0
@@ -259,15 +259,15 @@ Namespace Inventor
         Public Property DisplayName As String = ""
         Public Property Id As Integer
         Public Property Document As _Document
-        ' Open, Committed or Aborted.
-        Public Property State As String = "Open"
+        ' Uncommitted while open, done when ended, undone when aborted.
+        Public Property State As TransactionStateEnum = TransactionStateEnum.kUncommittedState
 
         Public Sub [End]()
-            _manager?.Finish(Me, "Committed")
+            _manager?.Finish(Me, TransactionStateEnum.kDoneState)
         End Sub
 
         Public Sub Abort()
-            _manager?.Finish(Me, "Aborted")
+            _manager?.Finish(Me, TransactionStateEnum.kUndoneState)
         End Sub
     End Class
 
