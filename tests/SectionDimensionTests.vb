@@ -80,7 +80,7 @@ Public Class SectionDimensionTests
     ''' </summary>
     Private Shared Sub AssertTextsClear(sheet As Sheet)
         Dim lines = CType(sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "A").DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().ToList()
-        Dim boxes = Dims(sheet).Select(Function(d) CType(d.Text.RangeBox, Box2d)).ToList()
+        Dim boxes = Dims(sheet).Concat(CType(sheet.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of DrawingDimension)()).Select(Function(d) CType(d.Text.RangeBox, Box2d)).ToList()
         For Each b In boxes
             For Each c In lines
                 ' The part of the line within the box's x and y spans (Liang-Barsky).
@@ -202,7 +202,8 @@ Public Class SectionDimensionTests
     ''' <summary>
     ''' An M10 thread 15 deep in a blind tap drilling (Ø8.5, 20 deep) gets its thread note on the thread's
     ''' major-diameter line, its thread depth, the drill's diameter and depth; an M10 thread through the
-    ''' whole drilling gets its note but no thread depth.
+    ''' whole drilling beside it gets its note but no thread depth, its text moved off the first note's.
+    ''' Saved and reopened, the drawing has each text where the layout left it.
     ''' </summary>
     <Fact>
     Public Sub TappedBlindHole_GetsThreadNoteAndThreadDepth_BesideDrillDiameterAndDepth()
@@ -211,7 +212,7 @@ Public Class SectionDimensionTests
         Dim tap = holes.CreateTapInfo(True, "ISO Metric profile", "M10x1.5", "6H", False, 1.5)
         holes.AddDrilledByDistanceExtent(At(def, 3), tap, 2.0, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
         Dim full = holes.CreateTapInfo(True, "ISO Metric profile", "M10x1.5", "6H", True)
-        holes.AddDrilledByDistanceExtent(At(def, 7), full, 2.0, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        holes.AddDrilledByDistanceExtent(At(def, 4.5), full, 2.0, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
 
         Dim sheet = Draw(def)
 
@@ -219,11 +220,17 @@ Public Class SectionDimensionTests
                      Dims(sheet).Select(Function(d) $"{HoleOf(d)} {Value(d)}").OrderBy(Function(t) t).ToArray())
         AssertTextsClear(sheet)
         Dim notes = CType(sheet.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().ToList()
-        Assert.Equal({"M10x1.5", "M10x1.5"}, notes.Select(Function(n) CStr(n.Text)))
+        Assert.Equal({"M10x1.5", "M10x1.5"}, notes.Select(Function(n) CStr(n.Text.Text)))
         ' The partial thread's note stands on its major diameter, where the thread ends.
         Dim curveOf = Function(n As HoleThreadNote) CType(CType(n.Intent, GeometryIntent).Geometry, DrawingCurve)
         Dim curve = curveOf(notes.First(Function(n) HoleOf(curveOf(n)) = "Hole1"))
         Assert.Equal(1.0, curve.StartPoint.DistanceTo(curve.EndPoint), 6)
+        Dim texts = Function(s As Sheet) Dims(s).Concat(CType(s.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of DrawingDimension)()).
+            Select(Function(d) $"{d.Text.Text} {Math.Round(CType(d.Text.Origin, Point2d).X, 6)} {Math.Round(CType(d.Text.Origin, Point2d).Y, 6)}").ToArray()
+        Dim folder = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "evtavo-section-" & Guid.NewGuid().ToString("N"))).FullName
+        def.Document.SaveAs(IO.Path.Combine(folder, "P.ipt"), False) : CType(sheet.Parent, DrawingDocument).SaveAs(IO.Path.Combine(folder, "P.idw"), False)
+        Assert.Equal(texts(sheet), texts(CType(New Inventor.Application().Documents.Open(IO.Path.Combine(folder, "P.idw")), DrawingDocument).Sheets(1)))
+        IO.Directory.Delete(folder, True)
     End Sub
 
 End Class

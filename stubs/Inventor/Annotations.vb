@@ -212,15 +212,15 @@ Namespace Inventor
         End Function
     End Class
 
-    ' Thread notes, each where asked on a hole's curve (or an intent on it), showing the hole's thread.
+    ' Thread notes, each on a hole's curve (or an intent on it), its text where asked, showing the hole's thread.
     Public Class HoleThreadNotes
         Inherits StubCollection
 
         Public Function Add(position As Point2d, curve As Object, Optional useDefault As Object = Nothing, Optional other As Object = Nothing) As HoleThreadNote
             Dim c = TryCast(If(TryCast(curve, GeometryIntent)?.Geometry, curve), DrawingCurve)
             Dim n As New HoleThreadNote()
-            n.SetValue("Position", position.Copy()) : n.SetValue("Curve", c) : n.SetValue("Intent", If(TryCast(curve, GeometryIntent), New GeometryIntent() With {.Geometry = c}))
-            n.SetValue("Text", If(HoleTable.HoleOf(c)?.TapInfo?.ThreadDesignation, ""))
+            n.SetValue("Curve", c) : n.SetValue("Intent", If(TryCast(curve, GeometryIntent), New GeometryIntent() With {.Geometry = c}))
+            n.SetValue("Text", New DimensionText() With {.Dimension = n, .Origin = position.Copy(), .FormattedText = If(HoleTable.HoleOf(c)?.TapInfo?.ThreadDesignation, "")})
             n.SetValue("Delete", New Func(Of Object(), Object)(Function(a)
                                                                   RemoveItem(n)
                                                                   Return Nothing
@@ -277,7 +277,6 @@ Namespace Inventor
         End Sub
 
         Friend Function Keep(d As DrawingDimension, textOrigin As Point2d, intentOne As Object, intentTwo As Object, type As Object) As DrawingDimension
-            d.SetValue("Position", textOrigin?.Copy())
             If d.GetValue("Text") Is Nothing Then d.SetValue("Text", New DimensionText() With {.Dimension = d, .Origin = textOrigin?.Copy()})
             If d.GetValue("Tolerance") Is Nothing Then d.SetValue("Tolerance", New DimensionTolerance() With {.Dimension = d})
             d.SetValue("IntentOne", intentOne) : d.SetValue("Intent", intentOne) : d.SetValue("IntentTwo", intentTwo)
@@ -365,9 +364,9 @@ Namespace Inventor
         End Function
     End Class
 
-    ' A dimension's text: its box is centred on its origin, as high as the drawing's text (0.35 cm) and as
-    ' wide as what it shows (its formatted text, the value in mm for <DimensionValue/>), a character as wide
-    ' as the text is high. A new formatted text changes the drawing.
+    ' A dimension's (or thread note's) text: it shows its formatted text, the value in mm for <DimensionValue/>,
+    ' formatting removed; its box is centred on its origin, as high as the drawing's text (0.35 cm) and as wide
+    ' as what it shows, a character as wide as the text is high. A new formatted text changes the drawing.
     Friend Class DimensionText
         Inherits TextBox
         Friend Dimension As DrawingDimension
@@ -386,13 +385,19 @@ Namespace Inventor
             Get
                 Dim o = TryCast(Origin, Point2d)
                 If HasValue("RangeBox") OrElse o Is Nothing Then Return MyBase.RangeBox
-                Dim shown = If(CStr(FormattedText), "<DimensionValue/>").Replace("<DimensionValue/>", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture))
-                Dim w = 0.35 * shown.Length / 2, h = 0.35 / 2
+                Dim w = 0.35 * Text.Length / 2, h = 0.35 / 2
                 Return New Box2d() With {.MinPoint = New Point2d(o.X - w, o.Y - h), .MaxPoint = New Point2d(o.X + w, o.Y + h)}
             End Get
             Set(value As Object)
                 MyBase.RangeBox = value
             End Set
+        End Property
+
+        Public ReadOnly Property Text As String
+            Get
+                Dim shown = If(CStr(FormattedText), "<DimensionValue/>").Replace("<DimensionValue/>", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture))
+                Return System.Text.RegularExpressions.Regex.Replace(shown, "<[^>]*>", "")
+            End Get
         End Property
     End Class
 

@@ -269,6 +269,7 @@ Namespace Inventor
         End Function
 
         Private ReadOnly ToleranceNames As String() = {"ToleranceType", "Upper", "Lower", "HoleTolerance", "ShaftTolerance"}
+        Private ReadOnly ThreadNoteNames As String() = {"FormattedHoleThreadNote", "UseDefaultFormat", "UsePartUnits", "HideValue", "ArrowheadsInside", "LeaderFromCenter", "SingleDimensionLine"}
 
         Private Function ParameterOf(t As JToken) As Parameter
             If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
@@ -418,6 +419,8 @@ Namespace Inventor
                         {"Rows", New JArray(DirectCast(l.PartsListRows(), StubCollection).Cast(Of PartsListRow)().Select(Function(r) New JObject From {
                             {"File", RowFile(r)}, {"Visible", Token(r.Visible)}, {"Ballooned", Token(r.Ballooned)},
                             {"Cells", New JArray(r.Cast(Of PartsListCell)().Select(Function(c) c.Value))}}))}}))},
+                    {"ThreadNotes", New JArray(DirectCast(s.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().Select(Function(n) New JObject From {
+                        {"Intent", IntentToken(n.Intent, views)}, {"Origin", PointToken(n.Text.Origin)}, {"Text", Token(n.Text.FormattedText)}, {"Format", StubValues(n, ThreadNoteNames, Nothing)}}))},
                     {"BendNotes", New JArray(DirectCast(DirectCast(s.DrawingNotes, DrawingNotes).BendNotes(), BendNotes).Cast(Of BendNote)().Select(Function(n) CurveToken(n.GetValue("Curve"), views)))},
                     {"Balloons", New JArray(DirectCast(s.Balloons, Balloons).Cast(Of Balloon)().Select(Function(b) New JObject From {
                         {"Position", PointToken(b.Position)}, {"Attach", IntentToken(b.GetValue("Attach"), views)},
@@ -496,9 +499,9 @@ Namespace Inventor
             Return New GeometryIntent() With {.Intent = where, .PointOnSheet = PointOf(t("Point"))}
         End Function
 
-        ' A dimension: its kind, text position and type, and what it stands on; a general one with the value it measured.
+        ' A dimension: its kind, text position (an ordinate set's placement point) and type, and what it stands on; a general one with the value it measured.
         Private Function DimensionToken(d As StubObject, views As List(Of DrawingView)) As JObject
-            Dim o As New JObject From {{"Kind", d.GetType().Name}, {"Position", PointToken(d.GetValue("Position"))}, {"DimensionType", Token(d.GetValue("DimensionType"))}}
+            Dim o As New JObject From {{"Kind", d.GetType().Name}, {"Position", PointToken(If(TypeOf d Is DrawingDimension, DirectCast(d, DrawingDimension).Text.Origin, d.GetValue("Position")))}, {"DimensionType", Token(d.GetValue("DimensionType"))}}
             If TypeOf d Is OrdinateDimensionSet Then
                 o("Members") = New JArray(If(TryCast(d.GetValue("Members"), IEnumerable), New Object() {}).Cast(Of Object)().Select(Function(i) IntentToken(i, views)))
             Else
@@ -749,7 +752,7 @@ Namespace Inventor
             Next
         End Sub
 
-        ' What was made on the sheet, on the views just placed: origin indicators, dimensions, hole tables, parts lists.
+        ' What was made on the sheet, on the views just placed: origin indicators, dimensions, hole tables, parts lists, notes.
         Private Sub LoadAnnotations(drawing As DrawingDocument, s As Sheet, t As JToken, placed As List(Of DrawingView), workspace As String)
             For i = 0 To placed.Count - 1
                 Dim ot = t("Views")(i)("Origin")
@@ -835,6 +838,13 @@ Namespace Inventor
                 Next
                 l.SetValue("PartsListRows", rows)
             Next
+            For Each nt In If(t("ThreadNotes"), New JArray())
+                Dim n = DirectCast(s.DrawingNotes, DrawingNotes).HoleThreadNotes.Add(PointOf(nt("Origin")), IntentOf(nt("Intent"), s, placed))
+                n.Text.FormattedText = CStr(nt("Text"))
+                For Each name In ThreadNoteNames
+                    n.SetValue(name, Value(nt("Format")(name)))
+                Next
+            Next
             For Each nt In If(t("BendNotes"), New JArray())
                 DirectCast(s.DrawingNotes, DrawingNotes).BendNotes().Add(CurveOf(nt, placed))
             Next
@@ -894,7 +904,7 @@ Namespace Inventor
                                 Next
                             Next
                             For Each d As StubObject In DirectCast(s.DrawingDimensions(), DrawingDimensions)
-                                Dim at = TryCast(d.GetValue("Position"), Point2d)
+                                Dim at = TryCast(If(TypeOf d Is DrawingDimension, DirectCast(d, DrawingDimension).Text.Origin, d.GetValue("Position")), Point2d)
                                 Dim view = TryCast(TryCast(TryCast(If(d.GetValue("IntentOne"), TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().FirstOrDefault()), GeometryIntent)?.Geometry, DrawingCurve)?.Parent, DrawingView)
                                 If at Is Nothing OrElse (view IsNot Nothing AndAlso view.Suppressed) Then Continue For
                                 lines.AddRange({"0", "TEXT", "8", onLayer(defaults.DimensionLayer), "10", Num(at.X), "20", Num(at.Y), "1", Num(CDbl(If(d.GetValue("ModelValue"), 0.0)))})

@@ -452,8 +452,8 @@ Namespace Inventor
             Return True
         End Function
 
-        ' After a move by dx, dy: the curves, the intents on them, the text of the dimensions and ordinate
-        ' sets standing on them, the origin indicator's point, centre marks and the tags of the view's hole tables.
+        ' After a move by dx, dy: the curves, the intents on them, the text of the dimensions, ordinate sets and
+        ' thread notes standing on them, the origin indicator's point, centre marks and the tags of the view's hole tables.
         Private Sub Follow(dx As Double, dy As Double)
             If dx = 0 AndAlso dy = 0 Then Return
             Dim moved As New HashSet(Of Object)
@@ -463,8 +463,11 @@ Namespace Inventor
             For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
                 Dim intents = If(TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)(), {d.GetValue("IntentOne"), d.GetValue("IntentTwo")}).ToList()
                 If Not intents.Any(mine) Then Continue For
-                d.SetValue("Position", shift(d.GetValue("Position")))
+                If TypeOf d Is DrawingDimension Then DirectCast(d, DrawingDimension).Text.Origin = shift(DirectCast(d, DrawingDimension).Text.Origin) Else d.SetValue("Position", shift(d.GetValue("Position")))
                 intents.ForEach(take)
+            Next
+            For Each n As HoleThreadNote In DirectCast(Sheet.DrawingNotes, DrawingNotes).HoleThreadNotes
+                If mine(n.Intent) Then n.Text.Origin = shift(n.Text.Origin) : take(n.Intent)
             Next
             If HasOriginIndicator Then take(OriginIndicator.Intent)
             For Each m As Centermark In DirectCast(Sheet.Centermarks, IEnumerable)
@@ -515,7 +518,7 @@ Namespace Inventor
                 For Each o In g.Owners
                     o.RemoveItem(g)
                 Next
-                If a IsNot Nothing AndAlso (two Is Nothing OrElse b IsNot Nothing) Then dims.GeneralDimensions.Keep(g, TryCast(g.GetValue("Position"), Point2d), a, b, g.GetValue("DimensionType"))
+                If a IsNot Nothing AndAlso (two Is Nothing OrElse b IsNot Nothing) Then dims.GeneralDimensions.Keep(g, TryCast(g.Text.Origin, Point2d), a, b, g.GetValue("DimensionType"))
             Next
             If HasOriginIndicator Then OriginIndicator.Intent = If(again(OriginIndicator.Intent), OriginIndicator.Intent)
             For Each t As HoleTable In Sheet.HoleTables
