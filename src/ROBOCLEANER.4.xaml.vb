@@ -259,17 +259,6 @@ Partial Public Class ROBOCLEANER
         Next
     End Sub
 
-    ''' <summary>Kopia .ipj, której folder roboczy to folder samego pliku (".\").</summary>
-    Friend Shared Sub CopyProjectIpjWithLocalWorkspace(sourceIpjPath As String, targetIpjPath As String)
-        Directory.CreateDirectory(Path.GetDirectoryName(targetIpjPath))
-        Dim xml = XDocument.Load(sourceIpjPath)
-        For Each workspacePath In xml.Descendants().Where(Function(e) e.Name.LocalName = "Workspace").
-                                      SelectMany(Function(w) w.Elements().Where(Function(e) e.Name.LocalName = "Path"))
-            workspacePath.Value = ".\"
-        Next
-        xml.Save(targetIpjPath)
-    End Sub
-
     ''' <summary>Usuwa z .ipj ścieżki bibliotek prowadzące do FindIt / 3DFindIt.</summary>
     Private Shared Sub RemoveFindItPathFromIpjForCopier(ipjPath As String)
         Dim xml = XDocument.Load(ipjPath)
@@ -1097,3 +1086,17 @@ Partial Public Class ROBOCLEANER
 #End Region
 
 End Class
+
+' The project copy both ROBO CLEANER and ROBO START make, outside the window class.
+Friend Module ProjectIpjCopy
+    ''' <summary>Kopia .ipj, której folder roboczy to folder samego pliku (".\").</summary>
+    Friend Sub CopyProjectIpjWithLocalWorkspace(sourceIpjPath As String, targetIpjPath As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(targetIpjPath))
+        Dim xml = XDocument.Load(sourceIpjPath)
+        For Each workspacePath In xml.Descendants().Where(Function(e) e.Name.LocalName = "Workspace").
+                                      SelectMany(Function(w) w.Elements().Where(Function(e) e.Name.LocalName = "Path"))
+            workspacePath.Value = ".\"
+        Next
+        xml.Save(targetIpjPath)
+    End Sub
+End Module

@@ -20,13 +20,8 @@ Partial Public Class ROBOSTART
 
         Dim workspace As String = _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath
         If Not String.IsNullOrWhiteSpace(workspace) Then txtFolder.Text = Path.GetDirectoryName(workspace.TrimEnd(Path.DirectorySeparatorChar))
-        txtFoldery.Text = "Podfoldery: " & String.Join(", ", ProjectSubfolders())
+        txtFoldery.Text = "Podfoldery: " & String.Join(", ", ROBOSTARTProjekt.ProjectSubfolders())
     End Sub
-
-    Private Shared Function ProjectSubfolders() As String()
-        Return {RoboFolders.DrawingsName, RoboFolders.PdfName, RoboFolders.DxfName, RoboFolders.StpName, RoboFolders.MapName,
-                Path.Combine(RoboFolders.InputDataName, RoboFolders.Input3DName), RoboFolders.PurchasedName, RoboFolders.ReferenceName}
-    End Function
 
     Private Sub btnFolder_Click(sender As Object, e As RoutedEventArgs) Handles btnFolder.Click
         Using dialog As New System.Windows.Forms.FolderBrowserDialog With {.Description = "Folder nowego projektu", .SelectedPath = txtFolder.Text}
@@ -52,14 +47,7 @@ Partial Public Class ROBOSTART
         End If
 
         Try
-            For Each subfolder In ProjectSubfolders()
-                Directory.CreateDirectory(Path.Combine(projectFolder, subfolder))
-            Next
-
-            Dim ipjPath = Path.Combine(projectFolder, numer & ".ipj")
-            ROBOCLEANER.CopyProjectIpjWithLocalWorkspace(_inventor.DesignProjectManager.ActiveDesignProject.FullFileName, ipjPath)
-            _inventor.DesignProjectManager.DesignProjects.AddExisting(ipjPath).Activate(True)
-            WorkspaceUsageManager.RegisterCurrentWorkspace(_inventor)
+            Dim ipjPath = ROBOSTARTProjekt.UtworzProjekt(_inventor, projectFolder, numer)
 
             lblStatus.Text = "Utworzono i aktywowano projekt: " & ipjPath
         Catch ex As Exception
@@ -68,3 +56,26 @@ Partial Public Class ROBOSTART
         End Try
     End Sub
 End Class
+
+''' <summary>
+''' ROBO START's new project beneath its window: the project folder with its subfolders, the .ipj with
+''' a local workspace after the active project's, activated and its workspace registered.
+''' </summary>
+Friend Module ROBOSTARTProjekt
+    Friend Function ProjectSubfolders() As String()
+        Return {RoboFolders.DrawingsName, RoboFolders.PdfName, RoboFolders.DxfName, RoboFolders.StpName, RoboFolders.MapName,
+                Path.Combine(RoboFolders.InputDataName, RoboFolders.Input3DName), RoboFolders.PurchasedName, RoboFolders.ReferenceName}
+    End Function
+
+    Friend Function UtworzProjekt(app As Inventor.Application, projectFolder As String, numer As String) As String
+        For Each subfolder In ProjectSubfolders()
+            Directory.CreateDirectory(Path.Combine(projectFolder, subfolder))
+        Next
+
+        Dim ipjPath = Path.Combine(projectFolder, numer & ".ipj")
+        ProjectIpjCopy.CopyProjectIpjWithLocalWorkspace(app.DesignProjectManager.ActiveDesignProject.FullFileName, ipjPath)
+        app.DesignProjectManager.DesignProjects.AddExisting(ipjPath).Activate(True)
+        WorkspaceUsageManager.RegisterCurrentWorkspace(app)
+        Return ipjPath
+    End Function
+End Module
