@@ -420,6 +420,7 @@ Namespace Inventor
                         {"Scale", v.Scale}, {"ViewType", CInt(v.ViewType)}, {"Suppressed", v.Suppressed},
                         {"ModelWidth", v.ModelWidth}, {"ModelHeight", v.ModelHeight}, {"Parent", views.IndexOf(v.ParentView)},
                         {"Section", TypeOf v Is SectionDrawingView}, {"Flat", v.Flat}, {"Label", DirectCast(v.Label, DrawingViewLabel).FormattedText}, {"ShowLabel", Token(v.ShowLabel)}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
+                        {"SectionLines", If(v.SectionLines Is Nothing, JValue.CreateNull(), New JArray(v.SectionLines.Select(Function(l) New JArray(l(0).Concat(l(1))))))},
                         {"Origin", If(CBool(v.HasOriginIndicator), New JObject From {{"Intent", IntentToken(v.OriginIndicator.Intent, views)},
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
@@ -485,16 +486,18 @@ Namespace Inventor
             Return If(TryCast(r.ReferencedFiles(), IEnumerable)?.OfType(Of FileDescriptor)().FirstOrDefault()?.FullFileName, "")
         End Function
 
-        ' A drawing curve as the view on the sheet that shows it and the model edge it shows.
+        ' A drawing curve as the view on the sheet that shows it and the model edge it shows (or, on a section, the cut edge).
         Private Function CurveToken(c As Object, views As List(Of DrawingView)) As JToken
             Dim curve = TryCast(c, DrawingCurve), view = TryCast(curve?.Parent, DrawingView)
             If view Is Nothing OrElse Not views.Contains(view) Then Return JValue.CreateNull()
-            Return New JObject From {{"View", views.IndexOf(view)}, {"Edge", view.ModelEdges().FindIndex(Function(kv) kv.Key Is curve.ModelGeometry)}}
+            Return New JObject From {{"View", views.IndexOf(view)}, {"Edge", view.ModelEdges().FindIndex(Function(kv) kv.Key Is curve.ModelGeometry)},
+                {"Cut", If(view.Cut()?.IndexOf(TryCast(curve.ModelGeometry, Edge)), -1)}}
         End Function
 
         Private Function CurveOf(t As JToken, views As List(Of DrawingView)) As DrawingCurve
             If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
-            Dim view = views(CInt(t("View"))), edges = view.ModelEdges(), i = CInt(t("Edge"))
+            Dim view = views(CInt(t("View"))), edges = view.ModelEdges(), i = CInt(t("Edge")), cut = CInt(If(t("Cut"), -1))
+            If cut >= 0 AndAlso cut < If(view.Cut()?.Count, 0) Then Return view.Curves(view.Cut()(cut)).Cast(Of DrawingCurve)().FirstOrDefault()
             If i < 0 OrElse i >= edges.Count Then Return Nothing
             Return view.Curves(edges(i).Key).Cast(Of DrawingCurve)().FirstOrDefault()
         End Function
@@ -761,6 +764,8 @@ Namespace Inventor
                         Dim a = Doubles(vt("Axes"))
                         v.U = a.Take(3).ToArray() : v.V = a.Skip(3).Take(3).ToArray() : v.W = a.Skip(6).Take(3).ToArray() : v._cu = a(9) : v._cv = a(10)
                     End If
+                    ' A section's cutting lines (model points), which its cut is made from.
+                    If vt("SectionLines") IsNot Nothing AndAlso vt("SectionLines").Type <> JTokenType.Null Then v.SectionLines = vt("SectionLines").Select(Function(l) Doubles(l)).Select(Function(a) {a.Take(3).ToArray(), a.Skip(3).ToArray()}).ToList()
                     Dim centerlines = CenterlineOf(vt("Centerlines"))
                     If centerlines IsNot Nothing Then v.SetAutomatedCenterlineSettings(centerlines)
                     placed.Add(v)

@@ -241,6 +241,12 @@ Namespace Inventor
         Friend SectionLines As List(Of Double()())
         Private _cut As List(Of Edge)
 
+        ' A section's cut edges in the order its curves are made from them; Nothing for any other view.
+        Friend Function Cut() As List(Of Edge)
+            If SectionLines IsNot Nothing AndAlso _cut Is Nothing Then _cut = CutEdges()
+            Return _cut
+        End Function
+
         ' A sheet point of this view in the model (on the plane through the model's origin facing the viewer).
         Friend Function ModelAt(p As Point2d) As Double()
             Dim x = (p.X - Position.X) / Scale + _cu, y = (p.Y - Position.Y) / Scale + _cv
@@ -265,7 +271,6 @@ Namespace Inventor
         ' behind the plane) and a tapped hole's thread (its major diameter over the thread depth, closed by a
         ' line across where a blind thread ends). Each line cut from a face is an edge of that face.
         Private Function SectionCurves(only As Object) As DrawingCurvesEnumerator
-            If _cut Is Nothing Then _cut = CutEdges()
             Dim shown As New DrawingCurvesEnumerator(), rims As New List(Of Point2d())
             For Each kv In ModelEdges()
                 Dim circle = TryCast(kv.Key.Geometry, Circle)
@@ -287,7 +292,7 @@ Namespace Inventor
                     Exit For
                 Next
             Next
-            For Each e In _cut
+            For Each e In Cut()
                 If only IsNot Nothing AndAlso only IsNot e Then Continue For
                 Dim c = CurveOf(e), l = DirectCast(e.Geometry, LineSegment)
                 ShowLine(c, ToSheet(Xyz(l.StartPoint)), ToSheet(Xyz(l.EndPoint)))
