@@ -203,7 +203,7 @@ Public Class DrawingDimsTests
     ' ROBO DRAW's dimension step (CzescWymiaruj) on a 10 x 6 x 3 cm block with two M6x1 holes 2 deep tapped
     ' into its right face at (y, z) (2, 1.5) and (4, 1): seen as circles on the side view WIDOK LEWY, they get
     ' a horizontal set from the view's leftmost point and a vertical one from its lowest point through each
-    ' hole's centre, and a thread note each (its thread, formatted with its depth) right of the view.
+    ' hole's centre, and a thread note each (its thread, formatted with its depth, shown so) right of the view.
     <Fact>
     Public Sub SideViewHoles_GetOrdinateSetsAndThreadNotes()
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
@@ -232,6 +232,7 @@ Public Class DrawingDimsTests
         Assert.All(notes, Sub(n)
                               Assert.Equal("M6x1", CStr(n.Text.FormattedText))
                               Assert.Contains("kThreadDepthHoleProperty", CStr(n.FormattedHoleThreadNote))
+                              Assert.Equal("M6x1 x 20.00", CStr(n.Text.Text))
                               Assert.True(CType(n.Text.Origin, Point2d).X > v.Left + v.Width)
                           End Sub)
     End Sub

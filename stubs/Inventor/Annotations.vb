@@ -213,20 +213,63 @@ Namespace Inventor
     End Class
 
     ' Thread notes, each on a hole's curve (or an intent on it), its text where asked, showing the hole's thread.
+    ' A new note changes the drawing.
     Public Class HoleThreadNotes
         Inherits StubCollection
 
         Public Function Add(position As Point2d, curve As Object, Optional useDefault As Object = Nothing, Optional other As Object = Nothing) As HoleThreadNote
             Dim c = TryCast(If(TryCast(curve, GeometryIntent)?.Geometry, curve), DrawingCurve)
-            Dim n As New HoleThreadNote()
+            Dim n As New ThreadNote()
             n.SetValue("Curve", c) : n.SetValue("Intent", If(TryCast(curve, GeometryIntent), New GeometryIntent() With {.Geometry = c}))
             n.SetValue("Text", New DimensionText() With {.Dimension = n, .Origin = position.Copy(), .FormattedText = If(HoleTable.HoleOf(c)?.TapInfo?.ThreadDesignation, "")})
             n.SetValue("Delete", New Func(Of Object(), Object)(Function(a)
                                                                   RemoveItem(n)
                                                                   Return Nothing
                                                               End Function))
-            AddItem(n)
+            AddItem(n) : n.Changed()
             Return n
+        End Function
+    End Class
+
+    ' A thread note: a new format (or the default one chosen again) changes the drawing.
+    Friend Class ThreadNote
+        Inherits HoleThreadNote
+
+        Public Overrides Property FormattedHoleThreadNote As Object
+            Get
+                Return MyBase.FormattedHoleThreadNote
+            End Get
+            Set(value As Object)
+                MyBase.FormattedHoleThreadNote = value : Changed()
+            End Set
+        End Property
+
+        Public Overrides Property UseDefaultFormat As Object
+            Get
+                Return MyBase.UseDefaultFormat
+            End Get
+            Set(value As Object)
+                MyBase.UseDefaultFormat = value : Changed()
+            End Set
+        End Property
+
+        ' Its own format, unless the default is used, with its hole's thread designation and thread depth
+        ' (mm, to the precision asked) in their fields; Nothing when it has none.
+        Friend Function Shown() As String
+            Dim format = CStr(FormattedHoleThreadNote), hole = HoleTable.HoleOf(TryCast(GetValue("Curve"), DrawingCurve))
+            If String.IsNullOrEmpty(format) OrElse CBool(If(UseDefaultFormat, False)) Then Return Nothing
+            Return System.Text.RegularExpressions.Regex.Replace(format, "<HoleProperty HolePropertyID='(\w+)'(?: Precision='(\d+)')?[^>]*>\s*</HoleProperty>",
+                Function(m)
+                    Dim tap = TryCast(hole?.TapInfo, HoleTapInfo)
+                    Select Case m.Groups(1).Value
+                        Case "kThreadDesignationHoleProperty" : Return If(tap?.ThreadDesignation, "")
+                        Case "kThreadDepthHoleProperty"
+                            Dim depth = If(tap Is Nothing, Nothing, If(tap.FullThreadDepth, TryCast(hole.Extent, DistanceExtent)?.Distance, TryCast(tap.ThreadDepth, Parameter)))
+                            If depth Is Nothing Then Return ""
+                            Return (CDbl(depth.Value) * 10).ToString("0." & New String("0"c, CInt(If(m.Groups(2).Success, m.Groups(2).Value, "0"))), Globalization.CultureInfo.InvariantCulture)
+                        Case Else : Return ""
+                    End Select
+                End Function)
         End Function
     End Class
 
@@ -364,8 +407,8 @@ Namespace Inventor
         End Function
     End Class
 
-    ' A dimension's (or thread note's) text: it shows its formatted text, the value in mm for <DimensionValue/>,
-    ' formatting removed; its box is centred on its origin, as high as the drawing's text (0.35 cm) and as wide
+    ' A dimension's (or thread note's) text: it shows its formatted text (a thread note its own format, when set),
+    ' the value in mm for <DimensionValue/>, formatting removed; its box is centred on its origin, as high as the drawing's text (0.35 cm) and as wide
     ' as what it shows, a character as wide as the text is high. A new formatted text changes the drawing.
     Friend Class DimensionText
         Inherits TextBox
@@ -395,7 +438,7 @@ Namespace Inventor
 
         Public ReadOnly Property Text As String
             Get
-                Dim shown = If(CStr(FormattedText), "<DimensionValue/>").Replace("<DimensionValue/>", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture))
+                Dim shown = If(TryCast(Dimension, ThreadNote)?.Shown(), If(CStr(FormattedText), "<DimensionValue/>")).Replace("<DimensionValue/>", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture))
                 Return System.Text.RegularExpressions.Regex.Replace(shown, "<[^>]*>", "")
             End Get
         End Property
@@ -438,9 +481,9 @@ Namespace Inventor
             Return MyBase.Invoke(name, args)
         End Function
 
-        ' A change of its text or tolerance is a change of its drawing.
+        ' A change of its text or tolerance is a change of its drawing (a thread note's: its curve's view's).
         Friend Sub Changed()
-            Dim drawing = Owners.OfType(Of DrawingDimensions)().FirstOrDefault()?.Sheet?.Owner
+            Dim drawing = If(Owners.OfType(Of DrawingDimensions)().FirstOrDefault()?.Sheet, TryCast(TryCast(GetValue("Curve"), DrawingCurve)?.Parent, DrawingView)?.Sheet)?.Owner
             If drawing IsNot Nothing Then drawing.Dirty = True
         End Sub
     End Class
