@@ -203,7 +203,7 @@ Public Class SectionDimensionTests
     ''' An M10 thread 15 deep in a blind tap drilling (Ø8.5, 20 deep) gets its thread note on the thread's
     ''' major-diameter line, its thread depth, the drill's diameter and depth; an M10 thread through the
     ''' whole drilling beside it gets its note but no thread depth, its text moved off the first note's.
-    ''' Saved and reopened, the drawing has each text where the layout left it.
+    ''' Saved and reopened, the drawing has each text where the layout left it, on the section's curve it stood on.
     ''' </summary>
     <Fact>
     Public Sub TappedBlindHole_GetsThreadNoteAndThreadDepth_BesideDrillDiameterAndDepth()
@@ -225,8 +225,9 @@ Public Class SectionDimensionTests
         Dim curveOf = Function(n As HoleThreadNote) CType(CType(n.Intent, GeometryIntent).Geometry, DrawingCurve)
         Dim curve = curveOf(notes.First(Function(n) HoleOf(curveOf(n)) = "Hole1"))
         Assert.Equal(1.0, curve.StartPoint.DistanceTo(curve.EndPoint), 6)
+        Dim spot = Function(p As Point2d) If(p Is Nothing, "-", $"{Math.Round(p.X, 6)} {Math.Round(p.Y, 6)}")
         Dim texts = Function(s As Sheet) Dims(s).Concat(CType(s.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of DrawingDimension)()).
-            Select(Function(d) $"{d.Text.Text} {Math.Round(CType(d.Text.Origin, Point2d).X, 6)} {Math.Round(CType(d.Text.Origin, Point2d).Y, 6)}").ToArray()
+            Select(Function(d) $"{d.Text.Text} {spot(d.Text.Origin)} on {spot(TryCast(CType(d.Intent, GeometryIntent).Geometry, DrawingCurve)?.StartPoint)} {spot(TryCast(CType(d.Intent, GeometryIntent).Geometry, DrawingCurve)?.EndPoint)}").ToArray()
         Dim folder = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "evtavo-section-" & Guid.NewGuid().ToString("N"))).FullName
         def.Document.SaveAs(IO.Path.Combine(folder, "P.ipt"), False) : CType(sheet.Parent, DrawingDocument).SaveAs(IO.Path.Combine(folder, "P.idw"), False)
         Assert.Equal(texts(sheet), texts(CType(New Inventor.Application().Documents.Open(IO.Path.Combine(folder, "P.idw")), DrawingDocument).Sheets(1)))
