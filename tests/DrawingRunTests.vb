@@ -78,6 +78,20 @@ Public Class DrawingRunTests
         Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
     End Function
 
+    ' MASS DRAW on the active assembly as its button starts it, its toolbar's automatic mode ticked, through
+    ' ExecuteOperation's steps up to the list of parts to draw; returns the assembly rebuild's result.
+    Private Function MassDrawUpToItsList(ByRef mass As ThisRule_MassDraw, ByRef state As Dictionary(Of String, Object)) As ValueTuple(Of Boolean, String)
+        mass = New ThisRule_MassDraw(_app, Nothing)
+        mass.Main()
+        Dim toolbar = DirectCast(GetType(ThisRule_MassDraw).GetField("miniToolBar", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), MiniToolbarWrapper)
+        toolbar._toolBar.Controls.Cast(Of MiniToolbarControl)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) c.InternalName = "TrybAutomatyczny").Click()
+        state = New Dictionary(Of String, Object)
+        Steps(mass, state, "MassPoczatek")
+        Dim rebuilt = CType(Run(mass, "RebuildAssemblyBeforeBom", state("asmDoc")), ValueTuple(Of Boolean, String))
+        Steps(mass, state, "MassUtworzBom", "MassPoBom", "MassFolderRysunkow", "MassAnaliza", "MassPodzielRysunki", "MassListaDoRysowania")
+        Return rebuilt
+    End Function
+
     ' ROBO DRAW of a part as its button starts it (manual mode), Main's steps between its spinner
     ' calls: the user picks the 100 x 60 x 10 mm plate's top face as its contour and ends with Esc; the
     ' drawing gets its views, sized by the model, dimensions, a hole table with a row per hole, a contour
@@ -181,15 +195,8 @@ Public Class DrawingRunTests
         z1.SaveAs(Path.Combine(drawings, "Z1.idw"), False)
         z1.Close(True)
         asm.Activate()
-        Dim mass As New ThisRule_MassDraw(_app, Nothing)
-        mass.Main()
-        Dim toolbar = DirectCast(GetType(ThisRule_MassDraw).GetField("miniToolBar", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), MiniToolbarWrapper)
-        toolbar._toolBar.Controls.Cast(Of MiniToolbarControl)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) c.InternalName = "TrybAutomatyczny").Click()
-
-        Dim state As New Dictionary(Of String, Object)
-        Steps(mass, state, "MassPoczatek")
-        Dim rebuilt = CType(Run(mass, "RebuildAssemblyBeforeBom", state("asmDoc")), ValueTuple(Of Boolean, String))
-        Steps(mass, state, "MassUtworzBom", "MassPoBom", "MassFolderRysunkow", "MassAnaliza", "MassPodzielRysunki", "MassListaDoRysowania")
+        Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
+        Dim rebuilt = MassDrawUpToItsList(mass, state)
         For Each partPath In CType(state("normalDocsToGenerate"), List(Of String))
             state("normalDocPath") = partPath
             Steps(mass, state, "MassDokumentStart", "MassRysujDokument")
@@ -317,14 +324,8 @@ Public Class DrawingRunTests
     <Fact>
     Public Sub MassDrawDrawsABentPlateFromItsFlatPattern()
         Assembly("Z3", BentPlate("B2"))
-        Dim mass As New ThisRule_MassDraw(_app, Nothing)
-        mass.Main()
-        Dim toolbar = DirectCast(GetType(ThisRule_MassDraw).GetField("miniToolBar", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), MiniToolbarWrapper)
-        toolbar._toolBar.Controls.Cast(Of MiniToolbarControl)().OfType(Of MiniToolbarCheckBox)().Single(Function(c) c.InternalName = "TrybAutomatyczny").Click()
-        Dim state As New Dictionary(Of String, Object)
-        Steps(mass, state, "MassPoczatek")
-        Run(mass, "RebuildAssemblyBeforeBom", state("asmDoc"))
-        Steps(mass, state, "MassUtworzBom", "MassPoBom", "MassFolderRysunkow", "MassAnaliza", "MassPodzielRysunki", "MassListaDoRysowania")
+        Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
+        MassDrawUpToItsList(mass, state)
         state("normalDocPath") = CType(state("normalDocsToGenerate"), List(Of String)).Single(Function(f) f.EndsWith("B2.ipt"))
         Steps(mass, state, "MassDokumentStart", "MassRysujDokument")
 
