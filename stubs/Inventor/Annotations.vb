@@ -309,6 +309,16 @@ Namespace Inventor
         Friend Sheet As Sheet
         Public ReadOnly Property GeneralDimensions As New GeneralDimensions(Me)
         Public ReadOnly Property OrdinateDimensionSets As New OrdinateDimensionSets(Me)
+
+        ' Where an item's text stands: a dimension's text origin, an ordinate set's placement point.
+        Friend Shared Property TextAt(d As StubObject) As Object
+            Get
+                Return If(TypeOf d Is DrawingDimension, DirectCast(d, DrawingDimension).Text.Origin, d.GetValue("Position"))
+            End Get
+            Set(value As Object)
+                If TypeOf d Is DrawingDimension Then DirectCast(d, DrawingDimension).Text.Origin = value Else d.SetValue("Position", value)
+            End Set
+        End Property
     End Class
 
     Public Class GeneralDimensions

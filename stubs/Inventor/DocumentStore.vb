@@ -521,7 +521,7 @@ Namespace Inventor
 
         ' A dimension: its kind, text position (an ordinate set's placement point) and type, and what it stands on; a general one with the value it measured.
         Private Function DimensionToken(d As StubObject, views As List(Of DrawingView)) As JObject
-            Dim o As New JObject From {{"Kind", d.GetType().Name}, {"Position", PointToken(If(TypeOf d Is DrawingDimension, DirectCast(d, DrawingDimension).Text.Origin, d.GetValue("Position")))}, {"DimensionType", Token(d.GetValue("DimensionType"))}}
+            Dim o As New JObject From {{"Kind", d.GetType().Name}, {"Position", PointToken(DrawingDimensions.TextAt(d))}, {"DimensionType", Token(d.GetValue("DimensionType"))}}
             If TypeOf d Is OrdinateDimensionSet Then
                 o("Members") = New JArray(If(TryCast(d.GetValue("Members"), IEnumerable), New Object() {}).Cast(Of Object)().Select(Function(i) IntentToken(i, views)))
             Else
@@ -928,7 +928,7 @@ Namespace Inventor
                                 Next
                             Next
                             For Each d As StubObject In DirectCast(s.DrawingDimensions(), DrawingDimensions)
-                                Dim at = TryCast(If(TypeOf d Is DrawingDimension, DirectCast(d, DrawingDimension).Text.Origin, d.GetValue("Position")), Point2d)
+                                Dim at = TryCast(DrawingDimensions.TextAt(d), Point2d)
                                 Dim view = TryCast(TryCast(TryCast(If(d.GetValue("IntentOne"), TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().FirstOrDefault()), GeometryIntent)?.Geometry, DrawingCurve)?.Parent, DrawingView)
                                 If at Is Nothing OrElse (view IsNot Nothing AndAlso view.Suppressed) Then Continue For
                                 lines.AddRange({"0", "TEXT", "8", onLayer(defaults.DimensionLayer), "10", Num(at.X), "20", Num(at.Y), "1", Num(CDbl(If(d.GetValue("ModelValue"), 0.0)))})

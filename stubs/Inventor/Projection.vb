@@ -468,7 +468,7 @@ Namespace Inventor
             For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
                 Dim intents = If(TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)(), {d.GetValue("IntentOne"), d.GetValue("IntentTwo")}).ToList()
                 If Not intents.Any(mine) Then Continue For
-                If TypeOf d Is DrawingDimension Then DirectCast(d, DrawingDimension).Text.Origin = shift(DirectCast(d, DrawingDimension).Text.Origin) Else d.SetValue("Position", shift(d.GetValue("Position")))
+                DrawingDimensions.TextAt(d) = shift(DrawingDimensions.TextAt(d))
                 intents.ForEach(take)
             Next
             For Each n As HoleThreadNote In DirectCast(Sheet.DrawingNotes, DrawingNotes).HoleThreadNotes

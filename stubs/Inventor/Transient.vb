@@ -132,7 +132,7 @@ Namespace Inventor
     Public Class EdgeCollection
         Inherits StubCollection
 
-        Public Sub New(values As IEnumerable)
+        Friend Sub New(values As IEnumerable)
             MyBase.New(values)
         End Sub
 
