@@ -104,9 +104,7 @@ Public Class DrawingRunTests
         Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
         _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
         Dim rule As New ThisRule_Draw(_app, Nothing)
-        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.part}, {"screenFrozen", False},
-            {"cutoutFeatures", New List(Of RoboCutoutDetector.RoboCutoutFeature3D)}, {"cutoutsDetected", False},
-            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
+        Dim state = DrawState(_app, TypSymbolu.part)
 
         Steps(rule, state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery",
               "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
@@ -271,9 +269,7 @@ Public Class DrawingRunTests
         Assembly("Z0", part)
         part.Activate()
         Dim rule As New ThisRule_Draw(_app, Nothing)
-        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.Sheet}, {"screenFrozen", False},
-            {"cutoutFeatures", New List(Of RoboCutoutDetector.RoboCutoutFeature3D)}, {"cutoutsDetected", False},
-            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
+        Dim state = DrawState(_app, TypSymbolu.Sheet)
 
         Assert.True(RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(part))
         Steps(rule, state, "PobierzIPodmienModelZRysunku", "BlachaRozwiniecie")
@@ -351,9 +347,7 @@ Public Class DrawingRunTests
         Dim part = BentPlate("B3")
         Assembly("Z0", part)
         part.Activate()
-        Dim ustawienia = SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)
-        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.Sheet}, {"screenFrozen", False},
-            {"cutoutFeatures", New List(Of RoboCutoutDetector.RoboCutoutFeature3D)}, {"cutoutsDetected", False}, {"ustawieniaSymboli", ustawienia}}
+        Dim state = DrawState(_app, TypSymbolu.Sheet)
         Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "BlachaRozwiniecie")
         _app.CommandManager.PickAnswers.Enqueue(CType(part.ComponentDefinition, SheetMetalComponentDefinition).FlatPattern.TopFace)
         Steps(New ThisRule_Draw(_app, Nothing), state, "BlachaWybierzKontur", "CzescSprawdzBom", "BlachaZapamietajKamere", "BlachaOtworzRysunek", "BlachaWidokRozwiniety",
@@ -363,7 +357,7 @@ Public Class DrawingRunTests
         _app.Documents.CloseAll()
         Dim drawing = CType(_app.Documents.Open(file), DrawingDocument)
 
-        Run(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, ustawienia, _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
+        Run(New ThisRule_ROBOFORM(_app), "ZastosujFormularz", drawing, state("ustawieniaSymboli"), _app.TransientGeometry, " ", " ", "Stępić krawędzie", "LD")
 
         Dim saved = CType(New Inventor.Application().Documents.Open(file), DrawingDocument)
         Dim corner = saved.Sheets(1).Border.RangeBox.MinPoint

@@ -78,6 +78,14 @@ Friend Module JobSteps
         "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz"}
     Private ReadOnly ManualOnly As String() = {"CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery", "CzescWykryjCutoutyPoKonturze"}
 
+    ' What ROBO DRAW's Main holds before its steps: the symbol kind, the symbol settings of the active
+    ' project's material library, no cutouts found yet, the screen not frozen.
+    Friend Function DrawState(app As Inventor.Application, kind As TypSymbolu) As Dictionary(Of String, Object)
+        Return New Dictionary(Of String, Object) From {{"tg", app.TransientGeometry}, {"rodzajSymbolu", kind}, {"screenFrozen", False},
+            {"cutoutFeatures", New List(Of RoboCutoutDetector.RoboCutoutFeature3D)}, {"cutoutsDetected", False},
+            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
+    End Function
+
     ' ROBO DRAW pressed on the part: Main's part steps up to and including upTo, in manual mode (the
     ' user picks the given faces as the contour, then Esc) or as MASS DRAW runs it (auto). The state
     ' holds what the steps left: analizatorTabel, widoki, oSheet, menadzerRozmiaru, ...
@@ -86,9 +94,7 @@ Friend Module JobSteps
         For Each p In picks
             app.CommandManager.PickAnswers.Enqueue(p)
         Next
-        Dim state As New Dictionary(Of String, Object) From {{"tg", app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.part}, {"screenFrozen", False},
-            {"cutoutFeatures", New List(Of RoboCutoutDetector.RoboCutoutFeature3D)}, {"cutoutsDetected", False},
-            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
+        Dim state = DrawState(app, TypSymbolu.part)
         Dim names = DrawPartSteps.Take(Array.IndexOf(DrawPartSteps, upTo) + 1).Where(Function(n) Not (auto AndAlso ManualOnly.Contains(n)))
         Steps(New ThisRule_Draw(app, Nothing, auto), state, names.ToArray())
         Return state
