@@ -282,8 +282,8 @@ Namespace Inventor
             Return New JObject From {{"Units", p.Units}, {"Value", Token(p.Value)}, {"Expression", p.Expression}, {"Tolerance", StubValues(p.Tolerance, ToleranceNames, Nothing)}}
         End Function
 
-        Private ReadOnly ToleranceNames As String() = {"ToleranceType", "Upper", "Lower", "HoleTolerance", "ShaftTolerance"}
-        Private ReadOnly ThreadNoteNames As String() = {"FormattedHoleThreadNote", "UseDefaultFormat", "UsePartUnits", "HideValue", "ArrowheadsInside", "LeaderFromCenter", "SingleDimensionLine"}
+        Friend ReadOnly ToleranceNames As String() = {"ToleranceType", "Upper", "Lower", "HoleTolerance", "ShaftTolerance"}
+        Friend ReadOnly ThreadNoteNames As String() = {"FormattedHoleThreadNote", "UseDefaultFormat", "UsePartUnits", "HideValue", "ArrowheadsInside", "LeaderFromCenter", "SingleDimensionLine"}
 
         Private Function ParameterOf(t As JToken) As Parameter
             If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing

@@ -540,14 +540,82 @@ Namespace Inventor
             Next
         End Sub
 
-        ' The same view of the same model on another sheet.
+        ' The same view of the same model on another sheet, with its label and what stands on its curves (Annotate).
         Friend Function CopyTo(target As Sheet) As DrawingView
             Dim c = If(TypeOf Me Is SectionDrawingView, New SectionDrawingView(), New DrawingView())
             c.Name = Name : c.ReferencedDocument = ReferencedDocument : c.Position = Position.Copy() : c._scale = _scale : c.ScaleFromBase = ScaleFromBase
             c.ViewType = ViewType : c.Suppressed = Suppressed : c.ModelWidth = ModelWidth : c.ModelHeight = ModelHeight : c.Flat = Flat
             c.U = U : c.V = V : c.W = W : c._cu = _cu : c._cv = _cv : c.SectionLines = SectionLines
-            Return target.DrawingViews.Place(c)
+            Dim label = DirectCast(Me.Label, DrawingViewLabel), copied = DirectCast(c.Label, DrawingViewLabel)
+            copied.FormattedText = label.FormattedText : copied.Position = label.Position?.Copy() : c.ShowLabel = ShowLabel
+            copied.HorizontalJustification = label.HorizontalJustification : copied.VerticalJustification = label.VerticalJustification
+            target.DrawingViews.Place(c)
+            If Sheet IsNot Nothing Then Annotate(c)
+            Return c
         End Function
+
+        ' The copy's curve of the same model edge (a section's: of the same cut edge), as the store finds it.
+        Private Function Matching(curve As DrawingCurve, copy As DrawingView) As DrawingCurve
+            Dim i = If(Cut()?.IndexOf(TryCast(curve.ModelGeometry, Edge)), -1)
+            Return copy.Curves(If(i >= 0, copy.Cut()(i), curve.ModelGeometry)).Cast(Of DrawingCurve)().FirstOrDefault()
+        End Function
+
+        ' What stands on this view's curves made again on the copy's curves of the same edges, on the copy's sheet,
+        ' the way they are made and loaded: dimensions with their text and tolerance, ordinate sets, centre marks
+        ' (and those on work features the view shows), thread notes with their text and format, bend notes and
+        ' balloons, each where it stood. What stands on a curve the copy does not show is left out.
+        Private Sub Annotate(copy As DrawingView)
+            Dim target = copy.Sheet
+            Dim mine = Function(i As Object) TypeOf i Is GeometryIntent AndAlso TryCast(DirectCast(i, GeometryIntent).Geometry, DrawingCurve)?.Parent Is Me
+            Dim again = Function(i As Object) As Object
+                            Dim gi = TryCast(i, GeometryIntent)
+                            If gi Is Nothing Then Return Nothing
+                            If Not mine(gi) Then Return New GeometryIntent() With {.Intent = gi.Intent, .PointOnSheet = TryCast(gi.PointOnSheet, Point2d)?.Copy()}
+                            Dim m = Matching(DirectCast(gi.Geometry, DrawingCurve), copy)
+                            Return If(m Is Nothing, Nothing, target.CreateGeometryIntent(m, gi.Intent))
+                        End Function
+            Dim into = DirectCast(target.DrawingDimensions(), DrawingDimensions)
+            For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().ToList()
+                Dim members = TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().ToList()
+                If members IsNot Nothing Then
+                    Dim m = members.Select(again).ToList()
+                    If members.Any(mine) AndAlso Not m.Contains(Nothing) Then into.OrdinateDimensionSets.Add(New ObjectCollection(m), TryCast(d.GetValue("Position"), Point2d)?.Copy(), CType(d.GetValue("DimensionType"), DimensionTypeEnum))
+                    Continue For
+                End If
+                Dim g = DirectCast(d, DrawingDimension), one = again(g.IntentOne), two = again(g.IntentTwo)
+                If Not (mine(g.IntentOne) OrElse mine(g.IntentTwo)) OrElse one Is Nothing OrElse (g.IntentTwo IsNot Nothing AndAlso two Is Nothing) Then Continue For
+                Dim n = DirectCast(Activator.CreateInstance(g.GetType()), DrawingDimension)
+                into.GeneralDimensions.Keep(n, TryCast(g.Text.Origin, Point2d), one, two, g.GetValue("DimensionType")).SetValue("ModelValue", g.ModelValue)
+                n.Text.FormattedText = g.Text.FormattedText
+                For Each k In DocumentStore.ToleranceNames
+                    n.Tolerance.SetValue(k, g.Tolerance.GetValue(k))
+                Next
+            Next
+            Dim marks = DirectCast(target.Centermarks(), Centermarks)
+            For Each m As Centermark In DirectCast(Sheet.Centermarks(), IEnumerable).Cast(Of Centermark)().ToList()
+                If TryCast(m, WorkFeatureCentermark)?.View Is Me Then marks.AddByWorkFeature(m.AttachedEntity, copy) : Continue For
+                Dim i = If(mine(m.AttachedEntity), again(m.AttachedEntity), Nothing)
+                If i IsNot Nothing Then marks.Add(DirectCast(i, GeometryIntent))
+            Next
+            Dim notes = DirectCast(target.DrawingNotes, DrawingNotes)
+            For Each n As HoleThreadNote In DirectCast(Sheet.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().ToList()
+                Dim i = If(mine(n.Intent), again(n.Intent), Nothing)
+                If i Is Nothing Then Continue For
+                Dim k = notes.HoleThreadNotes.Add(DirectCast(n.Text.Origin, Point2d), i)
+                k.Text.FormattedText = n.Text.FormattedText
+                For Each f In DocumentStore.ThreadNoteNames
+                    k.SetValue(f, n.GetValue(f))
+                Next
+            Next
+            For Each b As BendNote In DirectCast(DirectCast(Sheet.DrawingNotes, DrawingNotes).BendNotes(), BendNotes)
+                Dim c = TryCast(b.GetValue("Curve"), DrawingCurve), m = If(c?.Parent Is Me, Matching(c, copy), Nothing)
+                If m IsNot Nothing Then notes.BendNotes().Add(m)
+            Next
+            For Each b As Balloon In DirectCast(Sheet.Balloons, Balloons).Cast(Of Balloon)().ToList()
+                Dim i = If(mine(b.GetValue("Attach")), again(b.GetValue("Attach")), Nothing)
+                If i IsNot Nothing Then DirectCast(target.Balloons, Balloons).Keep(DirectCast(b.Position, Point2d), i, CStr(DirectCast(b.BalloonValueSets, StubCollection).Cast(Of BalloonValueSet)().First().Value))
+            Next
+        End Sub
 
         ' The centreline settings last set on the view, given back in the argument.
         Public Sub GetAutomatedCenterlineSettings(ByRef settings As AutomatedCenterlineSettings)
