@@ -257,6 +257,50 @@ Public Class DrawingRunTests
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
+    ' COPY IDW (KopiujRysunek, as above) of a part drawing dimensioned by ROBO DRAW's steps (two M6x1 holes tapped
+    ' into the plate's side give its side view ordinate sets and thread notes), a tolerance then set on one
+    ' dimension and a centre mark put on a hole: the copy, saved over Drawings\P8.idw and reopened, carries them
+    ' all on the copied views, with the source's values, text, tolerance and places beside their views.
+    <Fact>
+    Public Sub CopyIdwKeepsWhatStandsOnTheCopiedViews()
+        Dim part = Plate("P8", 10, 6, 3, 0.34, 2, 3, 8, 3), def = part.ComponentDefinition
+        Dim sketch As PlanarSketch = def.Sketches.Add(CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X > 0.5))
+        Dim pts = _app.TransientObjects.CreateObjectCollection({sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(10, 2, 1.5))),
+                                                                sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(10, 4, 1)))})
+        def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, def.Features.HoleFeatures.CreateTapInfo(True, "ISO Metric profile", "M6x1", "6H", True), 2, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        part.Save()
+        Assembly("Z0", part)
+        Dim state = RoboDrawPart(_app, part, "CzescDopasujArkusz", False)
+        Steps(New ThisRule_Draw(_app, Nothing, False), state, "CzescWymiaruj")
+        Dim oSheet = CType(state("oSheet"), Sheet), source = CType(oSheet.Parent, DrawingDocument)
+        CType(oSheet.DrawingDimensions, DrawingDimensions).GeneralDimensions(1).Tolerance.SetToSymmetric(0.01)
+        Dim hole = CType(oSheet.DrawingViews(1).DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().First(Function(c) c.CurveType = CurveTypeEnum.kCircleCurve)
+        oSheet.Centermarks.Add(oSheet.CreateGeometryIntent(hole, PointIntentEnum.kCenterPointIntent))
+        Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
+        source.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "P8.idw"), False)
+        Dim before = OnTheViews(oSheet)
+
+        Run(New ThisRule_ROBOCOPYIDW(_app), "KopiujRysunek", source, oSheet, _app.TransientGeometry,
+            SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name), Nothing)
+
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P8.idw")), DrawingDocument).Sheets(1)
+        ' Four dimensions (one in section A), two ordinate sets, the mark and two thread notes.
+        Assert.Equal(9, before.Count)
+        Assert.Equal(before, OnTheViews(saved))
+    End Sub
+
+    ' What stands on a sheet's views, each as its view's name, what it is and shows, and where it stands from its view's centre.
+    Private Shared Function OnTheViews(s As Sheet) As List(Of String)
+        Dim viewOf = Function(i As Object) CType(CType(CType(i, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView)
+        Dim at = Function(p As Object, v As DrawingView) $"{Math.Round(CType(p, Point2d).X - v.Position.X, 6)} {Math.Round(CType(p, Point2d).Y - v.Position.Y, 6)}"
+        Dim dims = CType(s.DrawingDimensions, DrawingDimensions)
+        Return dims.GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) $"{viewOf(d.IntentOne).Name} {d.GetType().Name} {Math.Round(d.ModelValue, 6)} {d.Text.FormattedText} {d.Tolerance.ToleranceType} {d.Tolerance.Upper} {d.Tolerance.Lower} {at(d.Text.Origin, viewOf(d.IntentOne))}").
+            Concat(CType(dims.OrdinateDimensionSets, IEnumerable).Cast(Of OrdinateDimensionSet)().Select(Function(o) $"{viewOf(o.Members.Cast(Of OrdinateDimension)().First().Intent).Name} {o.DimensionType} " &
+                String.Join(" ", o.Members.Cast(Of OrdinateDimension)().Select(Function(m) at(CType(m.Intent, GeometryIntent).PointOnSheet, viewOf(m.Intent)))))).
+            Concat(CType(s.Centermarks, IEnumerable).Cast(Of Centermark)().Select(Function(m) $"{viewOf(m.AttachedEntity).Name} mark {at(m.Position, viewOf(m.AttachedEntity))}")).
+            Concat(CType(s.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().Select(Function(n) $"{viewOf(n.Intent).Name} {n.Text.Text} {at(n.Text.Origin, viewOf(n.Intent))}")).ToList()
+    End Function
+
     ' ROBO DRAW of a bent sheet-metal plate as its button starts it (manual mode), Main's flat-pattern steps
     ' between its spinner calls: a 100 x 60 x 2 mm plate with two holes and a 30 mm flange on its right edge is
     ' unfolded and shown; the user picks the flat pattern's top face as its contour and ends with Esc. The

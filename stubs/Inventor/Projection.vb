@@ -540,10 +540,11 @@ Namespace Inventor
             Next
         End Sub
 
-        ' The same view of the same model on another sheet, with its label and what stands on its curves (Annotate).
+        ' The same view of the same model on another sheet, at the scale it shows (before it is joined to its parent's
+        ' copy), with its label and what stands on its curves (Annotate).
         Friend Function CopyTo(target As Sheet) As DrawingView
             Dim c = If(TypeOf Me Is SectionDrawingView, New SectionDrawingView(), New DrawingView())
-            c.Name = Name : c.ReferencedDocument = ReferencedDocument : c.Position = Position.Copy() : c._scale = _scale : c.ScaleFromBase = ScaleFromBase
+            c.Name = Name : c.ReferencedDocument = ReferencedDocument : c.Position = Position.Copy() : c._scale = Scale : c.ScaleFromBase = ScaleFromBase
             c.ViewType = ViewType : c.Suppressed = Suppressed : c.ModelWidth = ModelWidth : c.ModelHeight = ModelHeight : c.Flat = Flat
             c.U = U : c.V = V : c.W = W : c._cu = _cu : c._cv = _cv : c.SectionLines = SectionLines
             Dim label = DirectCast(Me.Label, DrawingViewLabel), copied = DirectCast(c.Label, DrawingViewLabel)
@@ -593,9 +594,9 @@ Namespace Inventor
             Next
             Dim marks = DirectCast(target.Centermarks(), Centermarks)
             For Each m As Centermark In DirectCast(Sheet.Centermarks(), IEnumerable).Cast(Of Centermark)().ToList()
-                If TryCast(m, WorkFeatureCentermark)?.View Is Me Then marks.AddByWorkFeature(m.AttachedEntity, copy) : Continue For
+                If TryCast(m, WorkFeatureCentermark)?.View Is Me Then marks.AddByWorkFeature(m.AttachedEntity, copy).Visible = m.Visible : Continue For
                 Dim i = If(mine(m.AttachedEntity), again(m.AttachedEntity), Nothing)
-                If i IsNot Nothing Then marks.Add(DirectCast(i, GeometryIntent))
+                If i IsNot Nothing Then marks.Add(DirectCast(i, GeometryIntent)).Visible = m.Visible
             Next
             Dim notes = DirectCast(target.DrawingNotes, DrawingNotes)
             For Each n As HoleThreadNote In DirectCast(Sheet.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().ToList()
