@@ -671,6 +671,8 @@ Partial Public Class AnalizaTabeliIRzutow
         Try
             Dim table As HoleTable = oSheet.HoleTables.AddSelected(selection, _inventor.TransientGeometry.CreatePoint2d(view.Left, view.Top))
             If table Is Nothing Then Return none
+            ' COPY IDW tells the contour table from the hole table by this title.
+            table.Title = "KONTUR"
             TabelaKonturuZAnalizy = table
             Return Tuple.Create(True, CDbl(table.RangeBox.MaxPoint.X - table.RangeBox.MinPoint.X), CDbl(table.RangeBox.MaxPoint.Y - table.RangeBox.MinPoint.Y))
         Catch ex As Exception

@@ -113,7 +113,10 @@ Public Class TworzenieTabel
         If selection.Count < 3 Then Return Nothing
 
         Try
-            Return sheet.HoleTables.AddSelected(selection, punkt)
+            Dim tabela As HoleTable = sheet.HoleTables.AddSelected(selection, punkt)
+            ' COPY IDW tells the contour table from the hole table by this title.
+            tabela.Title = "KONTUR"
+            Return tabela
         Catch
             Return Nothing
         End Try

@@ -92,24 +92,28 @@ Public Class DrawingRunTests
         Return rebuilt
     End Function
 
-    ' ROBO DRAW of a part as its button starts it (manual mode), Main's steps between its spinner
-    ' calls: the user picks the 100 x 60 x 10 mm plate's top face as its contour and ends with Esc; the
-    ' drawing gets its views, sized by the model, dimensions, a hole table with a row per hole, a contour
+    ' ROBO DRAW of the part as its button starts it (manual mode), Main's steps between its spinner calls: the
+    ' user picks the plate's top face as its contour and ends with Esc; the drawing is saved as Drawings\<name>.idw.
+    Private Function RoboDrawPickingTheTop(part As PartDocument) As Dictionary(Of String, Object)
+        part.Activate()
+        Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
+        _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
+        Dim state = DrawState(_app, TypSymbolu.part)
+        Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery",
+              "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
+              "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz", "CzescWymiaruj", "CzescRozmiescWidoki", "CzescAktualizujRysunek",
+              "CzescTabele", "CzescSymboleIZapis")
+        Return state
+    End Function
+
+    ' ROBO DRAW of a part (manual mode), the user picking the 100 x 60 x 10 mm plate's top face as its contour:
+    ' the drawing gets its views, sized by the model, dimensions, a hole table with a row per hole, a contour
     ' table with a row per corner of the face, the sheet and scale that fit them, and is saved as Drawings\P1.idw.
     <Fact>
     Public Sub RoboDrawDrawsAPartFromThePickedContourAndSavesIt()
         Dim part = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
         Assembly("Z0", part)
-        part.Activate()
-        Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
-        _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
-        Dim rule As New ThisRule_Draw(_app, Nothing)
-        Dim state = DrawState(_app, TypSymbolu.part)
-
-        Steps(rule, state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery",
-              "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
-              "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz", "CzescWymiaruj", "CzescRozmiescWidoki", "CzescAktualizujRysunek",
-              "CzescTabele", "CzescSymboleIZapis")
+        Dim state = RoboDrawPickingTheTop(part)
 
         Assert.False(CType(state("CzescSprawdzBom"), RoboSaver.WynikAktualizacji).BrakBom)
         Assert.Empty(_app.CommandManager.PickAnswers)
@@ -255,6 +259,31 @@ Public Class DrawingRunTests
         Dim table = Assert.Single(saved.HoleTables.Cast(Of HoleTable)())
         Dim rows = table.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
+    End Sub
+
+    ' ROBO DRAW twice on one part (manual mode, its top face picked each time), then COPY IDW's copy (as in
+    ' CopyIdwRebuildsTheDrawingOnTheCurrentTemplate) of the drawing: the second run removed the first run's
+    ' contour points, so the part holds a ROBO_KONTUR work point per corner; the copy keeps the hole table's
+    ' rows and, told from it by its title KONTUR, the contour table, made again from those points.
+    <Fact>
+    Public Sub CopyIdwOfAPartDrawnTwiceKeepsItsHoleTableAndItsContourTable()
+        Dim part = Plate("P8", 10, 6, 1, 0.34, 2, 3, 8, 3)
+        Assembly("Z0", part)
+        RoboDrawPickingTheTop(part)
+        Dim drawing = CType(RoboDrawPickingTheTop(part)("oDrawingDoc"), DrawingDocument)
+        Dim corners = part.ComponentDefinition.WorkPoints.Cast(Of WorkPoint)().Where(Function(w) w.AttributeSets.NameIsUsed("ROBO_KONTUR"))
+        Assert.Equal({10.0, 0, 1, 10, 6, 1, 0, 6, 1, 0, 0, 1}, corners.SelectMany(Function(w) {w.Point.X, w.Point.Y, w.Point.Z}))
+        drawing.Activate()
+
+        Run(New ThisRule_ROBOCOPYIDW(_app), "KopiujRysunek", drawing, drawing.ActiveSheet, _app.TransientGeometry,
+            SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name), Nothing)
+
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P8.idw")), DrawingDocument).Sheets(1)
+        Dim tables = saved.HoleTables.Cast(Of HoleTable)().ToList()
+        Dim rows = Function(t As HoleTable) t.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)).Trim())
+        Assert.Equal({False, True}, tables.Select(Function(t) CStr(t.Title) = "KONTUR"))
+        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows(tables(0)))
+        Assert.Equal({"A1 100.00 0.00", "A2 100.00 60.00", "A3 0.00 60.00", "A4 0.00 0.00"}, rows(tables(1)))
     End Sub
 
     ' ROBO DRAW of a bent sheet-metal plate as its button starts it (manual mode), Main's flat-pattern steps

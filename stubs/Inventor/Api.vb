@@ -1542,9 +1542,6 @@ Namespace Inventor
                 SetValue("Color", value)
             End Set
         End Property
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
         Public Overridable Property DimensionConstraints As Object
             Get
                 Return GetValue("DimensionConstraints")
@@ -4723,9 +4720,6 @@ Namespace Inventor
                 SetValue("AttributeSets", value)
             End Set
         End Property
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
     End Class
 
     Partial Public Class WorkPointProxy

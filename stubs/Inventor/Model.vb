@@ -26,7 +26,7 @@ Namespace Inventor
             For Each n In {"X Axis", "Y Axis", "Z Axis"}
                 WorkAxes.AddItem(New WorkAxis() With {.Name = n, .Visible = False})
             Next
-            WorkPoints.AddItem(New WorkPoint() With {.Name = "Center Point", .Visible = False})
+            WorkPoints.AddItem(New WorkPoint() With {.Name = "Center Point", .Visible = False, .AttributeSets = New AttributeSets()})
             ' Collections without behaviour of their own start empty; a test fills them.
             SetValue("Sketches", New PlanarSketches(Me))
             SetValue("UserCoordinateSystems", New StubCollection())
@@ -330,16 +330,35 @@ Namespace Inventor
         Public Property Name As String = ""
         Public Property Visible As Boolean = True
         Public Property Point As Point
+        Friend Points As WorkPoints
+
+        ' Gone from its part's work points (and so from the saved part); it changes its part.
+        Public Sub Delete(Optional retainConsumedDependents As Boolean = False)
+            If Points Is Nothing Then Return
+            Points.RemoveItem(Me)
+            PartFeatures.Changed(Points.Owner)
+            Points = Nothing
+        End Sub
     End Class
 
     Partial Public Class WorkPoints
         Friend Owner As ComponentDefinition
 
-        ' A work point fixed at the point given, with no attribute sets yet; it changes its part.
+        ' A work point fixed at the point given, with no attribute sets yet, named by the first number
+        ' no point of the part has; it changes its part.
         Public Function AddFixed(point As Object, Optional construction As Boolean = False) As WorkPoint
-            Dim p = DirectCast(point, Point)
+            Dim p = DirectCast(point, Point), n = Count + 1
+            While Items.OfType(Of WorkPoint)().Any(Function(w) w.Name = "Work Point" & n.ToString())
+                n += 1
+            End While
             PartFeatures.Changed(Owner)
-            Return DirectCast(AddItem(New WorkPoint() With {.Name = "Work Point" & (Count + 1).ToString(), .Point = New Point(p.X, p.Y, p.Z), .AttributeSets = New AttributeSets()}), WorkPoint)
+            Return DirectCast(AddItem(New WorkPoint() With {.Name = "Work Point" & n.ToString(), .Point = New Point(p.X, p.Y, p.Z), .AttributeSets = New AttributeSets()}), WorkPoint)
+        End Function
+
+        Public Overrides Function AddItem(value As Object) As Object
+            Dim w = TryCast(value, WorkPoint)
+            If w IsNot Nothing Then w.Points = Me
+            Return MyBase.AddItem(value)
         End Function
     End Class
 

@@ -684,5 +684,10 @@ Namespace Inventor
                 SetValue(n, New Func(Of Object(), Object)(Function(a) DirectCast(a(0), Point2d).Copy()))
             Next
         End Sub
+
+        ' Gone from its view's sketches.
+        Public Sub Delete()
+            TryCast(TryCast(Parent, DrawingView)?.GetValue("Sketches"), DrawingSketches)?.RemoveItem(Me)
+        End Sub
     End Class
 End Namespace
