@@ -263,7 +263,7 @@ Public Class DrawingRunTests
 
     ' ROBO DRAW twice on one part (manual mode, its top face picked each time), then COPY IDW's copy (as in
     ' CopyIdwRebuildsTheDrawingOnTheCurrentTemplate) of the drawing: the second run removed the first run's
-    ' contour points, so the part holds a ROBO_KONTUR work point per corner; the copy keeps the hole table's
+    ' contour points, so the part saved holds a ROBO_KONTUR work point per corner; the copy keeps the hole table's
     ' rows and, told from it by its title KONTUR, the contour table, made again from those points.
     <Fact>
     Public Sub CopyIdwOfAPartDrawnTwiceKeepsItsHoleTableAndItsContourTable()
@@ -271,15 +271,16 @@ Public Class DrawingRunTests
         Assembly("Z0", part)
         RoboDrawPickingTheTop(part)
         Dim drawing = CType(RoboDrawPickingTheTop(part)("oDrawingDoc"), DrawingDocument)
-        Dim corners = part.ComponentDefinition.WorkPoints.Cast(Of WorkPoint)().Where(Function(w) w.AttributeSets.NameIsUsed("ROBO_KONTUR"))
+        Dim saved = CType(New Inventor.Application().Documents.Open(part.FullFileName), PartDocument)
+        Dim corners = saved.ComponentDefinition.WorkPoints.Cast(Of WorkPoint)().Where(Function(w) w.AttributeSets.NameIsUsed("ROBO_KONTUR"))
         Assert.Equal({10.0, 0, 1, 10, 6, 1, 0, 6, 1, 0, 0, 1}, corners.SelectMany(Function(w) {w.Point.X, w.Point.Y, w.Point.Z}))
         drawing.Activate()
 
         Run(New ThisRule_ROBOCOPYIDW(_app), "KopiujRysunek", drawing, drawing.ActiveSheet, _app.TransientGeometry,
             SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name), Nothing)
 
-        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P8.idw")), DrawingDocument).Sheets(1)
-        Dim tables = saved.HoleTables.Cast(Of HoleTable)().ToList()
+        Dim copy = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P8.idw")), DrawingDocument).Sheets(1)
+        Dim tables = copy.HoleTables.Cast(Of HoleTable)().ToList()
         Dim rows = Function(t As HoleTable) t.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)).Trim())
         Assert.Equal({False, True}, tables.Select(Function(t) CStr(t.Title) = "KONTUR"))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows(tables(0)))

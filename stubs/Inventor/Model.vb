@@ -333,7 +333,7 @@ Namespace Inventor
         Friend Points As WorkPoints
 
         ' Gone from its part's work points (and so from the saved part); it changes its part.
-        Public Sub Delete(Optional retainConsumedDependents As Boolean = False)
+        Public Sub Delete(Optional retainDependents As Boolean = False)
             If Points Is Nothing Then Return
             Points.RemoveItem(Me)
             PartFeatures.Changed(Points.Owner)
