@@ -117,4 +117,26 @@ Public Class HoleProjectionTests
         Assert.Equal({"ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 4762 M8x1.25 30.ipt @ A:1"}, Screws())
     End Sub
 
+    ' OTWORY RZUTY from a face whose only openings are slots: plate A with two slots (r 4.5 mm, centres 20 mm apart at
+    ' x 20..40 and 60..80 mm, y 30 mm) cut through by an extrusion of their sketch on its top face; B's top face, then
+    ' A's top face picked: the slots are taken as Ø9 openings and B gets the M8 threads at their middles.
+    <Fact>
+    Public Sub SlotsOnlySourceFaceIsProjected()
+        Dim source = Plate("A.ipt", 2, 3)
+        Dim sketch As PlanarSketch = source.ComponentDefinition.Sketches.Add(FaceZ(source, 1))
+        Dim at = Function(x As Double, y As Double) sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(x, y, 3)))
+        For Each x In {2.0, 6.0}
+            Dim a = at(x, 2.55), b = at(x + 2, 2.55), c = at(x + 2, 3.45), d = at(x, 3.45)
+            sketch.SketchLines.AddByTwoPoints(a, b) : sketch.SketchLines.AddByTwoPoints(c, d)
+            sketch.SketchArcs.AddByCenterStartEndPoint(at(x + 2, 3), b, c) : sketch.SketchArcs.AddByCenterStartEndPoint(at(x, 3), d, a)
+        Next
+        source.ComponentDefinition.Features.ExtrudeFeatures.AddByThroughAllExtent(sketch.Profiles.AddForSolid(), PartFeatureExtentDirectionEnum.kNegativeExtentDirection, PartFeatureOperationEnum.kCutOperation)
+        source.Save()
+        Dim occs = Assembly(source, _target)
+
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=False"}, Proxy(occs(1), FaceZ(_target, 1)), Proxy(occs(0), FaceZ(source, 1)), Nothing)
+
+        Assert.Equal({"M8x1.25 30,30", "M8x1.25 70,30"}, HoleWalls(Reopened(_target)))
+    End Sub
+
 End Class

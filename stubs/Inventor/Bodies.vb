@@ -997,6 +997,14 @@ Namespace Inventor
                 SetValue("EndPoint", value)
             End Set
         End Property
+
+        ' DistanceTo(point): the shortest distance from the segment (between its ends) to the point.
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name <> "DistanceTo" OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            Dim a = Xyz(StartPoint), ab = Sub3(Xyz(EndPoint), a), ap = Sub3(Xyz(args(0)), a)
+            Dim t = If(Dot(ab, ab) = 0, 0, Math.Max(0, Math.Min(1, Dot(ap, ab) / Dot(ab, ab))))
+            Return Norm(Sub3(ap, Scale(ab, t)))
+        End Function
     End Class
 
 End Namespace

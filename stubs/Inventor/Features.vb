@@ -270,7 +270,7 @@ Namespace Inventor
         End Function
 
         ' The entities joined end to end (a slot's lines and arcs); a circle is a loop of its own.
-        Private Shared Function Loops(entities As List(Of StubObject)) As List(Of List(Of StubObject))
+        Friend Shared Function Loops(entities As List(Of StubObject)) As List(Of List(Of StubObject))
             Dim ends = Function(e As StubObject) {e.GetValue("StartSketchPoint"), e.GetValue("EndSketchPoint")}.OfType(Of SketchPoint)().Select(Function(p) DirectCast(p.Geometry, Point2d))
             Dim found As New List(Of List(Of StubObject))
             For Each e In entities

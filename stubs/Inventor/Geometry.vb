@@ -624,6 +624,23 @@ Namespace Inventor
     Partial Public Class LineSegment2d
         Public Property StartPoint As Point2d
         Public Property EndPoint As Point2d
+
+        Public ReadOnly Property MidPoint As Point2d
+            Get
+                Return New Point2d((StartPoint.X + EndPoint.X) / 2, (StartPoint.Y + EndPoint.Y) / 2)
+            End Get
+        End Property
+
+        ' Where the segment meets another segment: that point, or Nothing when they are parallel or miss each other.
+        Public Function IntersectWithCurve(curve As Object, Optional tolerance As Object = Nothing) As ObjectsEnumerator
+            Dim other = DirectCast(curve, LineSegment2d)
+            Dim d = Sub3(Xyz(EndPoint), Xyz(StartPoint)), e = Sub3(Xyz(other.EndPoint), Xyz(other.StartPoint)), w = Sub3(Xyz(other.StartPoint), Xyz(StartPoint))
+            Dim den = d(0) * e(1) - d(1) * e(0)
+            If Math.Abs(den) < 0.000000000001 Then Return Nothing
+            Dim t = (w(0) * e(1) - w(1) * e(0)) / den, u = (w(0) * d(1) - w(1) * d(0)) / den, tol = 0.000001
+            If t < -tol OrElse t > 1 + tol OrElse u < -tol OrElse u > 1 + tol Then Return Nothing
+            Return New ObjectsEnumerator({New Point2d(StartPoint.X + t * d(0), StartPoint.Y + t * d(1))})
+        End Function
     End Class
 
     Partial Public Class TransientGeometry

@@ -83,7 +83,7 @@ Namespace Inventor
             Return ToPoint(Add3(Frame(0), Add3(Scale(Frame(1), q(0)), Scale(Frame(2), q(1)))))
         End Function
 
-        ' A point or vertex becomes a sketch point, a straight edge a line, a circular edge a circle.
+        ' A point or vertex becomes a sketch point, a straight edge a line, a circular edge a circle, an arc an arc.
         Private Function Project(entity As Object) As Object
             Dim native = If(TryCast(entity, EdgeProxy)?.NativeObject, entity)
             Dim geometry = If(TypeOf native Is Edge, DirectCast(native, Edge).Geometry, native)
@@ -94,6 +94,10 @@ Namespace Inventor
             If TypeOf geometry Is Circle Then
                 Dim c = DirectCast(geometry, Circle)
                 Return GetValue("SketchCircles").AddByCenterRadius(ToSketch(c.Center), CDbl(c.Radius))
+            End If
+            If TypeOf geometry Is Arc3d Then
+                Dim a = DirectCast(geometry, Arc3d)
+                Return SketchArcs.AddByCenterStartEndPoint(ToSketch(a.Center), ToSketch(a.StartPoint), ToSketch(a.EndPoint))
             End If
             If TypeOf geometry Is Point Then Return SketchPoints.Add(ToSketch(geometry), False)
             Dim point = TryCast(CallByName(native, "Point", CallType.Get), Point)
@@ -220,6 +224,9 @@ Namespace Inventor
             a.StartSketchPoint = points.PointOf(startPoint)
             a.EndSketchPoint = points.PointOf(endPoint)
             a.Radius = DirectCast(a.CenterSketchPoint.Geometry, Point2d).DistanceTo(a.StartSketchPoint.Geometry)
+            Dim g As New Arc2d() With {.StartPoint = a.StartSketchPoint.Geometry.Copy(), .EndPoint = a.EndSketchPoint.Geometry.Copy()}
+            g.SetValue("Center", a.CenterSketchPoint.Geometry.Copy()) : g.SetValue("Radius", a.Radius)
+            a.Geometry = g
             a.Construction = False
             Items.Add(a)
             Return a
@@ -308,7 +315,8 @@ Namespace Inventor
         End Property
     End Class
 
-    ' A solid profile: the curves given, else the sketch's closed loops of lines, arcs and circles that are not construction.
+    ' A solid profile: the curves given, else the sketch's lines, arcs and circles that are not construction; a path for
+    ' each closed loop of them (joined end to end, a circle on its own).
     Public Class Profiles
         Inherits StubCollection
         Private ReadOnly _sketch As PlanarSketch
@@ -318,20 +326,23 @@ Namespace Inventor
         End Sub
 
         Public Function AddForSolid(Optional combine As Boolean = True, Optional entities As Object = Nothing, Optional reserved As Object = Nothing) As Profile
-            Dim path As New ProfilePath()
+            Dim curves As New List(Of StubObject)
             Dim groups = If(TypeOf entities Is IEnumerable, {DirectCast(entities, IEnumerable)},
                             {DirectCast(_sketch.SketchLines, IEnumerable), DirectCast(_sketch.SketchArcs, IEnumerable), DirectCast(_sketch.GetValue("SketchCircles"), IEnumerable)})
             For Each group In groups
                 For Each e As SketchEntity In group
-                    If CBool(If(e.Construction, False)) Then Continue For
-                    Dim pe As New ProfileEntity() With {.SketchEntity = e}
-                    path.AddItem(pe)
+                    If Not CBool(If(e.Construction, False)) Then curves.Add(e)
                 Next
             Next
-            If path.Count = 0 Then Throw New InvalidOperationException("The sketch has no closed profile.")
-            path.Closed = True
+            If curves.Count = 0 Then Throw New InvalidOperationException("The sketch has no closed profile.")
             Dim profile As New Profile() With {.Parent = _sketch}
-            profile.AddItem(path)
+            For Each region In ExtrudeFeatures.Loops(curves)
+                Dim path As New ProfilePath() With {.Closed = True}
+                For Each e In region
+                    path.AddItem(New ProfileEntity() With {.SketchEntity = e})
+                Next
+                profile.AddItem(path)
+            Next
             Items.Add(profile)
             Return profile
         End Function
