@@ -29,11 +29,11 @@ Module LorbetorThreadSleeveInfoHelper
         Dim tuleje As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
 
-        ' Stops at the first feature that is the start position returned above, so features from
-        ' that point on are not examined.
+        ' Stops at the first feature below End of Part (the second position returned above; Nothing
+        ' when End of Part is at the bottom), so features from that point on are not examined.
         For Each pf As PartFeature In partFeats
 
-            If pf Is oStartOfPart Then
+            If pf Is oEndOfPart Then
                 Exit For
             End If
 

@@ -237,6 +237,26 @@ Public Class DrawingDimsTests
                           End Sub)
     End Sub
 
+    ' ROBO DRAW's dimension step (CzescWymiaruj) on a 10 x 6 x 2 cm block whose last feature is an M12x1.5 hole
+    ' tapped through its top: the drawing's notes get the thread sleeve's (UWAGA6).
+    <Fact>
+    Public Sub LastFeaturesFineThreadGetsTheSleeveNote()
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Dim def = part.ComponentDefinition, box = _tg.CreateBox()
+        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(10, 6, 2))
+        StandInParts.Import(part, _app.TransientBRep.CreateSolidBlock(box))
+        Dim sketch As PlanarSketch = def.Sketches.Add(CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
+        Dim pts = _app.TransientObjects.CreateObjectCollection()
+        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_tg.CreatePoint(5, 3, 2))))
+        Dim holes = def.Features.HoleFeatures
+        holes.AddDrilledByThroughAllExtent(pts, holes.CreateTapInfo(True, "ISO Metric profile", "M12x1.5", "6H", True), PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        Dim state = RoboDrawPart(_app, part, "CzescDopasujArkusz", False)
+        Steps(New ThisRule_Draw(_app, Nothing, False), state, "CzescWymiaruj")
+
+        Assert.Equal("6. Pod otwory M12x1,5 wkręcić ""na kleju"" tuleje gwintowane M12x1,5/M8",
+                     CType(state("oDrawingDoc"), DrawingDocument).PropertySets("Inventor User Defined Properties")("UWAGA6").Value)
+    End Sub
+
 End Class
 
 

@@ -3289,9 +3289,6 @@ Namespace Inventor
         Public Overridable Function Features(ParamArray args As Object()) As Object
             Return Invoke("Features", args)
         End Function
-        Public Overridable Function GetEndOfPartPosition(ParamArray args As Object()) As Object
-            Return Invoke("GetEndOfPartPosition", args)
-        End Function
         Public Overridable Function IsContentMember(ParamArray args As Object()) As Object
             Return Invoke("IsContentMember", args)
         End Function

@@ -133,6 +133,8 @@ Namespace Inventor
                                                                              {"Block", b.Pieces.IndexOf(l.Block)}, {"Sheet", b.Pieces.IndexOf(l.Sheet)}, {"Fold", New JArray(l.S, l.SS, l.F, l.SF, l.S0, l.FB, l.T)}}
                                                                      End Function))
             End If
+            ' A part's features in the order they were made.
+            If part IsNot Nothing Then o("FeatureOrder") = New JArray(DirectCast(part.GetValue("Features"), PartFeatures).Cast(Of PartFeature)().Select(Function(f) Token(f.Name)))
             o("Parameters") = New JArray(def.Parameters.Cast(Of Parameter)().Select(Function(p) New JObject From {
                 {"Name", p.Name}, {"Units", p.Units}, {"User", p.IsUserParameter}, {"Expression", p.Expression}, {"Value", Token(p.Value)}}))
             o("WorkPlanes") = New JArray(def.WorkPlanes.Cast(Of WorkPlane)().Select(Function(w) New JObject From {{"Name", w.Name}, {"Visible", w.Visible}}))
@@ -612,6 +614,12 @@ Namespace Inventor
                     Dim b = bodies(CInt(ft("Body"))), f = Doubles(ft("Fold"))
                     Dim lay As New FlangeFold() With {.Block = b.Pieces(CInt(ft("Block"))), .Sheet = b.Pieces(CInt(ft("Sheet"))), .S = CInt(f(0)), .SS = CInt(f(1)), .F = CInt(f(2)), .SF = CInt(f(3)), .S0 = f(4), .FB = f(5), .T = f(6)}
                     DirectCast(sheetMetal.GetValue("Features"), SheetMetalFeatures).FlangeFeatures.Keep(CStr(ft("Name")), ParameterOf(ft("Angle")), ParameterOf(ft("Distance")), lay)
+                Next
+            End If
+            If part IsNot Nothing AndAlso o("FeatureOrder") IsNot Nothing Then
+                Dim made = DirectCast(part.GetValue("Features"), PartFeatures).Cast(Of PartFeature)().ToList()
+                For Each n In o("FeatureOrder")
+                    made.FirstOrDefault(Function(f) Equals(f.Name, Value(n)))?.Remade()
                 Next
             End If
             If o("FlatPattern") IsNot Nothing AndAlso TypeOf def Is SheetMetalComponentDefinition Then

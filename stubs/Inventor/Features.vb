@@ -21,12 +21,49 @@ Namespace Inventor
         Public ReadOnly Property ChamferFeatures As New StubCollection()
         Public ReadOnly Property FilletFeatures As New StubCollection()
 
+        ' The part's features, as its browser lists them: in the order they were made.
+        Protected Overridable Function Made() As IEnumerable(Of PartFeature)
+            Return New StubCollection() {HoleFeatures, NonParametricBaseFeatures, DeleteFaceFeatures, ExtrudeFeatures}.SelectMany(Function(c) c.Cast(Of PartFeature)())
+        End Function
+
+        Private Sub Refresh()
+            Items.Clear()
+            Items.AddRange(Made().OrderBy(Function(f) f.MadeAt))
+        End Sub
+
+        Public Overrides Function GetEnumerator() As IEnumerator
+            Refresh() : Return MyBase.GetEnumerator()
+        End Function
+
+        Public Overrides ReadOnly Property Count As Integer
+            Get
+                Refresh() : Return MyBase.Count
+            End Get
+        End Property
+
+        Default Public Overrides ReadOnly Property Item(index As Object) As Object
+            Get
+                Refresh() : Return MyBase.Item(index)
+            End Get
+        End Property
+
         ' A new feature, sketch or work plane leaves the part changed and waiting for its update.
         Friend Shared Sub Changed(def As ComponentDefinition)
             Dim part = TryCast(def?.Document, PartDocument)
             If part Is Nothing Then Return
             part.RequiresUpdate = True
             part.Dirty = True
+        End Sub
+    End Class
+
+    ' Each feature is stamped when it is made (read from its part's file, in the order the file keeps), so its part
+    ' lists its features in the order they were made.
+    Partial Public Class PartFeature
+        Private Shared _lastMade As Long
+        Friend MadeAt As Long = Threading.Interlocked.Increment(_lastMade)
+
+        Friend Sub Remade()
+            MadeAt = Threading.Interlocked.Increment(_lastMade)
         End Sub
     End Class
 
@@ -513,6 +550,10 @@ Namespace Inventor
         End Sub
 
         Public ReadOnly Property FlangeFeatures As FlangeFeatures
+
+        Protected Overrides Function Made() As IEnumerable(Of PartFeature)
+            Return MyBase.Made().Concat(FlangeFeatures.Cast(Of PartFeature)())
+        End Function
     End Class
 
     ' Flanges on a straight edge of the sheet's block (square to the axes, as the stand-in's blocks are),

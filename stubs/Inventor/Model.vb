@@ -66,6 +66,13 @@ Namespace Inventor
 
         ' The part's iMate definitions: none, the stand-in makes no iMates.
         Public ReadOnly Property iMateDefinitions As New StubCollection()
+
+        ' End of Part stands below the part's last feature (the stand-in has no way to move it): After is that feature
+        ' (Nothing in a part with none), Before Nothing.
+        Public Overridable Sub GetEndOfPartPosition(ByRef After As Object, ByRef Before As Object)
+            After = DirectCast(GetValue("Features"), PartFeatures).Cast(Of Object)().LastOrDefault()
+            Before = Nothing
+        End Sub
     End Class
 
     ' A sheet metal part is bent by its flanges (Features.FlangeFeatures), a bend each. Its flat pattern

@@ -45,7 +45,7 @@ Namespace Inventor
             Items.Remove(value)
         End Sub
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Public Overridable Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Items.ToList().GetEnumerator()
         End Function
 
