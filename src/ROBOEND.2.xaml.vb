@@ -94,7 +94,7 @@ Partial Public Class ROBOEND
 
     End Function
 
-    Private Async Function GenerateMap(ByVal activeDoc As AssemblyDocument, ByVal wyslaneFolder As String, buildStartTime As Date, ByVal token As CancellationToken) As Task
+    Private Async Function GenerateMap(ByVal activeDoc As AssemblyDocument, ByVal wyslaneFolder As String, buildStartTime As Date, ByVal token As CancellationToken, otwarteUzytkownika As HashSet(Of String)) As Task
 
         uiDispatcher.Invoke(Sub()
                                 lblDetailProgress4.Text = $"MAPA{vbCrLf}Możesz iść na kawę :)"
@@ -146,7 +146,7 @@ Partial Public Class ROBOEND
                                    Dim idwCopy = idw
                                    uiDispatcher.Invoke(Sub() lblDetailProgress4.Text = $"MAPA {doneCount + failedFiles.Count + 1} z {totalCount}: {idwCopy.Name}")
                                    Try
-                                       ROBOENDMapa.ZapiszMapeRysunku(_inventor, idw, mapFolder)
+                                       ROBOENDMapa.ZapiszMapeRysunku(_inventor, idw, mapFolder, otwarteUzytkownika)
                                        doneCount += 1
                                    Catch ex As Exception
                                        failedFiles.Add(idw.Name & ": " & ex.Message)
@@ -222,15 +222,15 @@ End Class
 ''' folder: the picture name_MAPA.png in the map folder.
 ''' </summary>
 Friend Module ROBOENDMapa
-    Friend Sub ZapiszMapeRysunku(app As Inventor.Application, idw As FileInfo, mapFolder As String)
-        ' A drawing the user already had open stays open with its unsaved changes.
-        Dim bylOtwarty As Boolean = app.Documents.Cast(Of Document)().Any(Function(d) String.Equals(d.FullFileName, idw.FullName, StringComparison.OrdinalIgnoreCase))
+    Friend Sub ZapiszMapeRysunku(app As Inventor.Application, idw As FileInfo, mapFolder As String, otwarteUzytkownika As HashSet(Of String))
+        ' A drawing the user had open when START was pressed stays open with its unsaved changes; any other,
+        ' which the PDF and DXF steps left open, is closed.
         Dim drawing = app.Documents.Open(idw.FullName, True)
         drawing.Activate()
         With app.ActiveView.Camera
             .Fit() : .Apply()
             .SaveAsBitmap(System.IO.Path.Combine(mapFolder, System.IO.Path.GetFileNameWithoutExtension(idw.Name) & "_MAPA.png"), 1300, 800)
         End With
-        If Not bylOtwarty Then drawing.Close(True)
+        If Not otwarteUzytkownika.Contains(idw.FullName) Then drawing.Close(True)
     End Sub
 End Module

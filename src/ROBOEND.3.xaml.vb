@@ -91,6 +91,8 @@ Partial Public Class ROBOEND
         End If
 
         Dim drawings As New HashSet(Of String)(lstRysunki.Items.OfType(Of ListViewItemModel)().Where(Function(i) i.IsSelected).Select(Function(i) i.FullFilePath), StringComparer.OrdinalIgnoreCase)
+        ' PDF i DXF zostawiają otwarte rysunki, które otworzyły; MAPA zamyka je, a te otwarte przez użytkownika przed START zostawia.
+        Dim otwarteUzytkownika As New HashSet(Of String)(_inventor.Documents.Cast(Of Document)().Select(Function(d) d.FullFileName), StringComparer.OrdinalIgnoreCase)
         Dim wyslaneFolder = Path.Combine(SelectedFolderPath, WYSLANE_FOLDER)
         buildStartTime = DateTime.Now
         _cancellation = New CancellationTokenSource()
@@ -117,7 +119,7 @@ Partial Public Class ROBOEND
             lblProgress.Text = "7/9 STP reprezentacji"
             Await GenerateSTPFromViewRepsToSTPFolder(activeDoc, STP_VIEW_KEYWORD, buildStartTime, token)
             lblProgress.Text = "8/9 MAPA"
-            Await GenerateMap(activeDoc, wyslaneFolder, buildStartTime, token)
+            Await GenerateMap(activeDoc, wyslaneFolder, buildStartTime, token, otwarteUzytkownika)
             lblProgress.Text = "9/9 WIDOK"
             Await GenerateJPG(activeDoc, "JPG", SelectedFolderPath, buildStartTime, token)
 
