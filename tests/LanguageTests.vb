@@ -21,19 +21,22 @@ Public Class LanguageTests
 
     ' After a restart with English stored, the add-in's start applies it before it builds the ribbon
     ' (PrzedWstazka, which Activate calls; Activate itself can't load under Mono): ROBO DRAW's box for an
-    ' unsupported document is in English before any window has run.
+    ' unsupported document is in English before any window has run, on a machine whose language is Polish.
     <Fact>
     Public Sub StoredLanguageIsAppliedAtStart()
         Dim saved = MySettings.Default.Language
+        Dim machineLanguage = Threading.Thread.CurrentThread.CurrentUICulture
         Try
             MySettings.Default.Language = "en"
             Strings.Culture = Nothing ' a new session: no language applied yet
+            Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("pl")
 
             GetType(Global.EVTAVO.RibbonAddIn.StandardAddInServer).GetMethod("PrzedWstazka", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static) _
                 .Invoke(Nothing, {New Inventor.Application()})
 
             Assert.Equal("Unsupported document type.", Strings.NieobslugiwanyTyp)
         Finally
+            Threading.Thread.CurrentThread.CurrentUICulture = machineLanguage
             MySettings.Default.Language = saved
             LocalizationManager.ApplyLanguage("pl")
         End Try
