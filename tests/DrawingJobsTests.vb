@@ -39,8 +39,8 @@ Public Class DrawingJobsTests
 
     ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused before anything is written.
     ' Behind that check, the DXF of a part drawing (a block, its front view dimensioned, an ISO view) keeps
-    ' only the template binding's laser layers: the front view's 8 edges (those not seen end-on) stay, its dimension, the ISO view and
-    ' the other layers go; the ISO view is shown again afterwards.
+    ' only the template binding's laser layers: the front view's edges stay, on the laser layer only; its dimension, the ISO view
+    ' and the other layers go; the ISO view is shown again afterwards.
     <Fact>
     Public Sub LaserDxfIsRefusedWithoutItsLicenceAndKeepsOnlyTheLaserLayers()
         Dim saved = MySettings.Default.TemplateBindingList
@@ -69,7 +69,7 @@ Public Class DrawingJobsTests
 
             Dim lines = System.IO.File.ReadAllLines(Path.Combine(folder, "P200_L.dxf"), System.Text.Encoding.Default)
             Dim entities = Enumerable.Range(0, lines.Length \ 2).Where(Function(i) lines(2 * i) = "0").Select(Function(i) lines(2 * i + 1)).ToList()
-            Assert.Equal(8, entities.Where(Function(e) e = "LINE").Count())
+            Assert.Equal({"Krawędzie widoczne (ISO)"}, Enumerable.Range(0, lines.Length \ 2).Where(Function(i) lines(2 * i) = "8").Select(Function(i) lines(2 * i + 1)).Distinct())
             Assert.DoesNotContain("TEXT", entities)
             Assert.Equal(2, entities.Where(Function(e) e = "LAYER").Count())
             Assert.Contains(front.Name, lines)

@@ -82,9 +82,11 @@ Public Class RoboInsertTests
     End Function
 
     ' Three holes picked (one twice, ESC ends), then the screw's edge as pattern: Start's steps put the pattern
-    ' into the first hole, zoom onto it, and after the window (axes aligned, 4 mm) put a copy of the screw,
-    ' placed where the pattern stands, into each further hole, every fastener with the window's axes and
-    ' offset and in the model pane's NORMALIA folder, which the saved assembly keeps; the transaction ends.
+    ' into the first hole, zoom onto it, and after the window (axes aligned, 4 mm) put a copy of the screw
+    ' into each further hole: an insert constraint of the hole's edge and the copy's edge, with the window's
+    ' axes and offset, every fastener in the model pane's NORMALIA folder, which the saved assembly keeps with
+    ' the three screws and their constraints; the transaction ends. (Where a screw stands is the constraint
+    ' solver's, which the stand-in has not.)
     <Fact>
     Public Sub InsertFillsEveryPickedHole()
         Dim holes = {CircleAt(_plate, 2), CircleAt(_plate, 5), CircleAt(_plate, 8)}
@@ -119,7 +121,7 @@ Public Class RoboInsertTests
         Dim reopened = CType(New Inventor.Application().Documents.Open(_asm.FullFileName), AssemblyDocument)
         Dim occs = reopened.ComponentDefinition.Occurrences.Cast(Of ComponentOccurrence)().Skip(1).ToList()
         Assert.Equal(3, reopened.ComponentDefinition.Constraints.Count)
-        Assert.All(occs, Sub(o) Assert.Equal({"SRUBA M8.ipt", 5.0}, {IO.Path.GetFileName(CStr(o.Definition.Document.FullFileName)), o.Transformation.Cell(3, 4)}))
+        Assert.Equal(Enumerable.Repeat("SRUBA M8.ipt", 3), occs.Select(Function(o) IO.Path.GetFileName(CStr(o.Definition.Document.FullFileName))))
         Dim kept = Folders(reopened).Single()
         Assert.Equal("NORMALIA", kept.Name)
         Assert.Equal(fasteners.Select(Function(o) o.Name), kept.BrowserNodes.Cast(Of BrowserNode)().Select(Function(n) CType(n.NativeObject, ComponentOccurrence).Name))
