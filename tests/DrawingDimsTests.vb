@@ -237,6 +237,39 @@ Public Class DrawingDimsTests
                           End Sub)
     End Sub
 
+    ' ROBO DRAW's dimension step (CzescWymiaruj) on a 10 x 6 x 3 cm block with a hole drilled 2 deep into its right face
+    ' at (y, z) (1.5, 1), a half-round groove (r 1) run along its top at y 4, and a slot through it from the top (r 0.4,
+    ' centres x 3 and 6 at y 1.5). WIDOK LEWY shows z across and y up: the groove's points join the sets the side-hole
+    ' step made there for the hole (its z 3; its y 3, 4, 5 and the block's 6). The slot's two hole table rows, of one
+    ' description, share one tag.
+    <Fact>
+    Public Sub SideViewCutouts_JoinTheHolesOrdinateSets_AndTableRowsOfOneDescriptionShareATag()
+        Dim brep = _app.TransientBRep, box = _tg.CreateBox(), slot = _tg.CreateBox()
+        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(10, 6, 3))
+        slot.Extend(_tg.CreatePoint(3, 1.1, -1)) : slot.Extend(_tg.CreatePoint(6, 1.9, 4))
+        Dim block = brep.CreateSolidBlock(box)
+        For Each tool In {brep.CreateSolidCylinderCone(_tg.CreatePoint(-1, 4, 3), _tg.CreatePoint(11, 4, 3), 1, 1, 1), brep.CreateSolidBlock(slot),
+                          brep.CreateSolidCylinderCone(_tg.CreatePoint(3, 1.5, -1), _tg.CreatePoint(3, 1.5, 4), 0.4, 0.4, 0.4), brep.CreateSolidCylinderCone(_tg.CreatePoint(6, 1.5, -1), _tg.CreatePoint(6, 1.5, 4), 0.4, 0.4, 0.4)}
+            brep.DoBoolean(block, tool, BooleanTypeEnum.kBooleanTypeDifference)
+        Next
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        StandInParts.Import(part, block)
+        Dim def = part.ComponentDefinition
+        Dim sketch As PlanarSketch = def.Sketches.Add(CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X > 0.5))
+        Dim pts = _app.TransientObjects.CreateObjectCollection()
+        pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_tg.CreatePoint(10, 1.5, 1))))
+        def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, 0.4, 2, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        Dim state = RoboDrawPart(_app, part, "CzescDopasujArkusz", False)
+        Steps(New ThisRule_Draw(_app, Nothing, False), state, "CzescWymiaruj")
+
+        Dim sheet = CType(state("oSheet"), Sheet), v = sheet.DrawingViews.Cast(Of DrawingView)().First(Function(w) w.Name = "WIDOK LEWY")
+        Dim s As Double = v.Scale, bottom As Double = v.Top - v.Height
+        Dim made = Ordinates(v)
+        Assert.Equal({0.0, 1, 3}.Select(Function(z) Math.Round(v.Left + z * s, 6)).ToArray(), made(0).Item2.OrderBy(Function(x) x).ToArray())
+        Assert.Equal({0.0, 1.5, 3, 4, 5, 6}.Select(Function(y) Math.Round(bottom + y * s, 6)).ToArray(), made(1).Item2.Distinct().OrderBy(Function(y) y).ToArray())
+        Assert.Equal({"A1", "A1"}, sheet.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) CStr(r.HoleTag.Text)))
+    End Sub
+
 End Class
 
 

@@ -417,6 +417,17 @@ Namespace Inventor
         End Function
     End Class
 
+    ' A member added to an ordinate set stands on its intent, as the set's other members do.
+    Partial Public Class OrdinateDimensionSet
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            If name <> "AddMember" OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
+            Dim members = DirectCast(GetValue("Members"), IEnumerable).Cast(Of Object)().ToList()
+            members.Add(args(0))
+            SetValue("Members", New ObjectCollection(members))
+            Return New OrdinateDimension(args(0))
+        End Function
+    End Class
+
     ' A dimension's (or thread note's) text: it shows its formatted text (a thread note its own format, when set),
     ' the value in mm for <DimensionValue/>, formatting removed; its box is centred on its origin, as high as the drawing's text (0.35 cm) and as wide
     ' as what it shows, a character as wide as the text is high. A new formatted text changes the drawing.
@@ -726,8 +737,22 @@ Namespace Inventor
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If name = "Delete" AndAlso Not HasValue(name) Then TryCast(GetValue("Owner"), StubCollection)?.RemoveItem(Me) : Return Nothing
             If name = "Export" AndAlso Not HasValue(name) Then Export(CStr(args(0)), If(args.Length > 2, TryCast(args(2), NameValueMap), Nothing)) : Return Nothing
+            If name = "MatchCustomHoles" AndAlso Not HasValue(name) Then MatchCustomHoles(DirectCast(args(0), IEnumerable)) : Return Nothing
             Return MyBase.Invoke(name, args)
         End Function
+
+        ' Custom holes (centre marks) made the same: each tag given takes the first one's text, in its
+        ' row's tag cell too. A tag of a row that is no centre mark's is refused.
+        Private Sub MatchCustomHoles(holeTags As IEnumerable)
+            Dim tags = holeTags.Cast(Of HoleTag)().ToList()
+            Dim rows = tags.Select(Function(t) HoleTableRows.Cast(Of HoleTableRow)().FirstOrDefault(Function(r) r.HoleTag Is t)).ToList()
+            If rows.Any(Function(r) Not TypeOf r?.ReferencedHole Is Centermark) Then Throw New ArgumentException("A hole tag given is no centre mark's.")
+            Dim i = Columns().FindIndex(Function(c) CType(c.PropertyType, HolePropertyEnum) = HolePropertyEnum.kHoleTagHoleProperty)
+            For Each r In rows
+                r.HoleTag.Text = tags(0).Text
+                If i >= 0 AndAlso i < r.Count Then DirectCast(r(i + 1), HoleTableCell).Text = CStr(tags(0).Text)
+            Next
+        End Sub
 
         ' A CSV file: the title (when IncludeTitle is on), the columns' titles, then a row per hole in
         ' the columns' order, each field quoted; X and Y with the decimal comma of the users' Polish export.
