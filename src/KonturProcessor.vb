@@ -181,7 +181,7 @@ Public Class KonturProcessor
 
         oDoc = doc
         ThisApplication = app
-        IsAutoStart = isAutoStart
+        Me.IsAutoStart = isAutoStart
 
         oCompDef = CType(oDoc.ComponentDefinition, Inventor.ComponentDefinition)
     End Sub
