@@ -335,6 +335,34 @@ Public Class DrawingRunTests
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
+    ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on a 100 x 60 x 10 mm plate
+    ' whose right end is rounded (a half round of r 5 mm lying along y, imported with it): the camera sees the round,
+    ' so the contour is taken from it with the plate's flat faces, chosen by the job (a pick left queued is not asked
+    ' for); the closed plate then has no edge of one of them alone, and no contour is made (not one of the round's
+    ' rim): no ROBO_KONTUR point, no contour table in R1.idw.
+    <Fact>
+    Public Sub MassDrawTakesARoundedEndIntoTheContoursFaces()
+        Dim tg = _app.TransientGeometry, brep = _app.TransientBRep, box = tg.CreateBox()
+        box.Extend(tg.CreatePoint(0, 0, 0)) : box.Extend(tg.CreatePoint(9.5, 6, 1))
+        Dim plate = brep.CreateSolidBlock(box)
+        brep.DoBoolean(plate, brep.CreateSolidCylinderCone(tg.CreatePoint(9.5, 0, 0.5), tg.CreatePoint(9.5, 6, 0.5), 0.5, 0.5, 0.5), BooleanTypeEnum.kBooleanTypeUnion)
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Import(part, plate)
+        part.PropertySets("Design Tracking Properties")("Part Number").Value = "R1"
+        part.SaveAs(Path.Combine(_ws, "R1.ipt"), False)
+        Assembly("Z4", part)
+        Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
+        MassDrawUpToItsList(mass, state)
+        state("normalDocPath") = CType(state("normalDocsToGenerate"), List(Of String)).Single(Function(f) f.EndsWith("R1.ipt"))
+        _app.CommandManager.PickAnswers.Enqueue(part.ComponentDefinition.SurfaceBodies(1).Faces(1))
+        Steps(mass, state, "MassDokumentStart", "MassRysujDokument")
+
+        Assert.Single(_app.CommandManager.PickAnswers)
+        Assert.Empty(CType(GetType(ThisRule_MassDraw).GetField("errorList", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), List(Of String)))
+        Assert.DoesNotContain(part.ComponentDefinition.WorkPoints.Cast(Of WorkPoint)(), Function(w) w.AttributeSets IsNot Nothing AndAlso w.AttributeSets.NameIsUsed("ROBO_KONTUR"))
+        Assert.Empty(CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "R1.idw")), DrawingDocument).Sheets(1).HoleTables)
+    End Sub
+
     ' ROBO FORM, its window's step (the window is WPF), on the bent plate's drawing Drawings\B3.idw made by ROBO
     ' DRAW's flat-pattern steps and opened again: with note 8 only, the drawing's model has bends, so the lower
     ' left corner gets the sheet-metal symbol (UWAGA: 1, a part gets LD), its text (2.8 x 0.35 cm) scaled to

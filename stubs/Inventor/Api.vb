@@ -4299,14 +4299,19 @@ Namespace Inventor
                 SetValue("Area", value)
             End Set
         End Property
-        Public Overridable Function GetPointAtParam(ParamArray args As Object()) As Object
-            Return Invoke("GetPointAtParam", args)
-        End Function
+        ' Inventor fills its ByRef argument: x, y, z per u, v pair.
+        Public Overridable Sub GetPointAtParam(ByRef Params As Double(), ByRef Points As Double())
+            If Not HasValue("GetPointAtParam") AndAlso _face IsNot Nothing Then Points = PointsAt(Params) : Return
+            Dim r = TryCast(Invoke("GetPointAtParam", New Object() {Params}), Double())
+            If r IsNot Nothing Then Points = r
+        End Sub
         Public Overridable Function IsParamOnFace(ParamArray args As Object()) As Object
+            If Not HasValue("IsParamOnFace") AndAlso _face IsNot Nothing Then Return ParamOnFace(DirectCast(args(0), Double()))
             Return Invoke("IsParamOnFace", args)
         End Function
         Public Overridable Property ParamRangeRect As Object
             Get
+                If Not HasValue("ParamRangeRect") AndAlso _face IsNot Nothing Then Return ParamRange()
                 Return GetValue("ParamRangeRect")
             End Get
             Set(value As Object)

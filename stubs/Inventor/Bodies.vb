@@ -908,6 +908,54 @@ Namespace Inventor
                 Return box
             End Get
         End Property
+
+        ' Its parameters u, v: on a plane the distances from its root point along two directions in it,
+        ' on a cylinder the angle about its axis and the distance along it from its base point. The
+        ' frame: that point, the plane's normal or the axis, and two unit vectors square to it.
+        Private Function Frame() As Double()()
+            Dim c = TryCast(_face.Geometry, Cylinder), pl = TryCast(_face.Geometry, Plane)
+            Dim o = If(c Is Nothing, Xyz(pl.RootPoint), Xyz(c.BasePoint)), n = If(c Is Nothing, Xyz(pl.Normal), Xyz(c.AxisVector)), u = Perpendicular(n)
+            Return {o, n, u, Cross(n, u)}
+        End Function
+
+        Private Function PointAt(u As Double, v As Double) As Double()
+            Dim f = Frame(), c = TryCast(_face.Geometry, Cylinder)
+            If c Is Nothing Then Return Add3(f(0), Add3(Scale(f(2), u), Scale(f(3), v)))
+            Return Add3(Add3(f(0), Scale(f(1), v)), Add3(Scale(f(2), c.Radius * Math.Cos(u)), Scale(f(3), c.Radius * Math.Sin(u))))
+        End Function
+
+        Private Function PointsAt(params As Double()) As Double()
+            Return Enumerable.Range(0, params.Length \ 2).SelectMany(Function(i) PointAt(params(2 * i), params(2 * i + 1))).ToArray()
+        End Function
+
+        ' The point of those parameters is where the body has this face.
+        Private Function ParamOnFace(params As Double()) As Boolean
+            Return DirectCast(_face.SurfaceBody, SurfaceBody).OnFace(_face, PointAt(params(0), params(1)), 0.00001)
+        End Function
+
+        ' The face's span in its parameters: its range box's along the plane's directions or the axis;
+        ' about the axis, the angles (at 5° steps, halfway along) where the wall is face, but for the
+        ' widest gap between them.
+        Private Function ParamRange() As Box2d
+            Dim f = Frame(), box = RangeBox
+            Dim corners = {box.MinPoint.X, box.MaxPoint.X}.SelectMany(Function(x) {box.MinPoint.Y, box.MaxPoint.Y}.SelectMany(
+                              Function(y) {box.MinPoint.Z, box.MaxPoint.Z}.Select(Function(z) Sub3({x, y, z}, f(0))))).ToList()
+            Dim along = Function(d As Double()) corners.Select(Function(p) Dot(p, d)).ToList()
+            If TypeOf _face.Geometry Is Plane Then
+                Return New Box2d() With {.MinPoint = New Point2d(along(f(2)).Min(), along(f(3)).Min()), .MaxPoint = New Point2d(along(f(2)).Max(), along(f(3)).Max())}
+            End If
+            Dim v0 = along(f(1)).Min(), v1 = along(f(1)).Max()
+            Const n = 72
+            Dim seen = Enumerable.Range(0, n).Where(Function(k) ParamOnFace({2 * Math.PI * k / n, (v0 + v1) / 2})).ToList()
+            Dim u0 = 0.0, u1 = 2 * Math.PI
+            If seen.Count > 0 AndAlso seen.Count < n Then
+                Dim gap = Function(i As Integer) (seen((i + 1) Mod seen.Count) - seen(i) + n - 1) Mod n + 1
+                Dim widest = Enumerable.Range(0, seen.Count).OrderByDescending(gap).First()
+                Dim first = seen((widest + 1) Mod seen.Count), last = seen(widest)
+                u0 = 2 * Math.PI * first / n : u1 = 2 * Math.PI * (If(last < first, last + n, last)) / n
+            End If
+            Return New Box2d() With {.MinPoint = New Point2d(u0, v0), .MaxPoint = New Point2d(u1, v1)}
+        End Function
     End Class
 
     ' An edge's curve: a line from 0 to its length, a circle from 0 to 2 pi, an arc from 0 to its sweep
