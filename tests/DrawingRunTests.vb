@@ -335,32 +335,43 @@ Public Class DrawingRunTests
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
-    ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on a 100 x 60 x 10 mm plate
-    ' whose right end is rounded (a half round of r 5 mm lying along y, imported with it): the camera sees the round,
-    ' so the contour is taken from it with the plate's flat faces, chosen by the job (a pick left queued is not asked
-    ' for); the closed plate then has no edge of one of them alone, and no contour is made (not one of the round's
-    ' rim): no ROBO_KONTUR point, no contour table in R1.idw.
+    ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on a 10 x 6 x 3 cm block whose
+    ' right end is rounded (a half round of r 1.5 cm lying along y, imported with it) and with a groove (r 1) cut 8 deep
+    ' into its left face along its top at y 4. The camera sees the round and the groove, so the contour is taken from
+    ' them with the block's flat faces, chosen by the job (a pick left queued is not asked for); the closed block then
+    ' has no edge of one of them alone, and no contour is made of their rims: no ROBO_KONTUR point, no contour table.
+    ' The side view WIDOK LEWY (z across, y up) keeps, reopened, the groove's ordinates from its corner: z 3; y 3 to 6.
     <Fact>
-    Public Sub MassDrawTakesARoundedEndIntoTheContoursFaces()
+    Public Sub MassDrawTakesARoundedEndIntoTheContoursFacesAndDimensionsASideGroove()
         Dim tg = _app.TransientGeometry, brep = _app.TransientBRep, box = tg.CreateBox()
-        box.Extend(tg.CreatePoint(0, 0, 0)) : box.Extend(tg.CreatePoint(9.5, 6, 1))
-        Dim plate = brep.CreateSolidBlock(box)
-        brep.DoBoolean(plate, brep.CreateSolidCylinderCone(tg.CreatePoint(9.5, 0, 0.5), tg.CreatePoint(9.5, 6, 0.5), 0.5, 0.5, 0.5), BooleanTypeEnum.kBooleanTypeUnion)
+        box.Extend(tg.CreatePoint(0, 0, 0)) : box.Extend(tg.CreatePoint(10, 6, 3))
+        Dim block = brep.CreateSolidBlock(box)
+        brep.DoBoolean(block, brep.CreateSolidCylinderCone(tg.CreatePoint(10, 0, 1.5), tg.CreatePoint(10, 6, 1.5), 1.5, 1.5, 1.5), BooleanTypeEnum.kBooleanTypeUnion)
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Import(part, plate)
+        Import(part, block)
+        Dim def = part.ComponentDefinition
+        Dim left As PlanarSketch = def.Sketches.Add(CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5))
+        left.SketchCircles.AddByCenterRadius(left.ModelToSketchSpace(tg.CreatePoint(0, 4, 3)), 1)
+        def.Features.ExtrudeFeatures.AddByDistanceExtent(left.Profiles.AddForSolid(), 8, PartFeatureExtentDirectionEnum.kNegativeExtentDirection, PartFeatureOperationEnum.kCutOperation)
         part.PropertySets("Design Tracking Properties")("Part Number").Value = "R1"
         part.SaveAs(Path.Combine(_ws, "R1.ipt"), False)
         Assembly("Z4", part)
         Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
         MassDrawUpToItsList(mass, state)
         state("normalDocPath") = CType(state("normalDocsToGenerate"), List(Of String)).Single(Function(f) f.EndsWith("R1.ipt"))
-        _app.CommandManager.PickAnswers.Enqueue(part.ComponentDefinition.SurfaceBodies(1).Faces(1))
+        _app.CommandManager.PickAnswers.Enqueue(def.SurfaceBodies(1).Faces(1))
         Steps(mass, state, "MassDokumentStart", "MassRysujDokument")
 
         Assert.Single(_app.CommandManager.PickAnswers)
         Assert.Empty(CType(GetType(ThisRule_MassDraw).GetField("errorList", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), List(Of String)))
-        Assert.DoesNotContain(part.ComponentDefinition.WorkPoints.Cast(Of WorkPoint)(), Function(w) w.AttributeSets IsNot Nothing AndAlso w.AttributeSets.NameIsUsed("ROBO_KONTUR"))
-        Assert.Empty(CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "R1.idw")), DrawingDocument).Sheets(1).HoleTables)
+        Assert.DoesNotContain(def.WorkPoints.Cast(Of WorkPoint)(), Function(w) w.AttributeSets IsNot Nothing AndAlso w.AttributeSets.NameIsUsed("ROBO_KONTUR"))
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "R1.idw")), DrawingDocument).Sheets(1)
+        Assert.Empty(saved.HoleTables)
+        Dim v = saved.DrawingViews.Cast(Of DrawingView)().Single(Function(w) w.Name = "WIDOK LEWY")
+        Dim sets = CType(saved.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Select(
+            Function(o) o.Members.Cast(Of OrdinateDimension)().Select(Function(m) CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d)).ToList()).ToList()
+        Assert.Equal({0.0, 3}, sets(0).Select(Function(p) Math.Round((p.X - v.Left) / v.Scale, 6)))
+        Assert.Equal({0.0, 3, 4, 5, 6}, sets(1).Select(Function(p) Math.Round((p.Y - v.Top + v.Height) / v.Scale, 6)))
     End Sub
 
     ' ROBO FORM, its window's step (the window is WPF), on the bent plate's drawing Drawings\B3.idw made by ROBO

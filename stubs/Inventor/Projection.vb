@@ -457,14 +457,14 @@ Namespace Inventor
             Return True
         End Function
 
-        ' After a move by dx, dy: the curves, the intents on them, the text of the dimensions, ordinate sets and
+        ' After a move by dx, dy: the curves, the intents on them (and the sheet point one names), the text of the dimensions, ordinate sets and
         ' thread notes standing on them, the origin indicator's point, centre marks and the tags of the view's hole tables.
         Private Sub Follow(dx As Double, dy As Double)
             If dx = 0 AndAlso dy = 0 Then Return
             Dim moved As New HashSet(Of Object)
             Dim shift = Function(p As Object) If(TypeOf p Is Point2d, New Point2d(DirectCast(p, Point2d).X + dx, DirectCast(p, Point2d).Y + dy), p)
             Dim mine = Function(i As Object) TypeOf i Is GeometryIntent AndAlso TryCast(DirectCast(i, GeometryIntent).Geometry, DrawingCurve)?.Parent Is Me
-            Dim take = Sub(i As Object) If mine(i) AndAlso moved.Add(i) Then DirectCast(i, GeometryIntent).PointOnSheet = shift(DirectCast(i, GeometryIntent).PointOnSheet)
+            Dim take = Sub(i As Object) If mine(i) AndAlso moved.Add(i) Then DirectCast(i, GeometryIntent).PointOnSheet = shift(DirectCast(i, GeometryIntent).PointOnSheet) : DirectCast(i, GeometryIntent).Intent = shift(DirectCast(i, GeometryIntent).Intent)
             For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
                 Dim intents = If(TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)(), {d.GetValue("IntentOne"), d.GetValue("IntentTwo")}).ToList()
                 If Not intents.Any(mine) Then Continue For
