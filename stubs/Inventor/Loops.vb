@@ -115,14 +115,21 @@ Namespace Inventor
     End Class
 
     Partial Public Class Face
-        ' On a body's plane face: the point seen square onto the plane where the face is there, else the
-        ' nearest point of its edges (each taken at 64 points along it).
+        ' On a body's plane or cylinder face: the point seen square onto its surface where the face is there,
+        ' else the nearest point of its edges (each taken at 64 points along it).
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
-            Dim pl = TryCast(Geometry, Plane), body = TryCast(SurfaceBody, SurfaceBody)
-            If name <> "GetClosestPointTo" OrElse HasValue(name) OrElse pl Is Nothing OrElse body Is Nothing Then Return MyBase.Invoke(name, args)
-            Dim p = Xyz(args(0)), n = Xyz(pl.Normal)
-            Dim onPlane = Sub3(p, Scale(n, Dot(Sub3(p, Xyz(pl.RootPoint)), n)))
-            If body.OnFace(Me, onPlane, 0.000001) Then Return ToPoint(onPlane)
+            Dim pl = TryCast(Geometry, Plane), cyl = TryCast(Geometry, Cylinder), body = TryCast(SurfaceBody, SurfaceBody)
+            If name <> "GetClosestPointTo" OrElse HasValue(name) OrElse (pl Is Nothing AndAlso cyl Is Nothing) OrElse body Is Nothing Then Return MyBase.Invoke(name, args)
+            Dim p = Xyz(args(0)), onSurface As Double()
+            If pl IsNot Nothing Then
+                Dim n = Xyz(pl.Normal)
+                onSurface = Sub3(p, Scale(n, Dot(Sub3(p, Xyz(pl.RootPoint)), n)))
+            Else
+                Dim a = Xyz(cyl.AxisVector), d = Sub3(p, Xyz(cyl.BasePoint)), radial = Sub3(d, Scale(a, Dot(d, a)))
+                If Norm(radial) < 0.000000001 Then radial = Perpendicular(a)
+                onSurface = Add3(Add3(Xyz(cyl.BasePoint), Scale(a, Dot(d, a))), Scale(Unit(radial), cyl.Radius))
+            End If
+            If body.OnFace(Me, onSurface, 0.000001) Then Return ToPoint(onSurface)
             Dim best As Double() = Nothing
             For Each e As Edge In DirectCast(GetValue("Edges"), IEnumerable)
                 Dim ev = DirectCast(e.Evaluator, CurveEvaluator), t0, t1 As Double

@@ -457,8 +457,9 @@ Namespace Inventor
             Return True
         End Function
 
-        ' After a move by dx, dy: the curves, the intents on them (and the sheet point one names), the text of the dimensions, ordinate sets and
-        ' thread notes standing on them, the origin indicator's point, centre marks and the tags of the view's hole tables.
+        ' After a move by dx, dy: the curves, the intents on them (and the sheet point one names), the text of the
+        ' dimensions, ordinate sets and thread notes standing on them, the origin indicator's point, centre marks and
+        ' the tags of the view's hole tables.
         Private Sub Follow(dx As Double, dy As Double)
             If dx = 0 AndAlso dy = 0 Then Return
             Dim moved As New HashSet(Of Object)
