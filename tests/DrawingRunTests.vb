@@ -92,24 +92,28 @@ Public Class DrawingRunTests
         Return rebuilt
     End Function
 
-    ' ROBO DRAW of a part as its button starts it (manual mode), Main's steps between its spinner
-    ' calls: the user picks the 100 x 60 x 10 mm plate's top face as its contour and ends with Esc; the
-    ' drawing gets its views, sized by the model, dimensions, a hole table with a row per hole, a contour
+    ' ROBO DRAW of the part as its button starts it (manual mode), Main's steps between its spinner calls: the
+    ' user picks the plate's top face as its contour and ends with Esc; the drawing is saved as Drawings\<name>.idw.
+    Private Function RoboDrawPickingTheTop(part As PartDocument) As Dictionary(Of String, Object)
+        part.Activate()
+        Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
+        _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
+        Dim state = DrawState(_app, TypSymbolu.part)
+        Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery",
+              "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
+              "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz", "CzescWymiaruj", "CzescRozmiescWidoki", "CzescAktualizujRysunek",
+              "CzescTabele", "CzescSymboleIZapis")
+        Return state
+    End Function
+
+    ' ROBO DRAW of a part (manual mode), the user picking the 100 x 60 x 10 mm plate's top face as its contour:
+    ' the drawing gets its views, sized by the model, dimensions, a hole table with a row per hole, a contour
     ' table with a row per corner of the face, the sheet and scale that fit them, and is saved as Drawings\P1.idw.
     <Fact>
     Public Sub RoboDrawDrawsAPartFromThePickedContourAndSavesIt()
         Dim part = Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3)
         Assembly("Z0", part)
-        part.Activate()
-        Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
-        _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
-        Dim rule As New ThisRule_Draw(_app, Nothing)
-        Dim state = DrawState(_app, TypSymbolu.part)
-
-        Steps(rule, state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery",
-              "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
-              "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz", "CzescWymiaruj", "CzescRozmiescWidoki", "CzescAktualizujRysunek",
-              "CzescTabele", "CzescSymboleIZapis")
+        Dim state = RoboDrawPickingTheTop(part)
 
         Assert.False(CType(state("CzescSprawdzBom"), RoboSaver.WynikAktualizacji).BrakBom)
         Assert.Empty(_app.CommandManager.PickAnswers)
@@ -255,6 +259,76 @@ Public Class DrawingRunTests
         Dim table = Assert.Single(saved.HoleTables.Cast(Of HoleTable)())
         Dim rows = table.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
+    End Sub
+
+    ' COPY IDW (KopiujRysunek, as above) of a part drawing dimensioned by ROBO DRAW's steps (two M6x1 holes tapped
+    ' into the plate's side give its side view ordinate sets and thread notes), a tolerance then set on one
+    ' dimension and a centre mark put on a hole: the copy, saved over Drawings\P8.idw and reopened, carries them
+    ' all on the copied views, with the source's values, text, tolerance and places beside their views.
+    <Fact>
+    Public Sub CopyIdwKeepsWhatStandsOnTheCopiedViews()
+        Dim part = Plate("P8", 10, 6, 3, 0.34, 2, 3, 8, 3), def = part.ComponentDefinition
+        Dim sketch As PlanarSketch = def.Sketches.Add(CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X > 0.5))
+        Dim pts = _app.TransientObjects.CreateObjectCollection({sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(10, 2, 1.5))),
+                                                                sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(10, 4, 1)))})
+        def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, def.Features.HoleFeatures.CreateTapInfo(True, "ISO Metric profile", "M6x1", "6H", True), 2, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        part.Save()
+        Assembly("Z0", part)
+        Dim state = RoboDrawPart(_app, part, "CzescDopasujArkusz", False)
+        Steps(New ThisRule_Draw(_app, Nothing, False), state, "CzescWymiaruj")
+        Dim oSheet = CType(state("oSheet"), Sheet), source = CType(oSheet.Parent, DrawingDocument)
+        CType(oSheet.DrawingDimensions, DrawingDimensions).GeneralDimensions(1).Tolerance.SetToSymmetric(0.01)
+        Dim hole = CType(oSheet.DrawingViews(1).DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().First(Function(c) c.CurveType = CurveTypeEnum.kCircleCurve)
+        oSheet.Centermarks.Add(oSheet.CreateGeometryIntent(hole, PointIntentEnum.kCenterPointIntent))
+        Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
+        source.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "P8.idw"), False)
+        Dim before = OnTheViews(oSheet)
+
+        Run(New ThisRule_ROBOCOPYIDW(_app), "KopiujRysunek", source, oSheet, _app.TransientGeometry,
+            SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name), Nothing)
+
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P8.idw")), DrawingDocument).Sheets(1)
+        ' Four dimensions (one in section A), two ordinate sets, the mark and two thread notes.
+        Assert.Equal(9, before.Count)
+        Assert.Equal(before, OnTheViews(saved))
+    End Sub
+
+    ' What stands on a sheet's views, each as its view's name, what it is and shows, and where it stands from its view's centre.
+    Private Shared Function OnTheViews(s As Sheet) As List(Of String)
+        Dim viewOf = Function(i As Object) CType(CType(CType(i, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView)
+        Dim at = Function(p As Object, v As DrawingView) $"{Math.Round(CType(p, Point2d).X - v.Position.X, 6)} {Math.Round(CType(p, Point2d).Y - v.Position.Y, 6)}"
+        Dim dims = CType(s.DrawingDimensions, DrawingDimensions)
+        Return dims.GeneralDimensions.Cast(Of DrawingDimension)().Select(Function(d) $"{viewOf(d.IntentOne).Name} {d.GetType().Name} {Math.Round(d.ModelValue, 6)} {d.Text.FormattedText} {d.Tolerance.ToleranceType} {d.Tolerance.Upper} {d.Tolerance.Lower} {at(d.Text.Origin, viewOf(d.IntentOne))}").
+            Concat(CType(dims.OrdinateDimensionSets, IEnumerable).Cast(Of OrdinateDimensionSet)().Select(Function(o) $"{viewOf(o.Members.Cast(Of OrdinateDimension)().First().Intent).Name} {o.DimensionType} " &
+                String.Join(" ", o.Members.Cast(Of OrdinateDimension)().Select(Function(m) at(CType(m.Intent, GeometryIntent).PointOnSheet, viewOf(m.Intent)))))).
+            Concat(CType(s.Centermarks, IEnumerable).Cast(Of Centermark)().Select(Function(m) $"{viewOf(m.AttachedEntity).Name} mark {at(m.Position, viewOf(m.AttachedEntity))}")).
+            Concat(CType(s.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of HoleThreadNote)().Select(Function(n) $"{viewOf(n.Intent).Name} {n.Text.Text} {at(n.Text.Origin, viewOf(n.Intent))}")).ToList()
+    End Function
+
+    ' ROBO DRAW twice on one part (manual mode, its top face picked each time), then COPY IDW's copy (as in
+    ' CopyIdwRebuildsTheDrawingOnTheCurrentTemplate) of the drawing: the second run removed the first run's
+    ' contour points, so the part saved holds a ROBO_KONTUR work point per corner; the copy keeps the hole table's
+    ' rows and, told from it by its title KONTUR, the contour table, made again from those points.
+    <Fact>
+    Public Sub CopyIdwOfAPartDrawnTwiceKeepsItsHoleTableAndItsContourTable()
+        Dim part = Plate("P8", 10, 6, 1, 0.34, 2, 3, 8, 3)
+        Assembly("Z0", part)
+        RoboDrawPickingTheTop(part)
+        Dim drawing = CType(RoboDrawPickingTheTop(part)("oDrawingDoc"), DrawingDocument)
+        Dim saved = CType(New Inventor.Application().Documents.Open(part.FullFileName), PartDocument)
+        Dim corners = saved.ComponentDefinition.WorkPoints.Cast(Of WorkPoint)().Where(Function(w) w.AttributeSets.NameIsUsed("ROBO_KONTUR"))
+        Assert.Equal({10.0, 0, 1, 10, 6, 1, 0, 6, 1, 0, 0, 1}, corners.SelectMany(Function(w) {w.Point.X, w.Point.Y, w.Point.Z}))
+        drawing.Activate()
+
+        Run(New ThisRule_ROBOCOPYIDW(_app), "KopiujRysunek", drawing, drawing.ActiveSheet, _app.TransientGeometry,
+            SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name), Nothing)
+
+        Dim copy = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P8.idw")), DrawingDocument).Sheets(1)
+        Dim tables = copy.HoleTables.Cast(Of HoleTable)().ToList()
+        Dim rows = Function(t As HoleTable) t.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)).Trim())
+        Assert.Equal({False, True}, tables.Select(Function(t) CStr(t.Title) = "KONTUR"))
+        Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows(tables(0)))
+        Assert.Equal({"A1 100.00 0.00", "A2 100.00 60.00", "A3 0.00 60.00", "A4 0.00 0.00"}, rows(tables(1)))
     End Sub
 
     ' ROBO DRAW of a bent sheet-metal plate as its button starts it (manual mode), Main's flat-pattern steps

@@ -1542,9 +1542,6 @@ Namespace Inventor
                 SetValue("Color", value)
             End Set
         End Property
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
         Public Overridable Property DimensionConstraints As Object
             Get
                 Return GetValue("DimensionConstraints")
@@ -3289,9 +3286,6 @@ Namespace Inventor
         Public Overridable Function Features(ParamArray args As Object()) As Object
             Return Invoke("Features", args)
         End Function
-        Public Overridable Function GetEndOfPartPosition(ParamArray args As Object()) As Object
-            Return Invoke("GetEndOfPartPosition", args)
-        End Function
         Public Overridable Function IsContentMember(ParamArray args As Object()) As Object
             Return Invoke("IsContentMember", args)
         End Function
@@ -4728,9 +4722,6 @@ Namespace Inventor
                 SetValue("AttributeSets", value)
             End Set
         End Property
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
     End Class
 
     Partial Public Class WorkPointProxy
