@@ -448,6 +448,44 @@ Public Class DrawingRunTests
         Assert.Equal({0.0, 3, 4, 5, 6}, sets(1).Select(Function(p) Math.Round((p.Y - v.Top + v.Height) / v.Scale, 6)))
     End Sub
 
+    ' ROBO DRAW (manual, the top face picked) of a 10 x 6 x 3 cm block with a slot through it from the top (r 0.4,
+    ' centres x 3 and 6 at y 1.5; taken away by booleans before the import) and a half-round groove (r 1) cut 8 deep
+    ' into its left face along its top at y 4. The contour table lists the top face's outline with the groove's notch
+    ' (its end closes the face's loop); Drawings\T1.idw reopens with its dimensions and table rows on the same curves
+    ' as made (the reopened part's edges are the same, in the same order).
+    <Fact>
+    Public Sub RoboDrawOfASlottedGroovedPartReopensOnItsCurves()
+        Dim tg = _app.TransientGeometry, brep = _app.TransientBRep, box = tg.CreateBox(), slot = tg.CreateBox()
+        box.Extend(tg.CreatePoint(0, 0, 0)) : box.Extend(tg.CreatePoint(10, 6, 3))
+        slot.Extend(tg.CreatePoint(3, 1.1, -1)) : slot.Extend(tg.CreatePoint(6, 1.9, 4))
+        Dim block = brep.CreateSolidBlock(box)
+        For Each tool In {brep.CreateSolidBlock(slot), brep.CreateSolidCylinderCone(tg.CreatePoint(3, 1.5, -1), tg.CreatePoint(3, 1.5, 4), 0.4, 0.4, 0.4),
+                          brep.CreateSolidCylinderCone(tg.CreatePoint(6, 1.5, -1), tg.CreatePoint(6, 1.5, 4), 0.4, 0.4, 0.4)}
+            brep.DoBoolean(block, tool, BooleanTypeEnum.kBooleanTypeDifference)
+        Next
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Import(part, block)
+        Dim def = part.ComponentDefinition
+        Dim left As PlanarSketch = def.Sketches.Add(CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5))
+        left.SketchCircles.AddByCenterRadius(left.ModelToSketchSpace(tg.CreatePoint(0, 4, 3)), 1)
+        def.Features.ExtrudeFeatures.AddByDistanceExtent(left.Profiles.AddForSolid(), 8, PartFeatureExtentDirectionEnum.kNegativeExtentDirection, PartFeatureOperationEnum.kCutOperation)
+        part.PropertySets("Design Tracking Properties")("Part Number").Value = "T1"
+        part.SaveAs(Path.Combine(_ws, "T1.ipt"), False)
+        Assembly("Z0", part)
+        Dim state = RoboDrawPickingTheTop(part)
+
+        Dim rows = Function(t As HoleTable) t.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)).Trim()).ToArray()
+        Dim curves = Function(s As Sheet) CType(s.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().SelectMany(
+            Function(d) {d.IntentOne, d.IntentTwo}.OfType(Of GeometryIntent)().Select(Function(i) DirectCast(i.Geometry, DrawingCurve)).Select(
+            Function(c) String.Join(" ", {c.StartPoint, c.EndPoint, c.CenterPoint}.OfType(Of Point2d)().Select(Function(p) $"{Math.Round(p.X, 6)},{Math.Round(p.Y, 6)}")))).ToArray()
+        Dim live = CType(state("oSheet"), Sheet)
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "T1.idw")), DrawingDocument).Sheets(1)
+        Assert.Equal({"A1 0.00 50.00", "A2 0.00 60.00", "A3 100.00 60.00", "A4 100.00 0.00", "A5 0.00 0.00", "A6 0.00 30.00", "A7 80.00 30.00", "A8 80.00 50.00"}, rows(live.HoleTables(2)))
+        Assert.Equal(6, curves(live).Length)
+        Assert.Equal(curves(live), curves(saved))
+        Assert.Equal(live.HoleTables.Cast(Of HoleTable)().Select(rows), saved.HoleTables.Cast(Of HoleTable)().Select(rows))
+    End Sub
+
     ' ROBO FORM, its window's step (the window is WPF), on the bent plate's drawing Drawings\B3.idw made by ROBO
     ' DRAW's flat-pattern steps and opened again: with note 8 only, the drawing's model has bends, so the lower
     ' left corner gets the sheet-metal symbol (UWAGA: 1, a part gets LD), its text (2.8 x 0.35 cm) scaled to

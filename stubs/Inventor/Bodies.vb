@@ -430,6 +430,7 @@ Namespace Inventor
             Dim around = Near({0, 1, 2}.Select(Function(i) Math.Min(piece.Base(i), piece.Base(i) + piece.Axis(i) * piece.Height) - piece.Radius).ToArray(),
                               {0, 1, 2}.Select(Function(i) Math.Max(piece.Base(i), piece.Base(i) + piece.Axis(i) * piece.Height) + piece.Radius).ToArray())
             Dim nearFaces As New HashSet(Of Face)(around.SelectMany(Function(x) x.Faces))
+            Dim cap As Face = Nothing
             For Each t In {0.0, piece.Height}
                 Dim center = Add3(piece.Base, Scale(piece.Axis, t))
                 Dim onPlane = FaceList.Cast(Of Face)().FirstOrDefault(Function(f) nearFaces.Contains(f) AndAlso f.SurfaceType = SurfaceTypeEnum.kPlaneSurface AndAlso ContainsOnPlane(f, center, piece.Axis))
@@ -437,21 +438,27 @@ Namespace Inventor
                     ' A blind hole's flat bottom.
                     onPlane = NewFace(Me, NewPlane(center, Scale(piece.Axis, -1)), SurfaceTypeEnum.kPlaneSurface, center)
                     piece.Faces.Add(onPlane)
+                    cap = onPlane
                 End If
                 Dim ends = If(onPlane Is Nothing, {wall}, {wall, onPlane})
                 piece.Edges.Add(NewEdge(NewCircle(center, piece.Axis, piece.Radius), CurveTypeEnum.kCircleCurve, ends))
             Next
-            ' A plane face along the axis that crosses the wall meets it in two lines (a notch's sides).
+            ' A plane face along the axis that crosses the wall meets it in two lines (a notch's sides), and a
+            ' blind end's bottom in the line across between their ends.
             For Each other In around.Where(Function(x) x.IsBlock)
                 For Each f In other.Faces
                     Dim n = Xyz(DirectCast(f.Geometry, Plane).Normal)
                     Dim d = Dot(Sub3(Xyz(DirectCast(f.Geometry, Plane).RootPoint), piece.Base), n)
                     If Math.Abs(Dot(n, piece.Axis)) > 0.000001 OrElse Math.Abs(d) >= piece.Radius - 0.000001 Then Continue For
                     Dim along = Cross(n, piece.Axis), h = Math.Sqrt(piece.Radius ^ 2 - d * d)
+                    Dim ends As New List(Of Double())
                     For Each sgn In {-1, 1}
                         Dim a = Add3(Add3(piece.Base, Scale(n, d)), Scale(along, sgn * h)), b = Add3(a, Scale(piece.Axis, piece.Height))
-                        If other.Where(Scale(Add3(a, b), 0.5), 0.000001) = 0 Then piece.Edges.Add(NewEdge(NewLine(a, b), CurveTypeEnum.kLineSegmentCurve, wall, f))
+                        If other.Where(Scale(Add3(a, b), 0.5), 0.000001) = 0 Then piece.Edges.Add(NewEdge(NewLine(a, b), CurveTypeEnum.kLineSegmentCurve, wall, f)) : ends.Add(b)
                     Next
+                    If cap IsNot Nothing AndAlso ends.Count = 2 AndAlso other.Where(Scale(Add3(ends(0), ends(1)), 0.5), 0.000001) = 0 Then
+                        piece.Edges.Add(NewEdge(NewLine(ends(0), ends(1)), CurveTypeEnum.kLineSegmentCurve, cap, f))
+                    End If
                 Next
             Next
             Collect(piece)
@@ -615,7 +622,27 @@ Namespace Inventor
             Rebuild(moved)
         End Sub
 
+        ' How many of the pieces (the first) the last Rebuild made together; each after it was added on its own.
+        Friend Rebuilt As Integer
+
+        ' The pieces made again as they were made: the first ones together, each after added or cut on its own
+        ' (a cylinder taken away trims the edges it cuts, as Cut does); so the same faces and edges in the same order.
+        Friend Sub Remake(made As List(Of BodyPiece), together As Integer)
+            Rebuild(made.Take(together).ToList())
+            For Each piece In made.Skip(together)
+                If piece.IsBlock AndAlso piece.Subtract Then
+                    CutBlock(piece)
+                ElseIf piece.IsBlock Then
+                    AddBlock(piece)
+                Else
+                    AddCylinder(piece)
+                    If piece.Subtract Then TrimEdges()
+                End If
+            Next
+        End Sub
+
         Friend Sub Rebuild(result As List(Of BodyPiece))
+            Rebuilt = result.Count
             Pieces.Clear()
             _vertices.Clear()
             DirectCast(FaceList, Faces).Clear() : DirectCast(EdgeList, Edges).Clear()
@@ -636,6 +663,7 @@ Namespace Inventor
         Friend Sub Uncut(face As Face)
             Dim piece = Pieces.FirstOrDefault(Function(x) x.Faces.Contains(face))
             If piece Is Nothing Then Return
+            If Pieces.IndexOf(piece) < Rebuilt Then Rebuilt -= 1
             Pieces.Remove(piece)
             For Each f In piece.Faces
                 FaceList.RemoveItem(f)

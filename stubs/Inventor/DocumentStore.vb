@@ -189,7 +189,7 @@ Namespace Inventor
                              Return JValue.CreateNull()
                          End Function
             Dim bodies = DirectCast(part.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
-            o("Bodies") = New JArray(bodies.Select(Function(b) New JObject From {{"Name", Token(b.Name)}, {"Visible", Token(b.Visible)}, {"Pieces", New JArray(b.Pieces.Select(Function(x) New JObject From {
+            o("Bodies") = New JArray(bodies.Select(Function(b) New JObject From {{"Name", Token(b.Name)}, {"Visible", Token(b.Visible)}, {"Rebuilt", b.Rebuilt}, {"Pieces", New JArray(b.Pieces.Select(Function(x) New JObject From {
                 {"Block", x.IsBlock}, {"Subtract", x.Subtract}, {"Min", Token(x.Min)}, {"Max", Token(x.Max)}, {"Base", Token(x.Base)}, {"Axis", Token(x.Axis)},
                 {"Radius", x.Radius}, {"Height", x.Height}, {"Faces", New JArray(x.Faces.Select(madeBy))}}))}}))
             o("BaseFeatures") = New JArray(bases.Cast(Of NonParametricBaseFeature)().Select(Function(f) New JObject From {{"Name", Token(f.Name)},
@@ -302,25 +302,19 @@ Namespace Inventor
             Return t.Select(Function(x) CDbl(x)).ToArray()
         End Function
 
-        ' The bodies made again from their pieces, in the order they were made; each feature takes
-        ' back the faces it made.
+        ' The bodies made again from their pieces as they were made (SurfaceBody.Remake); each feature
+        ' takes back the faces it made.
         Private Sub LoadBodies(part As PartComponentDefinition, o As JObject)
             If o("Bodies") Is Nothing Then Return
             Dim made As New Dictionary(Of String, List(Of Face))
             Dim bodies As New List(Of SurfaceBody)
             For Each bt In o("Bodies")
                 Dim body As New SurfaceBody() With {.Name = Value(bt("Name")), .Visible = CBool(If(Value(bt("Visible")), True))}
-                For Each pt In bt("Pieces")
-                    Dim piece As New BodyPiece() With {.IsBlock = CBool(pt("Block")), .Subtract = CBool(pt("Subtract")), .Min = Doubles(pt("Min")), .Max = Doubles(pt("Max")),
-                        .Base = Doubles(pt("Base")), .Axis = Doubles(pt("Axis")), .Radius = CDbl(pt("Radius")), .Height = CDbl(pt("Height"))}
-                    If piece.IsBlock AndAlso piece.Subtract Then
-                        body.CutBlock(piece)
-                    ElseIf piece.IsBlock Then
-                        body.AddBlock(piece)
-                    Else
-                        body.AddCylinder(piece)
-                    End If
-                    Dim owners = pt("Faces").ToList()
+                Dim pts = bt("Pieces").ToList()
+                body.Remake(pts.Select(Function(pt) New BodyPiece() With {.IsBlock = CBool(pt("Block")), .Subtract = CBool(pt("Subtract")), .Min = Doubles(pt("Min")), .Max = Doubles(pt("Max")),
+                        .Base = Doubles(pt("Base")), .Axis = Doubles(pt("Axis")), .Radius = CDbl(pt("Radius")), .Height = CDbl(pt("Height"))}).ToList(), If(bt("Rebuilt") Is Nothing, 0, CInt(bt("Rebuilt"))))
+                For k = 0 To pts.Count - 1
+                    Dim piece = body.Pieces(k), owners = pts(k)("Faces").ToList()
                     For i = 0 To Math.Min(owners.Count, piece.Faces.Count) - 1
                         If owners(i).Type = JTokenType.Null Then Continue For
                         Dim key = CStr(owners(i))
