@@ -268,6 +268,16 @@ Public Class DrawingDimsTests
         Assert.Equal({0.0, 1, 3}.Select(Function(z) Math.Round(v.Left + z * s, 6)).ToArray(), made(0).Item2.OrderBy(Function(x) x).ToArray())
         Assert.Equal({0.0, 1.5, 3, 4, 5, 6}.Select(Function(y) Math.Round(bottom + y * s, 6)).ToArray(), made(1).Item2.Distinct().OrderBy(Function(y) y).ToArray())
         Assert.Equal({"A1", "A1"}, sheet.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) CStr(r.HoleTag.Text)))
+        ' Its description cells show the slot's description, also in the drawing saved and opened again.
+        Dim descriptions = Function(t As HoleTable) t.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) r.Cast(Of HoleTableCell)().Last().Text)
+        Dim slotText = "FASOLKA Ø8x30" & vbCrLf & "PRZELOT"
+        Assert.Equal({slotText, slotText}, descriptions(sheet.HoleTables(1)))
+        part.SaveAs(Path.Combine(_ws, "C1.ipt"), False)
+        Dim drawing = CType(state("oDrawingDoc"), DrawingDocument)
+        drawing.SaveAs(Path.Combine(_ws, "C1.idw"), False)
+        drawing.Close()
+        Dim saved = CType(_app.Documents.Open(Path.Combine(_ws, "C1.idw")), DrawingDocument)
+        Assert.Equal({slotText, slotText}, descriptions(saved.Sheets(1).HoleTables(1)))
     End Sub
 
     ' ROBO DRAW's dimension step (CzescWymiaruj) on a 10 x 6 x 2 cm block whose last feature is an M12x1.5 hole

@@ -674,8 +674,18 @@ Namespace Inventor
         End Property
     End Class
 
+    ' A cell shows its formatted text; its Text reads that without the formatting (a line break
+    ' <Br/> as a new line, entities as their characters), and a new Text is kept as formatted text.
     Partial Public Class HoleTableCell
-        Public Property Text As String = ""
+        Public Property Text As String
+            Get
+                Dim shown = System.Text.RegularExpressions.Regex.Replace(If(CStr(FormattedText), ""), "<Br\s*/>", vbCrLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                Return Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(shown, "<[^>]*>", ""))
+            End Get
+            Set(value As String)
+                FormattedText = If(value, "").Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace(vbCrLf, "<Br/>").Replace(vbLf, "<Br/>")
+            End Set
+        End Property
     End Class
 
     ' A column: what it shows, under its title; Reposition moves it (and its cells) before or after

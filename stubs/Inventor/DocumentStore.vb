@@ -431,7 +431,7 @@ Namespace Inventor
                         {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)}, {"Title", Token(h.Title)}, {"Selected", h.HasValue("Selection")},
                         {"Columns", New JArray(h.Columns().Select(Function(c) New JObject From {{"Property", Token(c.PropertyType)}, {"Title", c.Title}}))},
                         {"Rows", New JArray(h.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) New JObject From {
-                            {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) c.Text))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)}, {"Mark", marks.IndexOf(r.ReferencedHole)},
+                            {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) CStr(c.FormattedText)))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)}, {"Mark", marks.IndexOf(r.ReferencedHole)},
                             {"Tag", New JObject From {{"Text", Token(r.HoleTag.Text)}, {"Position", PointToken(r.HoleTag.Position)}, {"ShowLeader", Token(r.HoleTag.ShowLeader)}}}}))}}))},
                     {"PartsLists", New JArray(s.PartsLists.Cast(Of PartsList)().Select(Function(l) New JObject From {
                         {"View", views.IndexOf(TryCast(l.GetValue("ParentView"), DrawingView))}, {"Position", PointToken(l.Position)}, {"Level", Token(l.GetValue("Level"))},
@@ -841,7 +841,7 @@ Namespace Inventor
                     Dim mark = CInt(If(rt("Mark"), -1))
                     Dim row As New HoleTableRow() With {.Parent = table, .ReferencedHole = If(mark >= 0, marks(mark), CurveOf(rt("Hole"), placed)), .HoleTag = tag, .Height = Value(rt("Height"))}
                     For Each c In rt("Cells")
-                        row.AddItem(New HoleTableCell() With {.Text = CStr(c)})
+                        row.AddItem(New HoleTableCell() With {.FormattedText = CStr(c)})
                     Next
                     table.HoleTableRows.AddItem(row)
                 Next
