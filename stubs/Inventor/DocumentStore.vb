@@ -817,13 +817,15 @@ Namespace Inventor
                 Next
                 If tt("ToleranceType").Type <> JTokenType.Null Then d.Tolerance.SetValue("ToleranceType", CType(CInt(tt("ToleranceType")), ToleranceTypeEnum))
             Next
-            ' Centre marks, on the views' work points or on their intents.
+            ' Centre marks, on the views' work points or on their intents. One whose work point is gone
+            ' from its part is dropped, with its hole table rows (its place kept as Nothing).
             Dim marks As New List(Of Centermark), centermarks = DirectCast(s.Centermarks(), Centermarks)
             For Each mt In If(t("Centermarks"), New JArray())
                 If mt("WorkPoint") Is Nothing Then marks.Add(centermarks.Add(DirectCast(IntentOf(mt("Intent"), s, placed), GeometryIntent))) : Continue For
                 Dim v = placed(CInt(mt("View"))), def = DirectCast(v.ReferencedDocument, PartDocument).ComponentDefinition
                 Dim points = If(CBool(mt("Flat")), DirectCast(def, SheetMetalComponentDefinition).FlatPattern.WorkPoints, def.WorkPoints)
-                marks.Add(centermarks.AddByWorkFeature(points(CStr(mt("WorkPoint"))), v))
+                Dim point = points.Cast(Of WorkPoint)().FirstOrDefault(Function(w) w.Name = CStr(mt("WorkPoint")))
+                marks.Add(If(point Is Nothing, Nothing, centermarks.AddByWorkFeature(point, v)))
             Next
             For Each ht In If(t("HoleTables"), New JArray())
                 Dim table = s.HoleTables.Make(viewOf(ht("View")), PointOf(ht("Position")), Nothing, Nothing)
@@ -839,6 +841,7 @@ Namespace Inventor
                     Dim gt = rt("Tag")
                     Dim tag As New SheetHoleTag() With {.Text = Value(gt("Text")), .Position = PointOf(gt("Position")), .ShowLeader = Value(gt("ShowLeader"))}
                     Dim mark = CInt(If(rt("Mark"), -1))
+                    If mark >= 0 AndAlso marks(mark) Is Nothing Then Continue For
                     Dim row As New HoleTableRow() With {.Parent = table, .ReferencedHole = If(mark >= 0, marks(mark), CurveOf(rt("Hole"), placed)), .HoleTag = tag, .Height = Value(rt("Height"))}
                     For Each c In rt("Cells")
                         row.AddItem(New HoleTableCell() With {.FormattedText = CStr(c)})
