@@ -284,6 +284,8 @@ Namespace Inventor
             Return New JObject From {{"Units", p.Units}, {"Value", Token(p.Value)}, {"Expression", p.Expression}, {"Tolerance", StubValues(p.Tolerance, ToleranceNames, Nothing)}}
         End Function
 
+        ' A hole table's numbering, grouping and merge settings.
+        Friend ReadOnly HoleTableSettingNames As String() = {"SequentialNumbering", "GroupHoleTypes", "ArrangeByPosition", "PreserveTagging", "ReformatOnCustomHoleMatch", "RowMergeType"}
         Friend ReadOnly ToleranceNames As String() = {"ToleranceType", "Upper", "Lower", "HoleTolerance", "ShaftTolerance"}
         Friend ReadOnly ThreadNoteNames As String() = {"FormattedHoleThreadNote", "UseDefaultFormat", "UsePartUnits", "HideValue", "ArrowheadsInside", "LeaderFromCenter", "SingleDimensionLine"}
 
@@ -428,7 +430,7 @@ Namespace Inventor
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
                     {"Centermarks", New JArray(marks.Select(Function(m) MarkToken(DirectCast(m, Centermark), views)))},
                     {"HoleTables", New JArray(s.HoleTables.Cast(Of HoleTable)().Select(Function(h) New JObject From {
-                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)}, {"Title", Token(h.Title)}, {"Selected", h.HasValue("Selection")},
+                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)}, {"Title", Token(h.Title)}, {"Selected", h.HasValue("Selection")}, {"Settings", StubValues(h, HoleTableSettingNames, Nothing)},
                         {"Columns", New JArray(h.Columns().Select(Function(c) New JObject From {{"Property", Token(c.PropertyType)}, {"Title", c.Title}}))},
                         {"Rows", New JArray(h.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) New JObject From {
                             {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) CStr(c.FormattedText)))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)}, {"Mark", marks.IndexOf(r.ReferencedHole)},
@@ -830,6 +832,10 @@ Namespace Inventor
             For Each ht In If(t("HoleTables"), New JArray())
                 Dim table = s.HoleTables.Make(viewOf(ht("View")), PointOf(ht("Position")), Nothing, Nothing)
                 table.Title = Value(ht("Title"))
+                For Each n In HoleTableSettingNames
+                    Dim x = Value(ht("Settings")?(n))
+                    If x IsNot Nothing Then table.SetValue(n, If(n = "RowMergeType", CType(CInt(x), RowMergeTypeEnum), x))
+                Next
                 If ht("Columns") IsNot Nothing Then
                     Dim made = table.Columns(), saved = ht("Columns").ToList()
                     table.SetValue("HoleTableColumns", New StubCollection(saved.Select(Function(c) made.First(Function(m) CInt(m.PropertyType) = CInt(c("Property")))).ToList()))
