@@ -284,6 +284,8 @@ Namespace Inventor
             Return New JObject From {{"Units", p.Units}, {"Value", Token(p.Value)}, {"Expression", p.Expression}, {"Tolerance", StubValues(p.Tolerance, ToleranceNames, Nothing)}}
         End Function
 
+        ' A hole table's numbering, grouping and merge settings.
+        Friend ReadOnly HoleTableSettingNames As String() = {"SequentialNumbering", "GroupHoleTypes", "ArrangeByPosition", "PreserveTagging", "ReformatOnCustomHoleMatch", "RowMergeType"}
         Friend ReadOnly ToleranceNames As String() = {"ToleranceType", "Upper", "Lower", "HoleTolerance", "ShaftTolerance"}
         Friend ReadOnly ThreadNoteNames As String() = {"FormattedHoleThreadNote", "UseDefaultFormat", "UsePartUnits", "HideValue", "ArrowheadsInside", "LeaderFromCenter", "SingleDimensionLine"}
 
@@ -422,10 +424,10 @@ Namespace Inventor
                     {"Dimensions", New JArray(DirectCast(s.DrawingDimensions(), DrawingDimensions).Cast(Of StubObject)().Select(Function(d) DimensionToken(d, views)))},
                     {"Centermarks", New JArray(marks.Select(Function(m) MarkToken(DirectCast(m, Centermark), views)))},
                     {"HoleTables", New JArray(s.HoleTables.Cast(Of HoleTable)().Select(Function(h) New JObject From {
-                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)}, {"Title", Token(h.Title)}, {"Selected", h.HasValue("Selection")},
+                        {"View", views.IndexOf(TryCast(h.ParentView, DrawingView))}, {"Position", PointToken(h.Position)}, {"Title", Token(h.Title)}, {"Selected", h.HasValue("Selection")}, {"Settings", StubValues(h, HoleTableSettingNames, Nothing)},
                         {"Columns", New JArray(h.Columns().Select(Function(c) New JObject From {{"Property", Token(c.PropertyType)}, {"Title", c.Title}}))},
                         {"Rows", New JArray(h.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) New JObject From {
-                            {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) c.Text))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)}, {"Mark", marks.IndexOf(r.ReferencedHole)},
+                            {"Cells", New JArray(r.Cast(Of HoleTableCell)().Select(Function(c) CStr(c.FormattedText)))}, {"Height", Token(r.Height)}, {"Hole", CurveToken(r.ReferencedHole, views)}, {"Mark", marks.IndexOf(r.ReferencedHole)},
                             {"Tag", New JObject From {{"Text", Token(r.HoleTag.Text)}, {"Position", PointToken(r.HoleTag.Position)}, {"ShowLeader", Token(r.HoleTag.ShowLeader)}}}}))}}))},
                     {"PartsLists", New JArray(s.PartsLists.Cast(Of PartsList)().Select(Function(l) New JObject From {
                         {"View", views.IndexOf(TryCast(l.GetValue("ParentView"), DrawingView))}, {"Position", PointToken(l.Position)}, {"Level", Token(l.GetValue("Level"))},
@@ -811,17 +813,23 @@ Namespace Inventor
                 Next
                 If tt("ToleranceType").Type <> JTokenType.Null Then d.Tolerance.SetValue("ToleranceType", CType(CInt(tt("ToleranceType")), ToleranceTypeEnum))
             Next
-            ' Centre marks, on the views' work points or on their intents.
+            ' Centre marks, on the views' work points or on their intents. One whose work point is gone
+            ' from its part is dropped, with its hole table rows (its place kept as Nothing).
             Dim marks As New List(Of Centermark), centermarks = DirectCast(s.Centermarks(), Centermarks)
             For Each mt In If(t("Centermarks"), New JArray())
                 If mt("WorkPoint") Is Nothing Then marks.Add(centermarks.Add(DirectCast(IntentOf(mt("Intent"), s, placed), GeometryIntent))) : Continue For
                 Dim v = placed(CInt(mt("View"))), def = DirectCast(v.ReferencedDocument, PartDocument).ComponentDefinition
                 Dim points = If(CBool(mt("Flat")), DirectCast(def, SheetMetalComponentDefinition).FlatPattern.WorkPoints, def.WorkPoints)
-                marks.Add(centermarks.AddByWorkFeature(points(CStr(mt("WorkPoint"))), v))
+                Dim point = points.Cast(Of WorkPoint)().FirstOrDefault(Function(w) w.Name = CStr(mt("WorkPoint")))
+                marks.Add(If(point Is Nothing, Nothing, centermarks.AddByWorkFeature(point, v)))
             Next
             For Each ht In If(t("HoleTables"), New JArray())
                 Dim table = s.HoleTables.Make(viewOf(ht("View")), PointOf(ht("Position")), Nothing, Nothing)
                 table.Title = Value(ht("Title"))
+                For Each n In HoleTableSettingNames
+                    Dim x = Value(ht("Settings")?(n))
+                    If x IsNot Nothing Then table.SetValue(n, If(n = "RowMergeType", CType(CInt(x), RowMergeTypeEnum), x))
+                Next
                 If ht("Columns") IsNot Nothing Then
                     Dim made = table.Columns(), saved = ht("Columns").ToList()
                     table.SetValue("HoleTableColumns", New StubCollection(saved.Select(Function(c) made.First(Function(m) CInt(m.PropertyType) = CInt(c("Property")))).ToList()))
@@ -833,9 +841,10 @@ Namespace Inventor
                     Dim gt = rt("Tag")
                     Dim tag As New SheetHoleTag() With {.Text = Value(gt("Text")), .Position = PointOf(gt("Position")), .ShowLeader = Value(gt("ShowLeader"))}
                     Dim mark = CInt(If(rt("Mark"), -1))
+                    If mark >= 0 AndAlso marks(mark) Is Nothing Then Continue For
                     Dim row As New HoleTableRow() With {.Parent = table, .ReferencedHole = If(mark >= 0, marks(mark), CurveOf(rt("Hole"), placed)), .HoleTag = tag, .Height = Value(rt("Height"))}
                     For Each c In rt("Cells")
-                        row.AddItem(New HoleTableCell() With {.Text = CStr(c)})
+                        row.AddItem(New HoleTableCell() With {.FormattedText = CStr(c)})
                     Next
                     table.HoleTableRows.AddItem(row)
                 Next
