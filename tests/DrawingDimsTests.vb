@@ -275,8 +275,7 @@ Public Class DrawingDimsTests
         part.SaveAs(Path.Combine(_ws, "C1.ipt"), False)
         Dim drawing = CType(state("oDrawingDoc"), DrawingDocument)
         drawing.SaveAs(Path.Combine(_ws, "C1.idw"), False)
-        drawing.Close()
-        Dim saved = CType(_app.Documents.Open(Path.Combine(_ws, "C1.idw")), DrawingDocument)
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, "C1.idw")), DrawingDocument)
         Assert.Equal({slotText, slotText}, descriptions(saved.Sheets(1).HoleTables(1)))
     End Sub
 
