@@ -22,11 +22,7 @@ Public Class DrawingDimsTests
     ' through each hole's centre.
     <Fact>
     Public Sub AuxiliaryView_HolesGetOrdinateSetsFromTheViewsCorner()
-        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Dim def = part.ComponentDefinition
-        Dim box = _app.TransientGeometry.CreateBox()
-        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(10, 1, 6))
-        StandInParts.Import(part, _app.TransientBRep.CreateSolidBlock(box))
+        Dim part = Block(10, 1, 6), def = part.ComponentDefinition
         Dim front = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Y < -0.5)
         Dim sketch As PlanarSketch = def.Sketches.Add(front)
         Dim pts = _app.TransientObjects.CreateObjectCollection()
@@ -51,6 +47,14 @@ Public Class DrawingDimsTests
 
     ' A 10 x 8 x 1 cm plate whose top corners are cut round by cylinders (r 1 at the right, r 0.5 at
     ' the left) with a through slot (r 0.3, centres x 4 and 6 at y 4), imported as the part's base feature.
+    ' A new part whose body is a block from the origin to (x, y, z), imported.
+    Private Function Block(x As Double, y As Double, z As Double) As PartDocument
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument), box = _tg.CreateBox()
+        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(x, y, z))
+        StandInParts.Import(part, _app.TransientBRep.CreateSolidBlock(box))
+        Return part
+    End Function
+
     Private Function RoundedPlate() As PartDocument
         Dim brep = _app.TransientBRep, tg = _app.TransientGeometry
         Dim box = tg.CreateBox()
@@ -206,10 +210,7 @@ Public Class DrawingDimsTests
     ' hole's centre, and a thread note each (its thread, formatted with its depth, shown so) right of the view.
     <Fact>
     Public Sub SideViewHoles_GetOrdinateSetsAndThreadNotes()
-        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Dim def = part.ComponentDefinition, box = _tg.CreateBox()
-        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(10, 6, 3))
-        StandInParts.Import(part, _app.TransientBRep.CreateSolidBlock(box))
+        Dim part = Block(10, 6, 3), def = part.ComponentDefinition
         Dim right = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X > 0.5)
         Dim sketch As PlanarSketch = def.Sketches.Add(right)
         Dim pts = _app.TransientObjects.CreateObjectCollection()
@@ -283,10 +284,7 @@ Public Class DrawingDimsTests
     ' tapped through its top: the drawing's notes get the thread sleeve's (UWAGA6).
     <Fact>
     Public Sub LastFeaturesFineThreadGetsTheSleeveNote()
-        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Dim def = part.ComponentDefinition, box = _tg.CreateBox()
-        box.Extend(_tg.CreatePoint(0, 0, 0)) : box.Extend(_tg.CreatePoint(10, 6, 2))
-        StandInParts.Import(part, _app.TransientBRep.CreateSolidBlock(box))
+        Dim part = Block(10, 6, 2), def = part.ComponentDefinition
         Dim sketch As PlanarSketch = def.Sketches.Add(CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
         Dim pts = _app.TransientObjects.CreateObjectCollection()
         pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_tg.CreatePoint(5, 3, 2))))
