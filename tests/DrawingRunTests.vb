@@ -421,14 +421,7 @@ Public Class DrawingRunTests
         box.Extend(tg.CreatePoint(0, 0, 0)) : box.Extend(tg.CreatePoint(10, 6, 3))
         Dim block = brep.CreateSolidBlock(box)
         brep.DoBoolean(block, brep.CreateSolidCylinderCone(tg.CreatePoint(10, 0, 1.5), tg.CreatePoint(10, 6, 1.5), 1.5, 1.5, 1.5), BooleanTypeEnum.kBooleanTypeUnion)
-        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Import(part, block)
-        Dim def = part.ComponentDefinition
-        Dim left As PlanarSketch = def.Sketches.Add(CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5))
-        left.SketchCircles.AddByCenterRadius(left.ModelToSketchSpace(tg.CreatePoint(0, 4, 3)), 1)
-        def.Features.ExtrudeFeatures.AddByDistanceExtent(left.Profiles.AddForSolid(), 8, PartFeatureExtentDirectionEnum.kNegativeExtentDirection, PartFeatureOperationEnum.kCutOperation)
-        part.PropertySets("Design Tracking Properties")("Part Number").Value = "R1"
-        part.SaveAs(Path.Combine(_ws, "R1.ipt"), False)
+        Dim part = Grooved("R1", block), def = part.ComponentDefinition
         Assembly("Z4", part)
         Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
         MassDrawUpToItsList(mass, state)
@@ -448,6 +441,19 @@ Public Class DrawingRunTests
         Assert.Equal({0.0, 3, 4, 5, 6}, sets(1).Select(Function(p) Math.Round((p.Y - v.Top + v.Height) / v.Scale, 6)))
     End Sub
 
+    ' A part of the body given, imported, with a half-round groove (r 1) cut 8 deep into its left face along its
+    ' top at y 4 (a circle sketched on that face), saved as <number>.ipt with that part number.
+    Private Function Grooved(number As String, body As Object) As PartDocument
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument), def = part.ComponentDefinition
+        Import(part, body)
+        Dim left As PlanarSketch = def.Sketches.Add(CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5))
+        left.SketchCircles.AddByCenterRadius(left.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(0, 4, 3)), 1)
+        def.Features.ExtrudeFeatures.AddByDistanceExtent(left.Profiles.AddForSolid(), 8, PartFeatureExtentDirectionEnum.kNegativeExtentDirection, PartFeatureOperationEnum.kCutOperation)
+        part.PropertySets("Design Tracking Properties")("Part Number").Value = number
+        part.SaveAs(Path.Combine(_ws, number & ".ipt"), False)
+        Return part
+    End Function
+
     ' ROBO DRAW (manual, the top face picked) of a 10 x 6 x 3 cm block with a slot through it from the top (r 0.4,
     ' centres x 3 and 6 at y 1.5; taken away by booleans before the import) and a half-round groove (r 1) cut 8 deep
     ' into its left face along its top at y 4. The contour table lists the top face's outline with the groove's notch
@@ -463,14 +469,7 @@ Public Class DrawingRunTests
                           brep.CreateSolidCylinderCone(tg.CreatePoint(6, 1.5, -1), tg.CreatePoint(6, 1.5, 4), 0.4, 0.4, 0.4)}
             brep.DoBoolean(block, tool, BooleanTypeEnum.kBooleanTypeDifference)
         Next
-        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Import(part, block)
-        Dim def = part.ComponentDefinition
-        Dim left As PlanarSketch = def.Sketches.Add(CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5))
-        left.SketchCircles.AddByCenterRadius(left.ModelToSketchSpace(tg.CreatePoint(0, 4, 3)), 1)
-        def.Features.ExtrudeFeatures.AddByDistanceExtent(left.Profiles.AddForSolid(), 8, PartFeatureExtentDirectionEnum.kNegativeExtentDirection, PartFeatureOperationEnum.kCutOperation)
-        part.PropertySets("Design Tracking Properties")("Part Number").Value = "T1"
-        part.SaveAs(Path.Combine(_ws, "T1.ipt"), False)
+        Dim part = Grooved("T1", block), def = part.ComponentDefinition
         Assembly("Z0", part)
         Dim state = RoboDrawPickingTheTop(part)
 
