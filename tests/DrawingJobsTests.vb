@@ -184,12 +184,15 @@ Public Class DrawingJobsTests
         Assert.False(_app.SilentOperation)
     End Sub
 
-    ' SAVE COPY WITH DRAWING: the component is copied as <name>_Kopia1 (renumbered), swapped into its
-    ' assembly, and its drawing is copied into the drawings folder, repointed at the copy and named after it.
+    ' SAVE COPY WITH DRAWING: the component (an adaptive part) is copied as <name>_Kopia1 (renumbered), not adaptive,
+    ' swapped into its assembly, and its drawing is copied into the drawings folder, repointed at the copy and named after it.
     <Fact>
     Public Sub SaveCopyWithDrawingCopiesTheComponentAndRetargetsItsDrawing()
         Dim drawing = PartWithDrawing("P400")
         drawing.Close(True)
+        Dim part = CType(_app.Documents.Open(Path.Combine(_ws, "P400.ipt"), False), PartDocument)
+        part.ModelingSettings.AdaptivelyUsedInAssembly = True
+        part.Save()
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
         Dim occ = asm.ComponentDefinition.Occurrences.Add(Path.Combine(_ws, "P400.ipt"), _app.TransientGeometry.CreateMatrix())
         asm.SaveAs(Path.Combine(_ws, "ZESPOL.iam"), False)
@@ -200,6 +203,7 @@ Public Class DrawingJobsTests
         Assert.Equal(copyPath, occ.ReferencedDocumentDescriptor.FullDocumentName)
         Dim copy = _app.Documents.Open(copyPath, False)
         Assert.Equal("P400_Kopia1", copy.PropertySets("Design Tracking Properties")("Part Number").Value)
+        Assert.False(CType(copy, PartDocument).ModelingSettings.AdaptivelyUsedInAssembly)
         Dim copyDrawing = CType(_app.Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P400_Kopia1.idw"), False), DrawingDocument)
         Assert.Equal(copyPath, copyDrawing.Sheets(1).DrawingViews(1).ReferencedDocumentDescriptor.FullDocumentName)
         Assert.Equal("P400_Kopia1", copyDrawing.PropertySets("Inventor User Defined Properties")("NAZWA").Value)

@@ -206,10 +206,12 @@ Public Class HoleTests
     End Sub
 
     ' ROBO HOLE toolbar: in POŁĄCZENIE with GWINT FIT the pattern settings the rule reads come from
-    ' the toolbar's controls: the fitted screw Ø10 as M10, its fit and an H7 counterbore fit.
+    ' the toolbar's controls: the fitted screw Ø10 as M10, its fit and an H7 counterbore fit. The spacer
+    ' material is chosen among the materials of the active project's library.
     <Fact>
     Public Sub ToolbarGivesPatternSettingsOfTheChosenJoin()
-        Dim toolbar As New Toolbar_ROBOHOLE(New Inventor.Application())
+        Dim app As New Inventor.Application()
+        Dim toolbar As New Toolbar_ROBOHOLE(app)
         Dim changes = 0
         AddHandler toolbar.ToolbarChanged, Sub(sender, e) changes += 1
         Dim controls = toolbar._toolBar.Controls.Cast(Of MiniToolbarControl)().ToList()
@@ -227,6 +229,9 @@ Public Class HoleTests
         Assert.Equal("M10", wz.ScrewSize)
         Assert.Equal("GWINT", wz.FastenerFamily)
         Assert.Equal("H7", wz.CounterboreFitName)
+        Dim spacer = DirectCast(named("RH_JoinSpacerMaterial"), MiniToolbarComboBox)
+        Dim library = CType(app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets, IEnumerable).Cast(Of MaterialAsset)()
+        Assert.Equal(library.Select(Function(m) CStr(m.DisplayName)).OrderBy(Function(n) n), Enumerable.Range(1, spacer.Count).Select(Function(i) spacer.Item(i).Text).OrderBy(Function(n) n))
     End Sub
 
     ' ROBO HOLE toolbar settings: closing the toolbar stores its choices in the RH_* settings and

@@ -40,9 +40,6 @@ Namespace Inventor
                 If ActiveDocument Is Nothing Then SetValue("ActiveView", value) Else ActiveDocument.Window = value
             End Set
         End Property
-        Public Overridable Function AssetLibraries(ParamArray args As Object()) As Object
-            Return Invoke("AssetLibraries", args)
-        End Function
         Public Overridable ReadOnly Property ColorSchemes As ColorSchemes
             Get
                 If Not HasValue("ColorSchemes") Then SetValue("ColorSchemes", New ColorSchemes(Me))
@@ -907,14 +904,6 @@ Namespace Inventor
             End Get
             Set(value As Object)
                 SetValue("Adaptive", value)
-            End Set
-        End Property
-        Public Overridable Property OccurrencePath As Object
-            Get
-                Return GetValue("OccurrencePath")
-            End Get
-            Set(value As Object)
-                SetValue("OccurrencePath", value)
             End Set
         End Property
         Public Overridable Property ParentOccurrence As Object
@@ -2017,14 +2006,6 @@ Namespace Inventor
             Get
                 Return CType(If(GetValue("SurfaceType"), 0), SurfaceTypeEnum)
             End Get
-        End Property
-        Public Overridable Property ThreadInfos As Object
-            Get
-                Return GetValue("ThreadInfos")
-            End Get
-            Set(value As Object)
-                SetValue("ThreadInfos", value)
-            End Set
         End Property
         Public Overridable Property TransientKey As Integer
             Get

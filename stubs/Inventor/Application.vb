@@ -33,6 +33,13 @@ Namespace Inventor
         Public ReadOnly Property TransactionManager As TransactionManager
         Public ReadOnly Property FileManager As FileManager
 
+        ' The asset libraries loaded: the active project's material library.
+        Public ReadOnly Property AssetLibraries As StubCollection
+            Get
+                Return New StubCollection({DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary})
+            End Get
+        End Property
+
         ' No frame window exists here.
         Public Property MainFrameHWND As Integer
         Public Property SilentOperation As Boolean

@@ -84,6 +84,7 @@ Namespace Inventor
 
             Dim def = TryCast(CallByName(doc, "ComponentDefinition", CallType.Get), ComponentDefinition)
             If def IsNot Nothing Then WriteDefinition(def, o)
+            If TypeOf doc Is PartDocument Then o("AdaptivelyUsedInAssembly") = CBool(DirectCast(doc, PartDocument).ModelingSettings.AdaptivelyUsedInAssembly)
             Dim drawing = TryCast(doc, DrawingDocument)
             If drawing IsNot Nothing Then WriteSheets(drawing, o)
 
@@ -561,6 +562,7 @@ Namespace Inventor
 
             Dim def = TryCast(CallByName(doc, "ComponentDefinition", CallType.Get), ComponentDefinition)
             If def IsNot Nothing Then LoadDefinition(doc, def, o)
+            If TypeOf doc Is PartDocument AndAlso o("AdaptivelyUsedInAssembly") IsNot Nothing Then DirectCast(doc, PartDocument).ModelingSettings.AdaptivelyUsedInAssembly = CBool(o("AdaptivelyUsedInAssembly"))
             Dim drawing = TryCast(doc, DrawingDocument)
             If drawing IsNot Nothing Then LoadSheets(drawing, o)
         End Sub

@@ -278,6 +278,7 @@ Namespace Inventor
             ComponentDefinition.Material = New MaterialAsset() With {.Name = AssetLibrary.Materials(0), .DisplayName = AssetLibrary.Materials(0)}
             SubType = PartSubType
             SetValue("Views", New DocumentViews() With {.Owner = Me})
+            SetValue("ModelingSettings", New ModelingSettings())
         End Sub
 
         Public Overrides ReadOnly Property DocumentType As DocumentTypeEnum
@@ -291,6 +292,12 @@ Namespace Inventor
                 Return DirectCast(Definition, PartComponentDefinition)
             End Get
         End Property
+    End Class
+
+    ' The document's modeling settings (Document Settings, Modeling tab); a part keeps them in its file.
+    Public Class ModelingSettings
+        Inherits StubObject
+        Public Property AdaptivelyUsedInAssembly As Boolean
     End Class
 
     Partial Public Class AssemblyDocument

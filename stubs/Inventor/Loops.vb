@@ -115,6 +115,16 @@ Namespace Inventor
     End Class
 
     Partial Public Class Face
+        ' A ThreadInfo for each thread on the face: a tapped hole's tap info on its cylinder of the hole's diameter.
+        Public ReadOnly Property ThreadInfos As ObjectCollection
+            Get
+                Dim hole = TryCast(CreatedByFeature, HoleFeature), cyl = TryCast(Geometry, Cylinder)
+                Dim threaded = hole IsNot Nothing AndAlso hole.Tapped AndAlso hole.TapInfo IsNot Nothing AndAlso cyl IsNot Nothing AndAlso
+                               Math.Abs(2 * cyl.Radius - CDbl(hole.HoleDiameter.Value)) < 0.000001
+                Return New ObjectCollection(If(threaded, {hole.TapInfo}, {}))
+            End Get
+        End Property
+
         ' On a body's plane or cylinder face: the point seen square onto its surface where the face is there,
         ' else the nearest point of its edges (each taken at 64 points along it).
         Protected Overrides Function Invoke(name As String, args As Object()) As Object

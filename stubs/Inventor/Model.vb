@@ -62,6 +62,7 @@ Namespace Inventor
             SetValue("Features", New PartFeatures(Me))
             SetValue("WorkSurfaces", New StubCollection())
             SetValue("Sketches3D", New StubCollection())
+            SetValue("ReferenceComponents", New ReferenceComponents())
         End Sub
 
         ' The part's iMate definitions: none, the stand-in makes no iMates.
@@ -73,6 +74,12 @@ Namespace Inventor
             After = DirectCast(GetValue("Features"), PartFeatures).Cast(Of Object)().LastOrDefault()
             Before = Nothing
         End Sub
+    End Class
+
+    ' The components a part is derived from: none, the stand-in makes no derived parts.
+    Public Class ReferenceComponents
+        Inherits StubObject
+        Public ReadOnly Property DerivedPartComponents As New StubCollection()
     End Class
 
     ' A sheet metal part is bent by its flanges (Features.FlangeFeatures), a bend each. Its flat pattern
@@ -663,6 +670,19 @@ Namespace Inventor
         Public ReadOnly Property Parent As Object
             Get
                 Return _parent
+            End Get
+        End Property
+
+        ' The occurrences from the top assembly's down to this one, through its ParentOccurrence.
+        Public ReadOnly Property OccurrencePath As ComponentOccurrencesEnumerator
+            Get
+                Dim path As New List(Of Object)
+                Dim o = Me
+                While o IsNot Nothing
+                    path.Insert(0, o)
+                    o = TryCast(o.ParentOccurrence, ComponentOccurrence)
+                End While
+                Return New ComponentOccurrencesEnumerator(path)
             End Get
         End Property
         Public Property Transformation As Matrix = New Matrix()
