@@ -685,6 +685,7 @@ Namespace Inventor
                 Return New ComponentOccurrencesEnumerator(path)
             End Get
         End Property
+
         Public Property Transformation As Matrix = New Matrix()
         Friend FileName As String = ""
         Friend ReferencedDocument As Document
