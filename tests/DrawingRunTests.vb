@@ -121,12 +121,13 @@ Public Class DrawingRunTests
         Assert.False(CType(state("wynikZapisu"), RoboSaver.WynikAktualizacji).BladZapisu)
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P1.idw")), DrawingDocument)
         Assert.Equal(DrawingSheetSizeEnum.kA3DrawingSheetSize, saved.Sheets(1).Size)
-        Dim main = saved.Sheets(1).DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1"), side = saved.Sheets(1).DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK PRAWY")
+        ' Section A through the holes shows the plate's whole thickness: no side view is kept for it.
+        Dim main = saved.Sheets(1).DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1"), section = saved.Sheets(1).DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "A")
         Assert.Equal("1:1", main.ScaleString)
-        Assert.Equal({10.0, 6.0, 1.0}, {main.Width, main.Height, side.Width})
+        Assert.Equal({10.0, 6.0, 1.0}, {main.Width, main.Height, section.Height})
         Dim dims = CType(saved.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)()
-        ' The overall sizes, and in section A through the holes their diameter.
-        Assert.Equal({10.0, 6.0, 1.0, 0.68}, dims.Select(Function(d) Math.Round(d.ModelValue, 6)))
+        ' The overall sizes, and in section A the holes' diameter.
+        Assert.Equal({10.0, 6.0, 0.68}, dims.Select(Function(d) Math.Round(d.ModelValue, 6)))
         Assert.All(dims, Sub(d) Assert.Equal(ToleranceTypeEnum.kDefaultTolerance, d.Tolerance.ToleranceType))
         ' Their text moved with the views onto the sheet: within 3 cm of the view they stand on.
         For Each d In dims

@@ -164,6 +164,15 @@ Public Class DrawingTests
         Assert.Equal({"WIDOK1", "WIDOK LEWY", "WIDOK GÓRA"}, ViewsKept(part))
     End Sub
 
+    ' A plate drilled through from its top: section A through the holes shows its whole thickness, so the
+    ' side views that show no hole all go.
+    <Fact>
+    Public Sub SideViewsGoWhenSectionAShowsTheWholeThickness()
+        Dim part = CutPlate({}, {})
+        Drill(part, PlaneAt(part, 1, 1), 0.3, _tg.CreatePoint(3, 4, 1), _tg.CreatePoint(7, 4, 1))
+        Assert.Equal({"WIDOK1", "A"}, ViewsKept(part))
+    End Sub
+
     Private Function ViewsKept(part As PartDocument) As String()
         Dim widoki = Analysed(part, "CzescKasujWidoki").MenadzerWidokow
         Dim names = DirectCast(widoki.WidokGlowny.Parent.DrawingViews, IEnumerable).Cast(Of DrawingView)().Select(Function(v) v.Name).ToArray()

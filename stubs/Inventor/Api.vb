@@ -3829,14 +3829,6 @@ Namespace Inventor
 
     Partial Public Class SectionDrawingView
         Inherits DrawingView
-        Public Overridable Property Height As Object
-            Get
-                Return GetValue("Height")
-            End Get
-            Set(value As Object)
-                SetValue("Height", value)
-            End Set
-        End Property
     End Class
 
     Partial Public Class SelectEvents

@@ -741,9 +741,10 @@ Namespace Inventor
     End Class
 
     ' A drawing sketch (a view's, a title block's or a symbol's): points and lines in sheet cm, its
-    ' constraints kept as given, no solver.
+    ' constraints kept as given, no solver. Shown until hidden, as Inventor makes it.
     Partial Public Class DrawingSketch
         Public Sub New()
+            Visible = True
             SetValue("SketchPoints", New SketchPoints(Me))
             SetValue("SketchLines", New SketchLines(Me))
             SetValue("SketchCircles", New SketchCircles(Me))

@@ -77,10 +77,18 @@ Namespace Inventor
         Inherits Style
     End Class
 
+    ' A text style as the standard (ISO) gives it: its note text's Tahoma, 3.5 mm high, width as drawn;
+    ' the stand-in keeps what is set.
+    Partial Public Class TextStyle
+        Public Sub New()
+            Font = "Tahoma" : FontSize = 0.35 : WidthScale = 1.0
+        End Sub
+    End Class
+
     ' A balloon 10 mm across around its text, 3.5 mm high; the stand-in keeps what is set.
     Public Class BalloonStyle
         Inherits Style
         Public Property BalloonDiameter As Double = 1.0
-        Public Property TextStyle As New TextStyle() With {.FontSize = 0.35}
+        Public Property TextStyle As New TextStyle()
     End Class
 End Namespace
