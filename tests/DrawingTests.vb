@@ -164,13 +164,18 @@ Public Class DrawingTests
         Assert.Equal({"WIDOK1", "WIDOK LEWY", "WIDOK GÓRA"}, ViewsKept(part))
     End Sub
 
-    ' A plate drilled through from its top: section A through the holes shows its whole thickness, so the
-    ' side views that show no hole all go.
+    ' ROBO DRAW's view deletion on a plate drilled through from its top: section A through the holes shows
+    ' the plate's whole thickness, so the side views that show no hole all go. Thinned to 5 mm at y < 3 and
+    ' drilled there, section A (keeping y < 1.5) shows 5 mm of its 10: one side view stays for the thickness.
     <Fact>
-    Public Sub SideViewsGoWhenSectionAShowsTheWholeThickness()
+    Public Sub OneSideViewStaysOnlyWhenSectionAMissesPartOfTheThickness()
         Dim part = CutPlate({}, {})
         Drill(part, PlaneAt(part, 1, 1), 0.3, _tg.CreatePoint(3, 4, 1), _tg.CreatePoint(7, 4, 1))
         Assert.Equal({"WIDOK1", "A"}, ViewsKept(part))
+
+        part = CutPlate({({_tg.CreatePoint(-1, -1, 0.5), _tg.CreatePoint(11, 3, 2)})}, {})
+        Drill(part, PlaneAt(part, 1, 0.5), 0.3, _tg.CreatePoint(3, 1.5, 0.5), _tg.CreatePoint(7, 1.5, 0.5))
+        Assert.Equal({"WIDOK1", "WIDOK PRAWY", "A"}, ViewsKept(part))
     End Sub
 
     Private Function ViewsKept(part As PartDocument) As String()

@@ -2,8 +2,8 @@
 ' projection (no hidden-line removal, no kernel): each model edge seen along the view's direction,
 ' times the view's scale, placed at the view's position, as a drawing curve that keeps its edge.
 ' A section view shows the part where the plane of its sketch's line cuts it. The view's size is the
-' model's range seen the same way. Geometry intents and the sheet's
-' annotations (dimensions, hole tables, parts lists, origin indicators) are made on those curves.
+' model's range seen the same way (a section's: of what lies behind its cut). Geometry intents and the
+' sheet's annotations (dimensions, hole tables, parts lists, origin indicators) are made on those curves.
 Namespace Inventor
 
     Partial Public Class DrawingView
@@ -161,6 +161,30 @@ Namespace Inventor
             For Each kv In ModelEdges()
                 Dim e = kv.Key
                 Dim circle = TryCast(e.Geometry, Circle)
+                If SectionLines IsNot Nothing AndAlso SectionLines.Count > 0 Then
+                    ' A section shows what lies behind its cut: each edge's points there, and where it crosses the cut.
+                    Dim pts As New List(Of Double())
+                    If circle IsNot Nothing Then
+                        Dim c = At(circle.Center, kv.Value), n = Unit(Along(circle.Normal, kv.Value)), r = CDbl(circle.Radius)
+                        Dim e1 = Unit(Cross(n, If(Math.Abs(n(0)) < 0.9, New Double() {1, 0, 0}, New Double() {0, 1, 0}))), e2 = Cross(n, e1)
+                        For i = 0 To 360
+                            pts.Add(Add3(c, Add3(BodyMath.Scale(e1, r * Math.Cos(i * Math.PI / 180)), BodyMath.Scale(e2, r * Math.Sin(i * Math.PI / 180)))))
+                        Next
+                    Else
+                        Dim ab = Ends(e).Select(Function(q) At(q, kv.Value)).ToList()
+                        If ab.Count = 2 Then pts.AddRange(Enumerable.Range(0, 65).Select(Function(i) Add3(ab(0), BodyMath.Scale(Sub3(ab(1), ab(0)), i / 64))))
+                    End If
+                    For i = 0 To pts.Count - 1
+                        Dim p = pts(i), fp = InFront(p)
+                        If fp <= 0.000001 Then grow(Dot(p, U), Dot(p, V))
+                        If i = 0 Then Continue For
+                        Dim q = pts(i - 1), fq = InFront(q)
+                        If (fp > 0.000001) = (fq > 0.000001) Then Continue For
+                        Dim x = Add3(q, BodyMath.Scale(Sub3(p, q), fq / (fq - fp)))
+                        grow(Dot(x, U), Dot(x, V))
+                    Next
+                    Continue For
+                End If
                 If circle IsNot Nothing Then
                     Dim c = At(circle.Center, kv.Value), n = Along(circle.Normal, kv.Value), r = CDbl(circle.Radius)
                     Dim ru = r * Math.Sqrt(Math.Max(0, 1 - Dot(n, U) ^ 2)), rv = r * Math.Sqrt(Math.Max(0, 1 - Dot(n, V) ^ 2))
@@ -173,6 +197,14 @@ Namespace Inventor
                 Next
             Next
             Return box
+        End Function
+
+        ' How far a model point lies in front of the section's cutting plane it stands along (the first or last
+        ' line's beyond their ends): what lies behind it (0 or less) the section shows.
+        Private Function InFront(p As Double()) As Double
+            Dim d = Unit(Sub3(SectionLines(0)(1), SectionLines(0)(0)))
+            Dim off = Function(l As Double()()) Math.Max(0, Math.Max(Math.Min(Dot(l(0), d), Dot(l(1), d)) - Dot(p, d), Dot(p, d) - Math.Max(Dot(l(0), d), Dot(l(1), d))))
+            Return Dot(Sub3(p, SectionLines.OrderBy(off).First()(0)), W)
         End Function
 
         ' A straight edge's end points: its vertices, or its line segment's.
