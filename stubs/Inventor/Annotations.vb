@@ -182,6 +182,7 @@ Namespace Inventor
             SetValue("GeneralNotes", New GeneralNotes())
             SetValue("ChamferNotes", New ChamferNotes())
             SetValue("BendNotes", New BendNotes())
+            SetValue("LeaderNotes", New LeaderNotes())
         End Sub
 
         Public ReadOnly Property HoleThreadNotes As New HoleThreadNotes()
@@ -284,6 +285,11 @@ Namespace Inventor
         End Function
     End Class
 
+    ' Leader notes: none until added.
+    Public Class LeaderNotes
+        Inherits StubCollection
+    End Class
+
     Public Class GeneralNotes
         Inherits StubCollection
 
@@ -343,23 +349,11 @@ Namespace Inventor
         ' The distance the dimension shows, in model cm: between the two intents' points (along x or y
         ' for a horizontal or vertical one), twice a point's from a centerline, or the length of the one curve.
         Private Shared Function Measure(one As Object, two As Object, type As Object) As Double
-            Dim i1 = TryCast(one, GeometryIntent), i2 = TryCast(two, GeometryIntent)
-            Dim c = TryCast(i1?.Geometry, DrawingCurve)
+            Dim c = TryCast(TryCast(one, GeometryIntent)?.Geometry, DrawingCurve)
             Dim scale = If(TryCast(c?.Parent, DrawingView)?.Scale, 1.0)
-            Dim axis = TryCast(i2?.Geometry, Centerline)
-            If axis IsNot Nothing AndAlso i1.PointOnSheet IsNot Nothing Then
-                ' From a point to a centerline and as far again beyond it (symmetric).
-                Dim s = axis.StartPoint, e = axis.EndPoint, p = i1.PointOnSheet
-                Return 2 * Math.Abs((e.X - s.X) * (p.Y - s.Y) - (e.Y - s.Y) * (p.X - s.X)) / s.DistanceTo(e) / scale
-            End If
-            Dim a, b As Point2d
-            If i2 IsNot Nothing AndAlso i1.PointOnSheet IsNot Nothing AndAlso i2.PointOnSheet IsNot Nothing Then
-                a = i1.PointOnSheet : b = i2.PointOnSheet
-            ElseIf c IsNot Nothing Then
-                a = c.StartPoint : b = c.EndPoint
-            Else
-                Return 0
-            End If
+            Dim pts = Ends(one, two)
+            If pts Is Nothing Then Return 0
+            Dim a = pts(0), b = pts(1)
             If type IsNot Nothing Then
                 Select Case CType(type, DimensionTypeEnum)
                     Case DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kHorizontalDim : Return Math.Abs(b.X - a.X) / scale
@@ -367,6 +361,21 @@ Namespace Inventor
                 End Select
             End If
             Return a.DistanceTo(b) / scale
+        End Function
+
+        ' The two points a linear dimension measures between on the sheet: its intents' points; a point and its
+        ' mirror image across a centerline (symmetric); or the ends of its one curve. Nothing without them.
+        Friend Shared Function Ends(one As Object, two As Object) As Point2d()
+            Dim i1 = TryCast(one, GeometryIntent), i2 = TryCast(two, GeometryIntent)
+            Dim c = TryCast(i1?.Geometry, DrawingCurve), axis = TryCast(i2?.Geometry, Centerline)
+            If axis IsNot Nothing AndAlso i1.PointOnSheet IsNot Nothing Then
+                Dim s = axis.StartPoint, e = axis.EndPoint, p = i1.PointOnSheet
+                Dim ux = (e.X - s.X) / s.DistanceTo(e), uy = (e.Y - s.Y) / s.DistanceTo(e), along = (p.X - s.X) * ux + (p.Y - s.Y) * uy
+                Return {p, New Point2d(2 * (s.X + along * ux) - p.X, 2 * (s.Y + along * uy) - p.Y)}
+            End If
+            If i2 IsNot Nothing AndAlso i1.PointOnSheet IsNot Nothing AndAlso i2.PointOnSheet IsNot Nothing Then Return {i1.PointOnSheet, i2.PointOnSheet}
+            If c IsNot Nothing Then Return {c.StartPoint, c.EndPoint}
+            Return Nothing
         End Function
 
         ' A diameter's circle across, in model cm.
@@ -502,6 +511,36 @@ Namespace Inventor
             Return MyBase.Invoke(name, args)
         End Function
 
+        ' Its dimension line on the sheet, where its intents and text now stand: a linear one's between the points
+        ' it measures, through its text (horizontal or vertical as its type says, else parallel to them); a
+        ' diameter's across its circle through the centre toward its text, a radius' from the centre to the circle
+        ' toward it. An angular one's (an arc) is not drawn.
+        Public ReadOnly Property DimensionLine As Object
+            Get
+                Dim t = TryCast(Text.Origin, Point2d)
+                If t Is Nothing OrElse TypeOf Me Is AngularGeneralDimension Then Return Nothing
+                If TypeOf Me Is LinearGeneralDimension Then
+                    Dim pts = GeneralDimensions.Ends(IntentOne, IntentTwo)
+                    If pts Is Nothing Then Return Nothing
+                    Dim a = pts(0), b = pts(1), type = If(GetValue("DimensionType"), 0)
+                    Select Case CType(type, DimensionTypeEnum)
+                        Case DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum.kHorizontalDim : Return New LineSegment2d() With {.StartPoint = New Point2d(a.X, t.Y), .EndPoint = New Point2d(b.X, t.Y)}
+                        Case DimensionTypeEnum.kVerticalDimensionType, DimensionTypeEnum.kVerticalDim : Return New LineSegment2d() With {.StartPoint = New Point2d(t.X, a.Y), .EndPoint = New Point2d(t.X, b.Y)}
+                    End Select
+                    Dim l = a.DistanceTo(b)
+                    If l < 0.000001 Then Return Nothing
+                    Dim nx = -(b.Y - a.Y) / l, ny = (b.X - a.X) / l, off = (t.X - a.X) * nx + (t.Y - a.Y) * ny
+                    Return New LineSegment2d() With {.StartPoint = New Point2d(a.X + off * nx, a.Y + off * ny), .EndPoint = New Point2d(b.X + off * nx, b.Y + off * ny)}
+                End If
+                Dim c = TryCast(TryCast(Intent, GeometryIntent)?.Geometry, DrawingCurve)
+                If c?.CenterPoint Is Nothing Then Return Nothing
+                Dim ctr = c.CenterPoint, r = CDbl(If(c.GetValue("Radius"), 0.0)), d = ctr.DistanceTo(t)
+                Dim ux = If(d < 0.000001, 1.0, (t.X - ctr.X) / d), uy = If(d < 0.000001, 0.0, (t.Y - ctr.Y) / d)
+                Dim back = If(TypeOf Me Is DiameterGeneralDimension, r, 0.0)
+                Return New LineSegment2d() With {.StartPoint = New Point2d(ctr.X - back * ux, ctr.Y - back * uy), .EndPoint = New Point2d(ctr.X + r * ux, ctr.Y + r * uy)}
+            End Get
+        End Property
+
         ' A change of its text or tolerance is a change of its drawing (a thread note's: its curve's view's).
         Friend Sub Changed()
             Dim drawing = If(Owners.OfType(Of DrawingDimensions)().FirstOrDefault()?.Sheet, TryCast(TryCast(GetValue("Curve"), DrawingCurve)?.Parent, DrawingView)?.Sheet)?.Owner
@@ -509,14 +548,17 @@ Namespace Inventor
         End Sub
     End Class
 
-    ' A dimension's tolerance: the default one until set anew, which changes the drawing.
-    Friend Class DimensionTolerance
-        Inherits Tolerance
-        Friend Dimension As DrawingDimension
-
+    ' A tolerance (a parameter's, a dimension's) is the default one until set anew.
+    Partial Public Class Tolerance
         Public Sub New()
             SetValue("ToleranceType", ToleranceTypeEnum.kDefaultTolerance)
         End Sub
+    End Class
+
+    ' A dimension's tolerance: set anew, it changes the drawing.
+    Friend Class DimensionTolerance
+        Inherits Tolerance
+        Friend Dimension As DrawingDimension
 
         Public Overrides Function SetToDefault(ParamArray args As Object()) As Object
             MyBase.SetToDefault(args) : Dimension.Changed()

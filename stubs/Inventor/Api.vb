@@ -1457,14 +1457,6 @@ Namespace Inventor
         Public Overridable Function CenterText(ParamArray args As Object()) As Object
             Return Invoke("CenterText", args)
         End Function
-        Public Overridable Property DimensionLine As Object
-            Get
-                Return GetValue("DimensionLine")
-            End Get
-            Set(value As Object)
-                SetValue("DimensionLine", value)
-            End Set
-        End Property
         Public Overridable Property Text As Object
             Get
                 If GetValue("Text") Is Nothing Then SetValue("Text", New TextBox())
@@ -1702,14 +1694,6 @@ Namespace Inventor
 
     Partial Public Class DrawingViewLabel
         Inherits StubObject
-        Public Overridable Property RangeBox As Object
-            Get
-                Return GetValue("RangeBox")
-            End Get
-            Set(value As Object)
-                SetValue("RangeBox", value)
-            End Set
-        End Property
     End Class
 
     Public Enum DrawingViewStyleEnum

@@ -417,7 +417,8 @@ Namespace Inventor
                         {"Name", v.Name}, {"File", If(v.ReferencedDocument?.FullFileName, "")}, {"X", v.Position.X}, {"Y", v.Position.Y},
                         {"Scale", v.Scale}, {"ViewType", CInt(v.ViewType)}, {"Suppressed", v.Suppressed},
                         {"ModelWidth", v.ModelWidth}, {"ModelHeight", v.ModelHeight}, {"Parent", views.IndexOf(v.ParentView)},
-                        {"Section", TypeOf v Is SectionDrawingView}, {"Flat", v.Flat}, {"Label", DirectCast(v.Label, DrawingViewLabel).FormattedText}, {"ShowLabel", Token(v.ShowLabel)}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
+                        {"Section", TypeOf v Is SectionDrawingView}, {"Flat", v.Flat}, {"Label", DirectCast(v.Label, DrawingViewLabel).FormattedText}, {"ShowLabel", Token(v.ShowLabel)}, {"LabelAt", PointToken(DirectCast(v.Label, DrawingViewLabel).Position)},
+                        {"LabelJustification", New JArray(CInt(DirectCast(v.Label, DrawingViewLabel).HorizontalJustification), CInt(DirectCast(v.Label, DrawingViewLabel).VerticalJustification))}, {"Centerlines", CenterlineToken(v.GetValue("AutomatedCenterlineSettings"))}, {"Axes", New JArray(v.U.Concat(v.V).Concat(v.W).Concat({v._cu, v._cv}))},
                         {"SectionLines", If(v.SectionLines Is Nothing, JValue.CreateNull(), New JArray(v.SectionLines.Select(Function(l) New JArray(l(0).Concat(l(1))))))},
                         {"Origin", If(CBool(v.HasOriginIndicator), New JObject From {{"Intent", IntentToken(v.OriginIndicator.Intent, views)},
                             {"X", Token(v.OriginIndicator.RelativeX)}, {"Y", Token(v.OriginIndicator.RelativeY)}}, JValue.CreateNull())}}))},
@@ -762,6 +763,11 @@ Namespace Inventor
                     v.ModelWidth = CDbl(vt("ModelWidth")) : v.ModelHeight = CDbl(vt("ModelHeight"))
                     v.Flat = vt("Flat") IsNot Nothing AndAlso CBool(vt("Flat"))
                     If vt("Label") IsNot Nothing Then DirectCast(v.Label, DrawingViewLabel).FormattedText = CStr(vt("Label")) : v.ShowLabel = Value(vt("ShowLabel"))
+                    If vt("LabelAt") IsNot Nothing Then
+                        Dim label = DirectCast(v.Label, DrawingViewLabel)
+                        label.Position = PointOf(vt("LabelAt"))
+                        label.HorizontalJustification = CType(CInt(vt("LabelJustification")(0)), HorizontalTextAlignmentEnum) : label.VerticalJustification = CType(CInt(vt("LabelJustification")(1)), VerticalTextAlignmentEnum)
+                    End If
                     Dim parent = CInt(vt("Parent"))
                     If parent >= 0 AndAlso parent < placed.Count Then v.ParentView = placed(parent)
                     If vt("Axes") IsNot Nothing Then

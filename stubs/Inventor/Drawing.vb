@@ -249,7 +249,7 @@ Namespace Inventor
     Partial Public Class DrawingView
         ' A view has its label, hidden until shown.
         Public Sub New()
-            SetValue("Label", New DrawingViewLabel())
+            SetValue("Label", New DrawingViewLabel() With {.View = Me})
         End Sub
 
         Friend Sheet As Sheet
@@ -367,12 +367,39 @@ Namespace Inventor
             If Sheet.Owner IsNot Nothing Then Sheet.Owner.Dirty = True
         End Sub
     End Class
-    ' A view's label: its text (the view's name and scale at first), where it stands and how it is aligned.
+    ' A view's label: its text (the view's name and scale at first), where it stands (centred under its view
+    ' until placed; it goes where its view goes) and how it is aligned. Its box is the text it shows, a line
+    ' per <Br/>, as high as the drawing's text (0.35 cm) a line and a character as wide as that, centred on
+    ' its position across, hanging from it when aligned to its upper edge.
     Partial Public Class DrawingViewLabel
+        Friend View As DrawingView
+        Private _offset As Point2d
         Public Property FormattedText As String = "<DrawingViewName/> (<DrawingViewScale/>)"
-        Public Property Position As Point2d
         Public Property HorizontalJustification As HorizontalTextAlignmentEnum
         Public Property VerticalJustification As VerticalTextAlignmentEnum
+
+        Public Property Position As Point2d
+            Get
+                If View Is Nothing Then Return _offset
+                Dim at = View.Position
+                If _offset Is Nothing Then Return New Point2d(at.X, at.Y - View.Height / 2 - 0.35)
+                Return New Point2d(at.X + _offset.X, at.Y + _offset.Y)
+            End Get
+            Set(value As Point2d)
+                _offset = If(value Is Nothing OrElse View Is Nothing, value, New Point2d(value.X - View.Position.X, value.Y - View.Position.Y))
+            End Set
+        End Property
+
+        Public ReadOnly Property RangeBox As Box2d
+            Get
+                If View Is Nothing Then Return Nothing
+                Dim shown = If(FormattedText, "").Replace("<DrawingViewName/>", View.Name).Replace("<DrawingViewScale/>", View.ScaleString)
+                Dim lines = Text.RegularExpressions.Regex.Split(shown, "<Br\s*/>", Text.RegularExpressions.RegexOptions.IgnoreCase).Select(Function(l) TextBoxes.Shown(l)).ToList()
+                Dim p = Position, w = 0.35 * lines.Max(Function(l) l.Length), h = 0.35 * lines.Count
+                Dim top = If(VerticalJustification = VerticalTextAlignmentEnum.kAlignTextUpper, p.Y, p.Y + h / 2)
+                Return New Box2d() With {.MinPoint = New Point2d(p.X - w / 2, top - h), .MaxPoint = New Point2d(p.X + w / 2, top)}
+            End Get
+        End Property
     End Class
 
     ' Title block and sketched symbol definitions of a drawing, by name.
