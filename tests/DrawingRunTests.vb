@@ -154,6 +154,26 @@ Public Class DrawingRunTests
         Next
     End Sub
 
+    ' ROBO DRAW of a 3 x 1.5 m plate, drawn at 1:5: the overall width's dimension line runs 0.22 cm above the main
+    ' view, where the contour tag of the top left corner first stands; the tag layout moves every contour tag off it.
+    <Fact>
+    Public Sub RoboDrawMovesTheContourTagsOffTheOverallDimensionLine()
+        Dim part = Plate("P5", 300, 150, 1, 0.34, 60, 75, 240, 75)
+        Assembly("Z5", part)
+        Dim sheet = CType(RoboDrawPickingTheTop(part)("oSheet"), Sheet)
+
+        Dim main = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1")
+        Assert.Equal("1:5", main.ScaleString)
+        Dim width = CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Single(Function(d) Math.Round(d.ModelValue, 6) = 300)
+        Dim y = CType(width.Text.Origin, Point2d).Y
+        Dim rows = sheet.HoleTables.Cast(Of HoleTable)().Single(Function(t) CStr(t.Title) = "KONTUR").HoleTableRows.Cast(Of HoleTableRow)().ToList()
+        Assert.Equal(4, rows.Count)
+        ' Each beside its corner's centre mark, off the line.
+        Assert.All(rows, Sub(r) Assert.InRange(CType(r.HoleTag.Position, Point2d).DistanceTo(CType(CType(r.ReferencedHole, Centermark).Position, Point2d)), 0.05, 1.0))
+        Dim tags = rows.Select(Function(r) CType(r.HoleTag.RangeBox, Box2d))
+        Assert.All(tags, Sub(b) Assert.False(b.MinPoint.Y <= y AndAlso y <= b.MaxPoint.Y AndAlso b.MaxPoint.X > main.Left AndAlso b.MinPoint.X < main.Left + main.Width, $"{b.MinPoint.X} {b.MinPoint.Y} {b.MaxPoint.X} {b.MaxPoint.Y} at {y}"))
+    End Sub
+
     ' ROBO DRAW of an assembly as its button starts it (manual mode), Main's assembly steps between its
     ' spinner calls: two plates side by side make a base view of 20 x 6 cm at its scale, the analysis finds
     ' the parts list it needs, balloons and symbols are placed, and the drawing is saved as Drawings\Z2.idw.

@@ -275,10 +275,29 @@ Namespace Inventor
                 Return If(ScaleFromBase AndAlso ParentView IsNot Nothing, ParentView.Scale, _scale)
             End Get
             Set(value As Double)
+                Dim rows = TagRows(), was = rows.Select(Function(r) HoleCentre(r)).ToList()
                 _scale = value : ScaleFromBase = False
+                ' Its hole tables' tags go where their holes went.
+                For i = 0 To rows.Count - 1
+                    Dim now = HoleCentre(rows(i)), p = TryCast(rows(i).HoleTag.Position, Point2d)
+                    If now IsNot Nothing AndAlso was(i) IsNot Nothing AndAlso p IsNot Nothing Then rows(i).HoleTag.Position = New Point2d(p.X + now.X - was(i).X, p.Y + now.Y - was(i).Y)
+                Next
             End Set
         End Property
         Private _scale As Double = 1.0
+
+        ' The rows of the hole tables on this view that have a tag.
+        Private Function TagRows() As List(Of HoleTableRow)
+            If Sheet Is Nothing Then Return New List(Of HoleTableRow)
+            Return Sheet.HoleTables.Cast(Of HoleTable)().Where(Function(t) t.ParentView Is Me).SelectMany(Function(t) t.HoleTableRows.Cast(Of HoleTableRow)()).Where(Function(r) r.HoleTag IsNot Nothing).ToList()
+        End Function
+
+        ' Where a row's hole (a curve or a centre mark) stands on the sheet now.
+        Private Function HoleCentre(r As HoleTableRow) As Point2d
+            Dim c = TryCast(r.ReferencedHole, DrawingCurve)
+            If c IsNot Nothing Then Curves() : Return c.CenterPoint?.Copy()
+            Return TryCast(TryCast(r.ReferencedHole, Centermark)?.Position, Point2d)?.Copy()
+        End Function
         Friend ScaleFromBase As Boolean
 
         ' A scale given as a number or as the sheet writes it ("2:1", "1:5").
