@@ -275,7 +275,7 @@ Namespace Inventor
                 Return If(ScaleFromBase AndAlso ParentView IsNot Nothing, ParentView.Scale, _scale)
             End Get
             Set(value As Double)
-                Dim rows = TagRows(), was = rows.Select(Function(r) HoleCentre(r)).ToList()
+                Dim rows = If(value = Scale, New List(Of HoleTableRow), TagRows()), was = rows.Select(Function(r) HoleCentre(r)).ToList()
                 _scale = value : ScaleFromBase = False
                 ' Its hole tables' tags go where their holes went.
                 For i = 0 To rows.Count - 1
@@ -285,6 +285,7 @@ Namespace Inventor
             End Set
         End Property
         Private _scale As Double = 1.0
+        Friend ScaleFromBase As Boolean
 
         ' The rows of the hole tables on this view that have a tag.
         Private Function TagRows() As List(Of HoleTableRow)
@@ -298,7 +299,6 @@ Namespace Inventor
             If c IsNot Nothing Then Curves() : Return c.CenterPoint?.Copy()
             Return TryCast(TryCast(r.ReferencedHole, Centermark)?.Position, Point2d)?.Copy()
         End Function
-        Friend ScaleFromBase As Boolean
 
         ' A scale given as a number or as the sheet writes it ("2:1", "1:5").
         Friend Shared Function ScaleOf(scale As Object) As Double
