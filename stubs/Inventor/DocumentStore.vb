@@ -84,7 +84,7 @@ Namespace Inventor
 
             Dim def = TryCast(CallByName(doc, "ComponentDefinition", CallType.Get), ComponentDefinition)
             If def IsNot Nothing Then WriteDefinition(def, o)
-            If TypeOf doc Is PartDocument Then o("AdaptivelyUsedInAssembly") = CBool(DirectCast(doc, PartDocument).ModelingSettings.AdaptivelyUsedInAssembly)
+            If TypeOf doc Is PartDocument OrElse TypeOf doc Is AssemblyDocument Then o("AdaptivelyUsedInAssembly") = CBool(CObj(doc).ModelingSettings.AdaptivelyUsedInAssembly)
             Dim drawing = TryCast(doc, DrawingDocument)
             If drawing IsNot Nothing Then WriteSheets(drawing, o)
 
@@ -563,7 +563,7 @@ Namespace Inventor
 
             Dim def = TryCast(CallByName(doc, "ComponentDefinition", CallType.Get), ComponentDefinition)
             If def IsNot Nothing Then LoadDefinition(doc, def, o)
-            If TypeOf doc Is PartDocument AndAlso o("AdaptivelyUsedInAssembly") IsNot Nothing Then DirectCast(doc, PartDocument).ModelingSettings.AdaptivelyUsedInAssembly = CBool(o("AdaptivelyUsedInAssembly"))
+            If (TypeOf doc Is PartDocument OrElse TypeOf doc Is AssemblyDocument) AndAlso o("AdaptivelyUsedInAssembly") IsNot Nothing Then CObj(doc).ModelingSettings.AdaptivelyUsedInAssembly = CBool(o("AdaptivelyUsedInAssembly"))
             Dim drawing = TryCast(doc, DrawingDocument)
             If drawing IsNot Nothing Then LoadSheets(drawing, o)
         End Sub

@@ -294,7 +294,7 @@ Namespace Inventor
         End Property
     End Class
 
-    ' The document's modeling settings (Document Settings, Modeling tab); a part keeps them in its file.
+    ' The document's modeling settings (Document Settings, Modeling tab); a part or assembly keeps them in its file.
     Public Class ModelingSettings
         Inherits StubObject
         Public Property AdaptivelyUsedInAssembly As Boolean
@@ -304,6 +304,7 @@ Namespace Inventor
         Public Sub New()
             Definition = New AssemblyComponentDefinition(Me)
             SubType = AssemblySubType
+            SetValue("ModelingSettings", New ModelingSettings())
         End Sub
 
         Public Overrides ReadOnly Property DocumentType As DocumentTypeEnum
