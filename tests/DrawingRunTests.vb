@@ -167,8 +167,9 @@ Public Class DrawingRunTests
         Assert.Equal("1:5", main.ScaleString)
         Dim width = CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Single(Function(d) Math.Round(d.ModelValue, 6) = 300)
         Dim y = CType(width.Text.Origin, Point2d).Y
+        ' The sheet's tags: the hole table's two holes and the contour's four corners, no other table.
+        Assert.Equal({2, 4}, sheet.HoleTables.Cast(Of HoleTable)().Select(Function(t) t.HoleTableRows.Count))
         Dim rows = sheet.HoleTables.Cast(Of HoleTable)().Single(Function(t) CStr(t.Title) = "KONTUR").HoleTableRows.Cast(Of HoleTableRow)().ToList()
-        Assert.Equal(4, rows.Count)
         ' Each beside its corner's centre mark, off the line.
         Assert.All(rows, Sub(r) Assert.InRange(CType(r.HoleTag.Position, Point2d).DistanceTo(CType(CType(r.ReferencedHole, Centermark).Position, Point2d)), 0.05, 1.0))
         Dim tags = rows.Select(Function(r) CType(r.HoleTag.RangeBox, Box2d))

@@ -369,6 +369,8 @@ Namespace Inventor
                 End If
                 Dim at = Function(t As Double) If(circle Is Nothing, Add3(a, Scale(d, t)),
                                                   Add3(c, Add3(Scale(u, CDbl(circle.Radius) * Math.Cos(t)), Scale(v, CDbl(circle.Radius) * Math.Sin(t)))))
+                ' A sample on an edge is tested with a tolerance far under the nudge but over the rounding of
+                ' coordinates some metres from 0 (1e-14 cut a hole's rim at x = 240 cm into four arcs).
                 Dim kept = Function(t As Double) As Boolean
                                Dim p = at(t), q = p
                                For Each f In faces.Where(Function(x) TypeOf x.Geometry Is Plane)
@@ -376,11 +378,11 @@ Namespace Inventor
                                    DirectCast(f.Evaluator, SurfaceEvaluator).GetNormalAtPoint(p, nf)
                                    q = Sub3(q, Scale(nf, 0.000000001))
                                Next
-                               If Where(q, 0.00000000000001, around) < 0 Then Return False
+                               If Where(q, 0.0000000001, around) < 0 Then Return False
                                If circle Is Nothing OrElse owner Is Nothing OrElse owner.IsBlock Then Return True
                                Dim inward = If(Dot(Sub3(p, owner.Base), owner.Axis) < owner.Height / 2, owner.Axis, Scale(owner.Axis, -1))
                                Dim wall = Add3(p, Scale(inward, 0.000001))
-                               Return Not around.Any(Function(x) x IsNot owner AndAlso x.Subtract AndAlso x.Where(wall, 0.00000000000001) = 1)
+                               Return Not around.Any(Function(x) x IsNot owner AndAlso x.Subtract AndAlso x.Where(wall, 0.0000000001) = 1)
                            End Function
                 Const steps = 72
                 Dim ts = Enumerable.Range(0, steps + 1).Select(Function(i) span * i / steps).ToList()
