@@ -277,7 +277,7 @@ Namespace Inventor
             Set(value As Double)
                 Dim rows = If(value = Scale, New List(Of HoleTableRow), TagRows()), was = rows.Select(Function(r) HoleCentre(r)).ToList()
                 _scale = value : ScaleFromBase = False
-                ' Its hole tables' tags go where their holes went.
+                ' Its hole tables' tags, and those of the views scaled with it, go where their holes went.
                 For i = 0 To rows.Count - 1
                     Dim now = HoleCentre(rows(i)), p = TryCast(rows(i).HoleTag.Position, Point2d)
                     If now IsNot Nothing AndAlso was(i) IsNot Nothing AndAlso p IsNot Nothing Then rows(i).HoleTag.Position = New Point2d(p.X + now.X - was(i).X, p.Y + now.Y - was(i).Y)
@@ -287,16 +287,20 @@ Namespace Inventor
         Private _scale As Double = 1.0
         Friend ScaleFromBase As Boolean
 
-        ' The rows of the hole tables on this view that have a tag.
+        ' The rows that have a tag of the hole tables on this view and on the views that take their scale from it.
         Private Function TagRows() As List(Of HoleTableRow)
             If Sheet Is Nothing Then Return New List(Of HoleTableRow)
-            Return Sheet.HoleTables.Cast(Of HoleTable)().Where(Function(t) t.ParentView Is Me).SelectMany(Function(t) t.HoleTableRows.Cast(Of HoleTableRow)()).Where(Function(r) r.HoleTag IsNot Nothing).ToList()
+            Return Sheet.HoleTables.Cast(Of HoleTable)().Where(Function(t) ScaledBy(TryCast(t.ParentView, DrawingView))).SelectMany(Function(t) t.HoleTableRows.Cast(Of HoleTableRow)()).Where(Function(r) r.HoleTag IsNot Nothing).ToList()
         End Function
 
-        ' Where a row's hole (a curve or a centre mark) stands on the sheet now.
+        Private Function ScaledBy(v As DrawingView) As Boolean
+            Return v IsNot Nothing AndAlso (v Is Me OrElse (v.ScaleFromBase AndAlso ScaledBy(v.ParentView)))
+        End Function
+
+        ' Where a row's hole (a curve of its view or a centre mark) stands on the sheet now.
         Private Function HoleCentre(r As HoleTableRow) As Point2d
             Dim c = TryCast(r.ReferencedHole, DrawingCurve)
-            If c IsNot Nothing Then Curves() : Return c.CenterPoint?.Copy()
+            If c IsNot Nothing Then Call If(TryCast(c.Parent, DrawingView), Me).Curves() : Return c.CenterPoint?.Copy()
             Return TryCast(TryCast(r.ReferencedHole, Centermark)?.Position, Point2d)?.Copy()
         End Function
 
