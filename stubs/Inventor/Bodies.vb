@@ -382,7 +382,7 @@ Namespace Inventor
                                If circle Is Nothing OrElse owner Is Nothing OrElse owner.IsBlock Then Return True
                                Dim inward = If(Dot(Sub3(p, owner.Base), owner.Axis) < owner.Height / 2, owner.Axis, Scale(owner.Axis, -1))
                                Dim wall = Add3(p, Scale(inward, 0.000001))
-                               Return Not around.Any(Function(x) x IsNot owner AndAlso x.Subtract AndAlso x.Where(wall, 0.0000000001) = 1)
+                               Return Not around.Any(Function(x) x IsNot owner AndAlso x.Subtract AndAlso x.Where(wall, 0.00000000000001) = 1)
                            End Function
                 Const steps = 72
                 Dim ts = Enumerable.Range(0, steps + 1).Select(Function(i) span * i / steps).ToList()
