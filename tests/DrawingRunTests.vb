@@ -537,4 +537,34 @@ Public Class DrawingRunTests
         Assert.Equal({"UWAGA: 1 0 1.428571 1.428571"}, symbols)
         Assert.Equal("6.Stępić krawędzie", saved.PropertySets("Inventor User Defined Properties")("UWAGA6").Value)
     End Sub
+    <Fact>
+    Public Sub TryShaft()
+        Dim tg = _app.TransientGeometry, brep = _app.TransientBRep
+        Dim shaft = brep.CreateSolidCylinderCone(tg.CreatePoint(0, 0, 0), tg.CreatePoint(6, 0, 0), 2, 2, 2)
+        brep.DoBoolean(shaft, brep.CreateSolidCylinderCone(tg.CreatePoint(6, 0, 0), tg.CreatePoint(10, 0, 0), 1.5, 1.5, 1.5), BooleanTypeEnum.kBooleanTypeUnion)
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Import(part, shaft)
+        part.PropertySets("Design Tracking Properties")("Part Number").Value = "W1"
+        part.SaveAs(Path.Combine(_ws, "W1.ipt"), False)
+        For Each f As Face In part.ComponentDefinition.SurfaceBodies(1).Faces
+            Console.WriteLine("FACE " & f.SurfaceType.ToString() & " edges " & f.Edges.Count & " loops " & f.EdgeLoops.Count)
+        Next
+        Assembly("Z9", part)
+        part.Activate()
+        Dim state = DrawState(_app, TypSymbolu.part)
+        Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki")
+        Console.WriteLine("SHAFT " & ShaftDetector.Current.IsShaft & " " & ShaftDetector.Current.AxisDiameter & " " & ShaftDetector.Current.AxisLengthExact)
+        Steps(New ThisRule_Draw(_app, Nothing), state, "CzescWykryjGrawery",
+              "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
+              "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz", "CzescWymiaruj", "CzescRozmiescWidoki", "CzescAktualizujRysunek",
+              "CzescTabele", "CzescSymboleIZapis")
+        Dim sheet = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "W1.idw")), DrawingDocument).Sheets(1)
+        For Each v As DrawingView In sheet.DrawingViews
+            Console.WriteLine("VIEW " & v.Name & " " & v.ViewType.ToString() & " " & v.ScaleString & " " & v.Width & "x" & v.Height)
+        Next
+        For Each d As DrawingDimension In CType(sheet.DrawingDimensions, DrawingDimensions)
+            Console.WriteLine("DIM " & TypeName(d) & " " & d.ModelValue & " " & d.Text.Text)
+        Next
+    End Sub
+
 End Class

@@ -421,7 +421,8 @@ Namespace Inventor
             Next
         End Sub
 
-        ' A cylinder's wall (facing its axis when taken away), with a circle edge at each end.
+        ' A cylinder's wall (facing its axis when taken away), with a circle edge at each end; an added one's
+        ' end not on a plane face there is a flat face of its own (EndFace).
         Friend Sub AddCylinder(piece As BodyPiece)
             If Not Pieces.Contains(piece) Then Pieces.Add(piece)
             Dim across = Perpendicular(piece.Axis)
@@ -441,6 +442,8 @@ Namespace Inventor
                     onPlane = NewFace(Me, NewPlane(center, Scale(piece.Axis, -1)), SurfaceTypeEnum.kPlaneSurface, center)
                     piece.Faces.Add(onPlane)
                     cap = onPlane
+                ElseIf onPlane Is Nothing AndAlso Not piece.Subtract Then
+                    onPlane = EndFace(piece, center, If(t > 0, piece.Axis, Scale(piece.Axis, -1)))
                 End If
                 Dim ends = If(onPlane Is Nothing, {wall}, {wall, onPlane})
                 piece.Edges.Add(NewEdge(NewCircle(center, piece.Axis, piece.Radius), CurveTypeEnum.kCircleCurve, ends))
@@ -465,6 +468,31 @@ Namespace Inventor
             Next
             Collect(piece)
         End Sub
+
+        ' An added cylinder's flat end facing out, where it is not all against another added piece's
+        ' material: a disc, or a ring round a piece's end met there (whose circle edge, left with its wall
+        ' alone, it takes in as its hole). Nothing when all of it is covered.
+        Private Function EndFace(piece As BodyPiece, center As Double(), out As Double()) As Face
+            Dim u = Perpendicular(out), v = Cross(out, u), free As Double() = Nothing
+            For Each r In {0.95, 0.75, 0.5, 0.25, 0.0}
+                For k = 0 To 7
+                    Dim p = Add3(center, Add3(Scale(u, r * piece.Radius * Math.Cos(k * Math.PI / 4)), Scale(v, r * piece.Radius * Math.Sin(k * Math.PI / 4))))
+                    If Not Pieces.Any(Function(x) x IsNot piece AndAlso Not x.Subtract AndAlso x.Where(Add3(p, Scale(out, 0.00001)), 0) = 1) Then free = p : Exit For
+                Next
+                If free IsNot Nothing Then Exit For
+            Next
+            If free Is Nothing Then Return Nothing
+            Dim f = NewFace(Me, NewPlane(center, out), SurfaceTypeEnum.kPlaneSurface, free)
+            piece.Faces.Add(f)
+            For Each e In EdgeList.Cast(Of Edge)().Where(Function(x) x.Faces.Count = 1 AndAlso TypeOf x.Geometry Is Circle).ToList()
+                Dim c = DirectCast(e.Geometry, Circle)
+                If Math.Abs(Dot(Sub3(Xyz(c.Center), center), out)) > 0.00001 OrElse Math.Abs(Dot(Xyz(c.Normal), out)) < 0.999 OrElse
+                   Norm(Sub3(Xyz(c.Center), center)) + CDbl(c.Radius) > piece.Radius + 0.00001 Then Continue For
+                DirectCast(e.Faces, Faces).AddItem(f)
+                DirectCast(f.GetValue("Edges"), Edges).AddItem(e)
+            Next
+            Return f
+        End Function
 
         ' A plane square to the axis through the point.
         Private Function ContainsOnPlane(f As Face, p As Double(), axis As Double()) As Boolean
@@ -768,6 +796,11 @@ Namespace Inventor
                 If t < -tol OrElse t > piece.Height + tol Then Return False
             End If
             If Pieces.Any(Function(x) x.Subtract AndAlso x IsNot piece AndAlso x.Covers(p, tol)) Then Return False
+            ' An added cylinder's end against another added piece (a shaft's shoulder within the smaller step) is no face there.
+            If piece IsNot Nothing AndAlso Not piece.IsBlock AndAlso Not piece.Subtract AndAlso TypeOf f.Geometry Is Plane Then
+                Dim q = Add3(p, Scale(Xyz(DirectCast(f.Geometry, Plane).Normal), 10 * tol))
+                If Pieces.Any(Function(x) x IsNot piece AndAlso Not x.Subtract AndAlso x.Where(q, 0) = 1) Then Return False
+            End If
             Return Where(p, tol) = 0
         End Function
     End Class
