@@ -117,15 +117,15 @@ Partial Module RoboShaftDimensionHelper
         Dim centerY2 = centerY
         Dim tol2 = tol
 
-        ' Wszystkie lewe i prawe kandydaty.
+        ' Wszystkie lewe i prawe kandydaty: linie nad osią i pod nią.
         Dim allLeft As List(Of ShaftLine) =
                     (From l In horizontals
-                     Where Math.Abs(l.MidY - centerY2) <= tol2 * 2.5
+                     Where l.MidY > centerY2 + tol2 * 2.5
                      Order By l.Length Descending).ToList()
 
         Dim allRight As List(Of ShaftLine) =
                     (From l In horizontals
-                     Where Math.Abs(l.MidY - centerY2) <= tol2 * 2.5
+                     Where l.MidY < centerY2 - tol2 * 2.5
                      Order By l.Length Descending).ToList()
 
 

@@ -66,7 +66,6 @@ Partial Module RoboShaftDimensionHelper
         Dim mainDiaSheetTol As Double = Math.Max(tol * 5.0, mainRef.DiameterOnSheet * 0.01)
 
         refs = refs.
-            Where(Function(r) Math.Abs(r.DiameterOnSheet - mainRef.DiameterOnSheet) <= mainDiaSheetTol).
             OrderByDescending(Function(r) r.DiameterOnSheet).
             ToList()
 

@@ -554,16 +554,33 @@ Public Class DrawingRunTests
         Dim state = DrawState(_app, TypSymbolu.part)
         Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki")
         Console.WriteLine("SHAFT " & ShaftDetector.Current.IsShaft & " " & ShaftDetector.Current.AxisDiameter & " " & ShaftDetector.Current.AxisLengthExact)
+        RoboLog.ENABLE_ROBOSHAFT_DIM_LOG = True
         Steps(New ThisRule_Draw(_app, Nothing), state, "CzescWykryjGrawery",
               "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
               "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz", "CzescWymiaruj", "CzescRozmiescWidoki", "CzescAktualizujRysunek",
               "CzescTabele", "CzescSymboleIZapis")
         Dim sheet = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "W1.idw")), DrawingDocument).Sheets(1)
+        Console.WriteLine(IO.File.ReadAllText(RoboLog.LogFilePath("RoboShaftDimension_log.txt", "ROBODRAW")))
+        For Each v As DrawingView In CType(state("oSheet"), Sheet).DrawingViews
+            Console.WriteLine("LIVEVIEW " & v.Name & " " & v.Left & "," & v.Top)
+            For Each c As DrawingCurve In v.DrawingCurves
+                Console.WriteLine("  CURVE " & c.CurveType.ToString() & " " & c.StartPoint?.X & "," & c.StartPoint?.Y & " - " & c.EndPoint?.X & "," & c.EndPoint?.Y & " " & TypeName(c.ModelGeometry))
+            Next
+        Next
+        For Each d As DrawingDimension In CType(CType(state("oSheet"), Sheet).DrawingDimensions, DrawingDimensions).GeneralDimensions
+            Console.WriteLine("LIVEGDIM " & TypeName(d) & " " & d.ModelValue & " " & d.Text.Text & " " & CType(d.Intent, GeometryIntent)?.Geometry?.Parent?.Name & " r " & CType(d.Intent, GeometryIntent)?.Geometry?.GetValue("Radius"))
+        Next
         For Each v As DrawingView In sheet.DrawingViews
             Console.WriteLine("VIEW " & v.Name & " " & v.ViewType.ToString() & " " & v.ScaleString & " " & v.Width & "x" & v.Height)
         Next
-        For Each d As DrawingDimension In CType(sheet.DrawingDimensions, DrawingDimensions)
-            Console.WriteLine("DIM " & TypeName(d) & " " & d.ModelValue & " " & d.Text.Text)
+        For Each d In CType(sheet.DrawingDimensions, DrawingDimensions)
+            Console.WriteLine("DIM " & TypeName(d))
+        Next
+        For Each d As DrawingDimension In CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions
+            Console.WriteLine("GDIM " & TypeName(d) & " " & d.ModelValue & " " & d.Text.Text & " " & TypeName(CType(d.Intent, GeometryIntent)?.Geometry))
+        Next
+        For Each o As OrdinateDimensionSet In CType(sheet.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets
+            Console.WriteLine("ORD " & String.Join(" ", o.Members.Cast(Of OrdinateDimension)().Select(Function(m) CStr(m.ModelValue))))
         Next
     End Sub
 

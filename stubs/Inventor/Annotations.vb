@@ -378,10 +378,13 @@ Namespace Inventor
             Return Nothing
         End Function
 
-        ' A diameter's circle across, in model cm.
+        ' A diameter's circle across, in model cm: its model edge's circle or arc (the curve's size on the sheet
+        ' may be of a scale the view had before).
         Private Shared Function Diameter(intent As Object) As Double
             Dim c = TryCast(TryCast(intent, GeometryIntent)?.Geometry, DrawingCurve)
             If c Is Nothing Then Return 0
+            Dim g = TryCast(c.ModelGeometry, Edge)?.Geometry
+            If TypeOf g Is Circle OrElse TypeOf g Is Arc3d Then Return 2 * CDbl(g.Radius)
             Return 2 * CDbl(If(c.GetValue("Radius"), 0.0)) / If(TryCast(c.Parent, DrawingView)?.Scale, 1.0)
         End Function
 

@@ -3108,6 +3108,7 @@ Namespace Inventor
         kThreadFeatureObject = 11
         kEmbossFeatureObject = 12
         kExtrudeFeatureObject = 13
+        kFaceObject = 14
     End Enum
 
     Partial Public Class ObjectsEnumerator

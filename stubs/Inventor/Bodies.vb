@@ -1081,6 +1081,11 @@ Namespace Inventor
         End Sub
     End Class
 
+    ' A face says what it is (a drawing curve of a cylinder's outline has it as its model geometry).
+    Partial Public Class Face
+        Public ReadOnly Property Type As ObjectTypeEnum = ObjectTypeEnum.kFaceObject
+    End Class
+
     Partial Public Class Faces
         Public Sub New()
         End Sub

@@ -491,13 +491,17 @@ Namespace Inventor
             Dim curve = TryCast(c, DrawingCurve), view = TryCast(curve?.Parent, DrawingView)
             If view Is Nothing OrElse Not views.Contains(view) Then Return JValue.CreateNull()
             Return New JObject From {{"View", views.IndexOf(view)}, {"Edge", view.ModelEdges().FindIndex(Function(kv) kv.Key Is curve.ModelGeometry)},
-                {"Cut", If(view.Cut()?.IndexOf(TryCast(curve.ModelGeometry, Edge)), -1)}}
+                {"Cut", If(view.Cut()?.IndexOf(TryCast(curve.ModelGeometry, Edge)), -1)},
+                {"Face", view.SilhouetteFaces().FindIndex(Function(kv) kv.Key Is curve.ModelGeometry)},
+                {"Side", view.Curves(curve.ModelGeometry).Cast(Of DrawingCurve)().ToList().IndexOf(curve)}}
         End Function
 
         Private Function CurveOf(t As JToken, views As List(Of DrawingView)) As DrawingCurve
             If t Is Nothing OrElse t.Type = JTokenType.Null Then Return Nothing
             Dim view = views(CInt(t("View"))), edges = view.ModelEdges(), i = CInt(t("Edge")), cut = CInt(If(t("Cut"), -1))
             If cut >= 0 AndAlso cut < If(view.Cut()?.Count, 0) Then Return view.Curves(view.Cut()(cut)).Cast(Of DrawingCurve)().FirstOrDefault()
+            Dim face = CInt(If(t("Face"), -1)), faces = If(face >= 0, view.SilhouetteFaces(), Nothing)
+            If face >= 0 AndAlso face < faces.Count Then Return view.Curves(faces(face).Key).Cast(Of DrawingCurve)().ElementAtOrDefault(CInt(t("Side")))
             If i < 0 OrElse i >= edges.Count Then Return Nothing
             Return view.Curves(edges(i).Key).Cast(Of DrawingCurve)().FirstOrDefault()
         End Function

@@ -1,6 +1,7 @@
 ' Stand-in for Autodesk Inventor's API: what a drawing view shows of its model, by plain orthographic
 ' projection (no hidden-line removal, no kernel): each model edge seen along the view's direction,
-' times the view's scale, placed at the view's position, as a drawing curve that keeps its edge.
+' times the view's scale, placed at the view's position, as a drawing curve that keeps its edge; an added
+' cylinder's wall seen side-on shows its two outline lines, curves of the face.
 ' A section view shows the part where the plane of its sketch's line cuts it. The view's size is the
 ' model's range seen the same way (a section's: of what lies behind its cut). Geometry intents and the
 ' sheet's annotations (dimensions, hole tables, parts lists, origin indicators) are made on those curves.
@@ -254,7 +255,58 @@ Namespace Inventor
                 Dim c = CurveOf(e)
                 If Project(c, e, kv.Value) Then shown.AddItem(c)
             Next
+            For Each kv In SilhouetteFaces()
+                If only IsNot Nothing AndAlso only IsNot kv.Key AndAlso Not (occurrence IsNot Nothing AndAlso its.Any(Function(x) x.Key.Faces.Cast(Of Face)().Contains(kv.Key))) Then Continue For
+                For Each side In {-1, 1}
+                    Dim c = Silhouette(kv.Key, kv.Value, side)
+                    If c IsNot Nothing Then shown.AddItem(c)
+                Next
+            Next
             Return shown
+        End Function
+
+        ' The walls of added cylinders (a hole's is left out) among the faces of the model's edges, each once,
+        ' with its occurrence's transformation.
+        Friend Function SilhouetteFaces() As List(Of KeyValuePair(Of Face, Matrix))
+            Dim found As New List(Of KeyValuePair(Of Face, Matrix))
+            If Flat Then Return found
+            For Each kv In ModelEdges()
+                For Each f As Face In If(TryCast(kv.Key.GetValue("Faces"), IEnumerable), New Face() {})
+                    If TypeOf f.Geometry Is Cylinder AndAlso Not If(TryCast(f.Evaluator, SurfaceEvaluator)?.Inward, True) AndAlso Not found.Any(Function(x) x.Key Is f) Then found.Add(New KeyValuePair(Of Face, Matrix)(f, kv.Value))
+                Next
+            Next
+            Return found
+        End Function
+
+        ' A cylinder's wall seen side-on shows its outline on each side (-1, 1): a line along its axis, over
+        ' the span of its edges, a drawing curve of the face; Nothing where the wall is not seen so or is not there.
+        Private Function Silhouette(f As Face, m As Matrix, side As Integer) As DrawingCurve
+            Dim cyl = DirectCast(f.Geometry, Cylinder), o = At(cyl.BasePoint, m), a = Unit(Along(cyl.AxisVector, m))
+            If Math.Abs(Dot(a, W)) > 0.000001 Then Return Nothing
+            Dim ts As New List(Of Double)
+            For Each e As Edge In DirectCast(f.GetValue("Edges"), IEnumerable)
+                Dim pts = If(TypeOf e.Geometry Is Circle OrElse TypeOf e.Geometry Is Arc3d, {e.Geometry.Center}, Ends(e))
+                ts.AddRange(pts.Select(Function(q) Dot(Sub3(At(q, m), o), a)))
+            Next
+            If ts.Count = 0 OrElse ts.Max() - ts.Min() < 0.000001 Then Return Nothing
+            Dim off = BodyMath.Scale(Unit(Cross(a, W)), side * CDbl(cyl.Radius))
+            Dim p1 = Add3(Add3(o, BodyMath.Scale(a, ts.Min())), off), p2 = Add3(Add3(o, BodyMath.Scale(a, ts.Max())), off)
+            ' On the face: its midpoint where the body has the wall (in the part, before the occurrence's move).
+            Dim body = TryCast(f.SurfaceBody, SurfaceBody), back = If(m Is Nothing, Nothing, m.Copy())
+            back?.Invert()
+            If body IsNot Nothing AndAlso Not body.OnFace(f, At(ToPoint(BodyMath.Scale(Add3(p1, p2), 0.5)), back), 0.00001) Then Return Nothing
+            Dim key = Tuple.Create(f, side), c As DrawingCurve = Nothing
+            If Not _curves.TryGetValue(key, c) Then
+                c = New DrawingCurve() : c.Parent = Me : c.ModelGeometry = f : _curves(key) = c
+                c.SetValue("Type", ObjectTypeEnum.kDrawingCurveObject)
+                c.Evaluator2D = New Curve2dEvaluator() With {.Curve = c}
+            End If
+            Dim sa = ToSheet(p1), sb = ToSheet(p2)
+            c.SetValue("CurveType", CurveTypeEnum.kLineSegmentCurve)
+            c.ProjectedCurveType = Curve2dTypeEnum.kLineSegmentCurve2d
+            c.MidPoint = New Point2d((sa.X + sb.X) / 2, (sa.Y + sb.Y) / 2)
+            Finish(c, sa, sb)
+            Return c
         End Function
 
         Private Function CurveOf(e As Edge) As DrawingCurve
@@ -591,6 +643,7 @@ Namespace Inventor
         ' The copy's curve of the same model edge (a section's: of the same cut edge), as the store finds it.
         Private Function Matching(curve As DrawingCurve, copy As DrawingView) As DrawingCurve
             Dim i = If(Cut()?.IndexOf(TryCast(curve.ModelGeometry, Edge)), -1)
+            If TypeOf curve.ModelGeometry Is Face Then Return copy.Curves(curve.ModelGeometry).Cast(Of DrawingCurve)().ElementAtOrDefault(Curves(curve.ModelGeometry).Cast(Of DrawingCurve)().ToList().IndexOf(curve))
             Return copy.Curves(If(i >= 0, copy.Cut()(i), curve.ModelGeometry)).Cast(Of DrawingCurve)().FirstOrDefault()
         End Function
 
