@@ -95,9 +95,14 @@ Public Class DrawingRunTests
     ' ROBO DRAW of the part as its button starts it (manual mode), Main's steps between its spinner calls: the
     ' user picks the plate's top face as its contour and ends with Esc; the drawing is saved as Drawings\<name>.idw.
     Private Function RoboDrawPickingTheTop(part As PartDocument) As Dictionary(Of String, Object)
-        part.Activate()
         Dim faces As IEnumerable = part.ComponentDefinition.SurfaceBodies(1).Faces
-        _app.CommandManager.PickAnswers.Enqueue(faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
+        Return RoboDraw(part, faces.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
+    End Function
+
+    ' The same, the user picking the face given (Nothing: Esc at once).
+    Private Function RoboDraw(part As PartDocument, pick As Face) As Dictionary(Of String, Object)
+        part.Activate()
+        _app.CommandManager.PickAnswers.Enqueue(pick)
         Dim state = DrawState(_app, TypSymbolu.part)
         Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki", "CzescWykryjGrawery",
               "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
@@ -537,8 +542,13 @@ Public Class DrawingRunTests
         Assert.Equal({"UWAGA: 1 0 1.428571 1.428571"}, symbols)
         Assert.Equal("6.Stępić krawędzie", saved.PropertySets("Inventor User Defined Properties")("UWAGA6").Value)
     End Sub
+
+    ' ROBO DRAW (manual; the user picks the left end face as the contour) of a stepped shaft imported as one solid,
+    ' Ø40 x 60 and Ø30 x 40 mm along x: the job takes it for a shaft. Saved as Drawings\W1.idw: the round view
+    ' WIDOK PRAWY has the Ø40, the side view WIDOK1 the Ø30 step, the overall length and the ordinates of the left
+    ' end and the shoulder (0, 60).
     <Fact>
-    Public Sub TryShaft()
+    Public Sub RoboDrawDimensionsASteppedShaft()
         Dim tg = _app.TransientGeometry, brep = _app.TransientBRep
         Dim shaft = brep.CreateSolidCylinderCone(tg.CreatePoint(0, 0, 0), tg.CreatePoint(6, 0, 0), 2, 2, 2)
         brep.DoBoolean(shaft, brep.CreateSolidCylinderCone(tg.CreatePoint(6, 0, 0), tg.CreatePoint(10, 0, 0), 1.5, 1.5, 1.5), BooleanTypeEnum.kBooleanTypeUnion)
@@ -546,42 +556,16 @@ Public Class DrawingRunTests
         Import(part, shaft)
         part.PropertySets("Design Tracking Properties")("Part Number").Value = "W1"
         part.SaveAs(Path.Combine(_ws, "W1.ipt"), False)
-        For Each f As Face In part.ComponentDefinition.SurfaceBodies(1).Faces
-            Console.WriteLine("FACE " & f.SurfaceType.ToString() & " edges " & f.Edges.Count & " loops " & f.EdgeLoops.Count)
-        Next
         Assembly("Z9", part)
-        part.Activate()
-        Dim state = DrawState(_app, TypSymbolu.part)
-        Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "CzescSprawdzBom", "CzescBrylaNaArkusz", "CzescWykryjWalki")
-        Console.WriteLine("SHAFT " & ShaftDetector.Current.IsShaft & " " & ShaftDetector.Current.AxisDiameter & " " & ShaftDetector.Current.AxisLengthExact)
-        RoboLog.ENABLE_ROBOSHAFT_DIM_LOG = True
-        Steps(New ThisRule_Draw(_app, Nothing), state, "CzescWykryjGrawery",
-              "CzescPrzygotujKontur", "CzescWybierzKontur", "CzescWykryjCutoutyPoKonturze", "CzescOtworzRysunek", "CzescTworzWidoki",
-              "CzescAnalizujTabele", "CzescKasujWidoki", "CzescDopasujArkusz", "CzescWymiaruj", "CzescRozmiescWidoki", "CzescAktualizujRysunek",
-              "CzescTabele", "CzescSymboleIZapis")
+        RoboDraw(part, CType(part.ComponentDefinition.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.X < -0.5))
+
         Dim sheet = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "W1.idw")), DrawingDocument).Sheets(1)
-        Console.WriteLine(IO.File.ReadAllText(RoboLog.LogFilePath("RoboShaftDimension_log.txt", "ROBODRAW")))
-        For Each v As DrawingView In CType(state("oSheet"), Sheet).DrawingViews
-            Console.WriteLine("LIVEVIEW " & v.Name & " " & v.Left & "," & v.Top)
-            For Each c As DrawingCurve In v.DrawingCurves
-                Console.WriteLine("  CURVE " & c.CurveType.ToString() & " " & c.StartPoint?.X & "," & c.StartPoint?.Y & " - " & c.EndPoint?.X & "," & c.EndPoint?.Y & " " & TypeName(c.ModelGeometry))
-            Next
-        Next
-        For Each d As DrawingDimension In CType(CType(state("oSheet"), Sheet).DrawingDimensions, DrawingDimensions).GeneralDimensions
-            Console.WriteLine("LIVEGDIM " & TypeName(d) & " " & d.ModelValue & " " & d.Text.Text & " " & CType(d.Intent, GeometryIntent)?.Geometry?.Parent?.Name & " r " & CType(d.Intent, GeometryIntent)?.Geometry?.GetValue("Radius"))
-        Next
-        For Each v As DrawingView In sheet.DrawingViews
-            Console.WriteLine("VIEW " & v.Name & " " & v.ViewType.ToString() & " " & v.ScaleString & " " & v.Width & "x" & v.Height)
-        Next
-        For Each d In CType(sheet.DrawingDimensions, DrawingDimensions)
-            Console.WriteLine("DIM " & TypeName(d))
-        Next
-        For Each d As DrawingDimension In CType(sheet.DrawingDimensions, DrawingDimensions).GeneralDimensions
-            Console.WriteLine("GDIM " & TypeName(d) & " " & d.ModelValue & " " & d.Text.Text & " " & TypeName(CType(d.Intent, GeometryIntent)?.Geometry))
-        Next
-        For Each o As OrdinateDimensionSet In CType(sheet.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets
-            Console.WriteLine("ORD " & String.Join(" ", o.Members.Cast(Of OrdinateDimension)().Select(Function(m) CStr(m.ModelValue))))
-        Next
+        Dim dims = CType(sheet.DrawingDimensions, DrawingDimensions)
+        Assert.Equal({"DiameterGeneralDimension WIDOK PRAWY 4", "LinearGeneralDimension WIDOK1 10", "LinearGeneralDimension WIDOK1 3"}, dims.GeneralDimensions.Cast(Of DrawingDimension)().Select(
+                     Function(d) TypeName(d) & " " & CType(CType(d.Intent, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round(d.ModelValue, 6)))
+        Dim side = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(v) v.Name = "WIDOK1")
+        Dim ordinates = dims.OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Single().Members.Cast(Of OrdinateDimension)()
+        Assert.Equal({0.0, 6}, ordinates.Select(Function(m) Math.Round((CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d).X - side.Left) / side.Scale, 6)))
     End Sub
 
 End Class
