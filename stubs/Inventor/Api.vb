@@ -4542,6 +4542,14 @@ Namespace Inventor
 
     Partial Public Class TwoPointDistanceDimConstraint
         Inherits StubObject
+        Public Overridable Property Parameter As Object
+            Get
+                Return GetValue("Parameter")
+            End Get
+            Set(value As Object)
+                SetValue("Parameter", value)
+            End Set
+        End Property
     End Class
 
     Partial Public Class UnitVector

@@ -306,14 +306,6 @@ Namespace Inventor
         End Function
     End Class
 
-    Partial Public Class TwoPointDistanceDimConstraint
-        Public ReadOnly Property Parameter As Parameter
-            Get
-                Return DirectCast(GetValue("Parameter"), Parameter)
-            End Get
-        End Property
-    End Class
-
     Public Class ThreePointAngleDimConstraint
         Inherits StubObject
         Public ReadOnly Property Parameter As Parameter
