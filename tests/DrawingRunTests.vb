@@ -568,4 +568,33 @@ Public Class DrawingRunTests
         Assert.Equal({0.0, 6}, ordinates.Select(Function(m) Math.Round((CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d).X - side.Left) / side.Scale, 6)))
     End Sub
 
+    ' The same shaft along z with a Ø8.5 x 20 mm hole drilled on its axis from the big end: the hole puts half
+    ' section C in place of the left view, its upper half cut and its lower half seen whole. Saved as Drawings\W2.idw:
+    ' C has the overall length, the Ø30 step (between its cut wall and the outline below), the hole's Ø8.5 and
+    ' depth, and the ordinates of the end and the shoulder (0, 60); the round view WIDOK1 has the Ø40.
+    <Fact>
+    Public Sub RoboDrawDimensionsAShaftsStepsOnItsHalfSection()
+        Dim tg = _app.TransientGeometry, brep = _app.TransientBRep
+        Dim shaft = brep.CreateSolidCylinderCone(tg.CreatePoint(0, 0, 0), tg.CreatePoint(0, 0, 6), 2, 2, 2)
+        brep.DoBoolean(shaft, brep.CreateSolidCylinderCone(tg.CreatePoint(0, 0, 6), tg.CreatePoint(0, 0, 10), 1.5, 1.5, 1.5), BooleanTypeEnum.kBooleanTypeUnion)
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Import(part, shaft)
+        Dim def = part.ComponentDefinition, bigEnd = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z < -0.5)
+        Dim sketch As PlanarSketch = def.Sketches.Add(bigEnd)
+        Dim pts = _app.TransientObjects.CreateObjectCollection({sketch.SketchPoints.Add(sketch.ModelToSketchSpace(tg.CreatePoint(0, 0, 0)))})
+        def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, 0.85, 2, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        part.PropertySets("Design Tracking Properties")("Part Number").Value = "W2"
+        part.SaveAs(Path.Combine(_ws, "W2.ipt"), False)
+        Assembly("Z8", part)
+        RoboDraw(part, bigEnd)
+
+        Dim sheet = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "W2.idw")), DrawingDocument).Sheets(1)
+        Dim dims = CType(sheet.DrawingDimensions, DrawingDimensions)
+        Assert.Equal({"WIDOK1 4", "C 10", "C 3", "C 0.85", "C 2"}, dims.GeneralDimensions.Cast(Of DrawingDimension)().Select(
+                     Function(d) CType(CType(d.Intent, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round(d.ModelValue, 6)))
+        Dim c = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(v) v.Name = "C")
+        Dim ordinates = dims.OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Single().Members.Cast(Of OrdinateDimension)()
+        Assert.Equal({"C 0", "C 6"}, ordinates.Select(Function(m) CType(CType(m.Intent, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round((CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d).X - c.Left) / c.Scale, 6)))
+    End Sub
+
 End Class

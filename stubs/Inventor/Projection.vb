@@ -2,7 +2,8 @@
 ' projection (no hidden-line removal, no kernel): each model edge seen along the view's direction,
 ' times the view's scale, placed at the view's position, as a drawing curve that keeps its edge; an added
 ' cylinder's wall seen side-on shows its two outline lines, curves of the face.
-' A section view shows the part where the plane of its sketch's line cuts it. The view's size is the
+' A section view shows the part where the plane of its sketch's line cuts it; beyond a cutting line's end that a
+' jog of the sketch meets (a half section) it shows the part uncut, as a plain view does. The view's size is the
 ' model's range seen the same way (a section's: of what lies behind its cut). Geometry intents and the
 ' sheet's annotations (dimensions, hole tables, parts lists, origin indicators) are made on those curves.
 Namespace Inventor
@@ -164,17 +165,7 @@ Namespace Inventor
                 Dim circle = TryCast(e.Geometry, Circle)
                 If SectionLines IsNot Nothing AndAlso SectionLines.Count > 0 Then
                     ' A section shows what lies behind its cut: each edge's points there, and where it crosses the cut.
-                    Dim pts As New List(Of Double())
-                    If circle IsNot Nothing Then
-                        Dim c = At(circle.Center, kv.Value), n = Unit(Along(circle.Normal, kv.Value)), r = CDbl(circle.Radius)
-                        Dim e1 = Unit(Cross(n, If(Math.Abs(n(0)) < 0.9, New Double() {1, 0, 0}, New Double() {0, 1, 0}))), e2 = Cross(n, e1)
-                        For i = 0 To 360
-                            pts.Add(Add3(c, Add3(BodyMath.Scale(e1, r * Math.Cos(i * Math.PI / 180)), BodyMath.Scale(e2, r * Math.Sin(i * Math.PI / 180)))))
-                        Next
-                    Else
-                        Dim ab = Ends(e).Select(Function(q) At(q, kv.Value)).ToList()
-                        If ab.Count = 2 Then pts.AddRange(Enumerable.Range(0, 65).Select(Function(i) Add3(ab(0), BodyMath.Scale(Sub3(ab(1), ab(0)), i / 64))))
-                    End If
+                    Dim pts = Samples(e, kv.Value)
                     For i = 0 To pts.Count - 1
                         Dim p = pts(i), fp = InFront(p)
                         If fp <= 0.000001 Then grow(Dot(p, U), Dot(p, V))
@@ -200,12 +191,49 @@ Namespace Inventor
             Return box
         End Function
 
-        ' How far a model point lies in front of the section's cutting plane it stands along (the first or last
-        ' line's beyond their ends): what lies behind it (0 or less) the section shows.
-        Private Function InFront(p As Double()) As Double
+        ' Points along an edge (a circle's every degree), with its occurrence's transformation.
+        Private Shared Function Samples(e As Edge, m As Matrix) As List(Of Double())
+            Dim pts As New List(Of Double()), circle = TryCast(e.Geometry, Circle)
+            If circle IsNot Nothing Then
+                Dim c = At(circle.Center, m), n = Unit(Along(circle.Normal, m)), r = CDbl(circle.Radius)
+                Dim e1 = Unit(Cross(n, If(Math.Abs(n(0)) < 0.9, New Double() {1, 0, 0}, New Double() {0, 1, 0}))), e2 = Cross(n, e1)
+                For i = 0 To 360
+                    pts.Add(Add3(c, Add3(BodyMath.Scale(e1, r * Math.Cos(i * Math.PI / 180)), BodyMath.Scale(e2, r * Math.Sin(i * Math.PI / 180)))))
+                Next
+            Else
+                Dim ab = Ends(e).Select(Function(q) At(q, m)).ToList()
+                If ab.Count = 2 Then pts.AddRange(Enumerable.Range(0, 65).Select(Function(i) Add3(ab(0), BodyMath.Scale(Sub3(ab(1), ab(0)), i / 64))))
+            End If
+            Return pts
+        End Function
+
+        ' The section sketch's cutting lines: its first line and those parallel to it (the others are jogs across).
+        Private Function CuttingLines() As List(Of Double()())
+            If SectionLines.Count = 0 Then Return SectionLines
             Dim d = Unit(Sub3(SectionLines(0)(1), SectionLines(0)(0)))
-            Dim off = Function(l As Double()()) Math.Max(0, Math.Max(Math.Min(Dot(l(0), d), Dot(l(1), d)) - Dot(p, d), Dot(p, d) - Math.Max(Dot(l(0), d), Dot(l(1), d))))
-            Return Dot(Sub3(p, SectionLines.OrderBy(off).First()(0)), W)
+            Return SectionLines.Where(Function(l) Norm(Cross(Unit(Sub3(l(1), l(0))), d)) < 0.000001).ToList()
+        End Function
+
+        ' How far along the cutting lines a model point lies outside the line's stretch.
+        Private Function Off(l As Double()(), p As Double()) As Double
+            Dim d = Unit(Sub3(SectionLines(0)(1), SectionLines(0)(0)))
+            Return Math.Max(0, Math.Max(Math.Min(Dot(l(0), d), Dot(l(1), d)) - Dot(p, d), Dot(p, d) - Math.Max(Dot(l(0), d), Dot(l(1), d))))
+        End Function
+
+        ' A model point the section does not cut: beyond the end of the cutting line it stands along that a jog
+        ' of the sketch meets (a half section's other half, shown as a plain view shows it).
+        Friend Function Uncut(p As Double()) As Boolean
+            Dim near = CuttingLines().OrderBy(Function(l) Off(l, p)).FirstOrDefault()
+            If near Is Nothing OrElse Off(near, p) <= 0.000001 Then Return False
+            Dim d = Unit(Sub3(near(1), near(0))), tip = If(Math.Abs(Dot(Sub3(p, near(0)), d)) < Math.Abs(Dot(Sub3(p, near(1)), d)), near(0), near(1))
+            Return SectionLines.Except(CuttingLines()).Any(Function(j) Norm(Sub3(j(0), tip)) < 0.000001 OrElse Norm(Sub3(j(1), tip)) < 0.000001)
+        End Function
+
+        ' How far a model point lies in front of the section's cutting plane it stands along (the first or last
+        ' line's beyond their ends, unless a jog ends it there): what lies behind it (0 or less) the section shows.
+        Private Function InFront(p As Double()) As Double
+            If Uncut(p) Then Return -1
+            Return Dot(Sub3(p, CuttingLines().OrderBy(Function(l) Off(l, p)).First()(0)), W)
         End Function
 
         ' A straight edge's end points: its vertices, or its line segment's.
@@ -244,16 +272,18 @@ Namespace Inventor
             Dim shown As New DrawingCurvesEnumerator()
             Dim occurrence = TryCast(only, ComponentOccurrence), its As New List(Of KeyValuePair(Of Edge, Matrix))
             If occurrence IsNot Nothing Then CollectEdges(occurrence.ReferencedDocument, Nothing, its)
-            If SectionLines IsNot Nothing Then Return SectionCurves(only)
+            ' A section: its cut, and what it leaves uncut as a plain view shows it.
+            If SectionLines IsNot Nothing Then shown = SectionCurves(only)
             For Each kv In ModelEdges()
                 Dim e = kv.Key
+                If SectionLines IsNot Nothing AndAlso Not Samples(e, kv.Value).All(AddressOf Uncut) Then Continue For
                 If occurrence IsNot Nothing Then
                     If Not its.Any(Function(x) x.Key Is e) Then Continue For
                 ElseIf only IsNot Nothing AndAlso only IsNot e AndAlso Not Object.Equals(TryCast(only, EdgeProxy)?.NativeObject, e) Then
                     Continue For
                 End If
                 Dim c = CurveOf(e)
-                If Project(c, e, kv.Value) Then shown.AddItem(c)
+                If Project(c, e, kv.Value) AndAlso Not shown.Cast(Of Object)().Contains(c) Then shown.AddItem(c)
             Next
             For Each kv In SilhouetteFaces()
                 If only IsNot Nothing AndAlso only IsNot kv.Key AndAlso Not (occurrence IsNot Nothing AndAlso its.Any(Function(x) x.Key.Faces.Cast(Of Face)().Contains(kv.Key))) Then Continue For
@@ -291,6 +321,7 @@ Namespace Inventor
             If ts.Count = 0 OrElse ts.Max() - ts.Min() < 0.000001 Then Return Nothing
             Dim off = BodyMath.Scale(Unit(Cross(a, W)), side * CDbl(cyl.Radius))
             Dim p1 = Add3(Add3(o, BodyMath.Scale(a, ts.Min())), off), p2 = Add3(Add3(o, BodyMath.Scale(a, ts.Max())), off)
+            If SectionLines IsNot Nothing AndAlso Not (Uncut(p1) AndAlso Uncut(p2)) Then Return Nothing
             ' On the face: its midpoint where the body has the wall (in the part, before the occurrence's move).
             Dim body = TryCast(f.SurfaceBody, SurfaceBody), back = If(m Is Nothing, Nothing, m.Copy())
             back?.Invert()
@@ -320,7 +351,7 @@ Namespace Inventor
             Return c
         End Function
 
-        ' A section view's cutting lines (model points, each pair a line of its sketch parallel to the first);
+        ' A section view's sketch lines (model points, each pair a line of its sketch: cutting lines and jogs);
         ' Nothing for any other view.
         Friend SectionLines As List(Of Double()())
         Private _cut As List(Of Edge)
@@ -337,13 +368,12 @@ Namespace Inventor
             Return {U(0) * x + V(0) * y, U(1) * x + V(1) * y, U(2) * x + V(2) * y}
         End Function
 
-        ' The cutting lines of a section's sketch drawn on its parent view.
+        ' The lines of a section's sketch drawn on its parent view (a polyline: cutting lines and jogs).
         Friend Shared Function SectionLinesOf(sketch As Object, parent As DrawingView) As List(Of Double()())
             Dim found As New List(Of Double()())
             For Each l In If(TryCast(TryCast(sketch, StubObject)?.GetValue("SketchLines"), IEnumerable), New Object() {})
                 Dim a = parent.ModelAt(DirectCast(l.StartSketchPoint.Geometry, Point2d)), b = parent.ModelAt(DirectCast(l.EndSketchPoint.Geometry, Point2d))
                 If Norm(Sub3(b, a)) < 0.000001 Then Continue For
-                If found.Count > 0 AndAlso Norm(Cross(Unit(Sub3(b, a)), Unit(Sub3(found(0)(1), found(0)(0))))) > 0.000001 Then Continue For
                 found.Add({a, b})
             Next
             Return found
@@ -364,7 +394,7 @@ Namespace Inventor
                 ' A rim inside a wider hole of the same axis (a counterbore's) bounds nothing.
                 Dim body = TryCast(kv.Key.Faces(1).SurfaceBody, SurfaceBody), rimPoint = Add3(ctr, BodyMath.Scale(Unit(Cross(n, W)), r))
                 If body IsNot Nothing AndAlso body.Pieces.Any(Function(x) x.Subtract AndAlso Not x.Edges.Contains(kv.Key) AndAlso x.Covers(rimPoint, 0.00001)) Then Continue For
-                For Each s In SectionLines
+                For Each s In CuttingLines()
                     Dim dd = Dot(Sub3(ctr, s(0)), W), along = Dot(Sub3(ctr, s(0)), Unit(Sub3(s(1), s(0))))
                     If Math.Abs(dd) >= r OrElse along < 0 OrElse along > Norm(Sub3(s(1), s(0))) Then Continue For
                     Dim half = If(dd <= 0, r, Math.Sqrt(r * r - dd * dd)), e = Unit(Cross(n, W))
@@ -400,7 +430,7 @@ Namespace Inventor
             Dim found As New List(Of Edge)
             Dim bodies = TryCast(TryCast(ReferencedDocument, PartDocument)?.ComponentDefinition.GetValue("SurfaceBodies"), IEnumerable)
             If bodies Is Nothing Then Return found
-            For Each s In SectionLines
+            For Each s In CuttingLines()
                 Dim p0 = s(0), d = Unit(Sub3(s(1), s(0))), stretch = Norm(Sub3(s(1), s(0)))
                 Dim inStretch = Function(x As Double()) Dot(Sub3(x, p0), d) >= -0.000001 AndAlso Dot(Sub3(x, p0), d) <= stretch + 0.000001
                 For Each b As SurfaceBody In bodies
