@@ -222,7 +222,7 @@ Namespace Inventor
 
         ' A model point the section does not cut: beyond the end of the cutting line it stands along that a jog
         ' of the sketch meets (a half section's other half, shown as a plain view shows it).
-        Friend Function Uncut(p As Double()) As Boolean
+        Private Function Uncut(p As Double()) As Boolean
             Dim near = CuttingLines().OrderBy(Function(l) Off(l, p)).FirstOrDefault()
             If near Is Nothing OrElse Off(near, p) <= 0.000001 Then Return False
             Dim d = Unit(Sub3(near(1), near(0))), tip = If(Math.Abs(Dot(Sub3(p, near(0)), d)) < Math.Abs(Dot(Sub3(p, near(1)), d)), near(0), near(1))
