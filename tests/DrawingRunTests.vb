@@ -543,17 +543,23 @@ Public Class DrawingRunTests
         Assert.Equal("6.Stępić krawędzie", saved.PropertySets("Inventor User Defined Properties")("UWAGA6").Value)
     End Sub
 
+    ' A new part of a stepped shaft imported as one solid from the origin along (x, 0, z): Ø40 x 60 mm, then Ø30 x 40 mm.
+    Private Function SteppedShaft(x As Double, z As Double) As PartDocument
+        Dim tg = _app.TransientGeometry, brep = _app.TransientBRep, at = Function(l As Double) tg.CreatePoint(l * x, 0, l * z)
+        Dim shaft = brep.CreateSolidCylinderCone(at(0), at(6), 2, 2, 2)
+        brep.DoBoolean(shaft, brep.CreateSolidCylinderCone(at(6), at(10), 1.5, 1.5, 1.5), BooleanTypeEnum.kBooleanTypeUnion)
+        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Import(part, shaft)
+        Return part
+    End Function
+
     ' ROBO DRAW (manual; the user picks the left end face as the contour) of a stepped shaft imported as one solid,
     ' Ø40 x 60 and Ø30 x 40 mm along x: the job takes it for a shaft. Saved as Drawings\W1.idw: the round view
     ' WIDOK PRAWY has the Ø40, the side view WIDOK1 the Ø30 step, the overall length and the ordinates of the left
     ' end and the shoulder (0, 60).
     <Fact>
     Public Sub RoboDrawDimensionsASteppedShaft()
-        Dim tg = _app.TransientGeometry, brep = _app.TransientBRep
-        Dim shaft = brep.CreateSolidCylinderCone(tg.CreatePoint(0, 0, 0), tg.CreatePoint(6, 0, 0), 2, 2, 2)
-        brep.DoBoolean(shaft, brep.CreateSolidCylinderCone(tg.CreatePoint(6, 0, 0), tg.CreatePoint(10, 0, 0), 1.5, 1.5, 1.5), BooleanTypeEnum.kBooleanTypeUnion)
-        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Import(part, shaft)
+        Dim part = SteppedShaft(1, 0)
         part.PropertySets("Design Tracking Properties")("Part Number").Value = "W1"
         part.SaveAs(Path.Combine(_ws, "W1.ipt"), False)
         Assembly("Z9", part)
@@ -574,11 +580,7 @@ Public Class DrawingRunTests
     ' depth, and the ordinates of the end and the shoulder (0, 60); the round view WIDOK1 has the Ø40.
     <Fact>
     Public Sub RoboDrawDimensionsAShaftsStepsOnItsHalfSection()
-        Dim tg = _app.TransientGeometry, brep = _app.TransientBRep
-        Dim shaft = brep.CreateSolidCylinderCone(tg.CreatePoint(0, 0, 0), tg.CreatePoint(0, 0, 6), 2, 2, 2)
-        brep.DoBoolean(shaft, brep.CreateSolidCylinderCone(tg.CreatePoint(0, 0, 6), tg.CreatePoint(0, 0, 10), 1.5, 1.5, 1.5), BooleanTypeEnum.kBooleanTypeUnion)
-        Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
-        Import(part, shaft)
+        Dim tg = _app.TransientGeometry, part = SteppedShaft(0, 1)
         Dim def = part.ComponentDefinition, bigEnd = CType(def.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z < -0.5)
         Dim sketch As PlanarSketch = def.Sketches.Add(bigEnd)
         Dim pts = _app.TransientObjects.CreateObjectCollection({sketch.SketchPoints.Add(sketch.ModelToSketchSpace(tg.CreatePoint(0, 0, 0)))})
