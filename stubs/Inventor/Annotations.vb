@@ -472,7 +472,7 @@ Namespace Inventor
         Public ReadOnly Property Text As String
             Get
                 Dim shown = If(TryCast(Dimension, ThreadNote)?.Shown(), If(CStr(FormattedText), "<DimensionValue/>")).Replace("<DimensionValue/>", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture))
-                Return System.Text.RegularExpressions.Regex.Replace(shown, "<[^>]*>", "")
+                Return TextBoxes.Shown(shown)
             End Get
         End Property
     End Class
@@ -725,7 +725,7 @@ Namespace Inventor
         Public Property Text As String
             Get
                 Dim shown = System.Text.RegularExpressions.Regex.Replace(If(CStr(FormattedText), ""), "<Br\s*/>", vbCrLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-                Return Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(shown, "<[^>]*>", ""))
+                Return Net.WebUtility.HtmlDecode(TextBoxes.Shown(shown))
             End Get
             Set(value As String)
                 FormattedText = If(value, "").Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace(vbCrLf, "<Br/>").Replace(vbLf, "<Br/>")
