@@ -68,8 +68,9 @@ Public Class DrawingJobsTests
             Krok(helper, "EksportujLaser", drawing, folder, "P200_L")
 
             Dim lines = System.IO.File.ReadAllLines(Path.Combine(folder, "P200_L.dxf"), System.Text.Encoding.Default)
-            Dim entities = Enumerable.Range(0, lines.Length \ 2).Where(Function(i) lines(2 * i) = "0").Select(Function(i) lines(2 * i + 1)).ToList()
-            Assert.Equal({"Krawędzie widoczne (ISO)"}, Enumerable.Range(0, lines.Length \ 2).Where(Function(i) lines(2 * i) = "8").Select(Function(i) lines(2 * i + 1)).Distinct())
+            Dim values = Function(code As String) Enumerable.Range(0, lines.Length \ 2).Where(Function(i) lines(2 * i) = code).Select(Function(i) lines(2 * i + 1)).ToList()
+            Dim entities = values("0")
+            Assert.Equal({"Krawędzie widoczne (ISO)"}, values("8").Distinct())
             Assert.DoesNotContain("TEXT", entities)
             Assert.Equal(2, entities.Where(Function(e) e = "LAYER").Count())
             Assert.Contains(front.Name, lines)
