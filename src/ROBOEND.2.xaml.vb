@@ -222,6 +222,11 @@ End Class
 ''' folder: the picture name_MAPA.png in the map folder.
 ''' </summary>
 Friend Module ROBOENDMapa
+    ' The files of the documents open now (when START is pressed: the user's).
+    Friend Function OtwarteDokumenty(app As Inventor.Application) As HashSet(Of String)
+        Return New HashSet(Of String)(app.Documents.Cast(Of Document)().Select(Function(d) d.FullFileName), StringComparer.OrdinalIgnoreCase)
+    End Function
+
     Friend Sub ZapiszMapeRysunku(app As Inventor.Application, idw As FileInfo, mapFolder As String, otwarteUzytkownika As HashSet(Of String))
         ' A drawing the user had open when START was pressed stays open with its unsaved changes; any other,
         ' which the PDF and DXF steps left open, is closed.

@@ -92,7 +92,7 @@ Partial Public Class ROBOEND
 
         Dim drawings As New HashSet(Of String)(lstRysunki.Items.OfType(Of ListViewItemModel)().Where(Function(i) i.IsSelected).Select(Function(i) i.FullFilePath), StringComparer.OrdinalIgnoreCase)
         ' PDF i DXF zostawiają otwarte rysunki, które otworzyły; MAPA zamyka je, a te otwarte przez użytkownika przed START zostawia.
-        Dim otwarteUzytkownika As New HashSet(Of String)(_inventor.Documents.Cast(Of Document)().Select(Function(d) d.FullFileName), StringComparer.OrdinalIgnoreCase)
+        Dim otwarteUzytkownika = ROBOENDMapa.OtwarteDokumenty(_inventor)
         Dim wyslaneFolder = Path.Combine(SelectedFolderPath, WYSLANE_FOLDER)
         buildStartTime = DateTime.Now
         _cancellation = New CancellationTokenSource()

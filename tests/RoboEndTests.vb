@@ -11,7 +11,7 @@ Public Class RoboEndTests
     End Sub
 
     ' The run's state when the map step comes: P1.idw was open with a change the user has not saved when START
-    ' was pressed (so it is in the set handed down), P2 and P3 were not; the PDF and DXF steps opened every
+    ' was pressed (so it is in the set START takes and hands down), P2 and P3 were not; the PDF and DXF steps opened every
     ' drawing and left it open. Each gets <name>_MAPA.png; P1 stays open with its change, P2 and P3 are closed.
     <Fact>
     Public Sub MapPicturesEachDrawingAndClosesAllButTheUsersOpenOnes()
@@ -19,7 +19,7 @@ Public Class RoboEndTests
         PartWithDrawing("P2").Close(True)
         PartWithDrawing("P3").Close(True)
         userDrawing.PropertySets("Design Tracking Properties")("Description").Value = "zmiana użytkownika"
-        Dim otwarteUzytkownika As New HashSet(Of String)({userDrawing.FullFileName}, StringComparer.OrdinalIgnoreCase)
+        Dim otwarteUzytkownika = ROBOENDMapa.OtwarteDokumenty(_app)
         Dim idws = New DirectoryInfo(Path.Combine(_ws, RoboFolders.DrawingsName)).GetFiles("*.idw")
         For Each idw In idws
             _app.Documents.Open(idw.FullName)
