@@ -297,10 +297,10 @@ Namespace Inventor
             Return v IsNot Nothing AndAlso (v Is Me OrElse (v.ScaleFromBase AndAlso ScaledBy(v.ParentView)))
         End Function
 
-        ' Where a row's hole (a curve of its view or a centre mark) stands on the sheet now.
+        ' Where a row's hole (a curve of its view, projected again alone, or a centre mark) stands on the sheet now.
         Private Function HoleCentre(r As HoleTableRow) As Point2d
             Dim c = TryCast(r.ReferencedHole, DrawingCurve)
-            If c IsNot Nothing Then Call If(TryCast(c.Parent, DrawingView), Me).Curves() : Return c.CenterPoint?.Copy()
+            If c IsNot Nothing Then Call If(TryCast(c.Parent, DrawingView), Me).Curves(c.ModelGeometry) : Return c.CenterPoint?.Copy()
             Return TryCast(TryCast(r.ReferencedHole, Centermark)?.Position, Point2d)?.Copy()
         End Function
 
