@@ -506,7 +506,7 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     Private Function NormalizeJoinThreadDesignation(value As String) As String
-        Return NormalizeJoinCatalogToken(value)
+        Return NormalizeJoinCatalogToken(NormalizeMetricThreadDesignationForInventor(value))
     End Function
 
     ''' <summary>
