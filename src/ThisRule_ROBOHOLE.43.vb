@@ -295,7 +295,7 @@ Partial Public Class ThisRule_ROBOHOLE
 
             Dim resolved As RoboJoinResolvedFastener = Nothing
             If ctx.Req.ManualInsertMode = RoboManualInsertMode.FittedScrews Then
-                resolved = BuildManualFittedScrewResolvedFastener(item, idx)
+                resolved = BuildManualFittedScrewResolvedFastener(item, idx, fastenerRequest)
             Else
                 resolved = BuildManualJoinResolvedFastener(item, fastenerRequest)
             End If

@@ -304,9 +304,9 @@ Partial Public Class ThisRule_ROBOHOLE
 
     ''' <summary>
     ''' ROBO INSERT, fitted screws: the member of the chosen fitted screw binding for one picked
-    ''' mount (diameter from the mount, length from the mount's limit).
+    ''' mount (diameter from the mount, length from the mount's limit), with the request it was built for.
     ''' </summary>
-    Private Function BuildManualFittedScrewResolvedFastener(item As RoboManualResolvedMount, index As Integer) As RoboJoinResolvedFastener
+    Private Function BuildManualFittedScrewResolvedFastener(item As RoboManualResolvedMount, index As Integer, req As RoboJoinFastenerRequest) As RoboJoinResolvedFastener
         If item Is Nothing OrElse item.Mount Is Nothing Then Return Nothing
         Dim binding As FastenerBindingRow = ResolveJoinBindingByDisplayName(If(item.BindingDisplayName, "").Trim())
         If binding Is Nothing OrElse Not binding.IsScrewKind Then
@@ -316,7 +316,10 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim primaryMm As Double = If(item.NominalDiameterMm > 0.0, item.NominalDiameterMm, item.Mount.DiameterMm)
         Dim rf = BuildJoinSelectedResolvedByPrimary(binding, Math.Round(primaryMm, 3).ToString(CultureInfo.InvariantCulture), item.RequiredLengthMm,
                                                     RoboJoinInsertConnectionType.ScrewSocket, "MANUAL_FITTED_SCREW_" & index.ToString(), "MANUAL FITTED SCREW")
-        If rf IsNot Nothing Then rf.GeometryFlavor = RoboJoinHoleGeometryFlavor.ThreadWithFittedCounterbore
+        If rf IsNot Nothing Then
+            rf.GeometryFlavor = RoboJoinHoleGeometryFlavor.ThreadWithFittedCounterbore
+            rf.SourceFastenerRequest = req
+        End If
         Return rf
     End Function
 

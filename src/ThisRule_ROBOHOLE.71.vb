@@ -636,18 +636,22 @@ Partial Public Class ThisRule_ROBOHOLE
         _isRunningOperation = True
         _manualInsertUserMessages.Clear()
         Try
-            Dim s = My.Settings
+            ' The bindings as the toolbar shows them (in ŚRUBY PASOWANE its screw combo holds the fitted screws).
+            Dim tb As Toolbar_ROBOHOLE = miniToolBar
             Dim req As New RoboHoleOperationRequest() With {
                 .ActiveMode = RoboHoleMode.Insert,
                 .ManualInsertMode = session.Mode,
-                .ManualInsertScrewBindingDisplayName = s.RH_ManualInsert_ScrewBinding,
-                .ManualInsertCountersunkScrewBindingDisplayName = s.RH_ManualInsert_CountersunkBinding,
-                .ManualInsertDowelBindingDisplayName = s.RH_ManualInsert_DowelBinding}
+                .ManualInsertScrewBindingDisplayName = tb.SelectedJoinScrewBindingDisplayName,
+                .ManualInsertCountersunkScrewBindingDisplayName = tb.SelectedJoinCountersunkScrewBindingDisplayName,
+                .ManualInsertDowelBindingDisplayName = tb.SelectedJoinDowelBindingDisplayName,
+                .ManualInsertPrimaryValueText = tb.SelectedManualInsertPrimaryValueText,
+                .ManualInsertLengthValueText = tb.SelectedManualInsertLengthValueText}
             Select Case session.Mode
-                Case RoboManualInsertMode.Washers : req.ManualInsertBindingDisplayName = s.RH_ManualInsert_WasherBinding
-                Case RoboManualInsertMode.Nuts : req.ManualInsertBindingDisplayName = s.RH_ManualInsert_NutBinding
-                Case RoboManualInsertMode.ThreadInserts : req.ManualInsertBindingDisplayName = s.RH_ManualInsert_InsertBinding
-                Case RoboManualInsertMode.FittedScrews : req.ManualInsertBindingDisplayName = s.RH_ManualInsert_FittedScrewBinding
+                Case RoboManualInsertMode.Washers : req.ManualInsertBindingDisplayName = tb.SelectedJoinHeadWasherBindingDisplayName
+                Case RoboManualInsertMode.Nuts : req.ManualInsertBindingDisplayName = tb.SelectedJoinNutBindingDisplayName
+                Case RoboManualInsertMode.ThreadInserts : req.ManualInsertBindingDisplayName = tb.SelectedJoinInsertBindingDisplayName
+                Case RoboManualInsertMode.FittedScrews : req.ManualInsertBindingDisplayName = tb.SelectedJoinScrewBindingDisplayName
+                Case RoboManualInsertMode.Manual : req.ManualInsertBindingDisplayName = tb.SelectedManualInsertBindingDisplayName
             End Select
             Dim ctx As New RoboHoleExecutionContext() With {.Req = req, .ActiveMode = RoboHoleMode.Insert}
 
@@ -661,13 +665,19 @@ Partial Public Class ThisRule_ROBOHOLE
                     ExecuteManualAutoInsertPlans(ctx, items)
                 Case Else
                     Dim resolver As HoleMapResolver = HoleMapResolver.LoadFromEmbeddedCsv("hole_diameter_mapping.csv", 0.001)
+                    ' MANUAL: the chosen binding's kind gives the role; its screws and dowels go the AUTO way.
+                    Dim manualBinding As FastenerBindingRow = If(session.Mode = RoboManualInsertMode.Manual, ResolveJoinBindingByDisplayName(If(req.ManualInsertBindingDisplayName, "").Trim()), Nothing)
+                    Dim screwItems As New List(Of RoboManualResolvedMount)()
                     Dim idx As Integer = 0
                     For Each m In session.Mounts
                         idx += 1
                         ' The picked edge is that of the hole or of the fastener already there; its
-                        ' diameter gives the thread the washer, nut or insert is chosen for.
+                        ' diameter gives the thread the washer, nut or insert is chosen for (MANUAL:
+                        ' the size set on the toolbar, where one is).
                         Dim spec As String = "", nominalMm As Double = 0.0, holeType As String = "", fromRange As Boolean = False
-                        If Not TryResolveManualNominalFromHardwareEdge(m.DiameterMm, resolver, spec, nominalMm, holeType, fromRange) Then
+                        If manualBinding IsNot Nothing AndAlso TryParseManualDiameterMm(req.ManualInsertPrimaryValueText, nominalMm) Then
+                            spec = NormalizeManualSpec(req.ManualInsertPrimaryValueText)
+                        ElseIf Not TryResolveManualNominalFromHardwareEdge(m.DiameterMm, resolver, spec, nominalMm, holeType, fromRange) Then
                             AddManualInsertUserMessage("[" & idx.ToString() & "] Nie rozpoznano rozmiaru dla krawędzi Ø" & m.DiameterMm.ToString("0.###", CultureInfo.InvariantCulture) & " mm.")
                             Continue For
                         End If
@@ -676,11 +686,25 @@ Partial Public Class ThisRule_ROBOHOLE
                             Case RoboManualInsertMode.Washers : role = RoboManualFastenerRole.Washer
                             Case RoboManualInsertMode.Nuts : role = RoboManualFastenerRole.Nut
                             Case RoboManualInsertMode.ThreadInserts : role = RoboManualFastenerRole.ThreadInsert
+                            Case RoboManualInsertMode.Manual
+                                Select Case FastenerBindingHelpers.NormalizeKindCode(If(manualBinding?.Kind, ""))
+                                    Case "Washer" : role = RoboManualFastenerRole.Washer
+                                    Case "Nut" : role = RoboManualFastenerRole.Nut
+                                    Case "Insert" : role = RoboManualFastenerRole.ThreadInsert
+                                    Case "Screw" : role = RoboManualFastenerRole.StandardScrew
+                                    Case "Dowel" : role = RoboManualFastenerRole.Dowel
+                                End Select
                         End Select
                         Dim item As New RoboManualResolvedMount() With {.Mount = m, .EdgeDiameterMm = m.DiameterMm, .Role = role,
                                                                         .SpecText = spec, .NominalDiameterMm = nominalMm, .HoleType = holeType,
                                                                         .ResolvedFromRange = fromRange, .BindingDisplayName = req.ManualInsertBindingDisplayName,
                                                                         .RequiredLengthMm = GetManualMountRequiredLengthMm(m)}
+                        If role = RoboManualFastenerRole.StandardScrew OrElse role = RoboManualFastenerRole.Dowel Then
+                            ' A screw or dowel is as long as the mount's limit (DŁUGOŚĆ holds only AUTO).
+                            If item.RequiredLengthMm <= 0.0 Then item.ErrorText = "brak limitu długości"
+                            screwItems.Add(item)
+                            Continue For
+                        End If
                         Dim plan As RoboJoinInsertPlan = BuildManualDirectInsertPlan(ctx, item, idx)
                         If plan Is Nothing Then
                             AddManualInsertUserMessage("[" & idx.ToString() & "] Nie udało się przygotować planu wstawienia.")
@@ -688,6 +712,7 @@ Partial Public Class ThisRule_ROBOHOLE
                             AddManualInsertUserMessage("[" & idx.ToString() & "] Nie udało się osadzić normalium w modelu.")
                         End If
                     Next
+                    If screwItems.Count > 0 Then ExecuteManualAutoInsertPlans(ctx, screwItems)
             End Select
 
             If _manualInsertUserMessages.Count > 0 Then

@@ -244,6 +244,27 @@ Partial Public Class Toolbar_ROBOHOLE
     End Sub
 
     ''' <summary>
+    ''' MANUAL: the binding, size and length as their combos show them (BRAK gives "").
+    ''' </summary>
+    Public ReadOnly Property SelectedManualInsertBindingDisplayName As String
+        Get
+            Return SelectedBindingText(_comboBoxManualInsertBinding)
+        End Get
+    End Property
+
+    Public ReadOnly Property SelectedManualInsertPrimaryValueText As String
+        Get
+            Return SafeSelectedComboText(_comboBoxManualInsertPrimaryValue)
+        End Get
+    End Property
+
+    Public ReadOnly Property SelectedManualInsertLengthValueText As String
+        Get
+            Return SafeSelectedComboText(_comboBoxManualInsertLengthValue)
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Every flag is False outside Insert mode, so there all binding controls below are hidden.
     ''' </summary>
     Private Sub UpdateManualInsertBindingControlsVisibility()

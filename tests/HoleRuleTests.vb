@@ -136,6 +136,13 @@ Public MustInherit Class RoboHoleSession
     ' has no family internal name), saved by the editor's OK.
     Protected Sub BoundFamily(category As String, family As String, internalName As String, columns As String(), rows As IEnumerable(Of Object()),
                               bindingName As String, primaryColumn As String, lengthColumn As String, profile As String)
+        FastenerBindingHelpers.SaveBindingList(_app, {FamilyRow(category, family, internalName, columns, rows, bindingName, primaryColumn, lengthColumn, profile)})
+    End Sub
+
+    ' The family's file in the library and its binding row as the editor's grid holds it (a screw unless the kind is given).
+    Protected Function FamilyRow(category As String, family As String, internalName As String, columns As String(), rows As IEnumerable(Of Object()),
+                                 bindingName As String, primaryColumn As String, lengthColumn As String, profile As String,
+                                 Optional kind As String = "Screw") As FastenerBindingRow
         Directory.CreateDirectory(_library)
         Dim template = Shank()
         template.SaveAs(Path.Combine(_library, family & ".ipt"), False)
@@ -143,7 +150,7 @@ Public MustInherit Class RoboHoleSession
         File.WriteAllText(Path.Combine(_library, family & ".json"), New JObject From {
             {"Category", category}, {"DisplayName", family}, {"InternalName", internalName}, {"Template", family & ".ipt"},
             {"Columns", New JArray(columns)}, {"Rows", New JArray(rows.Select(Function(r) New JArray(r)))}}.ToString())
-        Dim row As New FastenerBindingRow With {.Kind = "Screw"}
+        Dim row As New FastenerBindingRow With {.Kind = kind}
         row.DisplayName = bindingName
         row.FamilyDisplayName = family
         row.FamilyFullPath = If(category = "", "", category & "\") & family
@@ -151,8 +158,8 @@ Public MustInherit Class RoboHoleSession
         row.LengthColumnName = lengthColumn
         row.InsertiMateName = "iInsert"
         row.ScrewProfile = profile
-        FastenerBindingHelpers.SaveBindingList(_app, {row})
-    End Sub
+        Return row
+    End Function
 
     ' The screws placed: the catalogue row's member file of each, read from the saved assembly, and the part whose hole
     ' edge each is inserted on (the stand-in's file keeps only the constraints' names).
@@ -164,6 +171,12 @@ Public MustInherit Class RoboHoleSession
         Assert.Equal(members.Count, constraints.Count)
         Return members.Select(Function(o, i) Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " &
                                              CStr(constraints(i).EntityOne.ContainingOccurrence.Name)).ToList()
+    End Function
+
+    ' The circular edge of the part's hole at x (cm) lying at height z (cm), as picked on the occurrence.
+    Protected Shared Function HoleEdge(occ As ComponentOccurrence, part As PartDocument, x As Double, z As Double) As Object
+        Return Proxy(occ, Faces(part).SelectMany(Function(f) CType(f.Edges, IEnumerable).Cast(Of Edge)()).First(
+            Function(e) TypeOf e.Geometry Is Circle AndAlso Math.Abs(e.Geometry.Center.X - x) < 0.0001 AndAlso Math.Abs(e.Geometry.Center.Z - z) < 0.0001))
     End Function
 
     Protected Shared Function Holes(part As PartDocument) As List(Of HoleFeature)
@@ -235,12 +248,6 @@ Public Class HoleRuleTests
         Assert.Equal({"Ø9 15,30", "Ø9 15,30", "Ø9 35,30", "Ø9 35,30", "Ø9 65,30", "Ø9 65,30", "Ø9 85,30", "Ø9 85,30"}, HoleWalls(Reopened(b)))
         Assert.Equal(Enumerable.Repeat("ISO 4762 M8x1.25 25.ipt @ B:1", 4), Screws())
     End Sub
-
-    ' The circular edge of the part's hole at x (cm) lying at height z (cm), as picked on the occurrence.
-    Private Shared Function HoleEdge(occ As ComponentOccurrence, part As PartDocument, x As Double, z As Double) As Object
-        Return Proxy(occ, Faces(part).SelectMany(Function(f) CType(f.Edges, IEnumerable).Cast(Of Edge)()).First(
-            Function(e) TypeOf e.Geometry Is Circle AndAlso Math.Abs(e.Geometry.Center.X - x) < 0.0001 AndAlso Math.Abs(e.Geometry.Center.Z - z) < 0.0001))
-    End Function
 
     ' WSTAW NORMALIA, AUTO ŚRUBY: plate A (z 20..30 mm) with Ø9 holes on plate B (z 0..20 mm) with M8 tap drills on the
     ' same axes; each Ø9 hole's edge on A's top picked, then B's hole edge at its bottom as that screw's length limit,

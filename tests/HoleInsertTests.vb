@@ -1,0 +1,84 @@
+Imports Inventor
+
+' ROBO HOLE WSTAW NORMALIA from its entry: each of the six insert modes chosen on the toolbar, its binding combos left
+' as the toolbar fills them from the binding editor's list, the picked hole edges given as CommandManager.PickAnswers,
+' Esc; the normalia placed read from the saved assembly with the parts their insert constraints hold them on.
+Public Class HoleInsertTests
+    Inherits RoboHoleSession
+
+    Public Sub New()
+        MyBase.New("evtavo-roboinsert-")
+    End Sub
+
+    ' The families of the project's library, bound in the binding editor and saved by one OK in this order: washers
+    ' ISO 7089 by hole size, nuts ISO 4032 by thread, thread inserts M5 / M6 for M8 / M10 tapped holes, socket screws
+    ' ISO 4762 M8 and shoulder (fitted) screws ISO 7379 Ø8, each 20..40 mm.
+    Private Sub Families()
+        Dim lengths = {20, 25, 30, 40}
+        FastenerBindingHelpers.SaveBindingList(_app, {
+            FamilyRow("Łączniki", "ISO 7089", "ISO7089", {"SIZE"}, {5, 6, 8, 10}.Select(Function(d) New Object() {d}),
+                      "PODKŁADKA ISO 7089", "SIZE", "", "", "Washer"),
+            FamilyRow("Łączniki", "ISO 4032", "ISO4032", {"THREAD"}, {"M5x0.8", "M6x1", "M8x1.25"}.Select(Function(t) New Object() {t}),
+                      "NAKRĘTKA ISO 4032", "THREAD", "", "", "Nut"),
+            FamilyRow("Łączniki", "WKŁADKA", "WKLADKA", {"THREAD", "GWINT_ZEW", "LENGTH"}, {New Object() {"M5x0.8", "M8x1.25", 10}, New Object() {"M6x1", "M10x1.5", 12}},
+                      "WKŁADKA GWINTOWANA", "THREAD", "LENGTH", "", "Insert"),
+            FamilyRow("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, lengths.Select(Function(l) New Object() {"M8x1.25", l}),
+                      "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead"),
+            FamilyRow("Łączniki", "ISO 7379", "ISO7379", {"DIAMETER", "LENGTH"}, lengths.Select(Function(l) New Object() {8, l}),
+                      "ŚRUBA PASOWANA ISO 7379", "DIAMETER", "LENGTH", "Shoulder")})
+    End Sub
+
+    ' AUTO ŚRUBY (1) on Ø9 holes, ŚRUBY PASOWANE (2) on Ø8 holes, in plate A (z 20..30 mm) on plate B (z 0..20 mm):
+    ' each hole's edge on A's top picked, then B's hole edge at its bottom as that screw's length limit (30 mm): the
+    ' screw of the binding the toolbar shows for the mode, 30 mm, on A.
+    <Theory>
+    <InlineData(1, 0.45, "ISO 4762 M8x1.25 30.ipt @ A:1")>
+    <InlineData(2, 0.4, "ISO 7379 8 30.ipt @ A:1")>
+    Public Sub ScrewModesPutTheShownBindingsScrewIntoEachPickedHole(mode As Integer, holeRadius As Double, screw As String)
+        Families()
+        Dim a = Plate("A.ipt", 2, 3, holeRadius)
+        Dim b = Plate("B.ipt", 0, 2, 0.34)
+        Dim occs = Assembly(a, b)
+
+        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:" & mode},
+                    HoleEdge(occs(0), a, 3, 3), HoleEdge(occs(1), b, 3, 0), HoleEdge(occs(0), a, 7, 3), HoleEdge(occs(1), b, 7, 0), Nothing)
+
+        Assert.Equal({screw, screw}, Screws())
+    End Sub
+
+    ' PODKŁADKI (3) and NAKRĘTKI (4) on the Ø9 (M8 clearance) holes of a plate, WKŁADKI (5) on its Ø6.8 (M8 tap
+    ' drill) holes; both holes' top edges picked: the washer for size 8, the M8 nut, the insert whose outer thread is
+    ' the tapped M8x1.25, each of the binding the toolbar shows, on the plate.
+    <Theory>
+    <InlineData(3, 0.45, "ISO 7089 8.ipt @ A:1")>
+    <InlineData(4, 0.45, "ISO 4032 M8x1.25.ipt @ A:1")>
+    <InlineData(5, 0.34, "WKŁADKA M5x0.8 M8x1.25 10.ipt @ A:1")>
+    Public Sub HardwareModesPutTheShownBindingsPartOnEachPickedEdge(mode As Integer, holeRadius As Double, part As String)
+        Families()
+        Dim a = Plate("A.ipt", 0, 1, holeRadius)
+        Dim occ = Assembly(a).Single()
+
+        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:" & mode}, HoleEdge(occ, a, 3, 1), HoleEdge(occ, a, 7, 1), Nothing)
+
+        Assert.Equal({part, part}, Screws())
+    End Sub
+
+    ' MANUAL (6) on the Ø9 holes of a plate: its binding combo shows BRAK, so the user chooses one there; the size
+    ' combo as shown (M8). The washer binding puts the washer for size 8 on each picked edge, the nut binding the M8
+    ' nut; the socket screw binding none: MANUAL asks no length limit (GetManualInsertLengthModeForMode gives it
+    ' none), so the screw has no length and the user is told.
+    <Theory>
+    <InlineData("PODKŁADKA ISO 7089", "ISO 7089 8.ipt @ A:1")>
+    <InlineData("NAKRĘTKA ISO 4032", "ISO 4032 M8x1.25.ipt @ A:1")>
+    <InlineData("ŚRUBA ISO 4762", "")>
+    Public Sub ManualPutsTheChosenBindingsPartOfTheShownSize(binding As String, part As String)
+        Families()
+        Dim a = Plate("A.ipt", 0, 1, 0.45)
+        Dim occ = Assembly(a).Single()
+
+        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:6", "RH_ManualInsertBinding:" & binding}, HoleEdge(occ, a, 3, 1), HoleEdge(occ, a, 7, 1), Nothing)
+
+        Assert.Equal(If(part = "", {}, {part, part}), Screws())
+    End Sub
+
+End Class
