@@ -1,11 +1,12 @@
 Imports Inventor
 
 ''' <summary>
-''' Obrys wybranych ścian rzutowany na płaszczyznę największej płaskiej z nich. Krawędź należąca
-''' do dwóch wybranych ścian leży wewnątrz obrysu; krawędzie należące do jednej ściany składają
-''' się w pętle. Największa pętla to obrys zewnętrzny. Po odfiltrowaniu punktów zbyt bliskich i
-''' współliniowych (tolerancja jako część przekątnej obrysu) obrys jest porównywany z najmniejszym
-''' prostokątem, który go obejmuje.
+''' Obrys wybranych ścian rzutowany na płaszczyznę największej płaskiej z nich. Ściana widziana
+''' krawędzią (rzut bez pola) niczego nie ogranicza. Krawędź należąca do dwóch pozostałych ścian
+''' leży wewnątrz obrysu; krawędzie należące do jednej ściany składają się w pętle, a krawędzie
+''' o tym samym rzucie (góra i dół płyty) liczą się raz. Największa pętla to obrys zewnętrzny.
+''' Po odfiltrowaniu punktów zbyt bliskich i współliniowych (tolerancja jako część przekątnej
+''' obrysu) obrys jest porównywany z najmniejszym prostokątem, który go obejmuje.
 ''' </summary>
 Public Class ProjectedOuterContourFromFaces
 
@@ -69,30 +70,44 @@ Public Class ProjectedOuterContourFromFaces
         Dim u = Norm(Cross(If(Math.Abs(n(0)) < 0.9, New Double() {1, 0, 0}, New Double() {0, 1, 0}), n))
         Dim v = Cross(n, u)
 
-        ' An edge of two chosen faces lies inside the outline; only edges of one face bound it.
-        Dim counts As New Dictionary(Of Long, Integer)
-        Dim edges As New Dictionary(Of Long, Edge)
+        ' Each edge projected once; the tolerance from all of them.
+        Dim traced As New Dictionary(Of Long, EdgeTrace)
+        Dim faceKeys As New List(Of List(Of Long))
         For Each f In unique
+            Dim keys As New List(Of Long)
             For Each oLoop As EdgeLoop In f.EdgeLoops
                 For Each e As Edge In oLoop.Edges
                     Dim key As Long = CLng(e.TransientKey)
-                    counts(key) = If(counts.ContainsKey(key), counts(key), 0) + 1
-                    edges(key) = e
+                    If Not keys.Contains(key) Then keys.Add(key)
+                    If Not traced.ContainsKey(key) Then traced(key) = SledzKrawedz(e, o0, u, v)
                 Next
+            Next
+            faceKeys.Add(keys)
+        Next
+        Dim all = traced.Values.Where(Function(t) t IsNot Nothing).SelectMany(Function(t) t.Uv).ToList()
+        If all.Count = 0 Then Return Nothing
+        Dim diag As Double = Math.Sqrt((all.Max(Function(p) p(0)) - all.Min(Function(p) p(0))) ^ 2 + (all.Max(Function(p) p(1)) - all.Min(Function(p) p(1))) ^ 2)
+        Dim tol As Double = Math.Max(0.000001, _tol2DofDiag * diag)
+
+        ' A face seen edge-on projects to a line and bounds nothing. Of the others, an edge of two
+        ' chosen faces lies inside the outline; only edges of one face bound it.
+        Dim counts As New Dictionary(Of Long, Integer)
+        For Each keys In faceKeys
+            Dim own = keys.Select(Function(k) traced(k)).Where(Function(t) t IsNot Nothing).ToList()
+            If Not ZlozPetle(own, tol).Any(Function(l) Math.Abs(Pole(l.Item2)) > tol * diag) Then Continue For
+            For Each key In keys
+                counts(key) = If(counts.ContainsKey(key), counts(key), 0) + 1
             Next
         Next
 
+        ' Edges of different faces projected onto one curve (the top's and the bottom's) are one.
         Dim traces As New List(Of EdgeTrace)
-        For Each kv In edges
-            If counts(kv.Key) <> 1 Then Continue For
-            Dim t = SledzKrawedz(kv.Value, o0, u, v)
-            If t IsNot Nothing Then traces.Add(t)
+        For Each kv In counts
+            Dim t = traced(kv.Key)
+            If kv.Value <> 1 OrElse t Is Nothing OrElse traces.Any(Function(x) TenSamRzut(x, t, tol)) Then Continue For
+            traces.Add(t)
         Next
         If traces.Count = 0 Then Return Nothing
-
-        Dim all = traces.SelectMany(Function(t) t.Uv).ToList()
-        Dim diag As Double = Math.Sqrt((all.Max(Function(p) p(0)) - all.Min(Function(p) p(0))) ^ 2 + (all.Max(Function(p) p(1)) - all.Min(Function(p) p(1))) ^ 2)
-        Dim tol As Double = Math.Max(0.000001, _tol2DofDiag * diag)
 
         Dim loops = ZlozPetle(traces, tol)
         If loops.Count = 0 Then Return Nothing
@@ -149,6 +164,14 @@ Public Class ProjectedOuterContourFromFaces
         ' An edge along the projection direction projects to a point and bounds nothing.
         If Dist(t.Uv.First(), t.Uv.Last()) <= 0.0000001 AndAlso Not t.IsCurved Then Return Nothing
         Return t
+    End Function
+
+    ''' <summary>Ten sam rzut: końce (w dowolnej kolejności) i środek w tolerancji.</summary>
+    Private Shared Function TenSamRzut(a As EdgeTrace, b As EdgeTrace, tol As Double) As Boolean
+        If a.Uv.Count <> b.Uv.Count Then Return False
+        Dim same = (Dist(a.Uv.First(), b.Uv.First()) <= tol AndAlso Dist(a.Uv.Last(), b.Uv.Last()) <= tol) OrElse
+                   (Dist(a.Uv.First(), b.Uv.Last()) <= tol AndAlso Dist(a.Uv.Last(), b.Uv.First()) <= tol)
+        Return same AndAlso Dist(a.Uv(a.Uv.Count \ 2), b.Uv(b.Uv.Count \ 2)) <= tol
     End Function
 
     ''' <summary>Łączy odcinki koniec do początku (odwracając w razie potrzeby) w zamknięte pętle.</summary>
