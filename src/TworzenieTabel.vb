@@ -94,8 +94,9 @@ Public Class TworzenieTabel
     End Sub
 
     ''' <summary>
-    ''' Znacznik na każdym punkcie konturu (WorkPoint z zestawem atrybutów ROBO_KONTUR) modelu widoku
-    ''' i tabela tych znaczników; Nothing, gdy punktów jest mniej niż trzy.
+    ''' Znacznik na każdym punkcie konturu (WorkPoint z zestawem atrybutów ROBO_KONTUR) modelu widoku,
+    ''' ten, który punkt ma już w widoku, albo nowy, i tabela tych znaczników; Nothing, gdy punktów
+    ''' jest mniej niż trzy.
     ''' </summary>
     Private Function UtworzTabeleZPunktowKonturu(sheet As Sheet, view As DrawingView, punkt As Point2d) As HoleTable
         Dim part As PartDocument = TryCast(view.ReferencedDocumentDescriptor.ReferencedDocument, PartDocument)
@@ -105,7 +106,13 @@ Public Class TworzenieTabel
         For Each wp As WorkPoint In part.ComponentDefinition.WorkPoints
             Try
                 If wp.AttributeSets Is Nothing OrElse Not wp.AttributeSets.NameIsUsed(ATTR_SET_KONTUR) Then Continue For
-                Dim cm As Centermark = sheet.Centermarks.AddByWorkFeature(wp, view)
+                ' A mark the point already has in this view (a copied view brings its marks) is taken.
+                Dim naArkuszu As Point2d = view.ModelToSheetSpace(wp.Point)
+                Dim cm As Centermark = Nothing
+                For Each m As Centermark In sheet.Centermarks
+                    If m.AttachedEntity Is wp AndAlso CType(m.Position, Point2d).DistanceTo(naArkuszu) < 0.000001 Then cm = m : Exit For
+                Next
+                If cm Is Nothing Then cm = sheet.Centermarks.AddByWorkFeature(wp, view)
                 If cm IsNot Nothing Then selection.Add(cm)
             Catch
             End Try

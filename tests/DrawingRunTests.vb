@@ -335,7 +335,8 @@ Public Class DrawingRunTests
     ' ROBO DRAW twice on one part (manual mode, its top face picked each time), then COPY IDW's copy (as in
     ' CopyIdwRebuildsTheDrawingOnTheCurrentTemplate) of the drawing: the second run removed the first run's
     ' contour points, so the part saved holds a ROBO_KONTUR work point per corner; the copy keeps the hole table's
-    ' rows and, told from it by its title KONTUR, the contour table, made again from those points.
+    ' rows and, told from it by its title KONTUR, the contour table, made again from those points on the centre
+    ' marks the copied view brought: one mark a corner.
     <Fact>
     Public Sub CopyIdwOfAPartDrawnTwiceKeepsItsHoleTableAndItsContourTable()
         Dim part = Plate("P8", 10, 6, 1, 0.34, 2, 3, 8, 3)
@@ -356,6 +357,7 @@ Public Class DrawingRunTests
         Assert.Equal({False, True}, tables.Select(Function(t) CStr(t.Title) = "KONTUR"))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows(tables(0)))
         Assert.Equal({"A1 100.00 0.00", "A2 100.00 60.00", "A3 0.00 60.00", "A4 0.00 0.00"}, rows(tables(1)))
+        Assert.Equal(4, CType(copy.Centermarks, IEnumerable).Cast(Of Centermark)().Count())
     End Sub
 
     ' ROBO DRAW of a bent sheet-metal plate as its button starts it (manual mode), Main's flat-pattern steps
