@@ -340,8 +340,12 @@ Namespace Inventor
 
         ' Each line and circle keeps the stretches with the body's material just behind it (against
         ' its plane faces' normals) and, at a cylinder's end, its wall next to it in no other piece taken
-        ' away: cut by another piece, it leaves the lines and arcs between the cuts.
+        ' away: cut by another piece, it leaves the lines and arcs between the cuts. An added piece's edge
+        ' beside another added piece keeps only the stretches where each of its faces is the body's face
+        ' just beside it (a block's end inside a round joined onto it goes, the round's rim over the block
+        ' goes); a face left with no edge there is no face.
         Private Sub TrimEdges()
+            Dim bare As New HashSet(Of Face)
             Dim owners As New Dictionary(Of Edge, BodyPiece)
             For Each x In Pieces
                 For Each e In x.Edges
@@ -358,7 +362,8 @@ Namespace Inventor
                               {Sub3(Xyz(circle.Center), {circle.Radius, circle.Radius, circle.Radius}), Add3(Xyz(circle.Center), {circle.Radius, circle.Radius, circle.Radius})})
                 Dim around = Near(Enumerable.Range(0, 3).Select(Function(i) Math.Min(ends(0)(i), ends(1)(i))).ToArray(),
                                   Enumerable.Range(0, 3).Select(Function(i) Math.Max(ends(0)(i), ends(1)(i))).ToArray())
-                If (owner Is Nothing OrElse Not owner.Subtract) AndAlso Not around.Any(Function(x) x.Subtract) Then Continue For
+                Dim joined = owner IsNot Nothing AndAlso Not owner.Subtract AndAlso around.Any(Function(x) x IsNot owner AndAlso Not x.Subtract)
+                If Not joined AndAlso (owner Is Nothing OrElse Not owner.Subtract) AndAlso Not around.Any(Function(x) x.Subtract) Then Continue For
                 Dim faces = e.Faces.Cast(Of Face)().ToArray()
                 Dim span = If(circle Is Nothing, 1.0, 2 * Math.PI)
                 Dim c, n, u, v, a, d As Double()
@@ -369,10 +374,27 @@ Namespace Inventor
                 End If
                 Dim at = Function(t As Double) If(circle Is Nothing, Add3(a, Scale(d, t)),
                                                   Add3(c, Add3(Scale(u, CDbl(circle.Radius) * Math.Cos(t)), Scale(v, CDbl(circle.Radius) * Math.Sin(t)))))
+                Dim normal = Function(f As Face, p As Double()) As Double()
+                                 Dim nf As Double() = Nothing
+                                 DirectCast(f.Evaluator, SurfaceEvaluator).GetNormalAtPoint(p, nf)
+                                 Return nf
+                             End Function
+                ' The face's surface at the point with material behind it and none before it.
+                Dim bounds = Function(f As Face, p As Double()) Where(Sub3(p, Scale(normal(f, p), 0.000001)), 0.000000001, around) = 1 AndAlso
+                                                              Where(Add3(p, Scale(normal(f, p), 0.000001)), 0.000000001, around) = -1
+                ' Each face bounds the body on one side of the edge or the other, just off it across the edge.
+                Dim faced = Function(p As Double()) As Boolean
+                                Dim tangent = If(circle Is Nothing, Unit(d), Unit(Cross(n, Sub3(p, c))))
+                                Return faces.All(Function(f)
+                                                     Dim s = Unit(Cross(tangent, normal(f, p)))
+                                                     Return bounds(f, Add3(p, Scale(s, 0.00001))) OrElse bounds(f, Sub3(p, Scale(s, 0.00001)))
+                                                 End Function)
+                            End Function
                 ' A sample on an edge is tested with a tolerance far under the nudge but over the rounding of
                 ' coordinates some metres from 0 (1e-14 cut a hole's rim at x = 240 cm into four arcs).
                 Dim kept = Function(t As Double) As Boolean
                                Dim p = at(t), q = p
+                               If joined AndAlso Not faced(p) Then Return False
                                For Each f In faces.Where(Function(x) TypeOf x.Geometry Is Plane)
                                    Dim nf As Double() = Nothing
                                    DirectCast(f.Evaluator, SurfaceEvaluator).GetNormalAtPoint(p, nf)
@@ -401,10 +423,25 @@ Namespace Inventor
                     If ok(i) Then runs.Last()(1) = t
                     If Not ok(i) AndAlso i0 >= 0 Then runs.Last()(1) = edgeOf(runs.Last()(1), t) : i0 = -1
                 Next
+                ' Where a round touches a joined block's face the stretch ends on the vertex there (halving
+                ' stops short of a touching point).
+                If joined AndAlso circle IsNot Nothing Then
+                    For Each r In runs
+                        For k = 0 To 1
+                            Dim p = at(r(k))
+                            Dim q = _vertices.Values.Select(Function(x) Xyz(x.Point)).Where(Function(w) Norm(Sub3(w, p)) < 0.01 * CDbl(circle.Radius) AndAlso
+                                Math.Abs(Norm(Sub3(w, c)) - CDbl(circle.Radius)) < 0.000001 AndAlso Math.Abs(Dot(Sub3(w, c), n)) < 0.000001).OrderBy(Function(w) Norm(Sub3(w, p))).FirstOrDefault()
+                            If q Is Nothing Then Continue For
+                            Dim tq = Math.Atan2(Dot(Sub3(q, c), v), Dot(Sub3(q, c), u))
+                            r(k) = tq + 2 * Math.PI * Math.Round((r(k) - tq) / (2 * Math.PI))
+                        Next
+                    Next
+                End If
                 EdgeList.RemoveItem(e)
                 owner?.Edges.Remove(e)
                 For Each f In faces
                     DirectCast(f.GetValue("Edges"), Edges).RemoveItem(e)
+                    If joined Then bare.Add(f)
                 Next
                 For Each r In runs.Where(Function(x) x(1) - x(0) > 0.000001)
                     Dim cut As Edge
@@ -417,6 +454,12 @@ Namespace Inventor
                     End If
                     owner?.Edges.Add(cut)
                     EdgeList.AddItem(cut)
+                Next
+            Next
+            For Each f In bare.Where(Function(x) DirectCast(x.GetValue("Edges"), Edges).Count = 0)
+                FaceList.RemoveItem(f)
+                For Each x In Pieces
+                    x.Faces.Remove(f)
                 Next
             Next
         End Sub
@@ -449,15 +492,17 @@ Namespace Inventor
                 piece.Edges.Add(NewEdge(NewCircle(center, piece.Axis, piece.Radius), CurveTypeEnum.kCircleCurve, ends))
             Next
             ' A plane face along the axis that crosses the wall meets it in two lines (a notch's sides), and a
-            ' blind end's bottom in the line across between their ends.
+            ' blind end's bottom in the line across between their ends; an added block's face that touches an
+            ' added wall meets it in one line.
             For Each other In around.Where(Function(x) x.IsBlock)
                 For Each f In other.Faces
                     Dim n = Xyz(DirectCast(f.Geometry, Plane).Normal)
                     Dim d = Dot(Sub3(Xyz(DirectCast(f.Geometry, Plane).RootPoint), piece.Base), n)
-                    If Math.Abs(Dot(n, piece.Axis)) > 0.000001 OrElse Math.Abs(d) >= piece.Radius - 0.000001 Then Continue For
-                    Dim along = Cross(n, piece.Axis), h = Math.Sqrt(piece.Radius ^ 2 - d * d)
+                    Dim touches = Not piece.Subtract AndAlso Not other.Subtract AndAlso Math.Abs(Math.Abs(d) - piece.Radius) < 0.000001
+                    If Math.Abs(Dot(n, piece.Axis)) > 0.000001 OrElse (Math.Abs(d) >= piece.Radius - 0.000001 AndAlso Not touches) Then Continue For
+                    Dim along = Cross(n, piece.Axis), h = If(touches, 0, Math.Sqrt(piece.Radius ^ 2 - d * d))
                     Dim ends As New List(Of Double())
-                    For Each sgn In {-1, 1}
+                    For Each sgn In If(touches, {1}, {-1, 1})
                         Dim a = Add3(Add3(piece.Base, Scale(n, d)), Scale(along, sgn * h)), b = Add3(a, Scale(piece.Axis, piece.Height))
                         If other.Where(Scale(Add3(a, b), 0.5), 0.000001) = 0 Then piece.Edges.Add(NewEdge(NewLine(a, b), CurveTypeEnum.kLineSegmentCurve, wall, f)) : ends.Add(b)
                     Next
