@@ -438,31 +438,49 @@ Public Class DrawingRunTests
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
-    ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on a 10 x 6 x 3 cm block whose
-    ' right end is rounded (a half round of r 1.5 cm lying along y, imported with it) and with a groove (r 1) cut 8 deep
-    ' into its left face along its top at y 4. The camera sees the round and the groove, so the contour is taken from
-    ' them with the block's flat faces, chosen by the job (a pick left queued is not asked for); the closed block then
-    ' has no edge of one of them alone, and no contour is made of their rims: no ROBO_KONTUR point, no contour table.
-    ' The side view WIDOK LEWY (z across, y up) keeps, reopened, the groove's ordinates from its corner: z 3; y 3 to 6.
+    ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on an assembly of a drilled
+    ' 10 x 6 x 1 cm plate, the same plate with its corner 4 x 3 cm cut away (a rectangle sketched on its top, extruded)
+    ' and a 10 x 6 x 3 cm block whose right end is rounded (a round of r 3 about x 10, y 3 along z, joined onto it)
+    ' with a groove (r 1) cut 8 deep into its left face along its top at y 4. The job chooses each part's contour faces
+    ' (a pick left queued is not asked for); the contour is their outline seen along the view. The drilled plate's is
+    ' its rectangle, 4 points, which the automatic run declines (KonturProcessor: a rectangle-like outline needs 9):
+    ' no ROBO_KONTUR point, no KONTUR table. The L keeps its six corners; the block its outline with the round's arc.
+    ' The block's side view WIDOK LEWY (z across, y up) keeps, reopened, the groove's ordinates from its corner: z 3; y 3 to 6.
     <Fact>
-    Public Sub MassDrawTakesARoundedEndIntoTheContoursFacesAndDimensionsASideGroove()
+    Public Sub MassDrawKeepsTheContourOfAnLAndARoundedEndNotOfADrilledRectangleAndDimensionsASideGroove()
         Dim tg = _app.TransientGeometry, brep = _app.TransientBRep, box = tg.CreateBox()
+        Dim ell = Plate("L1", 10, 6, 1, 0.34, 2, 3), ellDef = ell.ComponentDefinition
+        Dim sketch As PlanarSketch = ellDef.Sketches.Add(CType(ellDef.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z > 0.5))
+        sketch.SketchLines.AddAsTwoPointRectangle(sketch.ModelToSketchSpace(tg.CreatePoint(6, 3, 1)), sketch.ModelToSketchSpace(tg.CreatePoint(10, 6, 1)))
+        ellDef.Features.ExtrudeFeatures.AddByThroughAllExtent(sketch.Profiles.AddForSolid(), PartFeatureExtentDirectionEnum.kNegativeExtentDirection, PartFeatureOperationEnum.kCutOperation)
+        ell.Save()
         box.Extend(tg.CreatePoint(0, 0, 0)) : box.Extend(tg.CreatePoint(10, 6, 3))
         Dim block = brep.CreateSolidBlock(box)
-        brep.DoBoolean(block, brep.CreateSolidCylinderCone(tg.CreatePoint(10, 0, 1.5), tg.CreatePoint(10, 6, 1.5), 1.5, 1.5, 1.5), BooleanTypeEnum.kBooleanTypeUnion)
-        Dim part = Grooved("R1", block), def = part.ComponentDefinition
-        Assembly("Z4", part)
+        brep.DoBoolean(block, brep.CreateSolidCylinderCone(tg.CreatePoint(10, 3, 0), tg.CreatePoint(10, 3, 3), 3, 3, 3), BooleanTypeEnum.kBooleanTypeUnion)
+        Dim part = Grooved("R1", block)
+        Assembly("Z4", Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3), ell, part)
         Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
         MassDrawUpToItsList(mass, state)
-        state("normalDocPath") = CType(state("normalDocsToGenerate"), List(Of String)).Single(Function(f) f.EndsWith("R1.ipt"))
-        _app.CommandManager.PickAnswers.Enqueue(def.SurfaceBodies(1).Faces(1))
-        Steps(mass, state, "MassDokumentStart", "MassRysujDokument")
+        _app.CommandManager.PickAnswers.Enqueue(part.ComponentDefinition.SurfaceBodies(1).Faces(1))
+        For Each partPath In CType(state("normalDocsToGenerate"), List(Of String))
+            state("normalDocPath") = partPath
+            Steps(mass, state, "MassDokumentStart", "MassRysujDokument")
+        Next
 
         Assert.Single(_app.CommandManager.PickAnswers)
         Assert.Empty(CType(GetType(ThisRule_MassDraw).GetField("errorList", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), List(Of String)))
-        Assert.DoesNotContain(def.WorkPoints.Cast(Of WorkPoint)(), Function(w) w.AttributeSets IsNot Nothing AndAlso w.AttributeSets.NameIsUsed("ROBO_KONTUR"))
-        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "R1.idw")), DrawingDocument).Sheets(1)
-        Assert.Empty(saved.HoleTables)
+        Dim sheet = Function(name As String) CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, name & ".idw")), DrawingDocument).Sheets(1)
+        Dim contour = Function(name As String) sheet(name).HoleTables.Cast(Of HoleTable)().Where(Function(t) CStr(t.Title) = "KONTUR").SelectMany(
+            Function(t) t.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)).Trim())).ToList()
+        Dim points = Function(name As String) CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, name & ".ipt")), PartDocument).ComponentDefinition.WorkPoints.Cast(Of WorkPoint)().Count(
+            Function(w) w.AttributeSets IsNot Nothing AndAlso w.AttributeSets.NameIsUsed("ROBO_KONTUR"))
+        Assert.Equal({0, 6, 19}, {points("P1"), points("L1"), points("R1")})
+        Assert.Empty(contour("P1"))
+        Assert.Equal({"A1 100.00 0.00", "A2 100.00 30.00", "A3 60.00 30.00", "A4 60.00 60.00", "A5 0.00 60.00", "A6 0.00 0.00"}, contour("L1"))
+        ' The round's arc, 17 points from (100, 0) to (100, 60) through (130, 30), and the block's two left corners.
+        Dim rounded = contour("R1")
+        Assert.Equal({"A1 100.00 0.00", "A9 130.00 30.00", "A17 100.00 60.00", "A18 0.00 60.00", "A19 0.00 0.00"}, {0, 8, 16, 17, 18}.Select(Function(k) rounded(k)))
+        Dim saved = sheet("R1")
         Dim v = saved.DrawingViews.Cast(Of DrawingView)().Single(Function(w) w.Name = "WIDOK LEWY")
         Dim sets = CType(saved.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Select(
             Function(o) o.Members.Cast(Of OrdinateDimension)().Select(Function(m) CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d)).ToList()).ToList()
