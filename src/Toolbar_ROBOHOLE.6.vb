@@ -130,17 +130,31 @@ Partial Public Class Toolbar_ROBOHOLE
         End Get
     End Property
 
+    ''' <summary>
+    ''' PRZEJŚCIOWY as the mode shows it: RH_WzThrough in RZUTY with WSTAW NORMALIA and in
+    ''' POŁĄCZENIE, RH_ThroughHoles otherwise.
+    ''' </summary>
     Public ReadOnly Property ThroughHoles As Boolean
         Get
+            If UsesWzHoleControls() Then Return WzThrough
             Return _checkboxThroughHoles IsNot Nothing AndAlso CBool(_checkboxThroughHoles.Checked)
         End Get
     End Property
 
+    ''' <summary>
+    ''' The socket as the mode shows it: RH_WzGniazdo (BRAK where REGULACJA forces it) in RZUTY
+    ''' with WSTAW NORMALIA and in POŁĄCZENIE, RH_Gniazdo otherwise.
+    ''' </summary>
     Public ReadOnly Property SelectedGniazdo As String
         Get
+            If UsesWzHoleControls() Then Return If(UseJoinRegulation, "BRAK", WzGniazdoText)
             Return SafeSelectedComboText(_comboBoxGniazdo)
         End Get
     End Property
+
+    Private Function UsesWzHoleControls() As Boolean
+        Return _activeMode = RoboHoleMode.JoinMode OrElse IsProjectionInsertModeActive()
+    End Function
 
     Public ReadOnly Property UseProjectionInsertFasteners As Boolean
         Get

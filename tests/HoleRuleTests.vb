@@ -216,7 +216,7 @@ Public Class HoleRuleTests
         Assert.Equal({"M8x1.25 10,10", "M8x1.25 10,50", "M8x1.25 90,10", "M8x1.25 90,50", "Ø8 50,10", "Ø8 50,50"}, HoleWalls(Reopened(part)))
     End Sub
 
-    ' POŁĄCZENIE, GWINT, METODA CENTERLINE: plate A (z 20..30 mm) on plate B (z 0..20 mm), A's top face picked, then
+    ' POŁĄCZENIE, GWINT (the socket IMBUS chosen while POD ŚRUBĘ showed it), METODA CENTERLINE: plate A (z 20..30 mm) on plate B (z 0..20 mm), A's top face picked, then
     ' B's face under it: four holes on the long centre line (PITCH 30 / 70 mm), M8 threads through A (the first pick),
     ' Ø9 clearance holes through B, counterbored from its far side, and in each the socket screw of the catalogue row
     ' the join's length window takes (25 mm), its head in B's counterbore.
@@ -227,7 +227,7 @@ Public Class HoleRuleTests
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
 
-        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False",
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:IMBUS", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False",
                      "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
                     Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
 

@@ -1,0 +1,52 @@
+Imports Inventor
+
+' ROBO HOLE, OTWORY RZUTY with WSTAW NORMALIA (and POŁĄCZENIE where said), from the entry (issue 45): plate A
+' (z 20..30 mm) lying on plate B (z 0..20 mm), the options the toolbar shows for the mode; holes and fasteners read
+' from the saved files.
+Public Class HoleProjectionInsertTests
+    Inherits RoboHoleSession
+
+    Public Sub New()
+        MyBase.New("evtavo-projinsert-")
+    End Sub
+
+    Private Function Walls(part As PartDocument, occ As ComponentOccurrence) As Object()
+        Return Faces(part).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occ, f)).ToArray()
+    End Function
+
+    ' The socket and PRZEJŚCIOWY / ↓GWINT read are the RH_WzGniazdo / RH_WzThrough the mode shows. POD ŚRUBĘ with BRAK:
+    ' B's far face and A's M8 threads (Ø6.8) picked: B gets plain Ø9 holes, no counterbore, and the socket screws go in
+    ' from B. GWINT with PRZEJŚCIOWY off and ↓GWINT 14 mm: B's top face and A's Ø9 holes picked: B's M8 thread is 14 mm
+    ' deep and each screw spans A and that thread (20 mm).
+    <Fact>
+    Public Sub ShownSocketAndThroughAreRead()
+        SocketScrews()
+        Dim a = Plate("A.ipt", 2, 3, 0.34)
+        Dim b = Plate("B.ipt", 0, 2)
+        Dim occs = Assembly(a, b)
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrube", "RH_WzGniazdo:BRAK"},
+                    {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
+        Dim hole = Holes(Reopened(b)).Single()
+        Assert.Equal(HoleTypeEnum.kDrilledHole, hole.HoleType)
+        Assert.Equal({"Ø9 30,30", "Ø9 70,30"}, HoleWalls(Reopened(b)))
+        Assert.Equal(2, Screws().Where(Function(s) s.StartsWith("ISO 4762 M8x1.25 ") AndAlso s.EndsWith(" @ B:1")).Count())
+
+        Dim c = Plate("C.ipt", 2, 3, 0.45)
+        Dim d = Plate("D.ipt", 0, 2)
+        occs = Assembly(c, d)
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzGwint", "RH_WzThrough=False", "RH_WzTapDepth=14 mm"},
+                    {Proxy(occs(1), FaceZ(d, 1))}.Concat(Walls(c, occs(0))).Concat({Nothing}).ToArray())
+        Dim tap = Holes(Reopened(d)).Single()
+        Assert.False(CBool(tap.TapInfo.FullThreadDepth))
+        Assert.Equal(1.4, CDbl(tap.TapInfo.ThreadDepth.Value), 6)
+        Assert.Equal({"ISO 4762 M8x1.25 20.ipt @ C:1", "ISO 4762 M8x1.25 20.ipt @ C:1"}, Screws())
+
+        Dim e = Plate("E.ipt", 2, 3)
+        Dim f = Plate("F.ipt", 0, 2)
+        occs = Assembly(e, f)
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8",
+                     "RH_WzDowels=False", "RH_WzHoleCount:3"}, Proxy(occs(0), FaceZ(e, 1)), Proxy(occs(1), FaceZ(f, 1)))
+        Assert.Equal(HoleTypeEnum.kCounterSinkHole, Holes(Reopened(f)).Single().HoleType)
+    End Sub
+
+End Class
