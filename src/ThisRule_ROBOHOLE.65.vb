@@ -16,10 +16,12 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     ''' <summary>
-    ''' The screw size the toolbar sets for the through connection (e.g. "M8"); "" without a
-    ''' toolbar.
+    ''' The screw size of the through connection's resolved pairs (e.g. "M8x1.25"), else the one the
+    ''' toolbar sets; "" without either.
     ''' </summary>
     Private Function ResolveJoinPrzelotRepresentativeScrewSizeText() As String
+        Dim pairsText As String = ResolveJoinPrzelotRepresentativeThreadText()
+        If Not String.IsNullOrWhiteSpace(pairsText) Then Return pairsText
         If miniToolBar Is Nothing Then Return ""
         Return If(miniToolBar.WzEffectiveScrewSizeText, "").Trim().ToUpperInvariant()
     End Function

@@ -49,4 +49,30 @@ Public Class HoleProjectionInsertTests
         Assert.Equal(HoleTypeEnum.kCounterSinkHole, Holes(Reopened(f)).Single().HoleType)
     End Sub
 
+    ' The socket screws M10 x 30..50 mm and the nut M10 (ISO 4032) as families of the library, the binding editor's grid
+    ' holding both rows (the nut's kind chosen in its row), saved by its OK.
+    Private Sub M10ScrewsAndNuts()
+        BoundFamily("Łączniki", "ISO 4032", "ISO4032", {"THREAD", "KOH"}, {New Object() {"M10x1.5", 8.4}}, "NAKRĘTKA ISO 4032", "THREAD", "", "")
+        Dim nut = FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single()
+        nut.Kind = "Nut"
+        BoundFamily("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, {30, 40, 45, 50}.Select(Function(length) New Object() {"M10x1.5", length}),
+                    "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead")
+        FastenerBindingHelpers.SaveBindingList(_app, {FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single(), nut})
+    End Sub
+
+    ' PRZELOT takes the screw size from the picked holes, not from the hidden screw combo (M8): B's far face, then A's
+    ' Ø11 holes picked: B gets Ø11 through holes and each hole the M10 socket screw long enough for B, A, the nut and
+    ' 3 mm beyond (45 mm), its head on B, and the M10 nut on A.
+    <Fact>
+    Public Sub PrzelotTakesTheScrewOfTheHoles()
+        M10ScrewsAndNuts()
+        Dim a = Plate("A.ipt", 2, 3, 0.55)
+        Dim b = Plate("B.ipt", 0, 2)
+        Dim occs = Assembly(a, b)
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelot", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
+                    {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
+        Assert.Equal({"Ø11 30,30", "Ø11 70,30"}, HoleWalls(Reopened(b)))
+        Assert.Equal({"ISO 4762 M10x1.5 45.ipt @ B:1", "ISO 4762 M10x1.5 45.ipt @ B:1", "ISO 4032 M10x1.5 8.4.ipt @ A:1", "ISO 4032 M10x1.5 8.4.ipt @ A:1"}, Screws())
+    End Sub
+
 End Class
