@@ -5,14 +5,16 @@ Partial Public Class ThisRule_ROBOHOLE
 #Region "EXECUTION_CONTEXT"
 
     ''' <summary>
-    ''' A context for one operation on the request's target; Nothing when the request has no
-    ''' target face, occurrence or part definition.
+    ''' A context for one operation on the request's target, the request's source faces taken as
+    ''' the operation's; Nothing when the request has no target face, occurrence or part definition.
     ''' </summary>
     Private Function CreateExecutionContext(req As RoboHoleOperationRequest) As RoboHoleExecutionContext
         If req Is Nothing OrElse req.TargetFace Is Nothing OrElse req.TargetOccurrence Is Nothing OrElse req.TargetDefinition Is Nothing Then
             JoinLog("CreateExecutionContext | incomplete request")
             Return Nothing
         End If
+        ' The executors read the picked faces from sourceFaceList; every pick path puts them in the request.
+        If req.SourceFaces IsNot Nothing AndAlso req.SourceFaces.Count > 0 Then sourceFaceList = req.SourceFaces
         Return New RoboHoleExecutionContext() With {
             .Req = req,
             .UseAssociative = req.UseAssociative,

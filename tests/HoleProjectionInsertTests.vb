@@ -75,4 +75,18 @@ Public Class HoleProjectionInsertTests
         Assert.Equal({"ISO 4762 M10x1.5 45.ipt @ B:1", "ISO 4762 M10x1.5 45.ipt @ B:1", "ISO 4032 M10x1.5 8.4.ipt @ A:1", "ISO 4032 M10x1.5 8.4.ipt @ A:1"}, Screws())
     End Sub
 
+    ' PRZELOT with the cylinders picked first: A's Ø11 holes, then B's far face: the picked cylinders reach the run, B
+    ' gets Ø11 through holes, each hole the M10 socket screw, its head on A (the cylinders' side), and the nut on B.
+    <Fact>
+    Public Sub PrzelotFromCylindersPickedFirst()
+        M10ScrewsAndNuts()
+        Dim a = Plate("A.ipt", 2, 3, 0.55)
+        Dim b = Plate("B.ipt", 0, 2)
+        Dim occs = Assembly(a, b)
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelot", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
+                    Walls(a, occs(0)).Concat({Proxy(occs(1), FaceZ(b, -1))}).ToArray())
+        Assert.Equal({"Ø11 30,30", "Ø11 70,30"}, HoleWalls(Reopened(b)))
+        Assert.Equal({"ISO 4762 M10x1.5 45.ipt @ A:1", "ISO 4762 M10x1.5 45.ipt @ A:1", "ISO 4032 M10x1.5 8.4.ipt @ B:1", "ISO 4032 M10x1.5 8.4.ipt @ B:1"}, Screws())
+    End Sub
+
 End Class
