@@ -100,6 +100,7 @@ Partial Public Class ThisRule_ROBOHOLE
             .UseProjectionInsertFasteners = tb.UseProjectionInsertFasteners,
             .UseSlotInsertFasteners = tb.UseSlotInsertFasteners,
             .ProjectionInsertForkModeRequested = tb.ProjectionInsertForkModeRequested,
+            .JoinAllowMultiThrough = tb.JoinAllowMultiThrough,
             .DowelMm = dowel.Item1,
             .DowelFit = wz.DowelFit,
             .PrimaryFitName = wz.PrimaryFitName,

@@ -175,6 +175,16 @@ Partial Public Class Toolbar_ROBOHOLE
     End Property
 
     ''' <summary>
+    ''' WIELE PRZELOTÓW as shown (PRZELOT and PRZELOT FIT): more parts are picked, one screw goes
+    ''' through them all.
+    ''' </summary>
+    Public ReadOnly Property JoinAllowMultiThrough As Boolean
+        Get
+            Return IsVisibleCheckbox(_checkboxJoinMultiThrough) AndAlso CBool(_checkboxJoinMultiThrough.Checked)
+        End Get
+    End Property
+
+    ''' <summary>
     ''' CBORE MIN in mm (the editor holds database units, cm).
     ''' </summary>
     Public ReadOnly Property JoinMinimumCounterboreDepthMm As Double

@@ -49,13 +49,13 @@ Public Class HoleProjectionInsertTests
         Assert.Equal(HoleTypeEnum.kCounterSinkHole, Holes(Reopened(f)).Single().HoleType)
     End Sub
 
-    ' The socket screws M10 x 30..50 mm and the nut M10 (ISO 4032) as families of the library, the binding editor's grid
+    ' The socket screws M10 x 30..60 mm and the nut M10 (ISO 4032) as families of the library, the binding editor's grid
     ' holding both rows (the nut's kind chosen in its row), saved by its OK.
     Private Sub M10ScrewsAndNuts()
         BoundFamily("Łączniki", "ISO 4032", "ISO4032", {"THREAD", "KOH"}, {New Object() {"M10x1.5", 8.4}}, "NAKRĘTKA ISO 4032", "THREAD", "", "")
         Dim nut = FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single()
         nut.Kind = "Nut"
-        BoundFamily("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, {30, 40, 45, 50}.Select(Function(length) New Object() {"M10x1.5", length}),
+        BoundFamily("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, {30, 40, 45, 50, 60}.Select(Function(length) New Object() {"M10x1.5", length}),
                     "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead")
         FastenerBindingHelpers.SaveBindingList(_app, {FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single(), nut})
     End Sub
@@ -87,6 +87,37 @@ Public Class HoleProjectionInsertTests
                     Walls(a, occs(0)).Concat({Proxy(occs(1), FaceZ(b, -1))}).ToArray())
         Assert.Equal({"Ø11 30,30", "Ø11 70,30"}, HoleWalls(Reopened(b)))
         Assert.Equal({"ISO 4762 M10x1.5 45.ipt @ A:1", "ISO 4762 M10x1.5 45.ipt @ A:1", "ISO 4032 M10x1.5 8.4.ipt @ B:1", "ISO 4032 M10x1.5 8.4.ipt @ B:1"}, Screws())
+    End Sub
+
+    ' WIELE PRZELOTÓW, plates C (z 0..20 mm), A (z 20..30 mm) and B (z 30..40 mm, Ø11 holes) stacked: C's far face,
+    ' B's holes, Esc, then A's top face as the first part joined, Esc: C and A get the Ø11 through holes, and one M10
+    ' screw long enough for all three and the nut (60 mm) goes through each, its head on C, the nut on B. Same in
+    ' POŁĄCZENIE (PRZELOT M10, four holes on the centre line) on plates E, F, G stacked alike: G's top face, E's far
+    ' face, then F's top face: the three get the Ø11 holes, the screws (head on G) and the nuts (on E).
+    <Fact>
+    Public Sub MultiThroughJoinsThreePlates()
+        M10ScrewsAndNuts()
+        Dim c = Plate("C.ipt", 0, 2)
+        Dim a = Plate("A.ipt", 2, 3)
+        Dim b = Plate("B.ipt", 3, 4, 0.55)
+        Dim occs = Assembly(c, a, b)
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelot", "RH_JoinMultiThrough=True", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
+                    {Proxy(occs(0), FaceZ(c, -1))}.Concat(Walls(b, occs(2))).Concat({Nothing, Proxy(occs(1), FaceZ(a, 1))}).ToArray())
+        Assert.Equal({"Ø11 30,30", "Ø11 70,30"}, HoleWalls(Reopened(c)))
+        Assert.Equal({"Ø11 30,30", "Ø11 70,30"}, HoleWalls(Reopened(a)))
+        Assert.Equal({"ISO 4762 M10x1.5 60.ipt @ C:1", "ISO 4762 M10x1.5 60.ipt @ C:1", "ISO 4032 M10x1.5 8.4.ipt @ B:1", "ISO 4032 M10x1.5 8.4.ipt @ B:1"}, Screws())
+
+        Dim e = Plate("E.ipt", 0, 2)
+        Dim f = Plate("F.ipt", 2, 3)
+        Dim g = Plate("G.ipt", 3, 4)
+        occs = Assembly(e, f, g)
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPrzelot", "RH_WzScrewSize:M10", "RH_WzDowels=False", "RH_WzHoleCount:4", "RH_WzAutoPitch=False",
+                     "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm", "RH_JoinMultiThrough=True", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
+                    Proxy(occs(2), FaceZ(g, 1)), Proxy(occs(0), FaceZ(e, -1)), Proxy(occs(1), FaceZ(f, 1)))
+        For Each p In {e, f, g}
+            Assert.Equal({"Ø11 15,30", "Ø11 35,30", "Ø11 65,30", "Ø11 85,30"}, HoleWalls(Reopened(p)))
+        Next
+        Assert.Equal(Enumerable.Repeat("ISO 4762 M10x1.5 60.ipt @ G:1", 4).Concat(Enumerable.Repeat("ISO 4032 M10x1.5 8.4.ipt @ E:1", 4)), Screws())
     End Sub
 
 End Class
