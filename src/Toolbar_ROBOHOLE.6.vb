@@ -147,7 +147,7 @@ Partial Public Class Toolbar_ROBOHOLE
     ''' </summary>
     Public ReadOnly Property SelectedGniazdo As String
         Get
-            If UsesWzHoleControls() Then Return If(UseJoinRegulation, "BRAK", WzGniazdoText)
+            If UsesWzHoleControls() Then Return WzGniazdoText
             Return SafeSelectedComboText(_comboBoxGniazdo)
         End Get
     End Property
