@@ -2896,8 +2896,10 @@ Namespace Inventor
 
     Partial Public Class MaterialAsset
         Inherits Asset
-        Public Overridable Function CopyTo(ParamArray args As Object()) As Object
-            Return Invoke("CopyTo", args)
+        ' Copies the material into the part's own materials (its MaterialAssets); a material of that name it has already is its copy.
+        Public Overrides Function CopyTo(ParamArray args As Object()) As Object
+            Dim assets = DirectCast(DirectCast(args(0), PartDocument).MaterialAssets, StubCollection)
+            Return If(assets.Cast(Of MaterialAsset)().FirstOrDefault(Function(m) Equals(m.Name, Name)), assets.AddItem(New MaterialAsset() With {.Name = Name, .DisplayName = DisplayName}))
         End Function
         Public Overridable Property DisplayName As Object
             Get

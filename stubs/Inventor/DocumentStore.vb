@@ -120,6 +120,7 @@ Namespace Inventor
             o("ActiveModelState") = def.ModelStates.ActiveModelState.Name
             Dim part = TryCast(def, PartComponentDefinition)
             If part IsNot Nothing Then o("Material") = New JObject From {{"Name", Token(part.Material.Name)}, {"DisplayName", Token(part.Material.DisplayName)}}
+            If part IsNot Nothing Then o("MaterialAssets") = New JArray(DirectCast(DirectCast(part.Document, PartDocument).MaterialAssets, StubCollection).Cast(Of MaterialAsset)().Select(Function(m) Token(m.Name)))
             If part IsNot Nothing Then WriteBodies(part, o)
             Dim flat = TryCast(def, SheetMetalComponentDefinition)?.FlatPattern
             If flat IsNot Nothing Then o("FlatPattern") = New JObject From {{"Up", If(flat.Up Is Nothing, Nothing, New JArray(flat.Up))}, {"WorkPoints", WorkPointsToken(flat.WorkPoints)}}
@@ -609,6 +610,8 @@ Namespace Inventor
             Dim part = TryCast(def, PartComponentDefinition)
             If part IsNot Nothing AndAlso o("Material") IsNot Nothing Then
                 part.Material = New MaterialAsset() With {.Name = Value(o("Material")("Name")), .DisplayName = Value(o("Material")("DisplayName"))}
+                doc.SetValue("MaterialAssets", New StubCollection({part.Material}.Concat(If(o("MaterialAssets"), New JArray()).Where(Function(n) Not Equals(Value(n), part.Material.Name)).
+                    Select(Function(n) New MaterialAsset() With {.Name = Value(n), .DisplayName = Value(n)}))))
             End If
             If part IsNot Nothing Then LoadBodies(part, o)
             If o("Flanges") IsNot Nothing AndAlso TypeOf def Is SheetMetalComponentDefinition Then

@@ -1,4 +1,4 @@
-' Stand-in for Autodesk Inventor's API: part, assembly and drawing documents with their iProperties,
+﻿' Stand-in for Autodesk Inventor's API: part, assembly and drawing documents with their iProperties,
 ' attribute sets and references, written from the add-in's calls. A document lives in memory; Save,
 ' SaveAs and Close write it to its path in the stand-in's own JSON format (see DocumentStore).
 Imports System.IO
@@ -276,6 +276,8 @@ Namespace Inventor
         Public Sub New()
             Definition = New PartComponentDefinition(Me)
             ComponentDefinition.Material = New MaterialAsset() With {.Name = AssetLibrary.Materials(0), .DisplayName = AssetLibrary.Materials(0)}
+            ' The part's own materials: its first, and those copied into it (MaterialAsset.CopyTo).
+            SetValue("MaterialAssets", New StubCollection({ComponentDefinition.Material}))
             SubType = PartSubType
             SetValue("Views", New DocumentViews() With {.Owner = Me})
             SetValue("ModelingSettings", New ModelingSettings())
