@@ -422,30 +422,89 @@ Partial Public Class ThisRule_ROBOHOLE
             Return False
         End If
         Dim nut As RoboJoinResolvedFastener = BuildJoinPrzelotFitSelectedResolvedNut(ctx)
+        Dim headWasher As RoboJoinResolvedFastener = Nothing
+        Dim nutWasher As RoboJoinResolvedFastener = Nothing
+        If Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedHeadWasherBindingDisplayName) Then headWasher = BuildJoinPrzelotSelectedResolvedHeadWasher(ctx)
+        If Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedNutWasherBindingDisplayName) Then nutWasher = BuildJoinPrzelotSelectedResolvedNutWasher(ctx)
+        If (headWasher Is Nothing AndAlso Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedHeadWasherBindingDisplayName)) OrElse
+           (nutWasher Is Nothing AndAlso Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedNutWasherBindingDisplayName)) Then
+            MsgBox("PRZELOT FIT: nie udało się przygotować konkretnego membera podkładki.", MsgBoxStyle.Exclamation, "PRZELOT FIT")
+            Return False
+        End If
+        Dim headWasherMm As Double = If(headWasher IsNot Nothing AndAlso EnsureJoinPrzelotResolvedWasherStack(headWasher, "HEAD"), headWasher.AxialStackMm, 0.0)
+        Dim nutWasherMm As Double = If(nutWasher IsNot Nothing AndAlso EnsureJoinPrzelotResolvedWasherStack(nutWasher, "NUT"), nutWasher.AxialStackMm, 0.0)
+
+        ' ROBOSPACER: inside the chosen row's shoulder (its primary) plus the clearance limit, outside the row's head
+        ' (KOD); as thick as the shoulder left over each pair's span, split on both sides of a floating pin and once
+        ' (side A) when clamp mounting, as the screw rule counts the spacer.
+        Dim shoulderMm As Double = 0.0
+        TryParseJoinDiameterMm(chosen.Match.PrimaryRaw, shoulderMm)
+        Dim spacerOdMm As Double = 0.0
+        TryResolveJoinShoulderHeadDiameterMmFromSnapshotRow(FindJoinFamilySnapshotForBinding(binding), chosen.RowDto, spacerOdMm)
+        Dim spacerMaterial As String = If(String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedSpacerMaterialName), PRZELOTFIT_ROBOSPACER_DEFAULT_MATERIAL, ctx.Req.JoinSelectedSpacerMaterialName.Trim())
+        Dim floatingPin As Boolean = _joinPrzelotFitLastRequirements.Semantics = RoboJoinPrzelotFitSemantics.FloatingPin
+
+        ' A washer or spacer on the hole's edge, past what lies under it (AdditionalInsertDistanceMm), as PRZELOT places washers.
+        Dim stackPlan = Function(hole As SessionHole, edge As EdgeProxy, seat As FaceProxy, side As RoboJoinLogicalSide, filePath As String, diaMm As Double,
+                                 thickMm As Double, underMm As Double, primaryIMate As String, secondaryIMate As String, debugName As String) _
+            New RoboJoinInsertPlan() With {
+                .SourceSessionHole = hole, .FastenerKind = RoboJoinInsertFastenerKind.Washer, .ConnectionType = RoboJoinInsertConnectionType.Washer,
+                .FilePath = filePath, .ThreadDesignation = screwSize, .DiameterMm = diaMm, .LengthMm = thickMm, .InsertRefEdge = edge, .SeatFace = seat,
+                .PrimaryIMateName = primaryIMate, .SecondaryIMateName = secondaryIMate, .AdditionalInsertDistanceMm = underMm, .DebugName = debugName,
+                .LiveLogicalSide = side}
 
         Dim plans As New List(Of RoboJoinInsertPlan)()
         For Each pair In _joinPrzelotFitResolvedPairs
             If pair Is Nothing OrElse pair.SideAHole Is Nothing Then Continue For
+            Dim spanMm As Double = If(pair.OuterFaceSpanMm > 0.0, pair.OuterFaceSpanMm, pair.SpanMm)
+            Dim spacerMm As Double = Math.Round((chosen.FittedLengthMm - spanMm) / If(floatingPin, 2.0, 1.0), 3, MidpointRounding.AwayFromZero)
+            Dim spacerIdMm As Double = shoulderMm + RoboHoleLimitPolicy.PrzelotFitRobospacerIdClearanceMm
+            Dim spacerFile As String = ""
+            If spacerMm > 0.0 Then
+                spacerFile = EnsureJoinPrzelotFitRobospacerFile(spacerIdMm, spacerOdMm, spacerMm, spacerMaterial)
+                If String.IsNullOrWhiteSpace(spacerFile) Then
+                    MsgBox("PRZELOT FIT: nie udało się przygotować ROBOSPACER (ID " & spacerIdMm.ToString("0.###", CultureInfo.InvariantCulture) & " / OD " &
+                           spacerOdMm.ToString("0.###", CultureInfo.InvariantCulture) & " / SD " & spacerMm.ToString("0.###", CultureInfo.InvariantCulture) & ", " & spacerMaterial & ").",
+                           MsgBoxStyle.Exclamation, "PRZELOT FIT")
+                    Return False
+                End If
+            End If
+            Dim spacerAMm As Double = If(spacerFile = "", 0.0, spacerMm)
+            Dim spacerBMm As Double = If(floatingPin, spacerAMm, 0.0)
+            JoinLog("PRZELOT FIT ROBOSPACER | pair=" & pair.PairIndex.ToString() & " | spanMm=" & spanMm.ToString("0.###", CultureInfo.InvariantCulture) &
+                    " | sideAMm=" & spacerAMm.ToString("0.###", CultureInfo.InvariantCulture) & " | sideBMm=" & spacerBMm.ToString("0.###", CultureInfo.InvariantCulture) & " | file=" & spacerFile)
+
+            Dim sideA As SessionHole = pair.SideAHole
+            If spacerAMm > 0.0 Then plans.Add(stackPlan(sideA, sideA.InsertRefEdge, sideA.SeatFace, RoboJoinLogicalSide.SideA, spacerFile, spacerIdMm, spacerAMm, 0.0,
+                                                          PRZELOTFIT_ROBOSPACER_PRIMARY_IMATE, PRZELOTFIT_ROBOSPACER_SECONDARY_IMATE, "JOIN_PRZELOTFIT_SPACER_A_" & pair.PairIndex.ToString()))
+            If headWasher IsNot Nothing Then plans.Add(stackPlan(sideA, sideA.InsertRefEdge, sideA.SeatFace, RoboJoinLogicalSide.SideA, headWasher.PurchasedFilePath, shoulderMm, headWasherMm, spacerAMm,
+                                                                 headWasher.PrimaryIMateName, headWasher.SecondaryIMateName, "JOIN_PRZELOTFIT_HEAD_WASHER_" & pair.PairIndex.ToString()))
             Dim p As New RoboJoinInsertPlan() With {
                 .SourceSessionHole = pair.SideAHole, .FastenerKind = RoboJoinInsertFastenerKind.Screw,
                 .ConnectionType = RoboJoinInsertConnectionType.ScrewSocket, .GeometryFlavor = pair.SideAHole.GeometryFlavor,
                 .FilePath = screw.PurchasedFilePath, .ThreadDesignation = If(pair.ScrewSizeText, screwSize),
                 .DiameterMm = If(pair.SideAHole.DiameterMm > 0.0, pair.SideAHole.DiameterMm, 0.0), .LengthMm = screw.CatalogLengthMm,
                 .FitName = pair.FitName, .InsertRefEdge = pair.SideAHole.InsertRefEdge, .SeatFace = pair.SideAHole.SeatFace,
-                .PrimaryIMateName = screw.PrimaryIMateName, .SecondaryIMateName = screw.SecondaryIMateName,
+                .PrimaryIMateName = screw.PrimaryIMateName, .SecondaryIMateName = screw.SecondaryIMateName, .AdditionalInsertDistanceMm = spacerAMm + headWasherMm,
                 .DebugName = "JOIN_PRZELOTFIT_SCREW_" & pair.PairIndex.ToString(), .LiveLogicalSide = RoboJoinLogicalSide.SideA}
             If p.DiameterMm <= 0.0 Then p.DiameterMm = TryParseMetricNominalMm(p.ThreadDesignation)
             If p.IsValid() Then plans.Add(p)
 
             Dim nutHole As SessionHole = If(pair.NutSideSessionHole, pair.SideBHole)
             If nut IsNot Nothing AndAlso nutHole IsNot Nothing Then
+                Dim nutEdge As EdgeProxy = If(pair.NutSideInsertRefEdge, nutHole.InsertRefEdge)
+                Dim nutSeat As FaceProxy = If(pair.NutSideSeatFace, nutHole.SeatFace)
+                Dim nutSide As RoboJoinLogicalSide = If(pair.NutSideLogicalSide = RoboJoinLogicalSide.Unknown, RoboJoinLogicalSide.SideB, pair.NutSideLogicalSide)
+                If spacerBMm > 0.0 Then plans.Add(stackPlan(nutHole, nutEdge, nutSeat, nutSide, spacerFile, spacerIdMm, spacerBMm, 0.0,
+                                                              PRZELOTFIT_ROBOSPACER_PRIMARY_IMATE, PRZELOTFIT_ROBOSPACER_SECONDARY_IMATE, "JOIN_PRZELOTFIT_SPACER_B_" & pair.PairIndex.ToString()))
+                If nutWasher IsNot Nothing Then plans.Add(stackPlan(nutHole, nutEdge, nutSeat, nutSide, nutWasher.PurchasedFilePath, shoulderMm, nutWasherMm, spacerBMm,
+                                                                    nutWasher.PrimaryIMateName, nutWasher.SecondaryIMateName, "JOIN_PRZELOTFIT_NUT_WASHER_" & pair.PairIndex.ToString()))
                 Dim n As New RoboJoinInsertPlan() With {
                     .SourceSessionHole = nutHole, .FastenerKind = RoboJoinInsertFastenerKind.Nut, .ConnectionType = RoboJoinInsertConnectionType.Nut,
                     .FilePath = nut.PurchasedFilePath, .ThreadDesignation = If(pair.ScrewSizeText, screwSize), .DiameterMm = p.DiameterMm,
-                    .LengthMm = nut.CatalogLengthMm, .InsertRefEdge = If(pair.NutSideInsertRefEdge, nutHole.InsertRefEdge),
-                    .SeatFace = If(pair.NutSideSeatFace, nutHole.SeatFace), .PrimaryIMateName = nut.PrimaryIMateName,
-                    .SecondaryIMateName = nut.SecondaryIMateName, .DebugName = "JOIN_PRZELOTFIT_NUT_" & pair.PairIndex.ToString(),
-                    .LiveLogicalSide = If(pair.NutSideLogicalSide = RoboJoinLogicalSide.Unknown, RoboJoinLogicalSide.SideB, pair.NutSideLogicalSide)}
+                    .LengthMm = nut.CatalogLengthMm, .InsertRefEdge = nutEdge, .SeatFace = nutSeat, .PrimaryIMateName = nut.PrimaryIMateName,
+                    .SecondaryIMateName = nut.SecondaryIMateName, .AdditionalInsertDistanceMm = spacerBMm + nutWasherMm,
+                    .DebugName = "JOIN_PRZELOTFIT_NUT_" & pair.PairIndex.ToString(), .LiveLogicalSide = nutSide}
                 If n.IsValid() Then plans.Add(n)
             End If
         Next
