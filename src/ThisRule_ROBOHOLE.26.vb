@@ -117,7 +117,11 @@ Partial Public Class ThisRule_ROBOHOLE
 
             ' Only through holes are handled for fitted groups. A blind request returns False
             ' after an information message.
-            If rep.IsThrough Then
+            If rep.IsThrough AndAlso ResolveJoinConnectionKindFromContext(ctx) = RoboJoinConnectionKind.PrzelotFit Then
+                ' PRZELOT FIT: the fitted screw's clearance hole, paired with side A's as PRZELOT pairs
+                ' its holes (GWINT FIT keeps its dowel-registered hole and reads its gap there).
+                holeFeature = ExecuteFittedClearanceThroughHole(ctx.TargetDefinition, holePoints, dia_cm, fitName, If(ctx.Req?.Wz?.ScrewSize, "").Trim().ToUpperInvariant())
+            ElseIf rep.IsThrough Then
                 holeFeature = ExecutePlainThroughHoleWithFit(ctx.TargetDefinition, holePoints, dia_cm, fitName)
             Else
                 MsgBox("JOIN MODE: ETAP 1B obsługuje tylko przejściowy wariant FitOnTarget.",

@@ -507,6 +507,7 @@ Partial Public Class ThisRule_ROBOHOLE
                 RoboLog.LogLineIf(RoboLog.ENABLE_JOIN_FILE_LOG, "[TRACE] ExecuteJoinModeOrchestrator BEFORE ExecuteJoinPrzelotFitPreResolution")
                 If Not ExecuteJoinPrzelotFitPreResolution(ctx) Then
                     JoinLog("ORCHESTRATOR | PRZELOT FIT PRE-RESOLUTION FAILED")
+                    MsgBox("PRZELOT FIT: nie udało się sparować otworów pasowanych strony A i strony B.", MsgBoxStyle.Exclamation, "PRZELOT FIT")
                     Return False
                 End If
                 JoinLog("ORCHESTRATOR | PRZELOT FIT PRE-RESOLUTION | OK")

@@ -59,6 +59,23 @@ Partial Public Class ThisRule_ROBOHOLE
         Return hf
     End Function
 
+    ''' <summary>
+    ''' The fitted through hole of a fitted screw (PRZELOT FIT, POD ŚRUBĘ FIT): made with capture
+    ''' suppressed and registered as the screw's fitted clearance hole, not as a dowel hole.
+    ''' </summary>
+    Private Function ExecuteFittedClearanceThroughHole(def As PartComponentDefinition, pts As ObjectCollection, diameterCm As Double, fit As String, screwSize As String) As HoleFeature
+        Dim oldSuppress As Boolean = _suppressJoinCapture
+        Dim hf As HoleFeature
+        Try
+            _suppressJoinCapture = True
+            hf = ExecutePlainThroughHoleWithFit(def, pts, diameterCm, fit)
+        Finally
+            _suppressJoinCapture = oldSuppress
+        End Try
+        RegisterJoinFittedClearanceThroughHolesFromObjectCollection(hf, pts, screwSize, fit)
+        Return hf
+    End Function
+
     Private Function ExecutePlainBlindHole(def As PartComponentDefinition, pts As ObjectCollection, diameterCm As Double, depthMm As Double) As HoleFeature
         If def Is Nothing OrElse pts Is Nothing OrElse pts.Count = 0 OrElse diameterCm <= 0.0 OrElse depthMm <= 0.0 Then Return Nothing
         Dim hf As HoleFeature = def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, diameterCm, depthMm / 10.0, HOLE_DIRECTION)

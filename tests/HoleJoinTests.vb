@@ -1,0 +1,48 @@
+Imports Inventor
+
+' ROBO HOLE, POŁĄCZENIE (JOIN) from its entry, METODA CENTERLINE: plate A (z 20..30 mm, or 20..40 for the FIT kinds)
+' on plate B (z 0..20 mm), A's top face picked, then B's face under it; four holes on the long centre line (PITCH
+' 30 / 70 mm), through, M8 (Ø8 for the fitted screw), each connection kind chosen on the toolbar. The bound families
+' are files of the project's library: socket screws ISO 4762, shoulder screws ISO 7379 (Ø8, thread M6x1) and nuts
+' ISO 4032, bound as the binding editor saves them, each row's kind chosen in its combo.
+Public Class HoleJoinTests
+    Inherits RoboHoleSession
+
+    Public Sub New()
+        MyBase.New("evtavo-holejoin-")
+    End Sub
+
+    ' The family's file and its binding row, the row's kind chosen.
+    Private Function Bound(kind As String, family As String, columns As String(), rows As IEnumerable(Of Object()),
+                           bindingName As String, primaryColumn As String, lengthColumn As String, profile As String) As FastenerBindingRow
+        BoundFamily("Łączniki", family, family.Replace(" ", ""), columns, rows, bindingName, primaryColumn, lengthColumn, profile)
+        Dim row = FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single()
+        row.Kind = kind
+        Return row
+    End Function
+
+    ' JOIN of the kind (its toolbar button) from A's top onto B; the holes of A and of B, and the fasteners placed, counted.
+    Private Function Join(kind As String, aTop As Double) As String()
+        FastenerBindingHelpers.SaveBindingList(_app, {
+            Bound("Screw", "ISO 4762", {"THREAD", "LENGTH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {"M8x1.25", l}), "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead"),
+            Bound("Screw", "ISO 7379", {"SD", "SLG", "SIZE_SEL", "GEL", "KOD", "KOH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {8, l, "M6x1", 11, 13, 5.5}),
+                  "ŚRUBA ISO 7379", "SD", "SLG", "Shoulder"),
+            Bound("Nut", "ISO 4032", {"THREAD", "KOH"}, {New Object() {"M6x1", 5.2}, New Object() {"M8x1.25", 6.8}}, "NAKRĘTKA ISO 4032", "THREAD", "", "")})
+        Dim a = Plate("A.ipt", 2, aTop)
+        Dim b = Plate("B.ipt", 0, 2)
+        Dim occs = Assembly(a, b)
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2", kind, "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzFitScrewSize:Ø8", "RH_WzGniazdo:BRAK", "RH_WzDowels=False",
+                     "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
+                    Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
+        Dim counted = Function(items As IEnumerable(Of String)) String.Join(", ", items.GroupBy(Function(x) x).OrderBy(Function(g) g.Key).Select(Function(g) g.Count() & " x " & g.Key))
+        Return {counted(HoleWalls(Reopened(a)).Select(Function(w) w.Split(" "c)(0))), counted(HoleWalls(Reopened(b)).Select(Function(w) w.Split(" "c)(0))), counted(Screws())}
+    End Function
+
+    ' PRZELOT FIT: A's holes and B's fitted Ø8 H7 holes paired as the shoulder screw's, the screw put in from A,
+    ' its nut on B.
+    <Theory>
+    <InlineData("RH_WzPrzelotFit", "4 x Ø9", "4 x Ø8", "4 x ISO 4032 M6x1 5.2.ipt @ B:1, 4 x ISO 7379 8 50 M6x1 11 13 5.5.ipt @ A:1")>
+    Public Sub FittedJoinsDrillBothPartsAndInsertTheShoulderScrews(kind As String, holesA As String, holesB As String, fasteners As String)
+        Assert.Equal({holesA, holesB, fasteners}, Join(kind, 4))
+    End Sub
+End Class
