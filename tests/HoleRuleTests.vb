@@ -155,15 +155,14 @@ Public MustInherit Class RoboHoleSession
     End Sub
 
     ' The screws placed: the catalogue row's member file of each, read from the saved assembly, and the part whose hole
-    ' edge each is inserted on (the stand-in's file keeps only the constraints' names).
+    ' edge each is inserted on by its one constraint (the stand-in's file keeps only the constraints' names).
     Protected Function Screws() As List(Of String)
         Dim asm = CType(New Inventor.Application().Documents.Open(_asm.FullFileName, False), AssemblyDocument)
         Dim occs = DirectCast(asm.ComponentDefinition.Occurrences, IEnumerable).Cast(Of ComponentOccurrence)()
         Dim members = occs.Where(Function(o) CStr(o.Definition.Document.FullFileName).Contains("Content Center Files")).ToList()
         Dim constraints = DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().ToList()
-        Assert.Equal(members.Count, constraints.Count)
-        Return members.Select(Function(o, i) Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " &
-                                             CStr(constraints(i).EntityOne.ContainingOccurrence.Name)).ToList()
+        Return members.Select(Function(o) Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " & CStr(constraints.Single(
+                                  Function(c) CStr(c.EntityTwo.ContainingOccurrence.Name) = CStr(o.Name)).EntityOne.ContainingOccurrence.Name)).ToList()
     End Function
 
     Protected Shared Function Holes(part As PartDocument) As List(Of HoleFeature)

@@ -1,0 +1,88 @@
+Imports System.Globalization
+Imports System.IO
+Imports Inventor
+Imports Newtonsoft.Json.Linq
+
+' ROBO HOLE JOIN, PRZELOT FIT, from Main: plate B (z 20..30 mm) on plate A (z 0..20 mm), B's top face and its four
+' edges picked, then A's bottom face; fastener families as files in the project's Content Center library, bound as
+' the binding editor's OK saves the rows of its grid.
+Public Class HoleJoinFitTests
+    Inherits RoboHoleSession
+
+    Public Sub New()
+        MyBase.New("evtavo-joinfit-")
+    End Sub
+
+    ' A family as a file of the library folder (its template a shank) and its row of the binding editor's grid: kind,
+    ' display name, primary and length column, screw profile.
+    Private Function Bound(kind As String, bindingName As String, family As String, primaryColumn As String, lengthColumn As String, profile As String,
+                           columns As String(), rows As IEnumerable(Of Object())) As FastenerBindingRow
+        Directory.CreateDirectory(_library)
+        Dim template = Shank()
+        template.SaveAs(Path.Combine(_library, family & ".ipt"), False)
+        template.Close()
+        File.WriteAllText(Path.Combine(_library, family & ".json"), New JObject From {
+            {"Category", "Łączniki"}, {"DisplayName", family}, {"InternalName", family.Replace(" ", "")}, {"Template", family & ".ipt"},
+            {"Columns", New JArray(columns)}, {"Rows", New JArray(rows.Select(Function(r) New JArray(r)))}}.ToString())
+        Dim row As New FastenerBindingRow With {.Kind = kind}
+        row.DisplayName = bindingName
+        row.FamilyDisplayName = family
+        row.FamilyFullPath = "Łączniki\" & family
+        row.PrimaryColumnName = primaryColumn
+        row.LengthColumnName = lengthColumn
+        row.InsertiMateName = "iInsert"
+        If profile <> "" Then row.ScrewProfile = profile
+        Return row
+    End Function
+
+    ' What is placed besides the parts, read from the saved assembly: each occurrence's file, the part whose hole edge its
+    ' one insert constraint puts it on and the constraint's offset in mm (the stand-in's file keeps only the constraints'
+    ' names), counted.
+    Private Function Placed() As String
+        Dim asm = CType(New Inventor.Application().Documents.Open(_asm.FullFileName, False), AssemblyDocument)
+        Dim constraints = DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().ToList()
+        Return String.Join(", ", DirectCast(asm.ComponentDefinition.Occurrences, IEnumerable).Cast(Of ComponentOccurrence)().Skip(2).Select(
+            Function(o)
+                Dim c = constraints.Single(Function(x) CStr(x.EntityTwo.ContainingOccurrence.Name) = CStr(o.Name))
+                Return Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " & CStr(c.EntityOne.ContainingOccurrence.Name) & " +" &
+                       (CDbl(c.Distance.Value) * 10).ToString("0.###", CultureInfo.InvariantCulture)
+            End Function).GroupBy(Function(x) x).OrderBy(Function(g) g.Key).Select(Function(g) g.Count() & " x " & g.Key))
+    End Function
+
+    ' PRZELOT FIT, a floating pin (MOCOWANIE off), Ø8 H7, OFFSET 15 mm, through, C45 chosen for the spacer: B gets the Ø9
+    ' holes and A the fitted Ø8 ones; the shoulder screw (ISO 7379 Ø8, M6) is the shortest whose shoulder spans the 30 mm
+    ' and a 3 mm spacer on each side (40 mm); the shoulder left over (10 mm) makes one ROBOSPACER on each side, 5 mm
+    ' thick, Ø8.5 inside (the shoulder and the 0.5 mm clearance limit), the row's head Ø13 outside, in C45; on B the
+    ' spacer, the head washer past it (5 mm) and the screw past both (6.6 mm), on A the same with the nut washer and nut.
+    <Fact>
+    Public Sub PrzelotFitInsertsTheSpacersWithItsScrewNutAndWashers()
+        FastenerBindingHelpers.SaveBindingList(_app, {
+            Bound("Screw", "ŚRUBA PASOWANA ISO 7379", "ISO 7379", "D1", "L1", "Shoulder", {"D1", "L1", "THREADDESC", "GEL", "KOD", "KOH"},
+                  {30, 35, 40, 50}.Select(Function(l) New Object() {8, l, "M6", 11, 13, 5})),
+            Bound("Nut", "NAKRĘTKA ISO 4032", "ISO 4032", "THREAD", "", "", {"THREAD", "KOH"}, {New Object() {"M6x1", 5}, New Object() {"M8x1.25", 6.5}}),
+            Bound("Washer", "PODKŁADKA ISO 7089", "ISO 7089", "ND", "", "", {"ND", "SD"}, {New Object() {6, 1.6}, New Object() {8, 1.6}})})
+        Dim a = Plate("A.ipt", 0, 2)
+        Dim b = Plate("B.ipt", 2, 3)
+        Dim occs = Assembly(a, b)
+        Dim top = FaceZ(b, 1)
+        Dim edge = Function(y As Double, x As Double) Proxy(occs(1), CType(top.Edges, IEnumerable).Cast(Of Edge)().First(
+            Function(e) If(y >= 0, Math.Abs(e.Geometry.StartPoint.Y - y) + Math.Abs(e.Geometry.EndPoint.Y - y),
+                                   Math.Abs(e.Geometry.StartPoint.X - x) + Math.Abs(e.Geometry.EndPoint.X - x)) < 0.0001))
+
+        RunRoboHole({"RH_JoinMode", "RH_Wzor1", "RH_WzPrzelotFit", "RH_WzThrough=True", "RH_WzFitScrewSize:Ø8", "RH_WzDowels=False",
+                     "RH_WzFitMounting=False", "RH_WzOffset=15 mm", "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032",
+                     "RH_JoinHeadWasherBinding:PODKŁADKA ISO 7089", "RH_JoinNutWasherBinding:PODKŁADKA ISO 7089", "RH_JoinSpacerMaterial:C45"},
+                    Proxy(occs(1), top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0), Proxy(occs(0), FaceZ(a, -1)))
+
+        Assert.Equal({"Ø8 15,15", "Ø8 15,45", "Ø8 85,15", "Ø8 85,45"}, HoleWalls(Reopened(a)))
+        Assert.Equal({"Ø9 15,15", "Ø9 15,45", "Ø9 85,15", "Ø9 85,45"}, HoleWalls(Reopened(b)))
+        Const spacer = "ROBOSPACER_ID8p5_OD13_SD5_MATC45.ipt"
+        Assert.Equal("4 x ISO 4032 M6x1 5.ipt @ A:1 +6.6, 4 x ISO 7089 6 1.6.ipt @ A:1 +5, 4 x ISO 7089 6 1.6.ipt @ B:1 +5, " &
+                     "4 x ISO 7379 8 40 M6 11 13 5.ipt @ B:1 +6.6, 4 x " & spacer & " @ A:1 +0, 4 x " & spacer & " @ B:1 +0", Placed())
+        Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, spacer), False), PartDocument)
+        Assert.Equal({"ID 8.5 mm", "OD 13 mm", "SD 5 mm", "MATERIAL ""C45"""},
+                     DirectCast(saved.ComponentDefinition.Parameters.UserParameters, IEnumerable).Cast(Of Parameter)().Select(Function(p) p.Name & " " & p.Expression))
+        Assert.Equal("C45", CStr(saved.ActiveMaterial.Name))
+    End Sub
+
+End Class
