@@ -399,8 +399,9 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     ''' <summary>
-    ''' PRZELOT FIT: a fitted shoulder screw at least as long as the shortest pair span, its nut on
-    ''' the other side (washers when chosen), and the dowels of the dowel pairs.
+    ''' PRZELOT FIT: a fitted shoulder screw at least as long as the shortest pair span, the ROBOSPACER
+    ''' of the shoulder left over the span under its head (and its nut), its nut on the other side
+    ''' (washers when chosen), each past what lies under it, and the dowels of the dowel pairs.
     ''' </summary>
     Private Function ExecuteJoinPrzelotFitDirectInsert(ctx As RoboHoleExecutionContext) As Boolean
         If ctx Is Nothing OrElse ctx.Req Is Nothing Then Return False
