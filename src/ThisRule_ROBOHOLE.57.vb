@@ -11,17 +11,44 @@ Partial Public Class ThisRule_ROBOHOLE
     Private Const ROBOHOLE_THREAD_TYPE As String = "ISO Metric profile"
     Private Const ROBOHOLE_THREAD_CLASS As String = "6H"
 
+    ' On side A of a FIT join the size is the fitted screw's diameter (Ø8 as M8): POD ŚRUBĘ FIT and
+    ' PRZELOT FIT get its fitted clearance hole, GWINT FIT a thread under a fitted counterbore of
+    ' that diameter, as deep as the diameter until the selected row sets it.
     Public Sub WykonajOtwZClearanceInfo(targetDef As PartComponentDefinition, pts As ObjectCollection, screwSize As String, holeType As String) Implements IRoboHoleExecutor.WykonajOtwZClearanceInfo
+        Dim fittedMm As Double
+        If IsJoinFittedSideA(fittedMm, screwSize, RoboJoinConnectionKind.PodSrubeFit, RoboJoinConnectionKind.PrzelotFit) Then
+            ExecuteFittedClearanceThroughHole(targetDef, pts, fittedMm / 10.0, FitOrH7(_joinCurrentPrimaryFitName), screwSize)
+            Return
+        End If
         ExecuteClearanceHole(targetDef, pts, screwSize, holeType)
     End Sub
 
     Public Sub WykonajOtwGwintowanyPrzechodni(targetDef As PartComponentDefinition, pts As ObjectCollection, screwSize As String) Implements IRoboHoleExecutor.WykonajOtwGwintowanyPrzechodni
+        Dim fittedMm As Double
+        If IsJoinFittedSideA(fittedMm, screwSize, RoboJoinConnectionKind.GwintFit) Then
+            ExecuteTappedThroughHoleWithFittedCounterbore(targetDef, pts, screwSize, fittedMm, fittedMm, FitOrH7(_joinCurrentCounterboreFitName))
+            Return
+        End If
         ExecuteTappedThroughHole(targetDef, pts, screwSize)
     End Sub
 
     Public Sub WykonajOtwGwintowanyNieprzechodni(targetDef As PartComponentDefinition, pts As ObjectCollection, screwSize As String, depth As Double) Implements IRoboHoleExecutor.WykonajOtwGwintowanyNieprzechodni
+        Dim fittedMm As Double
+        If IsJoinFittedSideA(fittedMm, screwSize, RoboJoinConnectionKind.GwintFit) Then
+            ExecuteTappedBlindHoleWithFittedCounterbore(targetDef, pts, screwSize, depth, fittedMm, fittedMm, FitOrH7(_joinCurrentCounterboreFitName))
+            Return
+        End If
         ExecuteTappedBlindHole(targetDef, pts, screwSize, depth)
     End Sub
+
+    Private Function IsJoinFittedSideA(ByRef fittedMm As Double, screwSize As String, ParamArray kinds As RoboJoinConnectionKind()) As Boolean
+        Return HasJoinExecutionContext() AndAlso JoinCurrentLogicalSide = RoboJoinLogicalSide.SideA AndAlso kinds.Contains(JoinCurrentConnectionKind) AndAlso
+               TryParseJoinDiameterMm(screwSize, fittedMm) AndAlso fittedMm > 0.0
+    End Function
+
+    Private Shared Function FitOrH7(fit As String) As String
+        Return If(String.IsNullOrWhiteSpace(fit), "H7", fit)
+    End Function
 
     Public Sub WykonajOtwZwyklyPrzechodni(targetDef As PartComponentDefinition, pts As ObjectCollection, diameterInternal As Double) Implements IRoboHoleExecutor.WykonajOtwZwyklyPrzechodni
         ExecutePlainThroughHole(targetDef, pts, diameterInternal)

@@ -38,10 +38,13 @@ Public Class HoleJoinTests
         Return {counted(HoleWalls(Reopened(a)).Select(Function(w) w.Split(" "c)(0))), counted(HoleWalls(Reopened(b)).Select(Function(w) w.Split(" "c)(0))), counted(Screws())}
     End Function
 
-    ' PRZELOT FIT: A's holes and B's fitted Ø8 H7 holes paired as the shoulder screw's, the screw put in from A,
-    ' its nut on B.
+    ' The FIT kinds, Ø8 H7: GWINT FIT a thread under a fitted counterbore in A (its row's M6x1), B's fitted hole, the
+    ' shoulder screw put in from B; POD ŚRUBĘ FIT A's fitted clearance hole, the thread under the counterbore in B, the
+    ' screw put in from A; PRZELOT FIT fitted clearance holes in both, the screw put in from A, its nut on B.
     <Theory>
-    <InlineData("RH_WzPrzelotFit", "4 x Ø9", "4 x Ø8", "4 x ISO 4032 M6x1 5.2.ipt @ B:1, 4 x ISO 7379 8 50 M6x1 11 13 5.5.ipt @ A:1")>
+    <InlineData("RH_WzGwintFit", "8 x M6x1", "4 x Ø8", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ B:1")>
+    <InlineData("RH_WzPodSrubeFit", "4 x Ø8", "8 x M6x1", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ A:1")>
+    <InlineData("RH_WzPrzelotFit", "4 x Ø8", "4 x Ø8", "4 x ISO 4032 M6x1 5.2.ipt @ B:1, 4 x ISO 7379 8 50 M6x1 11 13 5.5.ipt @ A:1")>
     Public Sub FittedJoinsDrillBothPartsAndInsertTheShoulderScrews(kind As String, holesA As String, holesB As String, fasteners As String)
         Assert.Equal({holesA, holesB, fasteners}, Join(kind, 4))
     End Sub
