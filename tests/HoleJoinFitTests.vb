@@ -49,8 +49,8 @@ Public Class HoleJoinFitTests
             End Function).GroupBy(Function(x) x).OrderBy(Function(g) g.Key).Select(Function(g) g.Count() & " x " & g.Key))
     End Function
 
-    ' PRZELOT FIT, a floating pin (MOCOWANIE off), Ø8 H7, OFFSET 15 mm, through, C45 chosen for the spacer: B gets the Ø9
-    ' holes and A the fitted Ø8 ones; the shoulder screw (ISO 7379 Ø8, M6) is the shortest whose shoulder spans the 30 mm
+    ' PRZELOT FIT, a floating pin (MOCOWANIE off), Ø8 H7, OFFSET 15 mm, through, C45 chosen for the spacer: B and A get
+    ' the fitted Ø8 holes; the shoulder screw (ISO 7379 Ø8, M6) is the shortest whose shoulder spans the 30 mm
     ' and a 3 mm spacer on each side (40 mm); the shoulder left over (10 mm) makes one ROBOSPACER on each side, 5 mm
     ' thick, Ø8.5 inside (the shoulder and the 0.5 mm clearance limit), the row's head Ø13 outside, in C45; on B the
     ' spacer, the head washer past it (5 mm) and the screw past both (6.6 mm), on A the same with the nut washer and nut.
@@ -75,7 +75,7 @@ Public Class HoleJoinFitTests
                     Proxy(occs(1), top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0), Proxy(occs(0), FaceZ(a, -1)))
 
         Assert.Equal({"Ø8 15,15", "Ø8 15,45", "Ø8 85,15", "Ø8 85,45"}, HoleWalls(Reopened(a)))
-        Assert.Equal({"Ø9 15,15", "Ø9 15,45", "Ø9 85,15", "Ø9 85,45"}, HoleWalls(Reopened(b)))
+        Assert.Equal({"Ø8 15,15", "Ø8 15,45", "Ø8 85,15", "Ø8 85,45"}, HoleWalls(Reopened(b)))
         Const spacer = "ROBOSPACER_ID8p5_OD13_SD5_MATC45.ipt"
         Assert.Equal("4 x ISO 4032 M6x1 5.ipt @ A:1 +6.6, 4 x ISO 7089 6 1.6.ipt @ A:1 +5, 4 x ISO 7089 6 1.6.ipt @ B:1 +5, " &
                      "4 x ISO 7379 8 40 M6 11 13 5.ipt @ B:1 +6.6, 4 x " & spacer & " @ A:1 +0, 4 x " & spacer & " @ B:1 +0", Placed())
