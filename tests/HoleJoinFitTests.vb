@@ -1,7 +1,6 @@
 Imports System.Globalization
 Imports System.IO
 Imports Inventor
-Imports Newtonsoft.Json.Linq
 
 ' ROBO HOLE JOIN, PRZELOT FIT, from Main: plate B (z 20..30 mm) on plate A (z 0..20 mm), B's top face and its four
 ' edges picked, then A's bottom face; fastener families as files in the project's Content Center library, bound as
@@ -13,25 +12,12 @@ Public Class HoleJoinFitTests
         MyBase.New("evtavo-joinfit-")
     End Sub
 
-    ' A family as a file of the library folder (its template a shank) and its row of the binding editor's grid: kind,
-    ' display name, primary and length column, screw profile.
+    ' The family as a file of the library folder and its row of the binding editor's grid, the row's kind chosen.
     Private Function Bound(kind As String, bindingName As String, family As String, primaryColumn As String, lengthColumn As String, profile As String,
                            columns As String(), rows As IEnumerable(Of Object())) As FastenerBindingRow
-        Directory.CreateDirectory(_library)
-        Dim template = Shank()
-        template.SaveAs(Path.Combine(_library, family & ".ipt"), False)
-        template.Close()
-        File.WriteAllText(Path.Combine(_library, family & ".json"), New JObject From {
-            {"Category", "Łączniki"}, {"DisplayName", family}, {"InternalName", family.Replace(" ", "")}, {"Template", family & ".ipt"},
-            {"Columns", New JArray(columns)}, {"Rows", New JArray(rows.Select(Function(r) New JArray(r)))}}.ToString())
-        Dim row As New FastenerBindingRow With {.Kind = kind}
-        row.DisplayName = bindingName
-        row.FamilyDisplayName = family
-        row.FamilyFullPath = "Łączniki\" & family
-        row.PrimaryColumnName = primaryColumn
-        row.LengthColumnName = lengthColumn
-        row.InsertiMateName = "iInsert"
-        If profile <> "" Then row.ScrewProfile = profile
+        BoundFamily("Łączniki", family, family.Replace(" ", ""), columns, rows, bindingName, primaryColumn, lengthColumn, profile)
+        Dim row = FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single()
+        row.Kind = kind
         Return row
     End Function
 
