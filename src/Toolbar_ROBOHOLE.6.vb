@@ -706,7 +706,7 @@ Partial Public Class Toolbar_ROBOHOLE
 
     Private Sub _lblJoinSpacerMaterialHolder()
         _lblJoinSpacerMaterial = _toolBar.Controls.AddLabel("RH_JoinSpacerMaterialLabel", "MATERIAŁ PODKŁADKI", BuildCommonSettingsTooltip())
-        _comboBoxJoinSpacerMaterial = AddCombo("RH_JoinSpacerMaterial", "Materiał ROBOSPACER", {DEFAULT_JOIN_SPACER_MATERIAL}, DEFAULT_JOIN_SPACER_MATERIAL)
+        _comboBoxJoinSpacerMaterial = AddCombo("RH_JoinSpacerMaterial", "Materiał ROBOSPACER", New String() {}, "")
     End Sub
 
     Private Shared Function FormatMm(valueMm As Double) As String

@@ -48,4 +48,20 @@ Public Class HoleJoinTests
     Public Sub FittedJoinsDrillBothPartsAndInsertTheShoulderScrews(kind As String, holesA As String, holesB As String, fasteners As String)
         Assert.Equal({holesA, holesB, fasteners}, Join(kind, 4))
     End Sub
+
+    ' PRZELOT FIT's spacer material chosen on the toolbar (C45 of the project's material library), ROBO HOLE closed
+    ' (its Cancel closes the toolbar through CloseToolbar, beside MyButton's WPF, which Mono cannot load): the toolbar
+    ' of ROBO HOLE started again has it chosen.
+    <Fact>
+    Public Sub SpacerMaterialComesBackInTheNextSession()
+        Dim toolbar = Function(rule As ThisRule_ROBOHOLE) CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
+        Dim first As New ThisRule_ROBOHOLE(_app, Nothing)
+        SetToolbar(first, "RH_JoinMode", "RH_WzPrzelotFit", "RH_JoinSpacerMaterial:C45")
+        toolbar(first).CloseToolbar()
+
+        Dim again As New ThisRule_ROBOHOLE(_app, Nothing)
+        Dim combo = toolbar(again)._toolBar.Controls.Cast(Of MiniToolbarControl)().OfType(Of MiniToolbarComboBox)().First(Function(c) c.InternalName = "RH_JoinSpacerMaterial")
+        Assert.Equal("C45", combo.SelectedItem.Text)
+        toolbar(again).CloseToolbar()
+    End Sub
 End Class
