@@ -38,6 +38,15 @@ Public Class HoleJoinTests
         Return {counted(HoleWalls(Reopened(a)).Select(Function(w) w.Split(" "c)(0))), counted(HoleWalls(Reopened(b)).Select(Function(w) w.Split(" "c)(0))), counted(Screws())}
     End Function
 
+    ' POD ŚRUBĘ: Ø9 clearance holes in A, M8 threads in B, the socket screws put in from A; PRZELOT: Ø9 in both, the
+    ' screws put in from A, their nuts on B. The screws' and nuts' rows are M8x1.25, the toolbar's size M8.
+    <Theory>
+    <InlineData("RH_WzPodSrube", "4 x Ø9", "4 x M8x1.25", "4 x ISO 4762 M8x1.25 30.ipt @ A:1")>
+    <InlineData("RH_WzPrzelot", "4 x Ø9", "4 x Ø9", "4 x ISO 4032 M8x1.25 6.8.ipt @ B:1, 4 x ISO 4762 M8x1.25 40.ipt @ A:1")>
+    Public Sub JoinsThroughAClearanceHoleInsertTheScrews(kind As String, holesA As String, holesB As String, fasteners As String)
+        Assert.Equal({holesA, holesB, fasteners}, Join(kind, 3))
+    End Sub
+
     ' The FIT kinds, Ø8 H7: GWINT FIT a thread under a fitted counterbore in A (its row's M6x1), B's fitted hole, the
     ' shoulder screw put in from B; POD ŚRUBĘ FIT A's fitted clearance hole, the thread under the counterbore in B, the
     ' screw put in from A; PRZELOT FIT fitted clearance holes in both, the screw put in from A, its nut on B.
