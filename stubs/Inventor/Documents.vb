@@ -1,4 +1,4 @@
-﻿' Stand-in for Autodesk Inventor's API: part, assembly and drawing documents with their iProperties,
+' Stand-in for Autodesk Inventor's API: part, assembly and drawing documents with their iProperties,
 ' attribute sets and references, written from the add-in's calls. A document lives in memory; Save,
 ' SaveAs and Close write it to its path in the stand-in's own JSON format (see DocumentStore).
 Imports System.IO
