@@ -3,20 +3,27 @@
 ' its faces are planes and cylinders, its edges lines and circles, found by plain geometry.
 Namespace Inventor
 
-    ' One block (Min..Max) or cylinder (Base, Axis, Radius, Height) a body is made of.
+    ' One block (Min..Max) or cylinder (Base, Axis, Radius, Height) a body is made of; a cone (a countersink) when
+    ' its radius at the far end, EndRadius, is given.
     Friend Class BodyPiece
         Public IsBlock As Boolean
         Public Subtract As Boolean
         Public Min, Max, Base As Double()
         Public Axis As Double()
-        Public Radius, Height As Double
+        Public Radius, Height, EndRadius As Double
         Public ReadOnly Faces As New List(Of Face)
         Public ReadOnly Edges As New List(Of Edge)
         ' A block's six sides in AddBlock's order; a side taken away with nothing behind it is Nothing.
         Public Sides As List(Of Face)
 
         Public Function Copy() As BodyPiece
-            Return New BodyPiece() With {.IsBlock = IsBlock, .Subtract = Subtract, .Min = Min, .Max = Max, .Base = Base, .Axis = Axis, .Radius = Radius, .Height = Height}
+            Return New BodyPiece() With {.IsBlock = IsBlock, .Subtract = Subtract, .Min = Min, .Max = Max, .Base = Base, .Axis = Axis, .Radius = Radius, .Height = Height, .EndRadius = EndRadius}
+        End Function
+
+        ' The radius at t along the axis: a cylinder's, or a cone's between its two ends.
+        Public Function RadiusAt(t As Double) As Double
+            If EndRadius <= 0 Then Return Radius
+            Return Radius + (EndRadius - Radius) * Math.Max(0, Math.Min(Height, t)) / Height
         End Function
 
         ' 1 inside, 0 on the boundary, -1 outside.
@@ -31,8 +38,8 @@ Namespace Inventor
             End If
             Dim d = Sub3(p, Base), t = Dot(d, Axis)
             Dim radial = Norm(Sub3(d, Scale(Axis, t)))
-            If t < -tol OrElse t > Height + tol OrElse radial > Radius + tol Then Return -1
-            If t < tol OrElse t > Height - tol OrElse radial > Radius - tol Then Return 0
+            If t < -tol OrElse t > Height + tol OrElse radial > RadiusAt(t) + tol Then Return -1
+            If t < tol OrElse t > Height - tol OrElse radial > RadiusAt(t) - tol Then Return 0
             Return 1
         End Function
 
@@ -49,8 +56,8 @@ Namespace Inventor
         ' Its box's corners, lowest and highest.
         Public Function Bounds() As Double()()
             If _lo Is Nothing Then
-                _lo = If(IsBlock, Min, Enumerable.Range(0, 3).Select(Function(i) Math.Min(Base(i), Base(i) + Axis(i) * Height) - Radius).ToArray())
-                _hi = If(IsBlock, Max, Enumerable.Range(0, 3).Select(Function(i) Math.Max(Base(i), Base(i) + Axis(i) * Height) + Radius).ToArray())
+                _lo = If(IsBlock, Min, Enumerable.Range(0, 3).Select(Function(i) Math.Min(Base(i), Base(i) + Axis(i) * Height) - Math.Max(Radius, EndRadius)).ToArray())
+                _hi = If(IsBlock, Max, Enumerable.Range(0, 3).Select(Function(i) Math.Max(Base(i), Base(i) + Axis(i) * Height) + Math.Max(Radius, EndRadius)).ToArray())
             End If
             Return {_lo, _hi}
         End Function
@@ -59,12 +66,13 @@ Namespace Inventor
         Public Function Covers(p As Double(), tol As Double) As Boolean
             If IsBlock Then Return False
             Dim d = Sub3(p, Base), t = Dot(d, Axis)
-            Return t >= -tol AndAlso t <= Height + tol AndAlso Norm(Sub3(d, Scale(Axis, t))) < Radius - tol
+            Return t >= -tol AndAlso t <= Height + tol AndAlso Norm(Sub3(d, Scale(Axis, t))) < RadiusAt(t) - tol
         End Function
 
         Public ReadOnly Property Volume As Double
             Get
                 If IsBlock Then Return (Max(0) - Min(0)) * (Max(1) - Min(1)) * (Max(2) - Min(2))
+                If EndRadius > 0 Then Return Math.PI * Height * (Radius * Radius + Radius * EndRadius + EndRadius * EndRadius) / 3
                 Return Math.PI * Radius * Radius * Height
             End Get
         End Property
@@ -128,6 +136,12 @@ Namespace Inventor
 
         Friend Function NewCylinder(base As Double(), axis As Double(), radius As Double) As Cylinder
             Return New Cylinder() With {.BasePoint = ToPoint(base), .AxisVector = New UnitVector(axis(0), axis(1), axis(2)), .Radius = radius}
+        End Function
+
+        ' A cone piece's surface: its radius at the base point, widening or narrowing along the axis.
+        Friend Function NewCone(piece As BodyPiece) As Cone
+            Return New Cone() With {.BasePoint = ToPoint(piece.Base), .AxisVector = New UnitVector(piece.Axis(0), piece.Axis(1), piece.Axis(2)), .Radius = piece.Radius,
+                                    .HalfAngle = Math.Atan(Math.Abs(piece.EndRadius - piece.Radius) / piece.Height), .IsExpanding = piece.EndRadius > piece.Radius}
         End Function
 
         ' An edge between the given faces: its geometry a LineSegment or a Circle.
@@ -422,12 +436,14 @@ Namespace Inventor
         End Sub
 
         ' A cylinder's wall (facing its axis when taken away), with a circle edge at each end; an added one's
-        ' end not on a plane face there is a flat face of its own (EndFace).
+        ' end not on a plane face there is a flat face of its own (EndFace). A cone's wall likewise, its narrow
+        ' end taken away on the wall of the hole it widens (a countersink) meeting that wall.
         Friend Sub AddCylinder(piece As BodyPiece)
             If Not Pieces.Contains(piece) Then Pieces.Add(piece)
             Dim across = Perpendicular(piece.Axis)
-            Dim wall = NewFace(Me, NewCylinder(piece.Base, piece.Axis, piece.Radius), SurfaceTypeEnum.kCylinderSurface,
-                               Add3(Add3(piece.Base, Scale(across, piece.Radius)), Scale(piece.Axis, piece.Height / 2)))
+            Dim mid = Add3(Add3(piece.Base, Scale(across, piece.RadiusAt(piece.Height / 2))), Scale(piece.Axis, piece.Height / 2))
+            Dim wall = If(piece.EndRadius > 0, NewFace(Me, NewCone(piece), SurfaceTypeEnum.kConeSurface, mid),
+                          NewFace(Me, NewCylinder(piece.Base, piece.Axis, piece.Radius), SurfaceTypeEnum.kCylinderSurface, mid))
             DirectCast(wall.Evaluator, SurfaceEvaluator).Inward = piece.Subtract
             piece.Faces.Add(wall)
             Dim around = Near({0, 1, 2}.Select(Function(i) Math.Min(piece.Base(i), piece.Base(i) + piece.Axis(i) * piece.Height) - piece.Radius).ToArray(),
@@ -437,6 +453,12 @@ Namespace Inventor
             For Each t In {0.0, piece.Height}
                 Dim center = Add3(piece.Base, Scale(piece.Axis, t))
                 Dim onPlane = FaceList.Cast(Of Face)().FirstOrDefault(Function(f) nearFaces.Contains(f) AndAlso f.SurfaceType = SurfaceTypeEnum.kPlaneSurface AndAlso ContainsOnPlane(f, center, piece.Axis))
+                Dim rim = Add3(center, Scale(across, piece.RadiusAt(t)))
+                If onPlane Is Nothing AndAlso piece.EndRadius > 0 AndAlso piece.Subtract Then
+                    onPlane = around.Where(Function(x) x IsNot piece AndAlso x.Subtract AndAlso Not x.IsBlock AndAlso x.EndRadius <= 0 AndAlso Norm(Cross(x.Axis, piece.Axis)) < 0.00001 AndAlso
+                                                       Math.Abs(x.Radius - piece.RadiusAt(t)) < 0.00001 AndAlso x.Where(rim, 0.00001) = 0).
+                                     SelectMany(Function(x) x.Faces).FirstOrDefault(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface)
+                End If
                 If onPlane Is Nothing AndAlso piece.Subtract AndAlso t > 0 Then
                     ' A blind hole's flat bottom.
                     onPlane = NewFace(Me, NewPlane(center, Scale(piece.Axis, -1)), SurfaceTypeEnum.kPlaneSurface, center)
@@ -446,11 +468,11 @@ Namespace Inventor
                     onPlane = EndFace(piece, center, If(t > 0, piece.Axis, Scale(piece.Axis, -1)))
                 End If
                 Dim ends = If(onPlane Is Nothing, {wall}, {wall, onPlane})
-                piece.Edges.Add(NewEdge(NewCircle(center, piece.Axis, piece.Radius), CurveTypeEnum.kCircleCurve, ends))
+                piece.Edges.Add(NewEdge(NewCircle(center, piece.Axis, piece.RadiusAt(t)), CurveTypeEnum.kCircleCurve, ends))
             Next
             ' A plane face along the axis that crosses the wall meets it in two lines (a notch's sides), and a
             ' blind end's bottom in the line across between their ends.
-            For Each other In around.Where(Function(x) x.IsBlock)
+            For Each other In around.Where(Function(x) x.IsBlock AndAlso piece.EndRadius <= 0)
                 For Each f In other.Faces
                     Dim n = Xyz(DirectCast(f.Geometry, Plane).Normal)
                     Dim d = Dot(Sub3(Xyz(DirectCast(f.Geometry, Plane).RootPoint), piece.Base), n)
@@ -515,7 +537,7 @@ Namespace Inventor
 
         ' The hole's wall (and a blind hole's bottom) from a point along an axis: a depth, or through
         ' the body (depth < 0). Nothing when the body is not there.
-        Friend Function Cut(at As Point, axis As Double(), radius As Double, depth As Double) As List(Of Face)
+        Friend Function Cut(at As Point, axis As Double(), radius As Double, depth As Double, Optional endRadius As Double = 0) As List(Of Face)
             Dim base = Xyz(at)
             If depth < 0 Then
                 Dim box = PiecesBox
@@ -529,7 +551,7 @@ Namespace Inventor
                 Next
             End If
             If depth <= 0 Then Return Nothing
-            Dim piece As New BodyPiece() With {.Subtract = True, .Base = base, .Axis = Unit(axis), .Radius = radius, .Height = depth}
+            Dim piece As New BodyPiece() With {.Subtract = True, .Base = base, .Axis = Unit(axis), .Radius = radius, .Height = depth, .EndRadius = endRadius}
             AddCylinder(piece)
             TrimEdges()
             Return piece.Faces

@@ -192,7 +192,7 @@ Namespace Inventor
             Dim bodies = DirectCast(part.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().ToList()
             o("Bodies") = New JArray(bodies.Select(Function(b) New JObject From {{"Name", Token(b.Name)}, {"Visible", Token(b.Visible)}, {"Rebuilt", b.Rebuilt}, {"Pieces", New JArray(b.Pieces.Select(Function(x) New JObject From {
                 {"Block", x.IsBlock}, {"Subtract", x.Subtract}, {"Min", Token(x.Min)}, {"Max", Token(x.Max)}, {"Base", Token(x.Base)}, {"Axis", Token(x.Axis)},
-                {"Radius", x.Radius}, {"Height", x.Height}, {"Faces", New JArray(x.Faces.Select(madeBy))}}))}}))
+                {"Radius", x.Radius}, {"Height", x.Height}, {"EndRadius", x.EndRadius}, {"Faces", New JArray(x.Faces.Select(madeBy))}}))}}))
             o("BaseFeatures") = New JArray(bases.Cast(Of NonParametricBaseFeature)().Select(Function(f) New JObject From {{"Name", Token(f.Name)},
                 {"Associative", CBool(f.IsAssociative)}, {"Bodies", New JArray(DirectCast(f.SurfaceBodies(), IEnumerable).Cast(Of Object)().Select(Function(b) bodies.IndexOf(b)))},
                 {"AttributeSets", WriteAttributes(DirectCast(f.AttributeSets, AttributeSets))}}))
@@ -315,7 +315,7 @@ Namespace Inventor
                 Dim body As New SurfaceBody() With {.Name = Value(bt("Name")), .Visible = CBool(If(Value(bt("Visible")), True))}
                 Dim pts = bt("Pieces").ToList()
                 body.Remake(pts.Select(Function(pt) New BodyPiece() With {.IsBlock = CBool(pt("Block")), .Subtract = CBool(pt("Subtract")), .Min = Doubles(pt("Min")), .Max = Doubles(pt("Max")),
-                        .Base = Doubles(pt("Base")), .Axis = Doubles(pt("Axis")), .Radius = CDbl(pt("Radius")), .Height = CDbl(pt("Height"))}).ToList(), If(bt("Rebuilt") Is Nothing, 0, CInt(bt("Rebuilt"))))
+                        .Base = Doubles(pt("Base")), .Axis = Doubles(pt("Axis")), .Radius = CDbl(pt("Radius")), .Height = CDbl(pt("Height")), .EndRadius = CDbl(If(pt("EndRadius"), 0))}).ToList(), If(bt("Rebuilt") Is Nothing, 0, CInt(bt("Rebuilt"))))
                 For k = 0 To pts.Count - 1
                     Dim piece = body.Pieces(k), owners = pts(k)("Faces").ToList()
                     For i = 0 To Math.Min(owners.Count, piece.Faces.Count) - 1

@@ -514,6 +514,11 @@ Namespace Inventor
                 Own(body.Cut(DirectCast(at, Point), axis, radius, depth))
                 ' A counterbore is its own cylinder from the same point, as deep as the hole's CBoreDepth.
                 If HoleType = HoleTypeEnum.kCounterBoreHole Then Own(body.Cut(DirectCast(at, Point), axis, CDbl(CBoreDiameter.Value) / 2, CDbl(CBoreDepth.Value)))
+                ' A countersink is a cone from the same point, CSinkDiameter wide there, narrowing at CSinkAngle to the hole's wall.
+                If HoleType = HoleTypeEnum.kCounterSinkHole Then
+                    Dim sink = CDbl(CSinkDiameter.Value) / 2
+                    Own(body.Cut(DirectCast(at, Point), axis, sink, (sink - radius) / Math.Tan(CDbl(CSinkAngle.Value) / 2), radius))
+                End If
             Next
         End Sub
 
