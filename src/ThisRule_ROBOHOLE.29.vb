@@ -322,6 +322,18 @@ Partial Public Class ThisRule_ROBOHOLE
                 Return False
             End If
 
+            ' A bore through both prongs of a fork is two coaxial faces: one stands for the bore, the one
+            ' farther from the plane picked (the nut's side), so the head takes the fork's other face.
+            Dim cyl As Cylinder = CType(cylFace.Geometry, Cylinder)
+            Dim axis As RoboJoinAxisLine = CreateJoinAxisLine(cyl.BasePoint, cyl.AxisVector)
+            Dim nutPlane As Plane = CType(req.TargetFace.Geometry, Plane)
+            Dim fromNutPlane = Function(f As FaceProxy) Math.Abs(nutPlane.RootPoint.VectorTo(f.PointOnFace).DotProduct(nutPlane.Normal.AsVector()))
+            Dim coaxial As FaceProxy = req.SourceFaces.FirstOrDefault(Function(f) DistancePointToAxisCm(CType(f.Geometry, Cylinder).BasePoint, axis) < 0.001)
+            If coaxial IsNot Nothing Then
+                If fromNutPlane(cylFace) <= fromNutPlane(coaxial) Then Continue For
+                req.SourceFaces.Remove(coaxial)
+            End If
+
             ' Repeated picks of the same face are added only once.
             AddFaceProxyUnique(req.SourceFaces, cylFace)
         Next

@@ -386,7 +386,11 @@ Partial Public Class ThisRule_ROBOHOLE
                 .IsForkMode = ctx.Req.JoinIsForkMode}
             If pair.IsForkMode AndAlso ctx.Req.JoinForkNutSeatFace IsNot Nothing Then
                 pair.NutSideSessionHole = mp.SideBHole
-                pair.NutSideInsertRefEdge = mp.SideBHole?.InsertRefEdge
+                ' The nut sits on the fork's outer face picked for it, on the rim of the bore there.
+                For Each e As EdgeProxy In ctx.Req.JoinForkNutSeatFace.Edges
+                    Dim rimCenter As Point = Nothing, rimRadius As Double = 0.0
+                    If TryGetCircularEdgeCenterAndRadius(e, rimCenter, rimRadius) AndAlso DistancePointToAxisCm(rimCenter, mp.SideBHole?.Axis) < 0.02 Then pair.NutSideInsertRefEdge = e
+                Next
                 pair.NutSideSeatFace = ctx.Req.JoinForkNutSeatFace
                 pair.NutSideLogicalSide = RoboJoinLogicalSide.SideB
             End If
