@@ -1,0 +1,135 @@
+Imports System.IO
+Imports Inventor
+
+' ROBO HOLE's fasteners beyond a plain screw, from the entry (part "hole"): countersunk screws (STOŻEK), the head washer
+' of REGULACJA and a fork's screws and nuts (WIDEŁKI). The families are files of the stand-in's Content Center, bound
+' as the fastener binding editor's OK saves its grid's rows, each of its kind.
+Public Class HoleProjectionFastenerTests
+    Inherits RoboHoleSession
+
+    Private ReadOnly _rows As New List(Of FastenerBindingRow)
+
+    Public Sub New()
+        MyBase.New("evtavo-projfast-")
+    End Sub
+
+    ' The family bound as BoundFamily binds it, in the category Łączniki, its row of the kind given saved beside the
+    ' rows bound before.
+    Private Sub Bound(kind As String, family As String, columns As String(), rows As IEnumerable(Of Object()), bindingName As String,
+                      primaryColumn As String, lengthColumn As String, Optional profile As String = "")
+        BoundFamily("Łączniki", family, family.Replace(" ", ""), columns, rows, bindingName, primaryColumn, lengthColumn, profile)
+        Dim row = FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single()
+        row.Kind = kind
+        _rows.Add(row)
+        FastenerBindingHelpers.SaveBindingList(_app, _rows)
+    End Sub
+
+    ' M8 screws 10..50 mm of the family, bound as the screw of the head profile given.
+    Private Sub M8Screws(family As String, bindingName As String, profile As String)
+        Bound("Screw", family, {"THREAD", "LENGTH"}, {10, 16, 20, 25, 30, 35, 40, 50}.Select(Function(l) New Object() {"M8x1.25", l}), bindingName, "THREAD", "LENGTH", profile)
+    End Sub
+
+    ' Each insert constraint's distance (mm), as placed.
+    Private Function Offsets() As List(Of Double)
+        Return DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().Select(Function(c) Math.Round(CDbl(c.Distance.Value) * 10, 3)).ToList()
+    End Function
+
+    ' Each countersunk hole of the part: its walls' kinds (cylinder, cone).
+    Private Shared Function Countersinks(part As PartDocument) As List(Of String)
+        Return Holes(part).Where(Function(h) h.HoleType = HoleTypeEnum.kCounterSinkHole).
+            Select(Function(h) String.Join(",", DirectCast(h.Faces, IEnumerable).Cast(Of Face)().Select(Function(f) f.SurfaceType.ToString()).Distinct())).ToList()
+    End Function
+
+    ' POD ŚRUBĘ with STOŻEK, in OTWORY RZUTY with WSTAW NORMALIA (B's far face, then A's M8 threads picked) and in
+    ' POŁĄCZENIE (A's top face, then B's, two holes on the centre line): the head side's holes are countersunk, each with
+    ' its cone, and the countersunk screw of the binding chosen goes into each, seated on the cone.
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub CountersunkHolesTakeTheCountersunkScrews(join As Boolean)
+        M8Screws("ISO 10642", "ŚRUBA ISO 10642", "Countersunk")
+        Dim a = Plate("A.ipt", 2, 3, If(join, 0, 0.34))
+        Dim b = Plate("B.ipt", 0, 2)
+        Dim occs = Assembly(a, b)
+
+        If join Then
+            RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_JoinCountersunkBinding:ŚRUBA ISO 10642", "RH_WzThrough=True",
+                         "RH_WzScrewSize:M8", "RH_WzDowels=False", "RH_WzHoleCount:2", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
+                        Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
+        Else
+            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_JoinCountersunkBinding:ŚRUBA ISO 10642"},
+                        {Proxy(occs(1), FaceZ(b, -1))}.Concat(Faces(a).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f))).Concat({Nothing}).ToArray())
+        End If
+
+        Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(join, a, b))))
+        Assert.Equal(If(join, Enumerable.Repeat("ISO 10642 M8x1.25 30.ipt @ A:1", 2), Enumerable.Repeat("ISO 10642 M8x1.25 40.ipt @ B:1", 2)), Screws())
+    End Sub
+
+    ' POD ŚRUBĘ with REGULACJA and a head washer binding (ISO 7089, 1.6 mm thick), in OTWORY RZUTY with WSTAW NORMALIA
+    ' (B's far face, then A's M8 threads picked) and in POŁĄCZENIE (A's top face, then B's): the washer whose thickness
+    ' lengthened each screw goes under its head, and the screw stands on it, raised by 1.6 mm.
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub RegulationPutsTheHeadWasherUnderTheScrew(join As Boolean)
+        M8Screws("ISO 4762", "ŚRUBA ISO 4762", "SocketHead")
+        Bound("Washer", "ISO 7089", {"ND", "SD"}, {New Object() {8, 1.6}}, "PODKŁADKA ISO 7089", "ND", "")
+        Dim a = Plate("A.ipt", 2, 3, If(join, 0, 0.34))
+        Dim b = Plate("B.ipt", 0, 2)
+        Dim occs = Assembly(a, b)
+        Dim regulation = {"RH_WzPodSrube", "RH_WzRegulation=True", "RH_JoinHeadWasherBinding:PODKŁADKA ISO 7089"}
+
+        If join Then
+            RunRoboHole({"RH_JoinMode", "RH_Wzor2"}.Concat(regulation).Concat({"RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False", "RH_WzHoleCount:2",
+                         "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"}).ToArray(),
+                        Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
+        Else
+            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True"}.Concat(regulation).ToArray(),
+                        {Proxy(occs(1), FaceZ(b, -1))}.Concat(Faces(a).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f))).Concat({Nothing}).ToArray())
+        End If
+
+        Dim head = If(join, " @ A:1", " @ B:1"), screw = If(join, "ISO 4762 M8x1.25 30.ipt", "ISO 4762 M8x1.25 40.ipt")
+        Assert.Equal(Enumerable.Repeat({"ISO 7089 8 1.6.ipt" & head, screw & head}, 2).SelectMany(Function(x) x), Screws())
+        Assert.Equal({0, 1.6, 0, 1.6}, Offsets())
+    End Sub
+
+    ' WIDEŁKI with PRZELOT FIT: a fork F (prongs z 0..10 and 30..40 mm, joined at x 80..100 mm) round a plate P (z 10..30
+    ' mm), each prong bored Ø8 at x = 30 and 70 mm; all four bore faces picked, Esc, the fork's bottom face (the nuts'
+    ' side), then P's top face: P gets a Ø8 hole on each bore's axis, and each bore takes the shoulder screw long enough
+    ' for the fork (40 mm), its head on the fork's top face, and its nut on the fork's bottom face, both on F.
+    <Fact>
+    Public Sub ForkTakesOneScrewABoreAndItsNutOnTheForksFace()
+        Bound("Screw", "ISO 7379", {"D1", "L1", "THREADDESC", "GEL"}, {10, 16, 20, 25, 30, 40, 50}.Select(Function(length) New Object() {8, length, "M6", 11}),
+              "ŚRUBA PASOWANA ISO 7379", "D1", "L1", "Shoulder")
+        Bound("Nut", "ISO 4032", {"THREAD", "KOH"}, {New Object() {"M6x1", 5.2}}, "NAKRĘTKA ISO 4032", "THREAD", "")
+        Dim fork = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
+        Dim brep = _app.TransientBRep, tg = _app.TransientGeometry
+        Dim block = Function(x1 As Double, z0 As Double, z1 As Double)
+                        Dim box = tg.CreateBox()
+                        box.Extend(tg.CreatePoint(0, 0, z0)) : box.Extend(tg.CreatePoint(x1, 6, z1))
+                        Return brep.CreateSolidBlock(box)
+                    End Function
+        Dim body = block(10, 0, 4)
+        brep.DoBoolean(body, block(8, 1, 3), BooleanTypeEnum.kBooleanTypeDifference)
+        For Each x In {3.0, 7.0}
+            For Each z In {0.0, 3.0}
+                brep.DoBoolean(body, brep.CreateSolidCylinderCone(tg.CreatePoint(x, 3, z), tg.CreatePoint(x, 3, z + 1), 0.4, 0.4, 0.4), BooleanTypeEnum.kBooleanTypeDifference)
+            Next
+        Next
+        Import(fork, body)
+        fork.SaveAs(Path.Combine(_ws, "F.ipt"), False)
+        Dim inner = Plate("P.ipt", 1, 3)
+        Dim occs = Assembly(fork, inner)
+        Dim bores = Faces(fork).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f)).ToList()
+
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelotFit", "RH_ProjectionInsertFork=True",
+                     "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
+                    bores.Concat({Nothing, Proxy(occs(0), FaceZ(fork, -1)), Proxy(occs(1), FaceZ(inner, 1))}).ToArray())
+
+        Assert.Equal(4, bores.Count)
+        Assert.Equal({"Ø8 30,30", "Ø8 70,30"}, HoleWalls(Reopened(inner)))
+        Assert.Equal(Enumerable.Repeat({"ISO 7379 8 40 M6 11.ipt @ F:1", "ISO 4032 M6x1 5.2.ipt @ F:1"}, 2).SelectMany(Function(x) x), Screws())
+        Assert.Equal({40.0, 0, 40, 0}, DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().
+                                           Select(Function(c) Math.Round(CDbl(c.EntityOne.Geometry.Center.Z) * 10, 3)))
+    End Sub
+End Class
