@@ -1,6 +1,6 @@
 ' Stand-in for Autodesk Inventor's API: solid bodies, their faces and edges, written from the add-in's
-' calls. No CAD kernel: a body is the blocks and cylinders it was made of, each added or taken away;
-' its faces are planes and cylinders, its edges lines and circles, found by plain geometry.
+' calls. No CAD kernel: a body is the blocks and cylinders (a countersink's cone) it was made of, each added or taken away;
+' its faces are planes, cylinders and cones, its edges lines and circles, found by plain geometry.
 Namespace Inventor
 
     ' One block (Min..Max) or cylinder (Base, Axis, Radius, Height) a body is made of; a cone (a countersink) when
