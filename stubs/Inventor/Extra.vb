@@ -99,6 +99,23 @@ Namespace Inventor
         Public Property NativeObject As SketchPoint
     End Class
 
+    ' A face proxy's Edges are its face's edges as they are now (a hole cut after the proxy was made adds its rim),
+    ' each as a proxy in its occurrence.
+    Partial Public Class FaceProxy
+        Protected Overrides Function Invoke(name As String, args As Object()) As Object
+            Dim native = TryCast(NativeObject, Face), occ = TryCast(ContainingOccurrence, ComponentOccurrence)
+            Dim now = If(native Is Nothing, Nothing, TryCast(native.GetValue("Edges"), IEnumerable))
+            If name = "Edges" AndAlso now IsNot Nothing AndAlso occ IsNot Nothing Then
+                SetValue("Edges", New Edges(now.Cast(Of Object)().Select(Function(e)
+                                                                             Dim proxy As Object = Nothing
+                                                                             occ.CreateGeometryProxy(e, proxy)
+                                                                             Return proxy
+                                                                         End Function).ToList()))
+            End If
+            Return MyBase.Invoke(name, args)
+        End Function
+    End Class
+
     Partial Public Class Plane
         ' The same plane, whichever way its normal points: parallel normals and the other's root
         ' point on this plane, within the tolerance (cm).
