@@ -94,11 +94,14 @@ Public Class HoleProjectionFastenerTests
     End Sub
 
     ' WIDEŁKI with PRZELOT FIT: a fork F (prongs z 0..10 and 30..40 mm, joined at x 80..100 mm) round a plate P (z 10..30
-    ' mm), each prong bored Ø8 at x = 30 and 70 mm; all four bore faces picked, Esc, the fork's bottom face (the nuts'
-    ' side), then P's top face: P gets a Ø8 hole on each bore's axis, and each bore takes the shoulder screw long enough
-    ' for the fork (40 mm), its head on the fork's top face, and its nut on the fork's bottom face, both on F.
-    <Fact>
-    Public Sub ForkTakesOneScrewABoreAndItsNutOnTheForksFace()
+    ' mm). Either each prong is bored Ø8 at x = 30 and 70 mm, and all four bore faces are picked, Esc, then the fork's
+    ' bottom face (the nuts' side) and P's top face: P gets the Ø8 holes; or P has the Ø8 holes, and their walls are
+    ' picked, Esc, then the fork's top face (the heads' side) and its bottom face: F gets them. Each bore takes the
+    ' shoulder screw long enough for the fork (40 mm), its head on the fork's top face, its nut on its bottom face.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub ForkTakesOneScrewABoreAndItsNutOnTheForksFace(boredFork As Boolean)
         Bound("Screw", "ISO 7379", {"D1", "L1", "THREADDESC", "GEL"}, {10, 16, 20, 25, 30, 40, 50}.Select(Function(length) New Object() {8, length, "M6", 11}),
               "ŚRUBA PASOWANA ISO 7379", "D1", "L1", "Shoulder")
         Bound("Nut", "ISO 4032", {"THREAD", "KOH"}, {New Object() {"M6x1", 5.2}}, "NAKRĘTKA ISO 4032", "THREAD", "")
@@ -111,23 +114,25 @@ Public Class HoleProjectionFastenerTests
                     End Function
         Dim body = block(10, 0, 4)
         brep.DoBoolean(body, block(8, 1, 3), BooleanTypeEnum.kBooleanTypeDifference)
-        For Each x In {3.0, 7.0}
+        For Each x In If(boredFork, {3.0, 7.0}, New Double() {})
             For Each z In {0.0, 3.0}
                 brep.DoBoolean(body, brep.CreateSolidCylinderCone(tg.CreatePoint(x, 3, z), tg.CreatePoint(x, 3, z + 1), 0.4, 0.4, 0.4), BooleanTypeEnum.kBooleanTypeDifference)
             Next
         Next
         Import(fork, body)
         fork.SaveAs(Path.Combine(_ws, "F.ipt"), False)
-        Dim inner = Plate("P.ipt", 1, 3)
+        Dim inner = Plate("P.ipt", 1, 3, If(boredFork, 0, 0.4))
         Dim occs = Assembly(fork, inner)
-        Dim bores = Faces(fork).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f)).ToList()
+        Dim source = If(boredFork, 0, 1)
+        Dim walls = Faces(If(boredFork, fork, inner)).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(source), f)).ToList()
 
         RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelotFit", "RH_ProjectionInsertFork=True",
                      "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
-                    bores.Concat({Nothing, Proxy(occs(0), FaceZ(fork, -1)), Proxy(occs(1), FaceZ(inner, 1))}).ToArray())
+                    walls.Concat({Nothing}).Concat(If(boredFork, {Proxy(occs(0), FaceZ(fork, -1)), Proxy(occs(1), FaceZ(inner, 1))},
+                                                                 {Proxy(occs(0), FaceZ(fork, 1)), Proxy(occs(0), FaceZ(fork, -1))})).ToArray())
 
-        Assert.Equal(4, bores.Count)
-        Assert.Equal({"Ø8 30,30", "Ø8 70,30"}, HoleWalls(Reopened(inner)))
+        Assert.Equal(If(boredFork, 4, 2), walls.Count)
+        Assert.Equal({"Ø8 30,30", "Ø8 70,30"}, HoleWalls(Reopened(If(boredFork, inner, fork))))
         Assert.Equal(Enumerable.Repeat({"ISO 7379 8 40 M6 11.ipt @ F:1", "ISO 4032 M6x1 5.2.ipt @ F:1"}, 2).SelectMany(Function(x) x), Screws())
         Assert.Equal({40.0, 0, 40, 0}, DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().
                                            Select(Function(c) Math.Round(CDbl(c.EntityOne.Geometry.Center.Z) * 10, 3)))
