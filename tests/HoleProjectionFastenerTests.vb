@@ -42,7 +42,7 @@ Public Class HoleProjectionFastenerTests
 
     ' POD ŚRUBĘ with STOŻEK, in OTWORY RZUTY with WSTAW NORMALIA (B's far face, then A's M8 threads picked) and in
     ' POŁĄCZENIE (A's top face, then B's, two holes on the centre line): the head side's holes are countersunk, each with
-    ' its cone, and the countersunk screw of the binding chosen goes into each, seated on the cone.
+    ' its cone, and the countersunk screw of the binding chosen goes into each.
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
