@@ -35,14 +35,21 @@ Public Class HoleJoinTests
                      "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
                     Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
         Dim counted = Function(items As IEnumerable(Of String)) String.Join(", ", items.GroupBy(Function(x) x).OrderBy(Function(g) g.Key).Select(Function(g) g.Count() & " x " & g.Key))
-        Return {counted(HoleWalls(Reopened(a)).Select(Function(w) w.Split(" "c)(0))), counted(HoleWalls(Reopened(b)).Select(Function(w) w.Split(" "c)(0))), counted(Screws())}
+        Return {counted(Walls(Reopened(a))), counted(Walls(Reopened(b))), counted(Screws())}
+    End Function
+
+    ' Each hole's walls in the part: its thread, if tapped, the wall's diameter and how high it reaches (z, mm).
+    Private Shared Function Walls(part As PartDocument) As IEnumerable(Of String)
+        Return Holes(part).SelectMany(Function(h) DirectCast(h.Faces, IEnumerable).Cast(Of Face)().Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(
+            Function(f) String.Format(Globalization.CultureInfo.InvariantCulture, "{0}Ø{1:0.#} {2:0.#}..{3:0.#}", If(CBool(h.Tapped), h.TapInfo.ThreadDesignation & " ", ""),
+                                      f.Geometry.Radius * 20, f.Evaluator.RangeBox.MinPoint.Z * 10, f.Evaluator.RangeBox.MaxPoint.Z * 10)))
     End Function
 
     ' POD ŚRUBĘ: Ø9 clearance holes in A, M8 threads in B, the socket screws put in from A; PRZELOT: Ø9 in both, the
     ' screws put in from A, their nuts on B. The screws' and nuts' rows are M8x1.25, the toolbar's size M8.
     <Theory>
-    <InlineData("RH_WzPodSrube", "4 x Ø9", "4 x M8x1.25", "4 x ISO 4762 M8x1.25 30.ipt @ A:1")>
-    <InlineData("RH_WzPrzelot", "4 x Ø9", "4 x Ø9", "4 x ISO 4032 M8x1.25 6.8.ipt @ B:1, 4 x ISO 4762 M8x1.25 40.ipt @ A:1")>
+    <InlineData("RH_WzPodSrube", "4 x Ø9 20..30", "4 x M8x1.25 Ø6.8 0..20", "4 x ISO 4762 M8x1.25 30.ipt @ A:1")>
+    <InlineData("RH_WzPrzelot", "4 x Ø9 20..30", "4 x Ø9 0..20", "4 x ISO 4032 M8x1.25 6.8.ipt @ B:1, 4 x ISO 4762 M8x1.25 40.ipt @ A:1")>
     Public Sub JoinsThroughAClearanceHoleInsertTheScrews(kind As String, holesA As String, holesB As String, fasteners As String)
         Assert.Equal({holesA, holesB, fasteners}, Join(kind, 3))
     End Sub
@@ -51,9 +58,9 @@ Public Class HoleJoinTests
     ' shoulder screw put in from B; POD ŚRUBĘ FIT A's fitted clearance hole, the thread under the counterbore in B, the
     ' screw put in from A; PRZELOT FIT fitted clearance holes in both, the screw put in from A, its nut on B.
     <Theory>
-    <InlineData("RH_WzGwintFit", "8 x M6x1", "4 x Ø8", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ B:1")>
-    <InlineData("RH_WzPodSrubeFit", "4 x Ø8", "8 x M6x1", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ A:1")>
-    <InlineData("RH_WzPrzelotFit", "4 x Ø8", "4 x Ø8", "4 x ISO 4032 M6x1 5.2.ipt @ B:1, 4 x ISO 7379 8 50 M6x1 11 13 5.5.ipt @ A:1")>
+    <InlineData("RH_WzGwintFit", "4 x M6x1 Ø5 20..30, 4 x M6x1 Ø8 30..40", "4 x Ø8 0..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ B:1")>
+    <InlineData("RH_WzPodSrubeFit", "4 x Ø8 20..40", "4 x M6x1 Ø5 0..10, 4 x M6x1 Ø8 10..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ A:1")>
+    <InlineData("RH_WzPrzelotFit", "4 x Ø8 20..40", "4 x Ø8 0..20", "4 x ISO 4032 M6x1 5.2.ipt @ B:1, 4 x ISO 7379 8 50 M6x1 11 13 5.5.ipt @ A:1")>
     Public Sub FittedJoinsDrillBothPartsAndInsertTheShoulderScrews(kind As String, holesA As String, holesB As String, fasteners As String)
         Assert.Equal({holesA, holesB, fasteners}, Join(kind, 4))
     End Sub

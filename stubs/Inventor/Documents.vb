@@ -213,10 +213,15 @@ Namespace Inventor
             End If
         End Sub
 
-        ' Nothing is computed from features here: an update only marks a part as up to date.
+        ' An update cuts a part's body again where a hole was changed since it cut it (Features.vb);
+        ' nothing else is computed from features here. The part is then up to date.
         Public Sub Update()
             Dim part = TryCast(Me, PartDocument)
-            If part IsNot Nothing Then part.RequiresUpdate = False
+            If part Is Nothing Then Return
+            For Each h As HoleFeature In DirectCast(part.ComponentDefinition.Features.HoleFeatures, IEnumerable)
+                h.Recut()
+            Next
+            part.RequiresUpdate = False
         End Sub
 
         Public Function Update2(Optional acceptErrorsAndContinue As Boolean = False) As Boolean

@@ -1,6 +1,7 @@
 ' Stand-in for Autodesk Inventor's API: a part's features (holes, cut extrusions, base features of imported
 ' bodies, deleted faces), written from the add-in's calls. No CAD kernel: a feature keeps what it was made
-' with; a hole adds its cylindrical face to the part's body by plain geometry (Bodies.vb).
+' with; a hole adds its cylindrical faces to the part's body by plain geometry (Bodies.vb), and cuts it again
+' on the part's update once it was changed.
 Imports System.Globalization
 
 Namespace Inventor
@@ -77,6 +78,12 @@ Namespace Inventor
         Friend Sub New(def As PartComponentDefinition)
             _def = def
         End Sub
+
+        ' A hole read from its part's file has cut the body in the shape it has.
+        Public Overrides Function AddItem(value As Object) As Object
+            DirectCast(value, HoleFeature).KeepShape()
+            Return MyBase.AddItem(value)
+        End Function
 
         Public Function AddDrilledByThroughAllExtent(placement As Object, diameter As Object, direction As PartFeatureExtentDirectionEnum) As HoleFeature
             Return Make(HoleTypeEnum.kDrilledHole, placement, diameter, Nothing, direction, Nothing, Nothing)
@@ -495,9 +502,32 @@ Namespace Inventor
             Return Nothing
         End Function
 
+        ' What the hole cut the body with: its thread, diameter, counterbore and depth then.
+        Private _cutWith As String
+
+        Private Function Shape() As String
+            Return String.Join(";", TryCast(TapInfo, HoleTapInfo)?.ThreadDesignation, HoleDiameter?.Value, CBoreDiameter?.Value, CBoreDepth?.Value,
+                               TryCast(Extent, DistanceExtent)?.Distance?.Value)
+        End Function
+
+        Friend Sub KeepShape()
+            _cutWith = Shape()
+        End Sub
+
+        ' The part's update: a hole changed since it cut the body (its thread, whose drill it takes, its
+        ' diameter, counterbore or depth) cuts it again in its new shape.
+        Friend Sub Recut()
+            If _faces.Count = 0 OrElse Shape() = _cutWith Then Return
+            Dim tap = TryCast(TapInfo, HoleTapInfo)
+            If tap IsNot Nothing AndAlso tap.ThreadDesignation <> _cutWith.Split(";"c)(0) Then HoleDiameter.Value = HoleFeatures.TapDrill(tap.ThreadDesignation)
+            Uncut()
+            MakeFaces()
+        End Sub
+
         ' A cylinder at each point, from the sketch plane into the part: the given depth, or through
         ' the part's body.
         Friend Sub MakeFaces()
+            KeepShape()
             If _def Is Nothing Then Return
             Dim body = DirectCast(_def.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().FirstOrDefault()
             Dim pts = TryCast(GetValue("PlacementDefinition"), IEnumerable)
@@ -511,7 +541,9 @@ Namespace Inventor
                 Dim at = sketch.SketchToModelSpace(CallByName(sp, "Geometry", CallType.Get))
                 Dim n = sketch.Frame(3)
                 Dim axis = If(CInt(GetValue("Direction")) = PartFeatureExtentDirectionEnum.kNegativeExtentDirection, n, {-n(0), -n(1), -n(2)})
-                Own(body.Cut(DirectCast(at, Point), axis, radius, depth))
+                ' A counterbore hole's own cylinder goes on from the counterbore's floor (depth is from the placement plane).
+                Dim floor = If(HoleType = HoleTypeEnum.kCounterBoreHole, CDbl(CBoreDepth.Value), 0.0)
+                Own(body.Cut(ToPoint(Add3(Xyz(at), Scale(Unit(axis), floor))), axis, radius, If(depth < 0, depth, depth - floor)))
                 ' A counterbore is its own cylinder from the same point, as deep as the hole's CBoreDepth.
                 If HoleType = HoleTypeEnum.kCounterBoreHole Then Own(body.Cut(DirectCast(at, Point), axis, CDbl(CBoreDiameter.Value) / 2, CDbl(CBoreDepth.Value)))
             Next
@@ -530,14 +562,18 @@ Namespace Inventor
         End Sub
 
         Private Function Remove() As Object
+            Uncut()
+            _holes?.RemoveItem(Me)
+            Return Nothing
+        End Function
+
+        Private Sub Uncut()
             For Each f As Face In _faces
                 Dim body = TryCast(f.SurfaceBody, SurfaceBody)
                 If body IsNot Nothing Then body.Uncut(f)
             Next
             _faces.Clear()
-            _holes?.RemoveItem(Me)
-            Return Nothing
-        End Function
+        End Sub
     End Class
 
     ' A sheet metal part's features: a part's, with its flanges.
