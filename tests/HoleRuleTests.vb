@@ -136,6 +136,13 @@ Public MustInherit Class RoboHoleSession
     ' has no family internal name), saved by the editor's OK.
     Protected Sub BoundFamily(category As String, family As String, internalName As String, columns As String(), rows As IEnumerable(Of Object()),
                               bindingName As String, primaryColumn As String, lengthColumn As String, profile As String)
+        FastenerBindingHelpers.SaveBindingList(_app, {FamilyRow(category, family, internalName, columns, rows, bindingName, primaryColumn, lengthColumn, profile)})
+    End Sub
+
+    ' The family's file in the library and its binding row as the editor's grid holds it (a screw unless the kind is given).
+    Protected Function FamilyRow(category As String, family As String, internalName As String, columns As String(), rows As IEnumerable(Of Object()),
+                                 bindingName As String, primaryColumn As String, lengthColumn As String, profile As String,
+                                 Optional kind As String = "Screw") As FastenerBindingRow
         Directory.CreateDirectory(_library)
         Dim template = Shank()
         template.SaveAs(Path.Combine(_library, family & ".ipt"), False)
@@ -143,7 +150,7 @@ Public MustInherit Class RoboHoleSession
         File.WriteAllText(Path.Combine(_library, family & ".json"), New JObject From {
             {"Category", category}, {"DisplayName", family}, {"InternalName", internalName}, {"Template", family & ".ipt"},
             {"Columns", New JArray(columns)}, {"Rows", New JArray(rows.Select(Function(r) New JArray(r)))}}.ToString())
-        Dim row As New FastenerBindingRow With {.Kind = "Screw"}
+        Dim row As New FastenerBindingRow With {.Kind = kind}
         row.DisplayName = bindingName
         row.FamilyDisplayName = family
         row.FamilyFullPath = If(category = "", "", category & "\") & family
@@ -151,19 +158,24 @@ Public MustInherit Class RoboHoleSession
         row.LengthColumnName = lengthColumn
         row.InsertiMateName = "iInsert"
         row.ScrewProfile = profile
-        FastenerBindingHelpers.SaveBindingList(_app, {row})
-    End Sub
+        Return row
+    End Function
 
     ' The screws placed: the catalogue row's member file of each, read from the saved assembly, and the part whose hole
-    ' edge each is inserted on (the stand-in's file keeps only the constraints' names).
+    ' edge each is inserted on by its one constraint (the stand-in's file keeps only the constraints' names).
     Protected Function Screws() As List(Of String)
         Dim asm = CType(New Inventor.Application().Documents.Open(_asm.FullFileName, False), AssemblyDocument)
         Dim occs = DirectCast(asm.ComponentDefinition.Occurrences, IEnumerable).Cast(Of ComponentOccurrence)()
         Dim members = occs.Where(Function(o) CStr(o.Definition.Document.FullFileName).Contains("Content Center Files")).ToList()
         Dim constraints = DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().ToList()
-        Assert.Equal(members.Count, constraints.Count)
-        Return members.Select(Function(o, i) Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " &
-                                             CStr(constraints(i).EntityOne.ContainingOccurrence.Name)).ToList()
+        Return members.Select(Function(o) Path.GetFileName(CStr(o.Definition.Document.FullFileName)) & " @ " & CStr(constraints.Single(
+                                  Function(c) CStr(c.EntityTwo.ContainingOccurrence.Name) = CStr(o.Name)).EntityOne.ContainingOccurrence.Name)).ToList()
+    End Function
+
+    ' The circular edge of the part's hole at x (cm) lying at height z (cm), as picked on the occurrence.
+    Protected Shared Function HoleEdge(occ As ComponentOccurrence, part As PartDocument, x As Double, z As Double) As Object
+        Return Proxy(occ, Faces(part).SelectMany(Function(f) CType(f.Edges, IEnumerable).Cast(Of Edge)()).First(
+            Function(e) TypeOf e.Geometry Is Circle AndAlso Math.Abs(e.Geometry.Center.X - x) < 0.0001 AndAlso Math.Abs(e.Geometry.Center.Z - z) < 0.0001))
     End Function
 
     Protected Shared Function Holes(part As PartDocument) As List(Of HoleFeature)
@@ -216,7 +228,7 @@ Public Class HoleRuleTests
         Assert.Equal({"M8x1.25 10,10", "M8x1.25 10,50", "M8x1.25 90,10", "M8x1.25 90,50", "Ø8 50,10", "Ø8 50,50"}, HoleWalls(Reopened(part)))
     End Sub
 
-    ' POŁĄCZENIE, GWINT, METODA CENTERLINE: plate A (z 20..30 mm) on plate B (z 0..20 mm), A's top face picked, then
+    ' POŁĄCZENIE, GWINT (the socket IMBUS chosen while POD ŚRUBĘ showed it), METODA CENTERLINE: plate A (z 20..30 mm) on plate B (z 0..20 mm), A's top face picked, then
     ' B's face under it: four holes on the long centre line (PITCH 30 / 70 mm), M8 threads through A (the first pick),
     ' Ø9 clearance holes through B, counterbored from its far side, and in each the socket screw of the catalogue row
     ' the join's length window takes (25 mm), its head in B's counterbore.
@@ -227,7 +239,7 @@ Public Class HoleRuleTests
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
 
-        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False",
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:IMBUS", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False",
                      "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
                     Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
 
@@ -235,12 +247,6 @@ Public Class HoleRuleTests
         Assert.Equal({"Ø9 15,30", "Ø9 15,30", "Ø9 35,30", "Ø9 35,30", "Ø9 65,30", "Ø9 65,30", "Ø9 85,30", "Ø9 85,30"}, HoleWalls(Reopened(b)))
         Assert.Equal(Enumerable.Repeat("ISO 4762 M8x1.25 25.ipt @ B:1", 4), Screws())
     End Sub
-
-    ' The circular edge of the part's hole at x (cm) lying at height z (cm), as picked on the occurrence.
-    Private Shared Function HoleEdge(occ As ComponentOccurrence, part As PartDocument, x As Double, z As Double) As Object
-        Return Proxy(occ, Faces(part).SelectMany(Function(f) CType(f.Edges, IEnumerable).Cast(Of Edge)()).First(
-            Function(e) TypeOf e.Geometry Is Circle AndAlso Math.Abs(e.Geometry.Center.X - x) < 0.0001 AndAlso Math.Abs(e.Geometry.Center.Z - z) < 0.0001))
-    End Function
 
     ' WSTAW NORMALIA, AUTO ŚRUBY: plate A (z 20..30 mm) with Ø9 holes on plate B (z 0..20 mm) with M8 tap drills on the
     ' same axes; each Ø9 hole's edge on A's top picked, then B's hole edge at its bottom as that screw's length limit,

@@ -281,6 +281,8 @@ Namespace Inventor
         Public Sub New()
             Definition = New PartComponentDefinition(Me)
             ComponentDefinition.Material = New MaterialAsset() With {.Name = AssetLibrary.Materials(0), .DisplayName = AssetLibrary.Materials(0)}
+            ' The part's own materials: its first, and those copied into it (MaterialAsset.CopyTo).
+            SetValue("MaterialAssets", New StubCollection({ComponentDefinition.Material}))
             SubType = PartSubType
             SetValue("Views", New DocumentViews() With {.Owner = Me})
             SetValue("ModelingSettings", New ModelingSettings())
