@@ -4,7 +4,7 @@ Imports Inventor
 ' on plate B (z 0..20 mm), A's top face picked, then B's face under it; four holes on the long centre line (PITCH
 ' 30 / 70 mm), through, M8 (Ø8 for the fitted screw), each connection kind chosen on the toolbar. The bound families
 ' are files of the project's library: socket screws ISO 4762, shoulder screws ISO 7379 (Ø8, thread M6x1) and nuts
-' ISO 4032, bound as the binding editor saves them, each row's kind chosen in its combo.
+' ISO 4032, bound as the binding editor saves them.
 Public Class HoleJoinTests
     Inherits RoboHoleSession
 
@@ -12,22 +12,13 @@ Public Class HoleJoinTests
         MyBase.New("evtavo-holejoin-")
     End Sub
 
-    ' The family's file and its binding row, the row's kind chosen.
-    Private Function Bound(kind As String, family As String, columns As String(), rows As IEnumerable(Of Object()),
-                           bindingName As String, primaryColumn As String, lengthColumn As String, profile As String) As FastenerBindingRow
-        BoundFamily("Łączniki", family, family.Replace(" ", ""), columns, rows, bindingName, primaryColumn, lengthColumn, profile)
-        Dim row = FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single()
-        row.Kind = kind
-        Return row
-    End Function
-
     ' JOIN of the kind (its toolbar button) from A's top onto B; the holes of A and of B, and the fasteners placed, counted.
     Private Function Join(kind As String, aTop As Double) As String()
         FastenerBindingHelpers.SaveBindingList(_app, {
-            Bound("Screw", "ISO 4762", {"THREAD", "LENGTH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {"M8x1.25", l}), "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead"),
-            Bound("Screw", "ISO 7379", {"SD", "SLG", "SIZE_SEL", "GEL", "KOD", "KOH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {8, l, "M6x1", 11, 13, 5.5}),
+            FamilyRow("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {"M8x1.25", l}), "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead"),
+            FamilyRow("Łączniki", "ISO 7379", "ISO7379", {"SD", "SLG", "SIZE_SEL", "GEL", "KOD", "KOH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {8, l, "M6x1", 11, 13, 5.5}),
                   "ŚRUBA ISO 7379", "SD", "SLG", "Shoulder"),
-            Bound("Nut", "ISO 4032", {"THREAD", "KOH"}, {New Object() {"M6x1", 5.2}, New Object() {"M8x1.25", 6.8}}, "NAKRĘTKA ISO 4032", "THREAD", "", "")})
+            FamilyRow("Łączniki", "ISO 4032", "ISO4032", {"THREAD", "KOH"}, {New Object() {"M6x1", 5.2}, New Object() {"M8x1.25", 6.8}}, "NAKRĘTKA ISO 4032", "THREAD", "", "", "Nut")})
         Dim a = Plate("A.ipt", 2, aTop)
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
