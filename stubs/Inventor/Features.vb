@@ -81,7 +81,7 @@ Namespace Inventor
 
         ' A hole read from its part's file has cut the body in the shape it has.
         Public Overrides Function AddItem(value As Object) As Object
-            DirectCast(value, HoleFeature).KeepShape()
+            DirectCast(value, HoleFeature).KeepFirstShape()
             Return MyBase.AddItem(value)
         End Function
 
@@ -510,24 +510,24 @@ Namespace Inventor
                                TryCast(Extent, DistanceExtent)?.Distance?.Value)
         End Function
 
-        Friend Sub KeepShape()
-            _cutWith = Shape()
+        Friend Sub KeepFirstShape()
+            If _cutWith Is Nothing Then _cutWith = Shape()
         End Sub
 
-        ' The part's update: a hole changed since it cut the body (its thread, whose drill it takes, its
-        ' diameter, counterbore or depth) cuts it again in its new shape.
+        ' The part's update: a hole changed since it cut the body (its thread, diameter, counterbore or
+        ' depth) cuts it again in its new shape.
         Friend Sub Recut()
             If _faces.Count = 0 OrElse Shape() = _cutWith Then Return
-            Dim tap = TryCast(TapInfo, HoleTapInfo)
-            If tap IsNot Nothing AndAlso tap.ThreadDesignation <> _cutWith.Split(";"c)(0) Then HoleDiameter.Value = HoleFeatures.TapDrill(tap.ThreadDesignation)
             Uncut()
             MakeFaces()
         End Sub
 
         ' A cylinder at each point, from the sketch plane into the part: the given depth, or through
-        ' the part's body.
+        ' the part's body. A thread changed since the hole last cut the body takes its own drill.
         Friend Sub MakeFaces()
-            KeepShape()
+            Dim tap = TryCast(TapInfo, HoleTapInfo)
+            If tap IsNot Nothing AndAlso _cutWith IsNot Nothing AndAlso tap.ThreadDesignation <> _cutWith.Split(";"c)(0) Then HoleDiameter.Value = HoleFeatures.TapDrill(tap.ThreadDesignation)
+            _cutWith = Shape()
             If _def Is Nothing Then Return
             Dim body = DirectCast(_def.SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().FirstOrDefault()
             Dim pts = TryCast(GetValue("PlacementDefinition"), IEnumerable)
