@@ -4,7 +4,7 @@ Imports Inventor
 ' on plate B (z 0..20 mm), A's top face picked, then B's face under it; four holes on the long centre line (PITCH
 ' 30 / 70 mm), through, M8 (Ø8 for the fitted screw), each connection kind chosen on the toolbar. The bound families
 ' are files of the project's library: socket screws ISO 4762, shoulder screws ISO 7379 (Ø8, thread M6x1) and nuts
-' ISO 4032, bound as the binding editor saves them, each row's kind chosen in its combo.
+' ISO 4032, bound as the binding editor saves them.
 Public Class HoleJoinTests
     Inherits RoboHoleSession
 
@@ -12,22 +12,13 @@ Public Class HoleJoinTests
         MyBase.New("evtavo-holejoin-")
     End Sub
 
-    ' The family's file and its binding row, the row's kind chosen.
-    Private Function Bound(kind As String, family As String, columns As String(), rows As IEnumerable(Of Object()),
-                           bindingName As String, primaryColumn As String, lengthColumn As String, profile As String) As FastenerBindingRow
-        BoundFamily("Łączniki", family, family.Replace(" ", ""), columns, rows, bindingName, primaryColumn, lengthColumn, profile)
-        Dim row = FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single()
-        row.Kind = kind
-        Return row
-    End Function
-
     ' JOIN of the kind (its toolbar button) from A's top onto B; the holes of A and of B, and the fasteners placed, counted.
     Private Function Join(kind As String, aTop As Double) As String()
         FastenerBindingHelpers.SaveBindingList(_app, {
-            Bound("Screw", "ISO 4762", {"THREAD", "LENGTH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {"M8x1.25", l}), "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead"),
-            Bound("Screw", "ISO 7379", {"SD", "SLG", "SIZE_SEL", "GEL", "KOD", "KOH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {8, l, "M6x1", 11, 13, 5.5}),
+            FamilyRow("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {"M8x1.25", l}), "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead"),
+            FamilyRow("Łączniki", "ISO 7379", "ISO7379", {"SD", "SLG", "SIZE_SEL", "GEL", "KOD", "KOH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {8, l, "M6x1", 11, 13, 5.5}),
                   "ŚRUBA ISO 7379", "SD", "SLG", "Shoulder"),
-            Bound("Nut", "ISO 4032", {"THREAD", "KOH"}, {New Object() {"M6x1", 5.2}, New Object() {"M8x1.25", 6.8}}, "NAKRĘTKA ISO 4032", "THREAD", "", "")})
+            FamilyRow("Łączniki", "ISO 4032", "ISO4032", {"THREAD", "KOH"}, {New Object() {"M6x1", 5.2}, New Object() {"M8x1.25", 6.8}}, "NAKRĘTKA ISO 4032", "THREAD", "", "", "Nut")})
         Dim a = Plate("A.ipt", 2, aTop)
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
@@ -35,25 +26,34 @@ Public Class HoleJoinTests
                      "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
                     Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
         Dim counted = Function(items As IEnumerable(Of String)) String.Join(", ", items.GroupBy(Function(x) x).OrderBy(Function(g) g.Key).Select(Function(g) g.Count() & " x " & g.Key))
-        Return {counted(HoleWalls(Reopened(a)).Select(Function(w) w.Split(" "c)(0))), counted(HoleWalls(Reopened(b)).Select(Function(w) w.Split(" "c)(0))), counted(Screws())}
+        Return {counted(Walls(Reopened(a))), counted(Walls(Reopened(b))), counted(Screws())}
+    End Function
+
+    ' Each hole's walls in the part: its thread, if tapped, the wall's diameter and how high it reaches (z, mm).
+    Private Shared Function Walls(part As PartDocument) As IEnumerable(Of String)
+        Return Holes(part).SelectMany(Function(h) DirectCast(h.Faces, IEnumerable).Cast(Of Face)().Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(
+            Function(f) String.Format(Globalization.CultureInfo.InvariantCulture, "{0}Ø{1:0.#} {2:0.#}..{3:0.#}", If(CBool(h.Tapped), h.TapInfo.ThreadDesignation & " ", ""),
+                                      f.Geometry.Radius * 20, f.Evaluator.RangeBox.MinPoint.Z * 10, f.Evaluator.RangeBox.MaxPoint.Z * 10)))
     End Function
 
     ' POD ŚRUBĘ: Ø9 clearance holes in A, M8 threads in B, the socket screws put in from A; PRZELOT: Ø9 in both, the
     ' screws put in from A, their nuts on B. The screws' and nuts' rows are M8x1.25, the toolbar's size M8.
     <Theory>
-    <InlineData("RH_WzPodSrube", "4 x Ø9", "4 x M8x1.25", "4 x ISO 4762 M8x1.25 30.ipt @ A:1")>
-    <InlineData("RH_WzPrzelot", "4 x Ø9", "4 x Ø9", "4 x ISO 4032 M8x1.25 6.8.ipt @ B:1, 4 x ISO 4762 M8x1.25 40.ipt @ A:1")>
+    <InlineData("RH_WzPodSrube", "4 x Ø9 20..30", "4 x M8x1.25 Ø6.8 0..20", "4 x ISO 4762 M8x1.25 30.ipt @ A:1")>
+    <InlineData("RH_WzPrzelot", "4 x Ø9 20..30", "4 x Ø9 0..20", "4 x ISO 4032 M8x1.25 6.8.ipt @ B:1, 4 x ISO 4762 M8x1.25 40.ipt @ A:1")>
     Public Sub JoinsThroughAClearanceHoleInsertTheScrews(kind As String, holesA As String, holesB As String, fasteners As String)
         Assert.Equal({holesA, holesB, fasteners}, Join(kind, 3))
     End Sub
 
-    ' The FIT kinds, Ø8 H7: GWINT FIT a thread under a fitted counterbore in A (its row's M6x1), B's fitted hole, the
-    ' shoulder screw put in from B; POD ŚRUBĘ FIT A's fitted clearance hole, the thread under the counterbore in B, the
-    ' screw put in from A; PRZELOT FIT fitted clearance holes in both, the screw put in from A, its nut on B.
+    ' The FIT kinds, Ø8 H7: GWINT FIT a thread under a fitted counterbore in A, B's fitted hole, the shoulder screw put
+    ' in from B; POD ŚRUBĘ FIT A's fitted clearance hole, the thread under the counterbore in B, the screw put in from A;
+    ' PRZELOT FIT fitted clearance holes in both, the screw put in from A, its nut on B. The threaded holes have the
+    ' shape the selected row (shoulder 30 mm over the other plate's 20 mm) gave them after they were made: the
+    ' counterbore 10 mm deep, the row's M6x1 thread on its Ø5 drill below it.
     <Theory>
-    <InlineData("RH_WzGwintFit", "8 x M6x1", "4 x Ø8", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ B:1")>
-    <InlineData("RH_WzPodSrubeFit", "4 x Ø8", "8 x M6x1", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ A:1")>
-    <InlineData("RH_WzPrzelotFit", "4 x Ø8", "4 x Ø8", "4 x ISO 4032 M6x1 5.2.ipt @ B:1, 4 x ISO 7379 8 50 M6x1 11 13 5.5.ipt @ A:1")>
+    <InlineData("RH_WzGwintFit", "4 x M6x1 Ø5 20..30, 4 x M6x1 Ø8 30..40", "4 x Ø8 0..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ B:1")>
+    <InlineData("RH_WzPodSrubeFit", "4 x Ø8 20..40", "4 x M6x1 Ø5 0..10, 4 x M6x1 Ø8 10..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ A:1")>
+    <InlineData("RH_WzPrzelotFit", "4 x Ø8 20..40", "4 x Ø8 0..20", "4 x ISO 4032 M6x1 5.2.ipt @ B:1, 4 x ISO 7379 8 50 M6x1 11 13 5.5.ipt @ A:1")>
     Public Sub FittedJoinsDrillBothPartsAndInsertTheShoulderScrews(kind As String, holesA As String, holesB As String, fasteners As String)
         Assert.Equal({holesA, holesB, fasteners}, Join(kind, 4))
     End Sub
