@@ -1,8 +1,9 @@
 Imports Inventor
 
 ' ROBO HOLE, POŁĄCZENIE (JOIN) from its entry, METODA CENTERLINE: plate A (z 20..30 mm, or 20..40 for the FIT kinds)
-' on plate B (z 0..20 mm), A's top face picked, then B's face under it; four holes on the long centre line (PITCH
-' 30 / 70 mm), through, M8 (Ø8 for the fitted screw), each connection kind chosen on the toolbar. The bound families
+' on plate B (z 0..20 mm), A's top face picked, then B's top under it (for PRZELOT and PRZELOT FIT B's bottom, the
+' end face on the nut's side their prompt asks for); four holes on the long centre line (PITCH 30 / 70 mm),
+' through, M8 (Ø8 for the fitted screw), each connection kind chosen on the toolbar. The bound families
 ' are files of the project's library: socket screws ISO 4762, shoulder screws ISO 7379 (Ø8, thread M6x1) and nuts
 ' ISO 4032, bound as the binding editor saves them.
 Public Class HoleJoinTests
@@ -24,7 +25,7 @@ Public Class HoleJoinTests
         Dim occs = Assembly(a, b)
         RunRoboHole({"RH_JoinMode", "RH_Wzor2", kind, "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzFitScrewSize:Ø8", "RH_WzGniazdo:BRAK", "RH_WzDowels=False",
                      "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
-                    Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
+                    Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, If(kind.StartsWith("RH_WzPrzelot"), -1, 1))))
         Dim counted = Function(items As IEnumerable(Of String)) String.Join(", ", items.GroupBy(Function(x) x).OrderBy(Function(g) g.Key).Select(Function(g) g.Count() & " x " & g.Key))
         Return {counted(Walls(Reopened(a))), counted(Walls(Reopened(b))), counted(Screws())}
     End Function
