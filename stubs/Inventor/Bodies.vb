@@ -62,6 +62,16 @@ Namespace Inventor
             Return {_lo, _hi}
         End Function
 
+        ' All it is, to the bit (a trim's key; taken once it is in a body, as its box).
+        Private _key As String
+        Public Function Key() As String
+            If _key Is Nothing Then
+                Dim none As Double() = {}
+                _key = IsBlock & "," & Subtract & ";" & Exact({If(Min, none), If(Max, none), If(Base, none), If(Axis, none), New Double() {Radius, Height, EndRadius}}.SelectMany(Function(x) x))
+            End If
+            Return _key
+        End Function
+
         ' Within the cylinder's cross-section along its length: a hole's mouth, not the face it opens in.
         Public Function Covers(p As Double(), tol As Double) As Boolean
             If IsBlock Then Return False
@@ -79,6 +89,11 @@ Namespace Inventor
     End Class
 
     Friend Module BodyMath
+        ' Numbers to the bit, in a row.
+        Friend Function Exact(xs As IEnumerable(Of Double)) As String
+            Return String.Join(",", xs.Select(Function(x) BitConverter.DoubleToInt64Bits(x)))
+        End Function
+
         Friend Function Sub3(a As Double(), b As Double()) As Double()
             Return {a(0) - b(0), a(1) - b(1), a(2) - b(2)}
         End Function
@@ -352,6 +367,20 @@ Namespace Inventor
             Return Nothing
         End Function
 
+        ' The stretches a joined edge kept (or Nothing: all of it), by the edge, its faces and the pieces about it:
+        ' a union made again (each piece added is a Rebuild) re-trims only the edges its new pieces reach.
+        Private ReadOnly _trims As New Dictionary(Of String, List(Of Double()))
+
+        ' A line's, circle's, plane's or cylinder's numbers, written out in full; Nothing for another shape.
+        Private Shared Function Shape(g As Object) As String
+            Dim xs As IEnumerable(Of Double) = Nothing, c = TryCast(g, Circle), l = TryCast(g, LineSegment), pl = TryCast(g, Plane), w = TryCast(g, Cylinder)
+            If c IsNot Nothing Then xs = Xyz(c.Center).Concat(Xyz(c.Normal)).Concat({CDbl(c.Radius)})
+            If l IsNot Nothing Then xs = Xyz(l.StartPoint).Concat(Xyz(l.EndPoint))
+            If pl IsNot Nothing Then xs = Xyz(pl.RootPoint).Concat(Xyz(pl.Normal))
+            If w IsNot Nothing Then xs = Xyz(w.BasePoint).Concat(Xyz(w.AxisVector)).Concat({CDbl(w.Radius)})
+            Return If(xs Is Nothing, Nothing, g.GetType().Name & ":" & Exact(xs))
+        End Function
+
         ' Each line and circle keeps the stretches with the body's material just behind it (against
         ' its plane faces' normals) and, at a cylinder's end, its wall next to it in no other piece taken
         ' away: cut by another piece, it leaves the lines and arcs between the cuts. An added piece's edge
@@ -420,31 +449,47 @@ Namespace Inventor
                                Dim wall = Add3(p, Scale(inward, 0.000001))
                                Return Not around.Any(Function(x) x IsNot owner AndAlso x.Subtract AndAlso x.Where(wall, 0.00000000000001) = 1)
                            End Function
-                Const steps = 72
-                Dim ts = Enumerable.Range(0, steps + 1).Select(Function(i) span * i / steps).ToList()
-                Dim ok = ts.Select(kept).ToList()
-                If ok.All(Function(k) k) Then Continue For
-                ' Where a kept sample is next to one cut away, the end of the stretch, by halving.
-                Dim edgeOf = Function(tIn As Double, tOut As Double) LastInside(kept, tIn, tOut, 50)
-                ' Stretches as (start, end) parameters; on a circle one may run on past 2 pi.
-                Dim runs As New List(Of Double())
-                Dim first = If(circle Is Nothing, 0, ok.IndexOf(False))
-                Dim i0 = -1
-                For k = 0 To steps
-                    Dim i = If(circle Is Nothing, k, (first + k) Mod steps)
-                    Dim t = span * (first + k) / steps
-                    If ok(i) AndAlso i0 < 0 Then i0 = k : runs.Add({If(k = 0, t, edgeOf(t, t - span / steps)), t})
-                    If ok(i) Then runs.Last()(1) = t
-                    If Not ok(i) AndAlso i0 >= 0 Then runs.Last()(1) = edgeOf(runs.Last()(1), t) : i0 = -1
-                Next
+                Dim shapes = If(joined, {e.Geometry}.Concat(faces.Select(Function(f) f.Geometry)).Select(AddressOf Shape).ToList(), Nothing)
+                Dim key = If(joined AndAlso Not shapes.Contains(Nothing), String.Join("|", shapes.Concat(faces.Select(Function(f) DirectCast(f.Evaluator, SurfaceEvaluator).Inward.ToString())).
+                                                                              Concat(around.Select(Function(x) If(x Is owner, "owner ", "") & x.Key())).Concat({owner.Key()})), Nothing)
+                Dim runs As List(Of Double()) = Nothing
+                If key IsNot Nothing AndAlso _trims.TryGetValue(key, runs) Then
+                    If runs Is Nothing Then Continue For
+                    runs = runs.Select(Function(r) CType(r.Clone(), Double())).ToList()
+                Else
+                    Const steps = 72
+                    Dim ts = Enumerable.Range(0, steps + 1).Select(Function(i) span * i / steps).ToList()
+                    Dim ok = ts.Select(kept).ToList()
+                    If ok.All(Function(k) k) Then
+                        If key IsNot Nothing Then _trims(key) = Nothing
+                        Continue For
+                    End If
+                    ' Where a kept sample is next to one cut away, the end of the stretch, by halving.
+                    Dim edgeOf = Function(tIn As Double, tOut As Double) LastInside(kept, tIn, tOut, 50)
+                    ' Stretches as (start, end) parameters; on a circle one may run on past 2 pi.
+                    runs = New List(Of Double())
+                    Dim first = If(circle Is Nothing, 0, ok.IndexOf(False))
+                    Dim i0 = -1
+                    For k = 0 To steps
+                        Dim i = If(circle Is Nothing, k, (first + k) Mod steps)
+                        Dim t = span * (first + k) / steps
+                        If ok(i) AndAlso i0 < 0 Then i0 = k : runs.Add({If(k = 0, t, edgeOf(t, t - span / steps)), t})
+                        If ok(i) Then runs.Last()(1) = t
+                        If Not ok(i) AndAlso i0 >= 0 Then runs.Last()(1) = edgeOf(runs.Last()(1), t) : i0 = -1
+                    Next
+                    If key IsNot Nothing Then _trims(key) = runs.Select(Function(r) CType(r.Clone(), Double())).ToList()
+                End If
                 ' Where a round touches a joined block's face the stretch ends on the vertex there (halving
                 ' stops short of a touching point).
-                If joined AndAlso circle IsNot Nothing Then
+                If joined AndAlso circle IsNot Nothing AndAlso runs.Count > 0 Then
+                    ' The vertices on the circle (looked at first within its box).
+                    Dim reach = CDbl(circle.Radius) + 0.00001
+                    Dim rim = _vertices.Values.Select(Function(x) DirectCast(x.Point, Point)).Where(Function(w) Math.Abs(w.X - c(0)) < reach AndAlso Math.Abs(w.Y - c(1)) < reach AndAlso Math.Abs(w.Z - c(2)) < reach).
+                        Select(Function(w) Xyz(w)).Where(Function(w) Math.Abs(Norm(Sub3(w, c)) - CDbl(circle.Radius)) < 0.000001 AndAlso Math.Abs(Dot(Sub3(w, c), n)) < 0.000001).ToList()
                     For Each r In runs
                         For k = 0 To 1
                             Dim p = at(r(k))
-                            Dim q = _vertices.Values.Select(Function(x) Xyz(x.Point)).Where(Function(w) Norm(Sub3(w, p)) < 0.01 * CDbl(circle.Radius) AndAlso
-                                Math.Abs(Norm(Sub3(w, c)) - CDbl(circle.Radius)) < 0.000001 AndAlso Math.Abs(Dot(Sub3(w, c), n)) < 0.000001).OrderBy(Function(w) Norm(Sub3(w, p))).FirstOrDefault()
+                            Dim q = rim.Where(Function(w) Norm(Sub3(w, p)) < 0.01 * CDbl(circle.Radius)).OrderBy(Function(w) Norm(Sub3(w, p))).FirstOrDefault()
                             If q Is Nothing Then Continue For
                             Dim tq = Math.Atan2(Dot(Sub3(q, c), v), Dot(Sub3(q, c), u))
                             r(k) = tq + 2 * Math.PI * Math.Round((r(k) - tq) / (2 * Math.PI))
