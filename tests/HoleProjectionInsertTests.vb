@@ -52,41 +52,29 @@ Public Class HoleProjectionInsertTests
     ' The socket screws M10 x 30..60 mm and the nut M10 (ISO 4032) as families of the library, the binding editor's grid
     ' holding both rows (the nut's kind chosen in its row), saved by its OK.
     Private Sub M10ScrewsAndNuts()
-        BoundFamily("Łączniki", "ISO 4032", "ISO4032", {"THREAD", "KOH"}, {New Object() {"M10x1.5", 8.4}}, "NAKRĘTKA ISO 4032", "THREAD", "", "")
-        Dim nut = FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single()
-        nut.Kind = "Nut"
-        BoundFamily("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, {30, 40, 45, 50, 60}.Select(Function(length) New Object() {"M10x1.5", length}),
-                    "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead")
-        FastenerBindingHelpers.SaveBindingList(_app, {FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single(), nut})
+        FastenerBindingHelpers.SaveBindingList(_app, {
+            FamilyRow("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, {30, 40, 45, 50, 60}.Select(Function(length) New Object() {"M10x1.5", length}),
+                      "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead"),
+            FamilyRow("Łączniki", "ISO 4032", "ISO4032", {"THREAD", "KOH"}, {New Object() {"M10x1.5", 8.4}}, "NAKRĘTKA ISO 4032", "THREAD", "", "", "Nut")})
     End Sub
 
     ' PRZELOT takes the screw size from the picked holes, not from the hidden screw combo (M8): B's far face, then A's
     ' Ø11 holes picked: B gets Ø11 through holes and each hole the M10 socket screw long enough for B, A, the nut and
-    ' 3 mm beyond (45 mm), its head on B, and the M10 nut on A.
-    <Fact>
-    Public Sub PrzelotTakesTheScrewOfTheHoles()
+    ' 3 mm beyond (45 mm), its head on B, and the M10 nut on A. With the cylinders picked first (A's holes, then B's far
+    ' face) the picked cylinders reach the run alike, the heads on A (the cylinders' side) and the nuts on B.
+    <Theory>
+    <InlineData(False, "B:1", "A:1")>
+    <InlineData(True, "A:1", "B:1")>
+    Public Sub PrzelotTakesTheScrewOfThePickedHoles(cylindersFirst As Boolean, head As String, nut As String)
         M10ScrewsAndNuts()
         Dim a = Plate("A.ipt", 2, 3, 0.55)
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
+        Dim far = {Proxy(occs(1), FaceZ(b, -1))}
         RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelot", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
-                    {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
+                    If(cylindersFirst, Walls(a, occs(0)).Concat(far), far.Concat(Walls(a, occs(0))).Concat({Nothing})).ToArray())
         Assert.Equal({"Ø11 30,30", "Ø11 70,30"}, HoleWalls(Reopened(b)))
-        Assert.Equal({"ISO 4762 M10x1.5 45.ipt @ B:1", "ISO 4762 M10x1.5 45.ipt @ B:1", "ISO 4032 M10x1.5 8.4.ipt @ A:1", "ISO 4032 M10x1.5 8.4.ipt @ A:1"}, Screws())
-    End Sub
-
-    ' PRZELOT with the cylinders picked first: A's Ø11 holes, then B's far face: the picked cylinders reach the run, B
-    ' gets Ø11 through holes, each hole the M10 socket screw, its head on A (the cylinders' side), and the nut on B.
-    <Fact>
-    Public Sub PrzelotFromCylindersPickedFirst()
-        M10ScrewsAndNuts()
-        Dim a = Plate("A.ipt", 2, 3, 0.55)
-        Dim b = Plate("B.ipt", 0, 2)
-        Dim occs = Assembly(a, b)
-        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelot", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
-                    Walls(a, occs(0)).Concat({Proxy(occs(1), FaceZ(b, -1))}).ToArray())
-        Assert.Equal({"Ø11 30,30", "Ø11 70,30"}, HoleWalls(Reopened(b)))
-        Assert.Equal({"ISO 4762 M10x1.5 45.ipt @ A:1", "ISO 4762 M10x1.5 45.ipt @ A:1", "ISO 4032 M10x1.5 8.4.ipt @ B:1", "ISO 4032 M10x1.5 8.4.ipt @ B:1"}, Screws())
+        Assert.Equal({"ISO 4762 M10x1.5 45.ipt @ " & head, "ISO 4762 M10x1.5 45.ipt @ " & head, "ISO 4032 M10x1.5 8.4.ipt @ " & nut, "ISO 4032 M10x1.5 8.4.ipt @ " & nut}, Screws())
     End Sub
 
     ' WIELE PRZELOTÓW, plates C (z 0..20 mm), A (z 20..30 mm) and B (z 30..40 mm, Ø11 holes) stacked: C's far face,
