@@ -15,10 +15,7 @@ Public Class HoleJoinFitTests
     ' The family as a file of the library folder and its row of the binding editor's grid, the row's kind chosen.
     Private Function Bound(kind As String, bindingName As String, family As String, primaryColumn As String, lengthColumn As String, profile As String,
                            columns As String(), rows As IEnumerable(Of Object())) As FastenerBindingRow
-        BoundFamily("Łączniki", family, family.Replace(" ", ""), columns, rows, bindingName, primaryColumn, lengthColumn, profile)
-        Dim row = FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single()
-        row.Kind = kind
-        Return row
+        Return FamilyRow("Łączniki", family, family.Replace(" ", ""), columns, rows, bindingName, primaryColumn, lengthColumn, profile, kind)
     End Function
 
     ' What is placed besides the parts, read from the saved assembly: each occurrence's file, the part whose hole edge its

@@ -13,14 +13,10 @@ Public Class HoleProjectionFastenerTests
         MyBase.New("evtavo-projfast-")
     End Sub
 
-    ' The family bound as BoundFamily binds it, in the category Łączniki, its row of the kind given saved beside the
-    ' rows bound before.
+    ' The family in the category Łączniki, its row of the kind given saved beside the rows bound before.
     Private Sub Bound(kind As String, family As String, columns As String(), rows As IEnumerable(Of Object()), bindingName As String,
                       primaryColumn As String, lengthColumn As String, Optional profile As String = "")
-        BoundFamily("Łączniki", family, family.Replace(" ", ""), columns, rows, bindingName, primaryColumn, lengthColumn, profile)
-        Dim row = FastenerBindingHelpers.ParseBindingList(Global.EVTAVO.My.MySettings.Default.FastenerBindingList).Single()
-        row.Kind = kind
-        _rows.Add(row)
+        _rows.Add(FamilyRow("Łączniki", family, family.Replace(" ", ""), columns, rows, bindingName, primaryColumn, lengthColumn, profile, kind))
         FastenerBindingHelpers.SaveBindingList(_app, _rows)
     End Sub
 
