@@ -234,6 +234,7 @@ Partial Public Class ThisRule_ROBOHOLE
             For Each sourceFace As FaceProxy In sourceFaceList
                 Dim sh As SessionHole = Nothing
                 If Not TryBuildExistingProjectionGwintSessionHole(ctx, sourceFace, resolver, sh) Then Return False
+                sh.AnchorEntryFace = ctx.TargetFace
                 existingHoles.Add(sh)
             Next
             If Not ExecuteProjectionMode(ctx) Then Return False

@@ -4786,8 +4786,8 @@ Namespace Inventor
     End Class
 
     Public Class SoftwareVersion
-        Public Property DisplayVersion As String = ""
-        Public Property Major As Integer
+        Public Property DisplayVersion As String = "2024"
+        Public Property Major As Integer = 28
     End Class
 
     Public Enum FileFormatEnum
