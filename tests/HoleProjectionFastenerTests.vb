@@ -91,9 +91,10 @@ Public Class HoleProjectionFastenerTests
 
     ' WIDEŁKI with PRZELOT FIT: a fork F (prongs z 0..10 and 30..40 mm, joined at x 80..100 mm) round a plate P (z 10..30
     ' mm). Either each prong is bored Ø8 at x = 30 and 70 mm, and all four bore faces are picked, Esc, then the fork's
-    ' bottom face (the nuts' side) and P's top face: P gets the Ø8 holes; or P has the Ø8 holes, and their walls are
-    ' picked, Esc, then the fork's top face (the heads' side) and its bottom face: F gets them. Each bore takes the
-    ' shoulder screw long enough for the fork (40 mm), its head on the fork's top face, its nut on its bottom face.
+    ' bottom face (the nuts' side) and P's bottom face (behind the hidden fork on that side): P gets the Ø8 holes; or P
+    ' has the Ø8 holes, and their walls are picked, Esc, then the fork's top face (the heads' side) and its bottom face:
+    ' F gets them. Each bore takes the shoulder screw long enough for the fork (40 mm), its head on the fork's top face,
+    ' its nut on its bottom face.
     <Theory>
     <InlineData(True)>
     <InlineData(False)>
@@ -124,7 +125,7 @@ Public Class HoleProjectionFastenerTests
 
         RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelotFit", "RH_ProjectionInsertFork=True",
                      "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
-                    walls.Concat({Nothing}).Concat(If(boredFork, {Proxy(occs(0), FaceZ(fork, -1)), Proxy(occs(1), FaceZ(inner, 1))},
+                    walls.Concat({Nothing}).Concat(If(boredFork, {Proxy(occs(0), FaceZ(fork, -1)), Proxy(occs(1), FaceZ(inner, -1))},
                                                                  {Proxy(occs(0), FaceZ(fork, 1)), Proxy(occs(0), FaceZ(fork, -1))})).ToArray())
 
         Assert.Equal(If(boredFork, 4, 2), walls.Count)
