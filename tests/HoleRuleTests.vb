@@ -229,9 +229,9 @@ Public Class HoleRuleTests
     End Sub
 
     ' POŁĄCZENIE, GWINT (the socket IMBUS chosen while POD ŚRUBĘ showed it), METODA CENTERLINE: plate A (z 20..30 mm) on plate B (z 0..20 mm), A's top face picked, then
-    ' B's face under it: four holes on the long centre line (PITCH 30 / 70 mm), M8 threads through A (the first pick),
-    ' Ø9 clearance holes through B, counterbored from its far side, and in each the socket screw of the catalogue row
-    ' the join's length window takes (25 mm), its head in B's counterbore.
+    ' B's far face, where the screws go in: four holes on the long centre line (PITCH 30 / 70 mm), M8 threads through A
+    ' (the first pick), Ø9 clearance holes through B, counterbored Ø15 x 8.5 from its far side, and in each the socket
+    ' screw of the catalogue row the join's length window takes (30 mm), its head in B's counterbore.
     <Fact>
     Public Sub JoinDrillsThroughBothPartsAndInsertsTheScrews()
         SocketScrews()
@@ -241,11 +241,13 @@ Public Class HoleRuleTests
 
         RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:IMBUS", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False",
                      "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
-                    Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
+                    Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, -1)))
 
         Assert.Equal({"M8x1.25 15,30", "M8x1.25 35,30", "M8x1.25 65,30", "M8x1.25 85,30"}, HoleWalls(Reopened(a)))
         Assert.Equal({"Ø9 15,30", "Ø9 15,30", "Ø9 35,30", "Ø9 35,30", "Ø9 65,30", "Ø9 65,30", "Ø9 85,30", "Ø9 85,30"}, HoleWalls(Reopened(b)))
-        Assert.Equal(Enumerable.Repeat("ISO 4762 M8x1.25 25.ipt @ B:1", 4), Screws())
+        Assert.Equal({8.5, 8.5, 8.5, 8.5}, Faces(Reopened(b)).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface AndAlso f.Geometry.Radius > 0.7).
+                                            Select(Function(f) Math.Round(f.Evaluator.RangeBox.MaxPoint.Z * 10, 6)))
+        Assert.Equal(Enumerable.Repeat("ISO 4762 M8x1.25 30.ipt @ B:1", 4), Screws())
     End Sub
 
     ' WSTAW NORMALIA, AUTO ŚRUBY: plate A (z 20..30 mm) with Ø9 holes on plate B (z 0..20 mm) with M8 tap drills on the
