@@ -26,7 +26,7 @@ Partial Public Class ThisRule_ROBOHOLE
     Public Sub WykonajOtwGwintowanyPrzechodni(targetDef As PartComponentDefinition, pts As ObjectCollection, screwSize As String) Implements IRoboHoleExecutor.WykonajOtwGwintowanyPrzechodni
         Dim fittedMm As Double
         If IsJoinFittedSideA(fittedMm, screwSize, RoboJoinConnectionKind.GwintFit) Then
-            ExecuteTappedThroughHoleWithFittedCounterbore(targetDef, pts, screwSize, fittedMm, fittedMm, FitOrH7(_joinCurrentCounterboreFitName))
+            ExecuteTappedThroughHoleWithFittedCounterbore(targetDef, JoinPointsOnFaceTowardSideB(targetDef, pts), screwSize, fittedMm, fittedMm, FitOrH7(_joinCurrentCounterboreFitName))
             Return
         End If
         ExecuteTappedThroughHole(targetDef, pts, screwSize)
@@ -35,7 +35,7 @@ Partial Public Class ThisRule_ROBOHOLE
     Public Sub WykonajOtwGwintowanyNieprzechodni(targetDef As PartComponentDefinition, pts As ObjectCollection, screwSize As String, depth As Double) Implements IRoboHoleExecutor.WykonajOtwGwintowanyNieprzechodni
         Dim fittedMm As Double
         If IsJoinFittedSideA(fittedMm, screwSize, RoboJoinConnectionKind.GwintFit) Then
-            ExecuteTappedBlindHoleWithFittedCounterbore(targetDef, pts, screwSize, depth, fittedMm, fittedMm, FitOrH7(_joinCurrentCounterboreFitName))
+            ExecuteTappedBlindHoleWithFittedCounterbore(targetDef, JoinPointsOnFaceTowardSideB(targetDef, pts), screwSize, depth, fittedMm, fittedMm, FitOrH7(_joinCurrentCounterboreFitName))
             Return
         End If
         ExecuteTappedBlindHole(targetDef, pts, screwSize, depth)
@@ -44,6 +44,23 @@ Partial Public Class ThisRule_ROBOHOLE
     Private Function IsJoinFittedSideA(ByRef fittedMm As Double, screwSize As String, ParamArray kinds As RoboJoinConnectionKind()) As Boolean
         Return HasJoinExecutionContext() AndAlso JoinCurrentLogicalSide = RoboJoinLogicalSide.SideA AndAlso kinds.Contains(JoinCurrentConnectionKind) AndAlso
                TryParseJoinDiameterMm(screwSize, fittedMm) AndAlso fittedMm > 0.0
+    End Function
+
+    ' GWINT FIT's shoulder screw comes in from B, so side A's fitted counterbore opens on A's face
+    ' toward B, the face a ray from the picked face's point leaves A by; the points go there.
+    Private Function JoinPointsOnFaceTowardSideB(def As PartComponentDefinition, pts As ObjectCollection) As ObjectCollection
+        Dim sk = DirectCast(DirectCast(pts(1), SketchPoint).Parent, PlanarSketch)
+        Dim n = DirectCast(sk.PlanarEntityGeometry, Plane).Normal
+        Dim into = ThisApplication.TransientGeometry.CreateUnitVector(-n.X, -n.Y, -n.Z)
+        Dim hits As ObjectsEnumerator = Nothing, at As ObjectsEnumerator = Nothing
+        def.SurfaceBodies(1).FindUsingRay(sk.SketchToModelSpace(DirectCast(pts(1), SketchPoint).Geometry), into, 0.0001, hits, at)
+        Dim exitFace = hits.Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso DirectCast(f.Geometry, Plane).Normal.DotProduct(into) > 0.999)
+        Dim onExit = def.Sketches.Add(exitFace)
+        Dim moved = ThisApplication.TransientObjects.CreateObjectCollection()
+        For Each p As SketchPoint In pts
+            moved.Add(onExit.SketchPoints.Add(onExit.ModelToSketchSpace(sk.SketchToModelSpace(p.Geometry)), True))
+        Next
+        Return moved
     End Function
 
     Private Shared Function FitOrH7(fit As String) As String

@@ -46,13 +46,14 @@ Public Class HoleJoinTests
         Assert.Equal({holesA, holesB, fasteners}, Join(kind, 3))
     End Sub
 
-    ' The FIT kinds, Ø8 H7: GWINT FIT a thread under a fitted counterbore in A, B's fitted hole, the shoulder screw put
-    ' in from B; POD ŚRUBĘ FIT A's fitted clearance hole, the thread under the counterbore in B, the screw put in from A;
+    ' The FIT kinds, Ø8 H7: GWINT FIT a thread under a fitted counterbore in A (the counterbore on A's face toward B),
+    ' B's fitted hole, the shoulder screw put in from B; POD ŚRUBĘ FIT A's fitted clearance hole, the thread under the
+    ' counterbore in B, the screw put in from A;
     ' PRZELOT FIT fitted clearance holes in both, the screw put in from A, its nut on B. The threaded holes have the
     ' shape the selected row (shoulder 30 mm over the other plate's 20 mm) gave them after they were made: the
-    ' counterbore 10 mm deep, the row's M6x1 thread on its Ø5 drill below it.
+    ' counterbore 10 mm deep at the face toward the other plate, the row's M6x1 thread on its Ø5 drill beyond it.
     <Theory>
-    <InlineData("RH_WzGwintFit", "4 x M6x1 Ø5 20..30, 4 x M6x1 Ø8 30..40", "4 x Ø8 0..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ B:1")>
+    <InlineData("RH_WzGwintFit", "4 x M6x1 Ø5 30..40, 4 x M6x1 Ø8 20..30", "4 x Ø8 0..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ B:1")>
     <InlineData("RH_WzPodSrubeFit", "4 x Ø8 20..40", "4 x M6x1 Ø5 0..10, 4 x M6x1 Ø8 10..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ A:1")>
     <InlineData("RH_WzPrzelotFit", "4 x Ø8 20..40", "4 x Ø8 0..20", "4 x ISO 4032 M6x1 5.2.ipt @ B:1, 4 x ISO 7379 8 50 M6x1 11 13 5.5.ipt @ A:1")>
     Public Sub FittedJoinsDrillBothPartsAndInsertTheShoulderScrews(kind As String, holesA As String, holesB As String, fasteners As String)
