@@ -340,15 +340,16 @@ Partial Public Class ThisRule_ROBOHOLE
                 ' screw is raised by that stack, as PRZELOT places them.
                 Dim stackMm As Double = If(rf.SourceFastenerRequest Is Nothing, 0.0, rf.SourceFastenerRequest.HeadWasherStackMm)
                 If plan.FastenerKind = RoboJoinInsertFastenerKind.Screw AndAlso stackMm > 0.0 Then
+                    Dim washerHoleMm As Double = ResolveJoinRepresentativeWasherHoleDiameterMmFromThreadText(plan.ThreadDesignation)
                     Dim washer = BuildJoinSelectedResolvedWasherByDiameter(
                         ResolveJoinSelectedWasherBindingCore(ctx.Req.JoinSelectedHeadWasherBindingDisplayName, "REGULATION HEAD WASHER"),
-                        ResolveJoinRepresentativeWasherHoleDiameterMmFromThreadText(plan.ThreadDesignation), "JOIN_REGULATION_HEAD_WASHER", "REGULATION HEAD WASHER")
+                        washerHoleMm, "JOIN_REGULATION_HEAD_WASHER", "REGULATION HEAD WASHER")
                     If washer IsNot Nothing Then
                         plans.Add(New RoboJoinInsertPlan() With {
                             .SourceSessionHole = plan.SourceSessionHole, .FastenerKind = RoboJoinInsertFastenerKind.Washer,
                             .ConnectionType = RoboJoinInsertConnectionType.Washer, .GeometryFlavor = plan.GeometryFlavor,
                             .FilePath = washer.PurchasedFilePath, .ThreadDesignation = plan.ThreadDesignation,
-                            .DiameterMm = ResolveJoinRepresentativeWasherHoleDiameterMmFromThreadText(plan.ThreadDesignation), .LengthMm = 1.0,
+                            .DiameterMm = washerHoleMm, .LengthMm = 1.0,
                             .InsertRefEdge = plan.InsertRefEdge, .SeatFace = plan.SeatFace, .PrimaryIMateName = washer.PrimaryIMateName,
                             .SecondaryIMateName = washer.SecondaryIMateName, .DebugName = "JOIN_REGULATION_HEAD_WASHER_" & plan.DebugName,
                             .LiveLogicalSide = plan.LiveLogicalSide})

@@ -427,12 +427,11 @@ Partial Public Class ThisRule_ROBOHOLE
             Return False
         End If
         Dim nut As RoboJoinResolvedFastener = BuildJoinPrzelotFitSelectedResolvedNut(ctx)
-        Dim headWasher As RoboJoinResolvedFastener = Nothing
-        Dim nutWasher As RoboJoinResolvedFastener = Nothing
-        If Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedHeadWasherBindingDisplayName) Then headWasher = BuildJoinPrzelotSelectedResolvedHeadWasher(ctx)
-        If Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedNutWasherBindingDisplayName) Then nutWasher = BuildJoinPrzelotSelectedResolvedNutWasher(ctx)
-        If (headWasher Is Nothing AndAlso Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedHeadWasherBindingDisplayName)) OrElse
-           (nutWasher Is Nothing AndAlso Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedNutWasherBindingDisplayName)) Then
+        Dim headWasherBound As Boolean = Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedHeadWasherBindingDisplayName)
+        Dim nutWasherBound As Boolean = Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedNutWasherBindingDisplayName)
+        Dim headWasher As RoboJoinResolvedFastener = If(headWasherBound, BuildJoinPrzelotSelectedResolvedHeadWasher(ctx), Nothing)
+        Dim nutWasher As RoboJoinResolvedFastener = If(nutWasherBound, BuildJoinPrzelotSelectedResolvedNutWasher(ctx), Nothing)
+        If (headWasherBound AndAlso headWasher Is Nothing) OrElse (nutWasherBound AndAlso nutWasher Is Nothing) Then
             MsgBox("PRZELOT FIT: nie udało się przygotować konkretnego membera podkładki.", MsgBoxStyle.Exclamation, "PRZELOT FIT")
             Return False
         End If
@@ -448,6 +447,7 @@ Partial Public Class ThisRule_ROBOHOLE
         TryResolveJoinShoulderHeadDiameterMmFromSnapshotRow(FindJoinFamilySnapshotForBinding(binding), chosen.RowDto, spacerOdMm)
         Dim spacerMaterial As String = If(String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedSpacerMaterialName), PRZELOTFIT_ROBOSPACER_DEFAULT_MATERIAL, ctx.Req.JoinSelectedSpacerMaterialName.Trim())
         Dim floatingPin As Boolean = _joinPrzelotFitLastRequirements.Semantics = RoboJoinPrzelotFitSemantics.FloatingPin
+        Dim spacerIdMm As Double = shoulderMm + RoboHoleLimitPolicy.PrzelotFitRobospacerIdClearanceMm
 
         ' A washer or spacer on the hole's edge, past what lies under it (AdditionalInsertDistanceMm), as PRZELOT places washers.
         Dim stackPlan = Function(hole As SessionHole, edge As EdgeProxy, seat As FaceProxy, side As RoboJoinLogicalSide, filePath As String, diaMm As Double,
@@ -468,7 +468,6 @@ Partial Public Class ThisRule_ROBOHOLE
                TryGetJoinSessionHolePlaneIntersectionParameterCm(pair.SideAHole, headPlane, tHeadCm) AndAlso
                TryGetJoinSessionHolePlaneIntersectionParameterCm(pair.SideAHole, nutPlane, tNutCm) Then spanMm = Math.Abs(tNutCm - tHeadCm) * 10.0
             Dim spacerMm As Double = Math.Round((chosen.FittedLengthMm - spanMm) / If(floatingPin, 2.0, 1.0), 3, MidpointRounding.AwayFromZero)
-            Dim spacerIdMm As Double = shoulderMm + RoboHoleLimitPolicy.PrzelotFitRobospacerIdClearanceMm
             Dim spacerFile As String = ""
             If spacerMm > 0.0 Then
                 spacerFile = EnsureJoinPrzelotFitRobospacerFile(spacerIdMm, spacerOdMm, spacerMm, spacerMaterial)
