@@ -50,9 +50,7 @@ Public Class HoleJoinFitTests
         Dim b = Plate("B.ipt", 2, 3)
         Dim occs = Assembly(a, b)
         Dim top = FaceZ(b, 1)
-        Dim edge = Function(y As Double, x As Double) Proxy(occs(1), CType(top.Edges, IEnumerable).Cast(Of Edge)().First(
-            Function(e) If(y >= 0, Math.Abs(e.Geometry.StartPoint.Y - y) + Math.Abs(e.Geometry.EndPoint.Y - y),
-                                   Math.Abs(e.Geometry.StartPoint.X - x) + Math.Abs(e.Geometry.EndPoint.X - x)) < 0.0001))
+        Dim edge = Function(y As Double, x As Double) EdgeAlong(occs(1), top, y, x)
 
         RunRoboHole({"RH_JoinMode", "RH_Wzor1", "RH_WzPrzelotFit", "RH_WzThrough=True", "RH_WzFitScrewSize:Ø8", "RH_WzDowels=False",
                      "RH_WzFitMounting=False", "RH_WzOffset=15 mm", "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032",

@@ -54,7 +54,7 @@ Public Class HoleProjectionFastenerTests
                         Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
         Else
             RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_JoinCountersunkBinding:ŚRUBA ISO 10642"},
-                        {Proxy(occs(1), FaceZ(b, -1))}.Concat(Faces(a).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f))).Concat({Nothing}).ToArray())
+                        {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
         End If
 
         Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(join, a, b))))
@@ -81,7 +81,7 @@ Public Class HoleProjectionFastenerTests
                         Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
         Else
             RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True"}.Concat(regulation).ToArray(),
-                        {Proxy(occs(1), FaceZ(b, -1))}.Concat(Faces(a).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f))).Concat({Nothing}).ToArray())
+                        {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
         End If
 
         Dim head = If(join, " @ A:1", " @ B:1"), screw = If(join, "ISO 4762 M8x1.25 30.ipt", "ISO 4762 M8x1.25 40.ipt")
@@ -121,14 +121,14 @@ Public Class HoleProjectionFastenerTests
         Dim inner = Plate("P.ipt", 1, 3, If(boredFork, 0, 0.4))
         Dim occs = Assembly(fork, inner)
         Dim source = If(boredFork, 0, 1)
-        Dim walls = Faces(If(boredFork, fork, inner)).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(source), f)).ToList()
+        Dim cylinders = Walls(If(boredFork, fork, inner), occs(source))
 
         RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelotFit", "RH_ProjectionInsertFork=True",
                      "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
-                    walls.Concat({Nothing}).Concat(If(boredFork, {Proxy(occs(0), FaceZ(fork, -1)), Proxy(occs(1), FaceZ(inner, -1))},
+                    cylinders.Concat({Nothing}).Concat(If(boredFork, {Proxy(occs(0), FaceZ(fork, -1)), Proxy(occs(1), FaceZ(inner, -1))},
                                                                  {Proxy(occs(0), FaceZ(fork, 1)), Proxy(occs(0), FaceZ(fork, -1))})).ToArray())
 
-        Assert.Equal(If(boredFork, 4, 2), walls.Count)
+        Assert.Equal(If(boredFork, 4, 2), cylinders.Count)
         Assert.Equal({"Ø8 30,30", "Ø8 70,30"}, HoleWalls(Reopened(If(boredFork, inner, fork))))
         Assert.Equal(Enumerable.Repeat({"ISO 7379 8 40 M6 11.ipt @ F:1", "ISO 4032 M6x1 5.2.ipt @ F:1"}, 2).SelectMany(Function(x) x), Screws())
         Assert.Equal({40.0, 0, 40, 0}, DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().

@@ -10,10 +10,6 @@ Public Class HoleProjectionInsertTests
         MyBase.New("evtavo-projinsert-")
     End Sub
 
-    Private Function Walls(part As PartDocument, occ As ComponentOccurrence) As Object()
-        Return Faces(part).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occ, f)).ToArray()
-    End Function
-
     ' The socket and PRZEJŚCIOWY / ↓GWINT read are the RH_WzGniazdo / RH_WzThrough the mode shows. POD ŚRUBĘ with BRAK:
     ' B's far face and A's M8 threads (Ø6.8) picked: B gets plain Ø9 holes, no counterbore, and the socket screws go in
     ' from B. GWINT with PRZEJŚCIOWY off and ↓GWINT 14 mm: B's top face and A's Ø9 holes picked: B's M8 thread is 14 mm

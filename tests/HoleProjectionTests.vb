@@ -24,9 +24,9 @@ Public Class HoleProjectionTests
         Try
             Dim source = Plate("A.ipt", 2, 3, 0.45)
             Dim occs = Assembly(source, _target)
-            Dim walls = Faces(source).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f))
+            Dim cylinders = Walls(source, occs(0))
 
-            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=False"}, {Proxy(occs(1), FaceZ(_target, 1))}.Concat(walls).Concat({Nothing}).ToArray())
+            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=False"}, {Proxy(occs(1), FaceZ(_target, 1))}.Concat(cylinders).Concat({Nothing}).ToArray())
 
             Dim target = Reopened(_target)
             Dim copies = DirectCast(target.ComponentDefinition.Features.NonParametricBaseFeatures, IEnumerable).Cast(Of NonParametricBaseFeature)()
@@ -50,9 +50,9 @@ Public Class HoleProjectionTests
         SocketScrews()
         Dim source = Plate("A.ipt", 2, 3, 0.45)
         Dim occs = Assembly(source, _target)
-        Dim walls = Faces(source).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f))
+        Dim cylinders = Walls(source, occs(0))
 
-        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzGwint"}, {Proxy(occs(1), FaceZ(_target, 1))}.Concat(walls).Concat({Nothing}).ToArray())
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzGwint"}, {Proxy(occs(1), FaceZ(_target, 1))}.Concat(cylinders).Concat({Nothing}).ToArray())
 
         Assert.Equal("M8x1.25", CStr(Holes(Reopened(_target)).Single().TapInfo.ThreadDesignation))
         Assert.Equal({"ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 4762 M8x1.25 30.ipt @ A:1"}, Screws())
@@ -101,11 +101,11 @@ Public Class HoleProjectionTests
         SocketScrews()
         Dim source = Plate("A.ipt", 2, 3, 0.34)
         Dim occs = Assembly(source, _target)
-        Dim walls = Faces(source).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occs(0), f))
+        Dim cylinders = Walls(source, occs(0))
         Dim alongX = CType(FaceZ(source, 1).Edges, IEnumerable).Cast(Of Edge)().First(Function(e) Math.Abs(e.Geometry.StartPoint.Y - e.Geometry.EndPoint.Y) < 0.0001)
 
         RunRoboHole({"RH_Fasolka", "RH_FasolkaInsertFasteners=True"},
-                    {Proxy(occs(1), FaceZ(_target, -1))}.Concat(walls).Concat({Nothing, Proxy(occs(0), alongX)}).ToArray())
+                    {Proxy(occs(1), FaceZ(_target, -1))}.Concat(cylinders).Concat({Nothing, Proxy(occs(0), alongX)}).ToArray())
 
         Dim target = Reopened(_target)
         Assert.Equal({"Ø9 25,30", "Ø9 35,30", "Ø9 65,30", "Ø9 75,30"}, HoleWalls(target))

@@ -68,6 +68,18 @@ Public MustInherit Class RoboHoleSession
         Return Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z * n > 0.5)
     End Function
 
+    ' The walls of the part's holes, as picked on its occurrence.
+    Protected Shared Function Walls(part As PartDocument, occ As ComponentOccurrence) As Object()
+        Return Faces(part).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occ, f)).ToArray()
+    End Function
+
+    ' The face's edge along y (y >= 0), or else along x, as picked on the occurrence.
+    Protected Shared Function EdgeAlong(occ As ComponentOccurrence, face As Face, y As Double, x As Double) As Object
+        Return Proxy(occ, CType(face.Edges, IEnumerable).Cast(Of Edge)().First(
+            Function(e) If(y >= 0, Math.Abs(e.Geometry.StartPoint.Y - y) + Math.Abs(e.Geometry.EndPoint.Y - y),
+                                   Math.Abs(e.Geometry.StartPoint.X - x) + Math.Abs(e.Geometry.EndPoint.X - x)) < 0.0001))
+    End Function
+
     ' The toolbar's controls set as the user sets them: "name" clicks a button, "name=True/False" ticks a check box,
     ' "name:text" picks the combo box's item ("name:n" the dropdown's n-th), "name=expr" types into a value editor.
     Protected Shared Sub SetToolbar(rule As ThisRule_ROBOHOLE, ParamArray settings As String())
@@ -217,9 +229,7 @@ Public Class HoleRuleTests
         Dim part = Plate("P.ipt", 0, 2)
         Dim occ = Assembly(part).Single()
         Dim top = FaceZ(part, 1)
-        Dim edge = Function(y As Double, x As Double) Proxy(occ, CType(top.Edges, IEnumerable).Cast(Of Edge)().First(
-            Function(e) If(y >= 0, Math.Abs(e.Geometry.StartPoint.Y - y) + Math.Abs(e.Geometry.EndPoint.Y - y),
-                                   Math.Abs(e.Geometry.StartPoint.X - x) + Math.Abs(e.Geometry.EndPoint.X - x)) < 0.0001))
+        Dim edge = Function(y As Double, x As Double) EdgeAlong(occ, top, y, x)
 
         RunRoboHole({"RH_Wzorce", "RH_Wzor1", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=True",
                      "RH_WzDowelSize:Ø8 H7", "RH_WzOffset=10 mm"},
