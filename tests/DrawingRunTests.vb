@@ -563,9 +563,10 @@ Public Class DrawingRunTests
         Assert.Equal("6.Stępić krawędzie", saved.PropertySets("Inventor User Defined Properties")("UWAGA6").Value)
     End Sub
 
-    ' A new part of a stepped shaft imported as one solid from the origin along (x, 0, z): Ø40 x 60 mm, then Ø30 x 40 mm.
-    Private Function SteppedShaft(x As Double, z As Double) As PartDocument
-        Dim tg = _app.TransientGeometry, brep = _app.TransientBRep, at = Function(l As Double) tg.CreatePoint(l * x, 0, l * z)
+    ' A new part of a stepped shaft imported as one solid from o (the origin if none) along (x, y, z): Ø40 x 60 mm, then Ø30 x 40 mm.
+    Private Function SteppedShaft(x As Double, z As Double, Optional y As Double = 0, Optional o As Double() = Nothing) As PartDocument
+        o = If(o, {0.0, 0, 0})
+        Dim tg = _app.TransientGeometry, brep = _app.TransientBRep, at = Function(l As Double) tg.CreatePoint(o(0) + l * x, o(1) + l * y, o(2) + l * z)
         Dim shaft = brep.CreateSolidCylinderCone(at(0), at(6), 2, 2, 2)
         brep.DoBoolean(shaft, brep.CreateSolidCylinderCone(at(6), at(10), 1.5, 1.5, 1.5), BooleanTypeEnum.kBooleanTypeUnion)
         Dim part = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
@@ -617,6 +618,40 @@ Public Class DrawingRunTests
         Dim c = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(v) v.Name = "C")
         Dim ordinates = dims.OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Single().Members.Cast(Of OrdinateDimension)()
         Assert.Equal({"C 0", "C 6"}, ordinates.Select(Function(m) CType(CType(m.Intent, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round((CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d).X - c.Left) / c.Scale, 6)))
+    End Sub
+
+    ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on an assembly of three stepped
+    ' shafts (Ø40 x 60, Ø30 x 40 mm, TransientBRep cylinders imported): along x, along z, and along x off the part's
+    ' origin. Each is turned to a side of its GABARYT box and drawn as ROBO DRAW draws a shaft: the round view has the
+    ' Ø40, the side view the length and the Ø30 step, the ordinates the end and the shoulder 60 mm apart; the box is
+    ' gone from each part saved.
+    <Fact>
+    Public Sub MassDrawDrawsEachTurnedShaftAndLeavesNoGabaryt()
+        Dim shafts = {SteppedShaft(1, 0), SteppedShaft(0, 1), SteppedShaft(1, 0, 0, {0, 5, 3})}
+        For i = 0 To 2
+            shafts(i).PropertySets("Design Tracking Properties")("Part Number").Value = "S" & i
+            shafts(i).SaveAs(Path.Combine(_ws, "S" & i & ".ipt"), False)
+        Next
+        Assembly("Z5", shafts)
+        Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
+        MassDrawUpToItsList(mass, state)
+        For Each partPath In CType(state("normalDocsToGenerate"), List(Of String))
+            state("normalDocPath") = partPath
+            Steps(mass, state, "MassDokumentStart", "MassRysujDokument")
+        Next
+
+        Assert.Empty(CType(GetType(ThisRule_MassDraw).GetField("errorList", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), List(Of String)))
+        For i = 0 To 2
+            Dim sheet = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "S" & i & ".idw")), DrawingDocument).Sheets(1)
+            Dim dims = CType(sheet.DrawingDimensions, DrawingDimensions), viewOf = Function(g As Object) CType(CType(CType(g, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView)
+            Assert.Equal({"DiameterGeneralDimension 4x4 4", "LinearGeneralDimension 10x4 10", "LinearGeneralDimension 10x4 3"}, dims.GeneralDimensions.Cast(Of DrawingDimension)().Select(
+                         Function(d) $"{TypeName(d)} {Math.Round(viewOf(d.Intent).Width / viewOf(d.Intent).Scale, 6)}x{Math.Round(viewOf(d.Intent).Height / viewOf(d.Intent).Scale, 6)} {Math.Round(d.ModelValue, 6)}").OrderBy(Function(t) t))
+            Dim ordinates = dims.OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Single().Members.Cast(Of OrdinateDimension)().Select(Function(m) CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d).X / viewOf(m.Intent).Scale).ToList()
+            Assert.Equal(6.0, Math.Round(ordinates.Max() - ordinates.Min(), 6))
+            Dim part = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, "S" & i & ".ipt")), PartDocument).ComponentDefinition
+            Assert.Equal({"Base1"}, CType(part.Features.NonParametricBaseFeatures, IEnumerable).Cast(Of NonParametricBaseFeature)().Select(Function(f) f.Name))
+            Assert.Equal(1, part.SurfaceBodies.Count)
+        Next
     End Sub
 
 End Class

@@ -877,9 +877,17 @@ Namespace Inventor
 
     Partial Public Class ComponentDefinition
         Inherits StubObject
+        ' The box round a part's solid bodies (a surface body adds nothing) or an assembly's occurrences, in cm.
         Public Overridable Property RangeBox As Object
             Get
-                Return GetValue("RangeBox")
+                If HasValue("RangeBox") Then Return GetValue("RangeBox")
+                Dim asm = TryCast(Me, AssemblyComponentDefinition), box As New Box() With {.IsEmpty = True}
+                Dim ranges = If(asm IsNot Nothing, asm.Occurrences.Cast(Of ComponentOccurrence)().Where(Function(o) Not o.Suppressed).Select(Function(o) o.RangeBox),
+                                DirectCast(SurfaceBodies(), IEnumerable).OfType(Of SurfaceBody)().Where(Function(b) CBool(b.IsSolid)).Select(Function(b) DirectCast(b.RangeBox, Box)))
+                For Each r In ranges.Where(Function(x) Not x.IsEmpty)
+                    box.Extend(r.MinPoint) : box.Extend(r.MaxPoint)
+                Next
+                Return box
             End Get
             Set(value As Object)
                 SetValue("RangeBox", value)
@@ -3229,9 +3237,10 @@ Namespace Inventor
                 SetValue("DirectionTwo", value)
             End Set
         End Property
-        Public Overridable Function GetOrientedBoxData(ParamArray args As Object()) As Object
-            Return Invoke("GetOrientedBoxData", args)
-        End Function
+        ' Its corner and its three edges as vectors, their lengths the box's sides.
+        Public Overridable Sub GetOrientedBoxData(ByRef corner As Point, ByRef one As Vector, ByRef two As Vector, ByRef three As Vector)
+            corner = CornerPoint : one = DirectionOne : two = DirectionTwo : three = DirectionThree
+        End Sub
     End Class
 
     Public Enum PageOrientationTypeEnum

@@ -216,7 +216,7 @@ Namespace Inventor
     Partial Public Class SurfaceBody
         Friend ReadOnly Pieces As New List(Of BodyPiece)
 
-        ' Faces, edges, containment and volume are the pieces' until a caller sets its own.
+        ' Faces, edges, containment and volume are the pieces' until a caller sets its own; a surface body (no solid) has no volume.
         Public Sub New()
             IsSolid = True
             Visible = True
@@ -224,7 +224,7 @@ Namespace Inventor
             SetValue("Faces", New Faces())
             SetValue("Edges", New Edges())
             SetValue("IsPointInside", New Func(Of Object(), Object)(Function(a) Containment(a(0))))
-            SetValue("Volume", New Func(Of Object(), Object)(Function(a) Pieces.Sum(Function(x) If(x.Subtract, -CutVolume(x), x.Volume))))
+            SetValue("Volume", New Func(Of Object(), Object)(Function(a) If(CBool(IsSolid), Pieces.Sum(Function(x) If(x.Subtract, -CutVolume(x), x.Volume)), 0.0)))
         End Sub
 
         ' What a piece taken away takes: all its volume when it lies in a block of material and meets no
@@ -857,6 +857,49 @@ Namespace Inventor
                 Return box
             End Get
         End Property
+
+        ' The smallest box round the added pieces among boxes square to the axes or to a cylinder's axis (the
+        ' stand-in's blocks are square to the axes): its corner and its three edges, their lengths its sides.
+        Public ReadOnly Property OrientedMinimumRangeBox As OrientedBox
+            Get
+                Dim added = Pieces.Where(Function(x) Not x.Subtract).ToList()
+                Dim frames As New List(Of Double()()) From {New Double()() {New Double() {1, 0, 0}, New Double() {0, 1, 0}, New Double() {0, 0, 1}}}
+                For Each c In added.Where(Function(x) Not x.IsBlock)
+                    Dim p = Perpendicular(c.Axis)
+                    frames.Add({c.Axis, p, Cross(c.Axis, p)})
+                Next
+                Dim best As Double()() = Nothing, bestLo As Double() = Nothing, bestSize As Double() = Nothing
+                For Each f In frames
+                    Dim lo = {Double.MaxValue, Double.MaxValue, Double.MaxValue}, hi = {Double.MinValue, Double.MinValue, Double.MinValue}
+                    For k = 0 To 2
+                        For Each piece In added
+                            Dim span = Extent(piece, f(k))
+                            lo(k) = Math.Min(lo(k), span(0)) : hi(k) = Math.Max(hi(k), span(1))
+                        Next
+                    Next
+                    Dim size = {hi(0) - lo(0), hi(1) - lo(1), hi(2) - lo(2)}
+                    If best Is Nothing OrElse size(0) * size(1) * size(2) < bestSize(0) * bestSize(1) * bestSize(2) - 0.000000001 Then best = f : bestLo = lo : bestSize = size
+                Next
+                If added.Count = 0 Then bestLo = {0.0, 0, 0} : bestSize = {0.0, 0, 0}
+                Dim edge = Function(k As Integer) New Vector(best(k)(0) * bestSize(k), best(k)(1) * bestSize(k), best(k)(2) * bestSize(k))
+                Return New OrientedBox() With {.CornerPoint = ToPoint(Add3(Add3(Scale(best(0), bestLo(0)), Scale(best(1), bestLo(1))), Scale(best(2), bestLo(2)))),
+                                               .DirectionOne = edge(0), .DirectionTwo = edge(1), .DirectionThree = edge(2)}
+            End Get
+        End Property
+
+        ' How far the piece reaches along the unit direction u: its lowest and highest value of p · u.
+        Private Shared Function Extent(piece As BodyPiece, u As Double()) As Double()
+            If piece.IsBlock Then
+                Dim lo = 0.0, hi = 0.0
+                For i = 0 To 2
+                    lo += Math.Min(piece.Min(i) * u(i), piece.Max(i) * u(i)) : hi += Math.Max(piece.Min(i) * u(i), piece.Max(i) * u(i))
+                Next
+                Return {lo, hi}
+            End If
+            Dim s = Math.Sqrt(Math.Max(0, 1 - Dot(piece.Axis, u) ^ 2)), a = Dot(piece.Base, u), b = a + piece.Height * Dot(piece.Axis, u)
+            Dim r0 = piece.RadiusAt(0) * s, r1 = piece.RadiusAt(piece.Height) * s
+            Return {Math.Min(a - r0, b - r1), Math.Max(a + r0, b + r1)}
+        End Function
 
         ' The faces a ray from start along direction meets, nearest first, with the points met.
         Public Sub FindUsingRay(startPoint As Point, direction As UnitVector, radius As Double, ByRef locatedEntities As ObjectsEnumerator,

@@ -348,7 +348,7 @@ Namespace Inventor
     End Class
 
     ' A base feature puts a copy of each body of its definition into the part; its faces are the
-    ' feature's.
+    ' feature's. Its output as a surface makes each copy a surface body, no solid.
     Partial Public Class NonParametricBaseFeatures
         Private ReadOnly _def As PartComponentDefinition
 
@@ -366,6 +366,7 @@ Namespace Inventor
         Public Function AddByDefinition(definition As NonParametricBaseFeatureDefinition) As NonParametricBaseFeature
             Dim bodies = DirectCast(definition.BRepEntities, IEnumerable).Cast(Of SurfaceBody)().Select(Function(b) b.CopyBody()).ToList()
             For Each copy In bodies
+                If CInt(If(definition.OutputType, 0)) = BaseFeatureOutputTypeEnum.kSurfaceType Then copy.IsSolid = False
                 DirectCast(_def.SurfaceBodies(), StubCollection).AddItem(copy)
             Next
             Dim feature = Add(bodies, bodies.SelectMany(Function(b) b.FaceList.Cast(Of Face)()), CBool(If(definition.IsAssociative, False)))
