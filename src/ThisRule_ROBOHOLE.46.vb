@@ -458,7 +458,7 @@ Partial Public Class ThisRule_ROBOHOLE
                         planarSeatFace = faceProxy
                     End If
 
-                Case Inventor.SurfaceTypeEnum.kSphereSurface
+                Case Inventor.SurfaceTypeEnum.kConeSurface
                     If coneSeatFace Is Nothing Then
                         coneSeatFace = faceProxy
                     End If

@@ -12,7 +12,8 @@ Public Class HoleInsertTests
 
     ' The families of the project's library, bound in the binding editor and saved by one OK in this order: washers
     ' ISO 7089 by hole size, nuts ISO 4032 by thread, thread inserts M5 / M6 for M8 / M10 tapped holes, socket screws
-    ' ISO 4762 M8 and shoulder (fitted) screws ISO 7379 Ø8, each 20..40 mm.
+    ' ISO 4762 M8, shoulder (fitted) screws ISO 7379 Ø8, countersunk screws ISO 10642 M8 and dowels ISO 2338 Ø6, each
+    ' 20..40 mm.
     Private Sub Families()
         Dim lengths = {20, 25, 30, 40}
         FastenerBindingHelpers.SaveBindingList(_app, {
@@ -25,25 +26,39 @@ Public Class HoleInsertTests
             FamilyRow("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, lengths.Select(Function(l) New Object() {"M8x1.25", l}),
                       "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead"),
             FamilyRow("Łączniki", "ISO 7379", "ISO7379", {"DIAMETER", "LENGTH"}, lengths.Select(Function(l) New Object() {8, l}),
-                      "ŚRUBA PASOWANA ISO 7379", "DIAMETER", "LENGTH", "Shoulder")})
+                      "ŚRUBA PASOWANA ISO 7379", "DIAMETER", "LENGTH", "Shoulder"),
+            FamilyRow("Łączniki", "ISO 10642", "ISO10642", {"THREAD", "LENGTH"}, lengths.Select(Function(l) New Object() {"M8x1.25", l}),
+                      "ŚRUBA ISO 10642", "THREAD", "LENGTH", "Countersunk"),
+            FamilyRow("Łączniki", "ISO 2338", "ISO2338", {"DIAMETER", "LENGTH"}, lengths.Select(Function(l) New Object() {6, l}),
+                      "KOŁEK ISO 2338", "DIAMETER", "LENGTH", "", "Dowel")})
     End Sub
 
     ' AUTO ŚRUBY (1) on Ø9 holes, ŚRUBY PASOWANE (2) on Ø8 holes, in plate A (z 20..30 mm) on plate B (z 0..20 mm):
     ' each hole's edge on A's top picked, then B's hole edge at its bottom as that screw's length limit (30 mm): the
-    ' screw of the binding the toolbar shows for the mode, 30 mm, on A.
+    ' screw of the binding the toolbar shows for the mode, 30 mm, on A. AUTO also on a countersunk M8 hole drilled into
+    ' A's top at x 50 mm (Ø9, its cone Ø18 x 90°): its Ø9 rim under the cone picked, then B's edge: the countersunk screw.
     <Theory>
-    <InlineData(1, 0.45, "ISO 4762 M8x1.25 30.ipt @ A:1")>
-    <InlineData(2, 0.4, "ISO 7379 8 30.ipt @ A:1")>
-    Public Sub ScrewModesPutTheShownBindingsScrewIntoEachPickedHole(mode As Integer, holeRadius As Double, screw As String)
+    <InlineData(1, 0.45, "ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 10642 M8x1.25 30.ipt @ A:1")>
+    <InlineData(2, 0.4, "ISO 7379 8 30.ipt @ A:1", "")>
+    Public Sub ScrewModesPutTheShownBindingsScrewIntoEachPickedHole(mode As Integer, holeRadius As Double, screw As String, countersunk As String)
         Families()
         Dim a = Plate("A.ipt", 2, 3, holeRadius)
         Dim b = Plate("B.ipt", 0, 2, 0.34)
+        If countersunk <> "" Then
+            Dim sketch = a.ComponentDefinition.Sketches.Add(FaceZ(a, 1))
+            Dim pts = _app.TransientObjects.CreateObjectCollection()
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(5, 3, 3))))
+            a.ComponentDefinition.Features.HoleFeatures.AddCSinkByThroughAllExtent(pts, 0.9, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+            a.Save()
+        End If
         Dim occs = Assembly(a, b)
 
-        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:" & mode},
-                    HoleEdge(occs(0), a, 3, 3), HoleEdge(occs(1), b, 3, 0), HoleEdge(occs(0), a, 7, 3), HoleEdge(occs(1), b, 7, 0), Nothing)
+        Dim picks = {HoleEdge(occs(0), a, 3, 3), HoleEdge(occs(1), b, 3, 0), HoleEdge(occs(0), a, 7, 3), HoleEdge(occs(1), b, 7, 0)}.ToList()
+        If countersunk <> "" Then picks.AddRange({HoleEdge(occs(0), a, 5, 2.55), HoleEdge(occs(1), b, 3, 0)})
+        picks.Add(Nothing)
+        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:" & mode}, picks.ToArray())
 
-        Assert.Equal({screw, screw}, Screws())
+        Assert.Equal(If(countersunk = "", {screw, screw}, {screw, screw, countersunk}), Screws())
     End Sub
 
     ' PODKŁADKI (3) and NAKRĘTKI (4) on the Ø9 (M8 clearance) holes of a plate, WKŁADKI (5) on its Ø6.8 (M8 tap
