@@ -970,6 +970,21 @@ Partial Public Class ThisRule_ROBOHOLE
 
     End Function
 
+    ''' <summary>
+    ''' MANUAL's DŁUGOŚĆ: the lengths (mm) of the bound family's rows of the size given (its
+    ''' diameter, "M8" for M8x1.25 rows), read as the JOIN catalogue reads them; none for a family
+    ''' without rows or a binding without a length column.
+    ''' </summary>
+    Private Function GetManualInsertCatalogLengths(bindingDisplayName As String, sizeText As String) As IEnumerable(Of String)
+        Dim binding As FastenerBindingRow = ResolveJoinBindingByDisplayName(bindingDisplayName)
+        Dim snap As FastenerFamilySnapshotDto = FindJoinFamilySnapshotForBinding(binding)
+        Dim sizeMm As Double = 0.0, rowMm As Double = 0.0
+        If Not IsJoinFamilySnapshotUsable(snap) OrElse Not TryParseManualDiameterMm(sizeText, sizeMm) Then Return New String() {}
+        Return snap.Rows.Select(Function(r) BuildJoinCatalogMatchFromSnapshotRowForBinding(r, binding)).
+            Where(Function(m) m IsNot Nothing AndAlso TryParseManualDiameterMm(m.PrimaryNormalized, rowMm) AndAlso Math.Abs(rowMm - sizeMm) < 0.001).
+            Select(Function(m) m.LengthMm).Distinct().OrderBy(Function(l) l).Select(Function(l) l.ToString("0.###", CultureInfo.InvariantCulture)).ToList()
+    End Function
+
     Private Function ManualInsertAutoScrewLengthPerMountEnabled() _
     As Boolean
 

@@ -21,6 +21,7 @@ Partial Public Class ThisRule_ROBOHOLE
         miniToolBar = New Toolbar_ROBOHOLE(app)
         AddHandler miniToolBar.ToolbarChanged, AddressOf OnToolbarChanged
         AddHandler miniToolBar.RequestClose, AddressOf OnToolbarRequestClose
+        miniToolBar.SetManualInsertLengthSource(AddressOf GetManualInsertCatalogLengths)
 
         _picker = New RoboPicker(app)
         AddHandler _picker.TargetFacePicked, AddressOf OnPickerTargetFacePicked

@@ -702,8 +702,10 @@ Partial Public Class ThisRule_ROBOHOLE
                                                                         .ResolvedFromRange = fromRange, .BindingDisplayName = req.ManualInsertBindingDisplayName,
                                                                         .RequiredLengthMm = GetManualMountRequiredLengthMm(m)}
                         If role = RoboManualFastenerRole.StandardScrew OrElse role = RoboManualFastenerRole.Dowel Then
-                            ' A screw or dowel is as long as the mount's limit (DŁUGOŚĆ holds only AUTO).
-                            If item.RequiredLengthMm <= 0.0 Then item.ErrorText = "brak limitu długości"
+                            ' A screw or dowel is as long as the length chosen in DŁUGOŚĆ (MANUAL asks no limit).
+                            Dim chosenMm As Double = 0.0
+                            If TryParseJoinLengthMm(req.ManualInsertLengthValueText, chosenMm) Then item.RequiredLengthMm = chosenMm
+                            If item.RequiredLengthMm <= 0.0 Then item.ErrorText = "nie wybrano długości (DŁUGOŚĆ: AUTO)"
                             screwItems.Add(item)
                             Continue For
                         End If

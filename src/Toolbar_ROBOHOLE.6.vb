@@ -575,6 +575,7 @@ Partial Public Class Toolbar_ROBOHOLE
                             If ShouldSuppressJoinBindingOnSelect(cb) Then Exit Sub
                             If _activeMode = RoboHoleMode.Insert Then
                                 SaveManualInsertBindingSelections(True)
+                                RefreshManualInsertLengthValues()
                             ElseIf role = RoboToolbarBindingRole.Screw Then
                                 SaveCurrentVisibleJoinScrewBindingToCurrentBucket()
                             Else
@@ -641,7 +642,7 @@ Partial Public Class Toolbar_ROBOHOLE
         _dropDownManualInsertMode = AddDropdown("RH_ManualInsertMode", manualModes.Select(Function(m) RoboManualInsertModeMeta.Caption(m)), "Rodzaj wstawianych normaliów", AddressOf ApplyManualInsertModeFromDropdownText)
         _comboBoxManualInsertBinding = AddBindingCombo("RH_ManualInsertBinding", "NORMALIA", _lblManualInsertBinding, RoboToolbarBindingRole.NoneRole)
         _lblManualInsertPrimaryValue = _toolBar.Controls.AddLabel("RH_ManualInsertPrimaryLabel", "ROZMIAR", "Rozmiar z katalogu")
-        _comboBoxManualInsertPrimaryValue = AddCombo("RH_ManualInsertPrimary", "Rozmiar z katalogu", ScrewSizes, "M8")
+        _comboBoxManualInsertPrimaryValue = AddCombo("RH_ManualInsertPrimary", "Rozmiar z katalogu", ScrewSizes, "M8", Sub(cb) RefreshManualInsertLengthValues())
         _lblManualInsertLengthValue = _toolBar.Controls.AddLabel("RH_ManualInsertLengthLabel", "DŁUGOŚĆ", "Długość z katalogu")
         _comboBoxManualInsertLengthValue = AddCombo("RH_ManualInsertLength", "Długość z katalogu", {"AUTO"}, "AUTO")
 
@@ -1079,6 +1080,24 @@ Partial Public Class Toolbar_ROBOHOLE
         Dim all As New List(Of String) From {"BRAK"}
         all.AddRange(_joinBindingOptions.Select(Function(o) o.DisplayName).Distinct())
         FillBindingCombo(_comboBoxManualInsertBinding, all, RoboToolbarBindingRole.NoneRole, "", force)
+        RefreshManualInsertLengthValues()
+    End Sub
+
+    ''' <summary>
+    ''' MANUAL's DŁUGOŚĆ: AUTO and the lengths the bound family's rows hold for the size shown, as
+    ''' ThisRule_ROBOHOLE reads them (SetManualInsertLengthSource); a chosen length still listed stays.
+    ''' </summary>
+    Private Sub RefreshManualInsertLengthValues()
+        Dim lengths As IEnumerable(Of String) = If(_manualInsertLengthsOf Is Nothing, New String() {},
+                                                   _manualInsertLengthsOf(SelectedManualInsertBindingDisplayName, SelectedManualInsertPrimaryValueText))
+        FillCombo(_comboBoxManualInsertLengthValue, {"AUTO"}.Concat(lengths), SafeSelectedComboText(_comboBoxManualInsertLengthValue), "Długość z katalogu")
+    End Sub
+
+    Private _manualInsertLengthsOf As Func(Of String, String, IEnumerable(Of String))
+
+    Public Sub SetManualInsertLengthSource(lengthsOf As Func(Of String, String, IEnumerable(Of String)))
+        _manualInsertLengthsOf = lengthsOf
+        RefreshManualInsertLengthValues()
     End Sub
 
     Private Sub SaveManualInsertBindingSelections(forceSave As Boolean)

@@ -78,22 +78,24 @@ Public Class HoleInsertTests
         Assert.Equal({part, part}, Screws())
     End Sub
 
-    ' MANUAL (6) on the Ø9 holes of a plate: its binding combo shows BRAK, so the user chooses one there; the size
-    ' combo as shown (M8). The washer binding puts the washer for size 8 on each picked edge, the nut binding the M8
-    ' nut; the socket screw binding none: MANUAL asks no length limit (GetManualInsertLengthModeForMode gives it
-    ' none), so the screw has no length and the user is told.
+    ' MANUAL (6) on the Ø9 holes of a plate: the user chooses the binding, then the size (ROZMIAR) and, for a screw or
+    ' a dowel, one of the lengths DŁUGOŚĆ then lists from the bound family's rows. The washer binding puts the washer
+    ' for size 8 on each picked edge, the nut binding the M8 nut, the socket screw binding M8 x 25, the dowel binding
+    ' Ø6 x 20.
     <Theory>
-    <InlineData("PODKŁADKA ISO 7089", "ISO 7089 8.ipt @ A:1")>
-    <InlineData("NAKRĘTKA ISO 4032", "ISO 4032 M8x1.25.ipt @ A:1")>
-    <InlineData("ŚRUBA ISO 4762", "")>
-    Public Sub ManualPutsTheChosenBindingsPartOfTheShownSize(binding As String, part As String)
+    <InlineData("PODKŁADKA ISO 7089", "M8", "AUTO", "ISO 7089 8.ipt @ A:1")>
+    <InlineData("NAKRĘTKA ISO 4032", "M8", "AUTO", "ISO 4032 M8x1.25.ipt @ A:1")>
+    <InlineData("ŚRUBA ISO 4762", "M8", "25", "ISO 4762 M8x1.25 25.ipt @ A:1")>
+    <InlineData("KOŁEK ISO 2338", "M6", "20", "ISO 2338 6 20.ipt @ A:1")>
+    Public Sub ManualPutsTheChosenBindingsPartOfTheShownSize(binding As String, size As String, length As String, part As String)
         Families()
         Dim a = Plate("A.ipt", 0, 1, 0.45)
         Dim occ = Assembly(a).Single()
 
-        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:6", "RH_ManualInsertBinding:" & binding}, HoleEdge(occ, a, 3, 1), HoleEdge(occ, a, 7, 1), Nothing)
+        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:6", "RH_ManualInsertBinding:" & binding, "RH_ManualInsertPrimary:" & size, "RH_ManualInsertLength:" & length},
+                    HoleEdge(occ, a, 3, 1), HoleEdge(occ, a, 7, 1), Nothing)
 
-        Assert.Equal(If(part = "", {}, {part, part}), Screws())
+        Assert.Equal({part, part}, Screws())
     End Sub
 
 End Class

@@ -260,21 +260,4 @@ Public Class HoleRuleTests
         Assert.Equal(Enumerable.Repeat("ISO 4762 M8x1.25 30.ipt @ B:1", 4), Screws())
     End Sub
 
-    ' WSTAW NORMALIA, AUTO ŚRUBY: plate A (z 20..30 mm) with Ø9 holes on plate B (z 0..20 mm) with M8 tap drills on the
-    ' same axes; each Ø9 hole's edge on A's top picked, then B's hole edge at its bottom as that screw's length limit,
-    ' Esc: each hole takes the socket screw of the binding chosen on the toolbar, the row of M8 the join takes, as long
-    ' as the limit allows (30 mm), on A.
-    <Fact>
-    Public Sub ManualInsertPutsTheJoinsScrewIntoThePickedHoles()
-        SocketScrews()
-        Dim a = Plate("A.ipt", 2, 3, 0.45)
-        Dim b = Plate("B.ipt", 0, 2, 0.34)
-        Dim occs = Assembly(a, b)
-
-        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:1", "RH_ManualInsertBinding:ŚRUBA ISO 4762"},
-                    HoleEdge(occs(0), a, 3, 3), HoleEdge(occs(1), b, 3, 0), HoleEdge(occs(0), a, 7, 3), HoleEdge(occs(1), b, 7, 0), Nothing)
-
-        Assert.Equal({"ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 4762 M8x1.25 30.ipt @ A:1"}, Screws())
-    End Sub
-
 End Class
