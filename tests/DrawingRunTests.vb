@@ -181,17 +181,22 @@ Public Class DrawingRunTests
         Assert.All(tags, Sub(b) Assert.False(b.MinPoint.Y <= y AndAlso y <= b.MaxPoint.Y AndAlso b.MaxPoint.X > main.Left AndAlso b.MinPoint.X < main.Left + main.Width, $"{b.MinPoint.X} {b.MinPoint.Y} {b.MaxPoint.X} {b.MaxPoint.Y} at {y}"))
     End Sub
 
+    ' ROBO DRAW of the active assembly as its button starts it (manual mode), Main's assembly steps between its spinner calls.
+    Private Function RoboDrawAssembly() As Dictionary(Of String, Object)
+        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.Assy}, {"screenFrozen", False},
+            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
+        Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "ZespolOtworzRysunek", "ZespolTworzWidok", "ZespolAnalizujListe",
+              "ZespolDopasujArkusz", "ZespolRozmiescWidoki", "ZespolListaCzesci", "ZespolAktualizujRysunek", "ZespolBalonyISymbole", "ZespolZapisz")
+        Return state
+    End Function
+
     ' ROBO DRAW of an assembly as its button starts it (manual mode), Main's assembly steps between its
     ' spinner calls: two plates side by side make a base view of 20 x 6 cm at its scale, the analysis finds
     ' the parts list it needs, balloons and symbols are placed, and the drawing is saved as Drawings\Z2.idw.
     <Fact>
     Public Sub RoboDrawDrawsAnAssemblyAndSavesIt()
         Assembly("Z2", Plate("P6", 10, 6, 1, 0.34, 2, 3), Plate("P7", 10, 6, 1, 0.34, 2, 3))
-        Dim state As New Dictionary(Of String, Object) From {{"tg", _app.TransientGeometry}, {"rodzajSymbolu", TypSymbolu.Assy}, {"screenFrozen", False},
-            {"ustawieniaSymboli", SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name)}}
-
-        Steps(New ThisRule_Draw(_app, Nothing), state, "PobierzIPodmienModelZRysunku", "ZespolOtworzRysunek", "ZespolTworzWidok", "ZespolAnalizujListe",
-              "ZespolDopasujArkusz", "ZespolRozmiescWidoki", "ZespolListaCzesci", "ZespolAktualizujRysunek", "ZespolBalonyISymbole", "ZespolZapisz")
+        Dim state = RoboDrawAssembly()
 
         Assert.False(CType(state("ZespolZapisz"), RoboSaver.WynikAktualizacji).BladZapisu)
         Assert.True(CType(state("analizatorTabel"), AnalizaTabeliIRzutow).TabelaPotrzebna)
@@ -445,7 +450,8 @@ Public Class DrawingRunTests
     ' (a pick left queued is not asked for); the contour is their outline seen along the view. The drilled plate's is
     ' its rectangle, 4 points, which the automatic run declines (KonturProcessor: a rectangle-like outline needs 9):
     ' no ROBO_KONTUR point, no KONTUR table. The L keeps its six corners; the block its outline with the round's arc.
-    ' The block's side view WIDOK LEWY (z across, y up) keeps, reopened, the groove's ordinates from its corner: z 3; y 3 to 6.
+    ' The block's side view WIDOK LEWY (z across, y up) keeps, reopened, the groove's ordinates from its corner: z 3; y 3 to 6;
+    ' its main view measures the block over its round, 130 mm. ROBO DRAW of the assembly after it balloons every part's row.
     <Fact>
     Public Sub MassDrawKeepsTheContourOfAnLAndARoundedEndNotOfADrilledRectangleAndDimensionsASideGroove()
         Dim tg = _app.TransientGeometry, brep = _app.TransientBRep, box = tg.CreateBox()
@@ -458,7 +464,7 @@ Public Class DrawingRunTests
         Dim block = brep.CreateSolidBlock(box)
         brep.DoBoolean(block, brep.CreateSolidCylinderCone(tg.CreatePoint(10, 3, 0), tg.CreatePoint(10, 3, 3), 3, 3, 3), BooleanTypeEnum.kBooleanTypeUnion)
         Dim part = Grooved("R1", block)
-        Assembly("Z4", Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3), ell, part)
+        Dim asm = Assembly("Z4", Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3), ell, part)
         Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
         MassDrawUpToItsList(mass, state)
         _app.CommandManager.PickAnswers.Enqueue(part.ComponentDefinition.SurfaceBodies(1).Faces(1))
@@ -486,6 +492,14 @@ Public Class DrawingRunTests
             Function(o) o.Members.Cast(Of OrdinateDimension)().Select(Function(m) CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d)).ToList()).ToList()
         Assert.Equal({0.0, 3}, sets(0).Select(Function(p) Math.Round((p.X - v.Left) / v.Scale, 6)))
         Assert.Equal({0.0, 3, 4, 5, 6}, sets(1).Select(Function(p) Math.Round((p.Y - v.Top + v.Height) / v.Scale, 6)))
+        ' The round's bulge counts: the block's overall length reads 130 (its height 60, the round's R 30).
+        Assert.Equal({"WIDOK1 130", "WIDOK1 60", "WIDOK LEWY 30", "WIDOK1 R 30"}, CType(saved.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(
+            Function(d) $"{CType(CType(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent.Name} {If(TypeOf d Is LinearGeneralDimension, "", "R ")}{Math.Round(d.ModelValue * 10, 6)}"))
+        ' ROBO DRAW of the assembly then balloons each part's row, the block's on its round.
+        asm.Activate()
+        RoboDrawAssembly()
+        Dim rows = CType(sheet("Z4").PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)()
+        Assert.Equal({"L1", "P1", "R1"}, rows.Where(Function(r) r.Ballooned).Select(Function(r) CStr(r(1).Value)).OrderBy(Function(n) n))
     End Sub
 
     ' A part of the body given, imported, with a half-round groove (r 1) cut 8 deep into its left face along its
@@ -588,7 +602,7 @@ Public Class DrawingRunTests
         Dim sheet = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "W1.idw")), DrawingDocument).Sheets(1)
         Dim dims = CType(sheet.DrawingDimensions, DrawingDimensions)
         Assert.Equal({"DiameterGeneralDimension WIDOK PRAWY 4", "LinearGeneralDimension WIDOK1 10", "LinearGeneralDimension WIDOK1 3"}, dims.GeneralDimensions.Cast(Of DrawingDimension)().Select(
-                     Function(d) TypeName(d) & " " & CType(CType(d.Intent, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round(d.ModelValue, 6)))
+                     Function(d) TypeName(d) & " " & CType(CType(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round(d.ModelValue, 6)))
         Dim side = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(v) v.Name = "WIDOK1")
         Dim ordinates = dims.OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Single().Members.Cast(Of OrdinateDimension)()
         Assert.Equal({0.0, 6}, ordinates.Select(Function(m) Math.Round((CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d).X - side.Left) / side.Scale, 6)))
@@ -613,7 +627,7 @@ Public Class DrawingRunTests
         Dim sheet = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "W2.idw")), DrawingDocument).Sheets(1)
         Dim dims = CType(sheet.DrawingDimensions, DrawingDimensions)
         Assert.Equal({"WIDOK1 4", "C 10", "C 3", "C 0.85", "C 2"}, dims.GeneralDimensions.Cast(Of DrawingDimension)().Select(
-                     Function(d) CType(CType(d.Intent, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round(d.ModelValue, 6)))
+                     Function(d) CType(CType(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round(d.ModelValue, 6)))
         Dim c = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(v) v.Name = "C")
         Dim ordinates = dims.OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Single().Members.Cast(Of OrdinateDimension)()
         Assert.Equal({"C 0", "C 6"}, ordinates.Select(Function(m) CType(CType(m.Intent, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round((CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d).X - c.Left) / c.Scale, 6)))

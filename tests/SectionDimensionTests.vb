@@ -227,7 +227,7 @@ Public Class SectionDimensionTests
         Assert.Equal(1.0, curve.StartPoint.DistanceTo(curve.EndPoint), 6)
         Dim spot = Function(p As Point2d) If(p Is Nothing, "-", $"{Math.Round(p.X, 6)} {Math.Round(p.Y, 6)}")
         Dim texts = Function(s As Sheet) Dims(s).Concat(CType(s.DrawingNotes, DrawingNotes).HoleThreadNotes.Cast(Of DrawingDimension)()).
-            Select(Function(d) $"{d.Text.Text} {spot(d.Text.Origin)} on {spot(TryCast(CType(d.Intent, GeometryIntent).Geometry, DrawingCurve)?.StartPoint)} {spot(TryCast(CType(d.Intent, GeometryIntent).Geometry, DrawingCurve)?.EndPoint)}").ToArray()
+            Select(Function(d) $"{d.Text.Text} {spot(d.Text.Origin)} on {spot(TryCast(CType(If(d.IntentOne, d.Intent), GeometryIntent).Geometry, DrawingCurve)?.StartPoint)} {spot(TryCast(CType(If(d.IntentOne, d.Intent), GeometryIntent).Geometry, DrawingCurve)?.EndPoint)}").ToArray()
         Dim folder = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "evtavo-section-" & Guid.NewGuid().ToString("N"))).FullName
         def.Document.SaveAs(IO.Path.Combine(folder, "P.ipt"), False) : CType(sheet.Parent, DrawingDocument).SaveAs(IO.Path.Combine(folder, "P.idw"), False)
         Assert.Equal(texts(sheet), texts(CType(New Inventor.Application().Documents.Open(IO.Path.Combine(folder, "P.idw")), DrawingDocument).Sheets(1)))

@@ -22,19 +22,22 @@ Namespace Inventor
             ElseIf c IsNot Nothing AndAlso where IsNot Nothing AndAlso TypeOf where IsNot GeometryIntent Then
                 Dim r = CDbl(If(c.GetValue("Radius"), 0.0)), ctr = c.CenterPoint
                 Dim round = c.ProjectedCurveType IsNot Nothing AndAlso CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d
+                Dim arc = c.ProjectedCurveType IsNot Nothing AndAlso CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d
                 Select Case CType(where, PointIntentEnum)
                     Case PointIntentEnum.kStartPointIntent : p = c.StartPoint
                     Case PointIntentEnum.kEndPointIntent : p = c.EndPoint
                     Case PointIntentEnum.kMidPointIntent : p = c.MidPoint
                     Case PointIntentEnum.kCenterPointIntent : p = ctr
                     Case Else
-                        If Not round Then Throw New ArgumentException("The curve has no such point.")
+                        ' A circle has its four points at 0, 90, 180 and 270 degrees; an arc those that lie on it.
+                        If Not round AndAlso Not arc Then Throw New ArgumentException("The curve has no such point.")
                         Select Case CType(where, PointIntentEnum)
                             Case PointIntentEnum.kCircularLeftPointIntent : p = New Point2d(ctr.X - r, ctr.Y)
                             Case PointIntentEnum.kCircularRightPointIntent : p = New Point2d(ctr.X + r, ctr.Y)
                             Case PointIntentEnum.kCircularTopPointIntent : p = New Point2d(ctr.X, ctr.Y + r)
                             Case Else : p = New Point2d(ctr.X, ctr.Y - r)
                         End Select
+                        If arc AndAlso Not c.OnArc(Math.Atan2(p.Y - ctr.Y, p.X - ctr.X)) Then p = Nothing
                 End Select
                 If p Is Nothing Then Throw New ArgumentException("The curve has no such point.")
             End If
@@ -53,15 +56,38 @@ Namespace Inventor
         End Function
     End Class
 
-    ' A drawing curve's range on the sheet: its circle's square, or its two ends.
+    ' A drawing curve's range on the sheet: its circle's square, or its two ends and, for an arc, the points
+    ' of its circle (at 0, 90, 180 and 270 degrees) that lie on it.
     Partial Public Class DrawingCurve
         Friend Function Extent() As Box2d
             If CType(ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
                 Dim r = CDbl(GetValue("Radius"))
                 Return New Box2d() With {.MinPoint = New Point2d(CenterPoint.X - r, CenterPoint.Y - r), .MaxPoint = New Point2d(CenterPoint.X + r, CenterPoint.Y + r)}
             End If
-            Return New Box2d() With {.MinPoint = New Point2d(Math.Min(StartPoint.X, EndPoint.X), Math.Min(StartPoint.Y, EndPoint.Y)),
-                                     .MaxPoint = New Point2d(Math.Max(StartPoint.X, EndPoint.X), Math.Max(StartPoint.Y, EndPoint.Y))}
+            Dim pts As New List(Of Point2d) From {StartPoint, EndPoint}
+            If CType(ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d Then
+                Dim r = CDbl(GetValue("Radius"))
+                For k = 0 To 3
+                    If OnArc(k * Math.PI / 2) Then pts.Add(New Point2d(CenterPoint.X + r * Math.Cos(k * Math.PI / 2), CenterPoint.Y + r * Math.Sin(k * Math.PI / 2)))
+                Next
+            End If
+            Return New Box2d() With {.MinPoint = New Point2d(pts.Min(Function(p) p.X), pts.Min(Function(p) p.Y)), .MaxPoint = New Point2d(pts.Max(Function(p) p.X), pts.Max(Function(p) p.Y))}
+        End Function
+
+        ' An arc's start angle about its centre, and how far it runs from its start counter-clockwise to its end.
+        Friend Function ArcStart() As Double
+            Return Math.Atan2(StartPoint.Y - CenterPoint.Y, StartPoint.X - CenterPoint.X)
+        End Function
+
+        Friend Function ArcSweep() As Double
+            Dim a = Math.Atan2(EndPoint.Y - CenterPoint.Y, EndPoint.X - CenterPoint.X) - ArcStart()
+            Return If(a <= 0, a + 2 * Math.PI, a)
+        End Function
+
+        ' Whether the arc's circle at that angle (about its centre) lies on the arc.
+        Friend Function OnArc(angle As Double) As Boolean
+            Dim d = ((angle - ArcStart()) Mod (2 * Math.PI) + 2 * Math.PI) Mod (2 * Math.PI)
+            Return d <= ArcSweep() + 0.000000001 OrElse d >= 2 * Math.PI - 0.000000001
         End Function
     End Class
 
@@ -72,19 +98,20 @@ Namespace Inventor
         Protected Overrides Function Invoke(name As String, args As Object()) As Object
             If Curve Is Nothing OrElse HasValue(name) Then Return MyBase.Invoke(name, args)
             Dim round = CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d
+            Dim arc = CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d
             Select Case name
                 Case "GetEndPoints"
                     Dim s = DirectCast(args(0), Double()), e = DirectCast(args(1), Double())
                     s(0) = Curve.StartPoint.X : s(1) = Curve.StartPoint.Y : e(0) = Curve.EndPoint.X : e(1) = Curve.EndPoint.Y
                     Return Nothing
-                Case "GetParamExtents" : Return New Double() {0, If(round, 2 * Math.PI, 1.0)}
+                Case "GetParamExtents" : Return If(arc, New Double() {Curve.ArcStart(), Curve.ArcStart() + Curve.ArcSweep()}, New Double() {0, If(round, 2 * Math.PI, 1.0)})
                 Case "GetLengthAtParam" : Return (CDbl(args(1)) - CDbl(args(0))) * Whole()
                 Case "GetParamAtLength" : Return CDbl(args(0)) + CDbl(args(1)) / Whole()
                 Case "GetPointAtParam"
-                    ' A line from 0 (start) to 1 (end); a circle by its angle from its start point.
+                    ' A line from 0 (start) to 1 (end); a circle or an arc by its angle about its centre.
                     Dim t = DirectCast(args(0), Double()), xy = DirectCast(args(1), Double())
                     For k = 0 To t.Length - 1
-                        Dim q = If(round, New Point2d(Curve.CenterPoint.X + CDbl(Curve.GetValue("Radius")) * Math.Cos(t(k)), Curve.CenterPoint.Y + CDbl(Curve.GetValue("Radius")) * Math.Sin(t(k))),
+                        Dim q = If(round OrElse arc, New Point2d(Curve.CenterPoint.X + CDbl(Curve.GetValue("Radius")) * Math.Cos(t(k)), Curve.CenterPoint.Y + CDbl(Curve.GetValue("Radius")) * Math.Sin(t(k))),
                                    New Point2d(Curve.StartPoint.X + t(k) * (Curve.EndPoint.X - Curve.StartPoint.X), Curve.StartPoint.Y + t(k) * (Curve.EndPoint.Y - Curve.StartPoint.Y)))
                         xy(2 * k) = q.X : xy(2 * k + 1) = q.Y
                     Next
@@ -104,6 +131,12 @@ Namespace Inventor
                 If CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
                     off = Math.Abs(p.DistanceTo(Curve.CenterPoint) - CDbl(Curve.GetValue("Radius")))
                     t = Math.Atan2(p.Y - Curve.CenterPoint.Y, p.X - Curve.CenterPoint.X)
+                ElseIf CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d Then
+                    ' An arc from its start angle on; past its end, the nearer end's.
+                    t = ((Math.Atan2(p.Y - Curve.CenterPoint.Y, p.X - Curve.CenterPoint.X) - Curve.ArcStart()) Mod (2 * Math.PI) + 2 * Math.PI) Mod (2 * Math.PI)
+                    off = Math.Abs(p.DistanceTo(Curve.CenterPoint) - CDbl(Curve.GetValue("Radius")))
+                    If t > Curve.ArcSweep() Then off = Math.Min(p.DistanceTo(a), p.DistanceTo(b)) : t = If(p.DistanceTo(a) <= p.DistanceTo(b), 0, Curve.ArcSweep())
+                    t += Curve.ArcStart()
                 Else
                     Dim dx = b.X - a.X, dy = b.Y - a.Y
                     t = Math.Max(0, Math.Min(1, ((p.X - a.X) * dx + (p.Y - a.Y) * dy) / (dx * dx + dy * dy)))
@@ -114,15 +147,19 @@ Namespace Inventor
             Next
         End Sub
 
-        ' Length per unit of parameter: a line's length, a circle's radius.
+        ' Length per unit of parameter: a line's length, a circle's or an arc's radius.
         Private Function Whole() As Double
-            If CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then Return CDbl(Curve.GetValue("Radius"))
+            If CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d OrElse CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d Then Return CDbl(Curve.GetValue("Radius"))
             Return Curve.StartPoint.DistanceTo(Curve.EndPoint)
         End Function
     End Class
 
-    ' A drawing curve segment's geometry: its line or circle, with the curve's evaluator.
+    ' A drawing curve segment's geometry: its line, arc or circle, with the curve's evaluator.
     Partial Public Class LineSegment2d
+        Public Property Evaluator As Curve2dEvaluator
+    End Class
+
+    Partial Public Class Arc2d
         Public Property Evaluator As Curve2dEvaluator
     End Class
 
@@ -338,7 +375,8 @@ Namespace Inventor
         Friend Function Keep(d As DrawingDimension, textOrigin As Point2d, intentOne As Object, intentTwo As Object, type As Object) As DrawingDimension
             If d.GetValue("Text") Is Nothing Then d.SetValue("Text", New DimensionText() With {.Dimension = d, .Origin = textOrigin?.Copy()})
             If d.GetValue("Tolerance") Is Nothing Then d.SetValue("Tolerance", New DimensionTolerance() With {.Dimension = d})
-            d.SetValue("IntentOne", intentOne) : d.SetValue("Intent", intentOne) : d.SetValue("IntentTwo", intentTwo)
+            d.SetValue("IntentOne", intentOne) : d.SetValue("IntentTwo", intentTwo)
+            If TypeOf d IsNot LinearGeneralDimension AndAlso TypeOf d IsNot AngularGeneralDimension Then d.SetValue("Intent", intentOne)
             d.SetValue("DimensionType", type)
             d.SetValue("ModelValue", If(TypeOf d Is DiameterGeneralDimension, Diameter(intentOne), Measure(intentOne, intentTwo, type)))
             d.Owners = {Me, Owner}
@@ -487,7 +525,7 @@ Namespace Inventor
             End Get
         End Property
 
-        ' What the dimension stands on: one intent (a radius or diameter), or two.
+        ' What a radius or diameter stands on: its one intent (a linear or angular dimension has IntentOne and IntentTwo).
         Public ReadOnly Property Intent As Object
             Get
                 Return GetValue("Intent")

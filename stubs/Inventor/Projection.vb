@@ -187,6 +187,20 @@ Namespace Inventor
                     Dim p = At(q, kv.Value)
                     grow(Dot(p, U), Dot(p, V))
                 Next
+                Dim arc = TryCast(e.Geometry, Arc3d)
+                If arc Is Nothing Then Continue For
+                ' An arc (about its normal from its start to its end) also reaches the points of its circle
+                ' farthest along U, V and back that lie on it.
+                Dim ac = At(arc.Center, kv.Value), s = Sub3(At(arc.StartPoint, kv.Value), ac), f = Sub3(At(arc.EndPoint, kv.Value), ac)
+                Dim t = Cross(Unit(Along(arc.Normal, kv.Value)), s), sweep = Math.Atan2(Dot(f, t), Dot(f, s))
+                If sweep <= 0 Then sweep += 2 * Math.PI
+                For Each d In {U, V, BodyMath.Scale(U, -1), BodyMath.Scale(V, -1)}
+                    Dim a = Math.Atan2(Dot(d, t), Dot(d, s))
+                    If a < 0 Then a += 2 * Math.PI
+                    If a > sweep Then Continue For
+                    Dim p = Add3(ac, Add3(BodyMath.Scale(s, Math.Cos(a)), BodyMath.Scale(t, Math.Sin(a))))
+                    grow(Dot(p, U), Dot(p, V))
+                Next
             Next
             Return box
         End Function
@@ -565,7 +579,7 @@ Namespace Inventor
             ev.RangeBox = c.Extent()
             Dim s As New DrawingCurveSegment() With {.Parent = c, .StartPoint = a, .EndPoint = b, .Visible = True,
                 .Geometry = If(CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d, CObj(New Circle2d() With {.Evaluator = ev}),
-                               If(CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d, CObj(New Arc2d() With {.StartPoint = a, .EndPoint = b}),
+                               If(CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d, CObj(New Arc2d() With {.StartPoint = a, .EndPoint = b, .Evaluator = ev}),
                                New LineSegment2d() With {.StartPoint = a, .EndPoint = b, .Evaluator = ev}))}
             c.Segments = New DrawingCurveSegments() : c.Segments.AddItem(s)
             Return True
