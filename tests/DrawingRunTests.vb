@@ -658,8 +658,9 @@ Public Class DrawingRunTests
         For i = 0 To 2
             Dim sheet = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "S" & i & ".idw")), DrawingDocument).Sheets(1)
             Dim dims = CType(sheet.DrawingDimensions, DrawingDimensions), viewOf = Function(g As Object) CType(CType(CType(g, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView)
+            Dim Size = Function(v As DrawingView) $"{Math.Round(v.Width / v.Scale, 6)}x{Math.Round(v.Height / v.Scale, 6)}"
             Assert.Equal({"DiameterGeneralDimension 4x4 4", "LinearGeneralDimension 10x4 10", "LinearGeneralDimension 10x4 3"}, dims.GeneralDimensions.Cast(Of DrawingDimension)().Select(
-                         Function(d) $"{TypeName(d)} {Math.Round(viewOf(d.Intent).Width / viewOf(d.Intent).Scale, 6)}x{Math.Round(viewOf(d.Intent).Height / viewOf(d.Intent).Scale, 6)} {Math.Round(d.ModelValue, 6)}").OrderBy(Function(t) t))
+                         Function(d) $"{TypeName(d)} {Size(viewOf(If(d.IntentOne, d.Intent)))} {Math.Round(d.ModelValue, 6)}").OrderBy(Function(t) t))
             Dim ordinates = dims.OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Single().Members.Cast(Of OrdinateDimension)().Select(Function(m) CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d).X / viewOf(m.Intent).Scale).ToList()
             Assert.Equal(6.0, Math.Round(ordinates.Max() - ordinates.Min(), 6))
             Dim part = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, "S" & i & ".ipt")), PartDocument).ComponentDefinition
