@@ -504,11 +504,10 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     ''' <summary>
-    ''' A PRZELOT FIT fork plan whose fastener is the nut on the fork's nut side.
+    ''' A PRZELOT FIT fork plan on the fork's nut rim: the nut, its washer or the nut-side spacer.
     ''' </summary>
     Private Function IsJoinPrzelotFitForkNutSidePlan(plan As RoboJoinInsertPlan) As Boolean
         If plan Is Nothing Then Return False
-        If plan.FastenerKind <> RoboJoinInsertFastenerKind.Nut AndAlso plan.ConnectionType <> RoboJoinInsertConnectionType.Nut Then Return False
         If _joinPrzelotFitResolvedPairs Is Nothing Then Return False
         Return _joinPrzelotFitResolvedPairs.Any(Function(p) p IsNot Nothing AndAlso p.IsForkMode AndAlso
                                                     (p.NutSideInsertRefEdge Is plan.InsertRefEdge OrElse

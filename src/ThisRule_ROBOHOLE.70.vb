@@ -393,6 +393,11 @@ Partial Public Class ThisRule_ROBOHOLE
                 Next
                 pair.NutSideSeatFace = ctx.Req.JoinForkNutSeatFace
                 pair.NutSideLogicalSide = RoboJoinLogicalSide.SideB
+                ' The fork's span, for the screw as for its spacer, runs from the head's seat to the fork face the nut sits on.
+                Dim headPlane As Inventor.Plane = Nothing, nutPlane As Inventor.Plane = Nothing, tHeadCm As Double, tNutCm As Double
+                If TryGetPlanarFacePlaneSafe(mp.SideAHole?.SeatFace, headPlane) AndAlso TryGetPlanarFacePlaneSafe(pair.NutSideSeatFace, nutPlane) AndAlso
+                   TryGetJoinSessionHolePlaneIntersectionParameterCm(mp.SideAHole, headPlane, tHeadCm) AndAlso
+                   TryGetJoinSessionHolePlaneIntersectionParameterCm(mp.SideAHole, nutPlane, tNutCm) Then pair.OuterFaceSpanMm = Math.Abs(tNutCm - tHeadCm) * 10.0
             End If
             _joinPrzelotFitResolvedPairs.Add(pair)
         Next
@@ -462,11 +467,6 @@ Partial Public Class ThisRule_ROBOHOLE
         For Each pair In _joinPrzelotFitResolvedPairs
             If pair Is Nothing OrElse pair.SideAHole Is Nothing Then Continue For
             Dim spanMm As Double = If(pair.OuterFaceSpanMm > 0.0, pair.OuterFaceSpanMm, pair.SpanMm)
-            ' A fork's nut sits on the fork's outer face: the shoulder left over is counted from the head's seat to that face.
-            Dim headPlane As Inventor.Plane = Nothing, nutPlane As Inventor.Plane = Nothing, tHeadCm As Double, tNutCm As Double
-            If pair.IsForkMode AndAlso TryGetPlanarFacePlaneSafe(pair.SideAHole.SeatFace, headPlane) AndAlso TryGetPlanarFacePlaneSafe(pair.NutSideSeatFace, nutPlane) AndAlso
-               TryGetJoinSessionHolePlaneIntersectionParameterCm(pair.SideAHole, headPlane, tHeadCm) AndAlso
-               TryGetJoinSessionHolePlaneIntersectionParameterCm(pair.SideAHole, nutPlane, tNutCm) Then spanMm = Math.Abs(tNutCm - tHeadCm) * 10.0
             Dim spacerMm As Double = Math.Round((chosen.FittedLengthMm - spanMm) / If(floatingPin, 2.0, 1.0), 3, MidpointRounding.AwayFromZero)
             Dim spacerFile As String = ""
             If spacerMm > 0.0 Then

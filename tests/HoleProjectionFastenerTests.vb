@@ -93,15 +93,17 @@ Public Class HoleProjectionFastenerTests
     ' mm). Either each prong is bored Ø8 at x = 30 and 70 mm, and all four bore faces are picked, Esc, then the fork's
     ' bottom face (the nuts' side) and P's bottom face (behind the hidden fork on that side): P gets the Ø8 holes; or P
     ' has the Ø8 holes, and their walls are picked, Esc, then the fork's top face (the heads' side) and its bottom face:
-    ' F gets them. Each bore takes the shoulder screw long enough for the fork (40 mm), its head on the fork's top face,
-    ' its nut on its bottom face.
+    ' F gets them. A nut washer (ISO 7089) is bound. The screw's shoulder spans the fork from its head's seat to the
+    ' nut's face (40 mm) and a 3 mm spacer at each end: the 50 mm row, a 5 mm ROBOSPACER under its head on the fork's
+    ' top and one on the fork's bottom, the M6 nut's washer past it and the nut on the washer, on the screw's thread.
     <Theory>
     <InlineData(True)>
     <InlineData(False)>
     Public Sub ForkTakesOneScrewABoreAndItsNutOnTheForksFace(boredFork As Boolean)
-        Bound("Screw", "ISO 7379", {"D1", "L1", "THREADDESC", "GEL"}, {10, 16, 20, 25, 30, 40, 50}.Select(Function(length) New Object() {8, length, "M6", 11}),
+        Bound("Screw", "ISO 7379", {"D1", "L1", "THREADDESC", "GEL", "KOD"}, {10, 16, 20, 25, 30, 40, 50}.Select(Function(length) New Object() {8, length, "M6", 11, 13}),
               "ŚRUBA PASOWANA ISO 7379", "D1", "L1", "Shoulder")
         Bound("Nut", "ISO 4032", {"THREAD", "KOH"}, {New Object() {"M6x1", 5.2}}, "NAKRĘTKA ISO 4032", "THREAD", "")
+        Bound("Washer", "ISO 7089", {"ND", "SD"}, {New Object() {6, 1.6}, New Object() {8, 1.6}}, "PODKŁADKA ISO 7089", "ND", "")
         Dim fork = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         Dim brep = _app.TransientBRep, tg = _app.TransientGeometry
         Dim block = Function(x1 As Double, z0 As Double, z1 As Double)
@@ -124,14 +126,20 @@ Public Class HoleProjectionFastenerTests
         Dim cylinders = Walls(If(boredFork, fork, inner), occs(source))
 
         RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelotFit", "RH_ProjectionInsertFork=True",
-                     "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
+                     "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032", "RH_JoinNutWasherBinding:PODKŁADKA ISO 7089"},
                     cylinders.Concat({Nothing}).Concat(If(boredFork, {Proxy(occs(0), FaceZ(fork, -1)), Proxy(occs(1), FaceZ(inner, -1))},
                                                                  {Proxy(occs(0), FaceZ(fork, 1)), Proxy(occs(0), FaceZ(fork, -1))})).ToArray())
 
-        Assert.Equal(If(boredFork, 4, 2), cylinders.Count)
         Assert.Equal({"Ø8 30,30", "Ø8 70,30"}, HoleWalls(Reopened(If(boredFork, inner, fork))))
-        Assert.Equal(Enumerable.Repeat({"ISO 7379 8 40 M6 11.ipt @ F:1", "ISO 4032 M6x1 5.2.ipt @ F:1"}, 2).SelectMany(Function(x) x), Screws())
-        Assert.Equal({40.0, 0, 40, 0}, DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().
-                                           Select(Function(c) Math.Round(CDbl(c.EntityOne.Geometry.Center.Z) * 10, 3)))
+        Assert.Equal(Enumerable.Repeat({"ISO 7379 8 50 M6 11 13.ipt @ F:1", "ISO 7089 6 1.6.ipt @ F:1", "ISO 4032 M6x1 5.2.ipt @ F:1"}, 2).SelectMany(Function(x) x), Screws())
+        ' Each insert's hole edge (z, mm) and offset: spacer and screw on the fork's top, spacer, washer and nut on its bottom.
+        Assert.Equal(Enumerable.Repeat({40.0, 40, 0, 0, 0}, 2).SelectMany(Function(x) x), DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).
+                         Cast(Of InsertConstraint)().Select(Function(c) Math.Round(CDbl(c.EntityOne.Geometry.Center.Z) * 10, 3)))
+        Dim distances = Offsets()
+        Assert.Equal(Enumerable.Repeat({0, 5, 0, 5, 6.6}, 2).SelectMany(Function(x) x), distances)
+        ' The thread, 11 mm past the 50 mm shoulder from the head's seat (z 40 + 5), holds the whole nut (5.2 mm, past the washer).
+        Dim shoulderEnd = 40 + distances(1) - 50
+        Assert.InRange(-distances(4), shoulderEnd - 11, shoulderEnd)
+        Assert.InRange(-distances(4) - 5.2, shoulderEnd - 11, shoulderEnd)
     End Sub
 End Class
