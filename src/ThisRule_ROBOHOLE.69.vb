@@ -265,7 +265,9 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     Private Function BuildJoinPrzelotSelectedResolvedHeadWasher(ctx As RoboHoleExecutionContext) As RoboJoinResolvedFastener
-        Dim diameterMm As Double = If(IsJoinPrzelotFitContext(ctx), ResolveJoinPrzelotFitRepresentativeWasherHoleDiameterMm(ctx), ResolveJoinPrzelotRepresentativeWasherHoleDiameterMm())
+        ' PRZELOT FIT's head washer goes round the shoulder (the fitted size); its nut washer takes the nut's thread.
+        Dim diameterMm As Double = If(IsJoinPrzelotFitContext(ctx), ResolveJoinRepresentativeWasherHoleDiameterMmFromThreadText(ResolveJoinPrzelotFitRepresentativeScrewSizeText()),
+                                      ResolveJoinPrzelotRepresentativeWasherHoleDiameterMm())
         Return BuildJoinSelectedResolvedWasherByDiameter(ResolveJoinPrzelotSelectedHeadWasherBinding(ctx), diameterMm,
                                                          "JOIN_PRZELOT_HEAD_WASHER_RESOLVED_SELECTED_ROW", "PRZELOT HEAD WASHER RESOLUTION")
     End Function

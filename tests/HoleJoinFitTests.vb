@@ -37,8 +37,8 @@ Public Class HoleJoinFitTests
     ' the fitted Ø8 holes; the shoulder screw (ISO 7379 Ø8, M6) is the shortest whose shoulder spans the 30 mm
     ' and a 3 mm spacer on each side (40 mm); the shoulder left over (10 mm) makes one ROBOSPACER on each side, 5 mm
     ' thick, Ø8.5 inside (the shoulder and the 0.5 mm clearance limit), the row's head Ø13 outside, in C45; on B the
-    ' spacer, the head washer past it (5 mm) and the screw past both (6.6 mm) on B's top, on A the same with the nut
-    ' washer and nut on A's bottom, the end face picked.
+    ' spacer, the head washer round the shoulder (ISO 7089 8) past it (5 mm) and the screw past both (6.6 mm) on B's
+    ' top, on A the same with the nut's washer (ISO 7089 6, the nut M6) and nut on A's bottom, the end face picked.
     <Fact>
     Public Sub PrzelotFitInsertsTheSpacersWithItsScrewNutAndWashers()
         FastenerBindingHelpers.SaveBindingList(_app, {
@@ -60,7 +60,7 @@ Public Class HoleJoinFitTests
         Assert.Equal({"Ø8 15,15", "Ø8 15,45", "Ø8 85,15", "Ø8 85,45"}, HoleWalls(Reopened(a)))
         Assert.Equal({"Ø8 15,15", "Ø8 15,45", "Ø8 85,15", "Ø8 85,45"}, HoleWalls(Reopened(b)))
         Const spacer = "ROBOSPACER_ID8p5_OD13_SD5_MATC45.ipt"
-        Assert.Equal("4 x ISO 4032 M6x1 5.ipt @ A:1 z0 +6.6, 4 x ISO 7089 6 1.6.ipt @ A:1 z0 +5, 4 x ISO 7089 6 1.6.ipt @ B:1 z30 +5, " &
+        Assert.Equal("4 x ISO 4032 M6x1 5.ipt @ A:1 z0 +6.6, 4 x ISO 7089 6 1.6.ipt @ A:1 z0 +5, 4 x ISO 7089 8 1.6.ipt @ B:1 z30 +5, " &
                      "4 x ISO 7379 8 40 M6 11 13 5.ipt @ B:1 z30 +6.6, 4 x " & spacer & " @ A:1 z0 +0, 4 x " & spacer & " @ B:1 z30 +0", Placed())
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, spacer), False), PartDocument)
         Assert.Equal({"ID 8.5 mm", "OD 13 mm", "SD 5 mm", "MATERIAL ""C45"""},
