@@ -1,11 +1,11 @@
 Imports Inventor
 
 ' ROBO HOLE, POŁĄCZENIE (JOIN) from its entry, METODA CENTERLINE: plate A (z 20..30 mm, or 20..40 for the FIT kinds)
-' on plate B (z 0..20 mm), A's top face picked, then B's top under it (for PRZELOT and PRZELOT FIT B's bottom, the
-' end face on the nut's side their prompt asks for); four holes on the long centre line (PITCH 30 / 70 mm),
-' through, M8 (Ø8 for the fitted screw), each connection kind chosen on the toolbar. The bound families
-' are files of the project's library: socket screws ISO 4762, shoulder screws ISO 7379 (Ø8, thread M6x1) and nuts
-' ISO 4032, bound as the binding editor saves them.
+' on plate B (z 0..20 mm), A's top face picked, then B's top under it (for PRZELOT B's bottom, the end face on the
+' nut's side its prompt asks for; for GWINT FIT B's bottom, where its heads stand); four holes on the long centre
+' line (PITCH 30 / 70 mm), through, M8 (Ø8 for the fitted screw), each connection kind chosen on the toolbar. The
+' bound families are files of the project's library: socket screws ISO 4762, shoulder screws ISO 7379 (Ø8, thread
+' M6x1) and nuts ISO 4032, bound as the binding editor saves them.
 Public Class HoleJoinTests
     Inherits RoboHoleSession
 
@@ -25,7 +25,7 @@ Public Class HoleJoinTests
         Dim occs = Assembly(a, b)
         RunRoboHole({"RH_JoinMode", "RH_Wzor2", kind, "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzFitScrewSize:Ø8", "RH_WzGniazdo:BRAK", "RH_WzDowels=False",
                      "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
-                    Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, If(kind.StartsWith("RH_WzPrzelot"), -1, 1))))
+                    Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, If(kind.StartsWith("RH_WzPodSrube"), 1, -1))))
         Dim counted = Function(items As IEnumerable(Of String)) String.Join(", ", items.GroupBy(Function(x) x).OrderBy(Function(g) g.Key).Select(Function(g) g.Count() & " x " & g.Key))
         Return {counted(Walls(Reopened(a))), counted(Walls(Reopened(b))), counted(Screws())}
     End Function
@@ -47,17 +47,18 @@ Public Class HoleJoinTests
     End Sub
 
     ' The FIT kinds, Ø8 H7: GWINT FIT a thread under a fitted counterbore in A (the counterbore on A's face toward B),
-    ' B's fitted hole, the shoulder screw put in from B; POD ŚRUBĘ FIT A's fitted clearance hole, the thread under the
-    ' counterbore in B, the screw put in from A;
-    ' PRZELOT FIT fitted clearance holes in both, the screw put in from A, its nut on B. The threaded holes have the
-    ' shape the selected row (shoulder 30 mm over the other plate's 20 mm) gave them after they were made: the
-    ' counterbore 10 mm deep at the face toward the other plate, the row's M6x1 thread on its Ø5 drill beyond it.
+    ' B's fitted hole, the shoulder screw put in from B, its head on B's bottom (z 0), the face picked; POD ŚRUBĘ FIT
+    ' A's fitted clearance hole, the thread under the counterbore in B, the screw put in from A, its head on A's top
+    ' (z 40). The threaded holes have the shape the selected row (shoulder 30 mm over the other plate's 20 mm) gave
+    ' them after they were made: the counterbore 10 mm deep at the face toward the other plate, the row's M6x1 thread
+    ' on its Ø5 drill beyond it. PRZELOT FIT: HoleJoinFitTests.
     <Theory>
-    <InlineData("RH_WzGwintFit", "4 x M6x1 Ø5 30..40, 4 x M6x1 Ø8 20..30", "4 x Ø8 0..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ B:1")>
-    <InlineData("RH_WzPodSrubeFit", "4 x Ø8 20..40", "4 x M6x1 Ø5 0..10, 4 x M6x1 Ø8 10..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ A:1")>
-    <InlineData("RH_WzPrzelotFit", "4 x Ø8 20..40", "4 x Ø8 0..20", "4 x ISO 4032 M6x1 5.2.ipt @ B:1, 4 x ISO 7379 8 50 M6x1 11 13 5.5.ipt @ A:1")>
-    Public Sub FittedJoinsDrillBothPartsAndInsertTheShoulderScrews(kind As String, holesA As String, holesB As String, fasteners As String)
+    <InlineData("RH_WzGwintFit", "4 x M6x1 Ø5 30..40, 4 x M6x1 Ø8 20..30", "4 x Ø8 0..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ B:1", 0)>
+    <InlineData("RH_WzPodSrubeFit", "4 x Ø8 20..40", "4 x M6x1 Ø5 0..10, 4 x M6x1 Ø8 10..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ A:1", 40)>
+    Public Sub FittedJoinsDrillBothPartsAndInsertTheShoulderScrews(kind As String, holesA As String, holesB As String, fasteners As String, headsZ As Double)
         Assert.Equal({holesA, holesB, fasteners}, Join(kind, 4))
+        Assert.Equal(Enumerable.Repeat(headsZ, 4), DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().
+                                                       Select(Function(c) Math.Round(CDbl(c.EntityOne.Geometry.Center.Z) * 10, 3)))
     End Sub
 
     ' PRZELOT FIT's spacer material chosen on the toolbar (C45 of the project's material library), ROBO HOLE closed
