@@ -265,7 +265,9 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     Private Function BuildJoinPrzelotSelectedResolvedHeadWasher(ctx As RoboHoleExecutionContext) As RoboJoinResolvedFastener
-        Dim diameterMm As Double = If(IsJoinPrzelotFitContext(ctx), ResolveJoinPrzelotFitRepresentativeWasherHoleDiameterMm(ctx), ResolveJoinPrzelotRepresentativeWasherHoleDiameterMm())
+        ' PRZELOT FIT's head washer goes round the shoulder (the fitted size); its nut washer takes the nut's thread.
+        Dim diameterMm As Double = If(IsJoinPrzelotFitContext(ctx), ResolveJoinRepresentativeWasherHoleDiameterMmFromThreadText(ResolveJoinPrzelotFitRepresentativeScrewSizeText()),
+                                      ResolveJoinPrzelotRepresentativeWasherHoleDiameterMm())
         Return BuildJoinSelectedResolvedWasherByDiameter(ResolveJoinPrzelotSelectedHeadWasherBinding(ctx), diameterMm,
                                                          "JOIN_PRZELOT_HEAD_WASHER_RESOLVED_SELECTED_ROW", "PRZELOT HEAD WASHER RESOLUTION")
     End Function
@@ -504,11 +506,10 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     ''' <summary>
-    ''' A PRZELOT FIT fork plan whose fastener is the nut on the fork's nut side.
+    ''' A PRZELOT FIT fork plan on the fork's nut rim: the nut, its washer or the nut-side spacer.
     ''' </summary>
     Private Function IsJoinPrzelotFitForkNutSidePlan(plan As RoboJoinInsertPlan) As Boolean
         If plan Is Nothing Then Return False
-        If plan.FastenerKind <> RoboJoinInsertFastenerKind.Nut AndAlso plan.ConnectionType <> RoboJoinInsertConnectionType.Nut Then Return False
         If _joinPrzelotFitResolvedPairs Is Nothing Then Return False
         Return _joinPrzelotFitResolvedPairs.Any(Function(p) p IsNot Nothing AndAlso p.IsForkMode AndAlso
                                                     (p.NutSideInsertRefEdge Is plan.InsertRefEdge OrElse
