@@ -94,13 +94,17 @@ Public Class HoleTests
     End Sub
 
     ' ROBO NATIVE reading a counterbore: the bore's reading enters at the counterbore's mouth and
-    ' carries its diameter and depth; the counterbore's own wall is no hole of its own.
+    ' carries its diameter and depth; the counterbore's own wall is no hole of its own. The run
+    ' then makes it, and a Ø4 hole whose Ø8 x 3 counterbore was cut after its bore, counterbored
+    ' hole features (its void check, healing and shape check leave out what lies in the part's
+    ' holes), and the saved part keeps them, with no wall of the imported holes left.
     <Fact>
     Public Sub NativeEngineReadsCounterboreAndSkipsItsWall()
         Dim app As New Inventor.Application()
         Dim reason As String = Nothing
         Dim tg = app.TransientGeometry
-        Dim part = ImportedPlate(app, {tg.CreatePoint(0, 0, 1), tg.CreatePoint(0, 0, 0.6), 0.5, tg.CreatePoint(0, 0, 0.6), tg.CreatePoint(0, 0, 0), 0.25})
+        Dim part = ImportedPlate(app, {tg.CreatePoint(0, 0, 1), tg.CreatePoint(0, 0, 0.6), 0.5, tg.CreatePoint(0, 0, 0.6), tg.CreatePoint(0, 0, 0), 0.25,
+                                       tg.CreatePoint(3, 0, 1), tg.CreatePoint(3, 0, 0), 0.2, tg.CreatePoint(3, 0, 1), tg.CreatePoint(3, 0, 0.7), 0.4})
         Dim engine = PreparedEngine(app, part)
         Dim hole = ReadHole(engine, Walls(part, 0.25).Single(), reason)
         Assert.True(hole IsNot Nothing, reason)
@@ -113,6 +117,16 @@ Public Class HoleTests
 
         Assert.Null(ReadHole(engine, Walls(part, 0.5).Single(), reason))
         Assert.Equal("RECESS_WALL", reason)
+
+        Dim result As New RoboNativeResult()
+        Method("Convert").Invoke(engine, {part, result, False, False})
+        Assert.True(result.Status = "SUCCESS", result.Summary() & " " & String.Join(" | ", result.Errors))
+        part.SaveAs(Path.Combine(_ws, "CB.ipt"), False)
+        Dim saved = CType(New Inventor.Application().Documents.Open(part.FullFileName, False), PartDocument)
+        Dim made = DirectCast(saved.ComponentDefinition.Features.HoleFeatures, IEnumerable).Cast(Of HoleFeature)().OrderByDescending(Function(h) CDbl(h.HoleDiameter.Value)).ToList()
+        Assert.All(made, Sub(h) Assert.Equal({HoleTypeEnum.kCounterBoreHole, PartFeatureExtentEnum.kThroughAllExtent}, {h.HoleType, h.ExtentType}))
+        Assert.Equal({0.5, 1.0, 0.4, 0.4, 0.8, 0.3}, made.SelectMany(Function(h) {CDbl(h.HoleDiameter.Value), CDbl(h.CBoreDiameter.Value), Math.Round(CDbl(h.CBoreDepth.Value), 6)}))
+        Assert.All({0.2, 0.25, 0.4, 0.5}, Sub(r) Assert.IsAssignableFrom(Of HoleFeature)(Walls(saved, r).Single().CreatedByFeature))
     End Sub
 
     Private Shared Function Method(name As String) As MethodInfo

@@ -552,6 +552,12 @@ Namespace Inventor
                     onPlane = NewFace(Me, NewPlane(center, Scale(piece.Axis, -1)), SurfaceTypeEnum.kPlaneSurface, center)
                     piece.Faces.Add(onPlane)
                     cap = onPlane
+                    TakeInRims(onPlane, center, piece.Axis, piece.Radius)
+                    ' A narrower hole on the axis, cut before, that goes on through the bottom meets it in a circle.
+                    For Each x In around.Where(Function(y) y IsNot piece AndAlso y.Subtract AndAlso Not y.IsBlock AndAlso y.EndRadius <= 0 AndAlso y.Radius < piece.Radius - 0.00001 AndAlso
+                                                           Norm(Cross(y.Axis, piece.Axis)) < 0.00001 AndAlso y.Where(center, 0.00001) = 1)
+                        piece.Edges.Add(NewEdge(NewCircle(center, piece.Axis, x.Radius), CurveTypeEnum.kCircleCurve, x.Faces.First(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface), onPlane))
+                    Next
                 ElseIf onPlane Is Nothing AndAlso Not piece.Subtract Then
                     onPlane = EndFace(piece, center, If(t > 0, piece.Axis, Scale(piece.Axis, -1)))
                 End If
@@ -596,15 +602,21 @@ Namespace Inventor
             If free Is Nothing Then Return Nothing
             Dim f = NewFace(Me, NewPlane(center, out), SurfaceTypeEnum.kPlaneSurface, free)
             piece.Faces.Add(f)
+            TakeInRims(f, center, out, piece.Radius)
+            Return f
+        End Function
+
+        ' A flat end (a ring round a piece's end met there, or a counterbore's floor over a bore cut before it)
+        ' takes in each circle edge on it, within its radius, that is left with its wall alone.
+        Private Sub TakeInRims(f As Face, center As Double(), out As Double(), radius As Double)
             For Each e In EdgeList.Cast(Of Edge)().Where(Function(x) x.Faces.Count = 1 AndAlso TypeOf x.Geometry Is Circle).ToList()
                 Dim c = DirectCast(e.Geometry, Circle)
                 If Math.Abs(Dot(Sub3(Xyz(c.Center), center), out)) > 0.00001 OrElse Math.Abs(Dot(Xyz(c.Normal), out)) < 0.999 OrElse
-                   Norm(Sub3(Xyz(c.Center), center)) + CDbl(c.Radius) > piece.Radius + 0.00001 Then Continue For
+                   Norm(Sub3(Xyz(c.Center), center)) + CDbl(c.Radius) > radius + 0.00001 Then Continue For
                 DirectCast(e.Faces, Faces).AddItem(f)
                 DirectCast(f.GetValue("Edges"), Edges).AddItem(e)
             Next
-            Return f
-        End Function
+        End Sub
 
         ' A plane square to the axis through the point.
         Private Function ContainsOnPlane(f As Face, p As Double(), axis As Double()) As Boolean
@@ -654,23 +666,26 @@ Namespace Inventor
             Return copy
         End Function
 
-        ' A boolean on the pieces. A union fills a piece taken away that is the same as the tool's
-        ' and adds the others; a difference takes the tool's pieces away (from the same block, what
-        ' is left is the blank's material in the tool's gaps); an intersection keeps the tool's
-        ' pieces where the blank has material.
+        ' A boolean on the pieces. A union fills the holes the tool's pieces fill (see Outside) and adds
+        ' its other pieces; a difference takes the tool's pieces away (from the same block, what is left
+        ' is the blank's material in the tool's gaps); an intersection keeps the tool's pieces where the
+        ' blank has material: in its blocks, out of its holes.
         Friend Sub Combine(tool As SurfaceBody, kind As BooleanTypeEnum)
             Dim mine = Pieces.ToList()
             Dim added = mine.Where(Function(x) Not x.Subtract).ToList(), taken = mine.Where(Function(x) x.Subtract).ToList()
             Dim toolAdded = tool.Pieces.Where(Function(x) Not x.Subtract).ToList(), toolTaken = tool.Pieces.Where(Function(x) x.Subtract).ToList()
-            Dim result As New List(Of BodyPiece)
+            Dim result As New List(Of BodyPiece), partly As New List(Of BodyPiece)
             Select Case kind
                 Case BooleanTypeEnum.kBooleanTypeUnion
-                    result.AddRange(mine.Select(Function(x) x.Copy()))
+                    For Each x In mine
+                        result.AddRange(If(x.Subtract, Outside(x, toolAdded), New List(Of BodyPiece) From {x.Copy()}))
+                    Next
                     For Each t In toolAdded
                         Dim filled = result.FirstOrDefault(Function(x) x.Subtract AndAlso SamePiece(x, t))
                         If filled IsNot Nothing Then
                             result.Remove(filled)
-                        ElseIf Not result.Any(Function(x) Not x.Subtract AndAlso SamePiece(x, t)) Then
+                        ElseIf Not taken.Any(Function(x) Outside(x, {t}.ToList()).Sum(Function(p) p.Height) < x.Height - 0.000001) AndAlso
+                               Not result.Any(Function(x) Not x.Subtract AndAlso SamePiece(x, t)) Then
                             result.Add(t.Copy())
                         End If
                     Next
@@ -679,8 +694,8 @@ Namespace Inventor
                         For Each x In added.Where(Function(a) Not toolAdded.Any(Function(t) SamePiece(a, t)))
                             result.Add(x.Copy())
                         Next
-                        For Each t In toolTaken.Where(Function(g) Not taken.Any(Function(x) SamePiece(x, g)))
-                            Dim c = t.Copy() : c.Subtract = False : result.Add(c)
+                        For Each t In toolTaken
+                            Dim c = t.Copy() : c.Subtract = False : result.AddRange(Outside(c, taken, partly))
                         Next
                     Else
                         result.AddRange(mine.Select(Function(x) x.Copy()))
@@ -693,13 +708,43 @@ Namespace Inventor
                     End If
                 Case Else
                     For Each t In toolAdded
-                        If taken.Any(Function(x) SamePiece(x, t)) Then Continue For
                         Dim c = Clip(t.Copy(), added)
-                        If c.Height > 0 Then result.Add(c)
+                        If c.Height > 0 Then result.AddRange(Outside(c, taken, partly))
                     Next
             End Select
+            ' The blank's holes that reach a piece kept only in part are taken away from it.
+            result.AddRange(partly.Distinct().Where(Function(x) result.Any(Function(p) Not p.Subtract AndAlso x.Reaches(p.Bounds()(0), p.Bounds()(1)))).Select(Function(x) x.Copy()))
             Rebuild(result)
         End Sub
+
+        ' A cylinder (a cone) less the spans of its axis that pieces on its axis, as wide as it there,
+        ' take whole (a cone, a countersink, only where it is that wide): a counterbore's bore and its
+        ' counterbore together take a bore cylinder from the mouth. The pieces that take it only in
+        ' part, or not on its axis, go to others.
+        Private Shared Function Outside(c As BodyPiece, by As List(Of BodyPiece), Optional others As List(Of BodyPiece) = Nothing) As List(Of BodyPiece)
+            If c.IsBlock Then Return New List(Of BodyPiece) From {c.Copy()}
+            Dim spans As New List(Of Double()) From {New Double() {0, c.Height}}, rc = Math.Max(c.Radius, c.EndRadius), tol = 0.000001
+            For Each x In by
+                If x.IsBlock Then others?.Add(x) : Continue For
+                Dim d = Sub3(x.Base, c.Base), s0 = Dot(d, c.Axis), s1 = s0 + Dot(x.Axis, c.Axis) * x.Height
+                Dim r0 = x.Radius, r1 = If(x.EndRadius > 0, x.EndRadius, x.Radius)
+                If Math.Abs(Dot(x.Axis, c.Axis)) < 1 - tol OrElse Norm(Sub3(d, Scale(c.Axis, s0))) > tol OrElse Math.Max(r0, r1) < rc - tol Then
+                    others?.Add(x) : Continue For
+                End If
+                If Math.Min(r0, r1) < rc - tol Then others?.Add(x)
+                Dim u = If(Math.Min(r0, r1) >= rc - tol, 0, (rc - r0) / (r1 - r0))
+                Dim a = If(r0 >= rc - tol, s0, s0 + (s1 - s0) * u), b = If(r1 >= rc - tol, s1, s0 + (s1 - s0) * u)
+                Dim lo = Math.Min(a, b), hi = Math.Max(a, b)
+                spans = spans.SelectMany(Function(p) {New Double() {p(0), Math.Min(p(1), lo)}, New Double() {Math.Max(p(0), hi), p(1)}}).Where(Function(p) p(1) - p(0) > tol).ToList()
+            Next
+            If spans.Count = 1 AndAlso spans(0)(0) = 0 AndAlso spans(0)(1) = c.Height Then Return New List(Of BodyPiece) From {c.Copy()}
+            Return spans.Select(Function(p)
+                                    Dim piece = c.Copy()
+                                    piece.Base = Add3(c.Base, Scale(c.Axis, p(0))) : piece.Height = p(1) - p(0)
+                                    piece.Radius = c.RadiusAt(p(0)) : piece.EndRadius = If(c.EndRadius > 0, c.RadiusAt(p(1)), 0)
+                                    Return piece
+                                End Function).ToList()
+        End Function
 
         ' The same block, or a cylinder of the same radius between the same end centres.
         Private Shared Function SamePiece(a As BodyPiece, b As BodyPiece, Optional tol As Double = 0.0001) As Boolean
