@@ -2982,12 +2982,14 @@ Namespace Inventor
 
     Partial Public Class MiniToolbarValueEditor
         Inherits MiniToolbarControl
+        ' A length in database units (cm); setting it shows it in mm as the Expression.
         Public Overridable Property Value As Object
             Get
                 Return GetValue("Value")
             End Get
             Set(value As Object)
                 SetValue("Value", value)
+                If IsNumeric(value) Then _expression = New UnitsOfMeasure().GetStringFromValue(CDbl(value), UnitsTypeEnum.kMillimeterLengthUnits)
             End Set
         End Property
         Public Overridable Property Visible As Object

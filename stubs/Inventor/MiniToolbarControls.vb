@@ -155,18 +155,18 @@ Namespace Inventor
     Partial Public Class MiniToolbarValueEditor
         Private _expression As String
 
-        ' The expression typed, and its length in database units (cm) as Value; a bare number is in mm.
-        ' An expression that is no length leaves Value as it was.
+        ' The expression typed (kept as typed), and its length in database units (cm) as Value; a bare
+        ' number is in mm. An expression that is no length leaves Value as it was.
         Public Property Expression As String
             Get
                 Return _expression
             End Get
             Set(value As String)
-                _expression = value
                 Try
                     Me.Value = New UnitsOfMeasure().GetValueFromExpression(value, UnitsTypeEnum.kDefaultDisplayLengthUnits)
                 Catch ex As FormatException
                 End Try
+                _expression = value
             End Set
         End Property
         Public Event OnChange As MiniToolbarValueEditorSink_OnChangeEventHandler
