@@ -94,13 +94,17 @@ Public Class HoleTests
     End Sub
 
     ' ROBO NATIVE reading a counterbore: the bore's reading enters at the counterbore's mouth and
-    ' carries its diameter and depth; the counterbore's own wall is no hole of its own.
+    ' carries its diameter and depth; the counterbore's own wall is no hole of its own. The run
+    ' then makes it, and a Ø4 hole whose Ø8 x 3 counterbore was cut after its bore, counterbored
+    ' hole features (its void check, healing and shape check leave out what lies in the part's
+    ' holes), and the saved part keeps them, with no wall of the imported holes left.
     <Fact>
     Public Sub NativeEngineReadsCounterboreAndSkipsItsWall()
         Dim app As New Inventor.Application()
         Dim reason As String = Nothing
         Dim tg = app.TransientGeometry
-        Dim part = ImportedPlate(app, {tg.CreatePoint(0, 0, 1), tg.CreatePoint(0, 0, 0.6), 0.5, tg.CreatePoint(0, 0, 0.6), tg.CreatePoint(0, 0, 0), 0.25})
+        Dim part = ImportedPlate(app, {tg.CreatePoint(0, 0, 1), tg.CreatePoint(0, 0, 0.6), 0.5, tg.CreatePoint(0, 0, 0.6), tg.CreatePoint(0, 0, 0), 0.25,
+                                       tg.CreatePoint(3, 0, 1), tg.CreatePoint(3, 0, 0), 0.2, tg.CreatePoint(3, 0, 1), tg.CreatePoint(3, 0, 0.7), 0.4})
         Dim engine = PreparedEngine(app, part)
         Dim hole = ReadHole(engine, Walls(part, 0.25).Single(), reason)
         Assert.True(hole IsNot Nothing, reason)
@@ -113,6 +117,16 @@ Public Class HoleTests
 
         Assert.Null(ReadHole(engine, Walls(part, 0.5).Single(), reason))
         Assert.Equal("RECESS_WALL", reason)
+
+        Dim result As New RoboNativeResult()
+        Method("Convert").Invoke(engine, {part, result, False, False})
+        Assert.True(result.Status = "SUCCESS", result.Summary() & " " & String.Join(" | ", result.Errors))
+        part.SaveAs(Path.Combine(_ws, "CB.ipt"), False)
+        Dim saved = CType(New Inventor.Application().Documents.Open(part.FullFileName, False), PartDocument)
+        Dim made = DirectCast(saved.ComponentDefinition.Features.HoleFeatures, IEnumerable).Cast(Of HoleFeature)().OrderByDescending(Function(h) CDbl(h.HoleDiameter.Value)).ToList()
+        Assert.All(made, Sub(h) Assert.Equal({HoleTypeEnum.kCounterBoreHole, PartFeatureExtentEnum.kThroughAllExtent}, {h.HoleType, h.ExtentType}))
+        Assert.Equal({0.5, 1.0, 0.4, 0.4, 0.8, 0.3}, made.SelectMany(Function(h) {CDbl(h.HoleDiameter.Value), CDbl(h.CBoreDiameter.Value), Math.Round(CDbl(h.CBoreDepth.Value), 6)}))
+        Assert.All({0.2, 0.25, 0.4, 0.5}, Sub(r) Assert.IsAssignableFrom(Of HoleFeature)(Walls(saved, r).Single().CreatedByFeature))
     End Sub
 
     Private Shared Function Method(name As String) As MethodInfo
@@ -263,4 +277,33 @@ Public Class HoleTests
         End Try
     End Sub
 
+End Class
+
+' ROBO HOLE from its entry (see RoboHoleSession), where the limits fill the toolbar.
+Public Class HoleLimitTests
+    Inherits RoboHoleSession
+
+    Public Sub New()
+        MyBase.New("evtavo-holelimit-")
+    End Sub
+
+    ' OTWORY NOWE, METODA OFFSETU, GWINT with PRZEJŚCIOWY off on the top face of a plate 100 x 60 x 50 mm: choosing
+    ' M10 fills ↓GWINT from the limits (AutoTapDepthFactor 3 x D = 30 mm, not the 28 mm it showed): the four blind
+    ' M10 threads 15 mm in from the edges are that deep, drilled 3 mm further (ThreadBlindExtraDrillMm).
+    <Fact>
+    Public Sub BlindThreadTakesTheLimitsDepth()
+        Dim part = Plate("P.ipt", 0, 5)
+        Dim occ = Assembly(part).Single()
+        Dim top = FaceZ(part, 1)
+        Dim edge = Function(y As Double, x As Double) EdgeAlong(occ, top, y, x)
+
+        RunRoboHole({"RH_Wzorce", "RH_Wzor1", "RH_WzGwint", "RH_WzThrough=False", "RH_WzScrewSize:M10", "RH_WzDowels=False", "RH_WzOffset=15 mm"},
+                    Proxy(occ, top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0))
+
+        Assert.Equal({"M10x1.5 15,15", "M10x1.5 15,45", "M10x1.5 85,15", "M10x1.5 85,45"}, HoleWalls(Reopened(part)))
+        Dim tap = Holes(Reopened(part)).Single()
+        Assert.False(CBool(tap.TapInfo.FullThreadDepth))
+        Assert.Equal(3.0, CDbl(tap.TapInfo.ThreadDepth.Value), 6)
+        Assert.Equal(3.3, CDbl(tap.Extent.Distance.Value), 6)
+    End Sub
 End Class
