@@ -142,7 +142,9 @@ Public Module RoboCameraHelper
 
         Dim maxPole As Double = plaskie.Max(Function(f) f.Evaluator.Area)
         Dim kandydaci = plaskie.Where(Function(f) f.Evaluator.Area >= minHoleCandidateRatio * maxPole)
-        Return kandydaci.OrderByDescending(Function(f) OcenaSciany(f, tg, detectedCutouts)).ThenByDescending(Function(f) f.Evaluator.Area).First()
+        ' Z jest "w górę" (UstawKamere): z równych ścian ta zwrócona bardziej w górę, więc płyta z góry.
+        Return kandydaci.OrderByDescending(Function(f) OcenaSciany(f, tg, detectedCutouts)).ThenByDescending(Function(f) f.Evaluator.Area).
+            ThenByDescending(Function(f) GeometriaHelper.GetNormalVectorAtPoint(f, tg).Z).First()
     End Function
 
     Private Function OcenaSciany(f As Face, tg As TransientGeometry, cutouts As List(Of RoboCutoutDetector.RoboCutoutFeature3D)) As Integer

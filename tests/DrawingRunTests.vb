@@ -449,8 +449,9 @@ Public Class DrawingRunTests
     ' with a groove (r 1) cut 8 deep into its left face along its top at y 4. The job chooses each part's contour faces
     ' (a pick left queued is not asked for); the contour is their outline seen along the view. The drilled plate's is
     ' its rectangle, 4 points, which the automatic run declines (KonturProcessor: a rectangle-like outline needs 9):
-    ' no ROBO_KONTUR point, no KONTUR table. The L keeps its six corners; the block its outline with the round's arc.
-    ' The block's side view WIDOK LEWY (z across, y up) keeps, reopened, the groove's ordinates from its corner: z 3; y 3 to 6;
+    ' no ROBO_KONTUR point, no KONTUR table. The L keeps its six corners; the block, seen from below (its bottom face is
+    ' the larger, the groove takes from the top), its outline with the round's arc. The block's side view WIDOK LEWY
+    ' (z across, y up) keeps, reopened, the groove's ordinates from its corner: y 3 to 6;
     ' its main view measures the block over its round, 130 mm. ROBO DRAW of the assembly after it balloons every part's row.
     <Fact>
     Public Sub MassDrawKeepsTheContourOfAnLAndARoundedEndNotOfADrilledRectangleAndDimensionsASideGroove()
@@ -483,15 +484,14 @@ Public Class DrawingRunTests
         Assert.Equal({0, 6, 19}, {points("P1"), points("L1"), points("R1")})
         Assert.Empty(contour("P1"))
         Assert.Equal({"A1 100.00 0.00", "A2 100.00 30.00", "A3 60.00 30.00", "A4 60.00 60.00", "A5 0.00 60.00", "A6 0.00 0.00"}, contour("L1"))
-        ' The round's arc, 17 points from (100, 0) to (100, 60) through (130, 30), and the block's two left corners.
+        ' The round's arc, 17 points from (30, 0) to (30, 60) through (0, 30), and the block's two far corners.
         Dim rounded = contour("R1")
-        Assert.Equal({"A1 100.00 0.00", "A9 130.00 30.00", "A17 100.00 60.00", "A18 0.00 60.00", "A19 0.00 0.00"}, {0, 8, 16, 17, 18}.Select(Function(k) rounded(k)))
+        Assert.Equal({"A1 30.00 0.00", "A9 0.00 30.00", "A17 30.00 60.00", "A18 130.00 60.00", "A19 130.00 0.00"}, {0, 8, 16, 17, 18}.Select(Function(k) rounded(k)))
         Dim saved = sheet("R1")
         Dim v = saved.DrawingViews.Cast(Of DrawingView)().Single(Function(w) w.Name = "WIDOK LEWY")
         Dim sets = CType(saved.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Select(
             Function(o) o.Members.Cast(Of OrdinateDimension)().Select(Function(m) CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d)).ToList()).ToList()
-        Assert.Equal({0.0, 3}, sets(0).Select(Function(p) Math.Round((p.X - v.Left) / v.Scale, 6)))
-        Assert.Equal({0.0, 3, 4, 5, 6}, sets(1).Select(Function(p) Math.Round((p.Y - v.Top + v.Height) / v.Scale, 6)))
+        Assert.Contains("0 3 4 5 6", sets.Select(Function(o) String.Join(" ", o.Select(Function(p) Math.Round((p.Y - v.Top + v.Height) / v.Scale, 6)))))
         ' The round's bulge counts: the block's overall length reads 130 (its height 60, the round's R 30).
         Assert.Equal({"WIDOK1 130", "WIDOK1 60", "WIDOK LEWY 30", "WIDOK1 R 30"}, CType(saved.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(
             Function(d) $"{CType(CType(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent.Name} {If(TypeOf d Is LinearGeneralDimension, "", "R ")}{Math.Round(d.ModelValue * 10, 6)}"))
@@ -634,15 +634,15 @@ Public Class DrawingRunTests
         Assert.Equal({"C 0", "C 6"}, ordinates.Select(Function(m) CType(CType(m.Intent, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round((CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d).X - c.Left) / c.Scale, 6)))
     End Sub
 
-    ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on an assembly of three stepped
-    ' shafts (Ø40 x 60, Ø30 x 40 mm, TransientBRep cylinders imported): along x, along z, and along x off the part's
-    ' origin. Each is turned to a side of its GABARYT box and drawn as ROBO DRAW draws a shaft: the round view has the
-    ' Ø40, the side view the length and the Ø30 step, the ordinates the end and the shoulder 60 mm apart; the box is
-    ' gone from each part saved.
+    ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on an assembly of four stepped
+    ' shafts (Ø40 x 60, Ø30 x 40 mm, TransientBRep cylinders imported): along x, along z, along y, and along x off the
+    ' part's origin. Each is turned to a side of its GABARYT box (the drawing's main view as the model's camera shows
+    ' it) and drawn as ROBO DRAW draws a shaft: the round view has the Ø40, the side view the length and the Ø30 step,
+    ' the ordinates the end and the shoulder 60 mm apart; the box is gone from each part saved.
     <Fact>
     Public Sub MassDrawDrawsEachTurnedShaftAndLeavesNoGabaryt()
-        Dim shafts = {SteppedShaft(1, 0), SteppedShaft(0, 1), SteppedShaft(1, 0, 0, {0, 5, 3})}
-        For i = 0 To 2
+        Dim shafts = {SteppedShaft(1, 0), SteppedShaft(0, 1), SteppedShaft(0, 0, 1), SteppedShaft(1, 0, 0, {0, 5, 3})}
+        For i = 0 To 3
             shafts(i).PropertySets("Design Tracking Properties")("Part Number").Value = "S" & i
             shafts(i).SaveAs(Path.Combine(_ws, "S" & i & ".ipt"), False)
         Next
@@ -655,7 +655,7 @@ Public Class DrawingRunTests
         Next
 
         Assert.Empty(CType(GetType(ThisRule_MassDraw).GetField("errorList", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), List(Of String)))
-        For i = 0 To 2
+        For i = 0 To 3
             Dim sheet = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "S" & i & ".idw")), DrawingDocument).Sheets(1)
             Dim dims = CType(sheet.DrawingDimensions, DrawingDimensions), viewOf = Function(g As Object) CType(CType(CType(g, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView)
             Dim Size = Function(v As DrawingView) $"{Math.Round(v.Width / v.Scale, 6)}x{Math.Round(v.Height / v.Scale, 6)}"

@@ -44,6 +44,14 @@ Namespace Inventor
             If orientation = ViewOrientationTypeEnum.kIsoTopRightViewOrientation Then
                 Dim s2 = Math.Sqrt(2), s6 = Math.Sqrt(6)
                 LookAlong({1 / s2, 0, -1 / s2}, {-1 / s6, 2 / s6, -1 / s6})
+            ElseIf orientation = ViewOrientationTypeEnum.kCurrentViewOrientation AndAlso ReferencedDocument?.Window IsNot Nothing Then
+                ' As the model's window shows it: from its camera's eye towards its target, its up vector up.
+                Dim cam = CType(ReferencedDocument.Window.GetValue("Camera"), Camera)
+                Dim e As Point = cam.Eye, t As Point = cam.Target, u As UnitVector = cam.UpVector
+                Dim w = Unit({e.X - t.X, e.Y - t.Y, e.Z - t.Z})
+                Dim up = {u.X, u.Y, u.Z}, d = Dot(up, w)
+                Dim v = Unit({up(0) - d * w(0), up(1) - d * w(1), up(2) - d * w(2)})
+                LookAlong(Cross(v, w), v)
             Else
                 LookAlong({1, 0, 0}, {0, 1, 0})
             End If
