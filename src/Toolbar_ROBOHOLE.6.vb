@@ -1178,7 +1178,7 @@ Partial Public Class Toolbar_ROBOHOLE
         If _checkboxWzFitMounting IsNot Nothing Then _checkboxWzFitMounting.Visible = fitted
         If _checkboxJoinMultiThrough IsNot Nothing Then _checkboxJoinMultiThrough.Visible = (kind = RoboJoinConnectionKind.Przelot OrElse kind = RoboJoinConnectionKind.PrzelotFit)
         If _veJoinMinCounterboreDepth IsNot Nothing Then _veJoinMinCounterboreDepth.Visible = (kind = RoboJoinConnectionKind.GwintFit OrElse kind = RoboJoinConnectionKind.PodSrubeFit)
-        If _comboBoxWzGniazdo IsNot Nothing Then _comboBoxWzGniazdo.Visible = (kind = RoboJoinConnectionKind.PodSrube OrElse kind = RoboJoinConnectionKind.Przelot)
+        If _comboBoxWzGniazdo IsNot Nothing Then _comboBoxWzGniazdo.Visible = (kind = RoboJoinConnectionKind.Gwint OrElse kind = RoboJoinConnectionKind.PodSrube OrElse kind = RoboJoinConnectionKind.Przelot)
         If _checkboxWzThrough IsNot Nothing Then
             _checkboxWzThrough.Visible = thread
             If Not thread Then _checkboxWzThrough.Checked = True

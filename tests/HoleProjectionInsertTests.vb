@@ -13,7 +13,8 @@ Public Class HoleProjectionInsertTests
     ' The socket and PRZEJŚCIOWY / ↓GWINT read are the RH_WzGniazdo / RH_WzThrough the mode shows. POD ŚRUBĘ with BRAK:
     ' B's far face and A's M8 threads (Ø6.8) picked: B gets plain Ø9 holes, no counterbore, and the socket screws go in
     ' from B. GWINT with PRZEJŚCIOWY off and ↓GWINT 14 mm: B's top face and A's Ø9 holes picked: B's M8 thread is 14 mm
-    ' deep and each screw spans A and that thread (20 mm).
+    ' deep and each screw spans A and that thread (20 mm). POŁĄCZENIE GWINT with STOŻEK (E's top face, then F's): F's
+    ' clearance hole is countersunk.
     <Fact>
     Public Sub ShownSocketAndThroughAreRead()
         SocketScrews()
@@ -40,7 +41,7 @@ Public Class HoleProjectionInsertTests
         Dim e = Plate("E.ipt", 2, 3)
         Dim f = Plate("F.ipt", 0, 2)
         occs = Assembly(e, f)
-        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8",
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzGwint", "RH_WzGniazdo:STOŻEK", "RH_WzThrough=True", "RH_WzScrewSize:M8",
                      "RH_WzDowels=False", "RH_WzHoleCount:3"}, Proxy(occs(0), FaceZ(e, 1)), Proxy(occs(1), FaceZ(f, 1)))
         Assert.Equal(HoleTypeEnum.kCounterSinkHole, Holes(Reopened(f)).Single().HoleType)
     End Sub

@@ -81,7 +81,8 @@ Public MustInherit Class RoboHoleSession
     End Function
 
     ' The toolbar's controls set as the user sets them: "name" clicks a button, "name=True/False" ticks a check box,
-    ' "name:text" picks the combo box's item ("name:n" the dropdown's n-th), "name=expr" types into a value editor.
+    ' "name:text" picks the combo box's item ("name:n" the dropdown's n-th), "name=expr" types into a value editor; a
+    ' combo box changed is one the mode shows at the time (a hidden one keeps what another mode left in it).
     Protected Shared Sub SetToolbar(rule As ThisRule_ROBOHOLE, ParamArray settings As String())
         Dim tb = CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
         For Each setting In settings
@@ -96,7 +97,9 @@ Public MustInherit Class RoboHoleSession
                 CType(c, MiniToolbarDropdown).SelectItem(CInt(value.Substring(1)))
             ElseIf TypeOf c Is MiniToolbarComboBox Then
                 Dim combo = CType(c, MiniToolbarComboBox)
-                combo.SelectItem(Enumerable.Range(1, combo.Count).First(Function(i) combo.Item(i).Text = value.Substring(1)))
+                Dim index = Enumerable.Range(1, combo.Count).First(Function(i) combo.Item(i).Text = value.Substring(1))
+                Assert.True(combo.SelectedIndex = index OrElse CBool(combo.Visible), name & " is not shown")
+                combo.SelectItem(index)
             Else
                 CType(c, MiniToolbarValueEditor).Change(value.Substring(1))
             End If
@@ -238,10 +241,10 @@ Public Class HoleRuleTests
         Assert.Equal({"M8x1.25 10,10", "M8x1.25 10,50", "M8x1.25 90,10", "M8x1.25 90,50", "Ø8 50,10", "Ø8 50,50"}, HoleWalls(Reopened(part)))
     End Sub
 
-    ' POŁĄCZENIE, GWINT (the socket IMBUS chosen while POD ŚRUBĘ showed it), METODA CENTERLINE: plate A (z 20..30 mm) on plate B (z 0..20 mm), A's top face picked, then
-    ' B's far face, where the screws go in: four holes on the long centre line (PITCH 30 / 70 mm), M8 threads through A
-    ' (the first pick), Ø9 clearance holes through B, counterbored Ø15 x 8.5 from its far side, and in each the socket
-    ' screw of the catalogue row the join's length window takes (30 mm), its head in B's counterbore.
+    ' POŁĄCZENIE, GWINT with the socket IMBUS, METODA CENTERLINE: plate A (z 20..30 mm) on plate B (z 0..20 mm), A's
+    ' top face picked, then B's far face, where the screws go in: four holes on the long centre line (PITCH 30 / 70 mm),
+    ' M8 threads through A (the first pick), Ø9 clearance holes through B, counterbored Ø15 x 8.5 from its far side, and
+    ' in each the socket screw of the catalogue row the join's length window takes (30 mm), its head in B's counterbore.
     <Fact>
     Public Sub JoinDrillsThroughBothPartsAndInsertsTheScrews()
         SocketScrews()
@@ -249,7 +252,7 @@ Public Class HoleRuleTests
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
 
-        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:IMBUS", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False",
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzGwint", "RH_WzGniazdo:IMBUS", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False",
                      "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
                     Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, -1)))
 
