@@ -368,8 +368,10 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim selectedDowel As RoboJoinResolvedFastener = Nothing
         Dim dowelInsertPlans As New List(Of RoboJoinInsertPlan)()
 
-        ' Dowel plans are built before the screw plans but are appended last to allPlans.
-        If _joinPrzelotResolvedDowelPairs IsNot Nothing AndAlso _joinPrzelotResolvedDowelPairs.Count > 0 Then
+        ' Dowel plans are built before the screw plans but are appended last to allPlans. With no
+        ' dowel binding (KOŁKI off) the dowel pairs take no dowel.
+        If _joinPrzelotResolvedDowelPairs IsNot Nothing AndAlso _joinPrzelotResolvedDowelPairs.Count > 0 AndAlso
+           Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedDowelBindingDisplayName) Then
             selectedDowel = BuildJoinPrzelotSelectedResolvedDowel(ctx)
 
             If selectedDowel Is Nothing Then

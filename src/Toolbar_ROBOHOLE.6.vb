@@ -215,8 +215,12 @@ Partial Public Class Toolbar_ROBOHOLE
         End Get
     End Property
 
+    ''' <summary>
+    ''' None while KOŁKI is shown and off (its combo hidden, UpdateJoinBindingControlsVisibility).
+    ''' </summary>
     Public ReadOnly Property SelectedJoinDowelBindingDisplayName As String
         Get
+            If IsVisibleCheckbox(_checkboxWzDowels) AndAlso Not WzUseDowels Then Return ""
             Return SelectedBindingText(_comboBoxJoinDowelBinding)
         End Get
     End Property

@@ -46,32 +46,45 @@ Public Class HoleProjectionInsertTests
         Assert.Equal(HoleTypeEnum.kCounterSinkHole, Holes(Reopened(f)).Single().HoleType)
     End Sub
 
-    ' The socket screws M10 x 30..60 mm and the nut M10 (ISO 4032) as families of the library, the binding editor's grid
-    ' holding both rows (the nut's kind chosen in its row), saved by its OK.
+    ' The socket screws M10 x 30..60 mm, the nut M10 (ISO 4032) and the dowels Ø8 x 20..50 mm (ISO 8734) as families of
+    ' the library, the binding editor's grid holding the rows (the nut's and the dowel's kinds chosen in their rows),
+    ' saved by its OK.
     Private Sub M10ScrewsAndNuts()
         FastenerBindingHelpers.SaveBindingList(_app, {
             FamilyRow("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, {30, 40, 45, 50, 60}.Select(Function(length) New Object() {"M10x1.5", length}),
                       "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead"),
-            FamilyRow("Łączniki", "ISO 4032", "ISO4032", {"THREAD", "KOH"}, {New Object() {"M10x1.5", 8.4}}, "NAKRĘTKA ISO 4032", "THREAD", "", "", "Nut")})
+            FamilyRow("Łączniki", "ISO 4032", "ISO4032", {"THREAD", "KOH"}, {New Object() {"M10x1.5", 8.4}}, "NAKRĘTKA ISO 4032", "THREAD", "", "", "Nut"),
+            FamilyRow("Łączniki", "ISO 8734", "ISO8734", {"D", "L"}, {20, 30, 40, 50}.Select(Function(length) New Object() {8, length}), "KOŁEK ISO 8734", "D", "L", "", "Dowel")})
     End Sub
 
     ' PRZELOT takes the screw size from the picked holes, not from the hidden screw combo (M8): B's far face, then A's
-    ' Ø11 holes picked: B gets Ø11 through holes and each hole the M10 socket screw long enough for B, A, the nut and
-    ' 3 mm beyond (45 mm), its head on B, and the M10 nut on A. With the cylinders picked first (A's holes, then B's far
-    ' face) the picked cylinders reach the run alike, the heads on A (the cylinders' side) and the nuts on B.
+    ' Ø11 holes and its Ø8 dowel hole (x 50 mm) picked, KOŁKI off: B gets Ø11 through holes and the Ø8 one, each Ø11
+    ' hole the M10 socket screw long enough for B, A, the nut and 3 mm beyond (45 mm), its head on B, and the M10 nut
+    ' on A; no dowel. With the cylinders picked first (A's holes, then B's far face) the picked cylinders reach the run
+    ' alike, the heads on A (the cylinders' side) and the nuts on B. WSTAW NORMALIA AUTO ŚRUBY, which has no KOŁKI, on
+    ' the dowel hole (A's top edge, then B's bottom edge as the limit): the dowel (30 mm) goes in on A.
     <Theory>
     <InlineData(False, "B:1", "A:1")>
     <InlineData(True, "A:1", "B:1")>
     Public Sub PrzelotTakesTheScrewOfThePickedHoles(cylindersFirst As Boolean, head As String, nut As String)
         M10ScrewsAndNuts()
         Dim a = Plate("A.ipt", 2, 3, 0.55)
+        Dim sketch As PlanarSketch = a.ComponentDefinition.Sketches.Add(FaceZ(a, 1))
+        Dim at = _app.TransientObjects.CreateObjectCollection()
+        at.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(5, 3, 3))))
+        a.ComponentDefinition.Features.HoleFeatures.AddDrilledByThroughAllExtent(at, 0.8, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        a.Save()
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
         Dim far = {Proxy(occs(1), FaceZ(b, -1))}
-        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelot", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPrzelot", "RH_WzDowels=False", "RH_JoinNutBinding:NAKRĘTKA ISO 4032"},
                     If(cylindersFirst, Walls(a, occs(0)).Concat(far), far.Concat(Walls(a, occs(0))).Concat({Nothing})).ToArray())
-        Assert.Equal({"Ø11 30,30", "Ø11 70,30"}, HoleWalls(Reopened(b)))
-        Assert.Equal({"ISO 4762 M10x1.5 45.ipt @ " & head, "ISO 4762 M10x1.5 45.ipt @ " & head, "ISO 4032 M10x1.5 8.4.ipt @ " & nut, "ISO 4032 M10x1.5 8.4.ipt @ " & nut}, Screws())
+        Assert.Equal({"Ø11 30,30", "Ø11 70,30", "Ø8 50,30"}, HoleWalls(Reopened(b)))
+        Dim fasteners = {"ISO 4762 M10x1.5 45.ipt @ " & head, "ISO 4762 M10x1.5 45.ipt @ " & head, "ISO 4032 M10x1.5 8.4.ipt @ " & nut, "ISO 4032 M10x1.5 8.4.ipt @ " & nut}
+        Assert.Equal(fasteners, Screws())
+
+        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:1"}, HoleEdge(occs(0), a, 5, 3), HoleEdge(occs(1), b, 5, 0), Nothing)
+        Assert.Equal(fasteners.Concat({"ISO 8734 8 30.ipt @ A:1"}), Screws())
     End Sub
 
     ' WIELE PRZELOTÓW, plates C (z 0..20 mm), A (z 20..30 mm) and B (z 30..40 mm, Ø11 holes) stacked: C's far face,
