@@ -292,9 +292,11 @@ Partial Public Class ThisRule_ROBOHOLE
     ''' <summary>
     ''' The hole features of the picked existing holes stand as the POD ŚRUBĘ FIT side B, remembered
     ''' as the join remembers the side B holes it makes: in their own part, entered from the face
-    ''' nearest the target.
+    ''' nearest the target. Through or blind is their own extent (the mode shows no PRZEJŚCIOWY):
+    ''' blind when one of them is.
     ''' </summary>
     Private Function RememberProjectionInsertPodSrubeFitSideBFeatures(ctx As RoboHoleExecutionContext) As Boolean
+        If ctx.Req.Wz IsNot Nothing Then ctx.Req.Wz.Through = True
         For Each sourceFace As FaceProxy In sourceFaceList
             Dim hole As HoleFeature = TryCast(sourceFace.CreatedByFeature, HoleFeature)
             Dim entryEdge As EdgeProxy = Nothing
@@ -318,6 +320,7 @@ Partial Public Class ThisRule_ROBOHOLE
             Finally
                 EndJoinExecutionContext()
             End Try
+            If ctx.Req.Wz IsNot Nothing AndAlso hole.ExtentType <> PartFeatureExtentEnum.kThroughAllExtent Then ctx.Req.Wz.Through = False
         Next
         Return _joinPodSrubeFitSideBFeatureNames IsNot Nothing AndAlso _joinPodSrubeFitSideBFeatureNames.Count > 0
     End Function

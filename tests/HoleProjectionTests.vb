@@ -58,8 +58,8 @@ Public Class HoleProjectionTests
         Assert.Equal({"ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 4762 M8x1.25 30.ipt @ A:1"}, Screws())
     End Sub
 
-    ' The source's existing POD ŚRUBĘ FIT holes: M6 threads under Ø8 x 3 mm counterbores at x = 3 and 7 cm, drilled from
-    ' its face on the target.
+    ' The source's existing POD ŚRUBĘ FIT holes: blind M6 threads 8 mm deep under Ø8 x 3 mm counterbores at x = 3 and
+    ' 7 cm, drilled from its face on the target.
     Private Sub FittedSeats(part As PartDocument)
         Dim def = part.ComponentDefinition
         Dim sketch As PlanarSketch = def.Sketches.Add(FaceZ(part, -1))
@@ -73,24 +73,27 @@ Public Class HoleProjectionTests
         part.Save()
     End Sub
 
-    ' POD ŚRUBĘ FIT: a shoulder screw family (ISO 7379, Ø8 fitted 10..40 mm, M6) bound and saved by the binding editor's
-    ' OK (its table captured); the target's far face and the source's fitted counterbores picked: the counterbores go
-    ' to CBORE MIN (10 mm) and each takes the shoulder screw of the saved table's row spanning the target and them
-    ' (30 mm), from the target.
+    ' POD ŚRUBĘ FIT: a shoulder screw family (ISO 7379, Ø8 fitted 10..40 mm, M6 thread 11 mm long) bound and saved by
+    ' the binding editor's OK (its table captured); a source plate 30 mm thick with the blind seats; the target's far
+    ' face and the seats' counterbores picked, CBORE MIN 5 mm: each takes the shoulder screw of the saved table's row
+    ' spanning the target and the 5 mm counterbore (25 mm), from the target, and the seats stay blind as the join makes
+    ' a blind one: the counterbore 5 mm, the thread 11 mm beyond it (16 mm from the face), drilled 3 mm further.
     <Fact>
     Public Sub PodSrubeFitProjectionInsertTakesTheSavedFamilyTable()
-        BoundFamily("", "ISO 7379", "ISO7379", {"D1", "L1", "THREADDESC", "SLG"}, {10, 12, 16, 20, 25, 30, 40}.Select(Function(length) New Object() {8, length, "M6", 10}),
+        BoundFamily("", "ISO 7379", "ISO7379", {"D1", "L1", "THREADDESC", "GEL"}, {10, 12, 16, 20, 25, 30, 40}.Select(Function(length) New Object() {8, length, "M6", 11}),
                     "ŚRUBA PASOWANA ISO 7379", "D1", "L1", "Shoulder")
-        Dim source = Plate("A.ipt", 2, 3)
+        Dim source = Plate("A.ipt", 2, 5)
         FittedSeats(source)
         Dim occs = Assembly(source, _target)
         Dim seats = Faces(source).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface AndAlso f.Geometry.Radius > 0.35).Select(Function(f) Proxy(occs(0), f))
 
-        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrubeFit", "RH_JoinMinCbore=10 mm"},
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrubeFit", "RH_JoinMinCbore=5 mm"},
                     {Proxy(occs(1), FaceZ(_target, -1))}.Concat(seats).Concat({Nothing}).ToArray())
 
-        Assert.Equal(1.0, CDbl(Holes(Reopened(source)).Single().CBoreDepth.Value), 6)
-        Assert.Equal({"ISO 7379 8 30 M6 10.ipt @ B:1", "ISO 7379 8 30 M6 10.ipt @ B:1"}, Screws())
+        Dim seat = Holes(Reopened(source)).Single()
+        Assert.False(CBool(seat.TapInfo.FullThreadDepth))
+        Assert.Equal({0.5, 1.6, 1.9}, {seat.CBoreDepth.Value, seat.TapInfo.ThreadDepth.Value, CType(seat.Extent, DistanceExtent).Distance.Value}.Select(Function(v) Math.Round(CDbl(v), 6)))
+        Assert.Equal({"ISO 7379 8 25 M6 11.ipt @ B:1", "ISO 7379 8 25 M6 11.ipt @ B:1"}, Screws())
     End Sub
 
     ' FASOLKI RZUTY with fasteners: the target's far face, A's M8 threads (Ø6.8) and an edge along x picked: each thread
