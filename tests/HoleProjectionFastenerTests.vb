@@ -38,7 +38,8 @@ Public Class HoleProjectionFastenerTests
 
     ' POD ŚRUBĘ with STOŻEK, in OTWORY RZUTY with WSTAW NORMALIA (B's far face, then A's M8 threads picked) and in
     ' POŁĄCZENIE (A's top face, then B's, two holes on the centre line): the head side's holes are countersunk, each with
-    ' its cone, and the countersunk screw of the binding chosen goes into each.
+    ' its cone, and the bound countersunk screw goes into each (the bindings left as the toolbar fills them: neither
+    ' mode shows the countersunk binding's combo).
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
@@ -49,11 +50,11 @@ Public Class HoleProjectionFastenerTests
         Dim occs = Assembly(a, b)
 
         If join Then
-            RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_JoinCountersunkBinding:ŚRUBA ISO 10642", "RH_WzThrough=True",
+            RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_WzThrough=True",
                          "RH_WzScrewSize:M8", "RH_WzDowels=False", "RH_WzHoleCount:2", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
                         Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
         Else
-            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_JoinCountersunkBinding:ŚRUBA ISO 10642"},
+            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK"},
                         {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
         End If
 
