@@ -230,15 +230,32 @@ Public Class HoleRuleTests
     <Fact>
     Public Sub OffsetPatternFromTheToolbar()
         Dim part = Plate("P.ipt", 0, 2)
+        OffsetPattern(part, "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=True", "RH_WzDowelSize:Ø8 H7", "RH_WzOffset=10 mm")
+
+        Assert.Equal({"M8x1.25 10,10", "M8x1.25 10,50", "M8x1.25 90,10", "M8x1.25 90,50", "Ø8 50,10", "Ø8 50,50"}, HoleWalls(Reopened(part)))
+    End Sub
+
+    ' The same with PRZEJŚCIOWY off on a plate 50 mm thick: choosing M10 fills ↓GWINT from the limits
+    ' (AutoTapDepthFactor 3 x D = 30 mm, not the 28 mm it showed): the four blind M10 threads 15 mm in from the edges
+    ' are that deep, drilled 3 mm further (ThreadBlindExtraDrillMm).
+    <Fact>
+    Public Sub BlindThreadTakesTheLimitsDepth()
+        Dim part = Plate("P.ipt", 0, 5)
+        OffsetPattern(part, "RH_WzThrough=False", "RH_WzScrewSize:M10", "RH_WzDowels=False", "RH_WzOffset=15 mm")
+
+        Assert.Equal({"M10x1.5 15,15", "M10x1.5 15,45", "M10x1.5 85,15", "M10x1.5 85,45"}, HoleWalls(Reopened(part)))
+        Dim tap = Holes(Reopened(part)).Single()
+        Assert.False(CBool(tap.TapInfo.FullThreadDepth))
+        Assert.Equal(3.0, CDbl(tap.TapInfo.ThreadDepth.Value), 6)
+        Assert.Equal(3.3, CDbl(tap.Extent.Distance.Value), 6)
+    End Sub
+
+    ' OTWORY NOWE, METODA OFFSETU, GWINT with the settings given, on the part's top face, its four edges picked.
+    Private Sub OffsetPattern(part As PartDocument, ParamArray settings As String())
         Dim occ = Assembly(part).Single()
         Dim top = FaceZ(part, 1)
         Dim edge = Function(y As Double, x As Double) EdgeAlong(occ, top, y, x)
-
-        RunRoboHole({"RH_Wzorce", "RH_Wzor1", "RH_WzGwint", "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=True",
-                     "RH_WzDowelSize:Ø8 H7", "RH_WzOffset=10 mm"},
-                    Proxy(occ, top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0))
-
-        Assert.Equal({"M8x1.25 10,10", "M8x1.25 10,50", "M8x1.25 90,10", "M8x1.25 90,50", "Ø8 50,10", "Ø8 50,50"}, HoleWalls(Reopened(part)))
+        RunRoboHole({"RH_Wzorce", "RH_Wzor1", "RH_WzGwint"}.Concat(settings).ToArray(), Proxy(occ, top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0))
     End Sub
 
     ' POŁĄCZENIE, GWINT with the socket IMBUS, METODA CENTERLINE: plate A (z 20..30 mm) on plate B (z 0..20 mm), A's

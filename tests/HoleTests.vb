@@ -278,32 +278,3 @@ Public Class HoleTests
     End Sub
 
 End Class
-
-' ROBO HOLE from its entry (see RoboHoleSession), where the limits fill the toolbar.
-Public Class HoleLimitTests
-    Inherits RoboHoleSession
-
-    Public Sub New()
-        MyBase.New("evtavo-holelimit-")
-    End Sub
-
-    ' OTWORY NOWE, METODA OFFSETU, GWINT with PRZEJŚCIOWY off on the top face of a plate 100 x 60 x 50 mm: choosing
-    ' M10 fills ↓GWINT from the limits (AutoTapDepthFactor 3 x D = 30 mm, not the 28 mm it showed): the four blind
-    ' M10 threads 15 mm in from the edges are that deep, drilled 3 mm further (ThreadBlindExtraDrillMm).
-    <Fact>
-    Public Sub BlindThreadTakesTheLimitsDepth()
-        Dim part = Plate("P.ipt", 0, 5)
-        Dim occ = Assembly(part).Single()
-        Dim top = FaceZ(part, 1)
-        Dim edge = Function(y As Double, x As Double) EdgeAlong(occ, top, y, x)
-
-        RunRoboHole({"RH_Wzorce", "RH_Wzor1", "RH_WzGwint", "RH_WzThrough=False", "RH_WzScrewSize:M10", "RH_WzDowels=False", "RH_WzOffset=15 mm"},
-                    Proxy(occ, top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0))
-
-        Assert.Equal({"M10x1.5 15,15", "M10x1.5 15,45", "M10x1.5 85,15", "M10x1.5 85,45"}, HoleWalls(Reopened(part)))
-        Dim tap = Holes(Reopened(part)).Single()
-        Assert.False(CBool(tap.TapInfo.FullThreadDepth))
-        Assert.Equal(3.0, CDbl(tap.TapInfo.ThreadDepth.Value), 6)
-        Assert.Equal(3.3, CDbl(tap.Extent.Distance.Value), 6)
-    End Sub
-End Class
