@@ -52,7 +52,7 @@ Public Class HoleJoinFitTests
         Dim top = FaceZ(b, 1)
         Dim edge = Function(y As Double, x As Double) EdgeAlong(occs(1), top, y, x)
 
-        RunRoboHole({"RH_JoinMode", "RH_Wzor1", "RH_WzPrzelotFit", "RH_WzThrough=True", "RH_WzFitScrewSize:Ø8", "RH_WzDowels=False",
+        RunRoboHole({"RH_JoinMode", "RH_Wzor1", "RH_WzPrzelotFit", "RH_WzThrough=True", "RH_WzFitScrewSize:Ø8",
                      "RH_WzFitMounting=False", "RH_WzOffset=15 mm", "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032",
                      "RH_JoinHeadWasherBinding:PODKŁADKA ISO 7089", "RH_JoinNutWasherBinding:PODKŁADKA ISO 7089", "RH_JoinSpacerMaterial:C45"},
                     Proxy(occs(1), top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0), Proxy(occs(0), FaceZ(a, -1)))

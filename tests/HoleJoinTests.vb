@@ -23,8 +23,8 @@ Public Class HoleJoinTests
         Dim a = Plate("A.ipt", 2, aTop)
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
-        RunRoboHole({"RH_JoinMode", "RH_Wzor2", kind, "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzFitScrewSize:Ø8", "RH_WzGniazdo:BRAK", "RH_WzDowels=False",
-                     "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2", kind, "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzFitScrewSize:Ø8", "RH_WzGniazdo:BRAK"}.Concat(If(kind.EndsWith("Fit"), {}, {"RH_WzDowels=False"})).Concat({
+                     "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"}).ToArray(),
                     Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, If(kind.StartsWith("RH_WzPodSrube"), 1, -1))))
         Dim counted = Function(items As IEnumerable(Of String)) String.Join(", ", items.GroupBy(Function(x) x).OrderBy(Function(g) g.Key).Select(Function(g) g.Count() & " x " & g.Key))
         Return {counted(Walls(Reopened(a))), counted(Walls(Reopened(b))), counted(Screws())}

@@ -51,7 +51,7 @@ Public Class HoleProjectionFastenerTests
 
         If join Then
             RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_WzThrough=True",
-                         "RH_WzScrewSize:M8", "RH_WzDowels=False", "RH_WzHoleCount:2", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"},
+                         "RH_WzScrewSize:M8", "RH_WzDowels=False", "RH_WzHoleCount:2", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm"},
                         Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
         Else
             RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK"},
@@ -78,7 +78,7 @@ Public Class HoleProjectionFastenerTests
 
         If join Then
             RunRoboHole({"RH_JoinMode", "RH_Wzor2"}.Concat(regulation).Concat({"RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzDowels=False", "RH_WzHoleCount:2",
-                         "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"}).ToArray(),
+                         "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm"}).ToArray(),
                         Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
         Else
             RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True"}.Concat(regulation).ToArray(),

@@ -80,27 +80,41 @@ Public MustInherit Class RoboHoleSession
                                    Math.Abs(e.Geometry.StartPoint.X - x) + Math.Abs(e.Geometry.EndPoint.X - x)) < 0.0001))
     End Function
 
-    ' The toolbar's controls set as the user sets them: "name" clicks a button, "name=True/False" ticks a check box,
-    ' "name:text" picks the combo box's item ("name:n" the dropdown's n-th), "name=expr" types into a value editor; a
-    ' combo box changed is one the mode shows at the time (a hidden one keeps what another mode left in it).
+    ' The compact toolbar's dropdown item for each mode, method and POŁĄCZENIE kind button it hides.
+    Private Shared ReadOnly CompactItems As New Dictionary(Of String, String) From {
+        {"RH_JoinMode", "RH_MainMode:1"}, {"RH_Insert", "RH_MainMode:2"}, {"RH_Wzorce", "RH_MainMode:3"}, {"RH_Otwor", "RH_MainMode:4"}, {"RH_Fasolka", "RH_MainMode:5"},
+        {"RH_Wzor1", "RH_Method:1"}, {"RH_Wzor2", "RH_Method:2"}, {"RH_Wzor3", "RH_Method:3"}, {"RH_WzorSketch", "RH_Method:4"},
+        {"RH_WzGwint", "RH_JoinType:1"}, {"RH_WzPodSrube", "RH_JoinType:2"}, {"RH_WzPrzelot", "RH_JoinType:3"}, {"RH_WzWkret", "RH_JoinType:4"},
+        {"RH_WzGwintFit", "RH_JoinType:5"}, {"RH_WzPodSrubeFit", "RH_JoinType:6"}, {"RH_WzPrzelotFit", "RH_JoinType:7"}}
+
+    ' The toolbar's controls set as the user sets them: "name" clicks a button (in the compact toolbar, where the mode,
+    ' method and POŁĄCZENIE's kind buttons are hidden, picks its item in the dropdown shown instead), "name=True/False"
+    ' ticks a check box, "name:text" picks the combo box's item ("name:n" the dropdown's n-th), "name=expr" types into a
+    ' value editor; a control changed is one the mode shows at the time (a hidden one keeps what another mode left in it).
     Protected Shared Sub SetToolbar(rule As ThisRule_ROBOHOLE, ParamArray settings As String())
         Dim tb = CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
-        For Each setting In settings
+        Dim named = Function(n As String) tb._toolBar.Controls.Cast(Of MiniToolbarControl)().First(Function(x) x.InternalName = n)
+        For Each given In settings
+            Dim setting = If(CompactItems.ContainsKey(given) AndAlso Not CBool(named(given).Visible), CompactItems(given), given)
             Dim name = setting.Split("="c, ":"c)(0)
             Dim value = setting.Substring(name.Length)
-            Dim c = tb._toolBar.Controls.Cast(Of MiniToolbarControl)().First(Function(x) x.InternalName = name)
+            Dim c = named(name)
+            Dim shown = Sub() Assert.True(CBool(c.Visible), name & " is not shown")
             If TypeOf c Is MiniToolbarButton Then
+                shown()
                 CType(c, MiniToolbarButton).Click()
             ElseIf TypeOf c Is MiniToolbarCheckBox Then
-                If CBool(CType(c, MiniToolbarCheckBox).Checked) <> CBool(value.Substring(1)) Then CType(c, MiniToolbarCheckBox).Click()
+                If CBool(CType(c, MiniToolbarCheckBox).Checked) <> CBool(value.Substring(1)) Then shown() : CType(c, MiniToolbarCheckBox).Click()
             ElseIf TypeOf c Is MiniToolbarDropdown Then
+                shown()
                 CType(c, MiniToolbarDropdown).SelectItem(CInt(value.Substring(1)))
             ElseIf TypeOf c Is MiniToolbarComboBox Then
                 Dim combo = CType(c, MiniToolbarComboBox)
                 Dim index = Enumerable.Range(1, combo.Count).First(Function(i) combo.Item(i).Text = value.Substring(1))
-                Assert.True(combo.SelectedIndex = index OrElse CBool(combo.Visible), name & " is not shown")
+                If combo.SelectedIndex <> index Then shown()
                 combo.SelectItem(index)
             Else
+                shown()
                 CType(c, MiniToolbarValueEditor).Change(value.Substring(1))
             End If
         Next

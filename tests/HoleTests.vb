@@ -231,8 +231,8 @@ Public Class HoleTests
         Dim controls = toolbar._toolBar.Controls.Cast(Of MiniToolbarControl)().ToList()
         Dim named = Function(name As String) controls.First(Function(c) c.InternalName = name)
 
-        DirectCast(named("RH_JoinMode"), MiniToolbarButton).Click()
-        DirectCast(named("RH_WzGwintFit"), MiniToolbarButton).Click()
+        DirectCast(named("RH_MainMode"), MiniToolbarDropdown).SelectItem(1)
+        DirectCast(named("RH_JoinType"), MiniToolbarDropdown).SelectItem(5)
         Dim fitSize = DirectCast(named("RH_WzFitScrewSize"), MiniToolbarComboBox)
         fitSize.SelectItem(3)
 
@@ -258,7 +258,7 @@ Public Class HoleTests
         Try
             Dim first As New Toolbar_ROBOHOLE(New Inventor.Application())
             Dim named = Function(tb As Toolbar_ROBOHOLE, name As String) tb._toolBar.Controls.Cast(Of MiniToolbarControl)().First(Function(c) c.InternalName = name)
-            DirectCast(named(first, "RH_Wzorce"), MiniToolbarButton).Click()
+            DirectCast(named(first, "RH_MainMode"), MiniToolbarDropdown).SelectItem(3)
             DirectCast(named(first, "RH_WzPodSrube"), MiniToolbarButton).Click()
             DirectCast(named(first, "RH_WzDowels"), MiniToolbarCheckBox).Click()
             Dim dowelsOn = first.WzUseDowels
