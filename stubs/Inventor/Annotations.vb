@@ -84,9 +84,14 @@ Namespace Inventor
             Return If(a <= 0, a + 2 * Math.PI, a)
         End Function
 
+        ' How far an angle about the centre lies on from the arc's start, counter-clockwise (0 to 2 pi).
+        Friend Function FromArcStart(angle As Double) As Double
+            Return ((angle - ArcStart()) Mod (2 * Math.PI) + 2 * Math.PI) Mod (2 * Math.PI)
+        End Function
+
         ' Whether the arc's circle at that angle (about its centre) lies on the arc.
         Friend Function OnArc(angle As Double) As Boolean
-            Dim d = ((angle - ArcStart()) Mod (2 * Math.PI) + 2 * Math.PI) Mod (2 * Math.PI)
+            Dim d = FromArcStart(angle)
             Return d <= ArcSweep() + 0.000000001 OrElse d >= 2 * Math.PI - 0.000000001
         End Function
     End Class
@@ -133,7 +138,7 @@ Namespace Inventor
                     t = Math.Atan2(p.Y - Curve.CenterPoint.Y, p.X - Curve.CenterPoint.X)
                 ElseIf CType(Curve.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d Then
                     ' An arc from its start angle on; past its end, the nearer end's.
-                    t = ((Math.Atan2(p.Y - Curve.CenterPoint.Y, p.X - Curve.CenterPoint.X) - Curve.ArcStart()) Mod (2 * Math.PI) + 2 * Math.PI) Mod (2 * Math.PI)
+                    t = Curve.FromArcStart(Math.Atan2(p.Y - Curve.CenterPoint.Y, p.X - Curve.CenterPoint.X))
                     off = Math.Abs(p.DistanceTo(Curve.CenterPoint) - CDbl(Curve.GetValue("Radius")))
                     If t > Curve.ArcSweep() Then off = Math.Min(p.DistanceTo(a), p.DistanceTo(b)) : t = If(p.DistanceTo(a) <= p.DistanceTo(b), 0, Curve.ArcSweep())
                     t += Curve.ArcStart()
