@@ -45,10 +45,7 @@ Public Class HoleInsertTests
         Dim a = Plate("A.ipt", 2, 3, holeRadius)
         Dim b = Plate("B.ipt", 0, 2, 0.34)
         If countersunk <> "" Then
-            Dim sketch = a.ComponentDefinition.Sketches.Add(FaceZ(a, 1))
-            Dim pts = _app.TransientObjects.CreateObjectCollection()
-            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(5, 3, 3))))
-            a.ComponentDefinition.Features.HoleFeatures.AddCSinkByThroughAllExtent(pts, 0.9, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+            a.ComponentDefinition.Features.HoleFeatures.AddCSinkByThroughAllExtent(HoleCentres(a, 1, 3, 5), 0.9, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
             a.Save()
         End If
         Dim occs = Assembly(a, b)

@@ -61,14 +61,8 @@ Public Class HoleProjectionTests
     ' The source's existing POD ŚRUBĘ FIT holes: blind M6 threads 8 mm deep under Ø8 x 3 mm counterbores at x = 3 and
     ' 7 cm, drilled from its face on the target.
     Private Sub FittedSeats(part As PartDocument)
-        Dim def = part.ComponentDefinition
-        Dim sketch As PlanarSketch = def.Sketches.Add(FaceZ(part, -1))
-        Dim pts = _app.TransientObjects.CreateObjectCollection()
-        For Each x In {3.0, 7.0}
-            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(x, 3, 2))))
-        Next
-        Dim holes = def.Features.HoleFeatures
-        holes.AddCBoreByDistanceExtent(pts, holes.CreateTapInfo(True, "ISO Metric profile", "M6x1", "6H", True), 0.8,
+        Dim holes = part.ComponentDefinition.Features.HoleFeatures
+        holes.AddCBoreByDistanceExtent(HoleCentres(part, -1, 2, 3, 7), holes.CreateTapInfo(True, "ISO Metric profile", "M6x1", "6H", True), 0.8,
                                        PartFeatureExtentDirectionEnum.kPositiveExtentDirection, 0.8, 0.3)
         part.Save()
     End Sub

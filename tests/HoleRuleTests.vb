@@ -68,6 +68,17 @@ Public MustInherit Class RoboHoleSession
         Return Faces(part).First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z * n > 0.5)
     End Function
 
+    ' Sketch points on the part's face, its top (1) or bottom (-1) at height z (cm), at y 3 cm and each x (cm): a hole
+    ' feature's centres.
+    Protected Function HoleCentres(part As PartDocument, side As Integer, z As Double, ParamArray xs As Double()) As ObjectCollection
+        Dim sketch As PlanarSketch = part.ComponentDefinition.Sketches.Add(FaceZ(part, side))
+        Dim pts = _app.TransientObjects.CreateObjectCollection()
+        For Each x In xs
+            pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(x, 3, z))))
+        Next
+        Return pts
+    End Function
+
     ' The walls of the part's holes, as picked on its occurrence.
     Protected Shared Function Walls(part As PartDocument, occ As ComponentOccurrence) As Object()
         Return Faces(part).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface).Select(Function(f) Proxy(occ, f)).ToArray()
