@@ -971,15 +971,24 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     ''' <summary>
-    ''' MANUAL's DŁUGOŚĆ: the lengths (mm) of the bound family's rows of the size given (its
-    ''' diameter, "M8" for M8x1.25 rows), read as the JOIN catalogue reads them; none for a family
-    ''' without rows or a binding without a length column.
+    ''' MANUAL's DŁUGOŚĆ: the lengths (mm) of the bound screw or dowel family's rows of the size given
+    ''' (its diameter, "M8" for M8x1.25 rows), read as the JOIN catalogue reads them; none for a family
+    ''' without rows, a binding without a length column or one of another kind (MANUAL takes no length
+    ''' for it). With no size given, ROZMIAR's values: the rows' primary cells (an insert's outer
+    ''' thread, which MANUAL chooses it by).
     ''' </summary>
     Private Function GetManualInsertCatalogLengths(bindingDisplayName As String, sizeText As String) As IEnumerable(Of String)
         Dim binding As FastenerBindingRow = ResolveJoinBindingByDisplayName(bindingDisplayName)
         Dim snap As FastenerFamilySnapshotDto = FindJoinFamilySnapshotForBinding(binding)
-        Dim sizeMm As Double = 0.0, rowMm As Double = 0.0
-        If Not IsJoinFamilySnapshotUsable(snap) OrElse Not TryParseManualDiameterMm(sizeText, sizeMm) Then Return New String() {}
+        Dim sizeMm As Double = 0.0, rowMm As Double = 0.0, cell As String = ""
+        Dim kind As String = FastenerBindingHelpers.NormalizeKindCode(binding?.Kind)
+        If Not IsJoinFamilySnapshotUsable(snap) Then Return New String() {}
+        If sizeText Is Nothing Then
+            Return snap.Rows.Select(Function(r) If(If(kind = "Insert", TryResolveJoinThreadInsertCarrierThreadFromSnapshotRow(r, cell),
+                                                      TryGetSnapshotRowCellText(r, binding.PrimaryColumnName, cell)), If(cell, "").Trim(), "")).
+                Where(Function(v) v <> "").Distinct().ToList()
+        End If
+        If (kind <> "Screw" AndAlso kind <> "Dowel") OrElse Not TryParseManualDiameterMm(sizeText, sizeMm) Then Return New String() {}
         Return snap.Rows.Select(Function(r) BuildJoinCatalogMatchFromSnapshotRowForBinding(r, binding)).
             Where(Function(m) m IsNot Nothing AndAlso TryParseManualDiameterMm(m.PrimaryNormalized, rowMm) AndAlso Math.Abs(rowMm - sizeMm) < 0.001).
             Select(Function(m) m.LengthMm).Distinct().OrderBy(Function(l) l).Select(Function(l) l.ToString("0.###", CultureInfo.InvariantCulture)).ToList()

@@ -579,7 +579,7 @@ Partial Public Class Toolbar_ROBOHOLE
                             If ShouldSuppressJoinBindingOnSelect(cb) Then Exit Sub
                             If _activeMode = RoboHoleMode.Insert Then
                                 SaveManualInsertBindingSelections(True)
-                                RefreshManualInsertLengthValues()
+                                RefreshManualInsertPrimaryValues()
                             ElseIf role = RoboToolbarBindingRole.Screw Then
                                 SaveCurrentVisibleJoinScrewBindingToCurrentBucket()
                             Else
@@ -589,6 +589,16 @@ Partial Public Class Toolbar_ROBOHOLE
                             End If
                         End Sub)
     End Function
+
+    ''' <summary>
+    ''' MANUAL's ROZMIAR: the bound family's primary values as ThisRule_ROBOHOLE reads them (the
+    ''' length source asked for no size), the screw sizes with none; then DŁUGOŚĆ for the size shown.
+    ''' </summary>
+    Private Sub RefreshManualInsertPrimaryValues()
+        Dim sizes = If(_manualInsertLengthsOf Is Nothing, New String() {}, _manualInsertLengthsOf(SelectedManualInsertBindingDisplayName, Nothing).ToArray())
+        FillCombo(_comboBoxManualInsertPrimaryValue, If(sizes.Length > 0, sizes, ScrewSizes), SafeSelectedComboText(_comboBoxManualInsertPrimaryValue), "Rozmiar z katalogu")
+        RefreshManualInsertLengthValues()
+    End Sub
 
     Private Function BindingSettingName(role As RoboToolbarBindingRole) As String
         Select Case role
@@ -1084,7 +1094,7 @@ Partial Public Class Toolbar_ROBOHOLE
         Dim all As New List(Of String) From {"BRAK"}
         all.AddRange(_joinBindingOptions.Select(Function(o) o.DisplayName).Distinct())
         FillBindingCombo(_comboBoxManualInsertBinding, all, RoboToolbarBindingRole.NoneRole, "", force)
-        RefreshManualInsertLengthValues()
+        RefreshManualInsertPrimaryValues()
     End Sub
 
     ''' <summary>

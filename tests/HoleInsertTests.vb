@@ -75,15 +75,15 @@ Public Class HoleInsertTests
         Assert.Equal({part, part}, Screws())
     End Sub
 
-    ' MANUAL (6) on the Ø9 holes of a plate: the user chooses the binding, then the size (ROZMIAR) and, for a screw or
-    ' a dowel, one of the lengths DŁUGOŚĆ then lists from the bound family's rows. The washer binding puts the washer
-    ' for size 8 on each picked edge, the nut binding the M8 nut, the socket screw binding M8 x 25, the dowel binding
-    ' Ø6 x 20.
+    ' MANUAL (6) on the Ø9 holes of a plate: the user chooses the binding, then the size (ROZMIAR, which lists the bound
+    ' family's sizes) and, for a screw or a dowel, one of the lengths DŁUGOŚĆ then lists from the bound family's rows.
+    ' The washer binding puts the washer for size 10 on each picked edge (not the 8 the holes give), the socket screw
+    ' binding M8 x 25, the fitted screw binding Ø8 x 20, the dowel binding Ø6 x 20.
     <Theory>
-    <InlineData("PODKŁADKA ISO 7089", "M8", "AUTO", "ISO 7089 8.ipt @ A:1")>
-    <InlineData("NAKRĘTKA ISO 4032", "M8", "AUTO", "ISO 4032 M8x1.25.ipt @ A:1")>
-    <InlineData("ŚRUBA ISO 4762", "M8", "25", "ISO 4762 M8x1.25 25.ipt @ A:1")>
-    <InlineData("KOŁEK ISO 2338", "M6", "20", "ISO 2338 6 20.ipt @ A:1")>
+    <InlineData("PODKŁADKA ISO 7089", "10", "AUTO", "ISO 7089 10.ipt @ A:1")>
+    <InlineData("ŚRUBA ISO 4762", "M8x1.25", "25", "ISO 4762 M8x1.25 25.ipt @ A:1")>
+    <InlineData("ŚRUBA PASOWANA ISO 7379", "8", "20", "ISO 7379 8 20.ipt @ A:1")>
+    <InlineData("KOŁEK ISO 2338", "6", "20", "ISO 2338 6 20.ipt @ A:1")>
     Public Sub ManualPutsTheChosenBindingsPartOfTheShownSize(binding As String, size As String, length As String, part As String)
         Families()
         Dim a = Plate("A.ipt", 0, 1, 0.45)
