@@ -152,7 +152,8 @@ Public Module RoboCameraHelper
         If cutouts Is Nothing Then Return ocena
         Dim fn = GeometriaHelper.GetNormalVectorAtPoint(f, tg)
         Dim n = Normalizuj({fn.X, fn.Y, fn.Z})
-        For Each c In cutouts
+        ' Wycięcie na wylot otwiera się na obu ścianach: liczy się każde jego widzenie (też z AlternativeFeatures).
+        For Each c In cutouts.SelectMany(Function(w) w.AlternativeFeatures.Prepend(w))
             If c.OpeningNormal IsNot Nothing AndAlso Skalarny(Normalizuj({c.OpeningNormal.X, c.OpeningNormal.Y, c.OpeningNormal.Z}), n) > 0.99 Then ocena += 1
         Next
         Return ocena

@@ -174,8 +174,9 @@ Public Class RoboCutoutDetector
     End Function
 
     ''' <summary>
-    ''' Wycięcie od krawędzi: łuk pętli zewnętrznej o kącie ~180°, którego środek leży poza ścianą
-    ''' (zaokrąglony narożnik ma środek w materiale, a wklęsły narożnik ma kąt 90°).
+    ''' Wycięcie od krawędzi: łuk pętli zewnętrznej o kącie ~180°, wchodzący w materiał: jego środek
+    ''' leży poza obrysem ściany, o promień od niej. Zaokrąglony koniec wystaje na zewnątrz: środek ma
+    ''' w obrysie (w materiale albo w otworze ucha), bliżej ściany niż łuk. Wklęsły narożnik ma kąt 90°.
     ''' </summary>
     Private Shared Function AnalizujPetleZewnetrzna(oFace As Face, oLoop As EdgeLoop, grawer As GrawerDetector) As List(Of RoboCutoutFeature3D)
         Dim result As New List(Of RoboCutoutFeature3D)
@@ -191,7 +192,7 @@ Public Class RoboCutoutDetector
 
             Dim c = Wsp(arc.Center)
             Dim naScianie = Wsp(oFace.GetClosestPointTo(arc.Center))
-            If Odleglosc(c, naScianie) <= TOL Then Continue For
+            If Odleglosc(c, naScianie) < r - TOL Then Continue For
 
             Dim group As New List(Of Edge) From {e}
             If edges.Count > 1 Then

@@ -444,15 +444,18 @@ Public Class DrawingRunTests
     End Sub
 
     ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on an assembly of a drilled
-    ' 10 x 6 x 1 cm plate, the same plate with its corner 4 x 3 cm cut away (a rectangle sketched on its top, extruded)
-    ' and a 10 x 6 x 3 cm block whose right end is rounded (a round of r 3 about x 10, y 3 along z, joined onto it)
-    ' with a groove (r 1) cut 8 deep into its left face along its top at y 4. The job chooses each part's contour faces
-    ' (a pick left queued is not asked for); the contour is their outline seen along the view. The drilled plate's is
-    ' its rectangle, 4 points, which the automatic run declines (KonturProcessor: a rectangle-like outline needs 9):
-    ' no ROBO_KONTUR point, no KONTUR table. The L keeps its six corners; the block, seen from below (its bottom face is
-    ' the larger, the groove takes from the top), its outline with the round's arc. The block's side view WIDOK LEWY
-    ' (z across, y up) keeps, reopened, the groove's ordinates from its corner: y 3 to 6;
-    ' its main view measures the block over its round, 130 mm. ROBO DRAW of the assembly after it balloons every part's row.
+    ' 10 x 6 x 1 cm plate, the same plate with its corner 4 x 3 cm cut away (a rectangle sketched on its top, extruded),
+    ' a 10 x 6 x 3 cm block whose right end is rounded (a round of r 3 about x 10, y 3 along z, joined onto it, a hole
+    ' of r 1 through its centre) with a groove (r 1) cut 8 deep into its left face along its top at y 4, and the 10 x 6 x 1
+    ' plate with a slot through it (r 0.4, centres x 2 and 4 at y 1.5; booleans before the import). The job chooses each
+    ' part's contour faces (a pick left queued is not asked for); the contour is their outline seen along the view. The
+    ' drilled plate's is its rectangle, 4 points, which the automatic run declines (KonturProcessor: a rectangle-like
+    ' outline needs 9): no ROBO_KONTUR point, no KONTUR table. The L keeps its six corners; the block, seen from below
+    ' (its bottom face is the larger, the groove takes from the top), its outline with the round's arc. The block's side
+    ' view WIDOK LEWY (z across, y up) keeps, reopened, the groove's ordinates from its corner: y 3 to 6, its only
+    ' ordinate set (the round about the hole is no edge cutout to dimension); its main view measures the block over its
+    ' round, 130 mm. The slot opens on both faces of its plate, so the plate is drawn from above, as one without it.
+    ' ROBO DRAW of the assembly after it balloons every part's row.
     <Fact>
     Public Sub MassDrawKeepsTheContourOfAnLAndARoundedEndNotOfADrilledRectangleAndDimensionsASideGroove()
         Dim tg = _app.TransientGeometry, brep = _app.TransientBRep, box = tg.CreateBox()
@@ -461,11 +464,21 @@ Public Class DrawingRunTests
         sketch.SketchLines.AddAsTwoPointRectangle(sketch.ModelToSketchSpace(tg.CreatePoint(6, 3, 1)), sketch.ModelToSketchSpace(tg.CreatePoint(10, 6, 1)))
         ellDef.Features.ExtrudeFeatures.AddByThroughAllExtent(sketch.Profiles.AddForSolid(), PartFeatureExtentDirectionEnum.kNegativeExtentDirection, PartFeatureOperationEnum.kCutOperation)
         ell.Save()
-        box.Extend(tg.CreatePoint(0, 0, 0)) : box.Extend(tg.CreatePoint(10, 6, 3))
+        Dim slotted = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument), slot = tg.CreateBox()
+        box.Extend(tg.CreatePoint(0, 0, 0)) : box.Extend(tg.CreatePoint(10, 6, 1)) : slot.Extend(tg.CreatePoint(2, 1.1, -1)) : slot.Extend(tg.CreatePoint(4, 1.9, 2))
+        Dim slab = brep.CreateSolidBlock(box)
+        For Each tool In {brep.CreateSolidBlock(slot), brep.CreateSolidCylinderCone(tg.CreatePoint(2, 1.5, -1), tg.CreatePoint(2, 1.5, 2), 0.4, 0.4, 0.4), brep.CreateSolidCylinderCone(tg.CreatePoint(4, 1.5, -1), tg.CreatePoint(4, 1.5, 2), 0.4, 0.4, 0.4)}
+            brep.DoBoolean(slab, tool, BooleanTypeEnum.kBooleanTypeDifference)
+        Next
+        Import(slotted, slab)
+        slotted.PropertySets("Design Tracking Properties")("Part Number").Value = "S1"
+        slotted.SaveAs(Path.Combine(_ws, "S1.ipt"), False)
+        box.Extend(tg.CreatePoint(10, 6, 3))
         Dim block = brep.CreateSolidBlock(box)
         brep.DoBoolean(block, brep.CreateSolidCylinderCone(tg.CreatePoint(10, 3, 0), tg.CreatePoint(10, 3, 3), 3, 3, 3), BooleanTypeEnum.kBooleanTypeUnion)
+        brep.DoBoolean(block, brep.CreateSolidCylinderCone(tg.CreatePoint(10, 3, -1), tg.CreatePoint(10, 3, 4), 1, 1, 1), BooleanTypeEnum.kBooleanTypeDifference)
         Dim part = Grooved("R1", block)
-        Dim asm = Assembly("Z4", Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3), ell, part)
+        Dim asm = Assembly("Z4", Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3), ell, part, slotted)
         Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
         MassDrawUpToItsList(mass, state)
         _app.CommandManager.PickAnswers.Enqueue(part.ComponentDefinition.SurfaceBodies(1).Faces(1))
@@ -491,15 +504,18 @@ Public Class DrawingRunTests
         Dim v = saved.DrawingViews.Cast(Of DrawingView)().Single(Function(w) w.Name = "WIDOK LEWY")
         Dim sets = CType(saved.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Select(
             Function(o) o.Members.Cast(Of OrdinateDimension)().Select(Function(m) CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d)).ToList()).ToList()
-        Assert.Contains("0 3 4 5 6", sets.Select(Function(o) String.Join(" ", o.Select(Function(p) Math.Round((p.Y - v.Top + v.Height) / v.Scale, 6)))))
+        Assert.Equal({"0 3 4 5 6"}, sets.Select(Function(o) String.Join(" ", o.Select(Function(p) Math.Round((p.Y - v.Top + v.Height) / v.Scale, 6)))))
         ' The round's bulge counts: the block's overall length reads 130 (its height 60, the round's R 30).
         Assert.Equal({"WIDOK1 130", "WIDOK1 60", "WIDOK LEWY 30", "WIDOK1 R 30"}, CType(saved.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(
             Function(d) $"{CType(CType(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent.Name} {If(TypeOf d Is LinearGeneralDimension, "", "R ")}{Math.Round(d.ModelValue * 10, 6)}"))
+        ' The slotted plate from above: the slot's centres 20 and 40 mm from its left edge, as modelled.
+        Assert.Equal({"A1 20.00 15.00", "A1 40.00 15.00"}, sheet("S1").HoleTables.Cast(Of HoleTable)().SelectMany(Function(t) t.HoleTableRows.Cast(Of HoleTableRow)().Select(
+            Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Take(3).Select(Function(c) c.Text)))))
         ' ROBO DRAW of the assembly then balloons each part's row, the block's on its round.
         asm.Activate()
         RoboDrawAssembly()
         Dim rows = CType(sheet("Z4").PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)()
-        Assert.Equal({"L1", "P1", "R1"}, rows.Where(Function(r) r.Ballooned).Select(Function(r) CStr(r(1).Value)).OrderBy(Function(n) n))
+        Assert.Equal({"L1", "P1", "R1", "S1"}, rows.Where(Function(r) r.Ballooned).Select(Function(r) CStr(r(1).Value)).OrderBy(Function(n) n))
     End Sub
 
     ' A part of the body given, imported, with a half-round groove (r 1) cut 8 deep into its left face along its
