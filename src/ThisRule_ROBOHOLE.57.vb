@@ -146,14 +146,14 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     ''' <summary>
-    ''' The drill runs JOIN_THREAD_BLIND_EXTRA_DRILL_MM past the thread, e.g. a 12 mm M8 thread
-    ''' in a 15 mm hole.
+    ''' The drill runs the limits' ThreadBlindExtraDrillMm past the thread, e.g. a 12 mm M8 thread
+    ''' in a 15 mm hole with the shipped 3 mm.
     ''' </summary>
     Private Function ExecuteTappedBlindHole(def As PartComponentDefinition, pts As ObjectCollection, threadDesignation As String, threadDepthMm As Double) As HoleFeature
         If def Is Nothing OrElse pts Is Nothing OrElse pts.Count = 0 OrElse threadDepthMm <= 0.0 Then Return Nothing
         Dim tap = CreateTapInfoSafe(def, threadDesignation, False, FormatLengthMmInvariant(threadDepthMm))
         If tap Is Nothing Then Return Nothing
-        Dim hf As HoleFeature = def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, tap, (threadDepthMm + JOIN_THREAD_BLIND_EXTRA_DRILL_MM) / 10.0, HOLE_DIRECTION)
+        Dim hf As HoleFeature = def.Features.HoleFeatures.AddDrilledByDistanceExtent(pts, tap, (threadDepthMm + RoboHoleLimitPolicy.ThreadBlindExtraDrillMm) / 10.0, HOLE_DIRECTION)
         RegisterJoinTappedBlindHolesFromObjectCollection(hf, pts, threadDepthMm, threadDesignation)
         RememberJoinCreatedThreadFeature(hf)
         Return hf
@@ -181,7 +181,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim tap = CreateTapInfoSafe(def, threadDesignation, False, FormatLengthMmInvariant(threadDepthMm))
         If tap Is Nothing Then Return Nothing
         ' The hole depth is measured from the placement face, so it includes the counterbore.
-        Dim totalMm = cboreDepthMm + threadDepthMm + JOIN_THREAD_BLIND_EXTRA_DRILL_MM
+        Dim totalMm = cboreDepthMm + threadDepthMm + RoboHoleLimitPolicy.ThreadBlindExtraDrillMm
         Dim hf = def.Features.HoleFeatures.AddCBoreByDistanceExtent(pts, tap, totalMm / 10.0, HOLE_DIRECTION, cboreDiameterMm / 10.0, cboreDepthMm / 10.0)
         ApplyHoleFit(hf, hf?.CBoreDiameter, fit)
         RegisterJoinFittedTappedBlindHolesFromObjectCollection(hf, pts, threadDesignation, threadDepthMm, fit)

@@ -139,6 +139,19 @@ Partial Public Class ThisRule_ROBOHOLE
 
 #Region "JOIN_SELECTED_BINDING_MEMBERS"
 
+    ''' <summary>
+    ''' The countersunk screw binding: the ŚRUBA STOŻ. combo where the toolbar shows it (OTWORY RZUTY
+    ''' with WSTAW NORMALIA, GWINT and PRZELOT); elsewhere the shown ŚRUBA combo, which lists the
+    ''' countersunk bindings under STOŻEK.
+    ''' </summary>
+    Private Function JoinCountersunkScrewBindingDisplayName(req As RoboHoleOperationRequest) As String
+        If req.ActiveMode = RoboHoleMode.Otwor AndAlso req.UseProjectionInsertFasteners AndAlso
+           (req.ConnectionKind = RoboJoinConnectionKind.Gwint OrElse req.ConnectionKind = RoboJoinConnectionKind.Przelot) Then
+            Return If(req.JoinSelectedCountersunkScrewBindingDisplayName, "")
+        End If
+        Return If(req.JoinSelectedScrewBindingDisplayName, "")
+    End Function
+
     Private Function ResolveJoinPrzelotSelectedScrewBinding(ctx As RoboHoleExecutionContext) As FastenerBindingRow
         If ctx Is Nothing OrElse ctx.Req Is Nothing Then
             JoinLog("ResolveJoinPrzelotSelectedScrewBinding | ctx/req = Nothing")
@@ -148,8 +161,8 @@ Partial Public Class ThisRule_ROBOHOLE
         ' A countersunk head (STOŻEK) takes the countersunk screw binding when one is chosen.
         Dim head As String = If(ctx.Req.Wz?.Gniazdo, "").Trim().ToUpperInvariant()
         Dim displayName As String = If(ctx.Req.JoinSelectedScrewBindingDisplayName, "").Trim()
-        If (head = "STOŻEK" OrElse head = "STOZEK") AndAlso Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedCountersunkScrewBindingDisplayName) Then
-            displayName = ctx.Req.JoinSelectedCountersunkScrewBindingDisplayName.Trim()
+        If (head = "STOŻEK" OrElse head = "STOZEK") AndAlso Not String.IsNullOrWhiteSpace(JoinCountersunkScrewBindingDisplayName(ctx.Req)) Then
+            displayName = JoinCountersunkScrewBindingDisplayName(ctx.Req).Trim()
         End If
         If String.IsNullOrWhiteSpace(displayName) Then
             JoinLog("ResolveJoinPrzelotSelectedScrewBinding | screw binding display name empty")

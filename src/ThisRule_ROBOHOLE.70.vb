@@ -55,8 +55,8 @@ Partial Public Class ThisRule_ROBOHOLE
                 displayName = If(ctx.Req.JoinSelectedDowelBindingDisplayName, "")
                 connectionType = RoboJoinInsertConnectionType.Dowel
             ElseIf HasSessionHoleCountersink(fr.SourceSessionHole) AndAlso
-                   Not String.IsNullOrWhiteSpace(ctx.Req.JoinSelectedCountersunkScrewBindingDisplayName) Then
-                displayName = ctx.Req.JoinSelectedCountersunkScrewBindingDisplayName
+                   Not String.IsNullOrWhiteSpace(JoinCountersunkScrewBindingDisplayName(ctx.Req)) Then
+                displayName = JoinCountersunkScrewBindingDisplayName(ctx.Req)
                 connectionType = RoboJoinInsertConnectionType.ScrewCountersunk
             Else
                 displayName = If(ctx.Req.JoinSelectedScrewBindingDisplayName, "")

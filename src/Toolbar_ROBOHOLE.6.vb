@@ -700,7 +700,7 @@ Partial Public Class Toolbar_ROBOHOLE
         _comboBoxWzFitScrewSize = AddCombo("RH_WzFitScrewSize", "Rozmiar śruby pasowanej", FitScrewSizes, s.RH_Wz_FitScrewSize, Sub(cb) AutoFillVisibleDepthEditors())
         _comboBoxWzGniazdo = AddCombo("RH_WzGniazdo", "Rodzaj pogłębienia", CounterboreTypes, s.RH_Wz_Gniazdo)
         _lblPrimaryFitSettings = _toolBar.Controls.AddLabel("RH_PrimaryFitLabel", "PASOWANIE", "Pasowanie otworu")
-        _comboBoxWzPrimaryFit = AddCombo("RH_WzPrimaryFit", "Pasowanie otworu", {s.RH_Wz_PrimaryFit}, s.RH_Wz_PrimaryFit)
+        _comboBoxWzPrimaryFit = AddCombo("RH_WzPrimaryFit", "Pasowanie otworu", PrimaryFits, s.RH_Wz_PrimaryFit)
         _veJoinMinCounterboreDepth = AddEditor("RH_JoinMinCbore", "Minimalna głębokość pogłębienia pasowanego", s.RH_Join_MinCounterboreDepth, "CBORE MIN")
         _veWzTapDepth = AddEditor("RH_WzTapDepth", "Głębokość gwintu", s.RH_Wz_TapDepth, "↓GWINT")
         _checkboxWzThreadInsert = AddCheck("RH_WzThreadInsert", "WKŁADKA", "Wkładka gwintowana", GetOptionalSettingString(GetCurrentJoinUseThreadInsertSettingName(), "0") = "1")
@@ -997,11 +997,13 @@ Partial Public Class Toolbar_ROBOHOLE
     ''' Hole fits offered for fitted screws: H7 for every FIT kind, with H8 and the clearance fits
     ''' F7/G7 besides.
     ''' </summary>
+    Private Shared ReadOnly PrimaryFits As String() = {"H7", "H8", "F7", "G7"}
+
     Private Sub PopulatePrimaryFitOptionsForCurrentConnectionKind()
         If _comboBoxWzPrimaryFit Is Nothing Then Exit Sub
         Dim current = SafeSelectedComboText(_comboBoxWzPrimaryFit)
         If String.IsNullOrWhiteSpace(current) Then current = My.Settings.RH_Wz_PrimaryFit
-        FillCombo(_comboBoxWzPrimaryFit, {"H7", "H8", "F7", "G7"}, current, "Pasowanie otworu")
+        FillCombo(_comboBoxWzPrimaryFit, PrimaryFits, current, "Pasowanie otworu")
     End Sub
 
     ''' <summary>

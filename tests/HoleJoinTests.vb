@@ -13,7 +13,12 @@ Public Class HoleJoinTests
         MyBase.New("evtavo-holejoin-")
     End Sub
 
+    Private Shared Function Toolbar(rule As ThisRule_ROBOHOLE) As Toolbar_ROBOHOLE
+        Return CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
+    End Function
+
     ' JOIN of the kind (its toolbar button) from A's top onto B; the holes of A and of B, and the fasteners placed, counted.
+    ' A FIT kind is the one ROBO HOLE was closed on before, so its toolbar opens on it, and H8 is chosen in PASOWANIE.
     Private Function Join(kind As String, aTop As Double) As String()
         FastenerBindingHelpers.SaveBindingList(_app, {
             FamilyRow("Łączniki", "ISO 4762", "ISO4762", {"THREAD", "LENGTH"}, {16, 20, 25, 30, 40, 50}.Select(Function(l) New Object() {"M8x1.25", l}), "ŚRUBA ISO 4762", "THREAD", "LENGTH", "SocketHead"),
@@ -23,7 +28,14 @@ Public Class HoleJoinTests
         Dim a = Plate("A.ipt", 2, aTop)
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
-        RunRoboHole({"RH_JoinMode", "RH_Wzor2", kind, "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzFitScrewSize:Ø8", "RH_WzGniazdo:BRAK"}.Concat(If(kind.EndsWith("Fit"), {}, {"RH_WzDowels=False"})).Concat({
+        Dim fit = kind.EndsWith("Fit")
+        If fit Then
+            Dim before As New ThisRule_ROBOHOLE(_app, Nothing)
+            SetToolbar(before, "RH_JoinMode", kind)
+            Toolbar(before).CloseToolbar()
+        End If
+        RunRoboHole({"RH_JoinMode", "RH_Wzor2"}.Concat(If(fit, {"RH_WzPrimaryFit:H8"}, {kind, "RH_WzDowels=False"})).Concat({
+                     "RH_WzThrough=True", "RH_WzScrewSize:M8", "RH_WzFitScrewSize:Ø8", "RH_WzGniazdo:BRAK",
                      "RH_WzHoleCount:4", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm", "RH_WzPitch2=70 mm"}).ToArray(),
                     Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, If(kind.StartsWith("RH_WzPodSrube"), 1, -1))))
         Dim counted = Function(items As IEnumerable(Of String)) String.Join(", ", items.GroupBy(Function(x) x).OrderBy(Function(g) g.Key).Select(Function(g) g.Count() & " x " & g.Key))
@@ -46,17 +58,20 @@ Public Class HoleJoinTests
         Assert.Equal({holesA, holesB, fasteners}, Join(kind, 3))
     End Sub
 
-    ' The FIT kinds, Ø8 H7: GWINT FIT a thread under a fitted counterbore in A (the counterbore on A's face toward B),
-    ' B's fitted hole, the shoulder screw put in from B, its head on B's bottom (z 0), the face picked; POD ŚRUBĘ FIT
-    ' A's fitted clearance hole, the thread under the counterbore in B, the screw put in from A, its head on A's top
-    ' (z 40). The threaded holes have the shape the selected row (shoulder 30 mm over the other plate's 20 mm) gave
-    ' them after they were made: the counterbore 10 mm deep at the face toward the other plate, the row's M6x1 thread
-    ' on its Ø5 drill beyond it. PRZELOT FIT: HoleJoinFitTests.
+    ' The FIT kinds, Ø8, the toolbar opening on the kind ROBO HOLE was closed on, H8 chosen in its PASOWANIE: GWINT FIT
+    ' a thread under a fitted counterbore in A (the counterbore on A's face toward B), B's fitted hole (H8), the
+    ' shoulder screw put in from B, its head on B's bottom (z 0), the face picked; POD ŚRUBĘ FIT A's fitted clearance
+    ' hole (H8), the thread under the counterbore in B, the screw put in from A, its head on A's top (z 40). The
+    ' threaded holes have the shape the selected row (shoulder 30 mm over the other plate's 20 mm) gave them after they
+    ' were made: the counterbore 10 mm deep at the face toward the other plate, the row's M6x1 thread on its Ø5 drill
+    ' beyond it. PRZELOT FIT: HoleJoinFitTests.
     <Theory>
     <InlineData("RH_WzGwintFit", "4 x M6x1 Ø5 30..40, 4 x M6x1 Ø8 20..30", "4 x Ø8 0..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ B:1", 0)>
     <InlineData("RH_WzPodSrubeFit", "4 x Ø8 20..40", "4 x M6x1 Ø5 0..10, 4 x M6x1 Ø8 10..20", "4 x ISO 7379 8 30 M6x1 11 13 5.5.ipt @ A:1", 40)>
     Public Sub FittedJoinsDrillBothPartsAndInsertTheShoulderScrews(kind As String, holesA As String, holesB As String, fasteners As String, headsZ As Double)
         Assert.Equal({holesA, holesB, fasteners}, Join(kind, 4))
+        Assert.Equal({"H8"}, {"A.ipt", "B.ipt"}.SelectMany(Function(n) Holes(CType(New Inventor.Application().Documents.Open(IO.Path.Combine(_ws, n), False), PartDocument))).
+                                Where(Function(h) h.HoleType = HoleTypeEnum.kDrilledHole).Select(Function(h) CStr(h.HoleDiameter.Tolerance.HoleTolerance)))
         Assert.Equal(Enumerable.Repeat(headsZ, 4), DirectCast(_asm.ComponentDefinition.Constraints, IEnumerable).Cast(Of InsertConstraint)().
                                                        Select(Function(c) Math.Round(CDbl(c.EntityOne.Geometry.Center.Z) * 10, 3)))
     End Sub
@@ -66,14 +81,13 @@ Public Class HoleJoinTests
     ' of ROBO HOLE started again has it chosen.
     <Fact>
     Public Sub SpacerMaterialComesBackInTheNextSession()
-        Dim toolbar = Function(rule As ThisRule_ROBOHOLE) CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
         Dim first As New ThisRule_ROBOHOLE(_app, Nothing)
         SetToolbar(first, "RH_JoinMode", "RH_WzPrzelotFit", "RH_JoinSpacerMaterial:C45")
-        toolbar(first).CloseToolbar()
+        Toolbar(first).CloseToolbar()
 
         Dim again As New ThisRule_ROBOHOLE(_app, Nothing)
-        Dim combo = toolbar(again)._toolBar.Controls.Cast(Of MiniToolbarControl)().OfType(Of MiniToolbarComboBox)().First(Function(c) c.InternalName = "RH_JoinSpacerMaterial")
+        Dim combo = Toolbar(again)._toolBar.Controls.Cast(Of MiniToolbarControl)().OfType(Of MiniToolbarComboBox)().First(Function(c) c.InternalName = "RH_JoinSpacerMaterial")
         Assert.Equal("C45", combo.SelectedItem.Text)
-        toolbar(again).CloseToolbar()
+        Toolbar(again).CloseToolbar()
     End Sub
 End Class

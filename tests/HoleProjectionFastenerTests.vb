@@ -38,23 +38,24 @@ Public Class HoleProjectionFastenerTests
 
     ' POD ŚRUBĘ with STOŻEK, in OTWORY RZUTY with WSTAW NORMALIA (B's far face, then A's M8 threads picked) and in
     ' POŁĄCZENIE (A's top face, then B's, two holes on the centre line): the head side's holes are countersunk, each with
-    ' its cone, and the bound countersunk screw goes into each (the bindings left as the toolbar fills them: neither
-    ' mode shows the countersunk binding's combo).
+    ' its cone, and the countersunk screw chosen in ŚRUBA goes into each: ISO 7046 and ISO 10642 bound, the second chosen
+    ' (neither mode shows the countersunk binding's combo, which holds the first).
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
     Public Sub CountersunkHolesTakeTheCountersunkScrews(join As Boolean)
+        M8Screws("ISO 7046", "ŚRUBA ISO 7046", "Countersunk")
         M8Screws("ISO 10642", "ŚRUBA ISO 10642", "Countersunk")
         Dim a = Plate("A.ipt", 2, 3, If(join, 0, 0.34))
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
 
         If join Then
-            RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_WzThrough=True",
+            RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_JoinScrewBinding:ŚRUBA ISO 10642", "RH_WzThrough=True",
                          "RH_WzScrewSize:M8", "RH_WzDowels=False", "RH_WzHoleCount:2", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm"},
                         Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
         Else
-            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK"},
+            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_JoinScrewBinding:ŚRUBA ISO 10642"},
                         {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
         End If
 

@@ -13,8 +13,8 @@ Public Class HoleProjectionInsertTests
     ' The socket and PRZEJŚCIOWY / ↓GWINT read are the RH_WzGniazdo / RH_WzThrough the mode shows. POD ŚRUBĘ with BRAK:
     ' B's far face and A's M8 threads (Ø6.8) picked: B gets plain Ø9 holes, no counterbore, and the socket screws go in
     ' from B. GWINT with PRZEJŚCIOWY off and ↓GWINT 14 mm: B's top face and A's Ø9 holes picked: B's M8 thread is 14 mm
-    ' deep and each screw spans A and that thread (20 mm). POŁĄCZENIE GWINT with STOŻEK (E's top face, then F's): F's
-    ' clearance hole is countersunk.
+    ' deep and each screw spans A and that thread (20 mm). POŁĄCZENIE GWINT with STOŻEK, the countersunk screws ISO 10642
+    ' bound (E's top face, then F's far face): F's clearance hole is countersunk and the screw goes in from F.
     <Fact>
     Public Sub ShownSocketAndThroughAreRead()
         SocketScrews()
@@ -38,12 +38,15 @@ Public Class HoleProjectionInsertTests
         Assert.Equal(1.4, CDbl(tap.TapInfo.ThreadDepth.Value), 6)
         Assert.Equal({"ISO 4762 M8x1.25 20.ipt @ C:1", "ISO 4762 M8x1.25 20.ipt @ C:1"}, Screws())
 
+        BoundFamily("Łączniki", "ISO 10642", "ISO10642", {"THREAD", "LENGTH"}, {20, 25, 30, 40}.Select(Function(length) New Object() {"M8x1.25", length}),
+                    "ŚRUBA ISO 10642", "THREAD", "LENGTH", "Countersunk")
         Dim e = Plate("E.ipt", 2, 3)
         Dim f = Plate("F.ipt", 0, 2)
         occs = Assembly(e, f)
         RunRoboHole({"RH_JoinMode", "RH_Wzor2", "RH_WzGwint", "RH_WzGniazdo:STOŻEK", "RH_WzThrough=True", "RH_WzScrewSize:M8",
-                     "RH_WzDowels=False", "RH_WzHoleCount:3"}, Proxy(occs(0), FaceZ(e, 1)), Proxy(occs(1), FaceZ(f, 1)))
+                     "RH_WzDowels=False", "RH_WzHoleCount:3"}, Proxy(occs(0), FaceZ(e, 1)), Proxy(occs(1), FaceZ(f, -1)))
         Assert.Equal(HoleTypeEnum.kCounterSinkHole, Holes(Reopened(f)).Single().HoleType)
+        Assert.Equal(Enumerable.Repeat("ISO 10642 M8x1.25 40.ipt @ F:1", 3), Screws())
     End Sub
 
     ' The socket screws M10 x 30..60 mm, the nut M10 (ISO 4032) and the dowels Ø8 x 20..50 mm (ISO 8734) as families of

@@ -260,19 +260,27 @@ Public Class HoleRuleTests
         Assert.Equal({"M8x1.25 10,10", "M8x1.25 10,50", "M8x1.25 90,10", "M8x1.25 90,50", "Ø8 50,10", "Ø8 50,50"}, HoleWalls(Reopened(part)))
     End Sub
 
-    ' The same with PRZEJŚCIOWY off on a plate 50 mm thick: choosing M10 fills ↓GWINT from the limits
-    ' (AutoTapDepthFactor 3 x D = 30 mm, not the 28 mm it showed): the four blind M10 threads 15 mm in from the edges
-    ' are that deep, drilled 3 mm further (ThreadBlindExtraDrillMm).
+    ' The same with PRZEJŚCIOWY off on a plate 50 mm thick, the limits window's "Dodatkowe wiercenie pod gwintownik"
+    ' set to 5 mm and saved by its OK: choosing M10 fills ↓GWINT from the limits (AutoTapDepthFactor 3 x D = 30 mm, not
+    ' the 28 mm it showed): the four blind M10 threads 15 mm in from the edges are that deep, drilled 5 mm further.
     <Fact>
     Public Sub BlindThreadTakesTheLimitsDepth()
-        Dim part = Plate("P.ipt", 0, 5)
-        OffsetPattern(part, "RH_WzThrough=False", "RH_WzScrewSize:M10", "RH_WzDowels=False", "RH_WzOffset=15 mm")
+        Dim limits = RoboHoleLimitPolicy.GetCurrentValues()
+        limits("ThreadBlindExtraDrillMm") = 5.0
+        RoboHoleLimitPolicy.SaveValues(limits)
+        RoboHoleLimitPolicy.Reload()
+        Try
+            Dim part = Plate("P.ipt", 0, 5)
+            OffsetPattern(part, "RH_WzThrough=False", "RH_WzScrewSize:M10", "RH_WzDowels=False", "RH_WzOffset=15 mm")
 
-        Assert.Equal({"M10x1.5 15,15", "M10x1.5 15,45", "M10x1.5 85,15", "M10x1.5 85,45"}, HoleWalls(Reopened(part)))
-        Dim tap = Holes(Reopened(part)).Single()
-        Assert.False(CBool(tap.TapInfo.FullThreadDepth))
-        Assert.Equal(3.0, CDbl(tap.TapInfo.ThreadDepth.Value), 6)
-        Assert.Equal(3.3, CDbl(tap.Extent.Distance.Value), 6)
+            Assert.Equal({"M10x1.5 15,15", "M10x1.5 15,45", "M10x1.5 85,15", "M10x1.5 85,45"}, HoleWalls(Reopened(part)))
+            Dim tap = Holes(Reopened(part)).Single()
+            Assert.False(CBool(tap.TapInfo.FullThreadDepth))
+            Assert.Equal(3.0, CDbl(tap.TapInfo.ThreadDepth.Value), 6)
+            Assert.Equal(3.5, CDbl(tap.Extent.Distance.Value), 6)
+        Finally
+            RoboHoleLimitPolicy.ResetToDefaults()
+        End Try
     End Sub
 
     ' OTWORY NOWE, METODA OFFSETU, GWINT with the settings given, on the part's top face, its four edges picked.
