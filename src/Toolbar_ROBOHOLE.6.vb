@@ -1003,12 +1003,12 @@ Partial Public Class Toolbar_ROBOHOLE
         End Try
     End Sub
 
+    Private Shared ReadOnly PrimaryFits As String() = {"H7", "H8", "F7", "G7"}
+
     ''' <summary>
     ''' Hole fits offered for fitted screws: H7 for every FIT kind, with H8 and the clearance fits
     ''' F7/G7 besides.
     ''' </summary>
-    Private Shared ReadOnly PrimaryFits As String() = {"H7", "H8", "F7", "G7"}
-
     Private Sub PopulatePrimaryFitOptionsForCurrentConnectionKind()
         If _comboBoxWzPrimaryFit Is Nothing Then Exit Sub
         Dim current = SafeSelectedComboText(_comboBoxWzPrimaryFit)
