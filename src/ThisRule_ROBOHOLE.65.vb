@@ -5,12 +5,14 @@ Partial Public Class ThisRule_ROBOHOLE
 #Region "JOIN_SIZE_RULES"
 
     ''' <summary>
-    ''' The counterbore depth for the selected catalogue row: the required depth, never less than
+    ''' The counterbore depth for the selected catalogue row: its shoulder less the gap, so the
+    ''' shoulder ends on the counterbore's floor (the required depth without a row), never less than
     ''' the minimum; the current depth when neither is known.
     ''' </summary>
     Private Function ResolveJoinSelectedCounterboreDepthMm(resolution As RoboJoinFittedPreResolutionResult) As Double
         If resolution Is Nothing Then Return 0.0
-        Dim depth = Math.Max(resolution.RequiredCounterboreDepthMm, resolution.MinimumCounterboreDepthMm)
+        Dim depth = If(resolution.SelectedMatch IsNot Nothing, Math.Round(resolution.SelectedMatch.LengthMm - resolution.GapMm, 3, MidpointRounding.AwayFromZero), resolution.RequiredCounterboreDepthMm)
+        depth = Math.Max(depth, resolution.MinimumCounterboreDepthMm)
         If depth <= 0.0 Then depth = resolution.CurrentCounterboreDepthMm
         Return depth
     End Function

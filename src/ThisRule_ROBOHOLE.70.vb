@@ -409,8 +409,9 @@ Partial Public Class ThisRule_ROBOHOLE
 
     ''' <summary>
     ''' PRZELOT FIT: a fitted shoulder screw at least as long as the shortest pair span, the ROBOSPACER
-    ''' of the shoulder left over the span under its head (and its nut), its nut on the other side
-    ''' (washers when chosen), each past what lies under it, and the dowels of the dowel pairs.
+    ''' of the shoulder left over the span and the head washer under its head (and its nut), its nut
+    ''' on the other side (washers when chosen), each past what lies under it, and the dowels of the
+    ''' dowel pairs.
     ''' </summary>
     Private Function ExecuteJoinPrzelotFitDirectInsert(ctx As RoboHoleExecutionContext) As Boolean
         If ctx Is Nothing OrElse ctx.Req Is Nothing Then Return False
@@ -444,8 +445,8 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim nutWasherMm As Double = If(nutWasher IsNot Nothing AndAlso EnsureJoinPrzelotResolvedWasherStack(nutWasher, "NUT"), nutWasher.AxialStackMm, 0.0)
 
         ' ROBOSPACER: inside the chosen row's shoulder (its primary) plus the clearance limit, outside the row's head
-        ' (KOD); as thick as the shoulder left over each pair's span, split on both sides of a floating pin and once
-        ' (side A) when clamp mounting, as the screw rule counts the spacer.
+        ' (KOD); as thick as the shoulder left over each pair's span and the head washer (which sits on the shoulder),
+        ' split on both sides of a floating pin and once (side A) when clamp mounting, as the screw rule counts the spacer.
         Dim shoulderMm As Double = 0.0
         TryParseJoinDiameterMm(chosen.Match.PrimaryRaw, shoulderMm)
         Dim spacerOdMm As Double = 0.0
@@ -467,7 +468,7 @@ Partial Public Class ThisRule_ROBOHOLE
         For Each pair In _joinPrzelotFitResolvedPairs
             If pair Is Nothing OrElse pair.SideAHole Is Nothing Then Continue For
             Dim spanMm As Double = If(pair.OuterFaceSpanMm > 0.0, pair.OuterFaceSpanMm, pair.SpanMm)
-            Dim spacerMm As Double = Math.Round((chosen.FittedLengthMm - spanMm) / If(floatingPin, 2.0, 1.0), 3, MidpointRounding.AwayFromZero)
+            Dim spacerMm As Double = Math.Round((chosen.FittedLengthMm - spanMm - headWasherMm) / If(floatingPin, 2.0, 1.0), 3, MidpointRounding.AwayFromZero)
             Dim spacerFile As String = ""
             If spacerMm > 0.0 Then
                 spacerFile = EnsureJoinPrzelotFitRobospacerFile(spacerIdMm, spacerOdMm, spacerMm, spacerMaterial)
@@ -529,8 +530,9 @@ Partial Public Class ThisRule_ROBOHOLE
 
     ''' <summary>
     ''' What the fitted screw of PRZELOT FIT must meet: the nut (KOH) and washers (SD) of the chosen
-    ''' members plus the protrusion on the thread; the span as the fitted minimum of a floating pin,
-    ''' or the clamp window below the span (policy offsets) when mounting is on.
+    ''' members plus the protrusion on the thread; the span and the head washer (on the shoulder) as
+    ''' the fitted minimum of a floating pin, or the clamp window below the span (policy offsets) when
+    ''' mounting is on.
     ''' </summary>
     Private Function BuildJoinPrzelotFitRequirements(ctx As RoboHoleExecutionContext) As JoinPrzelotFitGlobalRequirements
         Dim req As New JoinPrzelotFitGlobalRequirements() With {
@@ -555,7 +557,7 @@ Partial Public Class ThisRule_ROBOHOLE
             Dim pr As New JoinPrzelotFitPairRequirements() With {
                 .GuidedStackMm = spanMm,
                 .RequiredThreadMinMm = req.NutWasherStackMm + req.NutKohMm + req.ProtrusionMm,
-                .FloatingRequiredFittedMinMm = spanMm,
+                .FloatingRequiredFittedMinMm = spanMm + req.HeadWasherStackMm,
                 .ClampAllowedFittedMinMm = spanMm - RoboHoleLimitPolicy.PrzelotFitClampWindowMinOffsetMm,
                 .ClampAllowedFittedMaxMm = spanMm - RoboHoleLimitPolicy.PrzelotFitClampWindowMaxOffsetMm}
             pr.RequiredTotalMinMm = req.HeadWasherStackMm + spanMm + pr.RequiredThreadMinMm

@@ -34,16 +34,17 @@ Public Class HoleJoinFitTests
     End Function
 
     ' PRZELOT FIT, a floating pin (MOCOWANIE off), Ø8 H7, OFFSET 15 mm, through, C45 chosen for the spacer: B and A get
-    ' the fitted Ø8 holes; the shoulder screw (ISO 7379 Ø8, M6) is the shortest whose shoulder spans the 30 mm
-    ' and a 3 mm spacer on each side (40 mm); the shoulder left over (10 mm) makes one ROBOSPACER on each side, 5 mm
-    ' thick, Ø8.5 inside (the shoulder and the 0.5 mm clearance limit), the row's head Ø13 outside, in C45; on B the
-    ' spacer, the head washer round the shoulder (ISO 7089 8) past it (5 mm) and the screw past both (6.6 mm) on B's
-    ' top, on A the same with the nut's washer (ISO 7089 6, the nut M6) and nut on A's bottom, the end face picked.
+    ' the fitted Ø8 holes; the shoulder screw (ISO 7379 Ø8, M6) is the shortest whose shoulder spans the 30 mm, the
+    ' head washer round it (ISO 7089 8, 1.6 mm) and a 3 mm spacer on each side (37.6 mm: 40, not 37); the shoulder
+    ' left over (8.4 mm) makes one ROBOSPACER on each side, 4.2 mm thick, Ø8.5 inside (the shoulder and the 0.5 mm
+    ' clearance limit), the row's head Ø13 outside, in C45; on B the spacer, the head washer past it (4.2 mm) and the
+    ' screw past both (5.8 mm) on B's top, on A the same with the nut's washer (ISO 7089 6, the nut M6) and nut on A's
+    ' bottom, the end face picked.
     <Fact>
     Public Sub PrzelotFitInsertsTheSpacersWithItsScrewNutAndWashers()
         FastenerBindingHelpers.SaveBindingList(_app, {
             Bound("Screw", "ŚRUBA PASOWANA ISO 7379", "ISO 7379", "D1", "L1", "Shoulder", {"D1", "L1", "THREADDESC", "GEL", "KOD", "KOH"},
-                  {30, 35, 40, 50}.Select(Function(l) New Object() {8, l, "M6", 11, 13, 5})),
+                  {30, 35, 37, 40, 50}.Select(Function(l) New Object() {8, l, "M6", 11, 13, 5})),
             Bound("Nut", "NAKRĘTKA ISO 4032", "ISO 4032", "THREAD", "", "", {"THREAD", "KOH"}, {New Object() {"M6x1", 5}, New Object() {"M8x1.25", 6.5}}),
             Bound("Washer", "PODKŁADKA ISO 7089", "ISO 7089", "ND", "", "", {"ND", "SD"}, {New Object() {6, 1.6}, New Object() {8, 1.6}})})
         Dim a = Plate("A.ipt", 0, 2)
@@ -59,11 +60,11 @@ Public Class HoleJoinFitTests
 
         Assert.Equal({"Ø8 15,15", "Ø8 15,45", "Ø8 85,15", "Ø8 85,45"}, HoleWalls(Reopened(a)))
         Assert.Equal({"Ø8 15,15", "Ø8 15,45", "Ø8 85,15", "Ø8 85,45"}, HoleWalls(Reopened(b)))
-        Const spacer = "ROBOSPACER_ID8p5_OD13_SD5_MATC45.ipt"
-        Assert.Equal("4 x ISO 4032 M6x1 5.ipt @ A:1 z0 +6.6, 4 x ISO 7089 6 1.6.ipt @ A:1 z0 +5, 4 x ISO 7089 8 1.6.ipt @ B:1 z30 +5, " &
-                     "4 x ISO 7379 8 40 M6 11 13 5.ipt @ B:1 z30 +6.6, 4 x " & spacer & " @ A:1 z0 +0, 4 x " & spacer & " @ B:1 z30 +0", Placed())
+        Const spacer = "ROBOSPACER_ID8p5_OD13_SD4p2_MATC45.ipt"
+        Assert.Equal("4 x ISO 4032 M6x1 5.ipt @ A:1 z0 +5.8, 4 x ISO 7089 6 1.6.ipt @ A:1 z0 +4.2, 4 x ISO 7089 8 1.6.ipt @ B:1 z30 +4.2, " &
+                     "4 x ISO 7379 8 40 M6 11 13 5.ipt @ B:1 z30 +5.8, 4 x " & spacer & " @ A:1 z0 +0, 4 x " & spacer & " @ B:1 z30 +0", Placed())
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, spacer), False), PartDocument)
-        Assert.Equal({"ID 8.5 mm", "OD 13 mm", "SD 5 mm", "MATERIAL ""C45"""},
+        Assert.Equal({"ID 8.5 mm", "OD 13 mm", "SD 4.2 mm", "MATERIAL ""C45"""},
                      DirectCast(saved.ComponentDefinition.Parameters.UserParameters, IEnumerable).Cast(Of Parameter)().Select(Function(p) p.Name & " " & p.Expression))
         Assert.Equal("C45", CStr(saved.ActiveMaterial.Name))
     End Sub

@@ -69,9 +69,10 @@ Public Class HoleProjectionTests
 
     ' POD ŚRUBĘ FIT: a shoulder screw family (ISO 7379, Ø8 fitted 10..40 mm, M6 thread 11 mm long) bound and saved by
     ' the binding editor's OK (its table captured); a source plate 30 mm thick with the blind seats; the target's far
-    ' face and the seats' counterbores picked, CBORE MIN 5 mm: each takes the shoulder screw of the saved table's row
-    ' spanning the target and the 5 mm counterbore (25 mm), from the target, and the seats stay blind as the join makes
-    ' a blind one: the counterbore 5 mm, the thread 11 mm beyond it (16 mm from the face), drilled 3 mm further.
+    ' face and the seats' counterbores picked, CBORE MIN 4 mm: each takes the shoulder screw of the saved table's
+    ' shortest row spanning the target and the 4 mm counterbore (24 mm: 25), from the target, and the seats stay blind
+    ' as the join makes a blind one: the counterbore the row less the target (5 mm), the thread 11 mm beyond it (16 mm
+    ' from the face), drilled 3 mm further.
     <Fact>
     Public Sub PodSrubeFitProjectionInsertTakesTheSavedFamilyTable()
         BoundFamily("", "ISO 7379", "ISO7379", {"D1", "L1", "THREADDESC", "GEL"}, {10, 12, 16, 20, 25, 30, 40}.Select(Function(length) New Object() {8, length, "M6", 11}),
@@ -81,7 +82,7 @@ Public Class HoleProjectionTests
         Dim occs = Assembly(source, _target)
         Dim seats = Faces(source).Where(Function(f) f.SurfaceType = SurfaceTypeEnum.kCylinderSurface AndAlso f.Geometry.Radius > 0.35).Select(Function(f) Proxy(occs(0), f))
 
-        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrubeFit", "RH_JoinMinCbore=5 mm"},
+        RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrubeFit", "RH_JoinMinCbore=4 mm"},
                     {Proxy(occs(1), FaceZ(_target, -1))}.Concat(seats).Concat({Nothing}).ToArray())
 
         Dim seat = Holes(Reopened(source)).Single()
