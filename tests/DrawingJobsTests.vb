@@ -38,9 +38,10 @@ Public Class DrawingJobsTests
     End Sub
 
     ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused before anything is written.
-    ' Behind that check, the DXF of a part drawing (a block, its front view dimensioned, an ISO view) keeps
-    ' only the template binding's laser layers: the front view's edges stay, on the laser layer only; its dimension, the ISO view
-    ' and the other layers go; the ISO view is shown again afterwards.
+    ' Behind that check, the DXF of a part drawing (a 100 x 60 x 10 mm plate with its right end rounded, R30 about
+    ' (100, 30); its front view dimensioned, an ISO view) keeps only the template binding's laser layers: the front
+    ' view's edges stay, on the laser layer only, its outline 130 x 60 mm with the round's arc; its dimension, the ISO
+    ' view and the other layers go; the ISO view is shown again afterwards.
     <Fact>
     Public Sub LaserDxfIsRefusedWithoutItsLicenceAndKeepsOnlyTheLaserLayers()
         Dim saved = MySettings.Default.TemplateBindingList
@@ -50,8 +51,10 @@ Public Class DrawingJobsTests
             Dim tg = _app.TransientGeometry
             Dim box = tg.CreateBox()
             box.Extend(tg.CreatePoint(0, 0, 0))
-            box.Extend(tg.CreatePoint(4, 2, 1))
-            Import(part, _app.TransientBRep.CreateSolidBlock(box))
+            box.Extend(tg.CreatePoint(10, 6, 1))
+            Dim plate = _app.TransientBRep.CreateSolidBlock(box)
+            _app.TransientBRep.DoBoolean(plate, _app.TransientBRep.CreateSolidCylinderCone(tg.CreatePoint(10, 3, 0), tg.CreatePoint(10, 3, 1), 3, 3, 3), BooleanTypeEnum.kBooleanTypeUnion)
+            Import(part, plate)
             part.SaveAs(Path.Combine(_ws, "P200.ipt"), False)
             Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
             Dim sheet = drawing.ActiveSheet
@@ -74,6 +77,16 @@ Public Class DrawingJobsTests
             Assert.DoesNotContain("TEXT", entities)
             Assert.Equal(2, entities.Where(Function(e) e = "LAYER").Count())
             Assert.Contains(front.Name, lines)
+            ' The outline's extent (sheet cm at 1:1): each line's ends, each arc's every half degree from its start angle to its end.
+            Dim shapes As New List(Of Dictionary(Of String, Double))
+            For i = 0 To lines.Length - 2 Step 2
+                If lines(i) = "0" Then shapes.Add(New Dictionary(Of String, Double) From {{lines(i + 1), 0}}) Else If shapes.Count > 0 AndAlso Double.TryParse(lines(i + 1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Nothing) Then shapes.Last()(lines(i)) = Double.Parse(lines(i + 1), Globalization.CultureInfo.InvariantCulture)
+            Next
+            Dim ends = shapes.Where(Function(d) d.ContainsKey("LINE")).SelectMany(Function(d) {New Double() {d("10"), d("20")}, New Double() {d("11"), d("21")}})
+            Dim arcs = shapes.Where(Function(d) d.ContainsKey("ARC")).SelectMany(Function(d) Enumerable.Range(0, 721).Select(
+                Function(k) (d("50") + k * (((d("51") - d("50")) Mod 360 + 360) Mod 360) / 720) * Math.PI / 180).Select(Function(a) {d("10") + d("40") * Math.Cos(a), d("20") + d("40") * Math.Sin(a)}))
+            Dim outline = ends.Concat(arcs).ToList()
+            Assert.Equal({13.0, 6.0}, {0, 1}.Select(Function(k) Math.Round(outline.Max(Function(p) p(k)) - outline.Min(Function(p) p(k)), 3)))
             Assert.DoesNotContain("WIDOK ISO", lines)
             Assert.DoesNotContain(lines, Function(l) l.Contains("Wymiary") OrElse l.Contains("Osie"))
             Assert.False(sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK ISO").Suppressed)

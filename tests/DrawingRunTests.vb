@@ -635,26 +635,31 @@ Public Class DrawingRunTests
     End Sub
 
     ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on an assembly of four stepped
-    ' shafts (Ø40 x 60, Ø30 x 40 mm, TransientBRep cylinders imported): along x, along z, along y, and along x off the
+    ' shafts (Ø40 x 60, Ø30 x 40 mm, TransientBRep cylinders imported): along y, along x, along z, and along x off the
     ' part's origin. Each is turned to a side of its GABARYT box (the drawing's main view as the model's camera shows
     ' it) and drawn as ROBO DRAW draws a shaft: the round view has the Ø40, the side view the length and the Ø30 step,
-    ' the ordinates the end and the shoulder 60 mm apart; the box is gone from each part saved.
+    ' the ordinates the end and the shoulder 60 mm apart; the box is gone from each part saved. ROBO DRAW of the
+    ' assembly after it balloons every shaft's row: the one along x, side-on mid-view, on its wall's outline.
     <Fact>
     Public Sub MassDrawDrawsEachTurnedShaftAndLeavesNoGabaryt()
-        Dim shafts = {SteppedShaft(1, 0), SteppedShaft(0, 1), SteppedShaft(0, 0, 1), SteppedShaft(1, 0, 0, {0, 5, 3})}
+        Dim shafts = {SteppedShaft(0, 0, 1), SteppedShaft(1, 0), SteppedShaft(0, 1), SteppedShaft(1, 0, 0, {0, 5, 3})}
         For i = 0 To 3
             shafts(i).PropertySets("Design Tracking Properties")("Part Number").Value = "S" & i
             shafts(i).SaveAs(Path.Combine(_ws, "S" & i & ".ipt"), False)
         Next
-        Assembly("Z5", shafts)
+        Dim asm = Assembly("Z5", shafts)
         Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
         MassDrawUpToItsList(mass, state)
         For Each partPath In CType(state("normalDocsToGenerate"), List(Of String))
             state("normalDocPath") = partPath
             Steps(mass, state, "MassDokumentStart", "MassRysujDokument")
         Next
+        asm.Activate()
+        RoboDrawAssembly()
 
         Assert.Empty(CType(GetType(ThisRule_MassDraw).GetField("errorList", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), List(Of String)))
+        Dim rows = CType(CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "Z5.idw")), DrawingDocument).Sheets(1).PartsLists(1).PartsListRows, IEnumerable).Cast(Of PartsListRow)()
+        Assert.Equal({"S0", "S1", "S2", "S3"}, rows.Where(Function(r) r.Ballooned).Select(Function(r) CStr(r(1).Value)).OrderBy(Function(n) n))
         For i = 0 To 3
             Dim sheet = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "S" & i & ".idw")), DrawingDocument).Sheets(1)
             Dim dims = CType(sheet.DrawingDimensions, DrawingDimensions), viewOf = Function(g As Object) CType(CType(CType(g, GeometryIntent).Geometry, DrawingCurve).Parent, DrawingView)

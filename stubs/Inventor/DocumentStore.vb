@@ -907,7 +907,7 @@ Namespace Inventor
             Return x.ToString("0.######", Globalization.CultureInfo.InvariantCulture)
         End Function
 
-        ' PDF lists the drawing's sheets and views; DXF its layers and the shown views' curves and dimensions; STEP names the model. Each is plain text.
+        ' PDF lists the drawing's sheets and views; DXF its layers and the shown views' curves (lines, circles, arcs) and dimensions; STEP names the model. Each is plain text.
         Friend Sub Translate(doc As Document, format As String, fileName As String, options As NameValueMap)
             Dim lines As New List(Of String)
             Dim drawing = TryCast(doc, DrawingDocument)
@@ -948,6 +948,11 @@ Namespace Inventor
                                 For Each c As DrawingCurve In v.Curves()
                                     If CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
                                         lines.AddRange({"0", "CIRCLE", "8", onLayer(defaults.VisibleEdgeLayer), "10", Num(c.CenterPoint.X), "20", Num(c.CenterPoint.Y), "40", Num(CDbl(c.GetValue("Radius")))})
+                                    ElseIf CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d Then
+                                        ' An arc: counter-clockwise from its start to its end, the angles in degrees.
+                                        Dim angle = Function(p As Point2d) Num(Math.Atan2(p.Y - c.CenterPoint.Y, p.X - c.CenterPoint.X) * 180 / Math.PI)
+                                        lines.AddRange({"0", "ARC", "8", onLayer(defaults.VisibleEdgeLayer), "10", Num(c.CenterPoint.X), "20", Num(c.CenterPoint.Y), "40", Num(CDbl(c.GetValue("Radius"))),
+                                                        "50", angle(c.StartPoint), "51", angle(c.EndPoint)})
                                     Else
                                         lines.AddRange({"0", "LINE", "8", onLayer(defaults.VisibleEdgeLayer), "10", Num(c.StartPoint.X), "20", Num(c.StartPoint.Y), "11", Num(c.EndPoint.X), "21", Num(c.EndPoint.Y)})
                                     End If

@@ -213,14 +213,22 @@ Namespace Inventor
             Return box
         End Function
 
-        ' Points along an edge (a circle's every degree), with its occurrence's transformation.
+        ' Points along an edge (a circle's every degree, an arc's from its start to its end about its normal), with
+        ' its occurrence's transformation.
         Private Shared Function Samples(e As Edge, m As Matrix) As List(Of Double())
-            Dim pts As New List(Of Double()), circle = TryCast(e.Geometry, Circle)
-            If circle IsNot Nothing Then
-                Dim c = At(circle.Center, m), n = Unit(Along(circle.Normal, m)), r = CDbl(circle.Radius)
-                Dim e1 = Unit(Cross(n, If(Math.Abs(n(0)) < 0.9, New Double() {1, 0, 0}, New Double() {0, 1, 0}))), e2 = Cross(n, e1)
+            Dim pts As New List(Of Double()), circle = TryCast(e.Geometry, Circle), arc = TryCast(e.Geometry, Arc3d)
+            If circle IsNot Nothing OrElse arc IsNot Nothing Then
+                Dim g = If(CObj(circle), arc), c = At(g.Center, m), n = Unit(Along(g.Normal, m)), r = CDbl(g.Radius), sweep = 2 * Math.PI
+                Dim e1 = Unit(Cross(n, If(Math.Abs(n(0)) < 0.9, New Double() {1, 0, 0}, New Double() {0, 1, 0})))
+                If arc IsNot Nothing Then
+                    e1 = Unit(Sub3(At(arc.StartPoint, m), c))
+                    Dim f = Sub3(At(arc.EndPoint, m), c)
+                    sweep = Math.Atan2(Dot(f, Cross(n, e1)), Dot(f, e1))
+                    If sweep <= 0 Then sweep += 2 * Math.PI
+                End If
+                Dim e2 = Cross(n, e1)
                 For i = 0 To 360
-                    pts.Add(Add3(c, Add3(BodyMath.Scale(e1, r * Math.Cos(i * Math.PI / 180)), BodyMath.Scale(e2, r * Math.Sin(i * Math.PI / 180)))))
+                    pts.Add(Add3(c, Add3(BodyMath.Scale(e1, r * Math.Cos(i * sweep / 360)), BodyMath.Scale(e2, r * Math.Sin(i * sweep / 360)))))
                 Next
             Else
                 Dim ab = Ends(e).Select(Function(q) At(q, m)).ToList()
@@ -271,13 +279,13 @@ Namespace Inventor
             Return New Point2d(Position.X + (Dot(p, U) - _cu) * Scale, Position.Y + (Dot(p, V) - _cv) * Scale)
         End Function
 
-        ' The part document among the model's whose bodies hold the edge.
+        ' The part document among the model's whose bodies hold the edge or the face (a wall's outline shows its face).
         Friend Shared Function PartOf(doc As Object, e As Object) As Document
             Dim part = TryCast(doc, PartDocument)
             If part IsNot Nothing Then
                 Dim found As New List(Of KeyValuePair(Of Edge, Matrix))
                 CollectEdges(part, Nothing, found)
-                Return If(found.Any(Function(kv) kv.Key Is e), part, Nothing)
+                Return If(found.Any(Function(kv) kv.Key Is e OrElse If(TryCast(kv.Key.GetValue("Faces"), IEnumerable), New Object() {}).Cast(Of Object)().Contains(e)), part, Nothing)
             End If
             Dim asm = TryCast(doc, AssemblyDocument)
             If asm Is Nothing Then Return Nothing
