@@ -517,12 +517,13 @@ Namespace Inventor
             Return found
         End Function
 
-        ' A point of the face's surface where it bounds the body, within the piece that made it.
+        ' A point of the face's surface where it bounds the body, within the piece that made it (or on the end of an
+        ' added cylinder that joined the face: a rounded end's).
         Private Shared Function OnFaceOf(b As SurfaceBody, piece As BodyPiece, f As Face, p As Double()) As Boolean
             If Not piece.IsBlock Then
                 Dim t = Dot(Sub3(p, piece.Base), piece.Axis)
                 If t < -0.00001 OrElse t > piece.Height + 0.00001 Then Return False
-            ElseIf piece.Where(p, 0.00001) <> 0 Then
+            ElseIf piece.Where(p, 0.00001) <> 0 AndAlso Not b.Pieces.Any(Function(x) Not x.IsBlock AndAlso Not x.Subtract AndAlso x.Where(p, 0.00001) = 0 AndAlso x.Edges.Any(Function(e) e.Faces.Cast(Of Face)().Contains(f))) Then
                 Return False
             End If
             If b.Pieces.Any(Function(x) x.Subtract AndAlso x IsNot piece AndAlso x.Covers(p, 0.00001)) Then Return False
