@@ -612,10 +612,10 @@ Partial Public Class ThisRule_ROBOHOLE
         Catch
         End Try
 
-        ' A spherical seat face is also treated as a countersink.
+        ' A cone seat face (an existing countersink's) is also treated as a countersink.
         Try
             If sh.SeatFace IsNot Nothing AndAlso
-           sh.SeatFace.SurfaceType = SurfaceTypeEnum.kSphereSurface Then
+           sh.SeatFace.SurfaceType = SurfaceTypeEnum.kConeSurface Then
                 Return True
             End If
         Catch

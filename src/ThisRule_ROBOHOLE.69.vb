@@ -158,10 +158,11 @@ Partial Public Class ThisRule_ROBOHOLE
             Return Nothing
         End If
 
-        ' A countersunk head (STOŻEK) takes the countersunk screw binding when one is chosen.
+        ' A countersunk head (STOŻEK, or the existing countersinks RZUTY's heads go into) takes the
+        ' countersunk screw binding when one is chosen.
         Dim head As String = If(ctx.Req.Wz?.Gniazdo, "").Trim().ToUpperInvariant()
         Dim displayName As String = If(ctx.Req.JoinSelectedScrewBindingDisplayName, "").Trim()
-        If (head = "STOŻEK" OrElse head = "STOZEK") AndAlso Not String.IsNullOrWhiteSpace(JoinCountersunkScrewBindingDisplayName(ctx.Req)) Then
+        If (head = "STOŻEK" OrElse head = "STOZEK" OrElse ctx.Req.ProjectionInsertPrzelotDetectedHeadType = RoboHoleHeadType.STOZEK) AndAlso Not String.IsNullOrWhiteSpace(JoinCountersunkScrewBindingDisplayName(ctx.Req)) Then
             displayName = JoinCountersunkScrewBindingDisplayName(ctx.Req).Trim()
         End If
         If String.IsNullOrWhiteSpace(displayName) Then

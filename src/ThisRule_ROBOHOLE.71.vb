@@ -477,9 +477,9 @@ Partial Public Class ThisRule_ROBOHOLE
     End Function
 
     ''' <summary>
-    ''' The planar face bordering the screw edge that a head or nut sits on: of the edge's planar
-    ''' faces (in the occurrence), the one farthest from the target face; faces lying in the target
-    ''' plane are not seats.
+    ''' The face bordering the screw edge that a head or nut sits on: of the edge's planar faces and
+    ''' an existing countersink's cone (in the occurrence), the one farthest from the target face;
+    ''' faces lying in the target plane are not seats.
     ''' </summary>
     Private Function TryResolveProjectionInsertBestSeatFaceForSourceScrewEdge(edge As EdgeProxy, occ As ComponentOccurrence,
                                                                               targetFace As FaceProxy, ByRef seatFace As FaceProxy) As Boolean
@@ -494,7 +494,7 @@ Partial Public Class ThisRule_ROBOHOLE
                 occ.CreateGeometryProxy(f, o)
                 fp = TryCast(o, FaceProxy)
             End If
-            If fp Is Nothing OrElse fp.SurfaceType <> SurfaceTypeEnum.kPlaneSurface Then Continue For
+            If fp Is Nothing OrElse fp.SurfaceType <> SurfaceTypeEnum.kPlaneSurface AndAlso fp.SurfaceType <> SurfaceTypeEnum.kConeSurface Then Continue For
             Dim d As Double = 0.0
             Dim targetPlane As Plane = If(targetFace IsNot Nothing, TryCast(targetFace.Geometry, Plane), Nothing)
             If targetPlane IsNot Nothing Then
