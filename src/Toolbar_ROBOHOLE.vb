@@ -456,7 +456,10 @@ Partial Public Class Toolbar_ROBOHOLE
     Private Sub SetBindingSelectionV2ByKey(bindingKey As String, displayName As String, Optional legacySettingName As String = "")
         Dim value As String = (displayName & "").Trim()
 
-        ' "BRAK" means no selection. It removes the key and writes an empty legacy setting.
+        ' "BRAK" means no selection. It removes the key and writes an empty legacy setting. Nut and
+        ' washers (and WSTAW NORMALIA's insert) save their BRAK blank: that stays under the key as
+        ' "BRAK", a choice the combos' refresh keeps (with no key a role shows its first binding).
+        Dim chosenNone = String.IsNullOrWhiteSpace(value)
         If Normalize(value) = "BRAK" Then
             value = ""
         End If
@@ -464,7 +467,9 @@ Partial Public Class Toolbar_ROBOHOLE
         EnsureBindingSelectionsV2Loaded()
 
         If Not String.IsNullOrWhiteSpace(bindingKey) Then
-            If String.IsNullOrWhiteSpace(value) Then
+            If chosenNone Then
+                _bindingSelectionsV2(bindingKey) = "BRAK"
+            ElseIf String.IsNullOrWhiteSpace(value) Then
                 If _bindingSelectionsV2.ContainsKey(bindingKey) Then
                     _bindingSelectionsV2.Remove(bindingKey)
                 End If
