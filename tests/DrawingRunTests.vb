@@ -446,7 +446,8 @@ Public Class DrawingRunTests
     ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on an assembly of a drilled
     ' 10 x 6 x 1 cm plate, the same plate with its corner 4 x 3 cm cut away (a rectangle sketched on its top, extruded),
     ' a 10 x 6 x 3 cm block whose right end is rounded (a round of r 3 about x 10, y 3 along z, joined onto it, a hole
-    ' of r 1 through its centre) with a groove (r 1) cut 8 deep into its left face along its top at y 4, and the 10 x 6 x 1
+    ' of r 1 through it about x 10.5 across the block's end, the round's centre within it) with a groove (r 1)
+    ' cut 8 deep into its left face along its top at y 4, and the 10 x 6 x 1
     ' plate with a slot through it (r 0.4, centres x 2 and 4 at y 1.5; booleans before the import). The job chooses each
     ' part's contour faces (a pick left queued is not asked for); the contour is their outline seen along the view. The
     ' drilled plate's is its rectangle, 4 points, which the automatic run declines (KonturProcessor: a rectangle-like
@@ -476,7 +477,7 @@ Public Class DrawingRunTests
         box.Extend(tg.CreatePoint(10, 6, 3))
         Dim block = brep.CreateSolidBlock(box)
         brep.DoBoolean(block, brep.CreateSolidCylinderCone(tg.CreatePoint(10, 3, 0), tg.CreatePoint(10, 3, 3), 3, 3, 3), BooleanTypeEnum.kBooleanTypeUnion)
-        brep.DoBoolean(block, brep.CreateSolidCylinderCone(tg.CreatePoint(10, 3, -1), tg.CreatePoint(10, 3, 4), 1, 1, 1), BooleanTypeEnum.kBooleanTypeDifference)
+        brep.DoBoolean(block, brep.CreateSolidCylinderCone(tg.CreatePoint(10.5, 3, -1), tg.CreatePoint(10.5, 3, 4), 1, 1, 1), BooleanTypeEnum.kBooleanTypeDifference)
         Dim part = Grooved("R1", block)
         Dim asm = Assembly("Z4", Plate("P1", 10, 6, 1, 0.34, 2, 3, 8, 3), ell, part, slotted)
         Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
@@ -505,9 +506,10 @@ Public Class DrawingRunTests
         Dim sets = CType(saved.DrawingDimensions, DrawingDimensions).OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Select(
             Function(o) o.Members.Cast(Of OrdinateDimension)().Select(Function(m) CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d)).ToList()).ToList()
         Assert.Equal({"0 3 4 5 6"}, sets.Select(Function(o) String.Join(" ", o.Select(Function(p) Math.Round((p.Y - v.Top + v.Height) / v.Scale, 6)))))
-        ' The round's bulge counts: the block's overall length reads 130 (its height 60, the round's R 30).
+        ' The round's bulge counts: the block's overall length reads 130 (its height 60, the round's R 30); the hole shows its rims.
         Assert.Equal({"WIDOK1 130", "WIDOK1 60", "WIDOK LEWY 30", "WIDOK1 R 30"}, CType(saved.DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Select(
             Function(d) $"{CType(CType(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent.Name} {If(TypeOf d Is LinearGeneralDimension, "", "R ")}{Math.Round(d.ModelValue * 10, 6)}"))
+        Assert.Equal(2, CType(saved.DrawingViews.Cast(Of DrawingView)().Single(Function(w) w.Name = "WIDOK1").DrawingCurves(), IEnumerable).Cast(Of DrawingCurve)().Count(Function(c) CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d))
         ' The slotted plate from above: the slot's centres 20 and 40 mm from its left edge, as modelled.
         Assert.Equal({"A1 20.00 15.00", "A1 40.00 15.00"}, sheet("S1").HoleTables.Cast(Of HoleTable)().SelectMany(Function(t) t.HoleTableRows.Cast(Of HoleTableRow)().Select(
             Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Take(3).Select(Function(c) c.Text)))))

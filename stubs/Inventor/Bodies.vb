@@ -386,7 +386,8 @@ Namespace Inventor
         ' away: cut by another piece, it leaves the lines and arcs between the cuts. An added piece's edge
         ' beside another added piece keeps only the stretches where each of its faces is the body's face
         ' just beside it (a block's end inside a round joined onto it goes, the round's rim over the block
-        ' goes); a face left with no edge there is no face.
+        ' goes); a face left with no edge there is no face. A stretch under 0.1 mm is where a hole only touches
+        ' a face (the nudge off the face reaches into it), no edge.
         Private Sub TrimEdges()
             Dim bare As New HashSet(Of Face)
             Dim owners As New Dictionary(Of Edge, BodyPiece)
@@ -502,7 +503,7 @@ Namespace Inventor
                     DirectCast(f.GetValue("Edges"), Edges).RemoveItem(e)
                     If joined Then bare.Add(f)
                 Next
-                For Each r In runs.Where(Function(x) x(1) - x(0) > 0.000001)
+                For Each r In runs.Where(Function(x) (x(1) - x(0)) * If(circle Is Nothing, Norm(d), CDbl(circle.Radius)) > 0.01)
                     Dim cut As Edge
                     If circle Is Nothing Then
                         cut = NewEdge(NewLine(at(r(0)), at(r(1))), CurveTypeEnum.kLineSegmentCurve, faces)
@@ -536,7 +537,8 @@ Namespace Inventor
             piece.Faces.Add(wall)
             Dim around = Near({0, 1, 2}.Select(Function(i) Math.Min(piece.Base(i), piece.Base(i) + piece.Axis(i) * piece.Height) - piece.Radius).ToArray(),
                               {0, 1, 2}.Select(Function(i) Math.Max(piece.Base(i), piece.Base(i) + piece.Axis(i) * piece.Height) + piece.Radius).ToArray())
-            Dim nearFaces As New HashSet(Of Face)(around.SelectMany(Function(x) x.Faces))
+            ' The near pieces' faces and those their edges border (a round joined onto a block ends on the block's faces).
+            Dim nearFaces As New HashSet(Of Face)(around.SelectMany(Function(x) x.Faces.Concat(x.Edges.SelectMany(Function(e) e.Faces.Cast(Of Face)()))))
             Dim cap As Face = Nothing
             For Each t In {0.0, piece.Height}
                 Dim center = Add3(piece.Base, Scale(piece.Axis, t))
@@ -566,7 +568,8 @@ Namespace Inventor
             Next
             ' A plane face along the axis that crosses the wall meets it in two lines (a notch's sides), and a
             ' blind end's bottom in the line across between their ends; an added block's face that touches an
-            ' added wall meets it in one line.
+            ' added wall meets it in one line. A face another added piece lies against (a block's end under a round
+            ' joined onto it) is inside the body: no line.
             For Each other In around.Where(Function(x) x.IsBlock AndAlso piece.EndRadius <= 0)
                 For Each f In other.Faces
                     Dim n = Xyz(DirectCast(f.Geometry, Plane).Normal)
@@ -577,7 +580,8 @@ Namespace Inventor
                     Dim ends As New List(Of Double())
                     For Each sgn In If(touches, {1}, {-1, 1})
                         Dim a = Add3(Add3(piece.Base, Scale(n, d)), Scale(along, sgn * h)), b = Add3(a, Scale(piece.Axis, piece.Height))
-                        If other.Where(Scale(Add3(a, b), 0.5), 0.000001) = 0 Then piece.Edges.Add(NewEdge(NewLine(a, b), CurveTypeEnum.kLineSegmentCurve, wall, f)) : ends.Add(b)
+                        Dim halfway = Scale(Add3(a, b), 0.5), before = Add3(halfway, Scale(n, 0.000001))
+                        If other.Where(halfway, 0.000001) = 0 AndAlso Not Near(before, before).Any(Function(x) x IsNot other AndAlso x IsNot piece AndAlso Not x.Subtract AndAlso x.Where(before, 0) = 1) Then piece.Edges.Add(NewEdge(NewLine(a, b), CurveTypeEnum.kLineSegmentCurve, wall, f)) : ends.Add(b)
                     Next
                     If cap IsNot Nothing AndAlso ends.Count = 2 AndAlso other.Where(Scale(Add3(ends(0), ends(1)), 0.5), 0.000001) = 0 Then
                         piece.Edges.Add(NewEdge(NewLine(ends(0), ends(1)), CurveTypeEnum.kLineSegmentCurve, cap, f))
@@ -755,7 +759,8 @@ Namespace Inventor
             Return (Norm(Sub3(a1, b1)) <= tol AndAlso Norm(Sub3(a2, b2)) <= tol) OrElse (Norm(Sub3(a1, b2)) <= tol AndAlso Norm(Sub3(a2, b1)) <= tol)
         End Function
 
-        ' A cylinder cut to the span of its axis inside the blocks given, a block to their box.
+        ' A cylinder cut to the span of its axis inside the pieces given, blocks and rounds (left whole when none is a
+        ' block), a block to the blocks' box.
         Private Shared Function Clip(c As BodyPiece, blocks As List(Of BodyPiece)) As BodyPiece
             If Not blocks.Any(Function(b) b.IsBlock) Then Return c
             If c.IsBlock Then
@@ -765,9 +770,18 @@ Namespace Inventor
                 Return c
             End If
             Dim lo = Double.MaxValue, hi = Double.MinValue
-            For Each b In blocks.Where(Function(x) x.IsBlock)
+            For Each b In blocks
                 Dim t0 = 0.0, t1 = c.Height
-                For i = 0 To 2
+                If Not b.IsBlock Then
+                    ' In a round where the axis is within its ends (0 <= s0 + k t <= its height) and its radius (|p + q t| <= r).
+                    Dim w = Sub3(c.Base, b.Base), k = Dot(c.Axis, b.Axis), s0 = Dot(w, b.Axis)
+                    Dim p = Sub3(w, Scale(b.Axis, s0)), q = Sub3(c.Axis, Scale(b.Axis, k)), r = Math.Max(b.Radius, b.EndRadius)
+                    Dim qq = Dot(q, q), pq = Dot(p, q), disc = pq * pq - qq * (Dot(p, p) - r * r)
+                    If Math.Abs(k) > 0.000000001 Then t0 = Math.Max(t0, Math.Min(-s0 / k, (b.Height - s0) / k)) : t1 = Math.Min(t1, Math.Max(-s0 / k, (b.Height - s0) / k))
+                    If (Math.Abs(k) <= 0.000000001 AndAlso (s0 < 0 OrElse s0 > b.Height)) OrElse disc < 0 OrElse (qq < 0.000000000001 AndAlso Dot(p, p) > r * r) Then t1 = -1
+                    If qq >= 0.000000000001 AndAlso disc >= 0 Then t0 = Math.Max(t0, (-pq - Math.Sqrt(disc)) / qq) : t1 = Math.Min(t1, (-pq + Math.Sqrt(disc)) / qq)
+                End If
+                For i = 0 To If(b.IsBlock, 2, -1)
                     If Math.Abs(c.Axis(i)) < 0.000000001 Then
                         If c.Base(i) < b.Min(i) OrElse c.Base(i) > b.Max(i) Then t1 = -1
                     Else
