@@ -77,7 +77,7 @@ Public Class DrawingJobsTests
             Assert.DoesNotContain("TEXT", entities)
             Assert.Equal(2, entities.Where(Function(e) e = "LAYER").Count())
             Assert.Contains(front.Name, lines)
-            ' The outline's extent (sheet cm at 1:1): each line's ends, each arc's every half degree from its start angle to its end.
+            ' The outline's extent (sheet mm at 1:1): each line's ends, each arc's every half degree from its start angle to its end.
             Dim shapes As New List(Of Dictionary(Of String, Double))
             For i = 0 To lines.Length - 2 Step 2
                 If lines(i) = "0" Then shapes.Add(New Dictionary(Of String, Double) From {{lines(i + 1), 0}}) Else If shapes.Count > 0 AndAlso Double.TryParse(lines(i + 1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Nothing) Then shapes.Last()(lines(i)) = Double.Parse(lines(i + 1), Globalization.CultureInfo.InvariantCulture)
@@ -86,7 +86,7 @@ Public Class DrawingJobsTests
             Dim arcs = shapes.Where(Function(d) d.ContainsKey("ARC")).SelectMany(Function(d) Enumerable.Range(0, 721).Select(
                 Function(k) (d("50") + k * (((d("51") - d("50")) Mod 360 + 360) Mod 360) / 720) * Math.PI / 180).Select(Function(a) {d("10") + d("40") * Math.Cos(a), d("20") + d("40") * Math.Sin(a)}))
             Dim outline = ends.Concat(arcs).ToList()
-            Assert.Equal({13.0, 6.0}, {0, 1}.Select(Function(k) Math.Round(outline.Max(Function(p) p(k)) - outline.Min(Function(p) p(k)), 3)))
+            Assert.Equal({130.0, 60.0}, {0, 1}.Select(Function(k) Math.Round(outline.Max(Function(p) p(k)) - outline.Min(Function(p) p(k)), 3)))
             Assert.DoesNotContain("WIDOK ISO", lines)
             Assert.DoesNotContain(lines, Function(l) l.Contains("Wymiary") OrElse l.Contains("Osie"))
             Assert.False(sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK ISO").Suppressed)

@@ -937,7 +937,8 @@ Namespace Inventor
                     Dim ini = If(CStr(options?.Value("Export_Acad_IniFile")), "")
                     Dim allSheets = ini <> "" AndAlso File.Exists(ini) AndAlso
                         File.ReadAllLines(ini).Any(Function(l) l.Replace(" ", "").Equals("ALLSHEETS=Yes", StringComparison.OrdinalIgnoreCase))
-                    ' Each shown view's curves on the visible-edge layer, each dimension's text on the dimension layer.
+                    ' Each shown view's curves on the visible-edge layer, each dimension's text on the dimension layer, in mm (an angle in degrees).
+                    Dim Mm = Function(x As Double) Num(x * 10)
                     If drawing IsNot Nothing Then
                         Dim defaults = drawing.StylesManager.ActiveStandardStyle.ActiveObjectDefaults
                         Dim onLayer = Function(l As Layer) If(l?.Name, "0")
@@ -947,14 +948,14 @@ Namespace Inventor
                                 lines.AddRange({"999", v.Name})
                                 For Each c As DrawingCurve In v.Curves()
                                     If CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircleCurve2d Then
-                                        lines.AddRange({"0", "CIRCLE", "8", onLayer(defaults.VisibleEdgeLayer), "10", Num(c.CenterPoint.X), "20", Num(c.CenterPoint.Y), "40", Num(CDbl(c.GetValue("Radius")))})
+                                        lines.AddRange({"0", "CIRCLE", "8", onLayer(defaults.VisibleEdgeLayer), "10", Mm(c.CenterPoint.X), "20", Mm(c.CenterPoint.Y), "40", Mm(CDbl(c.GetValue("Radius")))})
                                     ElseIf CType(c.ProjectedCurveType, Curve2dTypeEnum) = Curve2dTypeEnum.kCircularArcCurve2d Then
                                         ' An arc: counter-clockwise from its start to its end, the angles in degrees.
                                         Dim angle = Function(p As Point2d) Num(Math.Atan2(p.Y - c.CenterPoint.Y, p.X - c.CenterPoint.X) * 180 / Math.PI)
-                                        lines.AddRange({"0", "ARC", "8", onLayer(defaults.VisibleEdgeLayer), "10", Num(c.CenterPoint.X), "20", Num(c.CenterPoint.Y), "40", Num(CDbl(c.GetValue("Radius"))),
+                                        lines.AddRange({"0", "ARC", "8", onLayer(defaults.VisibleEdgeLayer), "10", Mm(c.CenterPoint.X), "20", Mm(c.CenterPoint.Y), "40", Mm(CDbl(c.GetValue("Radius"))),
                                                         "50", angle(c.StartPoint), "51", angle(c.EndPoint)})
                                     Else
-                                        lines.AddRange({"0", "LINE", "8", onLayer(defaults.VisibleEdgeLayer), "10", Num(c.StartPoint.X), "20", Num(c.StartPoint.Y), "11", Num(c.EndPoint.X), "21", Num(c.EndPoint.Y)})
+                                        lines.AddRange({"0", "LINE", "8", onLayer(defaults.VisibleEdgeLayer), "10", Mm(c.StartPoint.X), "20", Mm(c.StartPoint.Y), "11", Mm(c.EndPoint.X), "21", Mm(c.EndPoint.Y)})
                                     End If
                                 Next
                             Next
@@ -962,7 +963,7 @@ Namespace Inventor
                                 Dim at = TryCast(DrawingDimensions.TextAt(d), Point2d)
                                 Dim view = TryCast(TryCast(TryCast(If(d.GetValue("IntentOne"), TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().FirstOrDefault()), GeometryIntent)?.Geometry, DrawingCurve)?.Parent, DrawingView)
                                 If at Is Nothing OrElse (view IsNot Nothing AndAlso view.Suppressed) Then Continue For
-                                lines.AddRange({"0", "TEXT", "8", onLayer(defaults.DimensionLayer), "10", Num(at.X), "20", Num(at.Y), "1", Num(CDbl(If(d.GetValue("ModelValue"), 0.0)))})
+                                lines.AddRange({"0", "TEXT", "8", onLayer(defaults.DimensionLayer), "10", Mm(at.X), "20", Mm(at.Y), "1", If(TypeOf d Is AngularGeneralDimension, Num(CDbl(If(d.GetValue("ModelValue"), 0.0)) * 180 / Math.PI), Mm(CDbl(If(d.GetValue("ModelValue"), 0.0))))})
                             Next
                         Next
                     End If
