@@ -783,8 +783,11 @@ Namespace Inventor
                     If args.Length > 0 Then SetValue("AutomatedCenterlineSettings", DirectCast(args(0), AutomatedCenterlineSettings).Copy())
                     Return Nothing
                 Case "ReverseDirection"
-                    ' The section seen from its other side.
-                    If SectionLines IsNot Nothing Then LookAlong(Neg(U), V) : _cut = Nothing
+                    ' The section seen from its other side, still lined up with its parent: the axis it shares with it stays.
+                    If SectionLines IsNot Nothing Then
+                        If Math.Abs(Dot(V, ParentView.V)) > 0.999 Then LookAlong(Neg(U), V) Else LookAlong(U, Neg(V))
+                        _cut = Nothing
+                    End If
                     Return Nothing
                 Case "CreateOriginIndicator"
                     OriginIndicator = New OriginIndicator() With {.Intent = args(0)} : HasOriginIndicator = True : Return Nothing
