@@ -152,6 +152,14 @@ Namespace Inventor
             Return {q.X, q.Y, q.Z}
         End Function
 
+        ' An arc (about its normal from its start to its end) with its occurrence's transformation: its centre, the
+        ' unit vectors to its start and a quarter turn on, and its sweep (up to a full turn).
+        Private Shared Function ArcFrame(arc As Arc3d, m As Matrix) As (C As Double(), U As Double(), V As Double(), Sweep As Double)
+            Dim c = At(arc.Center, m), u = Unit(Sub3(At(arc.StartPoint, m), c)), v = Cross(Unit(Along(arc.Normal, m)), u), f = Sub3(At(arc.EndPoint, m), c)
+            Dim sweep = Math.Atan2(Dot(f, v), Dot(f, u))
+            Return (c, u, v, If(sweep <= 0, sweep + 2 * Math.PI, sweep))
+        End Function
+
         Private Shared Function Along(vec As Object, m As Matrix) As Double()
             Dim n = DirectCast(vec, UnitVector)
             Dim d = {n.X, n.Y, n.Z}
@@ -199,14 +207,12 @@ Namespace Inventor
                 If arc Is Nothing Then Continue For
                 ' An arc (about its normal from its start to its end) also reaches the points of its circle
                 ' farthest along U, V and back that lie on it.
-                Dim ac = At(arc.Center, kv.Value), s = Sub3(At(arc.StartPoint, kv.Value), ac), f = Sub3(At(arc.EndPoint, kv.Value), ac)
-                Dim t = Cross(Unit(Along(arc.Normal, kv.Value)), s), sweep = Math.Atan2(Dot(f, t), Dot(f, s))
-                If sweep <= 0 Then sweep += 2 * Math.PI
+                Dim fr = ArcFrame(arc, kv.Value), radius = CDbl(arc.Radius)
                 For Each d In {U, V, BodyMath.Scale(U, -1), BodyMath.Scale(V, -1)}
-                    Dim a = Math.Atan2(Dot(d, t), Dot(d, s))
+                    Dim a = Math.Atan2(Dot(d, fr.V), Dot(d, fr.U))
                     If a < 0 Then a += 2 * Math.PI
-                    If a > sweep Then Continue For
-                    Dim p = Add3(ac, Add3(BodyMath.Scale(s, Math.Cos(a)), BodyMath.Scale(t, Math.Sin(a))))
+                    If a > fr.Sweep Then Continue For
+                    Dim p = Add3(fr.C, Add3(BodyMath.Scale(fr.U, radius * Math.Cos(a)), BodyMath.Scale(fr.V, radius * Math.Sin(a))))
                     grow(Dot(p, U), Dot(p, V))
                 Next
             Next
@@ -219,14 +225,11 @@ Namespace Inventor
             Dim pts As New List(Of Double()), circle = TryCast(e.Geometry, Circle), arc = TryCast(e.Geometry, Arc3d)
             If circle IsNot Nothing OrElse arc IsNot Nothing Then
                 Dim g = If(CObj(circle), arc), c = At(g.Center, m), n = Unit(Along(g.Normal, m)), r = CDbl(g.Radius), sweep = 2 * Math.PI
-                Dim e1 = Unit(Cross(n, If(Math.Abs(n(0)) < 0.9, New Double() {1, 0, 0}, New Double() {0, 1, 0})))
+                Dim e1 = Unit(Cross(n, If(Math.Abs(n(0)) < 0.9, New Double() {1, 0, 0}, New Double() {0, 1, 0}))), e2 = Cross(n, e1)
                 If arc IsNot Nothing Then
-                    e1 = Unit(Sub3(At(arc.StartPoint, m), c))
-                    Dim f = Sub3(At(arc.EndPoint, m), c)
-                    sweep = Math.Atan2(Dot(f, Cross(n, e1)), Dot(f, e1))
-                    If sweep <= 0 Then sweep += 2 * Math.PI
+                    Dim fr = ArcFrame(arc, m)
+                    e1 = fr.U : e2 = fr.V : sweep = fr.Sweep
                 End If
-                Dim e2 = Cross(n, e1)
                 For i = 0 To 360
                     pts.Add(Add3(c, Add3(BodyMath.Scale(e1, r * Math.Cos(i * sweep / 360)), BodyMath.Scale(e2, r * Math.Sin(i * sweep / 360)))))
                 Next
@@ -561,10 +564,8 @@ Namespace Inventor
                 ' An arc (about its normal from its start to its end) seen square-on is an arc from its
                 ' start to its end counter-clockwise on the sheet; seen edge-on, the line across it.
                 Dim arc = DirectCast(e.Geometry, Arc3d), ctr = At(arc.Center, m), n = Along(arc.Normal, m), r = CDbl(arc.Radius)
-                Dim s = At(arc.StartPoint, m), f = At(arc.EndPoint, m), u = Unit(Sub3(s, ctr)), v = Cross(Unit(n), u)
-                Dim sweep = Math.Atan2(Dot(Sub3(f, ctr), v), Dot(Sub3(f, ctr), u))
-                If sweep <= 0 Then sweep += 2 * Math.PI
-                Dim mid = ToSheet(Add3(ctr, Add3(BodyMath.Scale(u, r * Math.Cos(sweep / 2)), BodyMath.Scale(v, r * Math.Sin(sweep / 2)))))
+                Dim s = At(arc.StartPoint, m), f = At(arc.EndPoint, m), fr = ArcFrame(arc, m)
+                Dim mid = ToSheet(Add3(ctr, Add3(BodyMath.Scale(fr.U, r * Math.Cos(fr.Sweep / 2)), BodyMath.Scale(fr.V, r * Math.Sin(fr.Sweep / 2)))))
                 a = ToSheet(s) : b = ToSheet(f)
                 If Math.Abs(Dot(n, W)) > 0.999999 Then
                     If Dot(n, W) < 0 Then Dim t = a : a = b : b = t
