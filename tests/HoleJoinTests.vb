@@ -13,10 +13,6 @@ Public Class HoleJoinTests
         MyBase.New("evtavo-holejoin-")
     End Sub
 
-    Private Shared Function Toolbar(rule As ThisRule_ROBOHOLE) As Toolbar_ROBOHOLE
-        Return CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
-    End Function
-
     ' JOIN of the kind (its toolbar button) from A's top onto B; the holes of A and of B, and the fasteners placed, counted.
     ' A FIT kind is the one ROBO HOLE was closed on before, so its toolbar opens on it, and H8 is chosen in PASOWANIE.
     Private Function Join(kind As String, aTop As Double) As String()

@@ -98,12 +98,17 @@ Public MustInherit Class RoboHoleSession
         {"RH_WzGwint", "RH_JoinType:1"}, {"RH_WzPodSrube", "RH_JoinType:2"}, {"RH_WzPrzelot", "RH_JoinType:3"}, {"RH_WzWkret", "RH_JoinType:4"},
         {"RH_WzGwintFit", "RH_JoinType:5"}, {"RH_WzPodSrubeFit", "RH_JoinType:6"}, {"RH_WzPrzelotFit", "RH_JoinType:7"}}
 
+    ' The toolbar ROBO HOLE shows.
+    Protected Shared Function Toolbar(rule As ThisRule_ROBOHOLE) As Toolbar_ROBOHOLE
+        Return CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
+    End Function
+
     ' The toolbar's controls set as the user sets them: "name" clicks a button (in the compact toolbar, where the mode,
     ' method and POŁĄCZENIE's kind buttons are hidden, picks its item in the dropdown shown instead), "name=True/False"
     ' ticks a check box, "name:text" picks the combo box's item ("name:n" the dropdown's n-th), "name=expr" types into a
     ' value editor; a control changed is one the mode shows at the time (a hidden one keeps what another mode left in it).
     Protected Shared Sub SetToolbar(rule As ThisRule_ROBOHOLE, ParamArray settings As String())
-        Dim tb = CType(GetType(ThisRule_ROBOHOLE).GetField("miniToolBar", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(rule), Toolbar_ROBOHOLE)
+        Dim tb = Toolbar(rule)
         Dim named = Function(n As String) tb._toolBar.Controls.Cast(Of MiniToolbarControl)().First(Function(x) x.InternalName = n)
         For Each given In settings
             Dim setting = If(CompactItems.ContainsKey(given) AndAlso Not CBool(named(given).Visible), CompactItems(given), given)
