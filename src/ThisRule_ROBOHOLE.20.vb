@@ -279,9 +279,11 @@ Partial Public Class ThisRule_ROBOHOLE
         End If
 
         ' Washers are optional. They count as selected only when the display name is non-blank,
-        ' and a washer that is selected but cannot be built aborts the insert.
+        ' and a washer that is selected but cannot be built aborts the insert. A countersunk head
+        ' (existing countersinks) takes no head washer, as the STOŻEK socket takes none.
         Dim hasHeadWasherSelection As Boolean = _
-            Not String.IsNullOrWhiteSpace(If(ctx.Req.JoinSelectedHeadWasherBindingDisplayName, "").Trim())
+            Not String.IsNullOrWhiteSpace(If(ctx.Req.JoinSelectedHeadWasherBindingDisplayName, "").Trim()) AndAlso _
+            ctx.Req.ProjectionInsertPrzelotDetectedHeadType <> RoboHoleHeadType.STOZEK
         Dim hasNutWasherSelection As Boolean = _
             Not String.IsNullOrWhiteSpace(If(ctx.Req.JoinSelectedNutWasherBindingDisplayName, "").Trim())
 

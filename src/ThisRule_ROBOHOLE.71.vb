@@ -438,6 +438,11 @@ Partial Public Class ThisRule_ROBOHOLE
         If Not TryResolveProjectionInsertFarthestCircularEdgeFromTargetFace(sourceFace, ctx.TargetFace, insertRefEdge, anchor) Then Return False
         Dim seatFace As FaceProxy = Nothing
         TryResolveProjectionInsertBestSeatFaceForSourceScrewEdge(insertRefEdge, occ, ctx.TargetFace, seatFace)
+        ' An existing countersink is mounted as the add-in's own: on the cone's rim on the face, seated on that face.
+        Dim countersink As Cone = If(seatFace IsNot Nothing, TryCast(seatFace.Geometry, Cone), Nothing)
+        If countersink IsNot Nothing AndAlso TryResolveProjectionInsertFarthestCircularEdgeFromTargetFace(seatFace, ctx.TargetFace, insertRefEdge, Nothing) Then
+            TryResolveProjectionInsertBestSeatFaceForSourceScrewEdge(insertRefEdge, occ, ctx.TargetFace, seatFace)
+        End If
 
         Dim seed As New RoboJoinFeatureCaptureSeed()
         seed.HostOccurrence = occ
@@ -452,7 +457,8 @@ Partial Public Class ThisRule_ROBOHOLE
         sessionHole = BuildSessionHoleFromKnownData(occ, If(seatFace, sourceFace), Nothing, anchor, cylinder.AxisDirection, kind,
                                                     diameterMm, True, NormalizeProjectionInsertSpec(hit.Spec), If(isDowel, "H7", ""),
                                                     If(kind = RoboJoinHoleKind.Thread, lengthMm, 0.0), If(isDowel, lengthMm, 0.0), 0.0, lengthMm, RoboJoinHeadSide.StartSide, seatFace,
-                                                    False, 0.0, 0.0, False, 0.0, 0.0,
+                                                    False, 0.0, 0.0, countersink IsNot Nothing, GetCircularEdgeRadiusSafe(insertRefEdge) * 20.0,
+                                                    If(countersink IsNot Nothing, countersink.HalfAngle * 360.0 / Math.PI, 0.0),
                                                     If(isDowel, "PROJ_EXISTING_SIDEB_DOWEL", "PROJ_EXISTING_SIDEB_CLEARANCE"),
                                                     "EXISTING_SOURCE", "PROJ_INSERT_SIDEB",
                                                     If(isDowel, RoboJoinHoleGeometryFlavor.FittedPlainHole, RoboJoinHoleGeometryFlavor.DefaultGeometry))

@@ -41,17 +41,21 @@ Public Class HoleProjectionFastenerTests
     ' its cone, and the countersunk screw chosen in ŚRUBA goes into each: ISO 7046 and ISO 10642 bound, the second chosen
     ' (neither mode shows the countersunk binding's combo, which holds the first). A's existing countersunk holes (Ø9,
     ' cone Ø18 x 90° at its top) in RZUTY GWINT (B's top face, then A's walls) and PRZELOT (A's walls, then B's far face)
-    ' take the ISO 10642 chosen in the ŚRUBA STOŻ. these modes show, its head in A's cone (GWINT 20 mm into B's new M8
-    ' threads; PRZELOT 40 mm through B's new Ø9 holes, the nut on B).
+    ' take the ISO 10642 chosen in the ŚRUBA STOŻ. these modes show, its head in A's cone, the grip counted from A's top
+    ' face as for the add-in's own countersinks (GWINT 30 mm into B's new M8 threads; PRZELOT 50 mm through B's new Ø9
+    ' holes, the washer and nut on B), and no head washer under it though PODKŁ. ŁBA shows ISO 7089.
     <Theory>
     <InlineData("RH_WzPodSrube", "ISO 10642 M8x1.25 40.ipt @ B:1")>
     <InlineData("JOIN", "ISO 10642 M8x1.25 30.ipt @ A:1")>
-    <InlineData("RH_WzGwint", "ISO 10642 M8x1.25 20.ipt @ A:1")>
-    <InlineData("RH_WzPrzelot", "ISO 10642 M8x1.25 40.ipt @ A:1")>
+    <InlineData("RH_WzGwint", "ISO 10642 M8x1.25 30.ipt @ A:1")>
+    <InlineData("RH_WzPrzelot", "ISO 10642 M8x1.25 50.ipt @ A:1")>
     Public Sub CountersunkHolesTakeTheCountersunkScrews(kind As String, screw As String)
         M8Screws("ISO 7046", "ŚRUBA ISO 7046", "Countersunk")
         M8Screws("ISO 10642", "ŚRUBA ISO 10642", "Countersunk")
-        If kind = "RH_WzPrzelot" Then Bound("Nut", "ISO 4032", {"THREAD", "KOH"}, {New Object() {"M8x1.25", 6.8}}, "NAKRĘTKA ISO 4032", "THREAD", "")
+        If kind = "RH_WzPrzelot" Then
+            Bound("Nut", "ISO 4032", {"THREAD", "KOH"}, {New Object() {"M8x1.25", 6.8}}, "NAKRĘTKA ISO 4032", "THREAD", "")
+            Bound("Washer", "ISO 7089", {"ND", "SD"}, {New Object() {8, 1.6}}, "PODKŁADKA ISO 7089", "ND", "")
+        End If
         Dim existing = kind = "RH_WzGwint" OrElse kind = "RH_WzPrzelot"
         Dim a = Plate("A.ipt", 2, 3, If(kind = "RH_WzPodSrube", 0.34, 0))
         If existing Then
@@ -66,7 +70,8 @@ Public Class HoleProjectionFastenerTests
                          "RH_WzScrewSize:M8", "RH_WzDowels=False", "RH_WzHoleCount:2", "RH_WzAutoPitch=False", "RH_WzPitch1=30 mm"},
                         Proxy(occs(0), FaceZ(a, 1)), Proxy(occs(1), FaceZ(b, 1)))
         ElseIf existing Then
-            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", kind, "RH_JoinCountersunkBinding:ŚRUBA ISO 10642"},
+            RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", kind, "RH_JoinCountersunkBinding:ŚRUBA ISO 10642"}.
+                        Concat(If(kind = "RH_WzPrzelot", {"RH_JoinHeadWasherBinding:PODKŁADKA ISO 7089"}, {})).ToArray(),
                         If(kind = "RH_WzGwint", {Proxy(occs(1), FaceZ(b, 1))}.Concat(Walls(a, occs(0))).Concat({Nothing}), Walls(a, occs(0)).Concat({Proxy(occs(1), FaceZ(b, -1))})).ToArray())
         Else
             RunRoboHole({"RH_Otwor", "RH_OtwInsertFasteners=True", "RH_WzPodSrube", "RH_WzGniazdo:STOŻEK", "RH_JoinScrewBinding:ŚRUBA ISO 10642"},
@@ -74,7 +79,8 @@ Public Class HoleProjectionFastenerTests
         End If
 
         Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(kind = "RH_WzPodSrube", b, a))))
-        Assert.Equal(Enumerable.Repeat(screw, 2).Concat(Enumerable.Repeat("ISO 4032 M8x1.25 6.8.ipt @ B:1", If(kind = "RH_WzPrzelot", 2, 0))), Screws())
+        Dim nutSide = If(kind = "RH_WzPrzelot", {"ISO 7089 8 1.6.ipt @ B:1", "ISO 4032 M8x1.25 6.8.ipt @ B:1"}, {})
+        Assert.Equal(Enumerable.Repeat(screw, 2).Concat(nutSide.SelectMany(Function(m) Enumerable.Repeat(m, 2))), Screws())
     End Sub
 
     ' POD ŚRUBĘ with REGULACJA and a head washer binding (ISO 7089, 1.6 mm thick), in OTWORY RZUTY with WSTAW NORMALIA
