@@ -39,9 +39,9 @@ Public Class DrawingJobsTests
 
     ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused before anything is written.
     ' Behind that check, the DXF of a part drawing (a 100 x 60 x 10 mm plate with its right end rounded, R30 about
-    ' (100, 30); its front view dimensioned, an ISO view) keeps only the template binding's laser layers: the front
-    ' view's edges stay, on the laser layer only, its outline 130 x 60 mm with the round's arc; its dimension, the ISO
-    ' view and the other layers go; the ISO view is shown again afterwards.
+    ' (100, 30); drawn at 1:2, its front view dimensioned, an ISO view) keeps only the template binding's laser layers: the
+    ' front view's edges stay, on the laser layer only, its outline 130 x 60 mm (model size, as TELDENEX_L.ini's SCALING=1:1
+    ' asks) with the round's arc; its dimension, the ISO view and the other layers go; the ISO view is shown again afterwards.
     <Fact>
     Public Sub LaserDxfIsRefusedWithoutItsLicenceAndKeepsOnlyTheLaserLayers()
         Dim saved = MySettings.Default.TemplateBindingList
@@ -58,8 +58,8 @@ Public Class DrawingJobsTests
             part.SaveAs(Path.Combine(_ws, "P200.ipt"), False)
             Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
             Dim sheet = drawing.ActiveSheet
-            Dim front = sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
-            sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(30, 15), 1.0, ViewOrientationTypeEnum.kIsoTopRightViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = "WIDOK ISO"
+            Dim front = sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(15, 15), 0.5, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
+            sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(30, 15), 0.5, ViewOrientationTypeEnum.kIsoTopRightViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = "WIDOK ISO"
             Dim edge = front.DrawingCurves().Cast(Of DrawingCurve)().First()
             sheet.DrawingDimensions.GeneralDimensions.AddLinear(tg.CreatePoint2d(15, 20), sheet.CreateGeometryIntent(edge, PointIntentEnum.kStartPointIntent), sheet.CreateGeometryIntent(edge, PointIntentEnum.kEndPointIntent))
             Dim helper As New ExportHelper(_app)
@@ -77,7 +77,7 @@ Public Class DrawingJobsTests
             Assert.DoesNotContain("TEXT", entities)
             Assert.Equal(2, entities.Where(Function(e) e = "LAYER").Count())
             Assert.Contains(front.Name, lines)
-            ' The outline's extent (sheet mm at 1:1): each line's ends, each arc's every half degree from its start angle to its end.
+            ' The outline's extent (model mm): each line's ends, each arc's every half degree from its start angle to its end.
             Dim shapes As New List(Of Dictionary(Of String, Double))
             For i = 0 To lines.Length - 2 Step 2
                 If lines(i) = "0" Then shapes.Add(New Dictionary(Of String, Double) From {{lines(i + 1), 0}}) Else If shapes.Count > 0 AndAlso Double.TryParse(lines(i + 1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Nothing) Then shapes.Last()(lines(i)) = Double.Parse(lines(i + 1), Globalization.CultureInfo.InvariantCulture)

@@ -933,16 +933,21 @@ Namespace Inventor
                         lines.AddRange({"0", "LAYER", "2", l, "70", "0"})
                     Next
                     lines.AddRange({"0", "ENDTAB", "0", "ENDSEC", "0", "SECTION", "2", "ENTITIES"})
-                    ' The export ini's ALL SHEETS=Yes writes every sheet's views, else the active sheet's.
+                    ' The export ini's ALL SHEETS=Yes writes every sheet's views, else the active sheet's; its SCALING=1:1 writes each sheet
+                    ' at model size, scaled as a whole by its base view's scale undone (its views keep their places), else in sheet mm.
                     Dim ini = If(CStr(options?.Value("Export_Acad_IniFile")), "")
-                    Dim allSheets = ini <> "" AndAlso File.Exists(ini) AndAlso
-                        File.ReadAllLines(ini).Any(Function(l) l.Replace(" ", "").Equals("ALLSHEETS=Yes", StringComparison.OrdinalIgnoreCase))
+                    Dim says = Function(entry As String) ini <> "" AndAlso File.Exists(ini) AndAlso
+                        File.ReadAllLines(ini).Any(Function(l) l.Replace(" ", "").Equals(entry, StringComparison.OrdinalIgnoreCase))
+                    Dim allSheets = says("ALLSHEETS=Yes"), modelSize = says("SCALING=1:1")
                     ' Each shown view's curves on the visible-edge layer, each dimension's text on the dimension layer, in mm (an angle in degrees).
-                    Dim Mm = Function(x As Double) Num(x * 10)
+                    Dim sheetScale = 1.0
+                    Dim Mm = Function(x As Double) Num(x * 10 / sheetScale)
                     If drawing IsNot Nothing Then
                         Dim defaults = drawing.StylesManager.ActiveStandardStyle.ActiveObjectDefaults
                         Dim onLayer = Function(l As Layer) If(l?.Name, "0")
                         For Each s As Sheet In If(allSheets, drawing.Sheets.Cast(Of Sheet)(), {drawing.ActiveSheet})
+                            Dim base = s.DrawingViews.Cast(Of DrawingView)().FirstOrDefault(Function(v) v.ParentView Is Nothing)
+                            sheetScale = If(modelSize AndAlso base IsNot Nothing, base.Scale, 1.0)
                             For Each v As DrawingView In s.DrawingViews
                                 If v.Suppressed Then Continue For
                                 lines.AddRange({"999", v.Name})
@@ -963,7 +968,7 @@ Namespace Inventor
                                 Dim at = TryCast(DrawingDimensions.TextAt(d), Point2d)
                                 Dim view = TryCast(TryCast(TryCast(If(d.GetValue("IntentOne"), TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().FirstOrDefault()), GeometryIntent)?.Geometry, DrawingCurve)?.Parent, DrawingView)
                                 If at Is Nothing OrElse (view IsNot Nothing AndAlso view.Suppressed) Then Continue For
-                                lines.AddRange({"0", "TEXT", "8", onLayer(defaults.DimensionLayer), "10", Mm(at.X), "20", Mm(at.Y), "1", If(TypeOf d Is AngularGeneralDimension, Num(CDbl(If(d.GetValue("ModelValue"), 0.0)) * 180 / Math.PI), Mm(CDbl(If(d.GetValue("ModelValue"), 0.0))))})
+                                lines.AddRange({"0", "TEXT", "8", onLayer(defaults.DimensionLayer), "10", Mm(at.X), "20", Mm(at.Y), "1", If(TypeOf d Is AngularGeneralDimension, Num(CDbl(If(d.GetValue("ModelValue"), 0.0)) * 180 / Math.PI), Num(CDbl(If(d.GetValue("ModelValue"), 0.0)) * 10))})
                             Next
                         Next
                     End If
