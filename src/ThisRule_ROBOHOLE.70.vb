@@ -446,7 +446,8 @@ Partial Public Class ThisRule_ROBOHOLE
 
         ' ROBOSPACER: inside the chosen row's shoulder (its primary) plus the clearance limit, outside the row's head
         ' (KOD); as thick as the shoulder left over each pair's span and the head washer (which sits on the shoulder),
-        ' split on both sides of a floating pin and once (side A) when clamp mounting, as the screw rule counts the spacer.
+        ' split on both sides of a floating pin and once (side A) when clamp mounting, as the screw rule counts the spacer;
+        ' when clamp mounting, the shoulder stays short of the stack by the clamp window's smallest gap (its max offset).
         Dim shoulderMm As Double = 0.0
         TryParseJoinDiameterMm(chosen.Match.PrimaryRaw, shoulderMm)
         Dim spacerOdMm As Double = 0.0
@@ -468,7 +469,7 @@ Partial Public Class ThisRule_ROBOHOLE
         For Each pair In _joinPrzelotFitResolvedPairs
             If pair Is Nothing OrElse pair.SideAHole Is Nothing Then Continue For
             Dim spanMm As Double = If(pair.OuterFaceSpanMm > 0.0, pair.OuterFaceSpanMm, pair.SpanMm)
-            Dim spacerMm As Double = Math.Round((chosen.FittedLengthMm - spanMm - headWasherMm) / If(floatingPin, 2.0, 1.0), 3, MidpointRounding.AwayFromZero)
+            Dim spacerMm As Double = Math.Round((chosen.FittedLengthMm - spanMm - headWasherMm + If(floatingPin, 0.0, RoboHoleLimitPolicy.PrzelotFitClampWindowMaxOffsetMm)) / If(floatingPin, 2.0, 1.0), 3, MidpointRounding.AwayFromZero)
             Dim spacerFile As String = ""
             If spacerMm > 0.0 Then
                 spacerFile = EnsureJoinPrzelotFitRobospacerFile(spacerIdMm, spacerOdMm, spacerMm, spacerMaterial)

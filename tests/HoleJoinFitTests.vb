@@ -40,12 +40,16 @@ Public Class HoleJoinFitTests
     ' clearance limit), the row's head Ø13 outside, in C45; on B the spacer, the head washer past it (4.2 mm) and the
     ' screw past both (5.8 mm) on B's top, on A the same with the nut's washer (ISO 7089 6, the nut M6) and nut on A's
     ' bottom, the end face picked. With PODKŁ. ŁBA BRAK chosen no head washer is placed and stays out: the screw is 37
-    ' (36 mm), the spacers take the whole 7 mm left over (3.5 mm each).
+    ' (36 mm), the spacers take the whole 7 mm left over (3.5 mm each). With MOCOWANIE (clamp) the screw is 35 (41.2 mm
+    ' in all: 30 + 11 is short) and one spacer on B leaves the clamp window's smallest gap (0.2 mm): 3.6 mm, the head washer
+    ' past it and the screw past both (5.2 mm), so the shoulder ends at z 0.2, inside A; the nut's washer and nut on A.
     <Theory>
-    <InlineData("PODKŁADKA ISO 7089", "4 x ISO 4032 M6x1 5.ipt @ A:1 z0 +5.8, 4 x ISO 7089 6 1.6.ipt @ A:1 z0 +4.2, 4 x ISO 7089 8 1.6.ipt @ B:1 z30 +4.2, " &
+    <InlineData("PODKŁADKA ISO 7089", False, "4 x ISO 4032 M6x1 5.ipt @ A:1 z0 +5.8, 4 x ISO 7089 6 1.6.ipt @ A:1 z0 +4.2, 4 x ISO 7089 8 1.6.ipt @ B:1 z30 +4.2, " &
                                       "4 x ISO 7379 8 40 M6 11 13 5.ipt @ B:1 z30 +5.8", "4.2")>
-    <InlineData("BRAK", "4 x ISO 4032 M6x1 5.ipt @ A:1 z0 +5.1, 4 x ISO 7089 6 1.6.ipt @ A:1 z0 +3.5, 4 x ISO 7379 8 37 M6 11 13 5.ipt @ B:1 z30 +3.5", "3.5")>
-    Public Sub PrzelotFitInsertsTheSpacersWithItsScrewNutAndWashers(headWasher As String, fasteners As String, spacerMm As String)
+    <InlineData("BRAK", False, "4 x ISO 4032 M6x1 5.ipt @ A:1 z0 +5.1, 4 x ISO 7089 6 1.6.ipt @ A:1 z0 +3.5, 4 x ISO 7379 8 37 M6 11 13 5.ipt @ B:1 z30 +3.5", "3.5")>
+    <InlineData("PODKŁADKA ISO 7089", True, "4 x ISO 4032 M6x1 5.ipt @ A:1 z0 +1.6, 4 x ISO 7089 6 1.6.ipt @ A:1 z0 +0, 4 x ISO 7089 8 1.6.ipt @ B:1 z30 +3.6, " &
+                                      "4 x ISO 7379 8 35 M6 11 13 5.ipt @ B:1 z30 +5.2", "3.6")>
+    Public Sub PrzelotFitInsertsTheSpacersWithItsScrewNutAndWashers(headWasher As String, mounting As Boolean, fasteners As String, spacerMm As String)
         FastenerBindingHelpers.SaveBindingList(_app, {
             Bound("Screw", "ŚRUBA PASOWANA ISO 7379", "ISO 7379", "D1", "L1", "Shoulder", {"D1", "L1", "THREADDESC", "GEL", "KOD", "KOH"},
                   {30, 35, 37, 40, 50}.Select(Function(l) New Object() {8, l, "M6", 11, 13, 5})),
@@ -58,14 +62,14 @@ Public Class HoleJoinFitTests
         Dim edge = Function(y As Double, x As Double) EdgeAlong(occs(1), top, y, x)
 
         RunRoboHole({"RH_JoinMode", "RH_Wzor1", "RH_WzPrzelotFit", "RH_WzThrough=True", "RH_WzFitScrewSize:Ø8",
-                     "RH_WzFitMounting=False", "RH_WzOffset=15 mm", "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032",
+                     "RH_WzFitMounting=" & mounting, "RH_WzOffset=15 mm", "RH_JoinScrewBinding:ŚRUBA PASOWANA ISO 7379", "RH_JoinNutBinding:NAKRĘTKA ISO 4032",
                      "RH_JoinHeadWasherBinding:" & headWasher, "RH_JoinNutWasherBinding:PODKŁADKA ISO 7089", "RH_JoinSpacerMaterial:C45"},
                     Proxy(occs(1), top), edge(0, -1), edge(-1, 10), edge(6, -1), edge(-1, 0), Proxy(occs(0), FaceZ(a, -1)))
 
         Assert.Equal({"Ø8 15,15", "Ø8 15,45", "Ø8 85,15", "Ø8 85,45"}, HoleWalls(Reopened(a)))
         Assert.Equal({"Ø8 15,15", "Ø8 15,45", "Ø8 85,15", "Ø8 85,45"}, HoleWalls(Reopened(b)))
         Dim spacer = "ROBOSPACER_ID8p5_OD13_SD" & spacerMm.Replace(".", "p") & "_MATC45.ipt"
-        Assert.Equal(fasteners & ", 4 x " & spacer & " @ A:1 z0 +0, 4 x " & spacer & " @ B:1 z30 +0", Placed())
+        Assert.Equal(fasteners & If(mounting, "", ", 4 x " & spacer & " @ A:1 z0 +0") & ", 4 x " & spacer & " @ B:1 z30 +0", Placed())
         Dim saved = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, spacer), False), PartDocument)
         Assert.Equal({"ID 8.5 mm", "OD 13 mm", "SD " & spacerMm & " mm", "MATERIAL ""C45"""},
                      DirectCast(saved.ComponentDefinition.Parameters.UserParameters, IEnumerable).Cast(Of Parameter)().Select(Function(p) p.Name & " " & p.Expression))
