@@ -1095,7 +1095,7 @@ Partial Public Class Toolbar_ROBOHOLE
         FillBindingCombo(_comboBoxJoinInsertBinding, BindingNames("Insert"), RoboToolbarBindingRole.Insert, "RH_ManualInsert_InsertBinding", force)
         Dim all As New List(Of String) From {"BRAK"}
         all.AddRange(_joinBindingOptions.Select(Function(o) o.DisplayName).Distinct())
-        FillBindingCombo(_comboBoxManualInsertBinding, all, RoboToolbarBindingRole.NoneRole, "", force)
+        FillBindingCombo(_comboBoxManualInsertBinding, all, RoboToolbarBindingRole.NoneRole, "", False)
         RefreshManualInsertPrimaryValues()
     End Sub
 

@@ -504,7 +504,7 @@ Partial Public Class Toolbar_ROBOHOLE
                     ' The same show, refresh, show sequence, using the manual-insert binding
                     ' controls.
                     UpdateManualInsertBindingControlsVisibility()
-                    RefreshManualInsertBindingCombos(False)
+                    RefreshManualInsertBindingCombos(True)
                     UpdateManualInsertBindingControlsVisibility()
 
                 ' Any other mode shows nothing beyond the reset above. Only the four controls the

@@ -60,17 +60,20 @@ Public Class HoleInsertTests
 
     ' PODKŁADKI (3) and NAKRĘTKI (4) on the Ø9 (M8 clearance) holes of a plate, WKŁADKI (5) on its Ø6.8 (M8 tap
     ' drill) holes; both holes' top edges picked: the washer for size 8, the M8 nut, the insert whose outer thread is
-    ' the tapped M8x1.25, each of the binding the toolbar shows, on the plate.
+    ' the tapped M8x1.25, each of the binding the toolbar shows, on the plate. The same washers and nuts after BRAK was
+    ' chosen in JOIN (PRZELOT FIT's PODKŁ. ŁBA, its NAKRĘTKA): that BRAK is JOIN's, not the insert mode's.
     <Theory>
     <InlineData(3, 0.45, "ISO 7089 8.ipt @ A:1")>
     <InlineData(4, 0.45, "ISO 4032 M8x1.25.ipt @ A:1")>
     <InlineData(5, 0.34, "WKŁADKA M5x0.8 M8x1.25 10.ipt @ A:1")>
-    Public Sub HardwareModesPutTheShownBindingsPartOnEachPickedEdge(mode As Integer, holeRadius As Double, part As String)
+    <InlineData(3, 0.45, "ISO 7089 8.ipt @ A:1", "RH_JoinMode", "RH_WzPrzelotFit", "RH_JoinHeadWasherBinding:BRAK")>
+    <InlineData(4, 0.45, "ISO 4032 M8x1.25.ipt @ A:1", "RH_JoinMode", "RH_WzPrzelotFit", "RH_JoinNutBinding:BRAK")>
+    Public Sub HardwareModesPutTheShownBindingsPartOnEachPickedEdge(mode As Integer, holeRadius As Double, part As String, ParamArray join As String())
         Families()
         Dim a = Plate("A.ipt", 0, 1, holeRadius)
         Dim occ = Assembly(a).Single()
 
-        RunRoboHole({"RH_Insert", "RH_ManualInsertMode:" & mode}, HoleEdge(occ, a, 3, 1), HoleEdge(occ, a, 7, 1), Nothing)
+        RunRoboHole(join.Concat({"RH_Insert", "RH_ManualInsertMode:" & mode}).ToArray(), HoleEdge(occ, a, 3, 1), HoleEdge(occ, a, 7, 1), Nothing)
 
         Assert.Equal({part, part}, Screws())
     End Sub
