@@ -1442,6 +1442,9 @@ Namespace Inventor
 
     Partial Public Class DrawingDimension
         Inherits StubObject
+        Public Overridable Function Delete(ParamArray args As Object()) As Object
+            Return Invoke("Delete", args)
+        End Function
         Public Overridable Property Tolerance As Object
             Get
                 If GetValue("Tolerance") Is Nothing Then SetValue("Tolerance", New Tolerance())
@@ -2881,9 +2884,6 @@ Namespace Inventor
 
     Partial Public Class LinearGeneralDimension
         Inherits DrawingDimension
-        Public Overridable Function Delete(ParamArray args As Object()) As Object
-            Return Invoke("Delete", args)
-        End Function
         Public Overridable Property HideValue As Object
             Get
                 Return GetValue("HideValue")
