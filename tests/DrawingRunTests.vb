@@ -39,7 +39,7 @@ Public Class DrawingRunTests
         Return Plate(CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument), name, w, d, t, r, holes)
     End Function
 
-    Private Function Plate(part As PartDocument, name As String, w As Double, d As Double, t As Double, r As Double, holes As Double()) As PartDocument
+    Private Function Plate(part As PartDocument, name As String, w As Double, d As Double, t As Double, r As Double, holes As Double(), Optional sink As Double = 0) As PartDocument
         Dim def = part.ComponentDefinition
         Dim box = _app.TransientGeometry.CreateBox()
         box.Extend(_app.TransientGeometry.CreatePoint(0, 0, 0)) : box.Extend(_app.TransientGeometry.CreatePoint(w, d, t))
@@ -52,7 +52,11 @@ Public Class DrawingRunTests
         For i = 0 To holes.Length - 1 Step 2
             pts.Add(sketch.SketchPoints.Add(sketch.ModelToSketchSpace(_app.TransientGeometry.CreatePoint(holes(i), holes(i + 1), t))))
         Next
-        def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        If sink > 0 Then
+            def.Features.HoleFeatures.AddCSinkByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection, sink, Math.PI / 2)
+        Else
+            def.Features.HoleFeatures.AddDrilledByThroughAllExtent(pts, 2 * r, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        End If
         part.ActiveMaterial = _app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.MaterialAssets("S235")
         part.PropertySets("Design Tracking Properties")("Part Number").Value = name
         part.SaveAs(Path.Combine(_ws, name & ".ipt"), False)
@@ -216,10 +220,11 @@ Public Class DrawingRunTests
     ' calls: P4 already has its drawing, made by ROBO DRAW after ROBO BOM, and the assembly its own; BOM.xls is made again, P3 and P5
     ' are drawn (ROBO DRAW's Main in automatic mode, each part turned to its view first), each on the
     ' sheet and scale its own size asks for, and saved; P4's drawing is left as it was; the summary box
-    ' is closed, the assembly saved.
+    ' is closed, the assembly saved. P3's two holes are countersunk (Ø9, Ø18 x 90°): its section A holds the angle.
     <Fact>
     Public Sub MassDrawDrawsTheAssemblysPartsThatHaveNoDrawing()
-        Dim asm = Assembly("Z1", Plate("P3", 10, 6, 1, 0.34, 2, 3), Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 60, 30, 2, 0.9, 10, 10))
+        Dim p3 = Plate(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), "P3", 10, 6, 1, 0.45, {2.5, 3, 7.5, 3}, 1.8)
+        Dim asm = Assembly("Z1", p3, Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 60, 30, 2, 0.9, 10, 10))
         _app.Documents.Open(Path.Combine(_ws, "P4.ipt"), True).Activate()
         Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
         Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName), p4 = System.IO.File.ReadAllBytes(Path.Combine(drawings, "P4.idw"))
@@ -257,6 +262,8 @@ Public Class DrawingRunTests
         Assert.Equal({"1:1", "1:1"}, {smallMain.ScaleString, largeMain.ScaleString})
         Assert.Equal({60.0, 30.0}, {largeMain.Width, largeMain.Height})
         Assert.Equal({DrawingSheetSizeEnum.kA3DrawingSheetSize, DrawingSheetSizeEnum.kA1DrawingSheetSize}, {small.Size, large.Size})
+        Assert.Equal({"A 1.570796 90°"}, CType(small.DrawingDimensions, DrawingDimensions).GeneralDimensions.OfType(Of AngularGeneralDimension)().Select(
+            Function(d) $"{CType(CType(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent.Name} {Math.Round(d.ModelValue, 6)} {d.Text.Text}"))
         Assert.Equal({asm.FullFileName}, _app.Documents.VisibleDocuments.Cast(Of Document)().Select(Function(d) d.FullFileName))
     End Sub
 

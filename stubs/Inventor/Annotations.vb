@@ -383,7 +383,7 @@ Namespace Inventor
             d.SetValue("IntentOne", intentOne) : d.SetValue("IntentTwo", intentTwo)
             If TypeOf d IsNot LinearGeneralDimension AndAlso TypeOf d IsNot AngularGeneralDimension Then d.SetValue("Intent", intentOne)
             d.SetValue("DimensionType", type)
-            d.SetValue("ModelValue", If(TypeOf d Is DiameterGeneralDimension, Diameter(intentOne), Measure(intentOne, intentTwo, type)))
+            d.SetValue("ModelValue", If(TypeOf d Is DiameterGeneralDimension, Diameter(intentOne), If(TypeOf d Is AngularGeneralDimension, Angle(intentOne, intentTwo, textOrigin), Measure(intentOne, intentTwo, type))))
             d.Owners = {Me, Owner}
             AddItem(d) : Owner.AddItem(d)
             Return d
@@ -404,6 +404,27 @@ Namespace Inventor
                 End Select
             End If
             Return a.DistanceTo(b) / scale
+        End Function
+
+        ' The angle between two lines (curves or centerlines), in radians: of the four about their crossing, the one
+        ' the text stands in; 0 for lines that never cross.
+        Private Shared Function Angle(one As Object, two As Object, textOrigin As Point2d) As Double
+            Dim ends = Function(i As Object) As Point2d()
+                           Dim g = TryCast(i, GeometryIntent)?.Geometry
+                           If TypeOf g Is DrawingCurve Then Return {DirectCast(g, DrawingCurve).StartPoint, DirectCast(g, DrawingCurve).EndPoint}
+                           If TypeOf g Is Centerline Then Return {DirectCast(g, Centerline).StartPoint, DirectCast(g, Centerline).EndPoint}
+                           Return Nothing
+                       End Function
+            Dim l1 = ends(one), l2 = ends(two)
+            If l1 Is Nothing OrElse l2 Is Nothing OrElse textOrigin Is Nothing Then Return 0
+            Dim ax = l1(1).X - l1(0).X, ay = l1(1).Y - l1(0).Y, bx = l2(1).X - l2(0).X, by = l2(1).Y - l2(0).Y, cross = ax * by - ay * bx
+            If Math.Abs(cross) < 0.000000001 * Math.Sqrt((ax * ax + ay * ay) * (bx * bx + by * by)) Then Return 0
+            ' The crossing, and the text's place from it as s along the first line plus t along the second.
+            Dim k = ((l2(0).X - l1(0).X) * by - (l2(0).Y - l1(0).Y) * bx) / cross
+            Dim px = textOrigin.X - (l1(0).X + k * ax), py = textOrigin.Y - (l1(0).Y + k * ay)
+            Dim s = (px * by - py * bx) / cross, t = (ax * py - ay * px) / cross
+            Dim cos = (ax * bx + ay * by) / Math.Sqrt((ax * ax + ay * ay) * (bx * bx + by * by))
+            Return Math.Acos(Math.Max(-1, Math.Min(1, If(s < 0 Xor t < 0, -cos, cos))))
         End Function
 
         ' The two points a linear dimension measures between on the sheet: its intents' points; a point and its
@@ -484,7 +505,7 @@ Namespace Inventor
     End Class
 
     ' A dimension's (or thread note's) text: it shows its formatted text (a thread note its own format, when set),
-    ' the value in mm for <DimensionValue/>, formatting removed; its box is centred on its origin, as high as the drawing's text (0.35 cm) and as wide
+    ' the value in mm for <DimensionValue/> (an angle's in degrees), formatting removed; its box is centred on its origin, as high as the drawing's text (0.35 cm) and as wide
     ' as what it shows, a character as wide as the text is high. A new formatted text changes the drawing.
     Friend Class DimensionText
         Inherits TextBox
@@ -514,7 +535,8 @@ Namespace Inventor
 
         Public ReadOnly Property Text As String
             Get
-                Dim shown = If(TryCast(Dimension, ThreadNote)?.Shown(), If(CStr(FormattedText), "<DimensionValue/>")).Replace("<DimensionValue/>", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture))
+                Dim shown = If(TryCast(Dimension, ThreadNote)?.Shown(), If(CStr(FormattedText), "<DimensionValue/>")).Replace("<DimensionValue/>",
+                    If(TypeOf Dimension Is AngularGeneralDimension, (Dimension.ModelValue * 180 / Math.PI).ToString("0.##", Globalization.CultureInfo.InvariantCulture) & "°", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture)))
                 Return TextBoxes.Shown(shown)
             End Get
         End Property

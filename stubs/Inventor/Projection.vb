@@ -457,8 +457,9 @@ Namespace Inventor
             Finish(c, a, b)
         End Sub
 
-        ' The lines the cutting planes make on the part's plane faces and on the walls of cylinders lying
-        ' along the plane, where the face bounds the part; with a tapped hole's thread lines.
+        ' The lines the cutting planes make on the part's plane faces, on the walls of cylinders lying along
+        ' the plane and on cones cut through their axis (a countersink's flanks), where the face bounds the
+        ' part; with a tapped hole's thread lines.
         Private Function CutEdges() As List(Of Edge)
             Dim found As New List(Of Edge)
             Dim bodies = TryCast(TryCast(ReferencedDocument, PartDocument)?.ComponentDefinition.GetValue("SurfaceBodies"), IEnumerable)
@@ -472,7 +473,7 @@ Namespace Inventor
                         Dim piece = b.Pieces.FirstOrDefault(Function(x) x.Faces.Contains(f))
                         If piece Is Nothing Then Continue For
                         Dim lines As New List(Of Double()())
-                        Dim pl = TryCast(f.Geometry, Plane), cyl = TryCast(f.Geometry, Cylinder)
+                        Dim pl = TryCast(f.Geometry, Plane), cyl = TryCast(f.Geometry, Cylinder), cone = TryCast(f.Geometry, Cone)
                         If pl IsNot Nothing Then
                             Dim n = Xyz(pl.Normal)
                             If Math.Abs(Dot(n, W)) > 0.999999 Then Continue For
@@ -495,6 +496,15 @@ Namespace Inventor
                                     If depth < piece.Height - 0.000001 Then found.Add(CutEdge(f, Add3(ends, BodyMath.Scale(e, -t)), Add3(ends, BodyMath.Scale(e, t))))
                                 End If
                             End If
+                        ElseIf cone IsNot Nothing AndAlso Not piece.IsBlock AndAlso Math.Abs(Dot(piece.Axis, W)) < 0.000001 Then
+                            ' A plane through a cone's axis meets it in its two flanks (off the axis, in curves not drawn).
+                            Dim dd = Dot(Sub3(piece.Base, p0), W)
+                            If Math.Abs(dd) > 0.00001 Then Continue For
+                            Dim e = Unit(Cross(piece.Axis, W)), foot = Sub3(piece.Base, BodyMath.Scale(W, dd)), far = Add3(foot, BodyMath.Scale(piece.Axis, piece.Height))
+                            For Each k In {1.0, -1.0}
+                                Dim a = Add3(foot, BodyMath.Scale(e, k * piece.Radius))
+                                lines.Add({a, Unit(Sub3(Add3(far, BodyMath.Scale(e, k * piece.EndRadius)), a))})
+                            Next
                         End If
                         ' Where along each line the face bounds the part: sampled, each run's ends found by halving.
                         For Each ln In lines
