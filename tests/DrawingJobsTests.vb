@@ -39,9 +39,10 @@ Public Class DrawingJobsTests
 
     ' LASER DXF: without the ROBOEXTRAS_DRAW licence the laser export is refused before anything is written.
     ' Behind that check, the DXF of a part drawing (a 100 x 60 x 10 mm plate with its right end rounded, R30 about
-    ' (100, 30); drawn at 1:2, its front view dimensioned, an ISO view) keeps only the template binding's laser layers: the
-    ' front view's edges stay, on the laser layer only, its outline 130 x 60 mm (model size, as TELDENEX_L.ini's SCALING=1:1
-    ' asks) with the round's arc; its dimension, the ISO view and the other layers go; the ISO view is shown again afterwards.
+    ' (100, 30); an ISO view at 1:10 placed first, then its front view at 1:2, dimensioned) keeps only the template binding's laser
+    ' layers: the front view's edges stay, on the laser layer only, its outline 130 x 60 mm (model size, as TELDENEX_L.ini's
+    ' SCALING=1:1 asks, at the front view's scale, the hidden ISO view's not counted) with the round's arc; its dimension, the
+    ' ISO view and the other layers go; the ISO view is shown again afterwards.
     <Fact>
     Public Sub LaserDxfIsRefusedWithoutItsLicenceAndKeepsOnlyTheLaserLayers()
         Dim saved = MySettings.Default.TemplateBindingList
@@ -58,8 +59,8 @@ Public Class DrawingJobsTests
             part.SaveAs(Path.Combine(_ws, "P200.ipt"), False)
             Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
             Dim sheet = drawing.ActiveSheet
+            sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(30, 15), 0.1, ViewOrientationTypeEnum.kIsoTopRightViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = "WIDOK ISO"
             Dim front = sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(15, 15), 0.5, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle)
-            sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(30, 15), 0.5, ViewOrientationTypeEnum.kIsoTopRightViewOrientation, DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle).Name = "WIDOK ISO"
             Dim edge = front.DrawingCurves().Cast(Of DrawingCurve)().First()
             sheet.DrawingDimensions.GeneralDimensions.AddLinear(tg.CreatePoint2d(15, 20), sheet.CreateGeometryIntent(edge, PointIntentEnum.kStartPointIntent), sheet.CreateGeometryIntent(edge, PointIntentEnum.kEndPointIntent))
             Dim helper As New ExportHelper(_app)

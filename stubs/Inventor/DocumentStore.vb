@@ -934,7 +934,7 @@ Namespace Inventor
                     Next
                     lines.AddRange({"0", "ENDTAB", "0", "ENDSEC", "0", "SECTION", "2", "ENTITIES"})
                     ' The export ini's ALL SHEETS=Yes writes every sheet's views, else the active sheet's; its SCALING=1:1 writes each sheet
-                    ' at model size, scaled as a whole by its base view's scale undone (its views keep their places), else in sheet mm.
+                    ' at model size, scaled as a whole by its first written base view's scale undone (its views keep their places), else in sheet mm.
                     Dim ini = If(CStr(options?.Value("Export_Acad_IniFile")), "")
                     Dim says = Function(entry As String) ini <> "" AndAlso File.Exists(ini) AndAlso
                         File.ReadAllLines(ini).Any(Function(l) l.Replace(" ", "").Equals(entry, StringComparison.OrdinalIgnoreCase))
@@ -946,7 +946,7 @@ Namespace Inventor
                         Dim defaults = drawing.StylesManager.ActiveStandardStyle.ActiveObjectDefaults
                         Dim onLayer = Function(l As Layer) If(l?.Name, "0")
                         For Each s As Sheet In If(allSheets, drawing.Sheets.Cast(Of Sheet)(), {drawing.ActiveSheet})
-                            Dim base = s.DrawingViews.Cast(Of DrawingView)().FirstOrDefault(Function(v) v.ParentView Is Nothing)
+                            Dim base = s.DrawingViews.Cast(Of DrawingView)().FirstOrDefault(Function(v) v.ParentView Is Nothing AndAlso Not v.Suppressed)
                             sheetScale = If(modelSize AndAlso base IsNot Nothing, base.Scale, 1.0)
                             For Each v As DrawingView In s.DrawingViews
                                 If v.Suppressed Then Continue For
