@@ -532,8 +532,8 @@ Partial Public Class ThisRule_ROBOHOLE
     ''' <summary>
     ''' What the fitted screw of PRZELOT FIT must meet: the nut (KOH) and washers (SD) of the chosen
     ''' members plus the protrusion on the thread; the span and the head washer (on the shoulder) as
-    ''' the fitted minimum of a floating pin, or the clamp window below the span (policy offsets) when
-    ''' mounting is on.
+    ''' the fitted minimum of a floating pin, or the clamp window below the span and the head washer
+    ''' (policy offsets) when mounting is on.
     ''' </summary>
     Private Function BuildJoinPrzelotFitRequirements(ctx As RoboHoleExecutionContext) As JoinPrzelotFitGlobalRequirements
         Dim req As New JoinPrzelotFitGlobalRequirements() With {
@@ -559,8 +559,8 @@ Partial Public Class ThisRule_ROBOHOLE
                 .GuidedStackMm = spanMm,
                 .RequiredThreadMinMm = req.NutWasherStackMm + req.NutKohMm + req.ProtrusionMm,
                 .FloatingRequiredFittedMinMm = spanMm + req.HeadWasherStackMm,
-                .ClampAllowedFittedMinMm = spanMm - RoboHoleLimitPolicy.PrzelotFitClampWindowMinOffsetMm,
-                .ClampAllowedFittedMaxMm = spanMm - RoboHoleLimitPolicy.PrzelotFitClampWindowMaxOffsetMm}
+                .ClampAllowedFittedMinMm = spanMm + req.HeadWasherStackMm - RoboHoleLimitPolicy.PrzelotFitClampWindowMinOffsetMm,
+                .ClampAllowedFittedMaxMm = spanMm + req.HeadWasherStackMm - RoboHoleLimitPolicy.PrzelotFitClampWindowMaxOffsetMm}
             pr.RequiredTotalMinMm = req.HeadWasherStackMm + spanMm + pr.RequiredThreadMinMm
             req.PairRequirements.Add(pr)
         Next
