@@ -219,12 +219,12 @@ Public Class DrawingRunTests
     ' MASS DRAW as its toolbar runs it in automatic mode, ExecuteOperation's steps between its spinner
     ' calls: P4 already has its drawing, made by ROBO DRAW after ROBO BOM, and the assembly its own; BOM.xls is made again, P3 and P5
     ' are drawn (ROBO DRAW's Main in automatic mode, each part turned to its view first), each on the
-    ' sheet and scale its own size asks for, and saved; P4's drawing is left as it was; the summary box
-    ' is closed, the assembly saved. P3's two holes are countersunk (Ø9, Ø18 x 90°): its section A holds the angle.
+    ' sheet and scale its own size asks for (the 800 x 400 mm P5 at 1:2, its section A with it), and saved;
+    ' P4's drawing is left as it was; the summary box is closed, the assembly saved. P3's two holes are countersunk (Ø9, Ø18 x 90°): its section A holds the angle.
     <Fact>
     Public Sub MassDrawDrawsTheAssemblysPartsThatHaveNoDrawing()
         Dim p3 = Plate(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), "P3", 10, 6, 1, 0.45, {2.5, 3, 7.5, 3}, 1.8)
-        Dim asm = Assembly("Z1", p3, Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 60, 30, 2, 0.9, 10, 10))
+        Dim asm = Assembly("Z1", p3, Plate("P4", 10, 6, 1, 0.34, 2, 3), Plate("P5", 80, 40, 2, 0.9, 10, 10))
         _app.Documents.Open(Path.Combine(_ws, "P4.ipt"), True).Activate()
         Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
         Dim drawings = Path.Combine(_ws, RoboFolders.DrawingsName), p4 = System.IO.File.ReadAllBytes(Path.Combine(drawings, "P4.idw"))
@@ -259,9 +259,10 @@ Public Class DrawingRunTests
         Dim small = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P3.idw")), DrawingDocument).Sheets(1)
         Dim large = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P5.idw")), DrawingDocument).Sheets(1)
         Dim smallMain = small.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1"), largeMain = large.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1")
-        Assert.Equal({"1:1", "1:1"}, {smallMain.ScaleString, largeMain.ScaleString})
-        Assert.Equal({60.0, 30.0}, {largeMain.Width, largeMain.Height})
-        Assert.Equal({DrawingSheetSizeEnum.kA3DrawingSheetSize, DrawingSheetSizeEnum.kA1DrawingSheetSize}, {small.Size, large.Size})
+        Dim largeSection = large.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "A")
+        Assert.Equal({"1:1", "1:2", "1:2"}, {smallMain.ScaleString, largeMain.ScaleString, largeSection.ScaleString})
+        Assert.Equal({40.0, 20.0, 40.0}, {largeMain.Width, largeMain.Height, largeSection.Width})
+        Assert.Equal({DrawingSheetSizeEnum.kA3DrawingSheetSize, DrawingSheetSizeEnum.kA2DrawingSheetSize}, {small.Size, large.Size})
         Assert.Equal({"A 1.570796 90°"}, CType(small.DrawingDimensions, DrawingDimensions).GeneralDimensions.OfType(Of AngularGeneralDimension)().Select(
             Function(d) $"{CType(CType(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent.Name} {Math.Round(d.ModelValue, 6)} {d.Text.Text}"))
         Assert.Equal({asm.FullFileName}, _app.Documents.VisibleDocuments.Cast(Of Document)().Select(Function(d) d.FullFileName))
@@ -414,14 +415,14 @@ Public Class DrawingRunTests
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub
 
-    ' A 100 x 60 x 2 mm plate with two holes, turned into sheet metal (its SubType) as Convert to Sheet Metal
-    ' does, and bent by a 30 mm flange on its top face's right edge; saved as <ws>\<name>.ipt.
-    Private Function BentPlate(name As String) As PartDocument
+    ' A plate w x d cm (10 x 6 unless given) x 2 mm with holes at (2, 3) and (8, 3) cm, turned into sheet metal (its SubType)
+    ' as Convert to Sheet Metal does, and bent by a 30 mm flange on its top face's right edge; saved as <ws>\<name>.ipt.
+    Private Function BentPlate(name As String, Optional w As Double = 10, Optional d As Double = 6) As PartDocument
         Dim sheetMetal = CType(_app.Documents.Add(DocumentTypeEnum.kPartDocumentObject), PartDocument)
         sheetMetal.SubType = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
-        Dim part = Plate(sheetMetal, name, 10, 6, 0.2, 0.34, {2, 3, 8, 3})
+        Dim part = Plate(sheetMetal, name, w, d, 0.2, 0.34, {2, 3, 8, 3})
         Dim def = CType(part.ComponentDefinition, SheetMetalComponentDefinition)
-        Dim edge = CType(def.SurfaceBodies(1).Edges, IEnumerable).Cast(Of Edge)().First(Function(e) {e.StartVertex.Point, e.StopVertex.Point}.All(Function(p) p.X > 9.999 AndAlso p.Z > 0.199))
+        Dim edge = CType(def.SurfaceBodies(1).Edges, IEnumerable).Cast(Of Edge)().First(Function(e) {e.StartVertex.Point, e.StopVertex.Point}.All(Function(p) p.X > w - 0.001 AndAlso p.Z > 0.199))
         Dim flanges = def.Features.FlangeFeatures
         flanges.Add(flanges.CreateFlangeDefinition(_app.TransientObjects.CreateEdgeCollection({edge}), "90 deg", "30 mm"))
         part.Save()
@@ -430,11 +431,11 @@ Public Class DrawingRunTests
 
     ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on an assembly of a bent
     ' plate: the plate is turned to its flat pattern (SetViewForSheetMetal) and drawn by ROBO DRAW's Main in
-    ' automatic mode through its flat-pattern branch: the flat pattern 130 x 60 mm with its bend line up, the
-    ' holes in the table; saved as Drawings\B2.idw.
+    ' automatic mode through its flat-pattern branch: the flat pattern 630 x 300 mm at 1:2 with its bend line up, the
+    ' thickness view below it at its scale, the holes in the table; saved as Drawings\B2.idw.
     <Fact>
     Public Sub MassDrawDrawsABentPlateFromItsFlatPattern()
-        Assembly("Z3", BentPlate("B2"))
+        Assembly("Z3", BentPlate("B2", 60, 30))
         Dim mass As ThisRule_MassDraw = Nothing, state As Dictionary(Of String, Object) = Nothing
         MassDrawUpToItsList(mass, state)
         state("normalDocPath") = CType(state("normalDocsToGenerate"), List(Of String)).Single(Function(f) f.EndsWith("B2.ipt"))
@@ -443,9 +444,12 @@ Public Class DrawingRunTests
         Assert.Empty(CType(GetType(ThisRule_MassDraw).GetField("errorList", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mass), List(Of String)))
         Dim result = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B2.idw")), DrawingDocument).Sheets(1)
         Dim flat = result.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1")
-        Assert.Equal({13.0, 6.0}, {flat.Width / flat.Scale, flat.Height / flat.Scale})
+        Assert.Equal({63.0, 30.0}, {flat.Width / flat.Scale, flat.Height / flat.Scale})
+        Dim thickness = result.DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK BLACHA GRUBOSC")
+        Assert.Equal({"1:2", "1:2"}, {flat.ScaleString, thickness.ScaleString})
+        Assert.Equal(31.5, thickness.Width)
         Dim bend = CType(flat.DrawingCurves(), IEnumerable).Cast(Of DrawingCurve)().Single(Function(c) c.EdgeType IsNot Nothing)
-        Assert.Equal({CObj(DrawingEdgeTypeEnum.kBendUpEdge), 10.0}, {CType(bend.EdgeType, DrawingEdgeTypeEnum), Math.Round((bend.StartPoint.X - flat.Left) / flat.Scale, 6)})
+        Assert.Equal({CObj(DrawingEdgeTypeEnum.kBendUpEdge), 60.0}, {CType(bend.EdgeType, DrawingEdgeTypeEnum), Math.Round((bend.StartPoint.X - flat.Left) / flat.Scale, 6)})
         Dim rows = result.HoleTables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)))
         Assert.Equal({"A1 20.00 30.00 Ø6.8 THRU", "A2 80.00 30.00 Ø6.8 THRU"}, rows)
     End Sub

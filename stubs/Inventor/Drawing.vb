@@ -216,12 +216,12 @@ Namespace Inventor
             Return Place(v)
         End Function
 
-        ' Shows the parent's model at the parent's scale.
+        ' Shows the parent's model at the parent's scale, or at the one given.
         Public Function AddProjectedView(parentView As DrawingView, position As Point2d, Optional viewStyle As DrawingViewStyleEnum = DrawingViewStyleEnum.kFromBaseDrawingViewStyle,
                                          Optional scale As Object = Nothing) As DrawingView
             Dim v = New DrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
                                             .Scale = If(scale Is Nothing, parentView.Scale, DrawingView.ScaleOf(scale)), .ViewType = DrawingViewTypeEnum.kProjectedDrawingViewType,
-                                            .ScaleFromBase = scale Is Nothing, .Flat = parentView.Flat}
+                                            .ScaleFromBase = DrawingView.AtParentScale(scale, parentView), .Flat = parentView.Flat}
             v.LookFrom(parentView)
             Return Place(v)
         End Function
@@ -240,7 +240,7 @@ Namespace Inventor
                                        Optional sliceOnly As Object = Nothing, Optional additionalOptions As Object = Nothing) As DrawingView
             Dim v = New SectionDrawingView() With {.ReferencedDocument = parentView.ReferencedDocument, .ParentView = parentView, .Position = position.Copy(),
                                                    .Scale = If(scale Is Nothing, parentView.Scale, DrawingView.ScaleOf(scale)), .ViewType = DrawingViewTypeEnum.kSectionDrawingViewType,
-                                                   .SectionLines = DrawingView.SectionLinesOf(sketch, parentView)}
+                                                   .ScaleFromBase = DrawingView.AtParentScale(scale, parentView), .SectionLines = DrawingView.SectionLinesOf(sketch, parentView)}
             v.LookFrom(parentView)
             Return Place(v)
         End Function
@@ -302,6 +302,12 @@ Namespace Inventor
             Dim c = TryCast(r.ReferencedHole, DrawingCurve)
             If c IsNot Nothing Then Call If(TryCast(c.Parent, DrawingView), Me).Curves(c.ModelGeometry) : Return c.CenterPoint?.Copy()
             Return TryCast(TryCast(r.ReferencedHole, Centermark)?.Position, Point2d)?.Copy()
+        End Function
+
+        ' A view made with no scale or with its parent's own (as its ScaleString writes it) keeps scale from base: it follows the
+        ' parent's later scale. One given another scale keeps its own.
+        Friend Shared Function AtParentScale(scale As Object, parentView As DrawingView) As Boolean
+            Return scale Is Nothing OrElse Math.Abs(ScaleOf(scale) / parentView.Scale - 1) < 0.001
         End Function
 
         ' A scale given as a number or as the sheet writes it ("2:1", "1:5").
