@@ -128,6 +128,11 @@ Partial Public Class ThisRule_ROBOHOLE
                 If capturedHole.HoleKind = screwHoleKind Then
                     capturedHole.DebugName = "PROJ_EXISTING_SIDEB_PRZELOT_CLEARANCE"
                     capturedHole.CaptureSource = "PROJ_INSERT_PRZELOT_SIDEB"
+                    ' POD ŚRUBĘ's screw enters its thread from the target: seated on the thread's face toward the target,
+                    ' the grip ends there and the thread is counted once (PRZELOT's clearance keeps its far-face nut seat).
+                    Dim entryEdge As EdgeProxy = Nothing, entrySeat As FaceProxy = Nothing
+                    If screwHoleKind = RoboJoinHoleKind.Thread AndAlso
+                       TryResolveProjectionInsertEntryMountRefsClosestToTargetFace(face, ctx.TargetFace, entryEdge, entrySeat, Nothing) Then capturedHole.SeatFace = entrySeat
                 ElseIf capturedHole.HoleKind = RoboJoinHoleKind.Dowel Then
                     capturedHole.DebugName = "PROJ_EXISTING_SIDEB_PRZELOT_DOWEL"
                     capturedHole.CaptureSource = "PROJ_INSERT_PRZELOT_SIDEB"

@@ -39,13 +39,14 @@ Public Class HoleProjectionFastenerTests
     ' POD ŚRUBĘ with STOŻEK, in OTWORY RZUTY with WSTAW NORMALIA (B's far face, then A's M8 threads picked) and in
     ' POŁĄCZENIE (A's top face, then B's, two holes on the centre line): the head side's holes are countersunk, each with
     ' its cone, and the countersunk screw chosen in ŚRUBA goes into each: ISO 7046 and ISO 10642 bound, the second chosen
-    ' (neither mode shows the countersunk binding's combo, which holds the first). A's existing countersunk holes (Ø9,
-    ' cone Ø18 x 90° at its top) in RZUTY GWINT (B's top face, then A's walls) and PRZELOT (A's walls, then B's far face)
-    ' take the ISO 10642 chosen in the ŚRUBA STOŻ. these modes show, its head in A's cone, the grip counted from A's top
-    ' face as for the add-in's own countersinks (GWINT 30 mm into B's new M8 threads; PRZELOT 50 mm through B's new Ø9
-    ' holes, the washer and nut on B), and no head washer under it though PODKŁ. ŁBA shows ISO 7089.
+    ' (neither mode shows the countersunk binding's combo, which holds the first), 30 mm: B's 20 and A's 10 mm thread
+    ' counted once, in RZUTY from A's face on B. A's existing countersunk holes (Ø9, cone Ø18 x 90° at its top) in RZUTY
+    ' GWINT (B's top face, then A's walls) and PRZELOT (A's walls, then B's far face) take the ISO 10642 chosen in the
+    ' ŚRUBA STOŻ. these modes show, its head in A's cone, the grip counted from A's top face as for the add-in's own
+    ' countersinks (GWINT 30 mm into B's new M8 threads; PRZELOT 50 mm through B's new Ø9 holes, the washer and nut on
+    ' B), and no head washer under it though PODKŁ. ŁBA shows ISO 7089.
     <Theory>
-    <InlineData("RH_WzPodSrube", "ISO 10642 M8x1.25 40.ipt @ B:1")>
+    <InlineData("RH_WzPodSrube", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     <InlineData("JOIN", "ISO 10642 M8x1.25 30.ipt @ A:1")>
     <InlineData("RH_WzGwint", "ISO 10642 M8x1.25 30.ipt @ A:1")>
     <InlineData("RH_WzPrzelot", "ISO 10642 M8x1.25 50.ipt @ A:1")>
@@ -85,7 +86,8 @@ Public Class HoleProjectionFastenerTests
 
     ' POD ŚRUBĘ with REGULACJA and a head washer binding (ISO 7089, 1.6 mm thick), in OTWORY RZUTY with WSTAW NORMALIA
     ' (B's far face, then A's M8 threads picked) and in POŁĄCZENIE (A's top face, then B's): the washer whose thickness
-    ' lengthened each screw goes under its head, and the screw stands on it, raised by 1.6 mm.
+    ' lengthened each screw goes under its head, and the screw stands on it, raised by 1.6 mm; in both the 30 mm row for B,
+    ' A's 10 mm thread (counted once, in RZUTY from A's face on B) and the washer.
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
@@ -106,7 +108,7 @@ Public Class HoleProjectionFastenerTests
                         {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
         End If
 
-        Dim head = If(join, " @ A:1", " @ B:1"), screw = If(join, "ISO 4762 M8x1.25 30.ipt", "ISO 4762 M8x1.25 40.ipt")
+        Dim head = If(join, " @ A:1", " @ B:1"), screw = "ISO 4762 M8x1.25 30.ipt"
         Assert.Equal(Enumerable.Repeat({"ISO 7089 8 1.6.ipt" & head, screw & head}, 2).SelectMany(Function(x) x), Screws())
         Assert.Equal({0, 1.6, 0, 1.6}, Offsets())
     End Sub
