@@ -200,11 +200,22 @@ Public Class DrawingJobsTests
 
     ' SAVE COPY WITH DRAWING: the component (an adaptive part) is copied as <name>_Kopia1 (renumbered), not adaptive,
     ' swapped into its assembly, and its drawing is copied into the drawings folder, repointed at the copy and named after it.
+    ' The user's width on section A's cut beside the hole (45.5 mm) stands on the copy's cut, measured on it.
     <Fact>
     Public Sub SaveCopyWithDrawingCopiesTheComponentAndRetargetsItsDrawing()
-        Dim drawing = PartWithDrawing("P400")
+        Dim part = DrilledPlates.Plate(_app, _ws, "P400", 10, 6, 0.45, 5, 3)
+        Dim drawing = CType(_app.Documents.Add(DocumentTypeEnum.kDrawingDocumentObject), DrawingDocument)
+        Dim sheet = drawing.ActiveSheet, tg = _app.TransientGeometry
+        Dim view = sheet.DrawingViews.AddBaseView(part, tg.CreatePoint2d(15, 15), 1.0, ViewOrientationTypeEnum.kDefaultViewOrientation, DrawingViewStyleEnum.kHiddenLineDrawingViewStyle)
+        Dim sketch As DrawingSketch = view.Sketches.Add()
+        sketch.SketchLines.AddByTwoPoints(tg.CreatePoint2d(9, 15), tg.CreatePoint2d(21, 15))
+        Dim section = sheet.DrawingViews.AddSectionView(view, sketch, tg.CreatePoint2d(15, 8), DrawingViewStyleEnum.kHiddenLineRemovedDrawingViewStyle, view.ScaleString)
+        section.Name = "A"
+        Dim cut = CType(section.DrawingCurves, IEnumerable).Cast(Of DrawingCurve)().First(Function(c) c.StartPoint.DistanceTo(c.EndPoint) > 4)
+        sheet.DrawingDimensions.GeneralDimensions.AddLinear(tg.CreatePoint2d(cut.MidPoint.X, 10), sheet.CreateGeometryIntent(cut), , DimensionTypeEnum.kHorizontalDimensionType)
+        Directory.CreateDirectory(Path.Combine(_ws, RoboFolders.DrawingsName))
+        drawing.SaveAs(Path.Combine(_ws, RoboFolders.DrawingsName, "P400.idw"), False)
         drawing.Close(True)
-        Dim part = CType(_app.Documents.Open(Path.Combine(_ws, "P400.ipt"), False), PartDocument)
         part.ModelingSettings.AdaptivelyUsedInAssembly = True
         part.Save()
         Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
@@ -221,6 +232,9 @@ Public Class DrawingJobsTests
         Dim copyDrawing = CType(_app.Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "P400_Kopia1.idw"), False), DrawingDocument)
         Assert.Equal(copyPath, copyDrawing.Sheets(1).DrawingViews(1).ReferencedDocumentDescriptor.FullDocumentName)
         Assert.Equal("P400_Kopia1", copyDrawing.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
+        Dim width = CType(copyDrawing.Sheets(1).DrawingDimensions, DrawingDimensions).GeneralDimensions.Cast(Of DrawingDimension)().Single()
+        Assert.Equal("A", CType(CType(width.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent.Name)
+        Assert.Equal(4.55, width.ModelValue, 6)
         Assert.True(System.IO.File.Exists(Path.Combine(_ws, RoboFolders.DrawingsName, "P400.idw")))
         Assert.Null(_app.TransactionManager.CurrentTransaction)
     End Sub

@@ -644,14 +644,18 @@ Namespace Inventor
             Curves()
         End Sub
 
-        ' After its model is replaced: the new model seen the same way and sized by it. What stood on an
-        ' edge of the old model (dimensions, ordinate sets, the origin indicator, hole rows picked) stands
-        ' on the new model's edge of the same place in its list, or is deleted with it; a table of all
-        ' the view's holes lists the new model's.
+        ' After its model is replaced: the new model seen the same way and sized by it (a section cut again). What
+        ' stood on an edge of the old model (dimensions, ordinate sets, the origin indicator, hole rows picked) stands
+        ' on the new model's edge of the same place in its list (on a section's cut: the new cut's), or is deleted
+        ' with it; a table of all the view's holes lists the new model's.
         Friend Sub Reproject(was As List(Of KeyValuePair(Of Edge, Matrix)))
+            Dim wasCut = _cut
+            _cut = Nothing
             LookAlong(U, V)
             Dim now = ModelEdges()
             Dim moved = Function(c As DrawingCurve) As DrawingCurve
+                            Dim k = If(wasCut?.IndexOf(TryCast(c.ModelGeometry, Edge)), -1)
+                            If k >= 0 Then Return If(k >= Cut().Count, Nothing, Curves(Cut()(k)).Cast(Of DrawingCurve)().FirstOrDefault())
                             Dim i = was.FindIndex(Function(kv) kv.Key Is c.ModelGeometry)
                             Return If(i < 0 OrElse i >= now.Count, Nothing, Curves(now(i).Key).Cast(Of DrawingCurve)().FirstOrDefault())
                         End Function
