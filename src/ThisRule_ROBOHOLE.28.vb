@@ -128,11 +128,6 @@ Partial Public Class ThisRule_ROBOHOLE
                 If capturedHole.HoleKind = screwHoleKind Then
                     capturedHole.DebugName = "PROJ_EXISTING_SIDEB_PRZELOT_CLEARANCE"
                     capturedHole.CaptureSource = "PROJ_INSERT_PRZELOT_SIDEB"
-                    ' POD ŚRUBĘ's screw enters its thread from the target: seated on the thread's face toward the target,
-                    ' the grip ends there and the thread is counted once (PRZELOT's clearance keeps its far-face nut seat).
-                    Dim entryEdge As EdgeProxy = Nothing, entrySeat As FaceProxy = Nothing
-                    If screwHoleKind = RoboJoinHoleKind.Thread AndAlso
-                       TryResolveProjectionInsertEntryMountRefsClosestToTargetFace(face, ctx.TargetFace, entryEdge, entrySeat, Nothing) Then capturedHole.SeatFace = entrySeat
                 ElseIf capturedHole.HoleKind = RoboJoinHoleKind.Dowel Then
                     capturedHole.DebugName = "PROJ_EXISTING_SIDEB_PRZELOT_DOWEL"
                     capturedHole.CaptureSource = "PROJ_INSERT_PRZELOT_SIDEB"
@@ -141,6 +136,11 @@ Partial Public Class ThisRule_ROBOHOLE
                            If(screwHoleKind = RoboJoinHoleKind.Thread, "GWINTEM", "THROUGH") & " albo KOŁEK.", vbExclamation, "ROBOHOLE")
                     Return False
                 End If
+                ' POD ŚRUBĘ's screw and dowel enter B's thread and dowel hole from the target: each seated on its face toward
+                ' the target, the grip ends there and B's depth is counted once (PRZELOT keeps its far-face nut seat).
+                Dim entryEdge As EdgeProxy = Nothing, entrySeat As FaceProxy = Nothing
+                If screwHoleKind = RoboJoinHoleKind.Thread AndAlso
+                   TryResolveProjectionInsertEntryMountRefsClosestToTargetFace(face, ctx.TargetFace, entryEdge, entrySeat, Nothing) Then capturedHole.SeatFace = entrySeat
 
                 executableSideBHoles.Add(capturedHole)
             Next

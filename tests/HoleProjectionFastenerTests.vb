@@ -87,14 +87,17 @@ Public Class HoleProjectionFastenerTests
     ' POD ŚRUBĘ with REGULACJA and a head washer binding (ISO 7089, 1.6 mm thick), in OTWORY RZUTY with WSTAW NORMALIA
     ' (B's far face, then A's M8 threads picked) and in POŁĄCZENIE (A's top face, then B's): the washer whose thickness
     ' lengthened each screw goes under its head, and the screw stands on it, raised by 1.6 mm; in both the 30 mm row for B,
-    ' A's 10 mm thread (counted once, in RZUTY from A's face on B) and the washer.
+    ' A's 10 mm thread (counted once, in RZUTY from A's face on B) and the washer. In RZUTY A's existing Ø8 dowel hole
+    ' takes the bound dowel (ISO 8734) from B's far face, 30 mm: B's 20 and A's 10 mm, flush with A's top.
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
     Public Sub RegulationPutsTheHeadWasherUnderTheScrew(join As Boolean)
         M8Screws("ISO 4762", "ŚRUBA ISO 4762", "SocketHead")
         Bound("Washer", "ISO 7089", {"ND", "SD"}, {New Object() {8, 1.6}}, "PODKŁADKA ISO 7089", "ND", "")
+        Bound("Dowel", "ISO 8734", {"D", "L"}, {20, 30, 40, 50}.Select(Function(l) New Object() {8, l}), "KOŁEK ISO 8734", "D", "L")
         Dim a = Plate("A.ipt", 2, 3, If(join, 0, 0.34))
+        If Not join Then a.ComponentDefinition.Features.HoleFeatures.AddDrilledByThroughAllExtent(HoleCentres(a, 1, 3, 5), 0.8, PartFeatureExtentDirectionEnum.kPositiveExtentDirection) : a.Save()
         Dim b = Plate("B.ipt", 0, 2)
         Dim occs = Assembly(a, b)
         Dim regulation = {"RH_WzPodSrube", "RH_WzRegulation=True", "RH_JoinHeadWasherBinding:PODKŁADKA ISO 7089"}
@@ -109,8 +112,9 @@ Public Class HoleProjectionFastenerTests
         End If
 
         Dim head = If(join, " @ A:1", " @ B:1"), screw = "ISO 4762 M8x1.25 30.ipt"
-        Assert.Equal(Enumerable.Repeat({"ISO 7089 8 1.6.ipt" & head, screw & head}, 2).SelectMany(Function(x) x), Screws())
-        Assert.Equal({0, 1.6, 0, 1.6}, Offsets())
+        Dim dowel = If(join, {}, {"ISO 8734 8 30.ipt" & head})
+        Assert.Equal(Enumerable.Repeat({"ISO 7089 8 1.6.ipt" & head, screw & head}, 2).SelectMany(Function(x) x).Concat(dowel), Screws())
+        Assert.Equal({0, 1.6, 0, 1.6}.Concat(dowel.Select(Function(d) 0.0)), Offsets())
     End Sub
 
     ' WIDEŁKI with PRZELOT FIT: a fork F (prongs z 0..10 and 30..40 mm, joined at x 80..100 mm) round a plate P (z 10..30
