@@ -536,7 +536,7 @@ Namespace Inventor
         Public ReadOnly Property Text As String
             Get
                 Dim shown = If(TryCast(Dimension, ThreadNote)?.Shown(), If(CStr(FormattedText), "<DimensionValue/>")).Replace("<DimensionValue/>",
-                    If(TypeOf Dimension Is AngularGeneralDimension, (Dimension.ModelValue * 180 / Math.PI).ToString("0.##", Globalization.CultureInfo.InvariantCulture) & "°", (Dimension.ModelValue * 10).ToString("0.##", Globalization.CultureInfo.InvariantCulture)))
+                    DrawingDimension.Shown(Dimension).ToString("0.##", Globalization.CultureInfo.InvariantCulture) & If(TypeOf Dimension Is AngularGeneralDimension, "°", ""))
                 Return TextBoxes.Shown(shown)
             End Get
         End Property
@@ -551,6 +551,12 @@ Namespace Inventor
                 Return CDbl(If(GetValue("ModelValue"), 0.0))
             End Get
         End Property
+
+        ' A dimension's (or an ordinate set's) value as its text and a DXF show it: in mm, an angle's in degrees.
+        Friend Shared Function Shown(d As StubObject) As Double
+            Dim value = CDbl(If(d.GetValue("ModelValue"), 0.0))
+            Return If(TypeOf d Is AngularGeneralDimension, value * 180 / Math.PI, value * 10)
+        End Function
 
         ' What a radius or diameter stands on: its one intent (a linear or angular dimension has IntentOne and IntentTwo).
         Public ReadOnly Property Intent As Object

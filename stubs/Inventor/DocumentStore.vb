@@ -968,7 +968,7 @@ Namespace Inventor
                                 Dim at = TryCast(DrawingDimensions.TextAt(d), Point2d)
                                 Dim view = TryCast(TryCast(TryCast(If(d.GetValue("IntentOne"), TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().FirstOrDefault()), GeometryIntent)?.Geometry, DrawingCurve)?.Parent, DrawingView)
                                 If at Is Nothing OrElse (view IsNot Nothing AndAlso view.Suppressed) Then Continue For
-                                lines.AddRange({"0", "TEXT", "8", onLayer(defaults.DimensionLayer), "10", Mm(at.X), "20", Mm(at.Y), "1", If(TypeOf d Is AngularGeneralDimension, Num(CDbl(If(d.GetValue("ModelValue"), 0.0)) * 180 / Math.PI), Num(CDbl(If(d.GetValue("ModelValue"), 0.0)) * 10))})
+                                lines.AddRange({"0", "TEXT", "8", onLayer(defaults.DimensionLayer), "10", Mm(at.X), "20", Mm(at.Y), "1", Num(DrawingDimension.Shown(d))})
                             Next
                         Next
                     End If

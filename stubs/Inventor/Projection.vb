@@ -573,13 +573,13 @@ Namespace Inventor
             ElseIf TypeOf e.Geometry Is Arc3d Then
                 ' An arc (about its normal from its start to its end) seen square-on is an arc from its
                 ' start to its end counter-clockwise on the sheet; seen edge-on, the line across it.
-                Dim arc = DirectCast(e.Geometry, Arc3d), ctr = At(arc.Center, m), n = Along(arc.Normal, m), r = CDbl(arc.Radius)
-                Dim s = At(arc.StartPoint, m), f = At(arc.EndPoint, m), fr = ArcFrame(arc, m)
-                Dim mid = ToSheet(Add3(ctr, Add3(BodyMath.Scale(fr.U, r * Math.Cos(fr.Sweep / 2)), BodyMath.Scale(fr.V, r * Math.Sin(fr.Sweep / 2)))))
+                Dim arc = DirectCast(e.Geometry, Arc3d), fr = ArcFrame(arc, m), n = Along(arc.Normal, m), r = CDbl(arc.Radius)
+                Dim s = At(arc.StartPoint, m), f = At(arc.EndPoint, m)
+                Dim mid = ToSheet(Add3(fr.C, Add3(BodyMath.Scale(fr.U, r * Math.Cos(fr.Sweep / 2)), BodyMath.Scale(fr.V, r * Math.Sin(fr.Sweep / 2)))))
                 a = ToSheet(s) : b = ToSheet(f)
                 If Math.Abs(Dot(n, W)) > 0.999999 Then
                     If Dot(n, W) < 0 Then Dim t = a : a = b : b = t
-                    c.CenterPoint = ToSheet(ctr)
+                    c.CenterPoint = ToSheet(fr.C)
                     c.SetValue("CurveType", CurveTypeEnum.kCircularArcCurve)
                     c.ProjectedCurveType = Curve2dTypeEnum.kCircularArcCurve2d
                     c.SetValue("Radius", r * Scale)
