@@ -103,7 +103,10 @@ Public Class TworzenieTabel
         If part Is Nothing Then Return Nothing
 
         Dim selection As ObjectCollection = _inventor.TransientObjects.CreateObjectCollection()
-        For Each wp As WorkPoint In part.ComponentDefinition.WorkPoints
+        ' KonturProcessor puts a bent sheet-metal part's points on its flat pattern.
+        Dim blacha As SheetMetalComponentDefinition = TryCast(part.ComponentDefinition, SheetMetalComponentDefinition)
+        Dim punkty As WorkPoints = If(blacha?.FlatPattern IsNot Nothing AndAlso RoboSheetMetalHelper.CzySheetMetalMaFaktyczneGiecia(part), blacha.FlatPattern.WorkPoints, part.ComponentDefinition.WorkPoints)
+        For Each wp As WorkPoint In punkty
             Try
                 If wp.AttributeSets Is Nothing OrElse Not wp.AttributeSets.NameIsUsed(ATTR_SET_KONTUR) Then Continue For
                 ' A mark the point already has in this view (a copied view brings its marks) is taken.

@@ -373,6 +373,25 @@ Public Class DrawingRunTests
         Assert.Equal(4, CType(copy.Centermarks, IEnumerable).Cast(Of Centermark)().Count())
     End Sub
 
+    ' COPY IDW's copy (as above) of a bent plate's drawing made by ROBO DRAW as RoboDrawDrawsASheetMetalPlate runs it,
+    ' closed and opened again: the contour points stand on the part's flat pattern, where the contour table is made
+    ' again from them, one row a corner of the 130 x 60 mm flat plate, on the marks the copied view brought.
+    <Fact>
+    Public Sub CopyIdwOfABentPlatesDrawingKeepsItsContourTable()
+        RoboDrawDrawsASheetMetalPlate()
+        _app.Documents.CloseAll()
+        Dim drawing = CType(_app.Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B1.idw")), DrawingDocument)
+
+        Run(New ThisRule_ROBOCOPYIDW(_app), "KopiujRysunek", drawing, drawing.ActiveSheet, _app.TransientGeometry,
+            SymbolSettings.PobierzUstawieniaSymboli(_app.DesignProjectManager.ActiveDesignProject.ActiveMaterialLibrary.Name), Nothing)
+
+        Dim copy = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "B1.idw")), DrawingDocument).Sheets(1)
+        Dim tables = copy.HoleTables.Cast(Of HoleTable)().ToList()
+        Assert.Equal({False, True}, tables.Select(Function(t) CStr(t.Title) = "KONTUR"))
+        Assert.Equal({"A1 130.00 0.00", "A2 130.00 60.00", "A3 0.00 60.00", "A4 0.00 0.00"}, tables(1).HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Select(Function(c) c.Text)).Trim()))
+        Assert.Equal(4, CType(copy.Centermarks, IEnumerable).Cast(Of Centermark)().Count())
+    End Sub
+
     ' ROBO DRAW of a bent sheet-metal plate as its button starts it (manual mode), Main's flat-pattern steps
     ' between its spinner calls: a 100 x 60 x 2 mm plate with two holes and a 30 mm flange on its right edge is
     ' unfolded and shown; the user picks the flat pattern's top face as its contour and ends with Esc. The
