@@ -266,6 +266,13 @@ Public Class DrawingRunTests
         Assert.Equal({"A 1.570796 90°"}, CType(small.DrawingDimensions, DrawingDimensions).GeneralDimensions.OfType(Of AngularGeneralDimension)().Select(
             Function(d) $"{CType(CType(d.IntentOne, GeometryIntent).Geometry, DrawingCurve).Parent.Name} {Math.Round(d.ModelValue, 6)} {d.Text.Text}"))
         Assert.Equal({asm.FullFileName}, _app.Documents.VisibleDocuments.Cast(Of Document)().Select(Function(d) d.FullFileName))
+        ' P5's drawing, saved at 1:2 with its origin on P5's corner, opened again and CHANGE REF to P3: P3's holes from P3's corner.
+        Dim drawing = CType(_app.Documents.Open(Path.Combine(drawings, "P5.idw")), DrawingDocument)
+        _app.CommandManager.PickAnswers.Enqueue(drawing.Sheets(1).DrawingViews.Cast(Of DrawingView)().Single(Function(dv) dv.Name = "WIDOK1"))
+        _app.FileDialogAnswers.Enqueue(p3.FullFileName)
+        JobTests.ClosingMessageBoxes(Sub() Call New ThisRule_ROBOCHANGEREFERENCE(_app).Main())
+        Dim changed = CType(New Inventor.Application().Documents.Open(Path.Combine(drawings, "P3.idw")), DrawingDocument).Sheets(1).HoleTables(1)
+        Assert.Equal({"A1 25.00 30.00", "A2 75.00 30.00"}, changed.HoleTableRows.Cast(Of HoleTableRow)().Select(Function(r) String.Join(" ", r.Cast(Of HoleTableCell)().Take(3).Select(Function(c) c.Text))))
     End Sub
 
     ' COPY IDW, ThisRule_ROBOCOPYIDW.Start's copy (KopiujRysunek; Start passes WPF colours to its spinner) of

@@ -613,28 +613,20 @@ Namespace Inventor
             Return True
         End Function
 
-        ' After a move by dx, dy: the curves, the intents on them (and the sheet point one names), the text of the
-        ' dimensions, ordinate sets and thread notes standing on them, the origin indicator's point, centre marks and
-        ' the tags of the view's hole tables.
+        ' After a move by dx, dy: the curves, the intents on them (Carry), the text of the dimensions, ordinate sets and
+        ' thread notes standing on them and the tags of the view's hole tables.
         Private Sub Follow(dx As Double, dy As Double)
             If dx = 0 AndAlso dy = 0 Then Return
-            Dim moved As New HashSet(Of Object)
             Dim shift = Function(p As Object) If(TypeOf p Is Point2d, New Point2d(DirectCast(p, Point2d).X + dx, DirectCast(p, Point2d).Y + dy), p)
             Dim mine = Function(i As Object) TypeOf i Is GeometryIntent AndAlso TryCast(DirectCast(i, GeometryIntent).Geometry, DrawingCurve)?.Parent Is Me
-            Dim take = Sub(i As Object) If mine(i) AndAlso moved.Add(i) Then DirectCast(i, GeometryIntent).PointOnSheet = shift(DirectCast(i, GeometryIntent).PointOnSheet) : DirectCast(i, GeometryIntent).Intent = shift(DirectCast(i, GeometryIntent).Intent)
             For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
-                Dim intents = If(TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)(), {d.GetValue("IntentOne"), d.GetValue("IntentTwo")}).ToList()
-                If Not intents.Any(mine) Then Continue For
-                DrawingDimensions.TextAt(d) = shift(DrawingDimensions.TextAt(d))
-                intents.ForEach(take)
+                Dim intents = If(TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)(), {d.GetValue("IntentOne"), d.GetValue("IntentTwo")})
+                If intents.Any(mine) Then DrawingDimensions.TextAt(d) = shift(DrawingDimensions.TextAt(d))
             Next
             For Each n As HoleThreadNote In DirectCast(Sheet.DrawingNotes, DrawingNotes).HoleThreadNotes
-                If mine(n.Intent) Then n.Text.Origin = shift(n.Text.Origin) : take(n.Intent)
+                If mine(n.Intent) Then n.Text.Origin = shift(n.Text.Origin)
             Next
-            If HasOriginIndicator Then take(OriginIndicator.Intent)
-            For Each m As Centermark In DirectCast(Sheet.Centermarks, IEnumerable)
-                take(m.AttachedEntity)
-            Next
+            Carry(shift)
             For Each t As HoleTable In Sheet.HoleTables
                 If t.ParentView IsNot Me Then Continue For
                 For Each r As HoleTableRow In t.HoleTableRows
@@ -642,6 +634,26 @@ Namespace Inventor
                 Next
             Next
             Curves()
+        End Sub
+
+        ' The intents on this view's curves that dimensions, ordinate sets, thread notes, the origin indicator and centre
+        ' marks stand on, each once: their sheet point (and the one an intent names) mapped as the view's curves were.
+        Friend Sub Carry(map As Func(Of Object, Object))
+            Dim moved As New HashSet(Of Object)
+            Dim take = Sub(i As Object)
+                           Dim gi = TryCast(i, GeometryIntent)
+                           If TryCast(gi?.Geometry, DrawingCurve)?.Parent Is Me AndAlso moved.Add(gi) Then gi.PointOnSheet = map(gi.PointOnSheet) : gi.Intent = map(gi.Intent)
+                       End Sub
+            For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
+                Call If(TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)(), {d.GetValue("IntentOne"), d.GetValue("IntentTwo")}).ToList().ForEach(take)
+            Next
+            For Each n As HoleThreadNote In DirectCast(Sheet.DrawingNotes, DrawingNotes).HoleThreadNotes
+                take(n.Intent)
+            Next
+            If HasOriginIndicator Then take(OriginIndicator.Intent)
+            For Each m As Centermark In DirectCast(Sheet.Centermarks, IEnumerable)
+                take(m.AttachedEntity)
+            Next
         End Sub
 
         ' After its model is replaced: the new model seen the same way and sized by it (a section cut again). What
