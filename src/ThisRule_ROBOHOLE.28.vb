@@ -138,9 +138,13 @@ Partial Public Class ThisRule_ROBOHOLE
                 End If
                 ' POD ŚRUBĘ's screw and dowel enter B's thread and dowel hole from the target: each seated on its face toward
                 ' the target, the grip ends there and B's depth is counted once (PRZELOT keeps its far-face nut seat).
-                Dim entryEdge As EdgeProxy = Nothing, entrySeat As FaceProxy = Nothing
+                Dim entryEdge As EdgeProxy = Nothing, entrySeat As FaceProxy = Nothing, entryCenter As Point = Nothing
                 If screwHoleKind = RoboJoinHoleKind.Thread AndAlso
-                   TryResolveProjectionInsertEntryMountRefsClosestToTargetFace(face, ctx.TargetFace, entryEdge, entrySeat, Nothing) Then capturedHole.SeatFace = entrySeat
+                   TryResolveProjectionInsertEntryMountRefsClosestToTargetFace(face, ctx.TargetFace, entryEdge, entrySeat, entryCenter) Then
+                    capturedHole.SeatFace = entrySeat
+                    ' Under an entry chamfer or countersink the seat is its rim's face: the hole's depth counts from there too.
+                    If TypeOf entrySeat.Geometry Is Plane Then capturedHole.AvailableHoleDepthMm += MeasureProjectionPointDistanceToPlane(entryCenter, entrySeat.Geometry) * 10.0
+                End If
 
                 executableSideBHoles.Add(capturedHole)
             Next

@@ -470,7 +470,7 @@ Partial Public Class ThisRule_ROBOHOLE
 
     ''' <summary>
     ''' The circular edge of the source hole nearest the target face, its seat and centre: where a
-    ''' fastener entering from the target side is mounted.
+    ''' fastener entering from the target side is mounted (under an entry cone, on the face at its rim).
     ''' </summary>
     Private Function TryResolveProjectionInsertEntryMountRefsClosestToTargetFace(sourceFace As FaceProxy, targetFace As FaceProxy,
                                                                                  ByRef entryEdge As EdgeProxy, ByRef entrySeatFace As FaceProxy,
@@ -479,6 +479,11 @@ Partial Public Class ThisRule_ROBOHOLE
         If sourceFace Is Nothing OrElse targetFace Is Nothing Then Return False
         If Not TryResolveProjectionInsertClosestCircularEdgeFromTargetFace(sourceFace, targetFace, entryEdge, entryCenter) Then Return False
         If Not TryResolveProjectionInsertBestSeatFaceForSourceScrewEdge(entryEdge, sourceFace.ContainingOccurrence, targetFace, entrySeatFace) Then Return False
+        ' An entry chamfer or countersink: the seat is the planar face at the cone's rim toward the target.
+        Dim rim As EdgeProxy = Nothing
+        If TypeOf entrySeatFace.Geometry Is Cone AndAlso TryResolveProjectionInsertClosestCircularEdgeFromTargetFace(entrySeatFace, targetFace, rim, Nothing) Then
+            entrySeatFace = CType(rim.Faces, Faces).OfType(Of FaceProxy)().FirstOrDefault(Function(f) f.SurfaceType = SurfaceTypeEnum.kPlaneSurface)
+        End If
         Return entryEdge IsNot Nothing AndAlso entrySeatFace IsNot Nothing AndAlso entryCenter IsNot Nothing
     End Function
 

@@ -44,12 +44,15 @@ Public Class HoleProjectionFastenerTests
     ' GWINT (B's top face, then A's walls) and PRZELOT (A's walls, then B's far face) take the ISO 10642 chosen in the
     ' ŚRUBA STOŻ. these modes show, its head in A's cone, the grip counted from A's top face as for the add-in's own
     ' countersinks (GWINT 30 mm into B's new M8 threads; PRZELOT 50 mm through B's new Ø9 holes, the washer and nut on
-    ' B), and no head washer under it though PODKŁ. ŁBA shows ISO 7089.
+    ' B), and no head washer under it though PODKŁ. ŁBA shows ISO 7089. CHAMFER: RZUTY POD ŚRUBĘ as the first row on A's
+    ' tapped M8 holes under a Ø9 x 90° chamfer on A's face on B: the thread is seated on that face at the chamfer's rim
+    ' and counted from it, the same 30 mm, its end flush with A's top.
     <Theory>
     <InlineData("RH_WzPodSrube", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     <InlineData("JOIN", "ISO 10642 M8x1.25 30.ipt @ A:1")>
     <InlineData("RH_WzGwint", "ISO 10642 M8x1.25 30.ipt @ A:1")>
     <InlineData("RH_WzPrzelot", "ISO 10642 M8x1.25 50.ipt @ A:1")>
+    <InlineData("CHAMFER", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     Public Sub CountersunkHolesTakeTheCountersunkScrews(kind As String, screw As String)
         M8Screws("ISO 7046", "ŚRUBA ISO 7046", "Countersunk")
         M8Screws("ISO 10642", "ŚRUBA ISO 10642", "Countersunk")
@@ -59,6 +62,8 @@ Public Class HoleProjectionFastenerTests
         End If
         Dim existing = kind = "RH_WzGwint" OrElse kind = "RH_WzPrzelot"
         Dim a = Plate("A.ipt", 2, 3, If(kind = "RH_WzPodSrube", 0.34, 0))
+        Dim aHoles = a.ComponentDefinition.Features.HoleFeatures
+        If kind = "CHAMFER" Then aHoles.AddCSinkByThroughAllExtent(HoleCentres(a, -1, 2, 3, 7), aHoles.CreateTapInfo(True, "ISO Metric profile", "M8x1.25", "6H", True), PartFeatureExtentDirectionEnum.kPositiveExtentDirection, 0.9, Math.PI / 2) : a.Save()
         If existing Then
             a.ComponentDefinition.Features.HoleFeatures.AddCSinkByThroughAllExtent(HoleCentres(a, 1, 3, 3, 7), 0.9, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
             a.Save()
@@ -79,7 +84,7 @@ Public Class HoleProjectionFastenerTests
                         {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
         End If
 
-        Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(kind = "RH_WzPodSrube", b, a))))
+        Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(kind = "RH_WzPodSrube" OrElse kind = "CHAMFER", b, a))))
         Dim nutSide = If(kind = "RH_WzPrzelot", {"ISO 7089 8 1.6.ipt @ B:1", "ISO 4032 M8x1.25 6.8.ipt @ B:1"}, {})
         Assert.Equal(Enumerable.Repeat(screw, 2).Concat(nutSide.SelectMany(Function(m) Enumerable.Repeat(m, 2))), Screws())
     End Sub
