@@ -482,7 +482,7 @@ Partial Public Class ThisRule_ROBOHOLE
         ' An entry chamfer or countersink: the seat is the planar face at the cone's rim toward the target.
         Dim rim As EdgeProxy = Nothing
         If TypeOf entrySeatFace.Geometry Is Cone AndAlso TryResolveProjectionInsertClosestCircularEdgeFromTargetFace(entrySeatFace, targetFace, rim, Nothing) Then
-            entrySeatFace = CType(rim.Faces, Faces).OfType(Of FaceProxy)().FirstOrDefault(Function(f) f.SurfaceType = SurfaceTypeEnum.kPlaneSurface)
+            entrySeatFace = rim.Faces.OfType(Of FaceProxy)().FirstOrDefault(Function(f) f.SurfaceType = SurfaceTypeEnum.kPlaneSurface)
         End If
         Return entryEdge IsNot Nothing AndAlso entrySeatFace IsNot Nothing AndAlso entryCenter IsNot Nothing
     End Function

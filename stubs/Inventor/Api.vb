@@ -1813,9 +1813,6 @@ Namespace Inventor
                 SetValue("ContainingOccurrence", value)
             End Set
         End Property
-        Public Overridable Function Faces(ParamArray args As Object()) As Object
-            Return Invoke("Faces", args)
-        End Function
         Public Overridable Property Geometry As Object
             Get
                 Return GetValue("Geometry")
