@@ -454,8 +454,13 @@ Partial Public Class ThisRule_ROBOHOLE
 
         Dim kind As RoboJoinHoleKind = If(isDowel, RoboJoinHoleKind.Dowel, RoboJoinHoleKind.Clearance)
         If NormalizeProjectionInsertHoleType(hit.HoleType) = "THREADED" Then kind = RoboJoinHoleKind.Thread
+        ' A thread whose wall ends on a face bounded by its rim alone (a blind hole's bottom) is blind: its drill allowance is no thread.
+        Dim isThrough As Boolean = True
+        For Each f As Face In insertRefEdge.Faces
+            If kind = RoboJoinHoleKind.Thread AndAlso f.Edges.Count = 1 Then isThrough = False
+        Next
         sessionHole = BuildSessionHoleFromKnownData(occ, If(seatFace, sourceFace), Nothing, anchor, cylinder.AxisDirection, kind,
-                                                    diameterMm, True, NormalizeProjectionInsertSpec(hit.Spec), If(isDowel, "H7", ""),
+                                                    diameterMm, isThrough, NormalizeProjectionInsertSpec(hit.Spec), If(isDowel, "H7", ""),
                                                     If(kind = RoboJoinHoleKind.Thread, lengthMm, 0.0), If(isDowel, lengthMm, 0.0), 0.0, lengthMm, RoboJoinHeadSide.StartSide, seatFace,
                                                     False, 0.0, 0.0, countersink IsNot Nothing, GetCircularEdgeRadiusSafe(insertRefEdge) * 20.0,
                                                     If(countersink IsNot Nothing, countersink.HalfAngle * 360.0 / Math.PI, 0.0),

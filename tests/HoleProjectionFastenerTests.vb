@@ -45,11 +45,14 @@ Public Class HoleProjectionFastenerTests
     ' ŚRUBA STOŻ. these modes show, its head in A's cone, the grip counted from A's top face as for the add-in's own
     ' countersinks (GWINT 30 mm into B's new M8 threads; PRZELOT 50 mm through B's new Ø9 holes, the washer and nut on
     ' B), and no head washer under it though PODKŁ. ŁBA shows ISO 7089.
+    ' RZUTY on A's blind M8 threads (A 20 mm, thread 12 in a 15 mm drill from its face on B): the usable thread is the
+    ' drill less the blind drill allowance (3 mm), so 30 mm: B's 20 and the 12 mm thread (not 35, to the drill's bottom).
     <Theory>
     <InlineData("RH_WzPodSrube", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     <InlineData("JOIN", "ISO 10642 M8x1.25 30.ipt @ A:1")>
     <InlineData("RH_WzGwint", "ISO 10642 M8x1.25 30.ipt @ A:1")>
     <InlineData("RH_WzPrzelot", "ISO 10642 M8x1.25 50.ipt @ A:1")>
+    <InlineData("blind", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     Public Sub CountersunkHolesTakeTheCountersunkScrews(kind As String, screw As String)
         M8Screws("ISO 7046", "ŚRUBA ISO 7046", "Countersunk")
         M8Screws("ISO 10642", "ŚRUBA ISO 10642", "Countersunk")
@@ -58,9 +61,15 @@ Public Class HoleProjectionFastenerTests
             Bound("Washer", "ISO 7089", {"ND", "SD"}, {New Object() {8, 1.6}}, "PODKŁADKA ISO 7089", "ND", "")
         End If
         Dim existing = kind = "RH_WzGwint" OrElse kind = "RH_WzPrzelot"
-        Dim a = Plate("A.ipt", 2, 3, If(kind = "RH_WzPodSrube", 0.34, 0))
+        Dim a = Plate("A.ipt", 2, If(kind = "blind", 4, 3), If(kind = "RH_WzPodSrube", 0.34, 0))
         If existing Then
             a.ComponentDefinition.Features.HoleFeatures.AddCSinkByThroughAllExtent(HoleCentres(a, 1, 3, 3, 7), 0.9, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+            a.Save()
+        End If
+        If kind = "blind" Then
+            Dim holes = a.ComponentDefinition.Features.HoleFeatures
+            holes.AddDrilledByDistanceExtent(HoleCentres(a, -1, 2, 3, 7), holes.CreateTapInfo(True, "ISO Metric profile", "M8x1.25", "6H", False, "12 mm"), 1.5,
+                                             PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
             a.Save()
         End If
         Dim b = Plate("B.ipt", 0, 2)
@@ -79,7 +88,7 @@ Public Class HoleProjectionFastenerTests
                         {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
         End If
 
-        Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(kind = "RH_WzPodSrube", b, a))))
+        Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(kind = "RH_WzPodSrube" OrElse kind = "blind", b, a))))
         Dim nutSide = If(kind = "RH_WzPrzelot", {"ISO 7089 8 1.6.ipt @ B:1", "ISO 4032 M8x1.25 6.8.ipt @ B:1"}, {})
         Assert.Equal(Enumerable.Repeat(screw, 2).Concat(nutSide.SelectMany(Function(m) Enumerable.Repeat(m, 2))), Screws())
     End Sub
