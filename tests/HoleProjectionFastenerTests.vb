@@ -47,8 +47,9 @@ Public Class HoleProjectionFastenerTests
     ' B), and no head washer under it though PODKŁ. ŁBA shows ISO 7089. CHAMFER: RZUTY POD ŚRUBĘ as the first row on A's
     ' tapped M8 holes under a Ø9 x 90° chamfer on A's face on B: the thread is seated on that face at the chamfer's rim
     ' and counted from it, the same 30 mm, its end flush with A's top.
-    ' blind: RZUTY POD ŚRUBĘ on A's blind M8 threads (A 20 mm, thread 12 in a 15 mm drill from its face on B): the usable thread is the
-    ' drill less the blind drill allowance (3 mm), so 30 mm: B's 20 and the 12 mm thread (not 35, to the drill's bottom).
+    ' blind: RZUTY POD ŚRUBĘ on A's blind M8 threads (A 20 mm, thread 12 in a 15 mm drill from its face on B): the
+    ' usable thread is the drill less the blind drill allowance (3 mm), so 30 mm: B's 20 and the 12 mm thread (not 35,
+    ' to the drill's bottom).
     <Theory>
     <InlineData("RH_WzPodSrube", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     <InlineData("JOIN", "ISO 10642 M8x1.25 30.ipt @ A:1")>
