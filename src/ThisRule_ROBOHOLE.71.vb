@@ -455,10 +455,7 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim kind As RoboJoinHoleKind = If(isDowel, RoboJoinHoleKind.Dowel, RoboJoinHoleKind.Clearance)
         If NormalizeProjectionInsertHoleType(hit.HoleType) = "THREADED" Then kind = RoboJoinHoleKind.Thread
         ' A thread whose wall ends on a face bounded by its rim alone (a blind hole's bottom) is blind: its drill allowance is no thread.
-        Dim isThrough As Boolean = True
-        For Each f As Face In insertRefEdge.Faces
-            If kind = RoboJoinHoleKind.Thread AndAlso f.Edges.Count = 1 Then isThrough = False
-        Next
+        Dim isThrough As Boolean = kind <> RoboJoinHoleKind.Thread OrElse Not insertRefEdge.Faces.Cast(Of Face)().Any(Function(f) f.Edges.Count = 1)
         sessionHole = BuildSessionHoleFromKnownData(occ, If(seatFace, sourceFace), Nothing, anchor, cylinder.AxisDirection, kind,
                                                     diameterMm, isThrough, NormalizeProjectionInsertSpec(hit.Spec), If(isDowel, "H7", ""),
                                                     If(kind = RoboJoinHoleKind.Thread, lengthMm, 0.0), If(isDowel, lengthMm, 0.0), 0.0, lengthMm, RoboJoinHeadSide.StartSide, seatFace,
