@@ -278,7 +278,7 @@ Namespace Inventor
                 Dim rows = If(value = Scale, New List(Of HoleTableRow), TagRows()), was = rows.Select(Function(r) HoleCentre(r)).ToList(), k = value / Scale
                 _scale = value : ScaleFromBase = False
                 ' The intents on its curves and on those of the views scaled with it go where their curves went, about each view's centre.
-                For Each dv In If(Sheet Is Nothing, New List(Of DrawingView), Sheet.DrawingViews.Cast(Of DrawingView)().Where(AddressOf ScaledBy).ToList())
+                For Each dv In If(Sheet Is Nothing OrElse k = 1, New List(Of DrawingView), Sheet.DrawingViews.Cast(Of DrawingView)().Where(AddressOf ScaledBy).ToList())
                     dv.Carry(Function(p) If(TypeOf p Is Point2d, New Point2d(dv.Position.X + (DirectCast(p, Point2d).X - dv.Position.X) * k, dv.Position.Y + (DirectCast(p, Point2d).Y - dv.Position.Y) * k), p))
                 Next
                 ' Its hole tables' tags, and those of the views scaled with it, go where their holes went.

@@ -620,8 +620,7 @@ Namespace Inventor
             Dim shift = Function(p As Object) If(TypeOf p Is Point2d, New Point2d(DirectCast(p, Point2d).X + dx, DirectCast(p, Point2d).Y + dy), p)
             Dim mine = Function(i As Object) TypeOf i Is GeometryIntent AndAlso TryCast(DirectCast(i, GeometryIntent).Geometry, DrawingCurve)?.Parent Is Me
             For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
-                Dim intents = If(TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)(), {d.GetValue("IntentOne"), d.GetValue("IntentTwo")})
-                If intents.Any(mine) Then DrawingDimensions.TextAt(d) = shift(DrawingDimensions.TextAt(d))
+                If IntentsOf(d).Any(mine) Then DrawingDimensions.TextAt(d) = shift(DrawingDimensions.TextAt(d))
             Next
             For Each n As HoleThreadNote In DirectCast(Sheet.DrawingNotes, DrawingNotes).HoleThreadNotes
                 If mine(n.Intent) Then n.Text.Origin = shift(n.Text.Origin)
@@ -645,7 +644,7 @@ Namespace Inventor
                            If TryCast(gi?.Geometry, DrawingCurve)?.Parent Is Me AndAlso moved.Add(gi) Then gi.PointOnSheet = map(gi.PointOnSheet) : gi.Intent = map(gi.Intent)
                        End Sub
             For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
-                Call If(TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)(), {d.GetValue("IntentOne"), d.GetValue("IntentTwo")}).ToList().ForEach(take)
+                IntentsOf(d).ToList().ForEach(take)
             Next
             For Each n As HoleThreadNote In DirectCast(Sheet.DrawingNotes, DrawingNotes).HoleThreadNotes
                 take(n.Intent)
@@ -655,6 +654,11 @@ Namespace Inventor
                 take(m.AttachedEntity)
             Next
         End Sub
+
+        ' What a dimension stands on: an ordinate set's members, else its two intents.
+        Private Shared Function IntentsOf(d As StubObject) As IEnumerable(Of Object)
+            Return If(TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)(), {d.GetValue("IntentOne"), d.GetValue("IntentTwo")})
+        End Function
 
         ' After its model is replaced: the new model seen the same way and sized by it (a section cut again). What
         ' stood on an edge of the old model (dimensions, ordinate sets, the origin indicator, hole rows picked) stands
