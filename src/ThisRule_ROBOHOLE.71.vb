@@ -456,6 +456,19 @@ Partial Public Class ThisRule_ROBOHOLE
         If NormalizeProjectionInsertHoleType(hit.HoleType) = "THREADED" Then kind = RoboJoinHoleKind.Thread
         ' A thread whose wall ends on a face bounded by its rim alone (a blind hole's bottom) is blind: its drill allowance is no thread.
         Dim isThrough As Boolean = kind <> RoboJoinHoleKind.Thread OrElse Not insertRefEdge.Faces.Cast(Of Face)().Any(Function(f) f.Edges.Count = 1)
+        ' A tapped hole feature whose thread stops short of its drill holds the screw along its ThreadDepth alone: a blind
+        ' thread of that depth, drilled the allowance past it.
+        Dim tapped As HoleFeature = Nothing
+        Dim fullThread As Boolean = False
+        Dim tappedThreadMm As Double = 0.0
+        If kind = RoboJoinHoleKind.Thread AndAlso TryResolveManualHoleFeatureFromFace(sourceFace, occ, tapped) AndAlso CBool(tapped.Tapped) AndAlso
+           Not (TryReadManualBooleanNoReflection(tapped.TapInfo, "FullThreadDepth", fullThread) AndAlso fullThread) Then
+            tappedThreadMm = ReadManualLengthMmNoReflection(tapped.TapInfo, "ThreadDepth")
+        End If
+        If tappedThreadMm > 0.001 Then
+            lengthMm = tappedThreadMm + RoboHoleLimitPolicy.ThreadBlindExtraDrillMm
+            isThrough = False
+        End If
         sessionHole = BuildSessionHoleFromKnownData(occ, If(seatFace, sourceFace), Nothing, anchor, cylinder.AxisDirection, kind,
                                                     diameterMm, isThrough, NormalizeProjectionInsertSpec(hit.Spec), If(isDowel, "H7", ""),
                                                     If(kind = RoboJoinHoleKind.Thread, lengthMm, 0.0), If(isDowel, lengthMm, 0.0), 0.0, lengthMm, RoboJoinHeadSide.StartSide, seatFace,

@@ -47,9 +47,9 @@ Public Class HoleProjectionFastenerTests
     ' B), and no head washer under it though PODKŁ. ŁBA shows ISO 7089. CHAMFER: RZUTY POD ŚRUBĘ as the first row on A's
     ' tapped M8 holes under a Ø9 x 90° chamfer on A's face on B: the thread is seated on that face at the chamfer's rim
     ' and counted from it, the same 30 mm, its end flush with A's top.
-    ' blind: RZUTY POD ŚRUBĘ on A's blind M8 threads (A 20 mm, thread 12 in a 15 mm drill from its face on B): the
-    ' usable thread is the drill less the blind drill allowance (3 mm), so 30 mm: B's 20 and the 12 mm thread (not 35,
-    ' to the drill's bottom).
+    ' blind: RZUTY POD ŚRUBĘ on A's blind M8 threads (A 20 mm, tapped the full depth of a 15 mm drill from its face on
+    ' B): the usable thread is the drill less the blind drill allowance (3 mm), so 30 mm: B's 20 and the 12 mm thread
+    ' (not 35, to the drill's bottom). short: the tap's thread is 5 mm of that drill, so 25 mm, its end at the thread's.
     <Theory>
     <InlineData("RH_WzPodSrube", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     <InlineData("JOIN", "ISO 10642 M8x1.25 30.ipt @ A:1")>
@@ -57,6 +57,7 @@ Public Class HoleProjectionFastenerTests
     <InlineData("RH_WzPrzelot", "ISO 10642 M8x1.25 50.ipt @ A:1")>
     <InlineData("CHAMFER", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     <InlineData("blind", "ISO 10642 M8x1.25 30.ipt @ B:1")>
+    <InlineData("short", "ISO 10642 M8x1.25 25.ipt @ B:1")>
     Public Sub CountersunkHolesTakeTheCountersunkScrews(kind As String, screw As String)
         M8Screws("ISO 7046", "ŚRUBA ISO 7046", "Countersunk")
         M8Screws("ISO 10642", "ŚRUBA ISO 10642", "Countersunk")
@@ -65,10 +66,10 @@ Public Class HoleProjectionFastenerTests
             Bound("Washer", "ISO 7089", {"ND", "SD"}, {New Object() {8, 1.6}}, "PODKŁADKA ISO 7089", "ND", "")
         End If
         Dim existing = kind = "RH_WzGwint" OrElse kind = "RH_WzPrzelot"
-        Dim a = Plate("A.ipt", 2, If(kind = "blind", 4, 3), If(kind = "RH_WzPodSrube", 0.34, 0))
+        Dim a = Plate("A.ipt", 2, If(kind = "blind" OrElse kind = "short", 4, 3), If(kind = "RH_WzPodSrube", 0.34, 0))
         Dim aHoles = a.ComponentDefinition.Features.HoleFeatures
         If kind = "CHAMFER" Then aHoles.AddCSinkByThroughAllExtent(HoleCentres(a, -1, 2, 3, 7), aHoles.CreateTapInfo(True, "ISO Metric profile", "M8x1.25", "6H", True), PartFeatureExtentDirectionEnum.kPositiveExtentDirection, 0.9, Math.PI / 2) : a.Save()
-        If kind = "blind" Then aHoles.AddDrilledByDistanceExtent(HoleCentres(a, -1, 2, 3, 7), aHoles.CreateTapInfo(True, "ISO Metric profile", "M8x1.25", "6H", False, "12 mm"), 1.5, PartFeatureExtentDirectionEnum.kPositiveExtentDirection) : a.Save()
+        If kind = "blind" OrElse kind = "short" Then aHoles.AddDrilledByDistanceExtent(HoleCentres(a, -1, 2, 3, 7), aHoles.CreateTapInfo(True, "ISO Metric profile", "M8x1.25", "6H", kind = "blind", "5 mm"), 1.5, PartFeatureExtentDirectionEnum.kPositiveExtentDirection) : a.Save()
         If existing Then
             a.ComponentDefinition.Features.HoleFeatures.AddCSinkByThroughAllExtent(HoleCentres(a, 1, 3, 3, 7), 0.9, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
             a.Save()
@@ -89,7 +90,7 @@ Public Class HoleProjectionFastenerTests
                         {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
         End If
 
-        Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(kind = "RH_WzPodSrube" OrElse kind = "CHAMFER" OrElse kind = "blind", b, a))))
+        Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(kind = "RH_WzPodSrube" OrElse kind = "CHAMFER" OrElse kind = "blind" OrElse kind = "short", b, a))))
         Dim nutSide = If(kind = "RH_WzPrzelot", {"ISO 7089 8 1.6.ipt @ B:1", "ISO 4032 M8x1.25 6.8.ipt @ B:1"}, {})
         Assert.Equal(Enumerable.Repeat(screw, 2).Concat(nutSide.SelectMany(Function(m) Enumerable.Repeat(m, 2))), Screws())
     End Sub
