@@ -90,7 +90,7 @@ Public Class HoleProjectionFastenerTests
                         {Proxy(occs(1), FaceZ(b, -1))}.Concat(Walls(a, occs(0))).Concat({Nothing}).ToArray())
         End If
 
-        Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(kind = "RH_WzPodSrube" OrElse kind = "CHAMFER" OrElse kind = "blind" OrElse kind = "short", b, a))))
+        Assert.Equal({"kCylinderSurface,kConeSurface"}, Countersinks(Reopened(If(existing OrElse kind = "JOIN", a, b))))
         Dim nutSide = If(kind = "RH_WzPrzelot", {"ISO 7089 8 1.6.ipt @ B:1", "ISO 4032 M8x1.25 6.8.ipt @ B:1"}, {})
         Assert.Equal(Enumerable.Repeat(screw, 2).Concat(nutSide.SelectMany(Function(m) Enumerable.Repeat(m, 2))), Screws())
     End Sub

@@ -618,9 +618,8 @@ Namespace Inventor
         Private Sub Follow(dx As Double, dy As Double)
             If dx = 0 AndAlso dy = 0 Then Return
             Dim shift = Function(p As Object) If(TypeOf p Is Point2d, New Point2d(DirectCast(p, Point2d).X + dx, DirectCast(p, Point2d).Y + dy), p)
-            Dim mine = Function(i As Object) TypeOf i Is GeometryIntent AndAlso TryCast(DirectCast(i, GeometryIntent).Geometry, DrawingCurve)?.Parent Is Me
             For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
-                If IntentsOf(d).Any(mine) Then DrawingDimensions.TextAt(d) = shift(DrawingDimensions.TextAt(d))
+                If IntentsOf(d).Any(AddressOf Mine) Then DrawingDimensions.TextAt(d) = shift(DrawingDimensions.TextAt(d))
             Next
             For Each n As HoleThreadNote In DirectCast(Sheet.DrawingNotes, DrawingNotes).HoleThreadNotes
                 If mine(n.Intent) Then n.Text.Origin = shift(n.Text.Origin)
@@ -641,7 +640,7 @@ Namespace Inventor
             Dim moved As New HashSet(Of Object)
             Dim take = Sub(i As Object)
                            Dim gi = TryCast(i, GeometryIntent)
-                           If TryCast(gi?.Geometry, DrawingCurve)?.Parent Is Me AndAlso moved.Add(gi) Then gi.PointOnSheet = map(gi.PointOnSheet) : gi.Intent = map(gi.Intent)
+                           If Mine(gi) AndAlso moved.Add(gi) Then gi.PointOnSheet = map(gi.PointOnSheet) : gi.Intent = map(gi.Intent)
                        End Sub
             For Each d As StubObject In DirectCast(Sheet.DrawingDimensions(), DrawingDimensions)
                 IntentsOf(d).ToList().ForEach(take)
@@ -654,6 +653,11 @@ Namespace Inventor
                 take(m.AttachedEntity)
             Next
         End Sub
+
+        ' An intent on one of this view's curves.
+        Private Function Mine(i As Object) As Boolean
+            Return TryCast(TryCast(i, GeometryIntent)?.Geometry, DrawingCurve)?.Parent Is Me
+        End Function
 
         ' What a dimension stands on: an ordinate set's members, else its two intents.
         Private Shared Function IntentsOf(d As StubObject) As IEnumerable(Of Object)
@@ -745,7 +749,6 @@ Namespace Inventor
         ' balloons, each where it stood. What stands on a curve the copy does not show is left out.
         Private Sub Annotate(copy As DrawingView)
             Dim target = copy.Sheet
-            Dim mine = Function(i As Object) TypeOf i Is GeometryIntent AndAlso TryCast(DirectCast(i, GeometryIntent).Geometry, DrawingCurve)?.Parent Is Me
             Dim again = Function(i As Object) As Object
                             Dim gi = TryCast(i, GeometryIntent)
                             If gi Is Nothing Then Return Nothing
@@ -758,7 +761,7 @@ Namespace Inventor
                 Dim members = TryCast(d.GetValue("Members"), IEnumerable)?.Cast(Of Object)().ToList()
                 If members IsNot Nothing Then
                     Dim m = members.Select(again).ToList()
-                    If members.Any(mine) AndAlso Not m.Contains(Nothing) Then into.OrdinateDimensionSets.Add(New ObjectCollection(m), TryCast(d.GetValue("Position"), Point2d)?.Copy(), CType(d.GetValue("DimensionType"), DimensionTypeEnum))
+                    If members.Any(AddressOf Mine) AndAlso Not m.Contains(Nothing) Then into.OrdinateDimensionSets.Add(New ObjectCollection(m), TryCast(d.GetValue("Position"), Point2d)?.Copy(), CType(d.GetValue("DimensionType"), DimensionTypeEnum))
                     Continue For
                 End If
                 Dim g = DirectCast(d, DrawingDimension), one = again(g.IntentOne), two = again(g.IntentTwo)
