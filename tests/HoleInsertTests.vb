@@ -37,20 +37,27 @@ Public Class HoleInsertTests
     ' each hole's edge on A's top picked, then B's hole edge at its bottom as that screw's length limit (30 mm): the
     ' screw of the binding the toolbar shows for the mode, 30 mm, on A. AUTO also on a countersunk M8 hole drilled into
     ' A's top at x 50 mm (Ø9, its cone Ø18 x 90°): its Ø9 rim under the cone picked, then B's edge: the countersunk screw.
+    ' thread: B's holes are M8 taps from its top instead, that thread (mm) in a 15 mm drill, and the limit edge the
+    ' drill's bottom rim (25 mm): the tap's unthreaded bottom is taken off, so 20 for a 10 mm thread, its tip at the
+    ' thread's end.
     <Theory>
     <InlineData(1, 0.45, "ISO 4762 M8x1.25 30.ipt @ A:1", "ISO 10642 M8x1.25 30.ipt @ A:1")>
     <InlineData(2, 0.4, "ISO 7379 8 30.ipt @ A:1", "")>
-    Public Sub ScrewModesPutTheShownBindingsScrewIntoEachPickedHole(mode As Integer, holeRadius As Double, screw As String, countersunk As String)
+    <InlineData(1, 0.45, "ISO 4762 M8x1.25 20.ipt @ A:1", "", 10)>
+    Public Sub ScrewModesPutTheShownBindingsScrewIntoEachPickedHole(mode As Integer, holeRadius As Double, screw As String, countersunk As String, Optional thread As Integer = 0)
         Families()
         Dim a = Plate("A.ipt", 2, 3, holeRadius)
-        Dim b = Plate("B.ipt", 0, 2, 0.34)
+        Dim b = Plate("B.ipt", 0, 2, If(thread > 0, 0, 0.34))
+        Dim bHoles = b.ComponentDefinition.Features.HoleFeatures
+        If thread > 0 Then bHoles.AddDrilledByDistanceExtent(HoleCentres(b, 1, 2, 3, 7), bHoles.CreateTapInfo(True, "ISO Metric profile", "M8x1.25", "6H", False, thread & " mm"), 1.5, PartFeatureExtentDirectionEnum.kPositiveExtentDirection) : b.Save()
+        Dim limit = If(thread > 0, 0.5, 0)
         If countersunk <> "" Then
             a.ComponentDefinition.Features.HoleFeatures.AddCSinkByThroughAllExtent(HoleCentres(a, 1, 3, 5), 0.9, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
             a.Save()
         End If
         Dim occs = Assembly(a, b)
 
-        Dim picks = {HoleEdge(occs(0), a, 3, 3), HoleEdge(occs(1), b, 3, 0), HoleEdge(occs(0), a, 7, 3), HoleEdge(occs(1), b, 7, 0)}.ToList()
+        Dim picks = {HoleEdge(occs(0), a, 3, 3), HoleEdge(occs(1), b, 3, limit), HoleEdge(occs(0), a, 7, 3), HoleEdge(occs(1), b, 7, limit)}.ToList()
         If countersunk <> "" Then picks.AddRange({HoleEdge(occs(0), a, 5, 2.55), HoleEdge(occs(1), b, 3, 0)})
         picks.Add(Nothing)
         RunRoboHole({"RH_Insert", "RH_ManualInsertMode:" & mode}, picks.ToArray())

@@ -503,6 +503,13 @@ Namespace Inventor
             Return Nothing
         End Function
 
+        ' The hole's depth (cm): its distance extent's distance (0 for an extent through the part or to a face).
+        Public ReadOnly Property Depth As Double
+            Get
+                Return CDbl(If(TryCast(Extent, DistanceExtent)?.Distance?.Value, 0.0))
+            End Get
+        End Property
+
         ' What the hole cut the body with: its thread, diameter, counterbore and depth then.
         Private _cutWith As String
 
