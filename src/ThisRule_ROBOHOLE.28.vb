@@ -142,8 +142,9 @@ Partial Public Class ThisRule_ROBOHOLE
                 If screwHoleKind = RoboJoinHoleKind.Thread AndAlso
                    TryResolveProjectionInsertEntryMountRefsClosestToTargetFace(face, ctx.TargetFace, entryEdge, entrySeat, entryCenter) Then
                     capturedHole.SeatFace = entrySeat
-                    ' Under an entry chamfer or countersink the seat is its rim's face: the hole's depth counts from there too.
-                    If TypeOf entrySeat.Geometry Is Plane Then capturedHole.AvailableHoleDepthMm += MeasureProjectionPointDistanceToPlane(entryCenter, entrySeat.Geometry) * 10.0
+                    ' Under an entry chamfer or countersink the seat is its rim's face: a depth measured on the wall counts from
+                    ' there too (a tapped feature's ThreadDepth already does).
+                    If TypeOf entrySeat.Geometry Is Plane AndAlso capturedHole.CaptureStage <> "EXISTING_TAP_THREAD_DEPTH" Then capturedHole.AvailableHoleDepthMm += MeasureProjectionPointDistanceToPlane(entryCenter, entrySeat.Geometry) * 10.0
                 End If
 
                 executableSideBHoles.Add(capturedHole)

@@ -475,7 +475,7 @@ Partial Public Class ThisRule_ROBOHOLE
                                                     False, 0.0, 0.0, countersink IsNot Nothing, GetCircularEdgeRadiusSafe(insertRefEdge) * 20.0,
                                                     If(countersink IsNot Nothing, countersink.HalfAngle * 360.0 / Math.PI, 0.0),
                                                     If(isDowel, "PROJ_EXISTING_SIDEB_DOWEL", "PROJ_EXISTING_SIDEB_CLEARANCE"),
-                                                    "EXISTING_SOURCE", "PROJ_INSERT_SIDEB",
+                                                    If(tappedThreadMm > 0.001, "EXISTING_TAP_THREAD_DEPTH", "EXISTING_SOURCE"), "PROJ_INSERT_SIDEB",
                                                     If(isDowel, RoboJoinHoleGeometryFlavor.FittedPlainHole, RoboJoinHoleGeometryFlavor.DefaultGeometry))
         If sessionHole Is Nothing Then Return False
         sessionHole.InsertRefEdge = insertRefEdge

@@ -50,6 +50,8 @@ Public Class HoleProjectionFastenerTests
     ' blind: RZUTY POD ŚRUBĘ on A's blind M8 threads (A 20 mm, tapped the full depth of a 15 mm drill from its face on
     ' B): the usable thread is the drill less the blind drill allowance (3 mm), so 30 mm: B's 20 and the 12 mm thread
     ' (not 35, to the drill's bottom). short: the tap's thread is 5 mm of that drill, so 25 mm, its end at the thread's.
+    ' short CHAMFER: B 10 mm, the tap's thread 6 mm of that drill under the Ø9 x 90° chamfer (1.1 mm deep) counts from
+    ' A's face on B, the seat at the chamfer's rim, so 16 mm, its end at the thread's (not 18, the chamfer counted twice).
     <Theory>
     <InlineData("RH_WzPodSrube", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     <InlineData("JOIN", "ISO 10642 M8x1.25 30.ipt @ A:1")>
@@ -58,6 +60,7 @@ Public Class HoleProjectionFastenerTests
     <InlineData("CHAMFER", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     <InlineData("blind", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     <InlineData("short", "ISO 10642 M8x1.25 25.ipt @ B:1")>
+    <InlineData("short CHAMFER", "ISO 10642 M8x1.25 16.ipt @ B:1")>
     Public Sub CountersunkHolesTakeTheCountersunkScrews(kind As String, screw As String)
         M8Screws("ISO 7046", "ŚRUBA ISO 7046", "Countersunk")
         M8Screws("ISO 10642", "ŚRUBA ISO 10642", "Countersunk")
@@ -66,15 +69,16 @@ Public Class HoleProjectionFastenerTests
             Bound("Washer", "ISO 7089", {"ND", "SD"}, {New Object() {8, 1.6}}, "PODKŁADKA ISO 7089", "ND", "")
         End If
         Dim existing = kind = "RH_WzGwint" OrElse kind = "RH_WzPrzelot"
-        Dim a = Plate("A.ipt", 2, If(kind = "blind" OrElse kind = "short", 4, 3), If(kind = "RH_WzPodSrube", 0.34, 0))
+        Dim a = Plate("A.ipt", 2, If(kind = "blind" OrElse kind.StartsWith("short"), 4, 3), If(kind = "RH_WzPodSrube", 0.34, 0))
         Dim aHoles = a.ComponentDefinition.Features.HoleFeatures
         If kind = "CHAMFER" Then aHoles.AddCSinkByThroughAllExtent(HoleCentres(a, -1, 2, 3, 7), aHoles.CreateTapInfo(True, "ISO Metric profile", "M8x1.25", "6H", True), PartFeatureExtentDirectionEnum.kPositiveExtentDirection, 0.9, Math.PI / 2) : a.Save()
         If kind = "blind" OrElse kind = "short" Then aHoles.AddDrilledByDistanceExtent(HoleCentres(a, -1, 2, 3, 7), aHoles.CreateTapInfo(True, "ISO Metric profile", "M8x1.25", "6H", kind = "blind", "5 mm"), 1.5, PartFeatureExtentDirectionEnum.kPositiveExtentDirection) : a.Save()
+        If kind = "short CHAMFER" Then aHoles.AddCSinkByDistanceExtent(HoleCentres(a, -1, 2, 3, 7), aHoles.CreateTapInfo(True, "ISO Metric profile", "M8x1.25", "6H", False, "6 mm"), 1.5, PartFeatureExtentDirectionEnum.kPositiveExtentDirection, 0.9, Math.PI / 2) : a.Save()
         If existing Then
             a.ComponentDefinition.Features.HoleFeatures.AddCSinkByThroughAllExtent(HoleCentres(a, 1, 3, 3, 7), 0.9, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
             a.Save()
         End If
-        Dim b = Plate("B.ipt", 0, 2)
+        Dim b = Plate("B.ipt", If(kind = "short CHAMFER", 1, 0), 2)
         Dim occs = Assembly(a, b)
 
         If kind = "JOIN" Then
