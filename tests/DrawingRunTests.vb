@@ -214,6 +214,13 @@ Public Class DrawingRunTests
         Assert.Equal({"1", "2"}, balloons.Select(Function(b) CStr(CType(b.BalloonValueSets, IEnumerable).Cast(Of BalloonValueSet)().Single().Value)).OrderBy(Function(v) v))
         Assert.All(balloons, Sub(b) Assert.False(main.Left < b.Position.X AndAlso b.Position.X < main.Left + main.Width AndAlso main.Top - main.Height < b.Position.Y AndAlso b.Position.Y < main.Top))
         Assert.All(rows, Sub(r) Assert.True(r.Ballooned))
+        ' SHEET UP then moves the view with the frame's centre; saved and read back, each balloon stands where it stood against the view.
+        Dim against = Function(s As Sheet) CType(s.Balloons, IEnumerable).Cast(Of Balloon)().SelectMany(Function(b) {Math.Round(b.Position.X - s.DrawingViews(1).Position.X, 6), Math.Round(b.Position.Y - s.DrawingViews(1).Position.Y, 6)}).ToList()
+        Call New ThisRule_SheetUp(_app, Nothing).Main()
+        CType(state("oDrawingDoc"), DrawingDocument).Save()
+        Dim up = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "Z2.idw")), DrawingDocument).Sheets(1)
+        Assert.NotEqual(main.Position.X, up.DrawingViews(1).Position.X)
+        Assert.Equal(against(saved), against(up))
     End Sub
 
     ' MASS DRAW as its toolbar runs it in automatic mode, ExecuteOperation's steps between its spinner

@@ -613,8 +613,8 @@ Namespace Inventor
             Return True
         End Function
 
-        ' After a move by dx, dy: the curves, the intents on them (Carry), the text of the dimensions, ordinate sets and
-        ' thread notes standing on them and the tags of the view's hole tables.
+        ' After a move by dx, dy: the curves, the intents and balloons on them (Carry), the text of the dimensions,
+        ' ordinate sets and thread notes standing on them and the tags of the view's hole tables.
         Private Sub Follow(dx As Double, dy As Double)
             If dx = 0 AndAlso dy = 0 Then Return
             Dim shift = Function(p As Object) If(TypeOf p Is Point2d, New Point2d(DirectCast(p, Point2d).X + dx, DirectCast(p, Point2d).Y + dy), p)
@@ -634,8 +634,9 @@ Namespace Inventor
             Curves()
         End Sub
 
-        ' The intents on this view's curves that dimensions, ordinate sets, thread notes, the origin indicator and centre
-        ' marks stand on, each once: their sheet point (and the one an intent names) mapped as the view's curves were.
+        ' The intents on this view's curves that dimensions, ordinate sets, thread notes, the origin indicator, centre
+        ' marks and balloons stand on, each once: their sheet point (and the one an intent names) mapped as the view's
+        ' curves were, and a balloon's position with its own.
         Friend Sub Carry(map As Func(Of Object, Object))
             Dim moved As New HashSet(Of Object)
             Dim take = Sub(i As Object)
@@ -651,6 +652,9 @@ Namespace Inventor
             If HasOriginIndicator Then take(OriginIndicator.Intent)
             For Each m As Centermark In DirectCast(Sheet.Centermarks, IEnumerable)
                 take(m.AttachedEntity)
+            Next
+            For Each b As Balloon In DirectCast(Sheet.Balloons, Balloons)
+                If Mine(b.GetValue("Attach")) Then b.Position = map(b.Position) : take(b.GetValue("Attach"))
             Next
         End Sub
 
