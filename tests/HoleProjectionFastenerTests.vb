@@ -51,7 +51,8 @@ Public Class HoleProjectionFastenerTests
     ' B): the usable thread is the drill less the blind drill allowance (3 mm), so 30 mm: B's 20 and the 12 mm thread
     ' (not 35, to the drill's bottom). short: the tap's thread is 5 mm of that drill, so 25 mm, its end at the thread's.
     ' short CHAMFER: B 10 mm, the tap's thread 6 mm of that drill under the Ø9 x 90° chamfer (1.1 mm deep) counts from
-    ' A's face on B, the seat at the chamfer's rim, so 16 mm, its end at the thread's (not 18, the chamfer counted twice).
+    ' A's face on B, the seat at the chamfer's rim, so 16 mm, its end at the thread's (the chamfer counted twice asks 18,
+    ' which the family has not: no screw).
     <Theory>
     <InlineData("RH_WzPodSrube", "ISO 10642 M8x1.25 30.ipt @ B:1")>
     <InlineData("JOIN", "ISO 10642 M8x1.25 30.ipt @ A:1")>
