@@ -126,11 +126,11 @@ Partial Public Class AnalizaTabeliIRzutow
                     End If
 
                     Dim candidateCountBeforeShaftSectionA As Integer = candidates.Count
-                    ' Only candidates whose trimmed description is in the covered set remain here.
-                    ' If the set is empty, because the central candidate also had a blank
-                    ' description, no candidate remains and the method exits below.
+                    ' Candidates whose trimmed description is in the covered set are dropped here,
+                    ' since section C already shows them. If no candidate remains, the method
+                    ' exits below.
                     candidates = candidates.
-                        Where(Function(c) shaftCovered.Contains(If(c.Description, "").Trim())).
+                        Where(Function(c) Not shaftCovered.Contains(If(c.Description, "").Trim())).
                         ToList()
                     If RoboLog.ENABLE_SECTION_ANALYSIS_LOG Then LogSection("C PRIORITY RESULT | coveredDescriptions=" & String.Join(" ; ", shaftCovered.ToArray()) & " | candidatesBefore=" & candidateCountBeforeShaftSectionA.ToString() & " | candidatesAfter=" & candidates.Count.ToString())
 
