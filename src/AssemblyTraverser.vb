@@ -329,7 +329,7 @@ Public NotInheritable Class AssemblyTraverser
         For Each c In convex
             ' The convex face must be larger than the bore by more than 0.01 mm in radius.
             If c.RadiusMm <= hole.RadiusMm + SameAxisLateralTolMm Then Continue For
-            If Geo.SinAngle(c.D, hole.D) > SameAxisLateralTolMm Then Continue For
+            If Geo.SinAngle(c.D, hole.D) > SameAxisSinTol Then Continue For
             ' Ta sama linia (boczna ~0)?
             If Geo.DistancePointToLine(hole.Mid, c.P, c.D) > ContiguityTolMm Then Continue For
             Dim u1 = (c.P + c.D * c.TMin - hole.P).Dot(hole.D)
