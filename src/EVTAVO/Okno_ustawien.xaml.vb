@@ -261,7 +261,13 @@ Partial Public Class Okno_ustawien
 
     Private Sub OfferPasswordForExistingLibrary(libraryPath As String)
         ' Libraries that already have a password are left as they are, and no prompt is shown.
-        If LibrarySecurity.IsPasswordConfigured(libraryPath) Then Return
+        ' A library that cannot be read is reported and left as it is.
+        Try
+            If LibrarySecurity.IsPasswordConfigured(libraryPath) Then Return
+        Catch ex As Exception
+            MessageBox.Show("Nie udało się odczytać biblioteki:" & vbCrLf & ex.Message, "ROBO LIBRARY", MessageBoxButton.OK, MessageBoxImage.Error)
+            Return
+        End Try
 
         Dim answer As MessageBoxResult = MessageBox.Show(
             "Wybrana biblioteka nie ma hasła administratora." & vbCrLf & "Czy ustawić hasło teraz?",
@@ -273,7 +279,12 @@ Partial Public Class Okno_ustawien
 
         Dim newPassword As String = LibraryPasswordDialog.PromptNewPassword(Me, "Ustaw hasło administratora biblioteki")
         If Not newPassword Is Nothing Then
-            LibrarySecurity.SetAdminPassword(libraryPath, newPassword)
+            Try
+                LibrarySecurity.SetAdminPassword(libraryPath, newPassword)
+            Catch ex As Exception
+                MessageBox.Show("Nie udało się ustawić hasła administratora:" & vbCrLf & ex.Message, "ROBO LIBRARY", MessageBoxButton.OK, MessageBoxImage.Error)
+                Return
+            End Try
             Try
                 LibraryManifestService.WriteManifestNextToLibrary(libraryPath)
             Catch
