@@ -44,6 +44,7 @@ Partial Public Class ROBO_INSERT_OKNO
         ' after the last keystroke or radio change.
         _timer = New DispatcherTimer() With {.Interval = TimeSpan.FromMilliseconds(250)}
         AddHandler _timer.Tick, AddressOf Timer_Tick
+        AddHandler Me.Closed, Sub() _timer.Stop()
 
         ' Po wczytaniu okna ustaw preview i focus
         AddHandler Me.Loaded,
