@@ -19,7 +19,7 @@ Public Class ExportHelper
         Dim oPDF As String = System.IO.Path.Combine(oPDF_Folder, fileName & ".pdf")
 
         ' Pobieranie dodatku eksportu
-        Dim oAddIn As Inventor.ApplicationAddIn
+        Dim oAddIn As Inventor.TranslatorAddIn
         oAddIn = _invApp.ApplicationAddIns.ItemById("{0AC6FD96-2F4D-42CE-8BE0-8AEA580399E4}") ' PDF export add-in
 
         ' Strona TranslationContext używana do definiowania metody eksportu
@@ -513,6 +513,7 @@ Public Class ExportHelper
             activeDoc.SaveAs(stpPath, True)
         Catch ex As Exception
             MsgBox("Błąd podczas zapisu STP przez SaveAs: " & ex.Message, vbCritical)
+            Throw
         End Try
 
         RemoveFileNameSection(stpPath)
