@@ -201,6 +201,10 @@ Public NotInheritable Class GeometriaHelper
             Return False
         End Try
 
+        If SolutionNature(0) = SolutionNatureEnum.kNotOnEntitySolution Then
+            Return False
+        End If
+
         Return True
     End Function
 
@@ -648,7 +652,7 @@ Public NotInheritable Class GeometriaHelper
         End While
 
         ' Jeśli nadal nie znaleziono wolnego miejsca, przesuń w dół
-        If attempts >= maxShiftAttempts Then
+        If Not IsTextPositionAvailable(adjustedPoint, usedPoints, 0.001) Then
             adjustedPoint = textPoint
             attempts = 0
             While Not IsTextPositionAvailable(adjustedPoint, usedPoints, 0.001) AndAlso attempts < maxShiftAttempts
