@@ -126,7 +126,7 @@ Public Class HoleMapResolver
         Dim d1 As Double = d0 / 10    ' <- poprawka, nie 1000
 
         Return New HoleResolveResult() With {
-    .KeyDiameter = d0,
+    .KeyDiameter = d1,
     .HoleType = "UNKNOWN",
     .Spec = "",
     .IsExact = False,
