@@ -305,7 +305,7 @@ Public Class InputDialog
             ' Tags are stored normalized, in primary, secondary, tertiary order.
             If HasRealValue(cmbPrimary) Then selected.Add(Norm(cmbPrimary.Text))
             If HasRealValue(cmbSecondary) Then selected.Add(Norm(cmbSecondary.Text))
-            If HasRealValue(cmbTertiary) Then selected.Add(Norm(cmbTertiary.Text))
+            If cmbTertiary.IsEnabled AndAlso HasRealValue(cmbTertiary) Then selected.Add(Norm(cmbTertiary.Text))
             ResponseTags = selected
 
             Me.DialogResult = True
