@@ -561,7 +561,7 @@ Public Class KonturProcessor
             ' Text faces are excluded before the visibility test. A failing check on any face
             ' aborts the whole scan.
             Try
-                isTextFace = textDetector.IsAnyTextFace(oFace)
+                If textDetector IsNot Nothing Then isTextFace = textDetector.IsAnyTextFace(oFace)
             Catch tx As Exception
                 If RoboLog.ENABLE_KONTUR_PROCESSOR_LOG Then LogKontur("FACE_TEXT_CHECK_FAIL | index=" & totalFaces & " | err=" & ExText(tx) & " | " & FaceText(oFace))
                 Throw
@@ -668,6 +668,11 @@ Public Class KonturProcessor
             ' Runs even if something outside the inner handlers throws, so SilentOperation is
             ' always restored after the pick loop.
             EndBlockingPick()
+            Try
+                hl.Clear()
+                hl.Delete()
+            Catch
+            End Try
         End Try
 
         ' After picking, the UI is pumped, paused 150 ms, pumped again and the view redrawn. Each
