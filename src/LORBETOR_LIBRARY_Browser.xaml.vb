@@ -401,9 +401,12 @@ Partial Public Class ROBO_LIBRARY_Browser
         ' occurrence it adds would be treated as already present.
         pendingIptExistingNames = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each occ As Inv.ComponentOccurrence In iamDef.Occurrences
-            If String.Equals(occ.Definition.Document.FullFileName, iptWorkspacePath, StringComparison.OrdinalIgnoreCase) Then
-                pendingIptExistingNames.Add(occ.Name)
-            End If
+            Try
+                If String.Equals(occ.Definition.Document.FullFileName, iptWorkspacePath, StringComparison.OrdinalIgnoreCase) Then
+                    pendingIptExistingNames.Add(occ.Name)
+                End If
+            Catch
+            End Try
         Next
 
         ' With no earlier occurrences, the first new occurrence of this part is the one to skip.
