@@ -264,6 +264,16 @@ Public Class LibraryPrepareDialog
             ' Odświeżamy raport, żeby lista i liczniki były aktualne.
             RefreshView()
 
+            If service.GetActiveAssembly() Is Nothing Then
+                MessageBox.Show(
+                    "Aktywny dokument nie jest złożeniem IAM.",
+                    "ROBO LIBRARY",
+                    MessageBoxButton.OK,
+                    MessageBoxImage.Warning
+                )
+                Return
+            End If
+
             Dim errorCount As Integer = 0
             Dim warningCount As Integer = 0
 
