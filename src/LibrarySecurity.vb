@@ -86,8 +86,8 @@ Public NotInheritable Class LibrarySecurity
     End Sub
 
     ''' <summary>
-    ''' Any failure, such as a missing file, no security entry, a corrupt archive or bad JSON,
-    ''' yields Nothing, which the callers treat as no password configured.
+    ''' A missing file, no security entry, a corrupt archive or bad JSON yields Nothing, which the
+    ''' callers treat as no password configured; I/O and access errors are passed to the caller.
     ''' </summary>
     Private Shared Function ReadConfig(libraryPath As String) As LibrarySecurityConfig
         Try
@@ -99,7 +99,7 @@ Public NotInheritable Class LibrarySecurity
                     Return JsonConvert.DeserializeObject(Of LibrarySecurityConfig)(sr.ReadToEnd())
                 End Using
             End Using
-        Catch
+        Catch ex As Exception When Not (TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException)
             Return Nothing
         End Try
     End Function
