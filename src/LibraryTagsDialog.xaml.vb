@@ -209,6 +209,7 @@ Partial Public Class LibraryTagsDialog
         End If
         ' Enabled even without history, so a new secondary can be typed.
         cmbSecondary.IsEnabled = True
+        UpdateTertiary()
     End Sub
 
     Private Sub UpdateTertiary()
