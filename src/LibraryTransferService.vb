@@ -88,7 +88,7 @@ Public NotInheritable Class LibraryTransferService
         Dim closure = CollectClosure(roots, sourceByPath)
 
         Using sourceZip = ZipFile.Open(sourceLibraryPath, ZipArchiveMode.Read),
-              targetZip = ZipFile.Open(targetLibraryPath, ZipArchiveMode.Read)
+              targetZip = If(File.Exists(targetLibraryPath), ZipFile.Open(targetLibraryPath, ZipArchiveMode.Read), Nothing)
 
             ' A selected root that already exists in the target is always a conflict, even when
             ' its content is identical. Identical items reached only through drawings or children
@@ -259,7 +259,7 @@ Public NotInheritable Class LibraryTransferService
 
         ' An identical entry already in the target is neither copied nor reported. Only a
         ' differing one blocks the transfer.
-        Dim targetEntry = targetZip.GetEntry(entryName)
+        Dim targetEntry = If(targetZip Is Nothing, Nothing, targetZip.GetEntry(entryName))
         If targetEntry IsNot Nothing Then
             Dim targetHash = GetEntryHash(targetZip, entryName)
             If Not HashEquals(sourceHash, targetHash) Then
