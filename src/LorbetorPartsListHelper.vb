@@ -496,9 +496,9 @@ Module LorbetorPartsListHelper
     Private Sub DeletePartsList(oSheet As Sheet)
         If (oSheet Is Nothing) Then Return
 
-        For Each oPartsList As PartsList In oSheet.PartsLists
+        For i As Integer = oSheet.PartsLists.Count To 1 Step -1
             Try
-                oPartsList.Delete()
+                oSheet.PartsLists(i).Delete()
             Catch
             End Try
         Next
