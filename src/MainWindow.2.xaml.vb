@@ -1028,6 +1028,12 @@ Partial Public Class ROBOCLEANER
             "Dziękujemy za pomoc w poprawie Addina.",
             "Błąd krytyczny", MessageBoxButton.OK, MessageBoxImage.Error
         )
+        Finally
+            ' However the process ends, Inventor leaves silent mode and Close is offered.
+            Dispatcher.Invoke(Sub()
+                                  Btn_ZAMKNIJ.Visibility = Visibility.Visible
+                              End Sub)
+            _inventor.SilentOperation = False
         End Try
     End Sub
 
