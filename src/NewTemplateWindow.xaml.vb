@@ -89,8 +89,8 @@ Partial Public Class DimTemplateBuilder
     End Sub
 
     ''' <summary>
-    ''' Only validates the tolerance and fills TolUpper/TolLower. The template is whatever the last
-    ''' UpdatePreview built.
+    ''' Validates the tolerance and fills TolUpper/TolLower. The template is rebuilt from the current
+    ''' fields by UpdatePreview.
     ''' </summary>
     Private Sub BtnSave_Click(sender As Object, e As RoutedEventArgs)
         Try
@@ -148,7 +148,7 @@ Partial Public Class DimTemplateBuilder
                     TolUpper = ""
                     TolLower = ""
             End Select
-            FormattedResult = FormattedResult
+            UpdatePreview()
             DialogResult = True
             Close()
         Catch ex As Exception
