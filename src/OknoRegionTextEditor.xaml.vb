@@ -150,16 +150,23 @@ Public Class OknoRegionTextEditor
 
         If walidacjaPart = SymbolValidationResult.Valid Then
             segmenty.Add(ZbudujSegment(cbInputPart.Text, txtWidthPart.Text, txtHeightPart.Text))
+        Else
+            segmenty.Add("")
         End If
         If walidacjaAssy = SymbolValidationResult.Valid Then
             segmenty.Add(ZbudujSegment(cbInputAssy.Text, txtWidthAssy.Text, txtHeightAssy.Text))
+        Else
+            segmenty.Add("")
         End If
         If walidacjaSheetMetal = SymbolValidationResult.Valid Then
             segmenty.Add(ZbudujSegment(cbInputSheetMetal.Text, txtWidthSheetMetal.Text, txtHeightSheetMetal.Text))
         End If
 
-        ' Empty sections are left out, so the joined text holds only the filled sections, in part,
-        ' assembly, sheet metal order.
+        ' Empty sections keep their place as blank segments, in part, assembly, sheet metal order;
+        ' only trailing empty sections are left out.
+        While segmenty.Count > 0 AndAlso segmenty(segmenty.Count - 1) = ""
+            segmenty.RemoveAt(segmenty.Count - 1)
+        End While
         EnteredText = String.Join("|", segmenty)
         DialogResult = True
         Close()
@@ -240,14 +247,22 @@ Public Class OknoRegionTextEditor
 
         Dim prevSilentOp As Boolean = False
         Dim libDoc As Inventor.Document = Nothing
+        Dim alreadyOpen As Boolean = False
         Try
             ' Unikaj czerwonych powiadomień "naprawiania" / "replace references" przy otwieraniu idw.
             Try : prevSilentOp = _invApp.SilentOperation : Catch : End Try
             Try : _invApp.SilentOperation = True : Catch : End Try
 
-            libDoc = OpenDocumentInvisible(libPath)
+            For Each openDoc As Inventor.Document In _invApp.Documents
+                If String.Equals(openDoc.FullFileName, Path.GetFullPath(libPath), StringComparison.OrdinalIgnoreCase) Then
+                    libDoc = openDoc
+                    alreadyOpen = True
+                    Exit For
+                End If
+            Next
+            If libDoc Is Nothing Then libDoc = OpenDocumentInvisible(libPath)
             Dim drwDoc = TryCast(libDoc, Inventor.DrawingDocument)
-            ' The Return still runs Finally, which closes a document that is not a drawing.
+            ' The Return still runs Finally, which closes a document opened here that is not a drawing.
             If drwDoc Is Nothing Then Return
 
             Dim tmp As New List(Of String)
@@ -279,7 +294,7 @@ Public Class OknoRegionTextEditor
         Finally
             ' Zamknij plik biblioteki, nie zapisując - tylko odczyt.
             Try
-                If libDoc IsNot Nothing Then libDoc.Close(False)
+                If libDoc IsNot Nothing AndAlso Not alreadyOpen Then libDoc.Close(False)
             Catch
             End Try
             Try : _invApp.SilentOperation = prevSilentOp : Catch : End Try
