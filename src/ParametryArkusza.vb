@@ -66,6 +66,8 @@ Public Class ParametryArkusza
                    Optional szerokoscTabeliKonturuWew As Double = 0,
                    Optional wysokoscTabeliKonturuWew As Double = 0)
 
+        Me.UstawieniaUzytkownika = ustawieniaUzytkownika
+
         ' --- Wysokość i szerokość bloku tytułowego w zależności od typu symbolu ---
         Dim wysSymbolu As Double
         Dim wysPartsList As Double
@@ -148,8 +150,8 @@ Public Class ParametryArkusza
 
         ' --- Srodki pola roboczego ---
         _SrodekPolaRoboczego = tg.CreatePoint2d(Me.ZakresRamki.MinPoint.X + Me.SzerokoscTabeliMax + Me.SzerokoscPolaRoboczego / 2, Me.ZakresRamki.MinPoint.Y + Math.Max(Me.TitleBlockHeight, wysSymbolu) + Me.WysokoscPolaRoboczego / 2)
-        _SrodekPolaRoboczegoBlacha = tg.CreatePoint2d(Me.ZakresRamki.MinPoint.X + Me.SzerokoscTabeliMax + Me.SzerokoscPolaRoboczegoBlacha / 2, Me.ZakresRamki.MinPoint.Y + Math.Max(Me.TitleBlockHeight, wysSymbolu) + wysPartsList + Me.WysokoscPolaRoboczegoBlacha / 2)
-        _SrodekPolaRoboczegoBlachaZagieta = tg.CreatePoint2d(Me.ZakresRamki.MinPoint.X + Me.SzerokoscTabeliMax + Me.SzerokoscPolaRoboczegoBlacha + Me.SzerokoscPolaRoboczegoBlachaZagieta / 2, Me.ZakresRamki.MinPoint.Y + Math.Max(Me.TitleBlockHeight, wysSymbolu) + wysPointerListNumerycznie + Me.WysokoscPolaRoboczegoBlachaZagieta / 2)
+        _SrodekPolaRoboczegoBlacha = tg.CreatePoint2d(Me.ZakresRamki.MinPoint.X + Me.SzerokoscTabeliMax + Me.SzerokoscPolaRoboczegoBlacha / 2, Me.ZakresRamki.MinPoint.Y + Math.Max(Me.TitleBlockHeight, wysSymbolu) + Me.WysokoscPolaRoboczegoBlacha / 2)
+        _SrodekPolaRoboczegoBlachaZagieta = tg.CreatePoint2d(Me.ZakresRamki.MinPoint.X + Me.SzerokoscTabeliMax + Me.SzerokoscPolaRoboczegoBlacha + Me.SzerokoscPolaRoboczegoBlachaZagieta / 2, Me.ZakresRamki.MinPoint.Y + Math.Max(Me.TitleBlockHeight, wysSymbolu) + Me.WysokoscPolaRoboczegoBlachaZagieta / 2)
 
         ' --- Kalkulacja pozycji widoku ISO ---
         'pobranie informacji o wymiarach bloku tytułowego 
