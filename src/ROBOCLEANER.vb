@@ -288,7 +288,6 @@ Partial Public Class ROBOCLEANER
                 ' The assembly is updated and saved only when something was actually replaced.
                 ' Untouched assemblies are never written.
                 If count > 0 Then
-                    replacedCount += count
                     Try
                         asmDoc.Update2(True)
                     Catch
@@ -296,10 +295,13 @@ Partial Public Class ROBOCLEANER
                     Try
                         asmDoc.Save()
                     Catch
+                        Throw
                     End Try
+                    replacedCount += count
                 End If
 
             Catch
+                Throw
             Finally
                 If openedNow AndAlso asmDoc IsNot Nothing Then
                     Try
