@@ -304,11 +304,14 @@ Partial Public Class ROBO_LIBRARY_Browser
             Catch ex As Exception
                 MsgBox("Nie udało się odświeżyć głównego złożenia: " & ex.Message)
             End Try
-        Catch
+        Catch ex As Exception
+            MsgBox("Błąd podczas przetwarzania wstawionego złożenia: " & ex.Message)
         Finally
 
             ' Finally runs on every path, including the early returns. Files that cannot be
-            ' deleted stay in tempArtifacts for a later call.
+            ' deleted stay in tempArtifacts for a later call. A stamped model still used by
+            ' an occurrence in the active assembly is kept.
+            If IsReferencedInActiveAssembly(pendingRootIamPath) Then tempArtifacts.Remove(pendingRootIamPath)
             DeleteTempArtifacts()
 
         End Try
@@ -678,6 +681,20 @@ Partial Public Class ROBO_LIBRARY_Browser
             CollectSelectedPaths(ch, acc)
         Next
     End Sub
+
+    Private Function IsReferencedInActiveAssembly(filePath As String) As Boolean
+        If String.IsNullOrEmpty(filePath) Then Return False
+        Try
+            Dim asmDoc = TryCast(invApp.ActiveDocument, AssemblyDocument)
+            If asmDoc Is Nothing Then Return False
+            For Each oc As ComponentOccurrence In asmDoc.ComponentDefinition.Occurrences
+                If String.Equals(oc.Definition.Document.FullFileName, filePath, StringComparison.OrdinalIgnoreCase) Then Return True
+            Next
+        Catch
+            Return True
+        End Try
+        Return False
+    End Function
 
     '---------------------------
     '  FUNKCJA DO USUWANIA
