@@ -483,10 +483,10 @@ Public Class RenameFilesSmart
                     End If
                 End If
 
-                ' Assembly counters are keyed by parent base and level, so each parent numbers its
+                ' Assembly counters are keyed by parent base, so each parent numbers its
                 ' sub-assemblies from 01. Numbers above 99 print as three digits, which
                 ' IsNameMatchingByLevelStandard does not accept.
-                Dim levelKey = $"{parentPrefix}-{level}"
+                Dim levelKey = parentPrefix
 
                 If node.DocumentType = DocumentTypeEnum.kAssemblyDocumentObject Then
                     If Not assemblyCounters.ContainsKey(levelKey) Then assemblyCounters(levelKey) = 1
