@@ -111,12 +111,12 @@ Public Class RenameFilesStandard
                     parentPart = parentPart.Substring(0, parentPart.Length - 3)
                 End If
             Else
-                ' Without a named parent, children fall back to the prefix and share its counter
-                ' at that level.
+                ' Without a named parent, children fall back to the prefix and share its
+                ' level-one counter.
                 parentPart = prefix
             End If
 
-            Dim levelKey As String = $"{parentPart}-{currentLevel}"
+            Dim levelKey As String = $"{parentPart}-{If(parentPart = prefix, 1, currentLevel)}"
 
             If node.DocumentType = DocumentTypeEnum.kAssemblyDocumentObject Then
                 ' Zespół
