@@ -198,8 +198,8 @@ Partial Friend Class RoboHybridRightHoleNotePlacer
     End Sub
 
     ''' <summary>
-    ''' Adds centre ± r·u and centre ± r·v for any curve with a centre point and a positive Radius
-    ''' on its geometry. Curves without either add nothing.
+    ''' Adds centre ± r·u, centre ± r·v, centre ± r·X and centre ± r·Y for any curve with a centre
+    ''' point and a positive Radius on its geometry. Curves without either add nothing.
     ''' </summary>
     Private Sub TryAddAuxCircleSamples(
         ByVal curve As Inventor.DrawingCurve,
@@ -256,6 +256,16 @@ Partial Friend Class RoboHybridRightHoleNotePlacer
             AddAuxExtentPoint(p2, ux, uy, vx, vy, minU, maxU, minV, maxV, minX, maxX, minY, maxY, pointCount)
             AddAuxExtentPoint(p3, ux, uy, vx, vy, minU, maxU, minV, maxV, minX, maxX, minY, maxY, pointCount)
             AddAuxExtentPoint(p4, ux, uy, vx, vy, minU, maxU, minV, maxV, minX, maxX, minY, maxY, pointCount)
+
+            Dim p5 As Inventor.Point2d = _tg.CreatePoint2d(oCenter.X + radius, oCenter.Y)
+            Dim p6 As Inventor.Point2d = _tg.CreatePoint2d(oCenter.X - radius, oCenter.Y)
+            Dim p7 As Inventor.Point2d = _tg.CreatePoint2d(oCenter.X, oCenter.Y + radius)
+            Dim p8 As Inventor.Point2d = _tg.CreatePoint2d(oCenter.X, oCenter.Y - radius)
+
+            AddAuxExtentPoint(p5, ux, uy, vx, vy, minU, maxU, minV, maxV, minX, maxX, minY, maxY, pointCount)
+            AddAuxExtentPoint(p6, ux, uy, vx, vy, minU, maxU, minV, maxV, minX, maxX, minY, maxY, pointCount)
+            AddAuxExtentPoint(p7, ux, uy, vx, vy, minU, maxU, minV, maxV, minX, maxX, minY, maxY, pointCount)
+            AddAuxExtentPoint(p8, ux, uy, vx, vy, minU, maxU, minV, maxV, minX, maxX, minY, maxY, pointCount)
         Catch
         End Try
     End Sub
