@@ -152,6 +152,9 @@ Partial Public Class ROBOINSPECTOR
         _selectionTimer.Stop()
         lvResults.ItemsSource = Nothing
         _resultsDocument = Nothing
+        _allIssues = Nothing
+        _allDiagnostics = Nothing
+        _resultsSummary = Nothing
         ' Also removes the highlight, the interference overlay and the Inventor selection left
         ' by the previous results.
         OnScopeChanged(Me, EventArgs.Empty)
@@ -555,6 +558,11 @@ Partial Public Class ROBOINSPECTOR
             End Try
 
             Dim clientGraphics = graphics.Add(FragmentGraphicsId)
+            ' These fields are set as soon as the graphics exist. On any failure,
+            ' ClearFragment removes partial graphics and False makes the caller fall back to
+            ' selection and highlighting.
+            _fragmentGraphics = clientGraphics
+            _fragmentDoc = doc
             Dim node = clientGraphics.AddNode(1)
             ' A non-selectable node keeps clicks in the view from picking the overlay.
             node.Selectable = False
@@ -583,11 +591,6 @@ Partial Public Class ROBOINSPECTOR
                 End Try
             Next
 
-            ' These fields are set only after drawing fully succeeds. On any failure,
-            ' ClearFragment removes partial graphics and False makes the caller fall back to
-            ' selection and highlighting.
-            _fragmentGraphics = clientGraphics
-            _fragmentDoc = doc
         Catch
             ClearFragment()
             Return False
