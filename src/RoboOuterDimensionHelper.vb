@@ -124,7 +124,7 @@ Friend Module RoboOuterDimensionHelper
         GeometriaHelper.CreateIntentList(oSheet, widokSimple, intencje, menadzerWidokow.SectionSketches)
 
         ' Named views get a fixed direction. Top and bottom views use a larger 2.5 margin.
-        Select Case widokSimple.Name
+        Select Case widokSimple.Name.ToUpperInvariant()
             Case "C", "WIDOK LEWY", "WIDOK PRAWY"
                 CreateHorizontalOuterDimension(inventorApp, oSheet, widokSimple, intencje, 1.1, oSkala)
                 Return
