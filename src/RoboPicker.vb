@@ -263,7 +263,7 @@ Public Class RoboPicker
                     ' picked. Only a plane ends it. The view is refreshed around the event, with
                     ' failures ignored.
                     Case SurfaceTypeEnum.kCylinderSurface
-                        ClearInventorSelectionState(_selectEvents)
+                        ResetPickedSelection(_selectEvents)
                         Try
                             _app.ActiveView.Update()
                         Catch
@@ -275,7 +275,7 @@ Public Class RoboPicker
                         End Try
                     Case Else
                         RaiseEvent StatusChanged("W tym trybie wybierz płaszczyznę albo cylinder otworu.")
-                        ClearInventorSelectionState(_selectEvents)
+                        ResetPickedSelection(_selectEvents)
                 End Select
 
             Case PickerSessionMode.SourceFaces
@@ -289,7 +289,7 @@ Public Class RoboPicker
                 ' well as in preselect.
                 If _sourceFacesCylinderOnly AndAlso pickedFace.SurfaceType <> SurfaceTypeEnum.kCylinderSurface Then
                     RaiseEvent StatusChanged("W tym trybie można wskazywać wyłącznie cylindryczne FaceProxy otworów.")
-                    ClearInventorSelectionState(_selectEvents)
+                    ResetPickedSelection(_selectEvents)
                     Exit Sub
                 End If
 
@@ -298,7 +298,7 @@ Public Class RoboPicker
                 Try
                     RaiseEvent SourceFacePicked(pickedFace)
                 Finally
-                    ClearInventorSelectionState(_selectEvents)
+                    ResetPickedSelection(_selectEvents)
                 End Try
 
             Case PickerSessionMode.SingleEdge
@@ -312,7 +312,7 @@ Public Class RoboPicker
                 ' too.
                 If _singleEdgeCircularOrArcOnly AndAlso Not IsCircularOrArcEdge(pickedEdge) Then
                     RaiseEvent StatusChanged("Wskaż krawędź okrągłą albo łukową.")
-                    ClearInventorSelectionState(_selectEvents)
+                    ResetPickedSelection(_selectEvents)
                     Exit Sub
                 End If
 
@@ -369,7 +369,7 @@ Public Class RoboPicker
 
                 ' The session stays open for further points. The view is refreshed after clearing
                 ' and again after the handler runs, with failures ignored.
-                ClearInventorSelectionState(_selectEvents)
+                ResetPickedSelection(_selectEvents)
 
                 Try
                     _app.ActiveView.Update()
@@ -508,6 +508,22 @@ Public Class RoboPicker
                 Catch
                 End Try
             End If
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Clears the picked selection but keeps the session's selection filter in place.
+    ''' </summary>
+    Private Sub ResetPickedSelection(sel As SelectEvents)
+        If sel IsNot Nothing Then
+            Try
+                sel.ResetSelections()
+            Catch
+            End Try
+        End If
+        Try
+            _app.ActiveDocument.SelectSet.Clear()
         Catch
         End Try
     End Sub
