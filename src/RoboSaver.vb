@@ -203,7 +203,7 @@ Public Class RoboSaver
             PropertyHelper.UstawPropertyBezpiecznie(oProps, "SZTUKI", val)
 
             Dim liczba As Integer
-            If Integer.TryParse(val.ToString(), liczba) Then
+            If val IsNot Nothing AndAlso Integer.TryParse(val.ToString(), liczba) Then
                 ' These are set only when the count parses as a whole number. For example, 3
                 ' gives SZTUKI_PC 6 and SZTUKI_PG 27, while "2.5" leaves both unchanged.
                 PropertyHelper.UstawPropertyBezpiecznie(oProps, "SZTUKI_PC", liczba * 2)
