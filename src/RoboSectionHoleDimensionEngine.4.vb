@@ -54,7 +54,7 @@ Partial Public Class RoboSectionHoleDimensionEngine
             .CreateMode = SectionDimensionCreateMode.LinearSingleCurve,
             .AnchorPoint = placementAnchor,
             .ShiftAmount = placementShift,
-            .OffsetNear = 0.5,
+            .OffsetNear = placementOffsetNear,
             .OffsetFar = 0.75,
             .Curve = curve,
             .ExpectedValue = expectedValue,
