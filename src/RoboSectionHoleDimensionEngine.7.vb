@@ -155,15 +155,15 @@ Partial Public Class RoboSectionHoleDimensionEngine
             Return SectionPlacementSide.Auto
         End If
 
-        ' sourceText is passed both as the label and as the ByRef result. The label is copied at
-        ' the call, so on success the final text carries the "sheet " prefix twice.
+        ' The label passed on carries no "sheet " prefix, since the callee adds it once to the
+        ' ByRef result.
         sourceText = "sheet " & label & " curve"
 
         Return ResolveEntrySideFromCurvePosition(
         req,
         analysis,
         bestCurve.Curve,
-        sourceText,
+        label & " curve",
         sourceText
     )
     End Function
