@@ -467,10 +467,10 @@ Partial Public Class RoboSectionHoleDimensionEngine
         Public Function ToLogText() As String
             Return "kind=" & Kind.ToString() &
                    " | len=" & ModelLength.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) &
-                   " | sp=(" & StartPoint.X.ToString("0.###", System.Globalization.CultureInfo.InvariantCulture) & "," &
-                               StartPoint.Y.ToString("0.###", System.Globalization.CultureInfo.InvariantCulture) & ")" &
-                   " | ep=(" & EndPoint.X.ToString("0.###", System.Globalization.CultureInfo.InvariantCulture) & "," &
-                               EndPoint.Y.ToString("0.###", System.Globalization.CultureInfo.InvariantCulture) & ")"
+                   " | sp=" & If(StartPoint Is Nothing, "<null point>", "(" & StartPoint.X.ToString("0.###", System.Globalization.CultureInfo.InvariantCulture) & "," &
+                               StartPoint.Y.ToString("0.###", System.Globalization.CultureInfo.InvariantCulture) & ")") &
+                   " | ep=" & If(EndPoint Is Nothing, "<null point>", "(" & EndPoint.X.ToString("0.###", System.Globalization.CultureInfo.InvariantCulture) & "," &
+                               EndPoint.Y.ToString("0.###", System.Globalization.CultureInfo.InvariantCulture) & ")")
         End Function
     End Class
 
