@@ -309,9 +309,9 @@ Partial Module RoboShaftDimensionHelper
 
         Dim nominalText As String = nominalDiameterMm.ToString("0.###", CultureInfo.InvariantCulture)
         ' Both a dot and a comma are accepted as the decimal sign. For 12.5 the pattern becomes
-        ' M\s*12[\.,]5(?!\d). The lookahead stops M1 from matching the text M12.
+        ' M\s*12[\.,]5(?![\.,]?\d). The lookahead stops M1 from matching the text M12 or M1.5.
         Dim nominalPattern As String = Regex.Escape(nominalText).Replace("\.", "[\.,]")
-        Dim pattern As String = "(?i)M\s*" & nominalPattern & "(?!\d)"
+        Dim pattern As String = "(?i)M\s*" & nominalPattern & "(?![\.,]?\d)"
 
         Try
             For Each dimensionObject As Object In sheet.DrawingDimensions.GeneralDimensions
