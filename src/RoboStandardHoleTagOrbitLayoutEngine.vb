@@ -457,7 +457,8 @@ Public Class RoboStandardHoleTagOrbitLayoutEngine
                 BuildRectFromContact(item, normalizedContactPoint, GetQuadrant(orbitCenter, normalizedContactPoint))
             ' Only override items take the predicted rectangle as their working box; the
             ' others keep the RangeBox Inventor reported.
-            If geometryOverride IsNot Nothing Then
+            If geometryOverride IsNot Nothing AndAlso geometryOverride.Center IsNot Nothing AndAlso
+               geometryOverride.Radius > 0.0001 Then
                 item.CurrentRect = CloneBox(initialWorkingRect)
             End If
 
