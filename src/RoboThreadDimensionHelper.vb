@@ -275,9 +275,9 @@ Module RoboThreadDimensionHelper
         Try
             Dim text As String = If(note.Text.Text, "")
 
-            ' This is a loose check: any text that contains the letter M or G, or UNC or UNF,
-            ' counts as a thread.
-            If text.IndexOf("M", StringComparison.OrdinalIgnoreCase) >= 0 Then
+            ' This is a loose check: any text that contains M followed by a number, the letter G,
+            ' or UNC or UNF, counts as a thread.
+            If System.Text.RegularExpressions.Regex.IsMatch(text, "\bM\s*\d", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                 Return True
             End If
 
@@ -819,7 +819,7 @@ Module RoboThreadDimensionHelper
             If String.IsNullOrWhiteSpace(bestCandidate.Text) Then Return False
 
             Dim outerGeometryIntent As GeometryIntent =
-            sheet.CreateGeometryIntent(outerCurve, PointIntentEnum.kCenterPointIntent)
+            sheet.CreateGeometryIntent(outerCurve)
 
             Dim diameterDim As DiameterGeneralDimension =
             sheet.DrawingDimensions.GeneralDimensions.AddDiameter(
