@@ -111,9 +111,10 @@ Public Class SuffixEditorWindow
             Try
                 Dim lines = System.IO.File.ReadAllLines(ofd.FileName, System.Text.Encoding.UTF8)
                 Dim newCollection As New ObservableCollection(Of SuffixRow)
-                For Each line In lines
+                For i = 0 To lines.Length - 1
+                    Dim line = lines(i)
                     ' Nie dodajemy pustej linii ani wiersza nagłówka Sufiks
-                    If line.Trim().Length = 0 OrElse line.StartsWith("Sufiks", StringComparison.OrdinalIgnoreCase) Then Continue For
+                    If line.Trim().Length = 0 OrElse (i = 0 AndAlso line.Trim().Equals("Sufiks", StringComparison.OrdinalIgnoreCase)) Then Continue For
                     newCollection.Add(New SuffixRow() With {.Suffix = line.Trim()})
                 Next
                 dgSuffixes.ItemsSource = newCollection
