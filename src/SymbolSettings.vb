@@ -499,11 +499,11 @@ Public Class SymbolSettings
     End Function
 
     ''' <summary>
-    ''' Cuts the name only before "x&lt;digits&gt;x&lt;digits&gt;" with no spaces or decimals. "A
-    ''' x50x20" gives "A", but "A x50.5x20" keeps the whole string as the name.
+    ''' Cuts the name before "x&lt;digits&gt;x&lt;digits&gt;", where sizes may use a comma or dot and
+    ''' spaces after each x. "A x50x20" and "A x50.5x20" both give "A".
     ''' </summary>
     Private Shared Function OczyszczNazwe(raw As String) As String
-        Dim m = System.Text.RegularExpressions.Regex.Match(raw.Trim(), "^(.*?)(?=x\d+x\d+|$)")
+        Dim m = System.Text.RegularExpressions.Regex.Match(raw.Trim(), "^(.*?)(?=x\s*\d+(?:[.,]?\d*)?x\s*\d+|$)")
         Return If(m.Success, m.Value.Trim(), raw.Trim())
     End Function
 
