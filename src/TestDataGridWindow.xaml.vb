@@ -140,6 +140,13 @@ Partial Public Class TestDataGridWindow
         dgTest.CommitEdit(DataGridEditingUnit.Cell, True)
         dgTest.CommitEdit(DataGridEditingUnit.Row, True)
 
+        Dim separators = New Char() {";"c, ","c}
+        If DirectCast(dgTest.ItemsSource, ObservableCollection(Of MaterialPropertyRow)).Any(
+            Function(r) If(r.Material, "").IndexOfAny(separators) >= 0 OrElse If(r.Obrobka, "").IndexOfAny(separators) >= 0) Then
+            MessageBox.Show("Nazwa materiału i obróbki nie może zawierać znaków ';' ani ','.", "Błąd", MessageBoxButton.OK, MessageBoxImage.Warning)
+            Return
+        End If
+
         Dim sb As New StringBuilder()
 
         For Each row As MaterialPropertyRow In DirectCast(dgTest.ItemsSource, ObservableCollection(Of MaterialPropertyRow))
