@@ -221,6 +221,7 @@ Public Class ThisRule_BOM
 
             Dim backupXmlPath As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "BOM_BACKUP_" & Guid.NewGuid().ToString("N") & ".xml")
             Dim hasBackupXml As Boolean = False
+            Dim tempPath As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "BOM_" & Guid.NewGuid().ToString("N") & ".xml")
 
             Try
                 ' The current customization is saved to a uniquely named temp file. It is restored
@@ -252,7 +253,6 @@ Public Class ThisRule_BOM
                 PrzestawNierozlaczneNaNormalne(oBom)
 
                 Dim resourceName As String = GetBomResourceNameForThisVersion()
-                Dim tempPath As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "BOM_" & Guid.NewGuid().ToString("N") & ".xml")
 
                 Using stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(resourceName)
                     ' A missing embedded template makes the method return False. The Finally block
@@ -339,6 +339,11 @@ Public Class ThisRule_BOM
 
                 Try
                     If System.IO.File.Exists(backupXmlPath) Then System.IO.File.Delete(backupXmlPath)
+                Catch
+                End Try
+
+                Try
+                    If System.IO.File.Exists(tempPath) Then System.IO.File.Delete(tempPath)
                 Catch
                 End Try
             End Try
@@ -594,11 +599,12 @@ Public Class ThisRule_BOM
             xlBook.Save()
 
         Catch
+            Throw
         Finally
             If xlBook IsNot Nothing Then
-                ' The workbook is closed with saving, even when the tidy-up stopped on an error in
-                ' the Try block.
-                Try : xlBook.Close(True) : Catch : End Try
+                ' The workbook is closed without saving. Every completed path in the Try block has
+                ' already saved it.
+                Try : xlBook.Close(False) : Catch : End Try
             End If
             If xlApp IsNot Nothing Then
                 Try : xlApp.Quit() : Catch : End Try
