@@ -69,6 +69,7 @@ Public Class ThisRule_IMAGE
     Private Sub SaveImageInternal(ByVal fullPath As String)
         Dim activeView As Inventor.View = _invApp.ActiveView
         Dim previousScheme As String = _invApp.ActiveColorScheme.Name
+        Dim previousBackground As BackgroundTypeEnum = _invApp.ColorSchemes.BackgroundType
         If IO.File.Exists(fullPath) Then IO.File.Delete(fullPath)
 
         ' The scheme is found only by the exact name "Prezentacja", unlike the partial matching in
@@ -83,15 +84,17 @@ Public Class ThisRule_IMAGE
         ' it was on before.
         If indicatorState Then _invApp.DisplayOptions.Show3DIndicator = False
 
-        With activeView.Camera
-            ' Fit and Apply come before the save so the whole model is framed in the picture.
-            .Fit() : .Apply()
-            .SaveAsBitmap(fullPath, 1300, 800)
-        End With
+        Try
+            With activeView.Camera
+                ' Fit and Apply come before the save so the whole model is framed in the picture.
+                .Fit() : .Apply()
+                .SaveAsBitmap(fullPath, 1300, 800)
+            End With
+        Finally
+            If indicatorState Then _invApp.DisplayOptions.Show3DIndicator = True
 
-        If indicatorState Then _invApp.DisplayOptions.Show3DIndicator = True
-
-        _invApp.ColorSchemes(previousScheme).Activate()
-        _invApp.ColorSchemes.BackgroundType = BackgroundTypeEnum.kGradientBackgroundType
+            _invApp.ColorSchemes(previousScheme).Activate()
+            _invApp.ColorSchemes.BackgroundType = previousBackground
+        End Try
     End Sub
 End Class
