@@ -41,9 +41,9 @@ Public Class ThisRule_ROBOCHANGEREFERENCE
                 oFileDlg.Filter = "Inventor Files (*.iam;*.ipt)|*.iam;*.ipt|All Files (*.*)|*.*"
                 oFileDlg.DialogTitle = "Select a New Model to Replace"
                 oFileDlg.InitialDirectory = _inventor.DesignProjectManager.ActiveDesignProject.WorkspacePath
-                ' With CancelError on, cancelling throws, and the outer empty Catch absorbs it.
+                ' With CancelError off, cancelling returns without throwing.
                 ' The empty-name check covers a dialog that returns without a file.
-                oFileDlg.CancelError = True
+                oFileDlg.CancelError = False
                 oFileDlg.ShowOpen()
 
                 If oFileDlg.FileName = "" Then
@@ -115,6 +115,7 @@ Public Class ThisRule_ROBOCHANGEREFERENCE
 
             Catch ex As Exception
                 ' --- CATCH ---
+                MsgBox("Wystąpił błąd: " & ex.Message & vbCrLf & "Widok mógł już zostać przepięty na nowy model.", vbCritical + vbOKOnly, "Błąd")
 
             End Try
         Finally
