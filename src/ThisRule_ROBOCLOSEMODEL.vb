@@ -30,11 +30,15 @@ Public Class ThisRule_ROBOCLOSEMODEL
         Dim oModelDoc As Document = CType(oSheet.DrawingViews(1).ReferencedDocumentDescriptor.ReferencedDocument, Document)
 
         ' Zapis rysunku
-        Call RoboSaveProxy.ExecuteSave(_invApp,
+        Dim wynik = RoboSaveProxy.ExecuteSave(_invApp,
                                        _invApp.DesignProjectManager.ActiveDesignProject.WorkspacePath,
                                        RoboFolders.DrawingsName,
                                        Regex.Replace(My.Settings.MaterialPropertiesList, "[;,]", ";"),
                                        Regex.Replace(My.Settings.AdditionalDrawingSuffixes, "[;,]", ";"))
+        ' Nothing is closed unless the drawing was saved.
+        If Not wynik.IsValid OrElse wynik.BrakBom OrElse wynik.BrakWBom OrElse wynik.BladZapisu Then
+            Exit Sub
+        End If
 
         ' Zamknięcie modelu powiązanego
         If Not oModelDoc Is Nothing Then
