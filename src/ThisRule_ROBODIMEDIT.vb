@@ -53,11 +53,11 @@ Public Class ThisRule_ROBODIMEDIT
             ' Opcje tolerancji
             Select Case selectedTemplate.ToleranceType
                 Case "Odchyłki"
-                    ' Dots become commas before CDbl, which parses with the current culture.
+                    ' Commas become dots before parsing with the invariant culture.
                     ' Dividing by 10 turns millimetres into the centimetres the Inventor API uses,
                     ' e.g. "0.05" gives 0.005. An empty or non-numeric value throws here.
-                    Dim GornaOdchyłka As Double = CDbl(selectedTemplate.TolUpper.Replace(".", ",")) / 10
-                    Dim DolnaOdchyłka As Double = CDbl(selectedTemplate.TolLower.Replace(".", ",")) / 10
+                    Dim GornaOdchyłka As Double = Double.Parse(selectedTemplate.TolUpper.Replace(",", "."), System.Globalization.CultureInfo.InvariantCulture) / 10
+                    Dim DolnaOdchyłka As Double = Double.Parse(selectedTemplate.TolLower.Replace(",", "."), System.Globalization.CultureInfo.InvariantCulture) / 10
                     drawingDimension.Tolerance.SetToDeviation(GornaOdchyłka, DolnaOdchyłka)
                 Case "Pasowanie"
                     ' Only one fit value is used, the upper one first. When both are empty, the
@@ -68,7 +68,7 @@ Public Class ThisRule_ROBODIMEDIT
                         drawingDimension.Tolerance.SetToFits(ToleranceTypeEnum.kLimitsFitsStackedTolerance, "", selectedTemplate.TolLower)
                     End If
                 Case "Symetria"
-                    Dim GornaOdchyłka As Double = CDbl(selectedTemplate.TolUpper.Replace(".", ",")) / 10
+                    Dim GornaOdchyłka As Double = Double.Parse(selectedTemplate.TolUpper.Replace(",", "."), System.Globalization.CultureInfo.InvariantCulture) / 10
                     drawingDimension.Tolerance.SetToSymmetric(GornaOdchyłka)
                 ' Any other tolerance type, including none, resets the dimension to its default
                 ' tolerance.
@@ -113,6 +113,7 @@ Public Class ThisRule_ROBODIMEDIT
                 pickingComponents = False
             End Try
         End While
+        highlightSet.Clear()
         Return selectedDimensions
     End Function
 
