@@ -636,7 +636,7 @@ Partial Public Class ThisRule_ROBOHOLE
 
         For Each fp As Inventor.FaceProxy In faces
             If fp Is Nothing Then Continue For
-            If fp.SurfaceType <> Inventor.SurfaceTypeEnum.kSphereSurface Then Continue For
+            If fp.SurfaceType <> Inventor.SurfaceTypeEnum.kConeSurface Then Continue For
 
             Dim coneEdge As Inventor.EdgeProxy = FindLargestCircularEdgeOnFaceNearAxis(fp, axisOrigin, 0.02)
             If coneEdge Is Nothing Then Continue For
