@@ -191,7 +191,7 @@ Partial Public Class ThisRule_ROBOHOLE
         targetFace As FaceProxy) As EdgeProxy
 
         If coneFace Is Nothing Then Return Nothing
-        If coneFace.SurfaceType <> SurfaceTypeEnum.kSphereSurface Then Return Nothing
+        If coneFace.SurfaceType <> SurfaceTypeEnum.kConeSurface Then Return Nothing
 
         Dim occ As ComponentOccurrence = Nothing
         Try
