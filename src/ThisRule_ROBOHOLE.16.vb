@@ -472,7 +472,9 @@ Partial Public Class ThisRule_ROBOHOLE
                     Catch
                         Try
                             tplDoc.Save()
-                        Catch
+                        Catch exSave As Exception
+                            JoinLog("EnsureRoboSpacerTemplatePreparedForActiveLibrary | SAVE FAIL | file=" & templatePath & " | ex=" & exSave.Message)
+                            Return True
                         End Try
                     End Try
                 End If
