@@ -221,7 +221,7 @@ Partial Public Class ThisRule_ROBOHOLE
 
             Try
                 If oldPartDoc IsNot Nothing Then
-                    oldPartDoc.Close(False)
+                    oldPartDoc.Close(True)
                 End If
             Catch
             End Try
