@@ -200,7 +200,7 @@ Partial Public Class ThisRule_ROBOHOLE
             candidates.FirstOrDefault(Function(x) x.LengthMm >= minRequiredLengthMm)
 
         If selected Is Nothing Then
-            selected = candidates.FirstOrDefault(Function(x) x.LengthMm > 0.0)
+            selected = candidates.FirstOrDefault(Function(x) x.LengthMm > 0.0 AndAlso x.LengthMm >= minRequiredLengthMm)
         End If
 
         JoinLogSep("PRZELOT SCREW RESOLUTION (MIN)")
