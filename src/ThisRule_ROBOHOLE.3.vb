@@ -583,8 +583,9 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim nearSeatFace As FaceProxy = Nothing
         Dim nearCenter As Point = Nothing
 
-        If Not TryResolveProjectionInsertEntryMountRefsClosestToTargetFace(
+        If Not TryResolveSlotInsertHostMountRefs(
         sourceFace,
+        sourceOcc,
         ctx.TargetFace,
         nearEdge,
         nearSeatFace,
