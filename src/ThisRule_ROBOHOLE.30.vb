@@ -604,11 +604,11 @@ Partial Public Class ThisRule_ROBOHOLE
 
                 For Each oSlotEdge As Edge In oEdges
                     Dim oProjectedEntity As Inventor.SketchEntity = oFirstSketch.AddByProjectingEntity(oSlotEdge)
-                    oProjectedEntity.Construction = False
                     If oProjectedEntity Is Nothing Then
                         MsgBox("Nie udało się zrzutować krawędzi.")
                         Exit Sub
                     End If
+                    oProjectedEntity.Construction = False
                 Next
             End If
         Next
