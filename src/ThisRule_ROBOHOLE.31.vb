@@ -545,8 +545,8 @@ Partial Public Class ThisRule_ROBOHOLE
                 ' W trybie fasolka: fasolki powstają z otworów, więc nie filtrujemy
                 ' PCD/kluczy - walidujemy jedynie obecność otworów.
                 If ContainsHoles(sourceFace) OrElse ContainsOuterCircle(sourceFace) Then
-                    ' Plain Add, so clicking the same face twice lists it twice.
-                    _sourcePickList.Add(sourceFace)
+                    ' Clicking the same face twice keeps a single entry in the list.
+                    AddFaceProxyUnique(_sourcePickList, sourceFace)
                     HighlightAcceptedSourceFace(sourceFace)
                 Else
                     MsgBox("W trybie FASOLKA wybierz powierzchnię z OTWORAMI (fasolki powstaną z otworów).",
@@ -561,7 +561,7 @@ Partial Public Class ThisRule_ROBOHOLE
                                                     ContainsOuterCircle(sourceFace) OrElse
                                                     ContainsSlots(sourceFace)
                 If canAcceptPcdSource OrElse ContainsKlucze(sourceFace) Then
-                    _sourcePickList.Add(sourceFace)
+                    AddFaceProxyUnique(_sourcePickList, sourceFace)
                     HighlightAcceptedSourceFace(sourceFace)
                 Else
                     MsgBox("Na tej powierzchni nie ma otworów ani fasolek ani okrągłego obrysu.",
