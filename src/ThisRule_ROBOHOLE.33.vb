@@ -550,9 +550,6 @@ Partial Public Class ThisRule_ROBOHOLE
                                     If OfSlotProf IsNot Nothing Then
                                         Prof2Of.Add(OfSlotProf)
                                     End If
-                                    If OfSlotProf IsNot Nothing Then
-                                        Prof2Of.Add(OfSlotProf)
-                                    End If
                                 End If
                             End If
 
