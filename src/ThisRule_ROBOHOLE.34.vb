@@ -454,10 +454,14 @@ Partial Public Class ThisRule_ROBOHOLE
         _projectionInsertWaitingForTargetAfterCylinders = False
 
         Try
-            ' The previous highlight set is cleared before it is replaced, so its faces do not
-            ' stay lit.
+            ' The previous highlight sets are cleared before they are replaced, so their faces and
+            ' edges do not stay lit.
             If _projectionInsertCylinderFirstHighlight IsNot Nothing Then
                 _projectionInsertCylinderFirstHighlight.Clear()
+            End If
+
+            If _projectionInsertCylinderFirstEdgeHighlight IsNot Nothing Then
+                _projectionInsertCylinderFirstEdgeHighlight.Clear()
             End If
 
             _projectionInsertCylinderFirstHighlight = CType(ThisApplication.ActiveDocument, Document).CreateHighlightSet()
