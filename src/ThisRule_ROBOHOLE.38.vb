@@ -15,15 +15,16 @@ Partial Public Class ThisRule_ROBOHOLE
 
         ' Only unresolved items are collected: no catalog match or a non-positive length, a window
         ' resolution present, and a decision not yet accepted. They are grouped by kind,
-        ' normalized primary and binding name, compared trimmed and upper-case, so that one answer
-        ' from the user covers every item sharing that key.
+        ' normalized primary and binding name, compared trimmed and upper-case, and by window
+        ' decision, length window and shorter match, so that one answer from the user covers
+        ' every item sharing that key.
         Dim groups =
             resolvedFasteners _
             .Where(Function(x) x IsNot Nothing) _
             .Where(Function(x) x.CatalogMatch Is Nothing OrElse x.CatalogLengthMm <= 0.0) _
             .Where(Function(x) x.WindowResolution IsNot Nothing) _
             .Where(Function(x) Not IsJoinCatalogWindowDecisionAccepted(x.WindowResolution)) _
-            .GroupBy(Function(x) BuildJoinCatalogConflictGroupKey(x)) _
+            .GroupBy(Function(x) BuildJoinCatalogConflictGroupKey(x) & "|" & BuildJoinCatalogConflictResolutionKey(x)) _
             .ToList()
 
         If groups.Count = 0 Then
@@ -388,6 +389,22 @@ Partial Public Class ThisRule_ROBOHOLE
         Return req.Kind.ToString() & "|" &
            If(item.PrimaryNormalized, "").Trim().ToUpperInvariant() & "|" &
            If(item.BindingDisplayName, "").Trim().ToUpperInvariant()
+    End Function
+
+    Private Function BuildJoinCatalogConflictResolutionKey(item As RoboJoinResolvedFastener) As String
+        If item Is Nothing OrElse item.WindowResolution Is Nothing Then Return "NO_RES"
+
+        Dim ci = System.Globalization.CultureInfo.InvariantCulture
+        Dim windowText As String = "NO_LEN"
+        If item.SourceFastenerRequest IsNot Nothing AndAlso item.SourceFastenerRequest.Length IsNot Nothing Then
+            Dim len = item.SourceFastenerRequest.Length
+            windowText = len.MinCatalogLengthMm.ToString("R", ci) & "/" &
+                len.PreferredCatalogLengthMm.ToString("R", ci) & "/" &
+                len.MaxCatalogLengthMm.ToString("R", ci)
+        End If
+
+        Return item.WindowResolution.Decision.ToString() & "|" & windowText & "|" &
+           BuildJoinCatalogAlternativeShortText(item.WindowResolution.BestShorterMatch)
     End Function
 
     ''' <summary>
