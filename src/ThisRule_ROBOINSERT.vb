@@ -372,6 +372,7 @@ Public Class ThisRule_ROBOINSERT
 
         ' czyścimy kolory
         Try : hs.Clear() : Catch : End Try
+        Try : hs.Delete() : Catch : End Try
 
         Return list
     End Function
