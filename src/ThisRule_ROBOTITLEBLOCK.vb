@@ -219,7 +219,8 @@ Public Class ThisRule_ROBOTITLEBLOCK
                     End Try
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox("Nie udało się zapisać rysunku: " & ex.Message, MsgBoxStyle.Exclamation)
         End Try
     End Sub
 
@@ -244,7 +245,12 @@ Public Class ThisRule_ROBOTITLEBLOCK
         ' Only the first view of the first sheet decides the type. With no sheets, no views or an
         ' unresolved reference, the type falls back to part.
         If doc.Sheets.Count = 0 OrElse doc.Sheets(1).DrawingViews.Count = 0 Then Return TypSymbolu.part
-        Dim partDef = TryCast(doc.Sheets(1).DrawingViews(1).ReferencedDocumentDescriptor.ReferencedDocument, Inventor.Document)
+        Dim partDef As Inventor.Document = Nothing
+        Try
+            partDef = TryCast(doc.Sheets(1).DrawingViews(1).ReferencedDocumentDescriptor.ReferencedDocument, Inventor.Document)
+        Catch
+            partDef = Nothing
+        End Try
         If partDef Is Nothing Then Return TypSymbolu.part
 
         Select Case partDef.DocumentType
