@@ -265,6 +265,7 @@ Public Class ThisRule_SheetUp
         Else
             ' Otherwise the existing ISO views are moved. The second one is removed when the
             ' new layout has no place for it.
+            Dim doUsuniecia As New List(Of DrawingView)()
             For Each view As DrawingView In sheet.DrawingViews
                 Dim viewName As String = If(view.Name, String.Empty).ToUpperInvariant()
                 If viewName = "WIDOK ISO" Then view.Position = param.PozycjaWidokuISO
@@ -272,9 +273,12 @@ Public Class ThisRule_SheetUp
                     If param.PozycjaWidokuISO2 IsNot Nothing Then
                         view.Position = param.PozycjaWidokuISO2
                     Else
-                        view.Delete()
+                        doUsuniecia.Add(view)
                     End If
                 End If
+            Next
+            For Each view As DrawingView In doUsuniecia
+                view.Delete()
             Next
         End If
     End Sub
