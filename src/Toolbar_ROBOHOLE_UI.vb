@@ -490,6 +490,8 @@ Partial Public Class Toolbar_ROBOHOLE
                     If _comboBoxGniazdo IsNot Nothing Then _comboBoxGniazdo.Visible = False
                     If _checkboxThroughHoles IsNot Nothing Then _checkboxThroughHoles.Visible = False
                     If _comboBoxFasolka IsNot Nothing Then _comboBoxFasolka.Visible = False
+                    If _comboBoxSlotWidth IsNot Nothing Then _comboBoxSlotWidth.Visible = False
+                    If _valueEditorCustomWidth IsNot Nothing Then _valueEditorCustomWidth.Visible = False
                     If _checkboxOtwInsertFasteners IsNot Nothing Then _checkboxOtwInsertFasteners.Visible = False
                     If _checkboxFasolkaInsertFasteners IsNot Nothing Then _checkboxFasolkaInsertFasteners.Visible = False
                     If _lblMethod IsNot Nothing Then _lblMethod.Visible = False
