@@ -138,6 +138,7 @@ Public Class UstawienieHoleTagKonturu
 
 
             ' Na nowo pobieramy pozycje, by mieć pewność, że uwzględniamy wszystkie wprowadzone zmiany
+            If currentTagData.Tag.Leader Is Nothing OrElse Not currentTagData.Tag.Leader.HasRootNode Then Continue For
             Dim rootPoint As Inventor.Point2d = currentTagData.Tag.Leader.RootNode.Position
             Dim boxTag As Inventor.Box2d = currentTagData.Tag.RangeBox
             ' Sprawdzamy kolizję taga oraz to, czy root point leadera nie leży w przeszkodzie
