@@ -110,6 +110,8 @@ Partial Public Class UtworzWidoki
         Dim oSheetViews As DrawingViews = oSheet.DrawingViews
         Dim lewyOtwory As Boolean = False
         Dim prawyOtwory As Boolean = False
+        Dim lewyPominiety As Boolean = False
+        Dim prawyPominiety As Boolean = False
         Dim hasLeftRightPair As Boolean = ListaWidokow.Contains("WIDOK PRAWY") AndAlso ListaWidokow.Contains("WIDOK LEWY")
         ' The placeholder is used when no view is to be kept, so the comparisons at the end never
         ' match WIDOK PRAWY or WIDOK LEWY.
@@ -144,11 +146,16 @@ Partial Public Class UtworzWidoki
 
                 If Not keep Then
                     If zablokujUsuniecie Then
-                        ' Uses the opposite side's flag as set so far in the loop. The outcome
-                        ' therefore depends on the order of ListaWidokow: the side met first is
-                        ' always spared, because its partner has not been checked yet.
-                        If oView.Name = "WIDOK PRAWY" AndAlso Not lewyOtwory Then Continue For
-                        If oView.Name = "WIDOK LEWY" AndAlso Not prawyOtwory Then Continue For
+                        ' Uses the opposite side's flag as set so far in the loop. A side spared
+                        ' here is marked after the loop if its partner turns out to have features.
+                        If oView.Name = "WIDOK PRAWY" AndAlso Not lewyOtwory Then
+                            prawyPominiety = True
+                            Continue For
+                        End If
+                        If oView.Name = "WIDOK LEWY" AndAlso Not prawyOtwory Then
+                            lewyPominiety = True
+                            Continue For
+                        End If
                     End If
 
                     Try
@@ -161,6 +168,14 @@ Partial Public Class UtworzWidoki
                 End If
             Next
         Next
+
+        If zablokujUsuniecie Then
+            Try
+                If prawyPominiety AndAlso lewyOtwory Then DoUsuniecia.Add("WIDOK PRAWY")
+                If lewyPominiety AndAlso prawyOtwory Then DoUsuniecia.Add("WIDOK LEWY")
+            Catch
+            End Try
+        End If
 
         ' When neither side view has features, only one of the pair is marked: the first one found
         ' on the sheet that is neither protected nor keepName. The other stays, so the drawing
