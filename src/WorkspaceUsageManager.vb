@@ -159,9 +159,10 @@ Public NotInheritable Class WorkspaceUsageManager
             Try
                 ' GetProcessById throws when no process has that id. The catch treats that case as
                 ' dead.
-                Dim p = Process.GetProcessById(lockPid)
-                ' The name check makes a PID reused by another program count as dead.
-                isAlive = Not p.HasExited AndAlso p.ProcessName.Equals("Inventor", StringComparison.OrdinalIgnoreCase)
+                Using p = Process.GetProcessById(lockPid)
+                    ' The name check makes a PID reused by another program count as dead.
+                    isAlive = Not p.HasExited AndAlso p.ProcessName.Equals("Inventor", StringComparison.OrdinalIgnoreCase)
+                End Using
             Catch
                 isAlive = False
             End Try
@@ -212,8 +213,9 @@ Public NotInheritable Class WorkspaceUsageManager
 
             Dim alive As Boolean = False
             Try
-                Dim p = Process.GetProcessById(pid2)
-                alive = Not p.HasExited AndAlso p.ProcessName.Equals("Inventor", StringComparison.OrdinalIgnoreCase)
+                Using p = Process.GetProcessById(pid2)
+                    alive = Not p.HasExited AndAlso p.ProcessName.Equals("Inventor", StringComparison.OrdinalIgnoreCase)
+                End Using
             Catch
                 alive = False
             End Try
