@@ -624,10 +624,12 @@ Public Class Wymiarowanie
         Dim objects As Object = Nothing
         Dim endPosition As Object = Nothing
         compDef.GetEndOfPartPosition(objects, endPosition)
+        Dim poKoncuCzesci As Boolean = False
 
         For Each feature As PartFeature In pf
             ' Tylko features przed aktualną pozycją końca części
-            If feature Is objects Then Exit For
+            If poKoncuCzesci Then Exit For
+            If feature Is objects Then poKoncuCzesci = True
             If TypeOf feature Is HoleFeature Then
                 Dim holeFeat = CType(feature, HoleFeature)
                 If holeFeat.Suppressed Then Continue For
