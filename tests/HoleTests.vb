@@ -215,7 +215,7 @@ Public Class HoleTests
 
         Dim unknown = map.Resolve(0.71, False)
         Assert.Equal("UNKNOWN", unknown.HoleType)
-        Assert.Equal(7.1, unknown.KeyDiameter, 6)
+        Assert.Equal(0.71, unknown.KeyDiameter, 6)
         Assert.Equal(0.71, unknown.TargetDiameter, 6)
     End Sub
 
