@@ -173,7 +173,7 @@ Friend Module RoboOuterDimensionHelper
                 outerRadiusRaw = outerCurve.CenterPoint.DistanceTo(outerCurve.MidPoint)
             End If
 
-            Dim outerIntent As GeometryIntent = activeSheet.CreateGeometryIntent(outerCurve, PointIntentEnum.kCenterPointIntent)
+            Dim outerIntent As GeometryIntent = activeSheet.CreateGeometryIntent(outerCurve)
 
             ' Copy keeps the intent's own point unmoved.
             Dim startPoint = shaftIntent.PointOnSheet.Copy()
