@@ -694,6 +694,18 @@ Public Class DrawingRunTests
         Dim c = sheet.DrawingViews.Cast(Of DrawingView)().Single(Function(v) v.Name = "C")
         Dim ordinates = dims.OrdinateDimensionSets.Cast(Of OrdinateDimensionSet)().Single().Members.Cast(Of OrdinateDimension)()
         Assert.Equal({"C 0", "C 6"}, ordinates.Select(Function(m) CType(CType(m.Intent, GeometryIntent).Geometry, DrawingCurve).Parent.Name & " " & Math.Round((CType(CType(m.Intent, GeometryIntent).PointOnSheet, Point2d).X - c.Left) / c.Scale, 6)))
+
+        ' W3, the same with a Ø5 x 10 mm hole beside the axial one (at x 9, y 9 mm): C does not cross it, so section A shows it.
+        Dim w3 = SteppedShaft(0, 1), d3 = w3.ComponentDefinition, end3 = CType(d3.SurfaceBodies(1).Faces, IEnumerable).Cast(Of Face)().First(Function(f) TypeOf f.Geometry Is Plane AndAlso f.Geometry.Normal.Z < -0.5)
+        Dim s3 As PlanarSketch = d3.Sketches.Add(end3)
+        d3.Features.HoleFeatures.AddDrilledByDistanceExtent(_app.TransientObjects.CreateObjectCollection({s3.SketchPoints.Add(s3.ModelToSketchSpace(tg.CreatePoint(0, 0, 0)))}), 0.85, 2, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        d3.Features.HoleFeatures.AddDrilledByDistanceExtent(_app.TransientObjects.CreateObjectCollection({s3.SketchPoints.Add(s3.ModelToSketchSpace(tg.CreatePoint(0.9, 0.9, 0)))}), 0.5, 1, PartFeatureExtentDirectionEnum.kPositiveExtentDirection)
+        w3.PropertySets("Design Tracking Properties")("Part Number").Value = "W3"
+        w3.SaveAs(Path.Combine(_ws, "W3.ipt"), False)
+        Assembly("Z10", w3)
+        RoboDraw(w3, end3)
+        Dim names = CType(New Inventor.Application().Documents.Open(Path.Combine(_ws, RoboFolders.DrawingsName, "W3.idw")), DrawingDocument).Sheets(1).DrawingViews.Cast(Of DrawingView)().Select(Function(v) v.Name).ToList()
+        Assert.Equal({"WIDOK1", "WIDOK PRAWY", "C", "A"}, names.Where(Function(n) Not n.StartsWith("WIDOK ISO")))
     End Sub
 
     ' MASS DRAW in automatic mode, ExecuteOperation's steps between its spinner calls, on an assembly of four stepped
