@@ -172,9 +172,12 @@ Partial Public Class ROBO_LIBRARY_Browser
         ' occurrences missing from this set count as newly placed.
         pendingIamExistingRootNames = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each oc As ComponentOccurrence In asmDef.Occurrences
-            If String.Equals(oc.Definition.Document.FullFileName, rootTargetIamPath, StringComparison.OrdinalIgnoreCase) Then
-                pendingIamExistingRootNames.Add(oc.Name)
-            End If
+            Try
+                If String.Equals(oc.Definition.Document.FullFileName, rootTargetIamPath, StringComparison.OrdinalIgnoreCase) Then
+                    pendingIamExistingRootNames.Add(oc.Name)
+                End If
+            Catch
+            End Try
         Next
 
         ' Marks a placement in progress. HandleAfterPlace_IAM clears it first thing.
@@ -265,11 +268,14 @@ Partial Public Class ROBO_LIBRARY_Browser
             Dim existBefore As New HashSet(Of String)(pendingIamExistingRootNames, StringComparer.OrdinalIgnoreCase)
 
             For Each oc As ComponentOccurrence In asmDef.Occurrences
-                If String.Equals(oc.Definition.Document.FullFileName, pendingRootIamPath, StringComparison.OrdinalIgnoreCase) Then
-                    If Not existBefore.Contains(oc.Name) Then
-                        newRootOccs.Add(oc)
+                Try
+                    If String.Equals(oc.Definition.Document.FullFileName, pendingRootIamPath, StringComparison.OrdinalIgnoreCase) Then
+                        If Not existBefore.Contains(oc.Name) Then
+                            newRootOccs.Add(oc)
+                        End If
                     End If
-                End If
+                Catch
+                End Try
             Next
 
             If newRootOccs.Count = 0 Then
@@ -604,12 +610,15 @@ Partial Public Class ROBO_LIBRARY_Browser
         ' Wykrywaj wyłącznie NOWO WSTAWIONE occurrence z naszym iptTargetPath,
         ' z pominięciem tych już istniejących przed Place' (jeżeli using AddComponent nie tworzy nowych to to będzie main)
         For Each oc As ComponentOccurrence In asmDef.Occurrences
-            If String.Equals(oc.Definition.Document.FullFileName, pendingIptPath, StringComparison.OrdinalIgnoreCase) Then
-                ' With no recorded names, every occurrence of the part counts as new.
-                If pendingIptExistingNames Is Nothing OrElse Not pendingIptExistingNames.Contains(oc.Name) Then
-                    newOccs.Add(oc)
+            Try
+                If String.Equals(oc.Definition.Document.FullFileName, pendingIptPath, StringComparison.OrdinalIgnoreCase) Then
+                    ' With no recorded names, every occurrence of the part counts as new.
+                    If pendingIptExistingNames Is Nothing OrElse Not pendingIptExistingNames.Contains(oc.Name) Then
+                        newOccs.Add(oc)
+                    End If
                 End If
-            End If
+            Catch
+            End Try
         Next
         If newOccs.Count = 0 Then Return
 
