@@ -173,9 +173,10 @@ Public Class OknoRegionTextEditor
     End Sub
 
     Private Function ZbudujSegment(symbolName As String, widthText As String, heightText As String) As String
-        ' For example, "Arrow", "12,5" and "8" give "Arrowx12,5x8". Rozbij splits this back with
-        ' its regex.
-        Return $"{symbolName.Trim()}x{widthText.Trim()}x{heightText.Trim()}"
+        ' For example, "Arrow", "12,5" and "8" give "Arrowx12.5x8". Rozbij splits this back with
+        ' its regex. A decimal comma is written as a dot, since ',' separates the fields of
+        ' TemplateBindingList, where this text is stored.
+        Return $"{symbolName.Trim()}x{widthText.Trim().Replace(",", ".")}x{heightText.Trim().Replace(",", ".")}"
     End Function
 
     Private Function Sprawdz(cbSym As ComboBox, tW As TextBox, tH As TextBox, nazwa As String) As SymbolValidationResult
@@ -195,7 +196,7 @@ Public Class OknoRegionTextEditor
 
         Dim w, hVal As Double
         ' Commas become dots so that both decimal separators parse under the invariant culture:
-        ' "12,5" becomes 12.5. The parsed numbers are not kept, and the text is stored as typed.
+        ' "12,5" becomes 12.5. The parsed numbers are not kept; the text is stored with a dot.
         If Not Double.TryParse(strW.Replace(",", "."), NumberStyles.Any, CultureInfo.InvariantCulture, w) OrElse
                  Not Double.TryParse(strH.Replace(",", "."), NumberStyles.Any, CultureInfo.InvariantCulture, hVal) Then
             MsgBox($"Szerokość i wysokość symbolu {nazwa} muszą być liczbami.", MsgBoxStyle.Exclamation)
