@@ -83,6 +83,10 @@ Public Class LibraryTests
         Assert.True(LibrarySecurity.IsPasswordConfigured(libPath))
         Assert.True(LibrarySecurity.VerifyAdminPassword(libPath, "tajne"))
         Assert.False(LibrarySecurity.VerifyAdminPassword(libPath, "Tajne"))
+        ' A library another user holds open is not taken for one without a password.
+        Using New FileStream(libPath, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Assert.Throws(Of IOException)(Function() LibrarySecurity.IsPasswordConfigured(libPath))
+        End Using
         ' The items survive the edit of security.json.
         Assert.Single(LibraryRepository.ReadItems(libPath))
 
