@@ -259,7 +259,7 @@ Public Class DrawingJobsTests
     End Sub
 
     ' CLOSE MODEL: the drawing goes through ROBO SAVE (saved as <DrawingsName>\<Part Number>.idw), then the
-    ' model it shows is closed and the drawing itself is closed.
+    ' model it shows is closed and the drawing itself is closed; a drawing the save refuses stays open.
     <Fact>
     Public Sub CloseModelSavesTheDrawingThenClosesItsModelAndItself()
         Dim drawing = AssemblyDrawing("Z100")
@@ -272,6 +272,10 @@ Public Class DrawingJobsTests
         Dim reopened = CType(_app.Documents.Open(saved, False), DrawingDocument)
         Assert.Equal("Z100", reopened.PropertySets("Inventor User Defined Properties")("NAZWA").Value)
         Assert.Equal("Z100", reopened.PropertySets("Design Tracking Properties")("Part Number").Value)
+        ' A part drawing ROBO SAVE does not save (no BOM.xls here) is not closed, nor is its model.
+        Dim partDrawing = PartWithDrawing("P110")
+        Call New ThisRule_ROBOCLOSEMODEL(_app).Start()
+        Assert.True(partDrawing.Open AndAlso CType(partDrawing.ActiveSheet.DrawingViews(1).ReferencedDocumentDescriptor.ReferencedDocument, Document).Open)
     End Sub
 
     ' TITLE BLOCK FIX: a drawing with the expected title block but no PD symbol gets the assembly's PD symbol
@@ -428,7 +432,7 @@ Public Class DrawingJobsTests
     End Sub
 
     ' DIM EDIT: the dimensions picked until ESC get the template chosen from DimFullTextList: its text, and
-    ' its deviations turned from mm into cm (read with the users' Polish decimal comma), or a fit's upper value.
+    ' its deviations turned from mm into cm (read alike under a decimal comma or dot), or a fit's upper value.
     <Fact>
     Public Sub DimEditGivesThePickedDimensionsTheTemplatesTextAndTolerance()
         Dim saved = MySettings.Default.DimFullTextList, culture = Threading.Thread.CurrentThread.CurrentCulture
@@ -459,6 +463,10 @@ Public Class DrawingJobsTests
             Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(0))
             Assert.All(dims, Sub(d) Assert.Equal({"2x <DimensionValue/>", "0,01", "-0,005"},
                                                  {CStr(d.Text.FormattedText), CStr(d.Tolerance.Upper), CStr(d.Tolerance.Lower)}))
+            ' The same deviations on a system whose decimal separator is a dot.
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+            Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(0))
+            Assert.All(dims, Sub(d) Assert.Equal({0.01, -0.005}, {Math.Round(CDbl(d.Tolerance.Upper), 6), Math.Round(CDbl(d.Tolerance.Lower), 6)}))
             Krok(rule, "ZastosujSzablon", picked, DimTemplate.WczytajZUstawien()(1))
 
             Assert.All(dims, Sub(d) Assert.Equal({"A;B <DimensionValue/>", "H7"}, {CStr(d.Text.FormattedText), CStr(d.Tolerance.HoleTolerance)}))
