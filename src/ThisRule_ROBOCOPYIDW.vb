@@ -464,7 +464,12 @@ Public Class ThisRule_ROBOCOPYIDW
         '#####################################################################################
         ' 4. Pobierz referencyjny dokument Inventor
         '#####################################################################################
-        Dim inventorRefDoc As Document = TryCast(doc.Sheets(1).DrawingViews(1).ReferencedDocumentDescriptor.ReferencedDocument, Document)
+        Dim inventorRefDoc As Document = Nothing
+        Try
+            inventorRefDoc = TryCast(doc.Sheets(1).DrawingViews(1).ReferencedDocumentDescriptor.ReferencedDocument, Document)
+        Catch
+            inventorRefDoc = Nothing
+        End Try
         ' Without a view or a referenced model, the drawing is treated as a part.
         If inventorRefDoc Is Nothing Then
             ' brak modelu → części
