@@ -150,25 +150,33 @@ Public Class OknoRegionTextEditor
 
         If walidacjaPart = SymbolValidationResult.Valid Then
             segmenty.Add(ZbudujSegment(cbInputPart.Text, txtWidthPart.Text, txtHeightPart.Text))
+        Else
+            segmenty.Add("")
         End If
         If walidacjaAssy = SymbolValidationResult.Valid Then
             segmenty.Add(ZbudujSegment(cbInputAssy.Text, txtWidthAssy.Text, txtHeightAssy.Text))
+        Else
+            segmenty.Add("")
         End If
         If walidacjaSheetMetal = SymbolValidationResult.Valid Then
             segmenty.Add(ZbudujSegment(cbInputSheetMetal.Text, txtWidthSheetMetal.Text, txtHeightSheetMetal.Text))
         End If
 
-        ' Empty sections are left out, so the joined text holds only the filled sections, in part,
-        ' assembly, sheet metal order.
+        ' Empty sections keep their place as blank segments, in part, assembly, sheet metal order;
+        ' only trailing empty sections are left out.
+        While segmenty.Count > 0 AndAlso segmenty(segmenty.Count - 1) = ""
+            segmenty.RemoveAt(segmenty.Count - 1)
+        End While
         EnteredText = String.Join("|", segmenty)
         DialogResult = True
         Close()
     End Sub
 
     Private Function ZbudujSegment(symbolName As String, widthText As String, heightText As String) As String
-        ' For example, "Arrow", "12,5" and "8" give "Arrowx12,5x8". Rozbij splits this back with
-        ' its regex.
-        Return $"{symbolName.Trim()}x{widthText.Trim()}x{heightText.Trim()}"
+        ' For example, "Arrow", "12,5" and "8" give "Arrowx12.5x8". Rozbij splits this back with
+        ' its regex. A decimal comma is written as a dot, since ',' separates the fields of
+        ' TemplateBindingList, where this text is stored.
+        Return $"{symbolName.Trim()}x{widthText.Trim().Replace(",", ".")}x{heightText.Trim().Replace(",", ".")}"
     End Function
 
     Private Function Sprawdz(cbSym As ComboBox, tW As TextBox, tH As TextBox, nazwa As String) As SymbolValidationResult
@@ -188,7 +196,7 @@ Public Class OknoRegionTextEditor
 
         Dim w, hVal As Double
         ' Commas become dots so that both decimal separators parse under the invariant culture:
-        ' "12,5" becomes 12.5. The parsed numbers are not kept, and the text is stored as typed.
+        ' "12,5" becomes 12.5. The parsed numbers are not kept; the text is stored with a dot.
         If Not Double.TryParse(strW.Replace(",", "."), NumberStyles.Any, CultureInfo.InvariantCulture, w) OrElse
                  Not Double.TryParse(strH.Replace(",", "."), NumberStyles.Any, CultureInfo.InvariantCulture, hVal) Then
             MsgBox($"Szerokość i wysokość symbolu {nazwa} muszą być liczbami.", MsgBoxStyle.Exclamation)
@@ -240,14 +248,22 @@ Public Class OknoRegionTextEditor
 
         Dim prevSilentOp As Boolean = False
         Dim libDoc As Inventor.Document = Nothing
+        Dim alreadyOpen As Boolean = False
         Try
             ' Unikaj czerwonych powiadomień "naprawiania" / "replace references" przy otwieraniu idw.
             Try : prevSilentOp = _invApp.SilentOperation : Catch : End Try
             Try : _invApp.SilentOperation = True : Catch : End Try
 
-            libDoc = OpenDocumentInvisible(libPath)
+            For Each openDoc As Inventor.Document In _invApp.Documents
+                If String.Equals(openDoc.FullFileName, Path.GetFullPath(libPath), StringComparison.OrdinalIgnoreCase) Then
+                    libDoc = openDoc
+                    alreadyOpen = True
+                    Exit For
+                End If
+            Next
+            If libDoc Is Nothing Then libDoc = OpenDocumentInvisible(libPath)
             Dim drwDoc = TryCast(libDoc, Inventor.DrawingDocument)
-            ' The Return still runs Finally, which closes a document that is not a drawing.
+            ' The Return still runs Finally, which closes a document opened here that is not a drawing.
             If drwDoc Is Nothing Then Return
 
             Dim tmp As New List(Of String)
@@ -279,7 +295,7 @@ Public Class OknoRegionTextEditor
         Finally
             ' Zamknij plik biblioteki, nie zapisując - tylko odczyt.
             Try
-                If libDoc IsNot Nothing Then libDoc.Close(False)
+                If libDoc IsNot Nothing AndAlso Not alreadyOpen Then libDoc.Close(False)
             Catch
             End Try
             Try : _invApp.SilentOperation = prevSilentOp : Catch : End Try
