@@ -54,12 +54,12 @@ Partial Public Class ThisRule_ROBOHOLE
                     holeFeature = ExecutePlainThroughHoleWithFit(ctx.TargetDefinition, holePoints, dia_cm, cleanFit)
                 End If
             Else
-                Dim depth_cm As Double = 0.0R
-                If ctx.Req IsNot Nothing Then depth_cm = ctx.Req.DowelDepthMm
+                Dim depthMm As Double = 0.0R
+                If ctx.Req IsNot Nothing Then depthMm = ctx.Req.DowelDepthMm
 
                 ' A missing ctx.Req leaves the depth at 0, so a blind dowel hole stops here with a
                 ' message instead of being created with no depth.
-                If depth_cm <= 0.0R Then
+                If depthMm <= 0.0R Then
                     MsgBox("JOIN MODE: dla ślepego otworu pod kołek głębokość ↓KOŁEK musi być > 0.",
                        MsgBoxStyle.Exclamation,
                        "JOIN MODE")
@@ -67,9 +67,9 @@ Partial Public Class ThisRule_ROBOHOLE
                 End If
 
                 If String.IsNullOrWhiteSpace(cleanFit) Then
-                    holeFeature = ExecutePlainBlindHole(ctx.TargetDefinition, holePoints, dia_cm, depth_cm)
+                    holeFeature = ExecutePlainBlindHole(ctx.TargetDefinition, holePoints, dia_cm, depthMm)
                 Else
-                    holeFeature = ExecutePlainBlindHoleWithFit(ctx.TargetDefinition, holePoints, dia_cm, depth_cm, cleanFit)
+                    holeFeature = ExecutePlainBlindHoleWithFit(ctx.TargetDefinition, holePoints, dia_cm, depthMm, cleanFit)
                 End If
             End If
 

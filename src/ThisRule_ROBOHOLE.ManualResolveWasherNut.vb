@@ -144,17 +144,17 @@ Partial Public Class ThisRule_ROBOHOLE
 
         ' The resolver is queried with a tenth of the edge diameter, so an edge of 9 looks up 0.9;
         ' the log and nominal resolution still use the raw edge value.
-        Dim lookupMm As Double = edgeDiameterMm / 10.0
+        Dim lookupCm As Double = edgeDiameterMm / 10.0
 
         ' Exact lookup comes first and wins; the range lookup is tried only when the exact result
         ' is rejected, and resolvedFromRange reports which one was used.
-        Dim rrExact As HoleResolveResult = resolver.Resolve(lookupMm, False)
+        Dim rrExact As HoleResolveResult = resolver.Resolve(lookupCm, False)
         If TryUseManualClearanceResolveResult(rrExact, edgeDiameterMm, threadText, nominalMm, holeType) Then
             resolvedFromRange = False
             Return True
         End If
 
-        Dim rrRange As HoleResolveResult = resolver.Resolve(lookupMm, True)
+        Dim rrRange As HoleResolveResult = resolver.Resolve(lookupCm, True)
         If TryUseManualClearanceResolveResult(rrRange, edgeDiameterMm, threadText, nominalMm, holeType) Then
             resolvedFromRange = True
             Return True
