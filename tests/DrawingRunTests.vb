@@ -4,7 +4,7 @@ Imports EVTAVO
 Imports EVTAVO.My
 Imports Inventor
 
-' ROBO DRAW, MASS DRAW and COPY IDW from model to saved drawing (issue 17): the entries' steps, as they
+' ROBO DRAW, MASS DRAW and COPY IDW from model to saved drawing: the entries' steps, as they
 ' call them, on plates made with the stand-in's features, a template and BOM.xls made by ROBO BOM. The BOM
 ' check opens BOM.xls through CreateObject, so these run last.
 <Collection(RunsLast.BeforeLast)>

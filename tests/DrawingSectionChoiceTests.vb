@@ -1,7 +1,7 @@
 Imports EVTAVO
 Imports Inventor
 
-' ROBO DRAW's section choice (issue 7): Main's steps as MASS DRAW runs them make the part's views and
+' ROBO DRAW's section choice: Main's steps as MASS DRAW runs them make the part's views and
 ' its hole table (HoleTables.Add); the analysis (WykonajAnalize) hands the table to AnalizujRzuty, which
 ' plans section A through the table's rows for the view manager.
 Public Class DrawingSectionChoiceTests

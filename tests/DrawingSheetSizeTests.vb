@@ -2,7 +2,7 @@ Imports System.IO
 Imports EVTAVO
 Imports Inventor
 
-' ROBO DRAW's sheet-size choice (issue 7): Main's part steps as MASS DRAW runs them, up to CzescDopasujArkusz,
+' ROBO DRAW's sheet-size choice: Main's part steps as MASS DRAW runs them, up to CzescDopasujArkusz,
 ' on plates w x w/2 cm drilled with two holes, whose hole table, reserved at the left of the frame,
 ' narrows the working area. The sheet comes from the user's template Standard.idw; MenadzerRozmiaruArkusza
 ' steps it up one A size at a time until the grid reaches 1:1 (1:2 from the third sheet on). A sheet kept

@@ -1,6 +1,6 @@
 Imports Inventor
 
-' ROBO HOLE, OTWORY RZUTY with WSTAW NORMALIA (and POŁĄCZENIE where said), from the entry (issue 45): plate A
+' ROBO HOLE, OTWORY RZUTY with WSTAW NORMALIA (and POŁĄCZENIE where said), from the entry: plate A
 ' (z 20..30 mm) lying on plate B (z 0..20 mm), the options the toolbar shows for the mode; holes and fasteners read
 ' from the saved files.
 Public Class HoleProjectionInsertTests
