@@ -463,17 +463,15 @@ Namespace Inventor
         Public Sub Activate()
             Activated = True
         End Sub
-
-        ' The translator writes the file named in the data medium.
-        Public Sub SaveCopyAs(sourceObject As Object, context As TranslationContext, options As NameValueMap, targetData As DataMedium)
-            Dim t = TryCast(Me, TranslatorAddIn)
-            If t Is Nothing Then Throw New InvalidOperationException(ClassIdString & " is not a translator.")
-            DocumentStore.Translate(DirectCast(sourceObject, Document), t.Format, CStr(targetData.FileName), options)
-        End Sub
     End Class
 
     Partial Public Class TranslatorAddIn
         Friend Format As String
+
+        ' The translator writes the file named in the data medium.
+        Public Sub SaveCopyAs(sourceObject As Object, context As TranslationContext, options As NameValueMap, targetData As DataMedium)
+            DocumentStore.Translate(DirectCast(sourceObject, Document), Format, CStr(targetData.FileName), options)
+        End Sub
 
         ' The options the translator reads, each put into the map at its default unless set there: the
         ' DXF translator reads the export ini file (see DocumentStore.Translate); PDF and STEP read none.
