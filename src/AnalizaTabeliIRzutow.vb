@@ -180,7 +180,7 @@ Partial Public Class AnalizaTabeliIRzutow
                 End If
                 Dim czyNatywneOtwory As Boolean = GeometriaHelper.CzyZawieraOtwor(listaGeo)
                 Dim hasSlotPoints As Boolean = PrzygotujSlotyDoTabeliOtworow(oSheet, oWidokP, mPunkt, True, False)
-                Dim oPartDoc2 As PartComponentDefinition
+                Dim oPartCompDef As PartComponentDefinition
                 If hasSlotPoints Then
                     Dim countedCutoutHoles As Integer = 0
                     ' Counts cutout points against a limit; countedCutoutHoles is filled for the
@@ -281,8 +281,8 @@ Partial Public Class AnalizaTabeliIRzutow
                 End If
 
 
-                oPartDoc2 = DirectCast(oDoc, PartDocument).ComponentDefinition
-                Is3D = KlasyfikujObrobke(oPartDoc2) = ManufacturingClass._3D
+                oPartCompDef = DirectCast(oDoc, PartDocument).ComponentDefinition
+                Is3D = KlasyfikujObrobke(oPartCompDef) = ManufacturingClass._3D
                 If Is3D Then
                     Dim docd As DrawingDocument = TryCast(oSheet.Parent, DrawingDocument)
                     If docd IsNot Nothing Then
