@@ -399,7 +399,7 @@ Public NotInheritable Class HoleCoverageChecker
         Dim d = h.AxisDir.Normalized()
         ' Half the hole length. The rays start at the midpoint, so a hit closer than this lies
         ' inside the hole's own span.
-        Dim mm = 0.5 * h.LengthMm
+        Dim halfLengthMm = 0.5 * h.LengthMm
 
         Dim hitFwd As RayHit = Nothing
         Dim hitBack As RayHit = Nothing
@@ -418,9 +418,9 @@ Public NotInheritable Class HoleCoverageChecker
         End If
 
         For Each rh As RayHit In New RayHit() {hitFwd, hitBack}
-            ' Example: for a 10 mm hole, mm = 5, so a foreign hit at T = 4.9 (below 4.95)
+            ' Example: for a 10 mm hole, halfLengthMm = 5, so a foreign hit at T = 4.9 (below 4.95)
             ' counts as pass-through.
-            If rh IsNot Nothing AndAlso Not rh.Own AndAlso rh.T < (mm - InsideTolMm) Then
+            If rh IsNot Nothing AndAlso Not rh.Own AndAlso rh.T < (halfLengthMm - InsideTolMm) Then
                 Return New CoverageResult With {.State = CoverageState.PassThrough, .OtherPart = rh.Name}
             End If
         Next
@@ -430,7 +430,7 @@ Public NotInheritable Class HoleCoverageChecker
             If rh Is Nothing OrElse rh.Own Then Continue For
             ' Distance from the hole end to the hit, clamped at 0. For a 10 mm hole, a hit at
             ' T = 6 gives 1 mm.
-            Dim dist = Math.Max(0.0, rh.T - mm)
+            Dim dist = Math.Max(0.0, rh.T - halfLengthMm)
             ' Keeps the nearest foreign hit within the cover distance. A tie keeps the forward
             ' ray's hit.
             If dist <= _coverDistanceMm AndAlso (cover Is Nothing OrElse dist < cover.DistanceMm) Then
