@@ -136,9 +136,9 @@ Partial Public Class AnalizaTabeliIRzutow
             .LinePolicy = UtworzWidoki.SectionCutoutMeta.POLICY_FULL_DIAMETER}
         ' "FASOLKA Ø10x30" and "KLUCZ Ø12/Ø6x15": the first diameter (mm) protects the line.
         Dim m = System.Text.RegularExpressions.Regex.Match(d, "Ø\s*(\d+(?:[.,]\d+)?)")
-        Dim mm As Double
-        If m.Success AndAlso Double.TryParse(m.Groups(1).Value.Replace(",", "."), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, mm) Then
-            meta.ProtectionDiameterModel = mm / 10.0
+        Dim diameterMm As Double
+        If m.Success AndAlso Double.TryParse(m.Groups(1).Value.Replace(",", "."), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, diameterMm) Then
+            meta.ProtectionDiameterModel = diameterMm / 10.0
         End If
         Return meta
     End Function
