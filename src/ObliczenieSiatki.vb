@@ -744,7 +744,7 @@ Public Class ObliczenieSiatki
         Dim nowaWysokosc As Double = wysokoscPolaRoboczego - tylkoWidokiWysokosci
 
         ' Obliczamy skale dopasowuje do wymiary celownika
-        Dim celOwnikData As Tuple(Of String, Double, Double) = Me.ObliczSkale(Me.szerokoscWidokuGlowego, Me.wysokoscWidokuGlownego, nowaSzerokosc, nowaWysokosc, Me.widokiIstnienia, 2.0, 2.0, 2.0, 2.0, 3, typ)
+        Dim celOwnikData As Tuple(Of String, Double, Double) = Me.ObliczSkale(Me.szerokoscWidokuGlowego, Me.wysokoscWidokuGlownego, nowaSzerokosc, nowaWysokosc, Me.widokiIstnienia, MARGIN_LEFT, MARGIN_RIGHT, MARGIN_BOTTOM, MARGIN_TOP_NORMAL, MARGIN_TOP_WITH_SECTION, typ)
         ' celOwnikData.Item2 to skala dopasowana do listy dopuszczalnych, Item3 to skala matematyczna
         Dim skalaDokładna As Double = celOwnikData.Item2
         Dim SkalaMatematyczna As Double = celOwnikData.Item3
