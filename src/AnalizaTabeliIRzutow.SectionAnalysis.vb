@@ -37,7 +37,7 @@ Partial Public Class AnalizaTabeliIRzutow
 
         LogSectionSep("START ANALIZA PRZEKROJÓW - NOWA POLITYKA")
         If RoboLog.ENABLE_SECTION_ANALYSIS_LOG Then LogSection("CONTEXT | " & SheetInfo(oSheet))
-        If RoboLog.ENABLE_SECTION_ANALYSIS_LOG Then LogSection("POLICY | zeroPolicy=" & ZeroPolicyText() & " | zeroTolerance=" & Fmt(SECTION_ZERO_TOLERANCE) & " | sameLaneTolerance=" & Fmt(SECTION_SAME_LANE_TOLERANCE) & " | selectionClearance=" & Fmt(0.5) & " | maxSearchNodes=" & SECTION_MAX_SEARCH_NODES.ToString() & " | walekSkipOnlyZeroZero=" & True.ToString() & " | walekHalfSectionC=" & True.ToString())
+        If RoboLog.ENABLE_SECTION_ANALYSIS_LOG Then LogSection("POLICY | zeroPolicy=" & ZeroPolicyText() & " | zeroTolerance=" & Fmt(SECTION_ZERO_TOLERANCE) & " | sameLaneTolerance=" & Fmt(SECTION_SAME_LANE_TOLERANCE) & " | selectionClearance=" & Fmt(SECTION_SELECTION_CLEARANCE) & " | maxSearchNodes=" & SECTION_MAX_SEARCH_NODES.ToString() & " | walekSkipOnlyZeroZero=" & True.ToString() & " | walekHalfSectionC=" & True.ToString())
         ResetSectionDecisionState_NewPolicy()
 
         ' Reset has already run, so even this early exit commits empty lists and cleared flags to
