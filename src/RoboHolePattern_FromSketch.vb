@@ -117,7 +117,7 @@ Public Class RoboHolePattern_FromSketch
                 If depthGMm <= 0 Then Throw New Exception("FROM SKETCH: wartość ↓GWINT musi być > 0.")
             End If
 
-            Dim dowelDiameterMm As Double = 0.0
+            Dim dowelDiameterCm As Double = 0.0
             Dim DowelFit As String = "H7"
 
             ' The dowel diameter and fit are parsed whenever dowel points exist, through or blind.
@@ -141,9 +141,9 @@ Public Class RoboHolePattern_FromSketch
                 Dim expr As String = dowelDiaMm.ToString(System.Globalization.CultureInfo.InvariantCulture) & " mm"
                 Dim valCm As Double = CDbl(uom.GetValueFromExpression(expr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
 
-                dowelDiameterMm = valCm
+                dowelDiameterCm = valCm
 
-                If dowelDiameterMm <= 0 Then
+                If dowelDiameterCm <= 0 Then
                     Throw New Exception("FROM SKETCH: nie udało się przeliczyć średnicy kołka.")
                 End If
 
@@ -195,9 +195,9 @@ Public Class RoboHolePattern_FromSketch
             ' ===============================
             If dowels.Count > 0 Then
                 If isThrough Then
-                    _exec.WykonajOtwZwyklyPrzechodniZPasowaniem(targetDef, dowels, dowelDiameterMm, DowelFit)
+                    _exec.WykonajOtwZwyklyPrzechodniZPasowaniem(targetDef, dowels, dowelDiameterCm, DowelFit)
                 Else
-                    _exec.WykonajOtwZwyklyNieprzechodniZPasowaniem(targetDef, dowels, dowelDiameterMm, depthKMm, DowelFit)
+                    _exec.WykonajOtwZwyklyNieprzechodniZPasowaniem(targetDef, dowels, dowelDiameterCm, depthKMm, DowelFit)
                 End If
                 createdAny = True
             End If
