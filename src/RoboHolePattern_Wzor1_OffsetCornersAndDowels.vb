@@ -495,8 +495,8 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
         Dim through As Boolean = (wz Is Nothing OrElse wz.Through)
         Dim useDowels As Boolean = (prm IsNot Nothing AndAlso prm.UseDowels)
 
-        Dim tapDepthCm_internal As Double = 0.0
-        Dim dowelDepthCm_internal As Double = 0.0
+        Dim tapDepthMm As Double = 0.0
+        Dim dowelDepthMm As Double = 0.0
         Dim executionMode As RoboHoleFastHoleExecutionMode = ResolveFastHoleExecutionMode(fastenerFamily)
         ' A depth is needed only for blind threaded holes. Through holes and clearance holes
         ' never read it.
@@ -508,8 +508,8 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
             Dim tapVal As Double = CDbl(uom.GetValueFromExpression(tapExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
             ' The converted value is in millimetres, not database units: "10 mm" parses to 1.0
             ' and converts to 10. The executor receives this millimetre number.
-            tapDepthCm_internal = uom.ConvertUnits(tapVal, Inventor.UnitsTypeEnum.kDatabaseLengthUnits, Inventor.UnitsTypeEnum.kMillimeterLengthUnits)
-            If tapDepthCm_internal <= 0 Then
+            tapDepthMm = uom.ConvertUnits(tapVal, Inventor.UnitsTypeEnum.kDatabaseLengthUnits, Inventor.UnitsTypeEnum.kMillimeterLengthUnits)
+            If tapDepthMm <= 0 Then
                 Throw New Exception(tag & ": Głębokość ↓GWINT musi być > 0.")
             End If
         End If
@@ -517,8 +517,8 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
         If needDowelDepth Then
             Dim dowelDepthExpr As String = NzStr(prm.DowelDepthExpr, "10 mm")
             Dim ddVal As Double = CDbl(uom.GetValueFromExpression(dowelDepthExpr, Inventor.UnitsTypeEnum.kDefaultDisplayLengthUnits))
-            dowelDepthCm_internal = uom.ConvertUnits(ddVal, Inventor.UnitsTypeEnum.kDatabaseLengthUnits, Inventor.UnitsTypeEnum.kMillimeterLengthUnits)
-            If dowelDepthCm_internal <= 0 Then
+            dowelDepthMm = uom.ConvertUnits(ddVal, Inventor.UnitsTypeEnum.kDatabaseLengthUnits, Inventor.UnitsTypeEnum.kMillimeterLengthUnits)
+            If dowelDepthMm <= 0 Then
                 Throw New Exception(tag & ": Głębokość ↓KOŁEK musi być > 0.")
             End If
         End If
@@ -538,7 +538,7 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
         ' The fit comes only from wz.DowelFit, upper-cased, and defaults to H7 when it is blank.
         Dim hs As New PatternHoleSettings() With {
             .ExecutionMode = executionMode, .ScrewSize = screwSize, .Gniazdo = gniazdo, .Through = through,
-            .UseDowels = useDowels, .TapDepthMm = tapDepthCm_internal, .DowelDepthMm = dowelDepthCm_internal,
+            .UseDowels = useDowels, .TapDepthMm = tapDepthMm, .DowelDepthMm = dowelDepthMm,
             .DowelDiaInternal = dowelDia_internalCm, .DowelFit = "H7"}
         If wz IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(wz.DowelFit) Then
             hs.DowelFit = wz.DowelFit.Trim().ToUpperInvariant()
