@@ -669,8 +669,8 @@ Partial Public Class RoboSectionHoleDimensionEngine
         ' horizontal dimension. Any other edge kind gets a vertical one.
         Dim diaType As DimensionTypeEnum =
         If(edge1.Kind = CurveKind.Vertical,
-           CType(DimensionTypeEnum.kHorizontalDimensionType, DimensionTypeEnum),
-           CType(DimensionTypeEnum.kVerticalDimensionType, DimensionTypeEnum))
+           DimensionTypeEnum.kHorizontalDimensionType,
+           DimensionTypeEnum.kVerticalDimensionType)
 
         ' If the chosen direction is not allowed for diameters in this request, the strategy stops
         ' before creating any geometry intents.
