@@ -457,8 +457,7 @@ Public Class RenameFilesSmart
                 ' ZEROWY LEVEL to zawsze JOBNUMBER-00.00
 
                 If level = 0 Then
-                    Dim newFileNumberLevel0 = $"{prefix}-00.00"
-                    Return newFileNumberLevel0
+                    Return $"{prefix}-00.00"
                 End If
 
                 ' Ustal prefix nadrzędny
@@ -507,8 +506,7 @@ Public Class RenameFilesSmart
                 ' KONTYNUACJA BY LEVEL
 
                 If level = 0 Then
-                    Dim newFileNumberContLevel0 = $"{prefix}-00.00"
-                    Return newFileNumberContLevel0
+                    Return $"{prefix}-00.00"
                 End If
 
                 ' Ustal prefix nadrzędny
