@@ -686,8 +686,7 @@ Public Class RoboHolePattern_Wzor1_OffsetCornersAndDowels
         Dim dy As Double = maxY - minY
         Dim diag As Double = Math.Sqrt(dx * dx + dy * dy)
 
-        Dim ext As Double = diag * 5.0 + offsetVal * 20.0 + 10.0
-        Return ext
+        Return diag * 5.0 + offsetVal * 20.0 + 10.0
     End Function
 
     Private Function TryAddOffsetDim(sk As Inventor.PlanarSketch,
