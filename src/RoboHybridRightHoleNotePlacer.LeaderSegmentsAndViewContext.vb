@@ -386,11 +386,11 @@ Partial Friend Class RoboHybridRightHoleNotePlacer
 
                 ' Sorting makes the key independent of set order. Example: {"M6","B2"} gives key
                 ' "B2+M6" and text "B2,M6".
-                Dim tmp = New List(Of String)(ids)
-                tmp.Sort(StringComparer.OrdinalIgnoreCase)
+                Dim sortedIds = New List(Of String)(ids)
+                sortedIds.Sort(StringComparer.OrdinalIgnoreCase)
 
-                Dim groupKey As String = String.Join("+", tmp)
-                Dim holeIdsText As String = String.Join(",", tmp)
+                Dim groupKey As String = String.Join("+", sortedIds)
+                Dim holeIdsText As String = String.Join(",", sortedIds)
                 Dim repPriority As Integer = GetRepresentativePriority(curve)
 
                 result.Add(New HoleItem() With {
