@@ -300,7 +300,7 @@ Partial Public Class ROBOCLEANER
                 Exit Sub
             End Try
 
-            ' === TWORZYMY ŚCIEŻKĘ DO NOWEGO GŁÓWNEGO ZŁOŻENIA (nowe zachowanie)
+            ' === TWORZYMY ŚCIEŻKĘ DO NOWEGO GŁÓWNEGO ZŁOŻENIA
             Dim newMainAssemblyPath As String = String.Empty
             Try
                 LogStep("TRY: Tworzenie ścieżki do nowego złożenia", "Btn_KOPIUJ_log.txt")
@@ -643,7 +643,7 @@ Partial Public Class ROBOCLEANER
                                   End Sub)
                 Exit Sub
             End Try
-            ' === ETAP 1Z - NAPOCZĄTK COPIER 2.0 PODSTAWA
+            ' === KOPIOWANIE I PRZYGOTOWANIE PLIKÓW ===
 
             Try
                 LogStep("TRY: Kopiowanie i przygotowanie plików", "Btn_KOPIUJ_log.txt")
@@ -679,9 +679,8 @@ Partial Public Class ROBOCLEANER
                     newAssemblyDoc = _inventor.Documents.Open(mainFile, True)
                     newAssemblyDoc.Activate()
 
-                    ' === NOWE: zapewnienie widoczności Model Browser w nowo otwartym złożeniu ===
+                    ' Zapewnienie widoczności Model Browser w nowo otwartym złożeniu
                     EnsureModelBrowserVisible(newAssemblyDoc)
-                    ' === KONIEC nowego bloku ===
 
                     ' Ustaw właściwości w newAssemblyDoc
                     Try
