@@ -8,10 +8,10 @@ Imports Path = System.IO.Path
 Partial Public Class ROBO_LIBRARY_Browser
     Inherits System.Windows.Window
 
-    ' === PLACE LIVE TRACKING (uzupełnienie po przerwie) ===
+    ' === PLACE LIVE TRACKING ===
 
     ' =========================================================
-    ' == NOWE WERSJE PROCEDUR INSERTOWANIA (ETAP 1: TYLKO INSERT)
+    ' == PROCEDURY INSERTOWANIA
     ' =========================================================
 
     Private Sub HandleCustomInsert_IAM(item As LibraryItem)
