@@ -450,17 +450,17 @@ Partial Public Class ROBOCLEANER
             ' FilePath may already have been replaced with the new assembly path in the step
             ' above. Prefix detection for continuation reads whatever name is there now.
             Dim FileNameWithoutExtension As String = System.IO.Path.GetFileNameWithoutExtension(builder.TreeRoot.FilePath)
-            Dim prefix1 As String = ""
+            Dim renamerPrefix As String = ""
             Dim detectedMode As Boolean = False ' False = PL, True = ENG
 
             Try
                 Spinner_UpdateStatus("Analiza prefixu i trybu...")
                 If isNewProject Then
                     LogStep("TRY: Detekcja prefixu i trybu (nowy projekt)", "Btn_KOPIUJ_log.txt")
-                    prefix1 = txt_PrefixUzytkownika.Text.Trim()
+                    renamerPrefix = txt_PrefixUzytkownika.Text.Trim()
                     ' A blank or whitespace-only prefix stops the process here, before the renamer
                     ' is created.
-                    If String.IsNullOrWhiteSpace(prefix1) Then
+                    If String.IsNullOrWhiteSpace(renamerPrefix) Then
                         Dispatcher.Invoke(
                             Sub()
                                 MessageBox.Show("Prefix użytkownika nie może być pusty!", "Błąd prefixu", MessageBoxButton.OK, MessageBoxImage.Error)
@@ -483,7 +483,7 @@ Partial Public Class ROBOCLEANER
                     If FileNameWithoutExtension.Contains("-") Then
                         ' Wytnij prefix (tu na przykład "TEST10")
                         Dim parts() As String = FileNameWithoutExtension.Split("-"c)
-                        prefix1 = parts(0)
+                        renamerPrefix = parts(0)
                         ' Sprawdź czy po myślniku jest A### i czy jest z .
                         If (parts.Length > 1) AndAlso System.Text.RegularExpressions.Regex.IsMatch(parts(1), "^A\d{3}$") Then ' sprawdzamy czy drugi człon to A003 (np. A001 do A999)
                             detectedMode = True
@@ -520,7 +520,7 @@ Partial Public Class ROBOCLEANER
                 builder.AllAssemblyDocuments,
                 builder.TopAssemblyPaths,
                 builder.TreeRoot,
-                prefix1,
+                renamerPrefix,
                 detectedMode
             )
         End Sub,
