@@ -152,8 +152,7 @@ Partial Public Class ROBO_LIBRARY_Browser
     sender As Object,
     e As RoutedPropertyChangedEventArgs(Of Object)
 )
-        Dim selected = TryCast(e.NewValue, LibraryItem)
-        currentSelectedItem = selected
+        currentSelectedItem = TryCast(e.NewValue, LibraryItem)
     End Sub
 
 
