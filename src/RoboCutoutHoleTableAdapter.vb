@@ -2413,8 +2413,8 @@ Module RoboCutoutHoleTableAdapter
         Return ""
     End Function
 
-    Private Function ToleranceSignedText(variationCm As Double, diameterMultiplier As Double) As String
-        Dim mmValue As Double = variationCm * diameterMultiplier * 10.0
+    Private Function ToleranceSignedText(variationCm As Double, toleranceMultiplier As Double) As String
+        Dim mmValue As Double = variationCm * toleranceMultiplier * 10.0
 
         ' Deviations smaller than 0.0000001 mm print as a bare "0".
         If Math.Abs(mmValue) < 0.0000001 Then Return "0"
@@ -2428,8 +2428,8 @@ Module RoboCutoutHoleTableAdapter
         Return "-" & absText
     End Function
 
-    Private Function ToleranceAbsoluteText(variationCm As Double, diameterMultiplier As Double) As String
-        Return Math.Abs(variationCm * diameterMultiplier * 10.0).ToString("0.####", System.Globalization.CultureInfo.InvariantCulture).Replace(".", ",")
+    Private Function ToleranceAbsoluteText(variationCm As Double, toleranceMultiplier As Double) As String
+        Return Math.Abs(variationCm * toleranceMultiplier * 10.0).ToString("0.####", System.Globalization.CultureInfo.InvariantCulture).Replace(".", ",")
     End Function
     Friend Function ResolveHoleFitForDiameter(
             f As RoboCutoutDetector.RoboCutoutFeature3D,
