@@ -800,18 +800,18 @@ Public Class SymbolSettings
 
         Dim b As Box2d = sheet.Border.RangeBox
 
-        Dim szerokoscArkuszaMm As Double = sheet.Width
-        Dim wysokoscArkuszaMm As Double = sheet.Height
+        Dim szerokoscArkuszaCm As Double = sheet.Width
+        Dim wysokoscArkuszaCm As Double = sheet.Height
 
         ' Default 10 becomes 1.0 in sheet units, the same divide-by-10 applied to sizes in
         ' ParsujInfo.
         Dim margin As Double = marginesMm / 10.0
 
-        Dim odlegloscOdLewejMm As Double = b.MinPoint.X
-        Dim odlegloscOdDolnejMm As Double = b.MinPoint.Y
+        Dim odlegloscOdLewejCm As Double = b.MinPoint.X
+        Dim odlegloscOdDolnejCm As Double = b.MinPoint.Y
 
-        Dim odlegloscOdPrawejMm As Double = szerokoscArkuszaMm - b.MaxPoint.X
-        Dim odlegloscOdGornejMm As Double = wysokoscArkuszaMm - b.MaxPoint.Y
+        Dim odlegloscOdPrawejCm As Double = szerokoscArkuszaCm - b.MaxPoint.X
+        Dim odlegloscOdGornejCm As Double = wysokoscArkuszaCm - b.MaxPoint.Y
 
         Dim result As Box2d = tg.CreateBox2d()
 
@@ -822,38 +822,38 @@ Public Class SymbolSettings
                 0.0
             )
                 result.MaxPoint = tg.CreatePoint2d(
-                odlegloscOdLewejMm + info.Szerokosc + margin,
-                odlegloscOdDolnejMm + info.Wysokosc + margin
+                odlegloscOdLewejCm + info.Szerokosc + margin,
+                odlegloscOdDolnejCm + info.Wysokosc + margin
             )
 
             Case "LG"
                 result.MinPoint = tg.CreatePoint2d(
                 0.0,
-                wysokoscArkuszaMm - (odlegloscOdGornejMm + info.Wysokosc + margin)
+                wysokoscArkuszaCm - (odlegloscOdGornejCm + info.Wysokosc + margin)
             )
                 result.MaxPoint = tg.CreatePoint2d(
-                odlegloscOdLewejMm + info.Szerokosc + margin,
-                wysokoscArkuszaMm
+                odlegloscOdLewejCm + info.Szerokosc + margin,
+                wysokoscArkuszaCm
             )
 
             Case "PD"
                 result.MinPoint = tg.CreatePoint2d(
-                szerokoscArkuszaMm - (odlegloscOdPrawejMm + info.Szerokosc + margin),
+                szerokoscArkuszaCm - (odlegloscOdPrawejCm + info.Szerokosc + margin),
                 0.0
             )
                 result.MaxPoint = tg.CreatePoint2d(
-                szerokoscArkuszaMm,
-                odlegloscOdDolnejMm + info.Wysokosc + margin
+                szerokoscArkuszaCm,
+                odlegloscOdDolnejCm + info.Wysokosc + margin
             )
 
             Case "PG"
                 result.MinPoint = tg.CreatePoint2d(
-                szerokoscArkuszaMm - (odlegloscOdPrawejMm + info.Szerokosc + margin),
-                wysokoscArkuszaMm - (odlegloscOdGornejMm + info.Wysokosc + margin)
+                szerokoscArkuszaCm - (odlegloscOdPrawejCm + info.Szerokosc + margin),
+                wysokoscArkuszaCm - (odlegloscOdGornejCm + info.Wysokosc + margin)
             )
                 result.MaxPoint = tg.CreatePoint2d(
-                szerokoscArkuszaMm,
-                wysokoscArkuszaMm
+                szerokoscArkuszaCm,
+                wysokoscArkuszaCm
             )
 
             Case Else
