@@ -995,21 +995,21 @@ Public Class SymbolSettings
 
             If Not foundText OrElse minX = Double.MaxValue Then Exit Sub
 
-            Dim widthSketchMm As Double = maxX - minX
-            Dim heightSketchMm As Double = maxY - minY
+            Dim widthSketchCm As Double = maxX - minX
+            Dim heightSketchCm As Double = maxY - minY
 
-            If widthSketchMm <= 0 OrElse heightSketchMm <= 0 Then Exit Sub
-            If Double.IsNaN(widthSketchMm) OrElse Double.IsNaN(heightSketchMm) Then Exit Sub
-            If Double.IsInfinity(widthSketchMm) OrElse Double.IsInfinity(heightSketchMm) Then Exit Sub
+            If widthSketchCm <= 0 OrElse heightSketchCm <= 0 Then Exit Sub
+            If Double.IsNaN(widthSketchCm) OrElse Double.IsNaN(heightSketchCm) Then Exit Sub
+            If Double.IsInfinity(widthSketchCm) OrElse Double.IsInfinity(heightSketchCm) Then Exit Sub
 
-            Dim targetWidthMm As Double = info.Szerokosc
-            Dim targetHeightMm As Double = info.Wysokosc
+            Dim targetWidthCm As Double = info.Szerokosc
+            Dim targetHeightCm As Double = info.Wysokosc
 
-            If targetWidthMm <= 0 OrElse targetHeightMm <= 0 Then Exit Sub
+            If targetWidthCm <= 0 OrElse targetHeightCm <= 0 Then Exit Sub
 
             ' The smaller ratio keeps both sides inside the target. Text 8 × 2 into 5 × 2 gives
             ' min(0.625, 1.0) = 0.625.
-            Dim scaleFactor As Double = Math.Min(targetWidthMm / widthSketchMm, targetHeightMm / heightSketchMm)
+            Dim scaleFactor As Double = Math.Min(targetWidthCm / widthSketchCm, targetHeightCm / heightSketchCm)
 
             If Double.IsNaN(scaleFactor) OrElse Double.IsInfinity(scaleFactor) OrElse scaleFactor <= 0 Then Return
 
@@ -1062,28 +1062,28 @@ Public Class SymbolSettings
             Dim bounds As Tuple(Of Double, Double) = ObliczZakresTekstowSymbolu(sym)
             If bounds Is Nothing Then Exit Sub
 
-            Dim widthSketchMm As Double = bounds.Item1
-            Dim heightSketchMm As Double = bounds.Item2
+            Dim widthSketchCm As Double = bounds.Item1
+            Dim heightSketchCm As Double = bounds.Item2
 
-            If widthSketchMm <= 0 OrElse heightSketchMm <= 0 Then Exit Sub
-            If Double.IsNaN(widthSketchMm) OrElse Double.IsNaN(heightSketchMm) Then Exit Sub
-            If Double.IsInfinity(widthSketchMm) OrElse Double.IsInfinity(heightSketchMm) Then Exit Sub
+            If widthSketchCm <= 0 OrElse heightSketchCm <= 0 Then Exit Sub
+            If Double.IsNaN(widthSketchCm) OrElse Double.IsNaN(heightSketchCm) Then Exit Sub
+            If Double.IsInfinity(widthSketchCm) OrElse Double.IsInfinity(heightSketchCm) Then Exit Sub
 
-            Dim targetWidthMm As Double = info.Szerokosc
-            Dim targetHeightMm As Double = info.Wysokosc
+            Dim targetWidthCm As Double = info.Szerokosc
+            Dim targetHeightCm As Double = info.Wysokosc
 
-            If targetWidthMm <= 0 OrElse targetHeightMm <= 0 Then Exit Sub
+            If targetWidthCm <= 0 OrElse targetHeightCm <= 0 Then Exit Sub
 
             ' Bieżący rozmiar treści przy obecnej skali
-            Dim contentWidth As Double = widthSketchMm * sym.Scale
-            Dim contentHeight As Double = heightSketchMm * sym.Scale
+            Dim contentWidth As Double = widthSketchCm * sym.Scale
+            Dim contentHeight As Double = heightSketchCm * sym.Scale
 
             ' Jeśli bieżący skalowany tekst już mieści się w obszarze - zostaw skalę
-            If contentWidth <= targetWidthMm AndAlso contentHeight <= targetHeightMm Then Exit Sub
+            If contentWidth <= targetWidthCm AndAlso contentHeight <= targetHeightCm Then Exit Sub
 
             ' Example: unscaled text 8 × 2, target 5 × 2, scale 1 → content 8 is too wide, so
             ' scale becomes min(0.625, 1.0) = 0.625.
-            Dim scaleFactor As Double = Math.Min(targetWidthMm / widthSketchMm, targetHeightMm / heightSketchMm)
+            Dim scaleFactor As Double = Math.Min(targetWidthCm / widthSketchCm, targetHeightCm / heightSketchCm)
 
             If Double.IsNaN(scaleFactor) OrElse Double.IsInfinity(scaleFactor) OrElse scaleFactor <= 0 Then Exit Sub
 
@@ -1163,11 +1163,11 @@ Public Class SymbolSettings
 
         If Not foundText OrElse minX = Double.MaxValue Then Return Nothing
 
-        Dim widthSketchMm As Double = maxX - minX
-        Dim heightSketchMm As Double = maxY - minY
+        Dim widthSketchCm As Double = maxX - minX
+        Dim heightSketchCm As Double = maxY - minY
 
-        If widthSketchMm <= 0 OrElse heightSketchMm <= 0 Then Return Nothing
+        If widthSketchCm <= 0 OrElse heightSketchCm <= 0 Then Return Nothing
 
-        Return Tuple.Create(widthSketchMm, heightSketchMm)
+        Return Tuple.Create(widthSketchCm, heightSketchCm)
     End Function
 End Class
