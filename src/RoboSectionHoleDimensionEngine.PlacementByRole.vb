@@ -384,8 +384,8 @@ Partial Public Class RoboSectionHoleDimensionEngine
         ' Vertical spans get a vertical dimension, and every other span kind is measured
         ' horizontally.
         Dim dimType As DimensionTypeEnum = If(span.Kind = CurveKind.Vertical,
-                                              CType(DimensionTypeEnum.kVerticalDim, DimensionTypeEnum),
-                                              CType(DimensionTypeEnum.kHorizontalDim, DimensionTypeEnum))
+                                              DimensionTypeEnum.kVerticalDim,
+                                              DimensionTypeEnum.kHorizontalDim)
 
         Dim intent1 As GeometryIntent = CreateEndpointIntent(req.Sheet, span.First, context & "_FIRST")
         Dim intent2 As GeometryIntent = CreateEndpointIntent(req.Sheet, span.Second, context & "_SECOND")
