@@ -360,8 +360,7 @@ Partial Module RoboShaftDimensionHelper
             Where(Function(r)
                       If r Is Nothing Then Return False
                       If r.HasThread Then Return False
-                      Dim realDiaMm As Double = r.DiameterMm
-                      Return realDiaMm > sideSizeMm * 1.05
+                      Return r.DiameterMm > sideSizeMm * 1.05
                   End Function).
             OrderBy(Function(r) r.DiameterMm).
             FirstOrDefault()
