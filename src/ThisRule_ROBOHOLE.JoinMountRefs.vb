@@ -554,8 +554,7 @@ Partial Public Class ThisRule_ROBOHOLE
             End If
 
             ' Unlike the counterbore search, this one may pick the target face itself.
-            Dim bestPlainFace As FaceProxy = FindBestPlainSeatFace(faces, hostTargetFace, axisOrigin)
-            seatFace = bestPlainFace
+            seatFace = FindBestPlainSeatFace(faces, hostTargetFace, axisOrigin)
 
             If seatFace Is Nothing Then
                 seatFace = hostTargetFace
