@@ -51,8 +51,7 @@ Public Class ThisRule_IMAGE
     Public Sub SaveImage(ByVal outputFolder As String, ByVal fileName As String)
         ' No spinner or message box here; exceptions reach the caller.
         Directory.CreateDirectory(outputFolder)
-        Dim full = IO.Path.Combine(outputFolder, fileName)
-        SaveImageInternal(full)
+        SaveImageInternal(IO.Path.Combine(outputFolder, fileName))
     End Sub
 
     Private Function SciezkaObrazu(doc As Document) As String
