@@ -92,9 +92,9 @@ Public Class ThisRule_ROBOCHANGEREFERENCE
                 Dim actDoc As Document = _inventor.ActiveDocument
                 ' OK keeps the result and saves it again. Cancel closes the active document and
                 ' deletes its file.
-                Dim result2 As MsgBoxResult = MsgBox("Czy nowy rysunek spełnia oczekiwania? Czy usuwamy? Wciśnij Anuluj jeśli chcesz skasować !!", vbQuestion + vbOKCancel, "Wybór użytkownika")
+                Dim userChoice As MsgBoxResult = MsgBox("Czy nowy rysunek spełnia oczekiwania? Czy usuwamy? Wciśnij Anuluj jeśli chcesz skasować !!", vbQuestion + vbOKCancel, "Wybór użytkownika")
 
-                If result2 = vbCancel Then ' Użytkownik wybrał "Anuluj"
+                If userChoice = vbCancel Then ' Użytkownik wybrał "Anuluj"
                     ' --- Tryb ANULUJ ---
                     Dim sFullFileName As String = actDoc.FullFileName ' Pobranie pełnej ścieżki przed zamknięciem
                     ' The path is read before closing. Clearing Dirty and Close(False) close
