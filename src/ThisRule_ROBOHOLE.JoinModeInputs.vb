@@ -216,7 +216,7 @@ Partial Public Class ThisRule_ROBOHOLE
                         " | targetSurfaceType=" & targetFace.SurfaceType.ToString())
             End If
 
-            ' Bramka logiczna na zakończenie KROKU 1.
+            ' A debug-only stop once the through-stack picks are collected, before any geometry.
             If IsJoinThroughDebugOnlyInputActive(req) Then
                 JoinLog("JOIN ENTRY | KROK 1 debug-only | stop before geometry | " &
                         "multi=" & req.JoinAllowMultiThrough.ToString() &
@@ -607,7 +607,7 @@ Partial Public Class ThisRule_ROBOHOLE
     End Sub
 
     Private Function IsJoinThroughDebugOnlyInputActive(ByVal req As RoboHoleOperationRequest) As Boolean
-        ' Krok 1 JOIN STACK jest już gotowy do dalszej pracy na geometrii.
+        ' Off: the collected through-stack picks go on to geometry.
         Return False
     End Function
 
