@@ -800,18 +800,18 @@ Public Class SymbolSettings
 
         Dim b As Box2d = sheet.Border.RangeBox
 
-        Dim szerokoscArkuszaMm As Double = sheet.Width
-        Dim wysokoscArkuszaMm As Double = sheet.Height
+        Dim szerokoscArkuszaCm As Double = sheet.Width
+        Dim wysokoscArkuszaCm As Double = sheet.Height
 
         ' Default 10 becomes 1.0 in sheet units, the same divide-by-10 applied to sizes in
         ' ParsujInfo.
         Dim margin As Double = marginesMm / 10.0
 
-        Dim odlegloscOdLewejMm As Double = b.MinPoint.X
-        Dim odlegloscOdDolnejMm As Double = b.MinPoint.Y
+        Dim odlegloscOdLewejCm As Double = b.MinPoint.X
+        Dim odlegloscOdDolnejCm As Double = b.MinPoint.Y
 
-        Dim odlegloscOdPrawejMm As Double = szerokoscArkuszaMm - b.MaxPoint.X
-        Dim odlegloscOdGornejMm As Double = wysokoscArkuszaMm - b.MaxPoint.Y
+        Dim odlegloscOdPrawejCm As Double = szerokoscArkuszaCm - b.MaxPoint.X
+        Dim odlegloscOdGornejCm As Double = wysokoscArkuszaCm - b.MaxPoint.Y
 
         Dim result As Box2d = tg.CreateBox2d()
 
@@ -822,38 +822,38 @@ Public Class SymbolSettings
                 0.0
             )
                 result.MaxPoint = tg.CreatePoint2d(
-                odlegloscOdLewejMm + info.Szerokosc + margin,
-                odlegloscOdDolnejMm + info.Wysokosc + margin
+                odlegloscOdLewejCm + info.Szerokosc + margin,
+                odlegloscOdDolnejCm + info.Wysokosc + margin
             )
 
             Case "LG"
                 result.MinPoint = tg.CreatePoint2d(
                 0.0,
-                wysokoscArkuszaMm - (odlegloscOdGornejMm + info.Wysokosc + margin)
+                wysokoscArkuszaCm - (odlegloscOdGornejCm + info.Wysokosc + margin)
             )
                 result.MaxPoint = tg.CreatePoint2d(
-                odlegloscOdLewejMm + info.Szerokosc + margin,
-                wysokoscArkuszaMm
+                odlegloscOdLewejCm + info.Szerokosc + margin,
+                wysokoscArkuszaCm
             )
 
             Case "PD"
                 result.MinPoint = tg.CreatePoint2d(
-                szerokoscArkuszaMm - (odlegloscOdPrawejMm + info.Szerokosc + margin),
+                szerokoscArkuszaCm - (odlegloscOdPrawejCm + info.Szerokosc + margin),
                 0.0
             )
                 result.MaxPoint = tg.CreatePoint2d(
-                szerokoscArkuszaMm,
-                odlegloscOdDolnejMm + info.Wysokosc + margin
+                szerokoscArkuszaCm,
+                odlegloscOdDolnejCm + info.Wysokosc + margin
             )
 
             Case "PG"
                 result.MinPoint = tg.CreatePoint2d(
-                szerokoscArkuszaMm - (odlegloscOdPrawejMm + info.Szerokosc + margin),
-                wysokoscArkuszaMm - (odlegloscOdGornejMm + info.Wysokosc + margin)
+                szerokoscArkuszaCm - (odlegloscOdPrawejCm + info.Szerokosc + margin),
+                wysokoscArkuszaCm - (odlegloscOdGornejCm + info.Wysokosc + margin)
             )
                 result.MaxPoint = tg.CreatePoint2d(
-                szerokoscArkuszaMm,
-                wysokoscArkuszaMm
+                szerokoscArkuszaCm,
+                wysokoscArkuszaCm
             )
 
             Case Else
@@ -995,21 +995,21 @@ Public Class SymbolSettings
 
             If Not foundText OrElse minX = Double.MaxValue Then Exit Sub
 
-            Dim widthSketchMm As Double = maxX - minX
-            Dim heightSketchMm As Double = maxY - minY
+            Dim widthSketchCm As Double = maxX - minX
+            Dim heightSketchCm As Double = maxY - minY
 
-            If widthSketchMm <= 0 OrElse heightSketchMm <= 0 Then Exit Sub
-            If Double.IsNaN(widthSketchMm) OrElse Double.IsNaN(heightSketchMm) Then Exit Sub
-            If Double.IsInfinity(widthSketchMm) OrElse Double.IsInfinity(heightSketchMm) Then Exit Sub
+            If widthSketchCm <= 0 OrElse heightSketchCm <= 0 Then Exit Sub
+            If Double.IsNaN(widthSketchCm) OrElse Double.IsNaN(heightSketchCm) Then Exit Sub
+            If Double.IsInfinity(widthSketchCm) OrElse Double.IsInfinity(heightSketchCm) Then Exit Sub
 
-            Dim targetWidthMm As Double = info.Szerokosc
-            Dim targetHeightMm As Double = info.Wysokosc
+            Dim targetWidthCm As Double = info.Szerokosc
+            Dim targetHeightCm As Double = info.Wysokosc
 
-            If targetWidthMm <= 0 OrElse targetHeightMm <= 0 Then Exit Sub
+            If targetWidthCm <= 0 OrElse targetHeightCm <= 0 Then Exit Sub
 
             ' The smaller ratio keeps both sides inside the target. Text 8 × 2 into 5 × 2 gives
             ' min(0.625, 1.0) = 0.625.
-            Dim scaleFactor As Double = Math.Min(targetWidthMm / widthSketchMm, targetHeightMm / heightSketchMm)
+            Dim scaleFactor As Double = Math.Min(targetWidthCm / widthSketchCm, targetHeightCm / heightSketchCm)
 
             If Double.IsNaN(scaleFactor) OrElse Double.IsInfinity(scaleFactor) OrElse scaleFactor <= 0 Then Return
 
@@ -1062,28 +1062,28 @@ Public Class SymbolSettings
             Dim bounds As Tuple(Of Double, Double) = ObliczZakresTekstowSymbolu(sym)
             If bounds Is Nothing Then Exit Sub
 
-            Dim widthSketchMm As Double = bounds.Item1
-            Dim heightSketchMm As Double = bounds.Item2
+            Dim widthSketchCm As Double = bounds.Item1
+            Dim heightSketchCm As Double = bounds.Item2
 
-            If widthSketchMm <= 0 OrElse heightSketchMm <= 0 Then Exit Sub
-            If Double.IsNaN(widthSketchMm) OrElse Double.IsNaN(heightSketchMm) Then Exit Sub
-            If Double.IsInfinity(widthSketchMm) OrElse Double.IsInfinity(heightSketchMm) Then Exit Sub
+            If widthSketchCm <= 0 OrElse heightSketchCm <= 0 Then Exit Sub
+            If Double.IsNaN(widthSketchCm) OrElse Double.IsNaN(heightSketchCm) Then Exit Sub
+            If Double.IsInfinity(widthSketchCm) OrElse Double.IsInfinity(heightSketchCm) Then Exit Sub
 
-            Dim targetWidthMm As Double = info.Szerokosc
-            Dim targetHeightMm As Double = info.Wysokosc
+            Dim targetWidthCm As Double = info.Szerokosc
+            Dim targetHeightCm As Double = info.Wysokosc
 
-            If targetWidthMm <= 0 OrElse targetHeightMm <= 0 Then Exit Sub
+            If targetWidthCm <= 0 OrElse targetHeightCm <= 0 Then Exit Sub
 
             ' Bieżący rozmiar treści przy obecnej skali
-            Dim contentWidth As Double = widthSketchMm * sym.Scale
-            Dim contentHeight As Double = heightSketchMm * sym.Scale
+            Dim contentWidth As Double = widthSketchCm * sym.Scale
+            Dim contentHeight As Double = heightSketchCm * sym.Scale
 
             ' Jeśli bieżący skalowany tekst już mieści się w obszarze - zostaw skalę
-            If contentWidth <= targetWidthMm AndAlso contentHeight <= targetHeightMm Then Exit Sub
+            If contentWidth <= targetWidthCm AndAlso contentHeight <= targetHeightCm Then Exit Sub
 
             ' Example: unscaled text 8 × 2, target 5 × 2, scale 1 → content 8 is too wide, so
             ' scale becomes min(0.625, 1.0) = 0.625.
-            Dim scaleFactor As Double = Math.Min(targetWidthMm / widthSketchMm, targetHeightMm / heightSketchMm)
+            Dim scaleFactor As Double = Math.Min(targetWidthCm / widthSketchCm, targetHeightCm / heightSketchCm)
 
             If Double.IsNaN(scaleFactor) OrElse Double.IsInfinity(scaleFactor) OrElse scaleFactor <= 0 Then Exit Sub
 
@@ -1163,11 +1163,11 @@ Public Class SymbolSettings
 
         If Not foundText OrElse minX = Double.MaxValue Then Return Nothing
 
-        Dim widthSketchMm As Double = maxX - minX
-        Dim heightSketchMm As Double = maxY - minY
+        Dim widthSketchCm As Double = maxX - minX
+        Dim heightSketchCm As Double = maxY - minY
 
-        If widthSketchMm <= 0 OrElse heightSketchMm <= 0 Then Return Nothing
+        If widthSketchCm <= 0 OrElse heightSketchCm <= 0 Then Return Nothing
 
-        Return Tuple.Create(widthSketchMm, heightSketchMm)
+        Return Tuple.Create(widthSketchCm, heightSketchCm)
     End Function
 End Class
