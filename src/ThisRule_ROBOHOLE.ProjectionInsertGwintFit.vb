@@ -409,13 +409,13 @@ Partial Public Class ThisRule_ROBOHOLE
         Dim diameterTolerance As Double = 0.08
 
         For Each kvp As KeyValuePair(Of Double, ObjectCollection) In GroupedHole
-            Dim targetDiaMm As Double = kvp.Key
+            Dim targetDiaCm As Double = kvp.Key
             Dim pts As ObjectCollection = kvp.Value
             If pts Is Nothing OrElse pts.Count = 0 Then Continue For
 
             ' The GroupedHole key is multiplied by 10 to get millimetres, so the key holds the
             ' diameter in centimetres. For example, 0.8 gives 8 mm.
-            Dim projectedDiaMm As Double = Math.Round(targetDiaMm * 10.0, 3, MidpointRounding.AwayFromZero)
+            Dim projectedDiaMm As Double = Math.Round(targetDiaCm * 10.0, 3, MidpointRounding.AwayFromZero)
 
             ' A group more than 0.08 mm from the nominal size is only logged and skipped, not
             ' treated as an error. For example, 8.05 vs 8 passes and 8.1 is skipped. Failure comes
