@@ -532,20 +532,20 @@ Partial Public Class ThisRule_ROBOHOLE
         seed.FeatureFaces.Add(sourceFace)
         seed.Cylinders.Add(capturedCylinder)
 
-        Dim depthCm As Double =
+        Dim depthMm As Double =
         MeasureJoinThroughThreadDepthMmFromCylinderAdjacentPlanarFaces(entryCenter,
                                                                        axisDirection,
                                                                        seed)
 
         ' A non-positive depth fails the seed, and with it the whole capture.
-        If depthCm <= 0.0 Then
+        If depthMm <= 0.0 Then
             RoboLog.LogLineIf(RoboLog.ENABLE_JOIN_FILE_LOG,
                           "[SLOT-INSERT] SOURCE THICKNESS FAILED | source=" &
                           DescribeFaceProxySurface(sourceFace))
             Return False
         End If
 
-        thicknessMm = Math.Round(Math.Max(0.0, depthCm),
+        thicknessMm = Math.Round(Math.Max(0.0, depthMm),
                              3,
                              MidpointRounding.AwayFromZero)
 
