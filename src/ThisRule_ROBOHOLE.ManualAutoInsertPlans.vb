@@ -31,7 +31,7 @@ Partial Public Class ThisRule_ROBOHOLE
 
         Dim rr As HoleResolveResult = resolver.Resolve(diaCm, False)
 
-        Dim resolver2 As HoleResolveResult = rr
+        Dim holeMapResult As HoleResolveResult = rr
 
 
         Dim resolvedFromRange As Boolean = False
@@ -39,7 +39,7 @@ Partial Public Class ThisRule_ROBOHOLE
         ' The second lookup with the flag set to True is used only when the first result is
         ' missing or inexact. It is accepted only if it is an inexact THROUGH entry with a
         ' non-blank Spec. Otherwise the first result is kept, even when it is inexact.
-        If resolver2 Is Nothing OrElse Not resolver2.IsExact Then
+        If holeMapResult Is Nothing OrElse Not holeMapResult.IsExact Then
             Dim rrThru As HoleResolveResult = resolver.Resolve(diaCm, True)
 
             Dim isThroughFallback As Boolean =
@@ -49,18 +49,18 @@ Partial Public Class ThisRule_ROBOHOLE
             (Not String.IsNullOrWhiteSpace(rrThru.Spec))
 
             If isThroughFallback Then
-                resolver2 = rrThru
+                holeMapResult = rrThru
                 resolvedFromRange = True
             End If
         End If
 
-        If resolver2 Is Nothing Then
+        If holeMapResult Is Nothing Then
             rr4.ErrorText = "hole map returned Nothing"
             Return rr4
         End If
 
-        Dim holeTypeNorm As String = NormalizeManualToken(If(resolver2.HoleType, ""))
-        Dim specNorm As String = NormalizeManualSpec(If(resolver2.Spec, ""))
+        Dim holeTypeNorm As String = NormalizeManualToken(If(holeMapResult.HoleType, ""))
+        Dim specNorm As String = NormalizeManualSpec(If(holeMapResult.Spec, ""))
 
         Dim isDowel As Boolean = IsManualHoleMapDowel(holeTypeNorm)
         Dim isThrough As Boolean = String.Equals(holeTypeNorm, "THROUGH", StringComparison.OrdinalIgnoreCase)
@@ -85,7 +85,7 @@ Partial Public Class ThisRule_ROBOHOLE
         If isDowel Then
             rr4.Role = RoboManualFastenerRole.Dowel
             rr4.BindingDisplayName = (ctx.Req.ManualInsertDowelBindingDisplayName & "").Trim()
-            rr4.NominalDiameterMm = ResolveManualDowelDiameterMm(resolver2, mount.DiameterMm)
+            rr4.NominalDiameterMm = ResolveManualDowelDiameterMm(holeMapResult, mount.DiameterMm)
             rr4.RequiredLengthMm = requiredLen
             Return rr4
         End If
