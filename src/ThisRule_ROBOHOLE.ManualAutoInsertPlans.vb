@@ -7,22 +7,22 @@ Partial Public Class ThisRule_ROBOHOLE
     ByVal mount As RoboManualMountPoint,
     ByVal resolver As HoleMapResolver) As RoboManualResolvedMount
 
-        Dim rr4 As New RoboManualResolvedMount()
-        rr4.Mount = mount
-        rr4.EdgeDiameterMm = mount.DiameterMm
+        Dim resolvedMount As New RoboManualResolvedMount()
+        resolvedMount.Mount = mount
+        resolvedMount.EdgeDiameterMm = mount.DiameterMm
 
 
         ' A zero or negative length limit fails before any hole-map lookup is made.
         Dim requiredLen As Double = GetManualMountRequiredLengthMm(mount)
         If requiredLen <= 0.0 Then
-            rr4.ErrorText = "brak limitu długości AUTO ŚRUBY"
-            Return rr4
+            resolvedMount.ErrorText = "brak limitu długości AUTO ŚRUBY"
+            Return resolvedMount
         End If
-        rr4.RequiredLengthMm = requiredLen
+        resolvedMount.RequiredLengthMm = requiredLen
 
         If resolver Is Nothing Then
-            rr4.ErrorText = "resolver = Nothing"
-            Return rr4
+            resolvedMount.ErrorText = "resolver = Nothing"
+            Return resolvedMount
         End If
 
 
@@ -55,8 +55,8 @@ Partial Public Class ThisRule_ROBOHOLE
         End If
 
         If holeMapResult Is Nothing Then
-            rr4.ErrorText = "hole map returned Nothing"
-            Return rr4
+            resolvedMount.ErrorText = "hole map returned Nothing"
+            Return resolvedMount
         End If
 
         Dim holeTypeNorm As String = NormalizeManualToken(If(holeMapResult.HoleType, ""))
@@ -68,45 +68,45 @@ Partial Public Class ThisRule_ROBOHOLE
         String.Equals(holeTypeNorm, "THREADED", StringComparison.OrdinalIgnoreCase) OrElse
         String.Equals(holeTypeNorm, "SPECIAL_GWINT", StringComparison.OrdinalIgnoreCase)
 
-        rr4.HoleType = holeTypeNorm
-        rr4.SpecText = specNorm
-        rr4.ResolvedFromRange = resolvedFromRange
+        resolvedMount.HoleType = holeTypeNorm
+        resolvedMount.SpecText = specNorm
+        resolvedMount.ResolvedFromRange = resolvedFromRange
 
         ' A cone seat overrides the hole map. A countersunk screw is chosen even when the map says
         ' dowel or threaded.
         If mount.HasConeSeat Then
-            rr4.Role = RoboManualFastenerRole.CountersunkScrew
-            rr4.BindingDisplayName = (ctx.Req.ManualInsertCountersunkScrewBindingDisplayName & "").Trim()
-            rr4.NominalDiameterMm = ResolveManualNominalDiameterFromSpec(specNorm, mount.DiameterMm)
-            rr4.RequiredLengthMm = requiredLen
-            Return rr4
+            resolvedMount.Role = RoboManualFastenerRole.CountersunkScrew
+            resolvedMount.BindingDisplayName = (ctx.Req.ManualInsertCountersunkScrewBindingDisplayName & "").Trim()
+            resolvedMount.NominalDiameterMm = ResolveManualNominalDiameterFromSpec(specNorm, mount.DiameterMm)
+            resolvedMount.RequiredLengthMm = requiredLen
+            Return resolvedMount
         End If
 
         If isDowel Then
-            rr4.Role = RoboManualFastenerRole.Dowel
-            rr4.BindingDisplayName = (ctx.Req.ManualInsertDowelBindingDisplayName & "").Trim()
-            rr4.NominalDiameterMm = ResolveManualDowelDiameterMm(holeMapResult, mount.DiameterMm)
-            rr4.RequiredLengthMm = requiredLen
-            Return rr4
+            resolvedMount.Role = RoboManualFastenerRole.Dowel
+            resolvedMount.BindingDisplayName = (ctx.Req.ManualInsertDowelBindingDisplayName & "").Trim()
+            resolvedMount.NominalDiameterMm = ResolveManualDowelDiameterMm(holeMapResult, mount.DiameterMm)
+            resolvedMount.RequiredLengthMm = requiredLen
+            Return resolvedMount
         End If
 
         If isThrough Then
-            rr4.Role = RoboManualFastenerRole.StandardScrew
-            rr4.BindingDisplayName = (ctx.Req.ManualInsertScrewBindingDisplayName & "").Trim()
-            rr4.NominalDiameterMm = ResolveManualNominalDiameterFromSpec(specNorm, mount.DiameterMm)
-            rr4.RequiredLengthMm = requiredLen
-            Return rr4
+            resolvedMount.Role = RoboManualFastenerRole.StandardScrew
+            resolvedMount.BindingDisplayName = (ctx.Req.ManualInsertScrewBindingDisplayName & "").Trim()
+            resolvedMount.NominalDiameterMm = ResolveManualNominalDiameterFromSpec(specNorm, mount.DiameterMm)
+            resolvedMount.RequiredLengthMm = requiredLen
+            Return resolvedMount
         End If
 
         ' Threaded holes are rejected here because this path only places screws through clearance
         ' holes, cone seats or dowel holes.
         If isThreaded Then
-            rr4.ErrorText = "wskazano tor gwintu, a AUTO ŚRUBY oczekuje otworu przelotowego / stożka / kołka"
-            Return rr4
+            resolvedMount.ErrorText = "wskazano tor gwintu, a AUTO ŚRUBY oczekuje otworu przelotowego / stożka / kołka"
+            Return resolvedMount
         End If
 
-        rr4.ErrorText = "nierozpoznany HoleType=" & holeTypeNorm & " | spec=" & specNorm
-        Return rr4
+        resolvedMount.ErrorText = "nierozpoznany HoleType=" & holeTypeNorm & " | spec=" & specNorm
+        Return resolvedMount
     End Function
 
     ''' <summary>
