@@ -313,18 +313,18 @@ Public Class UstawienieHoleTagKonturu
         Dim tg As Inventor.TransientGeometry = _inventor.TransientGeometry
         Dim rootPosRaw As Object = tag.Leader.RootNode.Position
         Dim rootPoint As Inventor.Point2d = tg.CreatePoint2d(rootPosRaw.X, rootPosRaw.Y)
-        Dim nodaA1 As Inventor.Point2d = Nothing
+        Dim referenceNodePoint As Inventor.Point2d = Nothing
         ' The reference node is the first node whose position differs from the root. When every
         ' node sits on the root there is no direction, and no position is proposed.
         For Each node As Inventor.LeaderNode In tag.Leader.AllNodes
             Dim nodePosRaw As Object = node.Position
             Dim nodePoint As Inventor.Point2d = tg.CreatePoint2d(nodePosRaw.X, nodePosRaw.Y)
             If Not nodePoint.IsEqualTo(rootPoint, 0.0) Then
-                nodaA1 = nodePoint
+                referenceNodePoint = nodePoint
                 Exit For
             End If
         Next
-        If nodaA1 Is Nothing Then
+        If referenceNodePoint Is Nothing Then
             Return Nothing
         End If
 
@@ -333,8 +333,8 @@ Public Class UstawienieHoleTagKonturu
         Dim offsetY As Double = tag.Position.Y - (box.MinPoint.Y + box.MaxPoint.Y) / 2
         Dim width As Double = box.MaxPoint.X - box.MinPoint.X
         Dim height As Double = box.MaxPoint.Y - box.MinPoint.Y
-        Dim leaderOffsetX As Double = tag.Position.X - nodaA1.X
-        Dim leaderOffsetY As Double = tag.Position.Y - nodaA1.Y
+        Dim leaderOffsetX As Double = tag.Position.X - referenceNodePoint.X
+        Dim leaderOffsetY As Double = tag.Position.Y - referenceNodePoint.Y
         Dim przesuniecie As Double = 0.5
         Dim maxSteps As Integer = 5
 
@@ -348,9 +348,9 @@ Public Class UstawienieHoleTagKonturu
         For step_ As Integer = 0 To maxSteps
             Dim wsp As Double = 1.0 + przesuniecie * step_
             Dim kandydaci As List(Of Tuple(Of Inventor.Point2d, String)) = New List(Of Tuple(Of Inventor.Point2d, String))() From {
-            Tuple.Create(tg.CreatePoint2d(nodaA1.X + leaderOffsetX * wsp,
+            Tuple.Create(tg.CreatePoint2d(referenceNodePoint.X + leaderOffsetX * wsp,
                                           tag.Leader.RootNode.Position.Y), "original"),
-            Tuple.Create(tg.CreatePoint2d(nodaA1.X - leaderOffsetX * wsp,
+            Tuple.Create(tg.CreatePoint2d(referenceNodePoint.X - leaderOffsetX * wsp,
                                           tag.Leader.RootNode.Position.Y), "mirrorX")
         }
 
@@ -391,10 +391,10 @@ Public Class UstawienieHoleTagKonturu
                     ' spanning node, root and candidate point may not overlap another tag.
                     ' Example: node (10,5), root (10,2) and candidate (13,2) give the box from
                     ' (10,2) to (13,5).
-                    Dim minX As Double = Math.Min(Math.Min(nodaA1.X, rootPoint.X), candidatePoint.X)
-                    Dim maxX As Double = Math.Max(Math.Max(nodaA1.X, rootPoint.X), candidatePoint.X)
-                    Dim minY As Double = Math.Min(Math.Min(nodaA1.Y, rootPoint.Y), candidatePoint.Y)
-                    Dim maxY As Double = Math.Max(Math.Max(nodaA1.Y, rootPoint.Y), candidatePoint.Y)
+                    Dim minX As Double = Math.Min(Math.Min(referenceNodePoint.X, rootPoint.X), candidatePoint.X)
+                    Dim maxX As Double = Math.Max(Math.Max(referenceNodePoint.X, rootPoint.X), candidatePoint.X)
+                    Dim minY As Double = Math.Min(Math.Min(referenceNodePoint.Y, rootPoint.Y), candidatePoint.Y)
+                    Dim maxY As Double = Math.Max(Math.Max(referenceNodePoint.Y, rootPoint.Y), candidatePoint.Y)
 
                     Dim leaderSegmentBox As Inventor.Box2d = tg.CreateBox2d()
                     leaderSegmentBox.MinPoint = tg.CreatePoint2d(minX, minY)
