@@ -515,8 +515,7 @@ ByRef pInner As Inventor.Point2d) As Boolean
         Try
             Dim viewDir As Inventor.UnitVector = PobierzKierunekPatrzeniaWidokuLocal(view)
             If viewDir Is Nothing OrElse outerNormal Is Nothing Then Return -999999.0
-            Dim dot As Double = viewDir.AsVector().DotProduct(outerNormal.AsVector())
-            Return -dot
+            Return -viewDir.AsVector().DotProduct(outerNormal.AsVector())
         Catch
             Return -999999.0
         End Try
