@@ -202,8 +202,8 @@ Public NotInheritable Class WorkspaceUsageManager
             End If
 
             Dim pidStr = fileName.Substring(0, underscore)
-            Dim pid2 As Integer
-            If Not Integer.TryParse(pidStr, pid2) Then
+            Dim lockPid As Integer
+            If Not Integer.TryParse(pidStr, lockPid) Then
                 Try
                     File.Delete(lock)
                 Catch
@@ -213,7 +213,7 @@ Public NotInheritable Class WorkspaceUsageManager
 
             Dim alive As Boolean = False
             Try
-                Using p = Process.GetProcessById(pid2)
+                Using p = Process.GetProcessById(lockPid)
                     alive = Not p.HasExited AndAlso p.ProcessName.Equals("Inventor", StringComparison.OrdinalIgnoreCase)
                 End Using
             Catch
