@@ -276,13 +276,13 @@ Partial Public Class Toolbar_ROBOHOLE
                     _checkboxThroughHoles.Visible = True
                     If _checkboxMakeThreadFromRanges IsNot Nothing Then _checkboxMakeThreadFromRanges.Visible = True
                     ' Depth editors are shown only when through holes are unchecked.
-                    Dim _isNonThroughOtwor As Boolean = (_checkboxThroughHoles IsNot Nothing AndAlso Not _checkboxThroughHoles.Checked)
+                    Dim isNonThroughOtwor As Boolean = (_checkboxThroughHoles IsNot Nothing AndAlso Not _checkboxThroughHoles.Checked)
 
                     If _checkboxWzDowels IsNot Nothing Then _checkboxWzDowels.Visible = False
                     If _comboBoxWzDowelMode IsNot Nothing Then _comboBoxWzDowelMode.Visible = False
                     If _comboBoxWzDowelSize IsNot Nothing Then _comboBoxWzDowelSize.Visible = False
-                    If _veWzTapDepth IsNot Nothing Then _veWzTapDepth.Visible = _isNonThroughOtwor
-                    If _veWzDowelDepth IsNot Nothing Then _veWzDowelDepth.Visible = _isNonThroughOtwor
+                    If _veWzTapDepth IsNot Nothing Then _veWzTapDepth.Visible = isNonThroughOtwor
+                    If _veWzDowelDepth IsNot Nothing Then _veWzDowelDepth.Visible = isNonThroughOtwor
 
                 Case RoboHoleMode.Fasolka
                     ' Gniazdo pogłębiane nieaktywny
@@ -392,8 +392,8 @@ Partial Public Class Toolbar_ROBOHOLE
 
                     ' Tap depth is shown only for a Gwint pattern with through unchecked. Dowel
                     ' depth is always hidden at this point.
-                    Dim _isNonThroughPattern As Boolean = (patternKindNow = RoboJoinConnectionKind.Gwint AndAlso _checkboxWzThrough IsNot Nothing AndAlso Not _checkboxWzThrough.Checked)
-                    If _veWzTapDepth IsNot Nothing Then _veWzTapDepth.Visible = _isNonThroughPattern
+                    Dim isNonThroughPattern As Boolean = (patternKindNow = RoboJoinConnectionKind.Gwint AndAlso _checkboxWzThrough IsNot Nothing AndAlso Not _checkboxWzThrough.Checked)
+                    If _veWzTapDepth IsNot Nothing Then _veWzTapDepth.Visible = isNonThroughPattern
                     If _veWzDowelDepth IsNot Nothing Then _veWzDowelDepth.Visible = False
 
                     If _lblMethod IsNot Nothing Then _lblMethod.Visible = True
