@@ -254,13 +254,8 @@ Public Class OknoRegionTextEditor
             Try : prevSilentOp = _invApp.SilentOperation : Catch : End Try
             Try : _invApp.SilentOperation = True : Catch : End Try
 
-            For Each openDoc As Inventor.Document In _invApp.Documents
-                If String.Equals(openDoc.FullFileName, Path.GetFullPath(libPath), StringComparison.OrdinalIgnoreCase) Then
-                    libDoc = openDoc
-                    alreadyOpen = True
-                    Exit For
-                End If
-            Next
+            libDoc = New ThisRule_SaveCopyWithDrawing(_invApp).GetOpenDocumentByFullPath(libPath)
+            alreadyOpen = libDoc IsNot Nothing
             If libDoc Is Nothing Then libDoc = OpenDocumentInvisible(libPath)
             Dim drwDoc = TryCast(libDoc, Inventor.DrawingDocument)
             ' The Return still runs Finally, which closes a document opened here that is not a drawing.
