@@ -292,16 +292,10 @@ Partial Public Class ROBOCLEANER
                         asmDoc.Update2(True)
                     Catch
                     End Try
-                    Try
-                        asmDoc.Save()
-                    Catch
-                        Throw
-                    End Try
+                    asmDoc.Save()
                     replacedCount += count
                 End If
 
-            Catch
-                Throw
             Finally
                 If openedNow AndAlso asmDoc IsNot Nothing Then
                     Try

@@ -598,8 +598,6 @@ Public Class ThisRule_BOM
 
             xlBook.Save()
 
-        Catch
-            Throw
         Finally
             If xlBook IsNot Nothing Then
                 ' The workbook is closed without saving. Every completed path in the Try block has
