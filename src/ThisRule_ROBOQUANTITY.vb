@@ -121,9 +121,13 @@ Public Class ThisRule_ROBOQUANTITY
                 End If
             End If
 
-            AktualizujRysunki(analyzer, AddressOf spinnerManager.UpdateStatus)
+            Dim nieudane As List(Of String) = AktualizujRysunki(analyzer, AddressOf spinnerManager.UpdateStatus)
 
             ' === KONIEC ===
+            If nieudane.Count > 0 Then
+                spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Nie udało się uaktualnić rysunków:" & vbCrLf & String.Join(vbCrLf, nieudane))
+                Exit Sub
+            End If
             spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(0, 180, 0), "Ilość sztuk została uaktualniona.")
 
         Catch ex As Exception
@@ -177,9 +181,10 @@ Public Class ThisRule_ROBOQUANTITY
         Return brakujace
     End Function
 
-    Private Sub AktualizujRysunki(analyzer As BudowanieDrzewaIJegoAnaliza, status As Action(Of String))
+    Private Function AktualizujRysunki(analyzer As BudowanieDrzewaIJegoAnaliza, status As Action(Of String)) As List(Of String)
         ' Drawings to update come from DrawingCache, keyed by part file name without
-        ' extension. Parts with no entry are skipped.
+        ' extension. Parts with no entry are skipped. Returns the drawings that failed.
+        Dim nieudane As New List(Of String)
         For Each partPath As String In analyzer.NormalPartsDocuments
 
             Dim partName As String = System.IO.Path.GetFileNameWithoutExtension(partPath)
@@ -192,7 +197,7 @@ Public Class ThisRule_ROBOQUANTITY
             If Not String.IsNullOrEmpty(drawingPath) Then
                 Try
                     ' The drawing is opened visible, so it becomes the active view that Fit
-                    ' acts on. A failure on one drawing is ignored and the loop continues.
+                    ' acts on. A failure on one drawing is noted and the loop continues.
                     Dim drawingDoc As DrawingDocument = DirectCast(_invApp.Documents.Open(drawingPath, True), DrawingDocument)
 
                     status("Aktualizuję rysunek: " & System.IO.Path.GetFileName(drawingPath) & "…")
@@ -203,10 +208,12 @@ Public Class ThisRule_ROBOQUANTITY
                     rule.Start()
 
                 Catch ex As Exception
+                    nieudane.Add(System.IO.Path.GetFileName(drawingPath) & ": " & ex.Message)
                 End Try
             End If
         Next
-    End Sub
+        Return nieudane
+    End Function
 
     ''' <summary>
     ''' Failures are returned as a message instead of thrown. A failed Rebuild2 or Update2 call

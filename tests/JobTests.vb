@@ -124,7 +124,8 @@ Public Class JobTests
     ' ROBO QUANTITY, Start's steps (its spinner and questions need WPF), on assembly Z750 with two of plate P750,
     ' whose drawing ROBO DRAW made (as MASS DRAW runs it) on the template the bindings name: after the rebuild
     ' the BOM is written, the parts and their drawings found (the assembly's own is missing; the user goes on
-    ' without it), and the drawing gets its part's quantity from BOM.xls through TITLE BLOCK FIX's save.
+    ' without it), and the drawing gets its part's quantity from BOM.xls through TITLE BLOCK FIX's save. The
+    ' drawing of plate P751, left half-copied in the drawings folder, cannot be opened: it is named as failed.
     <Fact>
     Public Sub QuantityWritesEachPartsCountIntoItsDrawing()
         Dim bindings = MySettings.Default.TemplateBindingList
@@ -143,15 +144,20 @@ Public Class JobTests
             Import(part, _app.TransientBRep.CreateSolidBlock(box))
             part.PropertySets("Design Tracking Properties")("Part Number").Value = "P750"
             part.SaveAs(Path.Combine(_ws, "P750.ipt"), False)
+            Dim plate = _app.Documents.Add(DocumentTypeEnum.kPartDocumentObject)
+            plate.SaveAs(Path.Combine(_ws, "P751.ipt"), False)
             Dim asm = CType(_app.Documents.Add(DocumentTypeEnum.kAssemblyDocumentObject), AssemblyDocument)
             For i = 1 To 2
                 asm.ComponentDefinition.Occurrences.Add(part.FullFileName, _app.TransientGeometry.CreateMatrix())
             Next
+            asm.ComponentDefinition.Occurrences.Add(plate.FullFileName, _app.TransientGeometry.CreateMatrix())
             asm.SaveAs(Path.Combine(_ws, "Z750.iam"), False)
             Assert.True(BomTests.RoboBom(_app).Item1)
             part.Activate()
             Assert.Empty(New ThisRule_Draw(_app, Nothing, True).Main())
             CType(_app.ActiveDocument, Document).Close(True)
+            Dim drawing = File.ReadAllBytes(Path.Combine(_ws, RoboFolders.DrawingsName, "P750.idw"))
+            File.WriteAllBytes(Path.Combine(_ws, RoboFolders.DrawingsName, "P751.idw"), drawing.Take(drawing.Length \ 2).ToArray())
             asm.Activate()
             Dim rule As New ThisRule_ROBOQUANTITY(_app)
             Dim statuses As New List(Of String)
@@ -160,8 +166,10 @@ Public Class JobTests
             Assert.True(CBool(Krok(rule, "GenerujBom", asm)))
             Dim analyzer = Krok(rule, "AnalizujZlozenie", asm)
             Assert.Equal({"Z750.idw"}, Krok(rule, "BrakujaceRysunki", analyzer))
-            ClosingMessageBoxes(Sub() Krok(rule, "AktualizujRysunki", analyzer, New Action(Of String)(AddressOf statuses.Add)))
+            Dim failed As List(Of String) = Nothing
+            ClosingMessageBoxes(Sub() failed = Krok(rule, "AktualizujRysunki", analyzer, New Action(Of String)(AddressOf statuses.Add)))
 
+            Assert.StartsWith("P751.idw: ", Assert.Single(failed))
             Assert.Equal({"Aktualizuję rysunek: P750.idw…"}, statuses)
             Assert.Equal(2.0, CDbl(Saved(Path.Combine(_ws, RoboFolders.DrawingsName, "P750.idw"), "SZTUKI")))
         Finally
