@@ -41,29 +41,30 @@ Partial Public Class ModifyDialog
         ' Runs before items are loaded. Any exception is swallowed so the dialog still opens.
         WarnIfLibraryHasValidationErrors()
 
-        ' Without an archive file the grid gets no ItemsSource and no filter.
+        ' Without an archive file the grid starts empty, but it is bound and filtered all the same,
+        ' so items that ReloadItemsFromLibrary loads later show in it.
         If IO.File.Exists(manager.LIBRARY_PATH) Then
             Dim existingItems = LibraryRepository.ReadItems(manager.LIBRARY_PATH)
 
             For Each it In existingItems
                 Items.Add(it)
             Next
-
-            dgFiles.ItemsSource = Items
-
-            Dim view As ICollectionView = CollectionViewSource.GetDefaultView(Items)
-            view.Filter = AddressOf FilterPredicate
-
-            ' Every add or remove rebuilds the type list while keeping the chosen type when it
-            ' still exists.
-            AddHandler Items.CollectionChanged, Sub(sender, e)
-                                                    RefreshTypeFilterOptions(True)
-                                                End Sub
-
-            RefreshTypeFilterOptions(False)
-            ClearSelectedPreview()
-            UpdateEditTagsButton(Nothing)
         End If
+
+        dgFiles.ItemsSource = Items
+
+        Dim view As ICollectionView = CollectionViewSource.GetDefaultView(Items)
+        view.Filter = AddressOf FilterPredicate
+
+        ' Every add or remove rebuilds the type list while keeping the chosen type when it
+        ' still exists.
+        AddHandler Items.CollectionChanged, Sub(sender, e)
+                                                RefreshTypeFilterOptions(True)
+                                            End Sub
+
+        RefreshTypeFilterOptions(False)
+        ClearSelectedPreview()
+        UpdateEditTagsButton(Nothing)
     End Sub
 
     Private Sub WarnIfLibraryHasValidationErrors()
