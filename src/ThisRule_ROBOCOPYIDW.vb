@@ -25,7 +25,8 @@ Public Class ThisRule_ROBOCOPYIDW
 
     Public Sub Start()
 
-        ' This is set back to False in the Finally block at the end of the method.
+        ' This is set back to False in the Finally block at the end of the method, or before the
+        ' early return when the active document is not a drawing.
         _invApp.SilentOperation = True
 
 
@@ -41,11 +42,13 @@ Public Class ThisRule_ROBOCOPYIDW
         '        ' 1. Definiowanie zmiennych
         ' #############################################################################################
         Dim oDoc             As DrawingDocument = TryCast(_invApp.ActiveDocument, DrawingDocument)
-        ' This returns before the Try block when the active document is not a drawing.
+        ' This returns before the Try block when the active document is not a drawing, so silent
+        ' mode is switched off here as the Finally block would.
         If oDoc Is Nothing Then
             If Not _isAutomaticMode Then
                 spinnerManager.StopForInventor(System.Windows.Media.Color.FromRgb(200, 0, 0), "Błędny kontekst – to nie jest rysunek.")
             End If
+            _invApp.SilentOperation = False
             Return
         End If
 
