@@ -283,10 +283,11 @@ Partial Public Class RoboNativeEngine
             Next
 
             Dim targetGroup As HoleGroup = Nothing
-            ' The target group is the first other group with an item whose face key equals the
-            ' target key.
+            ' The target group is the first other group, not yet processed, with an item whose face
+            ' key equals the target key. A target already taken by another to-face group (built or
+            ' failed) is not built again, so this group then fails as not found.
             For Each candidateGroup In groups
-                If ReferenceEquals(candidateGroup, group) Then Continue For
+                If ReferenceEquals(candidateGroup, group) OrElse candidateGroup.Processed Then Continue For
                 Dim containsTargetFace = False
                 For Each candidate In candidateGroup.Items
                     If candidate.Face.TransientKey = targetFaceKey Then
