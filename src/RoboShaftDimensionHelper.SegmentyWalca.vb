@@ -232,12 +232,11 @@ Partial Module RoboShaftDimensionHelper
         If seg Is Nothing OrElse horizontals Is Nothing Then Return Nothing
         Dim seg2 = seg
         Dim tol2 = tol
-        ' The segment's own top line comes from the same list with zero Y distance and full
-        ' overlap, so it passes these filters. Among candidates, the most X overlap wins, then the
-        ' longest line.
+        ' Only thread lines count, so a plain top outline of the segment never wins. Among candidates,
+        ' the most X overlap wins, then the longest line.
         Dim best = (
         From l In horizontals
-        Where Math.Abs(l.MidY - seg2.YTop) <= tol2 * 8.0 AndAlso
+        Where l.IsThreadLine AndAlso Math.Abs(l.MidY - seg2.YTop) <= tol2 * 8.0 AndAlso
               Math.Min(l.MaxX, seg2.X2) >= Math.Max(l.MinX, seg2.X1)
         Order By
              Math.Min(l.MaxX, seg2.X2) - Math.Max(l.MinX, seg2.X1) Descending,
