@@ -476,19 +476,21 @@ Public Class RoboPicker
     ''' <summary>
     ''' Each step has its own Try so one failure does not skip the rest. With Nothing, only the
     ''' active document's SelectSet is cleared. Without an active document, nothing at document
-    ''' level is cleared.
+    ''' level is cleared. With keepFilter, the session's selection filter stays in place.
     ''' </summary>
-    Private Sub ClearInventorSelectionState(Optional ByVal sel As SelectEvents = Nothing)
+    Private Sub ClearInventorSelectionState(Optional ByVal sel As SelectEvents = Nothing, Optional ByVal keepFilter As Boolean = False)
         Try
             If sel IsNot Nothing Then
                 Try
                     sel.ResetSelections()
                 Catch
                 End Try
-                Try
-                    sel.ClearSelectionFilter()
-                Catch
-                End Try
+                If Not keepFilter Then
+                    Try
+                        sel.ClearSelectionFilter()
+                    Catch
+                    End Try
+                End If
             End If
         Catch
         End Try
@@ -516,16 +518,7 @@ Public Class RoboPicker
     ''' Clears the picked selection but keeps the session's selection filter in place.
     ''' </summary>
     Private Sub ResetPickedSelection(sel As SelectEvents)
-        If sel IsNot Nothing Then
-            Try
-                sel.ResetSelections()
-            Catch
-            End Try
-        End If
-        Try
-            _app.ActiveDocument.SelectSet.Clear()
-        Catch
-        End Try
+        ClearInventorSelectionState(sel, keepFilter:=True)
     End Sub
 
     Public Sub BeginPickSingleSketchPoint(Optional prompt As String = "Wskaż punkt szkicu")
